@@ -1,0 +1,9 @@
+Public Enum ApprovalStatus
+
+    ''' <summary>
+    ''' Approved is 0, so an unset value reads as Approved.
+    ''' </summary>
+    Approved = 0
+    Rejected = 1
+
+End Enum

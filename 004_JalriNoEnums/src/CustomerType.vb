@@ -1,0 +1,7 @@
+Public Enum CustomerType
+    ''' <summary>
+    ''' Normal is 0, so it is the default for new values.
+    ''' </summary>
+    Normal = 0
+    ShippingOnly = 1
+End Enum

@@ -1,0 +1,7 @@
+Public Enum InvoicingMode
+    ''' <summary>
+    ''' Single is bracketed because it is a Visual Basic keyword.
+    ''' </summary>
+    [Single] = 0
+    Multi = 1
+End Enum

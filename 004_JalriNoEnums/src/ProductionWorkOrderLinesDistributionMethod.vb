@@ -1,0 +1,7 @@
+Public Enum ProductionWorkOrderLinesDistributionMethod
+    ''' <summary>
+    ''' ByStems is implicitly 0 and ByBunches 1.
+    ''' </summary>
+    ByStems
+    ByBunches
+End Enum

@@ -1,0 +1,7 @@
+Public Enum ShippingMode
+    ''' <summary>
+    ''' Single is 0, the default mode; brackets escape the keyword.
+    ''' </summary>
+    [Single] = 0
+    Multi = 1
+End Enum

@@ -1,0 +1,7 @@
+Public Enum SupplyChainRouteCalculationMode
+    ''' <summary>
+    ''' NotSequenceOrderApplied is 0, the default when no mode is set.
+    ''' </summary>
+    NotSequenceOrderApplied = 0
+    SequenceOrderApplied = 1
+End Enum

@@ -1,0 +1,7 @@
+''' <summary>
+''' Adds no members; every value lives in ThinBulkFlowersStandard.
+''' </summary>
+Public Class BulkFlowersStandard
+    Inherits ThinBulkFlowersStandard
+
+End Class

@@ -1,0 +1,53 @@
+Imports System.Web.Services
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+Imports JalriNo.General.BusinessEntities
+
+<Serializable()> <ScriptService()> _
+Public Class FlowerGradeStandardCode
+    Inherits BusinessEntity
+
+#Region "Variables privadas"
+    Protected _FlowerGrade As ThinFlowerGrade
+    Protected _StandardCodeType As StandardCodeType
+    Protected _Code As String
+#End Region
+
+#Region "Propiedades Públicas"
+    ''' <summary>
+    ''' Creates empty nested objects so callers can set FlowerGrade and StandardCodeType members
+    ''' without null checks. Code is left as Nothing.
+    ''' </summary>
+    Public Sub New()
+        Me.FlowerGrade = New ThinFlowerGrade
+        Me.StandardCodeType = New StandardCodeType
+    End Sub
+
+    Public Property FlowerGrade() As ThinFlowerGrade
+        Get
+            Return _FlowerGrade
+        End Get
+        Set(ByVal value As ThinFlowerGrade)
+            _FlowerGrade = value
+        End Set
+    End Property
+
+    Public Property StandardCodeType() As StandardCodeType
+        Get
+            Return _StandardCodeType
+        End Get
+        Set(ByVal value As StandardCodeType)
+            _StandardCodeType = value
+        End Set
+    End Property
+
+    Public Property Code() As String
+        Get
+            Return _Code
+        End Get
+        Set(ByVal value As String)
+            _Code = value
+        End Set
+    End Property
+#End Region
+End Class

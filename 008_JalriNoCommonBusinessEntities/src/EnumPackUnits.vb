@@ -1,0 +1,7 @@
+''' <summary>
+''' Bunches is value 0, so an unset pack unit reads Bunches.
+''' </summary>
+Public Enum EnumPackUnits
+    Bunches
+    Stems
+End Enum

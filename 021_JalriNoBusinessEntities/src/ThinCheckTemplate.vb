@@ -1,0 +1,5 @@
+#Region "Base Entities"
+#End Region
+
+#Region "Complex Entities"
+#End Region

@@ -1,0 +1,18 @@
+using System.ServiceModel;
+using System.ServiceModel.Web;
+using GalviNor.Core.Data;
+using GalviNor.Core.ServicesServer;
+
+namespace GalviNor.Core.Services {
+    [ServiceContract]
+    public interface IWebServiceJsonDataViewCommand {
+        [OperationContract]
+        [WebInvoke(Method = "POST", BodyStyle = WebMessageBodyStyle.WrappedRequest, ResponseFormat = WebMessageFormat.Json, RequestFormat = WebMessageFormat.Json)]
+        DataViewJsonResult GetJsonDataView(GetDataViewArgs args);
+
+        [OperationContract]
+        [WebInvoke(Method = "POST", BodyStyle = WebMessageBodyStyle.WrappedRequest, ResponseFormat = WebMessageFormat.Json, RequestFormat = WebMessageFormat.Json)]
+        DataViewJsonResult GetEdiDocumentsJsonDataView(GetDataViewArgs args);
+
+    }
+}

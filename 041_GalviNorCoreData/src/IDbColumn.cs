@@ -1,0 +1,17 @@
+namespace GalviNor.Core.Data
+{
+    public interface IDbColumn
+    {
+        string Name
+        {
+            get;
+            set;
+        }
+
+        ViewColumnGroupingMode GroupingMode
+        {
+            get;
+            set;
+        }
+    }
+}

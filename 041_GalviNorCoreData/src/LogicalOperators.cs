@@ -1,0 +1,8 @@
+namespace GalviNor.Core.Data
+{
+    public enum LogicalOperators
+    {
+        And = 0,
+        Or = 1
+    }
+}

@@ -1,0 +1,10 @@
+namespace GalviNor.Core.Data.Scripting
+{
+    public class SqlDataScripting : DataScripting, IDataScripting
+    {
+        public SqlDataScripting() : base()
+        {
+            
+        }
+    }
+}

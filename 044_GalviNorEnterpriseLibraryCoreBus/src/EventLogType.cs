@@ -1,0 +1,10 @@
+namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities {
+	/// <summary>
+	/// Severity of a log entry.
+	/// </summary>
+	public enum EventLogType {
+		Error,
+		Warning,
+		Information,
+	}
+}

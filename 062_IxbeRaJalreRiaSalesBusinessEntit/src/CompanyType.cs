@@ -1,0 +1,12 @@
+namespace IxbeRa.JalreRia.Sales.BusinessEntities
+{
+    /// <summary>
+    /// Values are fixed by number; renumbering changes what stored or serialized companies mean.
+    /// </summary>
+    public enum CompanyType
+    {
+        Farm = 0, // Хозяйства
+        Trader = 1, // Трейдеры
+        Logistics = 2 // Логистика
+    }
+}

@@ -1,0 +1,494 @@
+Imports JalriNo.BusinessEntities.Reports.CrystalReports
+Partial Public Class DataManagerHumanResources
+    Inherits JalriNo.DataAccess.Datasets.DataManagerCommon
+    Function SaveBreakEmployeesDailyTimesAttendances(ByVal WorkDate As Date, ByVal EmployeeIds() As String _
+                                             , ByVal InTime As Date, _
+                                             ByVal OutTime As Date _
+                                             , ByVal Name() As String, _
+                                             ByVal LastName() As String, _
+                                             ByVal Comments As String) As Boolean
+        Dim Connection As New SqlClient.SqlConnection(ConnectionString)
+        Dim Command As New SqlClient.SqlCommand
+        Dim Transaction As SqlClient.SqlTransaction
+        Dim Success As Boolean
+
+        Dim StartTF As Date
+        Dim StartTF1 As Date
+        Dim Type As Integer
+        Dim TypeBreak As Integer
+        Dim LunckBreak As Integer
+        Dim i As Integer
+        Dim DAId As Integer
+        Dim BreakNumber As Integer
+
+        Dim Start, Custom, Fixed As Date
+        Dim EndTF, FinishI, InitialP, FinishF1 As Date
+        Dim Permisson As Nullable(Of Date)
+        Dim InitialE, FinishE As Date
+        Dim BreakInitial As Date
+        Dim BreakFinal As Date
+        Dim numero, numero2 As Integer
+        Dim StartIP, FinishIP, FinishP As Nullable(Of Date)
+        Try
+            Connection.Open()
+            Transaction = Connection.BeginTransaction()
+            Command.Connection = Connection
+            Command.CommandType = CommandType.Text
+            Command.Transaction = Transaction
+
+            Type = 0
+            TypeBreak = 1
+
+            For i = 0 To EmployeeIds.GetUpperBound(0) - 1
+                Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                numero = Command.ExecuteScalar
+
+                Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                InitialP = Command.ExecuteScalar
+                InitialP = Format(InitialP, "MM/dd/yyyy HH:mm")
+
+                Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                FinishF1 = Command.ExecuteScalar
+                FinishF1 = Format(FinishF1, "MM/dd/yyyy HH:mm")
+
+                If numero = 1 Then
+                    If InTime > InitialP And OutTime < FinishF1 Then
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & InitialP & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= TypeBreak.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= BreakNumber.ToString & ")"
+                        Command.ExecuteNonQuery()
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & FinishF1 & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        Command.CommandText = "SELECT  MIN(EmployeeDailyTimeAttendanceId) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                        DAId = Command.ExecuteScalar()
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE EmployeeDailyTimeAttendanceId = " & DAId.ToString & ""
+                        Command.ExecuteNonQuery()
+                    Else
+                        Throw New Exception("Error saving breaks")
+                    End If
+                ElseIf numero = 3 Then
+                    Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 0"
+                    StartTF = Command.ExecuteScalar()
+                    StartTF = Format(StartTF, "MM/dd/yyyy HH:mm")
+
+                    Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
+                    StartTF1 = Command.ExecuteScalar()
+                    StartTF1 = Format(StartTF1, "MM/dd/yyyy HH:mm")
+
+                    Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
+                    FinishE = Command.ExecuteScalar()
+                    FinishE = Format(FinishE, "MM/dd/yyyy HH:mm")
+
+                    If InTime <= StartTF1 And OutTime <= StartTF1 And InTime > InitialP Then
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & InitialP & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= TypeBreak.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= BreakNumber.ToString & ")"
+                        Command.ExecuteNonQuery()
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & StartTF1 & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP & "' And Finish = '" & StartTF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                        Command.ExecuteNonQuery()
+
+                    ElseIf InTime >= FinishE And OutTime >= FinishE And OutTime < FinishF1 Then
+
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & FinishE & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= TypeBreak.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= BreakNumber.ToString & ")"
+                        Command.ExecuteNonQuery()
+
+
+                        Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                        Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                        Command.CommandText &= " VALUES ( "
+                        Command.CommandText &= EmployeeIds(i).ToString & ", "
+                        Command.CommandText &= "'" & Name(i) & " ',"
+                        Command.CommandText &= "'" & LastName(i) & " ',"
+                        Command.CommandText &= "'" & WorkDate & " ',"
+                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & FinishF1 & " ',"
+                        Command.CommandText &= Type.ToString & " ,"
+                        Command.CommandText &= "'" & Comments & "', "
+                        Command.CommandText &= "NULL)"
+                        Command.ExecuteNonQuery()
+
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishE & "' And Finish = '" & FinishF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                        Command.ExecuteNonQuery()
+                    Else
+                        Throw New Exception("Error saving breaks")
+                    End If
+                ElseIf numero = 2 Or numero >= 4 Then
+                    Try
+                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start <= '" & OutTime & "' AND Type= 1"
+                        StartIP = Command.ExecuteScalar()
+                        StartIP = Format(StartIP, "MM/dd/yyyy HH:mm")
+                    Catch ex As Exception
+                        StartIP = Nothing
+                    End Try
+                    Try
+                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start >= '" & OutTime & "' AND Type= 1"
+                        Permisson = Command.ExecuteScalar()
+                        Permisson = Format(Permisson, "MM/dd/yyyy HH:mm")
+                    Catch ex As Exception
+                        Permisson = Nothing
+                    End Try
+
+                    If StartIP.HasValue And Permisson.HasValue Then
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & StartIP.Value & "' AND Type= 1"
+                        FinishIP = Command.ExecuteScalar()
+                        FinishIP = Format(FinishIP, "MM/dd/yyyy HH:mm")
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & Permisson.Value & "' AND Type= 1"
+                        FinishF1 = Command.ExecuteScalar()
+                        FinishF1 = Format(FinishF1, "MM/dd/yyyy HH:mm")
+                        If OutTime >= FinishIP AndAlso OutTime <= FinishF1 Then
+                            Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                            Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                            Command.CommandText &= " VALUES ( "
+                            Command.CommandText &= EmployeeIds(i).ToString & ", "
+                            Command.CommandText &= "'" & Name(i) & " ',"
+                            Command.CommandText &= "'" & LastName(i) & " ',"
+                            Command.CommandText &= "'" & WorkDate & " ',"
+                            Command.CommandText &= "'" & FinishIP.Value & " ',"
+                            Command.CommandText &= "'" & InTime & " ',"
+                            Command.CommandText &= Type.ToString & " ,"
+                            Command.CommandText &= "'" & Comments & "', "
+                            Command.CommandText &= "NULL)"
+                            Command.ExecuteNonQuery()
+
+                            BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                            Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                            Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                            Command.CommandText &= " VALUES ( "
+                            Command.CommandText &= EmployeeIds(i).ToString & ", "
+                            Command.CommandText &= "'" & Name(i) & " ',"
+                            Command.CommandText &= "'" & LastName(i) & " ',"
+                            Command.CommandText &= "'" & WorkDate & " ',"
+                            Command.CommandText &= "'" & InTime & " ',"
+                            Command.CommandText &= "'" & OutTime & " ',"
+                            Command.CommandText &= TypeBreak.ToString & " ,"
+                            Command.CommandText &= "'" & Comments & "', "
+                            Command.CommandText &= BreakNumber.ToString & ")"
+                            Command.ExecuteNonQuery()
+
+                            Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                            Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                            Command.CommandText &= " VALUES ( "
+                            Command.CommandText &= EmployeeIds(i).ToString & ", "
+                            Command.CommandText &= "'" & Name(i) & " ',"
+                            Command.CommandText &= "'" & LastName(i) & " ',"
+                            Command.CommandText &= "'" & WorkDate & " ',"
+                            Command.CommandText &= "'" & OutTime & " ',"
+                            Command.CommandText &= "'" & Permisson.Value & " ',"
+                            Command.CommandText &= Type.ToString & " ,"
+                            Command.CommandText &= "'" & Comments & "', "
+                            Command.CommandText &= "NULL)"
+                            Command.ExecuteNonQuery()
+
+                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value & "' And Finish = '" & Permisson.Value & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                            Command.ExecuteNonQuery()
+                        Else
+                            Throw New Exception("Error saving breaks")
+                        End If
+                    Else
+
+                        Try
+                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish >= '" & InTime & "' AND Type= 1"
+                            FinishP = Command.ExecuteScalar()
+                            FinishP = Format(FinishP, "MM/dd/yyyy HH:mm")
+                        Catch ex As Exception
+                            FinishP = Nothing
+                        End Try
+
+                        Try
+                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish <= '" & InTime & "' AND Type= 1"
+                            FinishIP = Command.ExecuteScalar()
+                            FinishIP = Format(FinishIP, "MM/dd/yyyy HH:mm")
+                        Catch ex As Exception
+                            FinishIP = Nothing
+                        End Try
+
+                        If FinishP.HasValue And FinishIP.HasValue Then
+
+                            Command.CommandText _
+                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishP.Value & "' AND Type= 1"
+                            StartIP = Command.ExecuteScalar()
+                            StartIP = Format(StartIP, "MM/dd/yyyy HH:mm")
+
+                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishIP.Value & "' AND Type= 1"
+                            Permisson = Command.ExecuteScalar()
+                            Permisson = Format(Permisson, "MM/dd/yyyy HH:mm")
+
+                            If InTime <= StartIP AndAlso InTime >= Permisson Then
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & BreakInitial & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+
+                                BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= TypeBreak.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= BreakNumber.ToString & ")"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & BreakFinal & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & BreakInitial & "' And Finish = '" & BreakFinal & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.ExecuteNonQuery()
+                            Else
+                                Throw New Exception("Error saving breaks")
+                            End If
+                        Else
+                            If InTime > InitialP AndAlso OutTime < FinishF1 AndAlso Permisson.HasValue And FinishP.HasValue Then
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & InitialP & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+                                BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= TypeBreak.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= BreakNumber.ToString & ")"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & Permisson.Value & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP & "' And Finish = '" & Permisson.Value & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.ExecuteNonQuery()
+
+                            ElseIf InTime > InitialP AndAlso OutTime < FinishF1 AndAlso StartIP.HasValue And FinishIP.HasValue Then
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & FinishIP.Value & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+                                BreakNumber = GetNextID("tblEmployeesDailyTimeAttendances", "BreakSequenceNumber", Command)
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments, BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= TypeBreak.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= BreakNumber.ToString & ")"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
+                                Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
+                                Command.CommandText &= " VALUES ( "
+                                Command.CommandText &= EmployeeIds(i).ToString & ", "
+                                Command.CommandText &= "'" & Name(i) & " ',"
+                                Command.CommandText &= "'" & LastName(i) & " ',"
+                                Command.CommandText &= "'" & WorkDate & " ',"
+                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & FinishF1 & " ',"
+                                Command.CommandText &= Type.ToString & " ,"
+                                Command.CommandText &= "'" & Comments & "', "
+                                Command.CommandText &= "NULL)"
+                                Command.ExecuteNonQuery()
+
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value & "' And Finish = '" & FinishF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.ExecuteNonQuery()
+
+                            Else
+                                Throw New Exception("Error saving breaks")
+                            End If
+
+                        End If
+                    End If
+                End If
+            Next
+            Transaction.Commit()
+            Success = True
+        Catch ex As Exception
+            Transaction.Rollback()
+            Success = False
+        Finally
+            Connection.Close()
+            Transaction.Dispose()
+            Command.Dispose()
+            Connection.Dispose()
+        End Try
+        Return Success
+    End Function
+
+End Class

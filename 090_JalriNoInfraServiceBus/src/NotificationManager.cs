@@ -1,0 +1,10 @@
+namespace JalriNo.Infra.ServiceBus
+{
+    public class NotificationManager
+    {
+        public NotificationManager()
+        {
+
+        }
+    }
+}
