@@ -1,6 +1,6 @@
 Imports System
 Imports System.Data.SqlClient
-Imports ValdeFen.Common.DataAccess
+Imports JalriNo.Common.DataAccess
 
 Public Class DBManagerBusinessUnits
     Inherits DBManagerCommon

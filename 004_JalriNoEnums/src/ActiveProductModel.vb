@@ -6,5 +6,15 @@ Public Enum ActiveProductModel
     ''' </summary>
     SingleAndCombo = 0
     ComboOnly = 1
-
+    OldModel = 0
+    NewProductModel = 1
+    FlowerRecipe = 2
+    Flowers = 3
+    UnitOnly = 4
+    PackUnitOptional = 5
+    ProductComponents = 6
+    ProductLifeCycle = 7
+    BothLegacyAndNew = 8
+    MainModel = 9
+    TwoLevelsModel = 10
 End Enum

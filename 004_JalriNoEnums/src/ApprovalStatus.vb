@@ -5,5 +5,7 @@ Public Enum ApprovalStatus
     ''' </summary>
     Approved = 0
     Rejected = 1
-
+    Requested = 2
+    PartiallyApproved = 3
+    Re_Scheduled = 4
 End Enum

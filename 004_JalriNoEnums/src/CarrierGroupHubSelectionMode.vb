@@ -5,4 +5,5 @@ Public Enum CarrierGroupHubSelectionMode
     FirstInList = 0
     Nearest = 1
     CoverageArea = 2
+    Automatic = 3
 End Enum

@@ -6,5 +6,7 @@ Public Enum CompanyType
     Bouquetera = 0
     Comercializadora = 1
     Poscosecha = 2
-
+    Flowers = 3
+    Supplier = 4
+    Florist = 5
 End Enum

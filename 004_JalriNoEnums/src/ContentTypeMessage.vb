@@ -7,5 +7,5 @@ Public Enum ContentTypeMessage
     ShipmentChange = 1
     NotificationCA = 2
     UpdateInfoLog = 3
-
+    Order = 4
 End Enum

@@ -4,4 +4,5 @@ Public Enum CustomerFilter
     ''' </summary>
     SingleCustomer = 0
     CustomerGroup = 1
+    CustomerFlower = 2
 End Enum

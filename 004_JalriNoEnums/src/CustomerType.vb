@@ -4,4 +4,8 @@ Public Enum CustomerType
     ''' </summary>
     Normal = 0
     ShippingOnly = 1
+    Enterprise = 2
+    Final = 3
+    Direct = 4
+    Retail = 5
 End Enum

@@ -5,4 +5,5 @@ Public Enum DocumentType
     OrderRemision = 0
     OrderReturn = 1
     OrderCancel = 2
+    VoidInvoice = 3
 End Enum

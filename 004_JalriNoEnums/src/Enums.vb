@@ -6,6 +6,7 @@ End Enum
 Public Enum GroupAReStatementsBy
     ShipTo
     BillTo
+    CustomerId = 2
 End Enum
 
 Public Enum PackingListType

@@ -4,4 +4,8 @@ Public Enum POCustomerGroupAnalysisMethod
     ''' </summary>
     All_In_Group
     All_In_Group_Or_Not_Assigned
+    IncludeEqual = 2
+    IncludeByCustomerMembers = 3
+    GroupWMainCustomerParent = 4
+    LocalGroupWMainCustomerParent = 5
 End Enum

@@ -5,4 +5,8 @@ Public Enum POSingleCustomerAnalysisMethod
     ''' </summary>
     Assigned_Only
     Assigned_Or_Not_Assigned
+    IncludeEqual = 3
+    IncludeEqualAndNull = 4
+    WithLocalCustomer = 5
+    WithLocalAndMainCustomer = 6
 End Enum

@@ -9,4 +9,9 @@ Public Enum POTypes
     Freight
     All = -1
     Returns = 7
+    Regular = 8
+    Order = 9
+    Sale = 10
+    Purchase = 11
+    PurchaseStandingOrder = 12
 End Enum

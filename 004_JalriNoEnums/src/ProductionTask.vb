@@ -9,4 +9,5 @@ Public Enum ProductionTask
     Other
     Box_In_Out
     Vases_CD
+    Undefined = -2
 End Enum

@@ -4,4 +4,5 @@ Public Enum ProductionWorkOrderLinesDistributionMethod
     ''' </summary>
     ByStems
     ByBunches
+    Boxes = 2
 End Enum

@@ -6,4 +6,6 @@ Public Enum ProductionWorkOrderTrackingEventTypes
     Break
     Finish
     IsManualToFinish
+    FirstAttended = 4
+    Shipped = 5
 End Enum

@@ -5,4 +5,5 @@ Public Enum ResourceType
     Employee = 0
     WorkGroup = 1
     Machine = 2
+    WorkStation = 3
 End Enum

@@ -4,4 +4,5 @@ Public Enum SalaryType
     ''' </summary>
     Hourly = 0
     Yearly = 1
+    Daily = 2
 End Enum

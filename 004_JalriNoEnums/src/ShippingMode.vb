@@ -4,4 +4,5 @@ Public Enum ShippingMode
     ''' </summary>
     [Single] = 0
     Multi = 1
+    ByOrder = 2
 End Enum

@@ -5,4 +5,6 @@ Public Enum StatusFarmRequestBidding
     Negotiated = 0
     PendigNegotiated = 1
     Pendig = 2
+    Bidded = 3
+    Requested = 4
 End Enum

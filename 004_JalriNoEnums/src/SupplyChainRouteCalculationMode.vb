@@ -4,4 +4,5 @@ Public Enum SupplyChainRouteCalculationMode
     ''' </summary>
     NotSequenceOrderApplied = 0
     SequenceOrderApplied = 1
+    Aggregation = 2
 End Enum

@@ -1,3 +1,5 @@
+Namespace Global.JalriNo.Common
+
 ''' <summary>
 ''' Charges Value per unit: FullBoxes for "PerFullEq", Boxes for "PerBox". Example: 3 boxes at 2.50
 ''' gives 7.50. Any other mode leaves Qty at 0, so the amount is 0.
@@ -23,3 +25,5 @@ Public Class BaseAdjustmentCalculator
 #End Region
 
 End Class
+
+End Namespace

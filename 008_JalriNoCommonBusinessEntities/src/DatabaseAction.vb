@@ -6,4 +6,5 @@ Public Enum DatabaseAction
     Insert
     Update
     Delete
+    UpdateBatchLog
 End Enum

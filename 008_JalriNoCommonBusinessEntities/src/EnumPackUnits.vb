@@ -4,4 +4,15 @@
 Public Enum EnumPackUnits
     Bunches
     Stems
+    Units
+    BoxUnit
+    StemUnit
+    FT
+    S
+    NotApply
+    BunchesPerPack
+    StemPack
+    Piece
+    [Single]
+    ByStem
 End Enum

@@ -6,4 +6,8 @@ Public Enum EventLogType
     [Error]
     Warning
     Information
+    Success
+    Alert
+    CreateNotificacionEmail
+    EmailNotification
 End Enum

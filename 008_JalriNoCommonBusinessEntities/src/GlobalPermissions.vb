@@ -5,4 +5,9 @@ Public Enum GlobalPermissions
     Deny
     [ReadOnly]
     FullAccess
+    [Global]
+    Local
+    Exclusive
+    NonExclusive
+    AllCompanies = -1
 End Enum

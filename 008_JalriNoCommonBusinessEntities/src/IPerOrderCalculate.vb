@@ -1,3 +1,5 @@
+Namespace Global.JalriNo.Common
+
 ''' <summary>
 ''' Applies Value as a flat charge; Boxes, FullBoxes and Amount are ignored.
 ''' </summary>
@@ -19,3 +21,5 @@ Public Class IPerOrderCalculate
     End Function
 #End Region
 End Class
+
+End Namespace

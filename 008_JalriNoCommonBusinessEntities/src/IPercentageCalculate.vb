@@ -1,3 +1,5 @@
+Namespace Global.JalriNo.Common
+
 ''' <summary>
 ''' Value is a fraction, not a whole percent: Amount 200 with Value 0.05 gives 10.
 ''' </summary>
@@ -18,3 +20,5 @@ Public Class IPercentageCalculate
     End Function
 #End Region
 End Class
+
+End Namespace

@@ -13,4 +13,5 @@ Public Enum JalriNoModule
     Varieties
     Colors
     FlowerTypesAndColors
+    FlowerTypes
 End Enum

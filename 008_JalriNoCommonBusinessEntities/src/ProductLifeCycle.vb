@@ -4,4 +4,31 @@
 Public Enum ProductLifeCycle
     Design
     Sale
+    Active
+    Approved
+    Available
+    Building
+    Committed
+    Completed
+    Cotizacion
+    CurrentConfiguration
+    CustomProduct
+    Definition
+    DesignDevelopment
+    Disabled
+    Discontinued
+    Inactive
+    Instance
+    MasterData
+    Modification
+    None
+    OrderUse
+    Plan
+    PrePackOrder
+    Production
+    Proposed
+    ReadyToSave
+    Substitute
+    Undefined
+    Unverified
 End Enum

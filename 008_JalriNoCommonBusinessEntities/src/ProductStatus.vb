@@ -6,4 +6,6 @@ Public Enum ProductStatus
     WasSold
     WasBought
     WasSoldAndBought
+    New_
+    Staged
 End Enum

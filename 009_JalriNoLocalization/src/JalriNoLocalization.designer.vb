@@ -3,6 +3,26 @@ Partial Public Class JalriNoLocalization
     
     Private Shared resourceCulture As Global.System.Globalization.CultureInfo
     
+    Private Shared resourceMan As Global.System.Resources.ResourceManager
+    
+    Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+        Get
+            If Object.ReferenceEquals(resourceMan, Nothing) Then
+                resourceMan = New Global.System.Resources.ResourceManager("JalriNo.Localization.JalriNoLocalization", GetType(JalriNoLocalization).Assembly)
+            End If
+            Return resourceMan
+        End Get
+    End Property
+    
+    Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
+        Get
+            Return resourceCulture
+        End Get
+        Set
+            resourceCulture = value
+        End Set
+    End Property
+    
     Public Shared ReadOnly Property ApplyEarlyPaymentDiscount() As String
         Get
             Return ResourceManager.GetString("ApplyEarlyPaymentDiscount", resourceCulture)

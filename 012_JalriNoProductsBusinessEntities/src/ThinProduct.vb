@@ -239,6 +239,8 @@ Public Class ThinProduct
         End Set
     End Property
 
+    Public Property ProductIdentifier As Guid?
+
     Public Property UPC() As String
         Get
             Return _UPC

@@ -478,6 +478,8 @@ Public Class SaleOrderLine
 
 #Region " Properties "
 
+    Public Property ArraivalLineId As Integer
+
     Protected _SaveInitialBoxesProjected As Boolean
     Public Property SaveInitialBoxesProjected() As Boolean
         Get

@@ -91,7 +91,7 @@ Public Class FlowerOrderShipmentLine
         End Set
     End Property
 
-    Public Property StartSequenceNumber As Integer? Implements IOrderLine.StartSequenceNumber
+    Public Property StartSequenceNumber As Integer?
         Get
             Return _StartSequenceNumber
         End Get
@@ -100,7 +100,7 @@ Public Class FlowerOrderShipmentLine
         End Set
     End Property
 
-    Public Property EndSequenceNumber As Integer? Implements IOrderLine.EndSequenceNumber
+    Public Property EndSequenceNumber As Integer?
         Get
             Return _EndSequenceNumber
         End Get
@@ -109,7 +109,7 @@ Public Class FlowerOrderShipmentLine
         End Set
     End Property
 
-    Public Property Reference As String Implements IOrderLine.Reference
+    Public Property Reference As String
         Get
             Return _Reference
         End Get

@@ -60,6 +60,8 @@ Public Class FlowerPurchaseOrderLineImported
     Sub New()
     End Sub
 
+    Public Property ProductRecipeId As Integer
+
     ''' <summary>
     ''' Text values and their numeric Id counterparts are held side by side, and nothing in this
     ''' class keeps them consistent.

@@ -121,6 +121,8 @@ Public Class SaleStandingOrderLineProduct : Inherits BusinessEntity
     ''' <summary>
     ''' This class does not check SequenceNumber for uniqueness or gaps.
     ''' </summary>
+    Public Property ProductIntegrationCode As String
+
     Protected _SequenceNumber As Integer
     Public Property SequenceNumber As Integer
         Get

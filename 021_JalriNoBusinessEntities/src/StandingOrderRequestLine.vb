@@ -415,4 +415,6 @@ Public Class StandingOrderRequestLine
     End Property
 
 
+    Public Property SORLineBox As SORLineBox
+
 End Class

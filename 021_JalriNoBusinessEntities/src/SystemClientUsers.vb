@@ -5,7 +5,7 @@ imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("SystemClientsUsers","System","SystemClientUserId")>
+<DatabaseTable("SystemClientsUsers","System","SystemClientUserId", True)>
 Public Class SystemClientUsers
 
     Protected _SystemClientUserId As String

@@ -5,7 +5,7 @@ imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("Users","System","UserId")>
+<DatabaseTable("Users","System","UserId", True)>
 Public Class SystemUsers
 
     Protected _UserId As String

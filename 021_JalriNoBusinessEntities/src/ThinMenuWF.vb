@@ -121,7 +121,7 @@ Public Class ThinMenuWF
                         _Source = _Source.Replace("https://_VUEndpointEmbedded_", _VUEndpointEmbedded)
                         Uri.TryCreate(_Source, UriKind.RelativeOrAbsolute, u)
                         queryParameters.Add("sessionId", UserEmail.ToString())
-                        Return String.Format("{0}?{1}", u.ToString(), queryParameters.ToString())
+                        Return String.Format("{0}?{1}", u.GetLeftPart(UriPartial.Path), queryParameters.ToString())
                     End If
 
                     'if old route

@@ -8,7 +8,7 @@ Imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("tblProductionPlanningOrderLinesHardgoods", "dbo", "ProductionPlanningOrderLinesHardgoodId")>
+<DatabaseTable("tblProductionPlanningOrderLinesHardgoods", "dbo", "ProductionPlanningOrderLinesHardgoodId", True)>
 Public Class ThinProductionPlanningOrderLinesHardgood
     Inherits BusinessEntity
 

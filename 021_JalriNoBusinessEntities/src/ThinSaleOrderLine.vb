@@ -244,7 +244,7 @@ Public Class ThinSaleOrderLine
         End Set
     End Property
 
-    Public Property Boxes As Integer
+    Public Property Boxes As Integer Implements IThinOrderLine.Boxes
         Get
             Return _Boxes
         End Get
@@ -537,7 +537,7 @@ Public Class ThinSaleOrderLine
         End Set
     End Property
 
-    Public Property FullBoxes As Decimal
+    Public Property FullBoxes As Decimal Implements IThinOrderLine.FullBoxes
         Get
             Return _FullBoxes
         End Get
@@ -824,7 +824,7 @@ Public Class ThinSaleOrderLine
         End Set
     End Property
 
-    Public Property Amount As Decimal
+    Public Property Amount As Decimal Implements IThinOrderLine.Amount
         Get
             Return _Amount
         End Get
@@ -833,7 +833,7 @@ Public Class ThinSaleOrderLine
         End Set
     End Property
 
-    Public Property Stems As Integer
+    Public Property Stems As Integer Implements IThinOrderLine.Stems
         Get
             Return _Stems
         End Get

@@ -1,9 +1,22 @@
 Imports System.Web.Script.Services
-Imports GalviNor.Core.Win.Data
-Imports System.ComponentModel.DataAnnotations
+Imports JalriNo.Common.BusinessEntities
 
-#Region "Base Entities"
-#End Region
+''' <summary>
+''' User of the system: log-in, name, group, culture and the employee it is.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class ThinUser
+    Inherits BusinessEntity
 
-#Region "Complex Entities"
-#End Region
+    Public Property UserId As Integer
+    Public Property UserName As String
+    Public Property Password As String
+    Public Property CompleteName As String
+    Public Property Email As String
+    Public Property Culture As String
+    Public Property UserGroupId As Integer
+    Public Property EmployeeId As Integer
+    Public Property Comments As String
+
+End Class

@@ -2,8 +2,7 @@ namespace JalriNo.Domain.BussinesCore.Entities
 {
     using JalriNo.Domain.Core.Entities;
     /// <summary>
-    /// Like BussinesUnitStructure, adds no fields to Entity; the empty constructor performs no
-    /// initialisation beyond the base.
+    /// Value of one custom property (SysPropertyId) of a business unit, as text or as an option.
     /// </summary>
     public class BusinessUnitStructurePropertyValues:Entity
     {
@@ -11,5 +10,10 @@ namespace JalriNo.Domain.BussinesCore.Entities
         {
 
         }
+
+        public int BusinessUnitStructureId { get; set; }
+        public int SysPropertyId { get; set; }
+        public string Value { get; set; }
+        public string OptionId { get; set; }
     }
 }

@@ -62,6 +62,7 @@ namespace JalriNo.Integration.Configuration
         {
             string key = "";
             IntegratorConnection integratorConnection = (IntegratorConnection)element;
+            key = integratorConnection.IntegratorClass.Name;
             return key;
         }
     }

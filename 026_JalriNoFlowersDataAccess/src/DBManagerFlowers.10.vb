@@ -508,13 +508,6 @@ Partial Public Class DBManagerFlowers
     ''' removed first, with its "]]" undone, so quoting twice gives the same result. For example,
     ''' "[Name]" stays "[Name]" and "a]b" becomes "[a]]b]".
     ''' </summary>
-    Private Shared Function QuoteSortColumn(ByVal column As String) As String
-        Dim name As String = If(column, "").Trim()
-        If name.Length > 1 AndAlso name.StartsWith("[") AndAlso name.EndsWith("]") Then
-            name = name.Substring(1, name.Length - 2).Replace("]]", "]")
-        End If
-        Return "[" + name.Replace("]", "]]") + "]"
-    End Function
 
     Private Shared Function SortDirectionKeyword(ByVal mode As String) As String
         Dim m As String = If(mode, "").Trim()

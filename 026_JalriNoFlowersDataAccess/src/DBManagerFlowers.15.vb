@@ -640,9 +640,9 @@ Partial Public Class DBManagerFlowers
             Command.Dispose()
         End Try
         If (ProductModelNumber = 0) Then
-            Return ActiveProductModel.General
+            Return ActiveProductModel.OldModel
         Else
-            Return ActiveProductModel.JalreRia
+            Return ActiveProductModel.NewProductModel
         End If
     End Function
 End Class

@@ -458,7 +458,7 @@ Partial Public Class DBManagerFlowers
         myFlower.Color = GetThinFlowerColor(FlowerColorId)
         myFlower.Variety = GetThinFlowerVariety(FlowerVarietyId)
         myFlower.Type = GetThinFlowerType(FlowerTypeId)
-        myFlower.Grade = GetThinFlowerGrade(FlowerGradeId)
+        myFlower.Grade = GetFlowerGrade(FlowerGradeId)
         ' The integration code is looked up last because it reads the Ids of the color, variety,
         ' type and grade set just above.
         myFlower.IntegrationCode = GetFlowerIntegrationCode("JALRERIA", "JALRERIA", myFlower)
@@ -475,7 +475,7 @@ Partial Public Class DBManagerFlowers
         myFlower.Color = GetThinFlowerColor(FlowerColorId)
         myFlower.Variety = GetThinFlowerVariety(FlowerVarietyId)
         myFlower.Type = GetThinFlowerType(FlowerTypeId)
-        myFlower.Grade = GetThinFlowerGrade(FlowerGradeId)
+        myFlower.Grade = GetFlowerGrade(FlowerGradeId)
         myFlower.IntegrationCode = GetFlowerIntegrationCodeForNewProductModel("QN", "COMM", myFlower)
 
         Return myFlower
@@ -728,24 +728,6 @@ Partial Public Class DBManagerFlowers
 
     End Function
 
-    Private Shared Function QuoteSortColumn(ByVal columnName As String) As String
-
-        Dim name As String = If(columnName, String.Empty).Trim()
-
-        ' A name that is already bracketed is unwrapped and its doubled "]]" restored first, so it
-        ' is not quoted twice. Example: "[Variety]" becomes "Variety" and is returned as
-        ' "[Variety]" again.
-        If name.Length > 1 AndAlso name.StartsWith("[") AndAlso name.EndsWith("]") Then
-            name = name.Substring(1, name.Length - 2).Replace("]]", "]")
-        End If
-
-        ' QuoteIdentifier wraps the name in brackets and doubles any "]" inside it, so "a]b"
-        ' becomes "[a]]b]".
-        Using builder As New SqlCommandBuilder()
-            Return builder.QuoteIdentifier(name)
-        End Using
-
-    End Function
 
 #End Region
 

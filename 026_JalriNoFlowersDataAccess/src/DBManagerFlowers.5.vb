@@ -378,13 +378,6 @@ Partial Public Class DBManagerFlowers
     ''' Every entry must parse as an Integer. Example: " 3, 7,12" gives "3,7,12". An empty
     ''' entry, as in "3,,7" or a trailing comma, throws FormatException.
     ''' </summary>
-    Private Shared Function FormatIdList(ByVal Ids As String) As String
-        Dim Values As New List(Of String)
-        For Each Id As String In Ids.Split(","c)
-            Values.Add(Integer.Parse(Id.Trim()).ToString())
-        Next
-        Return String.Join(",", Values)
-    End Function
 
     ''' <summary>
     ''' The list must hold at least one id. An empty list produces "IN ()", which SQL Server

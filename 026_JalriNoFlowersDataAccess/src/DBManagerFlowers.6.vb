@@ -29,7 +29,7 @@ Partial Public Class DBManagerFlowers
         Try
             MyDataReader = MyCommand.ExecuteReader()
             If MyDataReader.Read Then
-                FlowerColor = LoadThinFlowerColor(MyDataReader)
+                FlowerColor = LoadFlowerColor(MyDataReader)
             End If
         Catch ex As Exception
             Throw ex
@@ -60,7 +60,7 @@ Partial Public Class DBManagerFlowers
                                     " WHERE GradeId = " + FlowerGradeId.ToString() + ")"
             MyDataReader = MyCommand.ExecuteReader()
             If MyDataReader.Read Then
-                FlowerColor = LoadThinFlowerColor(MyDataReader)
+                FlowerColor = LoadFlowerColor(MyDataReader)
             End If
         Catch ex As Exception
             Throw ex
@@ -93,7 +93,7 @@ Partial Public Class DBManagerFlowers
                                     " ORDER BY " + QuoteSortColumn(SortBy) + " " + SortMode.ToString()
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
-                FlowerColor = LoadThinFlowerColor(MyDataReader)
+                FlowerColor = LoadFlowerColor(MyDataReader)
                 ListOfColors.Add(FlowerColor)
             End While
         Catch ex As Exception
@@ -127,7 +127,7 @@ Partial Public Class DBManagerFlowers
 
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
-                FlowerColor = LoadThinFlowerColor(MyDataReader)
+                FlowerColor = LoadFlowerColor(MyDataReader)
                 ListOfColors.Add(FlowerColor)
             End While
         Catch ex As Exception
@@ -208,7 +208,7 @@ Partial Public Class DBManagerFlowers
         Try
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
-                FlowerColor = LoadThinFlowerColor(MyDataReader)
+                FlowerColor = LoadFlowerColor(MyDataReader)
                 ListOfThinFlowerColors.Add(FlowerColor)
             End While
         Catch ex As Exception
@@ -227,13 +227,6 @@ Partial Public Class DBManagerFlowers
     ''' the text stays one identifier. For example, "c.Name" becomes "[c].[Name]", "[Name]"
     ''' stays "[Name]", and "Na]me" becomes "[Na]]me]".
     ''' </summary>
-    Private Shared Function QuoteSortColumn(ByVal SortBy As String) As String
-        Dim Parts As String() = SortBy.Trim().Split("."c)
-        For i As Integer = 0 To Parts.Length - 1
-            Parts(i) = "[" + Parts(i).Trim().TrimStart("["c).TrimEnd("]"c).Replace("]", "]]") + "]"
-        Next
-        Return String.Join(".", Parts)
-    End Function
 
     ''' <summary>
     ''' Only "DESC" (after trimming, in any case) gives a descending sort. Everything else,
@@ -273,7 +266,7 @@ Partial Public Class DBManagerFlowers
         Try
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
-                aux = LoadThinFlowerColor(MyDataReader)
+                aux = LoadFlowerColor(MyDataReader)
                 FlowerColors.Add(aux)
             End While
         Catch ex As Exception
@@ -310,7 +303,7 @@ Partial Public Class DBManagerFlowers
         Try
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
-                aux = LoadThinFlowerColor(MyDataReader)
+                aux = LoadFlowerColor(MyDataReader)
                 FlowerColors.Add(aux)
             End While
         Catch ex As Exception

@@ -368,7 +368,7 @@ Partial Public Class DBManagerFlowers
 
             Reader = Command.ExecuteReader
             While Reader.Read
-                FlowerColors.Add(LoadThinFlowerColor(Reader))
+                FlowerColors.Add(LoadFlowerColor(Reader))
             End While
 
         Catch ex As Exception
@@ -599,7 +599,7 @@ Partial Public Class DBManagerFlowers
     ''' an identifier. One layer of existing brackets is stripped and "]]" unescaped first, so a
     ''' name isn't quoted twice. For example, "t.[Name]" becomes "[t].[Name]".
     ''' </summary>
-    Private Function QuoteSortColumn(ByVal SortBy As String) As String
+    Private Shared Function QuoteSortColumn(ByVal SortBy As String) As String
         Dim Parts As String() = SortBy.Split("."c)
         Using Builder As New SqlCommandBuilder()
             For i As Integer = 0 To Parts.Length - 1

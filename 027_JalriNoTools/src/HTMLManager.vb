@@ -11,6 +11,7 @@ Public Class HTMLManager
         For Each column As DataColumn In dt.Columns
             sbTable.Append("<td>" & column.ColumnName & "</td>")
         Next
+        sbTable.Append("</tr>")
         For Each row As DataRow In dt.Rows
             sbTable.Append("<tr bgColor='white'>")
 
@@ -23,7 +24,6 @@ Public Class HTMLManager
             Next
             sbTable.Append("</tr>")
         Next
-        sbTable.Append("</tr>")
         sbTable.Append("</table>")
         Return sbTable.ToString
     End Function

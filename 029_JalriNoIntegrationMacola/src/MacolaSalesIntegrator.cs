@@ -1,7 +1,5 @@
 using JalriNo.Integration.Core;
 using System.Xml.Serialization;
-using JalriNo.Integration.Core.FileSystem;
-using JalriNo.Integration.Core.System;
 using JalriNo.Integration.Macola.DataAccess;
 
 namespace JalriNo.Integration.Macola

@@ -15,7 +15,7 @@ namespace GalviNor.Azure.Storage
         {
             this.ConnectionString = connectionString;
         }
-        public void Upload(string fileName, byte[] content, string contentType,string containerName)
+        public void Upload(string fileName, byte[] content, string contentType,string containerName, bool flag = false)
         {
             CloudStorageAccount account;
 
@@ -94,7 +94,7 @@ namespace GalviNor.Azure.Storage
             {
                 if (item.Uri.ToString().IndexOf(find) != -1)
                 {
-                    var blob = container.GetBlockBlobReference(item.Uri.ToString());
+                    var blob = new CloudBlockBlob(item.Uri, account.Credentials);
                     blob.FetchAttributes();
                     BlobProperties properties = null;
                     properties = blob.Properties;

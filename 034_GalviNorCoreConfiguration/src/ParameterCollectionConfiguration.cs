@@ -46,7 +46,7 @@ namespace GalviNor.Core.Configuration
                 // below then fails.
                 Type t = Type.GetType(pc.Type);
                 // Dictionary.Add throws on a repeated name, so parameter names must be unique.
-                np.Add(pc.Name, Convert.ChangeType(pc.Value, t));
+                np.Add(pc.Name, System.Convert.ChangeType(pc.Value, t));
             }
             return np;
         }

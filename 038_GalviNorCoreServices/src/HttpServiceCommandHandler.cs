@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Text;
+using Encoding = System.Text.Encoding;
 using System.Web;
 
 using GalviNor.Core.Configuration;

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Web;
 using System.Text;
+using Encoding = System.Text.Encoding;
 using System.ServiceModel.Channels;
 using System.Configuration;
 using System.Collections.Generic;
@@ -164,6 +165,15 @@ namespace GalviNor.Core.Services
                         catch { }
                     }
                 }
+
+                // Self-hosted web endpoints carry the headers in the HTTP request
+                if (OperationContext.Current.IncomingMessageProperties.ContainsKey(HttpRequestMessageProperty.Name))
+                {
+                    var httpRequest = (HttpRequestMessageProperty)OperationContext.Current.IncomingMessageProperties[HttpRequestMessageProperty.Name];
+                    foreach (string key in httpRequest.Headers)
+                        if (!headers.ContainsKey(key))
+                            headers.Add(key, httpRequest.Headers[key]);
+                }
             }            
             
             return headers;
@@ -190,6 +200,12 @@ namespace GalviNor.Core.Services
 
                 serializer = TypeFactory.Create<ISerializer>(serializerType);
                 request = serializer.Deserialize<ServiceRequest>(message);
+                if (sessionID != null)
+                {
+                    if (request.Session == null)
+                        request.Session = new ServiceSession();
+                    request.Session.SessionId = sessionID;
+                }
                 result = ExecuteCommandServiceRequest(request);
                 output = serializer.Serialize(result);
             }
@@ -197,6 +213,8 @@ namespace GalviNor.Core.Services
             {
                 result.Value = null;
                 result.Exception = new BaseException(ex);
+                if (serializer == null)
+                    serializer = TypeFactory.Create<ISerializer>(message is byte[] ? Default.BinarySerializer : Default.JsonSerializer);
                 output = serializer.Serialize(result);
             }
 
@@ -280,6 +298,13 @@ namespace GalviNor.Core.Services
                 response = HttpContext.Current.Response;
             else if (OperationContext.Current != null)
                 response = null;
+
+            // Outside ASP.NET there is no response to write to
+            if (response == null)
+            {
+                Console.Error.WriteLine(responseText);
+                return;
+            }
 
             response.ContentType = "text/plain; charset=utf-8";
             response.ContentEncoding = Encoding.UTF8;

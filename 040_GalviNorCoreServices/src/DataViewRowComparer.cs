@@ -16,10 +16,10 @@ namespace GalviNor.Core.Services
         {
             foreach (var kv in x.Cells)
             {
-                var key = y.Cells[kv.Key].ToString();
+                var key = kv.Key;
 
 
-                if (kv.Value != y.Cells[key].Value)
+                if (!Equals(kv.Value, y.Cells[key]))
                     return false;
             }
 

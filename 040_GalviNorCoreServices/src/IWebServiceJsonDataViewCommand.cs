@@ -1,7 +1,6 @@
 using System.ServiceModel;
 using System.ServiceModel.Web;
 using GalviNor.Core.Data;
-using GalviNor.Core.ServicesServer;
 
 namespace GalviNor.Core.Services {
     [ServiceContract]

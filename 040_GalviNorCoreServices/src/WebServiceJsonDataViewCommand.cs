@@ -4,7 +4,6 @@ using System.ServiceModel;
 using System.Collections.Generic;
 using GalviNor.Core.Services;
 using GalviNor.Core.Data;
-using GalviNor.Core.ServicesServer;
 
 namespace GalviNor.Core.Services {
     [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerSession, ConcurrencyMode = ConcurrencyMode.Multiple, UseSynchronizationContext = false)]

@@ -51,8 +51,6 @@ namespace GalviNor.Core.Data
                         this.value = bool.Parse(value).ToString();
                         break;
                 }
-                
-                this.value = value;
             }
         }
         #endregion

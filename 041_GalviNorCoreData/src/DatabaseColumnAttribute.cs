@@ -20,6 +20,12 @@ namespace GalviNor.Core.Data
 			this.SetObjectBinding = false;
 		}
 
+		public DatabaseColumnAttribute(string columnName, bool allowNullValue) : this()
+		{
+			this.ColumnName = columnName;
+			this.AllowNullValue = allowNullValue;
+		}
+
 		/// <summary>
 		/// Property column name.
 		/// </summary>

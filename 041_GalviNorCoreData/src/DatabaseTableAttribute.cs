@@ -17,6 +17,14 @@ namespace GalviNor.Core.Data
 			this.PrimaryKeyAuto = true;
 		}
 
+		public DatabaseTableAttribute(string name, string schema, string primaryKey, bool primaryKeyAuto)
+		{
+			this.Name = name;
+			this.Schema = schema;
+			this.PrimaryKey = primaryKey;
+			this.PrimaryKeyAuto = primaryKeyAuto;
+		}
+
 		/// <summary>
 		/// Database table schema name
 		/// </summary>

@@ -182,6 +182,7 @@ namespace GalviNor.Core.Services
 			var resultBytes = webServiceCommandClient.ExecuteCommand( messageBytes );
 
             var serviceResult = (ServiceResult)binaryFormatter.Deserialize(resultBytes);
+            webServiceCommandClient_ExecuteCommandCompleted(serviceResult);
             return serviceResult;
 		}
 
@@ -192,6 +193,7 @@ namespace GalviNor.Core.Services
 		public bool Ping()
 		{
 			var result = this.webServiceCommandClient.Ping();
+			webServiceCommandClient_PingCompleted(result);
 			return result;
 		}
 

@@ -207,7 +207,9 @@ namespace GalviNor.EnterpriseLibrary.Core.Serialization
 			int index = 0;
 			foreach (object item in list)
 			{
-				if (BuildTypeInfo(item, parentId, null, -1, DictionaryPartTypes.None, index) != null && item != null)
+				// An object already written elsewhere is referenced, not written again.
+				bool cachedObject = cachedObjects.Contains(item);
+				if (BuildTypeInfo(item, parentId, null, -1, DictionaryPartTypes.None, index) != null && item != null && !cachedObject)
 				{
 					SerializeGraph(item, items.Count - 1);
 				}
@@ -351,7 +353,7 @@ namespace GalviNor.EnterpriseLibrary.Core.Serialization
 							#endregion
 							#region If the property value type is value type
 									else
-										if (value.GetType().IsValueType && value != null)
+										if ((value.GetType().IsValueType || value is string) && value != null)
 										{
 											if (propertyInfo.CanWrite)
 											{
@@ -894,8 +896,10 @@ namespace GalviNor.EnterpriseLibrary.Core.Serialization
 						}
 						else if (item.DictionaryPartType == DictionaryPartTypes.Key)
 						{
+							// A value-type value slot starts at its default, since the dictionary refuses null there.
+							Type[] dictionaryTypes = instanceType.GetGenericArguments();
 							if (!((IDictionary)instanceObject).Contains(value))
-								((IDictionary)instanceObject).Add(value, null);
+								((IDictionary)instanceObject).Add(value, dictionaryTypes.Length == 2 && dictionaryTypes[1].IsValueType ? Activator.CreateInstance(dictionaryTypes[1]) : null);
 						}
 						else if (item.DictionaryPartType == DictionaryPartTypes.Value)
 						{

@@ -1,12 +1,12 @@
 using System;
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Base for custom data types: a name, the kind of value it holds and how values are entered.
     /// CustomDataTypeValue reads Type to decide how to parse a value.
     /// </summary>
-    public class BaseCustomDataType : BusinessObject
+    public class BaseCustomDataType : GalviNor.Core.BusinessEntities.BaseBusinessEntity
     {
 
         private string name;

@@ -1,10 +1,6 @@
-using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Ink;
-using System.Windows.Media.Animation;
 
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Specifies information about a column to be updated in a data table

@@ -1,9 +1,5 @@
-using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Ink;
-using System.Windows.Media.Animation;
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Column of a DataView. DataView uses Name as the cell key in every row, so names must be

@@ -1,14 +1,10 @@
-using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Ink;
-using System.Windows.Media.Animation;
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Specifies information about a data column on a Data View
     /// </summary>
-    public class DbColumn
+    public class DbColumn : IDbColumn
     {
         private string name;
 

@@ -1,16 +1,11 @@
-using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Documents;
-using System.Windows.Ink;
-using System.Windows.Media.Animation;
 using System.Collections.Generic;
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Represents a filter applied to a data table or view
     /// </summary>
-    public class DbColumnFilter
+    public class DbColumnFilter : IDbColumn
     {
 
         /// <summary>
@@ -116,5 +111,11 @@ namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
             get { return includeNullValues; }
             set { includeNullValues = value; }
         }
+
+        /// <summary>
+        /// Aggregate applied to the column when the filter goes into a HAVING clause; None by
+        /// default.
+        /// </summary>
+        public ViewColumnGroupingMode GroupingMode { get; set; }
     }
 }

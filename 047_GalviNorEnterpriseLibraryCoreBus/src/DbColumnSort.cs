@@ -1,9 +1,5 @@
-using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Ink;
-using System.Windows.Media.Animation;
 
-namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Data
+namespace GalviNor.Core.Data
 {
     /// <summary>
     /// Encapsula una instrucción de ordenación (Sort) aplicable sobre una tabla o vista

@@ -64,7 +64,7 @@ namespace JalriNo.GS1.Controller
 
         public int CheckDigit()
         {
-            return 0;
+            return int.Parse(FullNumber.Substring(FullNumber.Length - 1));
         }
 
         string BuildNumber()

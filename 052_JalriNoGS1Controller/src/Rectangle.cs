@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
+using Font = System.Drawing.Font;
 using GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing;
 
 namespace JalriNo.GS1.Controller

@@ -1,6 +1,8 @@
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
+using Font = System.Drawing.Font;
+using Point = System.Drawing.Point;
 using System.Text;
 using GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing;
 
@@ -176,8 +178,8 @@ namespace JalriNo.GS1.Controller
             //Bars width and height
             float upcHeight = height * Scale;
             float upcWidth = width * Scale;
-            // One module is 1.469 / 113, about 0.013 inch.
-            float upcBarWidth = width / 113.0f;
+            // One module is 1.469 / 113, about 0.013 inch, at scale 1.
+            float upcBarWidth = upcWidth / 113.0f;
 
             //Drawing start point
             Point startPoint = new Point(0, 0);
@@ -214,7 +216,7 @@ namespace JalriNo.GS1.Controller
 
             //Start drawing the UPC-A numbers manually rather than calling the embedded Arial code font.
             //This provides for more precise control over the placement of each set of numbers
-            float tempCodeHeight = graphics.MeasureString(displayedCode.ToString(), font).Height;
+            float tempCodeHeight = MeasureString(graphics, displayedCode.ToString(), font).Height;
 
             for (int i = 0; i < displayedCode.Length; i++)
             {
@@ -228,21 +230,21 @@ namespace JalriNo.GS1.Controller
                     //first 20 bars, separator(fisrt 5, seconds 5), last 20 bars
                     if ((i > 19 && i < 56) || ((i > 59 && i < 95)))
                     {
-                        graphics.FillRectangle(foreBrush, currentXPoint, tempPointY, upcBarWidth, height - tempCodeHeight);
+                        graphics.FillRectangle(foreBrush, currentXPoint, tempPointY, upcBarWidth, upcHeight - tempCodeHeight);
                     }
                     else
-                        graphics.FillRectangle(foreBrush, currentXPoint, tempPointY, upcBarWidth, height);
+                        graphics.FillRectangle(foreBrush, currentXPoint, tempPointY, upcBarWidth, upcHeight);
                 }
                 currentXPoint += upcBarWidth;
                 lastPointX = currentXPoint;
             }
            
             //Start drawing the digits
-            currentXPoint = tempPointX - graphics.MeasureString(ProductType, font).Width;
-            float tempTXTPointY = tempPointY + (height - tempCodeHeight);
+            currentXPoint = tempPointX - MeasureString(graphics, ProductType, font).Width;
+            float tempTXTPointY = tempPointY + (upcHeight - tempCodeHeight);
 
             //Draw the md code number
-            graphics.DrawString(
+            DrawString(graphics,
                 ProductType,
                 font,
                 foreBrush,
@@ -253,8 +255,8 @@ namespace JalriNo.GS1.Controller
                 );
 
             //Draw the vendor code number
-            currentXPoint += graphics.MeasureString(ProductType, font).Width + 45 * upcBarWidth - graphics.MeasureString(ManufacturerCode, font).Width;
-            graphics.DrawString(
+            currentXPoint += MeasureString(graphics, ProductType, font).Width + 45 * upcBarWidth - MeasureString(graphics, ManufacturerCode, font).Width;
+            DrawString(graphics,
                 ManufacturerCode,
                 font,
                 foreBrush,
@@ -265,9 +267,9 @@ namespace JalriNo.GS1.Controller
                 );
 
             //Draw the item code number
-            currentXPoint += graphics.MeasureString(ManufacturerCode, font).Width + 5 * upcBarWidth;
+            currentXPoint += MeasureString(graphics, ManufacturerCode, font).Width + 5 * upcBarWidth;
 
-            graphics.DrawString(
+            DrawString(graphics,
                 ProductCode,
                 font,
                 foreBrush,
@@ -280,7 +282,7 @@ namespace JalriNo.GS1.Controller
             //Draw the Checksum
             currentXPoint += 46 * upcBarWidth;
             
-            graphics.DrawString(
+            DrawString(graphics,
                 CheckDigit,
                 font,
                 foreBrush,
@@ -293,6 +295,31 @@ namespace JalriNo.GS1.Controller
             //Restore the graphics state
             graphics.Restore(state);
             return;
+        }
+
+        /// <summary>
+        /// Measures text in inches, the page unit used here. It measures in pixels and divides by the
+        /// resolution, since Mono's MeasureString ignores PageUnit; GDI+ on Windows gives the same sizes.
+        /// </summary>
+        SizeF MeasureString(Graphics graphics, string text, Font font)
+        {
+            GraphicsUnit unit = graphics.PageUnit;
+            graphics.PageUnit = GraphicsUnit.Pixel;
+            SizeF size = graphics.MeasureString(text, font);
+            graphics.PageUnit = unit;
+            return new SizeF(size.Width / graphics.DpiX, size.Height / graphics.DpiY);
+        }
+
+        /// <summary>
+        /// Draws text at a point given in inches, for the same reason: Mono's DrawString takes the point
+        /// as pixels.
+        /// </summary>
+        void DrawString(Graphics graphics, string text, Font font, Brush brush, PointF point)
+        {
+            GraphicsUnit unit = graphics.PageUnit;
+            graphics.PageUnit = GraphicsUnit.Pixel;
+            graphics.DrawString(text, font, brush, point.X * graphics.DpiX, point.Y * graphics.DpiY);
+            graphics.PageUnit = unit;
         }
 
         protected string ConvertToDigitPatterns(string inputNumber, string[] patterns)

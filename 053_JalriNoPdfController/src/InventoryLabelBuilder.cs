@@ -155,10 +155,10 @@ namespace JalriNo.Pdf.Controller
             foreach (BusinessEntities.ImageElement element in XmlDocumentTemplate.ImageElements)
             {
                 //Let's check the original file...
-                FileInfo fileInfo = new FileInfo(element.Path);
+                FileInfo fileInfo = String.IsNullOrEmpty(element.Path) ? null : new FileInfo(element.Path);
                 // The template path wins when that file exists; the row's DataMember column is
                 // used as a path only when it does not.
-                if (!fileInfo.Exists)
+                if (fileInfo == null || !fileInfo.Exists)
                 {
                     //is it using a data member???
                     if (!String.IsNullOrEmpty(element.DataMember) && pageData.Table.Columns.Contains(element.DataMember))
@@ -291,11 +291,10 @@ namespace JalriNo.Pdf.Controller
                 pdfText.ResourceKey = element.FontName;
                 if(element.MaxLength > 0)
                 {
-                    // Truncation keeps MaxLength - 1 characters, so with MaxLength 10 a 15
-                    // character value becomes 9 characters while a 10 character value is kept
-                    // whole. A MaxLength of 0 or less means no limit.
+                    // Truncation keeps MaxLength characters, so with MaxLength 10 a 15
+                    // character value becomes 10 characters. A MaxLength of 0 or less means no limit.
                     if (pdfText.Text.Length > element.MaxLength)
-                        pdfText.Text = pdfText.Text.Substring(0, element.MaxLength - 1);
+                        pdfText.Text = pdfText.Text.Substring(0, element.MaxLength);
                 }
                 // Page element keys use only the template index, so each template element appears
                 // at most once per page.
@@ -320,8 +319,8 @@ namespace JalriNo.Pdf.Controller
                 pdfImage = new GalviNor.EnterpriseLibrary.Documents.BusinessEntities.ImageElement();
 
                 //Let's check the original file...
-                FileInfo fileInfo = new FileInfo(element.Path);
-                if (!fileInfo.Exists)
+                FileInfo fileInfo = String.IsNullOrEmpty(element.Path) ? null : new FileInfo(element.Path);
+                if (fileInfo == null || !fileInfo.Exists)
                 {
                     //is it using a data member???
                     if (!String.IsNullOrEmpty(element.DataMember) && pageData.Table.Columns.Contains(element.DataMember))

@@ -1119,7 +1119,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
             }
             catch (Exception)
             {
-                command.Transaction.Rollback();
+                command.Transaction?.Rollback();
             }
             finally
             {

@@ -1087,7 +1087,7 @@ namespace JalriNo.Application.Farming
                     {
                         // Unchanged sites are skipped. CreationUtcDate is reset on every save,
                         // including updates.
-                        if (Sites.ObjectState != ObjectState.Unchanged)
+                        if (Sites.ObjectState != (int)ObjectState.Unchanged)
                         {
                             Sites.CreationUtcDate = DateTime.UtcNow;
                             DiseaseMonitoringSiteRepository.Save(Sites, db, transaction);
@@ -1217,7 +1217,7 @@ namespace JalriNo.Application.Farming
                 {
                     foreach (var DiseasesMonitoring in ListDiseasesMonitorings)
                     {
-                        if (DiseasesMonitoring.ObjectState != ObjectState.Unchanged)
+                        if (DiseasesMonitoring.ObjectState != (int)ObjectState.Unchanged)
                         {
                             DiseasesMonitoring.CreationUtcDate = DateTime.UtcNow;
                             DiseaseMonitoringRespository.Save(DiseasesMonitoring, db, transaction);

@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using JalriNo.Application.Core;
 using JalriNo.Domain.Core.Entities;
 using JalriNo.Domain.Farming.Entities;
-using JalriNo.Infra.Data.Farming.Repositories;
+using JalriNo.Infra.Data.Farming;
 
 namespace JalriNo.Application.Farming {
 

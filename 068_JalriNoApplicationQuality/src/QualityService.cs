@@ -71,7 +71,7 @@ namespace JalriNo.Application.Quality
                 };
 
                 // Upload images
-                if (imageClone.State == ReportImage.ObjectState.New)
+                if (imageClone.State == ReportImage.ObjectState.Added)
                 {
                     Task.Run(() => uploadImageToAzure(imageClone));
                 }

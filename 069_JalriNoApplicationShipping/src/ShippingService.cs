@@ -26,7 +26,7 @@ namespace JalriNo.Application.Shipping
     {
         protected ShippingRepository<ShipmentProposal> shippingRepository;
         protected ShippingRepository<ShipmentChange> shippingChangeRepository;
-        private string endpoint = "http://www.leservice.example/LEWinWebServiceCommand/WinWebServiceCommand.svc/ExecuteCommandStream";
+        private string endpoint = ConfigurationManager.AppSettings["endpointLE"] ?? "http://www.leservice.example/LEWinWebServiceCommand/WinWebServiceCommand.svc/ExecuteCommandStream";
 
 
         public ShippingService(string ConnectionStringName)
@@ -258,7 +258,7 @@ namespace JalriNo.Application.Shipping
             return sending;
         }
 
-        public String GetServicePath(string CompanyCode, string db ) {
+        public String GetServicePath(string db, string CompanyCode) {
             
             return shippingChangeRepository.GetEnpointCompany(db, CompanyCode);
         }

@@ -78,7 +78,7 @@ Public Class DBManagerCommon
     ''' <summary>
     ''' Base function to open a connection and execute a SQLString.
     ''' </summary>
-    Public Sub ExecuteNonQuery(ByVal SQLString As String)
+    Public Overloads Sub ExecuteNonQuery(ByVal SQLString As String)
         Dim Conn As SqlConnection = New SqlConnection(ConnString)
         Dim Command As New SqlCommand
 
@@ -401,7 +401,7 @@ Public Class DBManagerCommon
             returnValue = Convert.ChangeType(Expression, ExpectedType)
 
             If ExpectedType = TypeCode.String Then
-                returnValue.ToString.Trim()
+                returnValue = returnValue.ToString.Trim()
             End If
         Else
             If IsNullable Then
@@ -1183,7 +1183,7 @@ Public Class DBManagerCommon
             returnValue = Convert.ChangeType(Expression, ExpectedType)
 
             If ExpectedType = TypeCode.String Then
-                returnValue.ToString.Trim()
+                returnValue = returnValue.ToString.Trim()
             End If
         Else
             If IsNullable Then
@@ -1894,6 +1894,38 @@ Public Class DBManagerCommon
 
 #End Region
 
+#Region "Blob storage"
+    ''' <summary>
+    ''' The storage provider that the database's GetStorageProviderConnection function names
+    ''' (connection string and class type), read as DBManagerSales.GetStorageProvider reads it.
+    ''' </summary>
+    Private Function GetStorageProvider() As IStorageProvider
+        Dim dt As DataTable = GetDataTable("SELECT * FROM [dbo].[GetStorageProviderConnection]()")
+        If dt.Rows.Count = 0 OrElse dt.Rows(0)("ConnString") Is DBNull.Value OrElse dt.Rows(0)("ClassType") Is DBNull.Value Then
+            Throw New ArgumentException("Azure Storage Connection Is Not Defined On DataBase")
+        End If
+        Return Activator.CreateInstance(Type.GetType(dt.Rows(0)("ClassType").ToString()), {dt.Rows(0)("ConnString").ToString()})
+    End Function
+
+    ''' <summary>
+    ''' Snapshots are kept per company: blob "CompanyCode/Name.Extension" in container Folder.
+    ''' </summary>
+    Private Shared Function GetDocumentBlobName(ByVal Name As String, ByVal CompanyCode As String, ByVal Extension As String) As String
+        Return CompanyCode.Trim() & "/" & Name & "." & Extension
+    End Function
+
+    Public Sub SaveDocumentToBlob(ByVal Name As String, ByVal CompanyCode As String, ByVal File As Byte(), ByVal Extension As String, ByVal Folder As String)
+        GetStorageProvider().Upload(GetDocumentBlobName(Name, CompanyCode, Extension), File, "application/" & Extension, Folder, False)
+    End Sub
+
+    Public Function DownloadDocumentFromBlob(ByVal Name As String, ByVal Extension As String, ByVal Folder As String, ByVal CompanyCode As String) As Byte()
+        Return GetStorageProvider().Download(GetDocumentBlobName(Name, CompanyCode, Extension), Folder)
+    End Function
+
+    Public Function ConvertDataSetToJson(ByVal Data As DataSet) As String
+        Return JsonConvert.SerializeObject(Data)
+    End Function
+#End Region
 
     <Serializable()> _
     Public Class SearchParam

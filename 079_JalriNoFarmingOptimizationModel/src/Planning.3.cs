@@ -6,7 +6,7 @@ using MoreLinq;
 
 namespace JalriNo.Farming.OptimizationModel
 {
-    public class Planning
+    public partial class Planning
     {
         public void PlanningGeneration()
         {
@@ -108,25 +108,25 @@ namespace JalriNo.Farming.OptimizationModel
                        {
                            item.MaxCycle
                        } into k
-                       select new { Key = k.Key.MaxCycle, count = k.Count() }).MaxBy(x => x.count).Key;
+                       select new { Key = k.Key.MaxCycle, count = k.Count() }).MaxBy(x => x.count).First().Key;
             RegularCycleMode = (from item in Settings
                         group item by new
                         {
                             item.Cycle
                         } into k
-                        select new { Key = k.Key.Cycle, count = k.Count() }).MaxBy(x => x.count).Key ;
+                        select new { Key = k.Key.Cycle, count = k.Count() }).MaxBy(x => x.count).First().Key ;
             MaxRotationMode = (from item in Settings
                            group item by new
                            {
                                item.MaxInventoryDays
                            } into k
-                           select new { Key = k.Key.MaxInventoryDays, count = k.Count() }).MaxBy(x => x.count).Key;
+                           select new { Key = k.Key.MaxInventoryDays, count = k.Count() }).MaxBy(x => x.count).First().Key;
             RegularRotationMode = (from item in Settings
                            group item by new
                            {
                                item.InventoryDays
                            } into k
-                           select new { Key = k.Key.InventoryDays, count = k.Count() }).MaxBy(x => x.count).Key;
+                           select new { Key = k.Key.InventoryDays, count = k.Count() }).MaxBy(x => x.count).First().Key;
             DateTime Now = DateTime.Now;
             // This throws if no calendar week contains today's date. Only the date part of the
             // current time is compared against the week bounds.

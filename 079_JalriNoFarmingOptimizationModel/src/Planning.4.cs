@@ -25,14 +25,14 @@ namespace JalriNo.Farming.OptimizationModel
             for (int Variety = 1; Variety < 152; Variety++)
             {
                 xmlRpcModel = SetVarietyToModel(Model, Variety.ToString());
-                INeos neos = XmlRpcProxyGen.Create<INeos>();
+                INeos neos = NeosProxy();
                 var resultSubmit = neos.submitJob(xmlRpcModel);
                 JobNumberAndPassword.Add(new Tuple<string, string>(resultSubmit.GetValue(0).ToString(), resultSubmit.GetValue(1).ToString()));
             }
             for(int Variety = 0; Variety < JobNumberAndPassword.Count; Variety++)
             {
                 string result = "";
-                INeos neos = XmlRpcProxyGen.Create<INeos>();
+                INeos neos = NeosProxy();
                 // Polls with no delay between calls until the status string is exactly "Done". Any
                 // other status, including a failure status, keeps the loop going.
                 while (result != "Done")
@@ -66,7 +66,7 @@ namespace JalriNo.Farming.OptimizationModel
             for (int batch = 1; batch <= 3; batch++)
             {
                 xmlRpcModel = SetBatchToModel(Model, (batch - 1).ToString());
-                INeos neos = XmlRpcProxyGen.Create<INeos>();
+                INeos neos = NeosProxy();
                 connectN = true;
                 // Each remote call is retried every 5 seconds until it succeeds, with no retry
                 // limit. Any exception counts as a connection failure.
@@ -92,7 +92,7 @@ namespace JalriNo.Farming.OptimizationModel
             for (int Variety = 0; Variety < JobNumberAndPassword.Count; Variety++)
             {
                 result = "";
-                INeos neos = XmlRpcProxyGen.Create<INeos>();
+                INeos neos = NeosProxy();
                 while (result != "Done")
                 {
                     connectN = true;
@@ -147,7 +147,7 @@ namespace JalriNo.Farming.OptimizationModel
             // an already-filled model.
             BatchModel = InsertDataToModel(BatchModel, "param nvarieties :=" + Varieties.Count+ "; param npweeks :=" + this.StartTime + "; param nhweeks :=" + this.EndTime + "; param nfacilities :=" + Facilities.Count + "; ", cycle, "", "", "", "", "", "", "", "", "", "", "", "", "", "");
             result = "";
-            INeos neosn = XmlRpcProxyGen.Create<INeos>();
+            INeos neosn = NeosProxy();
             var resultSubmitn = new Tuple<string, string>("", "");
             connectN = true;
             while (connectN)
@@ -398,7 +398,7 @@ namespace JalriNo.Farming.OptimizationModel
         /// </summary>
         internal string SendToNeos(string Model)
         {
-            INeos neos = XmlRpcProxyGen.Create<INeos>();
+            INeos neos = NeosProxy();
 
             var resultSubmit = neos.submitJob(Model);
             string result = "";
@@ -486,13 +486,12 @@ namespace JalriNo.Farming.OptimizationModel
                 isNumeric = int.TryParse(x, out n);
                 while (isNumeric||x==".")
                 {
-                    if (x == ".") { x = ","; }
                     finalNumber = finalNumber+x ;
                     i = i + 1;
                     x = solution.Substring(i, 1);
                     isNumeric = int.TryParse(x, out n);
                 }
-                valor = Convert.ToDouble(finalNumber);
+                valor = Convert.ToDouble(finalNumber, System.Globalization.CultureInfo.InvariantCulture);
             }
             return valor;
         }
@@ -531,7 +530,6 @@ namespace JalriNo.Farming.OptimizationModel
                 string x = "";
                 while ((l || j == ".") && i <= Solution.Length - 10 && right && right2 && right3)
                 {
-                    if (j == ".") { j = ","; }
                     x = x + j;
                     i = i + 1;
                     j = Solution.Substring(i, 1);
@@ -541,9 +539,9 @@ namespace JalriNo.Farming.OptimizationModel
                 
                 double y = 0;
                 // Candidates that are empty or do not parse are skipped rather than added as 0.
-                if (double.TryParse(x, out y) && x != "")
+                if (double.TryParse(x, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out y) && x != "")
                 {
-                    SolveTime.Add(Convert.ToDouble(x)); }
+                    SolveTime.Add(y); }
             }
             return SolveTime;
         }
@@ -620,7 +618,6 @@ namespace JalriNo.Farming.OptimizationModel
                         bool isNumeric = int.TryParse(charR, out n);
                         while (isNumeric || charR == ".")
                         {
-                            if (charR == ".") { charR = ","; }
                             solutionR = solutionR + charR;
                             i = i + 1;
                             if (i >= solution.Length) { return results; }
@@ -641,7 +638,7 @@ namespace JalriNo.Farming.OptimizationModel
                                 if (i >= solution.Length) { return results; }
                             }
                         }
-                        var Result = new Tuple<string, List<int>, double>(nameR, intsR, Convert.ToDouble(solutionR));
+                        var Result = new Tuple<string, List<int>, double>(nameR, intsR, Convert.ToDouble(solutionR, System.Globalization.CultureInfo.InvariantCulture));
                         results.Add(Result);
                     }
                 }

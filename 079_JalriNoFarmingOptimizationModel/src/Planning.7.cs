@@ -9,18 +9,8 @@ namespace JalriNo.Farming.OptimizationModel
     /// Week-based planning inputs: day counts and stock ages are turned into weeks, and orders are
     /// extended across the Calendar from CurrentWeek onward.
     /// </summary>
-    public class Planning
+    public partial class Planning
     {
-        //Params
-        public List<FlowerPropagationSettings> Settings { get; set; }
-        public List<FlowerItemTransactionExplicit> Orders { get; set; }
-        public List<FlowerItemTransactionExplicit> InventoryBalance { get; set; }
-        public List<WeeklyCalendar> Calendar { get; set; }
-        public Dictionary<int, int> GenerationsDic { get; set; }
-        public int CurrentWeek { get; set; }
-        //Sets
-        internal Dictionary<Tuple<int, int>, List<int>> Generations { get; set; }
-        internal List<int> Facilities { get; set; }
         //Methods
         internal void GetVariable(string VariableString, out string VariableName, out List<int> Indexes)
         {

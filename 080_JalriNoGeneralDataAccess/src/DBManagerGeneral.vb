@@ -2878,4 +2878,11 @@ Public Class DBManagerGeneral
         Return Converted
     End Function
 
+    ''' <summary>
+    ''' The code of the first company row, trimmed (073 reads it as the importer code).
+    ''' </summary>
+    Public Function GetCompanyCodeFromDB() As String
+        Return GetDataTable("SELECT TOP 1 Code FROM [tblCompanies]").Rows(0)("Code").ToString().Trim()
+    End Function
+
 End Class

@@ -144,9 +144,10 @@ namespace JalriNo.Infra.AzureStorage
                     ExecuteInsertOrReplaceBatch(batchList);
                 }
             }
-            else
+            else if (items.Count > 0)
             {
-                // Fewer items than pageSize fit in one batch, so the whole list is sent as is.
+                // Fewer items than pageSize fit in one batch, so the whole list is sent as is; an
+                // empty list sends nothing, as the table service refuses an empty batch.
                 ExecuteInsertOrReplaceBatch(items);
             }
         }

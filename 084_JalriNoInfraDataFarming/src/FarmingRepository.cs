@@ -14,7 +14,7 @@ using System.Linq.Expressions;
 
 namespace JalriNo.Infra.Data.Farming
 {
-    public partial class FarmingRepository<TEntity> : JalriNo.Domain.Farming.IFarmingRepository<TEntity>, JalriNo.Domain.Core.IRepository<TEntity> where TEntity : class
+    public partial class FarmingRepository<TEntity> : JalriNo.Domain.Farming.IFarmingRepository<TEntity> where TEntity : class
     {
         /// <summary>
         /// Name of the configuration entry; SaveDiseaseMonitoringRecord and

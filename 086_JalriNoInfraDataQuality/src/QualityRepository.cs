@@ -23,7 +23,7 @@ namespace JalriNo.Infra.Data.Quality
     /// looks up the inspecting employee. TEntity is expected to be Report; other types give null on
     /// the "as Report" casts.
     /// </summary>
-    public class QualityRepository<TEntity> : IQualityRepository<TEntity>, IRepository<TEntity> where TEntity : class
+    public class QualityRepository<TEntity> : IQualityRepository<TEntity> where TEntity : class
     {
         /// <summary>
         /// Name of the entry under connectionStrings. Every method resolves the connection string
@@ -246,7 +246,7 @@ namespace JalriNo.Infra.Data.Quality
                             // returns null, which converts to 0.
                             qualityReport.InspectedByEmployeeId = getUserIdFromIdentifier(qualityReport.InspectedByEmployeeIdentifier, command);
 
-                            if (qualityReport.State == Report.ObjectState.New)
+                            if (qualityReport.State == Report.ObjectState.Added)
                             {
                                 // SaveReport must run before the issues and images. It assigns
                                 // QualityReportId, which both of them copy as their parent id.
@@ -254,7 +254,7 @@ namespace JalriNo.Infra.Data.Quality
                                 ManageReportIssues(qualityReport, command);
                                 ManageReportImages(qualityReport, command);
                             }
-                            else if (qualityReport.State == Report.ObjectState.Updated)
+                            else if (qualityReport.State == Report.ObjectState.Modified)
                             {
                                 // An existing report keeps its id. The children are then processed
                                 // by their own state.
@@ -847,11 +847,11 @@ namespace JalriNo.Infra.Data.Quality
                 // The table name must match the one used in GetReportImages.
                 picture.TableName = "QualityReports";
 
-                if (reportImage.State == ReportImage.ObjectState.New)
+                if (reportImage.State == ReportImage.ObjectState.Added)
                 {
                     dbManager.SaveQualityReportPicture(picture, command);
                 }
-                else if (reportImage.State == ReportImage.ObjectState.Updated)
+                else if (reportImage.State == ReportImage.ObjectState.Modified)
                 {
                     dbManager.UpdateQualityReportPicture(picture, command);
                 }
@@ -909,11 +909,11 @@ namespace JalriNo.Infra.Data.Quality
                     // The parent id is copied before the switch so new issues get the id assigned
                     // by SaveReport in this transaction.
                     issue.ReportId = report.QualityReportId;
-                    if (issue.State == ReportIssue.ObjectState.New)
+                    if (issue.State == ReportIssue.ObjectState.Added)
                     {
                         SaveReportIssues(issue, command);
                     }
-                    else if (issue.State == ReportIssue.ObjectState.Updated)
+                    else if (issue.State == ReportIssue.ObjectState.Modified)
                     {
                         UpdateReportIssues(issue, command);
                     }

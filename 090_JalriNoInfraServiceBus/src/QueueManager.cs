@@ -99,7 +99,7 @@ namespace JalriNo.Infra.ServiceBus
 
         public void QueueMessage(BrokeredMessage message)
         {
-            if (queueClient == null) queueClient = QueueClient.Create(QueueName);
+            if (queueClient == null) queueClient = QueueClient.CreateFromConnectionString(connectionString, QueueName);
 
             Trace.WriteLine("Sending message to Queue...");
 
@@ -123,7 +123,7 @@ namespace JalriNo.Infra.ServiceBus
 
         public BrokeredMessage ReceiveMessage()
         {
-            if (queueClient == null) queueClient = QueueClient.Create(QueueName);
+            if (queueClient == null) queueClient = QueueClient.CreateFromConnectionString(connectionString, QueueName);
 
             Console.WriteLine("Receiving message from Queue...");
 
@@ -171,7 +171,7 @@ namespace JalriNo.Infra.ServiceBus
 
         public IAsyncResult BeginReceiveMessage(AsyncCallback callback)
         {
-            if (queueClient == null) queueClient = QueueClient.Create(QueueName);
+            if (queueClient == null) queueClient = QueueClient.CreateFromConnectionString(connectionString, QueueName);
 
             Console.WriteLine("Listening & Receiving message from Queue...");
 
@@ -180,7 +180,7 @@ namespace JalriNo.Infra.ServiceBus
 
         public BrokeredMessage EndReceiveMessage(IAsyncResult asyncResult)
         {
-            if (queueClient == null) queueClient = QueueClient.Create(QueueName);
+            if (queueClient == null) queueClient = QueueClient.CreateFromConnectionString(connectionString, QueueName);
 
             BrokeredMessage receivedMessaage = queueClient.EndReceive(asyncResult);
 

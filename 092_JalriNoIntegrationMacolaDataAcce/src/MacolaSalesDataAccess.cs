@@ -20,13 +20,13 @@ namespace JalriNo.Integration.Macola.DataAccess
                 case OrderType.Order:
                     result = "O";
                     break;
-                case OrderType.CreditMemo:
+                case OrderType.Credit:
                     result = "C";
                     break;
                 case OrderType.Quote:
                     result = "Q";
                     break;
-                case OrderType.PreDispatch:
+                case OrderType.Estimate:
                     result = null;
                     break;
             }

@@ -38,7 +38,7 @@ Partial Public Class DBManagerProducts
         Dim _comboRecipeSequence As Integer = 0
         If (Command Is Nothing) Then
             Command = New SqlClient.SqlCommand
-            Command.Connection = New SqlConnection(DBManagerProducts.ConnString)
+            Command.Connection = New SqlConnection(ConnString)
             _local = True
         End If
         Dim _sda As New SqlClient.SqlDataAdapter
@@ -105,8 +105,8 @@ Partial Public Class DBManagerProducts
                 'Save flower recipe into document database
                 SyncLock LockThis
 
-                    dtFlowerRecipeSaved = SaveFlowerRecipesDocumentDB(Recipe, Command, _sda)
-                    dtHardgoodRecipeSaved = SaveHardgoodRecipesDocumentDB(Recipe, Command, _sda)
+                    dtFlowerRecipeSaved = SaveFlowerRecipes(Recipe, Command, _sda)
+                    dtHardgoodRecipeSaved = SaveHardgoodRecipes(Recipe, Command, _sda)
 
                 End SyncLock
 
@@ -132,7 +132,7 @@ Partial Public Class DBManagerProducts
                 If Recipe.Id <> -1 Then RecipeId = Recipe.Id
                 SyncLock LockThis
 
-                    dtRecipesSpecifications = SaveRecipeDocumentDB(RecipeId, dtRecipeSaved, dtRecipePropertyValuesSaved, Command, _sda)
+                    dtRecipesSpecifications = SaveRecipe(RecipeId, dtRecipeSaved, dtRecipePropertyValuesSaved, Command, _sda)
 
                 End SyncLock
 
@@ -183,7 +183,7 @@ Partial Public Class DBManagerProducts
                 ComboId = Product.Id
             End If
             SyncLock LockThis
-                _dtComboSaved = SaveComboDocumentDB(ComboId, _
+                _dtComboSaved = SaveCombo(ComboId, _
                                                      dtCombo, _
                                                      dtComboRecipes, _
                                                      dtComboRecipeBoxSizes, _

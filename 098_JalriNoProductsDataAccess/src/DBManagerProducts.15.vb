@@ -180,7 +180,7 @@ Partial Public Class DBManagerProducts
         Return results
     End Function
 
-    Public Function GetProductType_(ByVal ProductTypeId As Integer) As JalriNo.Products.BusinessEntities.ProductType
+    Public Function GetProductType(ByVal ProductTypeId As Integer) As JalriNo.Products.BusinessEntities.ProductType
         Dim resultProductType As New JalriNo.Products.BusinessEntities.ProductType()
         Dim resultProductCategories As New List(Of JalriNo.Products.BusinessEntities.ProductCategory)()
 
@@ -200,9 +200,9 @@ Partial Public Class DBManagerProducts
     End Function
 
 
-    Public Function GetProductCategoriesSearchParam(ByVal SearchParams As SearchProductCategoryParams) As List(Of ProductCategory)
+    Public Function GetProductCategoriesSearchParam(ByVal SearchParams As SearchProductCategoryParams) As List(Of JalriNo.Products.BusinessEntities.ProductCategory)
 
-        Dim list As New List(Of ProductCategory)
+        Dim list As New List(Of JalriNo.Products.BusinessEntities.ProductCategory)
         Dim query As String
         Dim connection As New SqlConnection(ConnString)
         Dim command As New SqlCommand
@@ -271,9 +271,9 @@ Partial Public Class DBManagerProducts
         Return list
     End Function
 
-    Public Function GetProductCategoriesByCode(ByVal Code As String, ByVal Children As String) As List(Of ProductCategory)
+    Public Function GetProductCategoriesByCode(ByVal Code As String, ByVal Children As String) As List(Of JalriNo.Products.BusinessEntities.ProductCategory)
 
-        Dim list As New List(Of ProductCategory)
+        Dim list As New List(Of JalriNo.Products.BusinessEntities.ProductCategory)
         Dim query As String
         Dim connection As New SqlConnection(ConnString)
         Dim command As New SqlCommand
@@ -318,12 +318,12 @@ Partial Public Class DBManagerProducts
         Return list
     End Function
 
-    Public Function GetProductCategoryByParentCode(ByVal Code As String) As List(Of ProductCategory)
+    Public Function GetProductCategoryByParentCode(ByVal Code As String) As List(Of JalriNo.Products.BusinessEntities.ProductCategory)
         Dim query As String
         Dim SqlConnection1 As New SqlConnection(ConnString)
         Dim cmd As New SqlCommand
         Dim _dataread As IDataReader = Nothing
-        Dim list As New List(Of ProductCategory)
+        Dim list As New List(Of JalriNo.Products.BusinessEntities.ProductCategory)
 
         query = "SELECT  child.ProductCategoryId, child.Name, child.Code, child.ProductCategoryTypeId, child.IsBuiltIn, child.AllowEditChildren, child._ParentId "
         query += "FROM tblProductCategories parent inner join tblProductCategories child on parent.ProductCategoryId = child._ParentId "

@@ -154,8 +154,6 @@ Partial Public Class DBManagerProducts
         Try
             SqlConn.Open()
 
-            'Get  the comand with information
-            Command.CommandText = SqlString.SearchPK
             Command.Connection = SqlConn
 
             ' Only the exact, case-sensitive text "tblRecipes" updates a recipe. Any other
@@ -518,9 +516,9 @@ Partial Public Class DBManagerProducts
         'Define qual forma de produto será utilizada: ActiveProductModel = 0 Formato Antigo, outros valores formato Novo
         Dim ModoProduto As ActiveProductModel = GetActiveProductModel()
 
-        ' ByRecipe uses the old recipe tables. Every other model saves through the new product
+        ' The old model uses the old recipe tables. Every other model saves through the new product
         ' tables.
-        If ModoProduto = ActiveProductModel.ByRecipe Then
+        If ModoProduto = ActiveProductModel.OldModel Then
             product = SaveProductOldModel(product)
 
         Else
@@ -574,7 +572,7 @@ Partial Public Class DBManagerProducts
     ''##############################################################################################
     ''Metodo usado para enviar um produto na fila para ser enviado para a CylaFen
     ''##############################################################################################
-    Private Sub SendProductToCylaFenIntegrationQueue(ByVal Product As Product)
+    Public Sub SendProductToCylaFenIntegrationQueue(ByVal Product As Product)
 
         ' With continuous integration turned off in settings, nothing is queued and no error
         ' is raised.

@@ -140,7 +140,7 @@ Partial Public Class DBManagerProducts
         ' Only 0 maps to the old model. Every other value, including negative ones, counts as
         ' the new model.
         If ModelValue = 0 Then
-            Result = ActiveProductModel.OldProductModel
+            Result = ActiveProductModel.OldModel
         Else
             Result = ActiveProductModel.NewProductModel
         End If
@@ -174,7 +174,7 @@ Partial Public Class DBManagerProducts
         End Try
 
         If ModelValue = 0 Then
-            Result = ActiveProductModel.OldProductModel
+            Result = ActiveProductModel.OldModel
         Else
             Result = ActiveProductModel.NewProductModel
         End If
@@ -184,12 +184,12 @@ Partial Public Class DBManagerProducts
 
 #Region "ProductCategory methods"
 
-    Public Function GetProductCategoryByCode(ByVal Code As String) As ProductCategory
+    Public Function GetProductCategoryByCode(ByVal Code As String) As JalriNo.Products.BusinessEntities.ProductCategory
         Dim SQL As String
         Dim Connection As New SqlClient.SqlConnection(ConnString)
         Dim Command As New SqlClient.SqlCommand()
         Dim DR As IDataReader = Nothing
-        Dim Result As ProductCategory = New ProductCategory()
+        Dim Result As JalriNo.Products.BusinessEntities.ProductCategory = New JalriNo.Products.BusinessEntities.ProductCategory()
 
         SQL = "SELECT  ProductCategoryId, Name, Code, ProductCategoryTypeId, IsBuiltIn, AllowEditChildren, _ParentId  FROM tblProductCategories" + _
               " WHERE Code= " + FormatSQLString(Code) + " ORDER BY Name"

@@ -31,7 +31,7 @@ Partial Public Class DBManagerProducts
         Item.DefaultPackUnit = FormatLoadEntitieInteger(DataReader("PackUnit"))
         ' A null Stems is stored as -1 rather than 0.
         If DataReader("Stems") Is DBNull.Value Then Item.Quantity = -1 Else Item.Quantity = FormatLoadEntitieInteger(DataReader("Stems"))
-        If DataReader("Stems") Is DBNull.Value Then Item.Pack = -1 Else Item.Pack = FormatLoadEntitieInteger(DataReader("Pack"))
+        If DataReader("Pack") Is DBNull.Value Then Item.Pack = -1 Else Item.Pack = FormatLoadEntitieInteger(DataReader("Pack"))
         Item.OwnerId = FormatLoadEntitieInteger(DataReader("OwnerCompanyId"))
         Item.ForeignId = FormatLoadEntitieInteger(DataReader("ForeignId"))
         Item.DateModified = FormatLoadEntitieDate(DataReader("DateModified"))

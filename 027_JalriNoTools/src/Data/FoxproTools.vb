@@ -31,15 +31,15 @@ Public Class FoxproTools
             Case TypeCode.String, TypeCode.Char
                 Return "'" & Value.ToString.Replace("'", "' + CHR(39) + '") & "'"
             Case TypeCode.DateTime
-                Return "{" & CType(Value, Date).ToString("MM/dd/yyyy") & "}"
+                Return "{" & CType(Value, Date).ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "}"
             Case TypeCode.Boolean
                 If Value = True Then Return ".T." Else Return ".F."
             Case TypeCode.Decimal
-                Return Format(Value, "#0.0000")
+                Return CDec(Value).ToString("#0.0000", Globalization.CultureInfo.InvariantCulture)
             Case TypeCode.Object
                 Throw New Exception("Foxpro does not allow 'Object' data type.")
             Case Else
-                Return Value.ToString
+                Return Convert.ToString(Value, Globalization.CultureInfo.InvariantCulture)
         End Select
     End Function
 
@@ -57,15 +57,15 @@ Public Class FoxproTools
         oCommand.Connection = New OleDbConnection("Provider=VFPOLEDB.1;Data Source=" & Directory & ";")
         oCommand.Connection.Open()
 
-        fileSalida = Directory & FileName
+        fileSalida = Directory & "\" & FileName
 
         If System.IO.File.Exists(fileSalida) Then
             System.IO.File.Delete(fileSalida)
         End If
 
         If FileNameReplaced IsNot Nothing Then
-            If System.IO.File.Exists(Directory.ToString & FileNameReplaced.ToString) Then
-                System.IO.File.Delete(Directory.ToString & FileNameReplaced.ToString)
+            If System.IO.File.Exists(Directory.ToString & "\" & FileNameReplaced.ToString) Then
+                System.IO.File.Delete(Directory.ToString & "\" & FileNameReplaced.ToString)
             End If
         End If
 

@@ -28,6 +28,7 @@ Public Class HTTPManager
         reqStream = resp.GetResponseStream()
         Dim stream As StreamReader = New StreamReader(reqStream, System.Text.Encoding.ASCII)
         Dim Response As String = stream.ReadToEnd()
+        resp.Close()
 
         Return Response
     End Function
@@ -45,9 +46,9 @@ Public Class HTTPManager
         'Create a request object
         Try
             httpReq = CType(WebRequest.Create(New Uri(Source)), HttpWebRequest)
-            httpResponse = CType(httpReq.GetResponse(), HttpWebResponse)
             httpReq.Timeout = 10000
             httpReq.AllowWriteStreamBuffering = False
+            httpResponse = CType(httpReq.GetResponse(), HttpWebResponse)
             ContentHeader = httpResponse.Headers("Content-Disposition").Replace("""", "")
             FileName = Path.GetFileName(ContentHeader.Substring(ContentHeader.IndexOf("filename=") + 9).Trim())
             Dim DestinationFolder As String = New FileInfo(DestinationPath).DirectoryName
@@ -92,6 +93,7 @@ Public Class HTTPManager
         Dim Webresponse As HttpWebResponse = RequestPage.GetResponse()
         Dim sr As New StreamReader(Webresponse.GetResponseStream())
         Dim pagehtml As String = sr.ReadToEnd()
+        Webresponse.Close()
         Return pagehtml
     End Function
 

@@ -1,0 +1,3 @@
+Public Enum CustomerPackUnit
+    CustomerUnit = 1
+End Enum

@@ -1,0 +1,3 @@
+Public Enum DefaultPackUnit
+    ProductBundle = 0
+End Enum

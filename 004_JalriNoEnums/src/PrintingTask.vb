@@ -1,0 +1,3 @@
+Public Enum PrintingTask
+    PrintInventoryLabels = 1
+End Enum

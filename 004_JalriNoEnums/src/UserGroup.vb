@@ -1,0 +1,3 @@
+Public Enum UserGroup
+    CustomerService = 1
+End Enum

@@ -1,0 +1,12 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' One selectable option of a flower recipe property.
+''' </summary>
+<Serializable()> _
+<ScriptService()> _
+Public Class FlowerRecipePropertyOption
+    Inherits BusinessEntity
+
+End Class

@@ -1,0 +1,15 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+Imports JalriNo.BusinessEntities
+
+''' <summary>
+''' Account payable of a purchase order with its lines.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class AccountPayable
+    Inherits ThinAccountPayable
+
+    Public Property Lines As New List(Of AccountPayableLines)
+
+End Class

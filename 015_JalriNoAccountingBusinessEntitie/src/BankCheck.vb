@@ -1,0 +1,15 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+Imports JalriNo.BusinessEntities
+
+''' <summary>
+''' Bank check with the bill payments it pays.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class BankCheck
+    Inherits ThinBankCheck
+
+    Public Property Payments As New List(Of ThinBillPayment)
+
+End Class

@@ -1,0 +1,14 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Invoice with its lines.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class Invoice
+    Inherits ThinInvoice
+
+    Public Property Lines As New List(Of InvoiceLine)
+
+End Class

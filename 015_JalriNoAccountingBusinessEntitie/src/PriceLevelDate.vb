@@ -1,0 +1,15 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Date a price level applies on.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class PriceLevelDate
+    Inherits BusinessEntity
+
+    Public Property PriceLevelId As Integer
+    Public Property ApplicationDate As Date
+
+End Class

@@ -1,0 +1,12 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Event recorded for a box with a unique code.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class [Event]
+    Inherits BusinessEntity
+
+End Class

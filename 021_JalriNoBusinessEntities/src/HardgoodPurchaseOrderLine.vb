@@ -1,0 +1,19 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+Imports JalriNo.Products.BusinessEntities
+Imports JalriNo.Flowers.BusinessEntities
+Imports JalriNo.Hardgoods.BusinessEntities
+
+''' <summary>
+''' Hardgood purchase order line.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class HardgoodPurchaseOrderLine
+    Inherits PurchaseOrderLine
+
+    Public Property Hardgood As New ThinHardgood
+    Public Property CurrencyCode As String
+    Public Property ExchangeRate As Decimal
+
+End Class

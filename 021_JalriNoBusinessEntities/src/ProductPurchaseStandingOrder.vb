@@ -1,0 +1,14 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Standing purchase order of products.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class ProductPurchaseStandingOrder
+    Inherits FlowerPurchaseStandingOrder
+
+    Public Shadows Property Lines As New List(Of ProductPurchaseStandingOrderLine)
+
+End Class

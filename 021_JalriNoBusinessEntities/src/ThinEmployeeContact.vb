@@ -1,0 +1,12 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Contact person of an employee; EmployeeContact adds the list.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class ThinEmployeeContact
+    Inherits BusinessEntity
+
+End Class

@@ -1,0 +1,12 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Dependent of an employee; EmployeeDependent adds the list.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class ThinEmployeeDependent
+    Inherits BusinessEntity
+
+End Class

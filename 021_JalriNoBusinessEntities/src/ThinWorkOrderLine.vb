@@ -1,0 +1,12 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Line of a work order.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class ThinWorkOrderLine
+    Inherits BusinessEntity
+
+End Class

@@ -1,0 +1,16 @@
+Imports System.Web.Script.Services
+Imports JalriNo.Common.BusinessEntities
+
+''' <summary>
+''' Code type within a business standard; flower, grade, colour and variety codes point at one.
+''' </summary>
+<Serializable()> _
+<ScriptService()> _
+Public Class StandardCodeType
+    Inherits BusinessEntity
+
+    Public Property Code As String
+    Public Property Name As String
+    Public Property Standard As Standard
+
+End Class

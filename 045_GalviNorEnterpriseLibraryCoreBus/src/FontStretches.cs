@@ -1,0 +1,11 @@
+// Missing project type, written from its caller (FontDescriptor.Stretch).
+namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
+{
+    /// <summary>
+    /// The relative aspect of the glyphs in a font.
+    /// </summary>
+    public enum FontStretches
+    {
+        Normal
+    }
+}

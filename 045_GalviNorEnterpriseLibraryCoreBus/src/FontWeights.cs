@@ -1,0 +1,11 @@
+// Missing project type, written from its caller (FontDescriptor.Weight).
+namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
+{
+    /// <summary>
+    /// The level of a font's stroke.
+    /// </summary>
+    public enum FontWeights
+    {
+        Normal
+    }
+}
