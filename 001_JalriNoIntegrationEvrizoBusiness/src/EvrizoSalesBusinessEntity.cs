@@ -1,7 +1,7 @@
 namespace JalriNo.Integration.Evrizo.BusinessEntity
 {
     /// <summary>
-    /// Adds no members; all state and behaviour come from BusinessEntity.
+    /// One weekly estimate line of a customer group (read by EvrizoSalesDataAccess.TransferEstimates).
     /// </summary>
     public class EvrizoSalesBusinessEntity : JalriNo.Common.BusinessEntities.BusinessEntity
     {
@@ -9,5 +9,12 @@ namespace JalriNo.Integration.Evrizo.BusinessEntity
             :base()
         {
         }
+
+        public string week { get; set; }
+        public string CustomerGroupAccountNumber { get; set; }
+        public string comercia { get; set; }
+        public string FlowerCode { get; set; }
+        public string ColorCode { get; set; }
+        public int TotalStems { get; set; }
 	}
 }

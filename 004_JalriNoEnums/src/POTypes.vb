@@ -14,4 +14,13 @@ Public Enum POTypes
     Sale = 10
     Purchase = 11
     PurchaseStandingOrder = 12
+    Request = 13
+    Procurement = 14
+    Direct = 15
+    BouquetRecipePO = 16
+    Bought = 17
+    Sold = 18
+    Farm = 19
+    TypeFlor = 20
+    TypeSpecial = 21
 End Enum

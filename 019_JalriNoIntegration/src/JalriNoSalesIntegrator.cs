@@ -9,6 +9,7 @@ using JalriNo.Integration.BusinessEntities;
 using JalriNo.Integration.Core;
 using JalriNo.Products.BusinessEntities;
 using JalriNo.Products.DataAccess;
+using BusinessUnit = JalriNo.Integration.BusinessEntities.BusinessUnit;
 
 namespace JalriNo.Integration
 {
@@ -455,12 +456,12 @@ namespace JalriNo.Integration
                 orderLine.Identifiers.Add(productIdentifier);
 
                 productIdentifier = new ProductIdentifier();
-                productIdentifier.Type = ProductIdentifierType.SKU;
+                productIdentifier.Type = ProductIdentifierType.Sku;
                 productIdentifier.Value = saleOrderLine.SKU.ToString().Trim();
                 orderLine.Identifiers.Add(productIdentifier);
 
                 productIdentifier = new ProductIdentifier();
-                productIdentifier.Type = ProductIdentifierType.UPCLabelBase;
+                productIdentifier.Type = ProductIdentifierType.Upc;
                 productIdentifier.Value = saleOrderLine.UPCBase.ToString();
                 orderLine.Identifiers.Add(productIdentifier);
 
@@ -475,7 +476,7 @@ namespace JalriNo.Integration
 
                 orderLine.InnerPack = Convert.ToDecimal(saleOrderLine.Pack);
 
-                orderLine.UnitOfMeasure = UnitOfMeasure.FT;
+                orderLine.UnitOfMeasure = UnitOfMeasure.Bunch;
 
                 orderLine.LineNumber = saleOrderLine.ExternalSequenceNumber;
 
@@ -493,7 +494,7 @@ namespace JalriNo.Integration
                 if (saleOrderLine.UPCBox.RetailPrice != null)
                 {
                     productReference = new ProductReference();
-                    productReference.Type = ProductReferenceType.Retailprice;
+                    productReference.Type = ProductReferenceType.RetailPrice;
                     productReference.Value = saleOrderLine.UPCBox.RetailPrice;
                     orderLine.References.Add(productReference);
                 }
@@ -501,7 +502,7 @@ namespace JalriNo.Integration
                 if (saleOrderLine.UPCBox.Name != null)
                 {
                     productReference = new ProductReference();
-                    productReference.Type = ProductReferenceType.ProductLabel;
+                    productReference.Type = ProductReferenceType.UpcName;
                     productReference.Value = saleOrderLine.UPCBox.Name;
                     orderLine.References.Add(productReference);
                 }
@@ -509,7 +510,7 @@ namespace JalriNo.Integration
                 if (saleOrderLine.Comments != null)
                 {
                     productReference = new ProductReference();
-                    productReference.Type = ProductReferenceType.SpecialInstructions;
+                    productReference.Type = ProductReferenceType.FreeForm;
                     productReference.Value = saleOrderLine.Comments;
                     orderLine.References.Add(productReference);
                 }
@@ -589,11 +590,11 @@ namespace JalriNo.Integration
                     {
                         foreach (ProductIdentifier identifier in line.Identifiers)
                         {
-                            if (identifier.Type.Equals(ProductIdentifierType.UPCLabelBase))
+                            if (identifier.Type.Equals(ProductIdentifierType.Upc))
                             {
                                 saleOrderLine.UPCBox.Number = identifier.Value;
                             }
-                            else if (identifier.Type.Equals(ProductIdentifierType.SKU))
+                            else if (identifier.Type.Equals(ProductIdentifierType.Sku))
                             {
                                 saleOrderLine.SKU = identifier.Value;
                             }
@@ -616,15 +617,15 @@ namespace JalriNo.Integration
                             {
                                 saleOrderLine.UPCBox.PullDate = productReference.Value;
                             }
-                            else if (productReference.Type.Equals(ProductReferenceType.Retailprice))
+                            else if (productReference.Type.Equals(ProductReferenceType.RetailPrice))
                             {
                                 saleOrderLine.UPCBox.RetailPrice = productReference.Value;
                             }
-                            else if (productReference.Type.Equals(ProductReferenceType.ProductLabel))
+                            else if (productReference.Type.Equals(ProductReferenceType.UpcName))
                             {
                                 saleOrderLine.UPCBox.Name = productReference.Value;
                             }
-                            else if (productReference.Type.Equals(ProductReferenceType.SpecialInstructions))
+                            else if (productReference.Type.Equals(ProductReferenceType.FreeForm))
                             {
                                 saleOrderLine.Comments = productReference.Value;
                             }
@@ -796,7 +797,7 @@ namespace JalriNo.Integration
                     matchingSaleOrderLine.UPCBox = ((ThinSaleOrderLine)builtSaleOrderLine).UPCBox;
                     matchingSaleOrderLine.ProductName = ((ThinSaleOrderLine)builtSaleOrderLine).ProductName;
                     matchingSaleOrderLine.VendorCode = ((ThinSaleOrderLine)builtSaleOrderLine).VendorCode;
-                    matchingSaleOrderLine.IntegrationCode = ((ThinSaleOrderLine)builtSaleOrderLine).VendorCode;
+                    matchingSaleOrderLine.IntegrationCode = ((ThinSaleOrderLine)builtSaleOrderLine).IntegrationCode;
                     matchingSaleOrderLine.Price = ((ThinSaleOrderLine)builtSaleOrderLine).Price;
                     matchingSaleOrderLine.UPCProducts = ((ThinSaleOrderLine)builtSaleOrderLine).UPCProducts;
 

@@ -62,7 +62,7 @@ namespace JalriNo.Integration
             evtLogRecSyncOrders.Name = logRecipientName;
             evtSyncOrders.eventLog.Source = logRecipientName;
             evtSyncOrders.eventLog.User = currentUserProcess;
-            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+            evtSyncOrders.eventLog.EventType = EventLogType.Information;
             evtSyncOrders.eventLog.LogDateTime = DateTime.Now;
             evtSyncOrders.eventLog.EventLogRecipient = evtLogRecSyncOrders;
             evtSyncOrders.eventLog.Message = "Getting [SyncOrders] process on source system has been started";
@@ -98,7 +98,7 @@ namespace JalriNo.Integration
             evtLogRecSyncOrders.Name = logRecipientName;
             evtSyncOrders.eventLog.Source = logRecipientName;
             evtSyncOrders.eventLog.User = currentUserProcess;
-            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+            evtSyncOrders.eventLog.EventType = EventLogType.Information;
             evtSyncOrders.eventLog.LogDateTime = DateTime.Now;
             evtSyncOrders.eventLog.EventLogRecipient = evtLogRecSyncOrders;
             evtSyncOrders.eventLog.Message = "Getting [SyncOrders] process on source system has been finalized";
@@ -195,7 +195,7 @@ namespace JalriNo.Integration
                             int recordsToTransfer = dataSetToFill.Tables[0].Rows.Count;
                             evtSyncOrders.eventLog.Message = "There are (" +
                                                     recordsToTransfer.ToString().Trim() + ") records inside table '" + dataSetToFill.Tables[0].TableName.Trim() + "' ready to transfer.";
-                            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+                            evtSyncOrders.eventLog.EventType = EventLogType.Information;
                             evtSyncOrders.eventLog.User = currentUserProcess;
 
                             this.ProcessStateChanged(evtSyncOrders);
@@ -219,7 +219,7 @@ namespace JalriNo.Integration
                             evtSyncOrders.eventLog.EventLogRecipient = evtLogRecSyncOrders;
                             evtSyncOrders.eventLog.Message = "There are (" + dataSetToFill.Tables[1].Rows.Count.ToString().Trim()
                                                                      + ") records inside table '" + dataSetToFill.Tables[1].TableName.Trim() + "' ready to transfer.";
-                            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+                            evtSyncOrders.eventLog.EventType = EventLogType.Information;
                             evtSyncOrders.eventLog.User = currentUserProcess;
 
                             this.ProcessStateChanged(evtSyncOrders);
@@ -243,7 +243,7 @@ namespace JalriNo.Integration
                             evtSyncOrders.eventLog.EventLogRecipient = evtLogRecSyncOrders;
                             evtSyncOrders.eventLog.Message = "There are (" + dataSetToFill.Tables[2].Rows.Count.ToString().Trim() + ") records inside table '" +
                                                         dataSetToFill.Tables[2].TableName.Trim() + "' ready to transfer.";
-                            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+                            evtSyncOrders.eventLog.EventType = EventLogType.Information;
                             evtSyncOrders.eventLog.User = currentUserProcess;
 
                             this.ProcessStateChanged(evtSyncOrders);
@@ -267,7 +267,7 @@ namespace JalriNo.Integration
                             evtSyncOrders.eventLog.EventLogRecipient = evtLogRecSyncOrders;
                             evtSyncOrders.eventLog.Message = "There are (" + dataSetToFill.Tables[3].Rows.Count.ToString().Trim() +
                                                     ") records inside table '" + dataSetToFill.Tables[3].TableName.Trim() + "' ready to transfer.";
-                            evtSyncOrders.eventLog.EventType = EventLogType.Info;
+                            evtSyncOrders.eventLog.EventType = EventLogType.Information;
                             evtSyncOrders.eventLog.User = currentUserProcess;
 
                             this.ProcessStateChanged(evtSyncOrders);

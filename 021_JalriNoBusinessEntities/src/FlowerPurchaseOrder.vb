@@ -2,13 +2,15 @@ Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
 
 ''' <summary>
-''' Flower purchase order.
+''' Flower purchase order with its lines and adjustments.
 ''' </summary>
 <Serializable()>
 <ScriptService()>
 Public Class FlowerPurchaseOrder
-    Inherits PurchaseOrder
+    Inherits ThinPurchaseOrder
 
-    Public Shadows Property Lines As New List(Of FlowerPurchaseOrderLine)
+    Public Property Lines As New List(Of FlowerPurchaseOrderLine)
+
+    Public Property Adjustments As New List(Of FlowerOrderAdjustment)
 
 End Class

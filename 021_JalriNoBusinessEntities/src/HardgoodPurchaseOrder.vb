@@ -2,13 +2,15 @@ Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
 
 ''' <summary>
-''' Hardgood purchase order.
+''' Hardgood purchase order with its lines and adjustments.
 ''' </summary>
 <Serializable()>
 <ScriptService()>
 Public Class HardgoodPurchaseOrder
-    Inherits PurchaseOrder
+    Inherits ThinPurchaseOrder
 
-    Public Shadows Property Lines As New List(Of HardgoodPurchaseOrderLine)
+    Public Property Lines As New List(Of HardgoodPurchaseOrderLine)
+
+    Public Property Adjustments As New List(Of FlowerOrderAdjustment)
 
 End Class

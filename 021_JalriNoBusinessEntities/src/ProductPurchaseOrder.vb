@@ -2,13 +2,15 @@ Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
 
 ''' <summary>
-''' Product purchase order.
+''' Product purchase order with its lines and adjustments.
 ''' </summary>
 <Serializable()>
 <ScriptService()>
 Public Class ProductPurchaseOrder
-    Inherits PurchaseOrder
+    Inherits ThinPurchaseOrder
 
-    Public Shadows Property Lines As New List(Of ProductPurchaseOrderLine)
+    Public Property Lines As New List(Of ProductPurchaseOrderLine)
+
+    Public Property Adjustments As New List(Of FlowerOrderAdjustment)
 
 End Class

@@ -1,5 +1,6 @@
 Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
+Imports JalriNo.Enums
 
 ''' <summary>
 ''' Standing purchase order of products.
@@ -7,8 +8,18 @@ Imports JalriNo.Common.BusinessEntities
 <Serializable()>
 <ScriptService()>
 Public Class ProductPurchaseStandingOrder
-    Inherits FlowerPurchaseStandingOrder
+    Inherits BusinessEntity
 
-    Public Shadows Property Lines As New List(Of ProductPurchaseStandingOrderLine)
+    Public Property VendorId As Integer
+    Public Property POType As POTypes
+    Public Property Reference As String
+    Public Property Comments As String
+    Public Property StartDate As Date
+    Public Property EndDate As Date
+    Public Property DateType As Integer
+    Public Property DateTransferred As Date
+    Public Property IsActive As Boolean
+    Public Property Days As New List(Of Integer)
+    Public Property Lines As New List(Of ProductPurchaseStandingOrderLine)
 
 End Class

@@ -29,7 +29,6 @@ Public Class ThinPurchaseOrder
     Public Property DeliveryDate As Date?
     Public Property DateReceived As Date
     Public Property DateClosed As Date
-    Public Property DateTransferred As Date?
     Public Property CostingSystemAcceptanceDate As Date
     Public Property DateVoided As Date?
     Public Property VoidedBy As String

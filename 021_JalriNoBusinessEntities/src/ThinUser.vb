@@ -1,6 +1,9 @@
 Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
+Imports GalviNor.Core.Win.Data
+Imports System.ComponentModel.DataAnnotations
 
+#Region "Base Entities"
 ''' <summary>
 ''' User of the system: log-in, name, group, culture and the employee it is.
 ''' </summary>
@@ -20,3 +23,18 @@ Public Class ThinUser
     Public Property Comments As String
 
 End Class
+#End Region
+
+#Region "Complex Entities"
+''' <summary>
+''' User with the event log entries it is subscribed to.
+''' </summary>
+<Serializable()>
+<ScriptService()>
+Public Class User
+    Inherits ThinUser
+
+    Public Property EventLogUsers As New List(Of EventLogUser)
+
+End Class
+#End Region

@@ -88,7 +88,7 @@ Partial Public Class DBManagerFlowers
     ''' <summary>
     ''' Action 0 inserts the variety with its own Id; any other value updates it by Id. As for
     ''' types and colours, an update leaves OwnerCompanyId, CreatedBy and Active as stored.
-    ''' Unset ids and measures (-1) are written as NULL.
+    ''' Unset ids and measures (-1) are written as NULL; GlobalPermission is written as it is.
     ''' </summary>
     Private Sub SaveThinFlowerVariety(ByVal FlowerVariety As ThinFlowerVariety, ByVal Command As SqlCommand, ByVal Action As Integer)
         Dim V As ThinFlowerVariety = FlowerVariety
@@ -104,7 +104,7 @@ Partial Public Class DBManagerFlowers
             {"ProductivityWeek4", V.ProductivityWeek4}, {"ProductivityWeek5", V.ProductivityWeek5},
             {"Productivity1", V.Productivity1}, {"Productivity2", V.Productivity2}, {"Productivity3", V.Productivity3},
             {"Productivity4", V.Productivity4}, {"Productivity5", V.Productivity5}, {"Scent", V.Scent},
-            {"GlobalPermission", CInt(V.GlobalPermission)}}
+            {"GlobalPermission", V.GlobalPermission}}
         If Action = 0 Then
             Columns.Add("OwnerCompanyId", V.OwnerId)
             Columns.Add("CreatedBy", V.CreatedBy)

@@ -35,7 +35,10 @@ namespace IxbeRa.JalreRia.Products.BusinessEntities
         Food,
         Pick,
         UPCLabel,
-        ShippingLabel
+        ShippingLabel,
+        Product,
+        Other,
+        Bridezo
     }
 
 }

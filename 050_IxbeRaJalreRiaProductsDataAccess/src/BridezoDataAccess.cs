@@ -1,5 +1,4 @@
 using System.Data;
-using GalviNor.Core.Win.Data;
 using IxbeRa.JalreRia.Products.DataAccess;
 using System.Linq;
 using System.Collections.Generic;
@@ -55,7 +54,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
                 {
                     productBoxRequested = BuildBulkProductBox(flowerOrProductCode,
                         productBox.UnitsPerBox,
-                        productBox.AsStems.ToUpper() == "Y" ? ProductUnitOfMeasure.Stem : ProductUnitOfMeasure.Bunch);
+                        productBox.AsStems.ToUpper() == "Y" ? ProductUnitOfMeasure.Stems : ProductUnitOfMeasure.Bunches);
 
                     // The requested comments go into the first extended property. BuildBulkProduct
                     // always creates it as "Comments".
@@ -96,7 +95,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
         /// Builds a box holding exactly one bulk product. A null unitsPerBox leaves units and grams
         /// unset.
         /// </summary>
-        public ProductBox BuildBulkProductBox(string flowerCode, int? unitsPerBox, ProductUnitOfMeasure unitOfMeasure = ProductUnitOfMeasure.Stem)
+        public ProductBox BuildBulkProductBox(string flowerCode, int? unitsPerBox, ProductUnitOfMeasure unitOfMeasure = ProductUnitOfMeasure.Stems)
         {
             ProductBox productBox = new ProductBox();
             productBox.Products = new List<Product>();
@@ -121,15 +120,15 @@ namespace IxbeRa.JalreRia.Products.DataAccess
 
             if (unitsPerBox != null)
             {
-                if (unitOfMeasure == ProductUnitOfMeasure.Bunch)
+                if (unitOfMeasure == ProductUnitOfMeasure.Bunches)
                 {
                     productComponent.UnitsPerBox = unitsPerBox;
-                    productComponent.UnitOfMeasure = ProductUnitOfMeasure.Bunch;
+                    productComponent.UnitOfMeasure = ProductUnitOfMeasure.Bunches;
                     flowerComponent.StemsPerBunch = flowerStemsPerBunch;
                 }
-                else if (unitOfMeasure == ProductUnitOfMeasure.Stem)
+                else if (unitOfMeasure == ProductUnitOfMeasure.Stems)
                 {
-                    productComponent.UnitOfMeasure = ProductUnitOfMeasure.Stem;
+                    productComponent.UnitOfMeasure = ProductUnitOfMeasure.Stems;
 
                     // A stem count of zero or less gives 0 units while keeping stems-per-bunch, so
                     // the box is still described. For a flower not found in SI_Producto,
@@ -292,7 +291,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
                         {
                             productBox.Products.Add(BuildBulkProduct(prodComponentRow["flowercode"].ToString(),
                                 int.Parse(prodComponentRow["Bunches"].ToString()),
-                                ProductUnitOfMeasure.Bunch));
+                                ProductUnitOfMeasure.Bunches));
                         }
                     }
                 }
@@ -497,9 +496,9 @@ namespace IxbeRa.JalreRia.Products.DataAccess
             if (result.Rows.Count > 0)
             {
                 if (result.Rows[0]["Unidad_Venta"].ToString().Trim().ToUpper() == "R")
-                    return ProductUnitOfMeasure.Bunch;
+                    return ProductUnitOfMeasure.Bunches;
                 else if (result.Rows[0]["Unidad_Venta"].ToString().Trim().ToUpper() == "T")
-                    return ProductUnitOfMeasure.Stem;
+                    return ProductUnitOfMeasure.Stems;
                 else
                     return null;
             }

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using JalriNo.Common.BusinessEntities;
-using JalriNo.Common.Models;
 using GalviNor.Core.Data;
 using JalriNo.General.BusinessEntities;
 using JalriNo.Hardgoods.BusinessEntities;

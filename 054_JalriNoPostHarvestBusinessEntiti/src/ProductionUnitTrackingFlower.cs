@@ -1,7 +1,6 @@
 using System;
 using JalriNo.Common.BusinessEntities;
 using System.Runtime.Serialization;
-using JalriNo.Common.Models;
 using GalviNor.Core.Data;
 using JalriNo.General.BusinessEntities;
 using JalriNo.Hardgoods.BusinessEntities;

@@ -1,7 +1,6 @@
 using System;
 
 using JalriNo.Common.BusinessEntities;
-using JalriNo.Common.Models;
 using GalviNor.Core.Data;
 
 namespace JalriNo.PostHarvest.BusinessEntities

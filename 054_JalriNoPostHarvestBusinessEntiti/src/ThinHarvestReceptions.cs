@@ -1,6 +1,5 @@
 using System;
 using JalriNo.Common.BusinessEntities;
-using JalriNo.Common.Models;
 using GalviNor.Core.Data;
 using System.Web.Script.Services;
 

@@ -1,4 +1,3 @@
-using GalviNor.Core.Win.Data;
 
 namespace IxbeRa.JalreRia.Flowers.BusinessEntities
 {

@@ -61,7 +61,7 @@ namespace IxbeRa.JalreRia.Flowers.Services
         public List<VariedadFlor> GetFlowerVarieties()
         {
             var dao = new FlowersDataAccess(prefix, connectionString);
-            return dao.GetFlowerVarieties();
+            return dao.GetFlowerVarieties("R");
         }
 
         /// <summary>
@@ -70,7 +70,7 @@ namespace IxbeRa.JalreRia.Flowers.Services
         public FlowerSpecification GetFlowerSpecification(string flowerCode, string flowerColorGroupCode, string flowerColorCode, string flowerVarietyCode)
         {
             var dao = new FlowersDataAccess(prefix, connectionString);
-            return dao.GetFlowerSpecification(flowerCode, flowerColorGroupCode, flowerColorCode, flowerVarietyCode);
+            return dao.GetFlowerSpecificationWithPPCodes(flowerCode, flowerColorGroupCode, flowerColorCode, flowerVarietyCode);
         }
 
         #endregion

@@ -286,11 +286,11 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                     if(order.OrderTypeCode.ToUpper()=="S")
                     {
                         order.ShippingDate = DateTime.Now;
-                        order.OrderType = OrderType.Standing;
+                        order.OrderType = OrderType.StandingOrder;
                     }
                     else if(order.OrderTypeCode.ToUpper()=="P")
                     {                        
-                        order.OrderType=OrderType.SpecialCustomer;
+                        order.OrderType=OrderType.Prebook;
                         // DueDate must be exactly eight digits, for example 20240315. Any other
                         // text throws, and the error handler below drops this order only.
                         order.ShippingDate = DateTime.ParseExact(orderRow["DueDate"].ToString(), "yyyyMMdd",
@@ -380,7 +380,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                                     {
                                         line.UnitsPerBox = line.Product.UnitsPerBox;
                                     }
-                                    else if (line.Product.Products != null && line.Product.Products.Count == 1 && line.Product.Products.FirstOrDefault().UnitOfMeasure == ProductUnitOfMeasure.Single)
+                                    else if (line.Product.Products != null && line.Product.Products.Count == 1 && line.Product.Products.FirstOrDefault().UnitOfMeasure == ProductUnitOfMeasure.Stems)
                                     {
                                         if (line.Product.Products.FirstOrDefault().UnitsPerBox != null)
                                             line.UnitsPerBox = line.Product.Products.FirstOrDefault().UnitsPerBox.Value;
@@ -447,7 +447,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                 {
                     //Build box structure to contain all the products in one box, supporting format previous to single recipe/box
                     productBox.Products = productDA.GetProductBox(productBox).Products;
-                    productBox.StructureType = ProductStructureType.Multiple;
+                    productBox.StructureType = ProductStructureType.Bridezo;
 
 
                     if (productBox.Products != null)
@@ -466,7 +466,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                 else
                 {
                     productBox.Products = this.BuildProducts(orderNumber, lineNumber, dataSource);
-                    productBox.StructureType = ProductStructureType.Single;
+                    productBox.StructureType = ProductStructureType.CsfiNewStructure;
                     //Override product box values if product (recipe) is only one
                     
                     if (productBox.Products != null && productBox.Products.Count == 1)
@@ -668,7 +668,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                     hardgood.Code = detailRow["Pick"].ToString();
                     hardgood.SequenceNumber = lineNumber;
                     hardgood.Quantity = 1;
-                    hardgood.Type = HardgoodType.MISC;
+                    hardgood.Type = HardgoodType.Pick;
                     hardgoodList.Add(hardgood);
                 }
                 if (!string.IsNullOrWhiteSpace(detailRow["LabelType"].ToString()))
@@ -677,7 +677,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                     hardgood.Code = detailRow["LabelType"].ToString();
                     hardgood.SequenceNumber = lineNumber;
                     hardgood.Quantity = 1;
-                    hardgood.Type = HardgoodType.Upc;
+                    hardgood.Type = HardgoodType.UPCLabel;
                     hardgoodList.Add(hardgood);
                 }
                 if (!string.IsNullOrWhiteSpace(detailRow["Food"].ToString()))
@@ -744,7 +744,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                             hardgoodComponent.Quantity = 1;
                             hardgoodComponent.RecipeSequenceNumber = recipeNumber;
                             hardgoodComponent.SequenceNumber = lineNumber;
-                            hardgoodComponent.Type = HardgoodType.MISC;
+                            hardgoodComponent.Type = HardgoodType.Pick;
                             if (hardgoodList.
                                 Where(item => item.Code == hardgoodComponent.Code &&
                                     item.RecipeSequenceNumber == hardgoodComponent.RecipeSequenceNumber &&
@@ -763,7 +763,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                             hardgoodComponent.Quantity = 1;
                             hardgoodComponent.RecipeSequenceNumber = recipeNumber;
                             hardgoodComponent.SequenceNumber = lineNumber;
-                            hardgoodComponent.Type = HardgoodType.Upc;
+                            hardgoodComponent.Type = HardgoodType.UPCLabel;
                             if (hardgoodList.
                                 Where(item => item.Code == hardgoodComponent.Code &&
                                     item.RecipeSequenceNumber == hardgoodComponent.RecipeSequenceNumber &&
@@ -913,10 +913,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
         {
             //Get the date it was loaded the files
             DateTime? lastFileReading = null;
-            // The timestamp file name is appended straight onto SalesFilesPath, so the path must
-            // end with a directory separator. Without one, the file is looked for beside the sales
-            // folder instead of inside it.
-            FileInfo fastReadingFile = new FileInfo(this.SalesFilesPath + "FileReadingProcessTimeStamp.txt");
+            FileInfo fastReadingFile = new FileInfo(Path.Combine(this.SalesFilesPath, "FileReadingProcessTimeStamp.txt"));
             if (fastReadingFile.Exists)
             {
                 StreamReader txtReader = new StreamReader(fastReadingFile.FullName);
@@ -940,7 +937,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
         /// </summary>
         protected void SaveLastFileReadingProcessTimeStamp()
         {
-            FileInfo fastReadingFile = new FileInfo(this.SalesFilesPath + "FileReadingProcessTimeStamp.txt");
+            FileInfo fastReadingFile = new FileInfo(Path.Combine(this.SalesFilesPath, "FileReadingProcessTimeStamp.txt"));
             if (!fastReadingFile.Exists)
                 fastReadingFile.Create().Close();
             // The StreamWriter overwrites the file, so it only ever holds the most recent run

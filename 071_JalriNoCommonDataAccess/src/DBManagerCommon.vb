@@ -17,9 +17,10 @@ Public Class DBManagerCommon
 #End Region
 
 #Region "Constructors"
-    Public Sub New(ByVal ConnectionString As String)
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal GlobalConnectionString As String = "")
         MyBase.New("dbo", ConnectionString)
         ConnString = ConnectionString
+        GlobalConnString = GlobalConnectionString
     End Sub
 #End Region
 

@@ -493,7 +493,7 @@ Partial Public Class DBManagerCustomers
             ' so only a found row reaches the second read; a CenterId of 0 also converts to
             ' False and is treated as not found.
             If CType(Command.ExecuteScalar(), Boolean) Then
-                RetVal = Convert.ToInt32(Command.ExecuteScalar())
+                RetVal = System.Convert.ToInt32(Command.ExecuteScalar())
             End If
             ' The id is first looked up as a center of the group, which returns the id itself;
             ' failing that, it is looked up as a store, which returns the store's center.
@@ -502,7 +502,7 @@ Partial Public Class DBManagerCustomers
                                       " WHERE GroupId = " + CustomerGroupId.ToString() +
                                       " AND StoreId = " + CustomerId.ToString()
                 If CType(Command.ExecuteScalar(), Boolean) Then
-                    RetVal = Convert.ToInt32(Command.ExecuteScalar())
+                    RetVal = System.Convert.ToInt32(Command.ExecuteScalar())
                 End If
             End If
         Catch ex As Exception

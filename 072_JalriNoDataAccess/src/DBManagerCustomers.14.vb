@@ -189,7 +189,7 @@ Partial Public Class DBManagerCustomers
         cmd.Connection = New SqlClient.SqlConnection(ConnString)
         ' The active product model decides which query runs. In both queries only group-level
         ' identifiers (CustomerId IS NULL) count.
-        If ActiveProductModel = Enums.ActiveProductModel.Original Then
+        If ActiveProductModel = Enums.ActiveProductModel.OldModel Then
             cmd.CommandText = "SELECT ISNULL(Weight,0) FROM tblCustomerRecipeIdentifiers WHERE CustomerGroupId = " + CustomerGroupId.ToString + " AND CustomerId IS NULL AND RecipeId = " + RecipeId.ToString + ""
         Else
             ' Outside the original product model, RecipeId is treated as a combo id: the combo's
@@ -249,7 +249,7 @@ Partial Public Class DBManagerCustomers
         cmd.Connection = New SqlClient.SqlConnection(ConnString)
         ' This uses the same product-model split as the weight lookup: recipe ids match directly
         ' in the original model and go through tblCombos otherwise.
-        If ActiveProductModel = Enums.ActiveProductModel.Original Then
+        If ActiveProductModel = Enums.ActiveProductModel.OldModel Then
             cmd.CommandText = "SELECT ISNULL(ItemNumber,'') " & _
                           " AS ItemNumber" & _
                           " FROM tblCustomerRecipeIdentifiers" & _
@@ -635,7 +635,7 @@ Partial Public Class DBManagerCustomers
             cn.Open()
             cmd.Connection = cn
             For i As Integer = 0 To listCustomerLocations.Count - 1
-                If listCustomerLocations.Item(i).ObjectState = Common.BusinessEntities.ObjectState.[New] Then
+                If listCustomerLocations.Item(i).ObjectState = JalriNo.Enums.ObjectState.Added Then
                     SQLCommand =
                         " INSERT INTO tblCustomerBusinessUnitStructure(BusinessUnitStructureId,CustomerId,DateFrom,DateTo,CreationDate,CreatedBy)" & _
                        "VALUES(@FacilityId,@CustomerId,@DateFrom,@DateTo,@CreationDate,@CreatedBy)"
@@ -658,7 +658,7 @@ Partial Public Class DBManagerCustomers
                 Else
 
 
-                    If listCustomerLocations.Item(i).ObjectState = Common.BusinessEntities.ObjectState.Delete Then
+                    If listCustomerLocations.Item(i).ObjectState = JalriNo.Enums.ObjectState.Deleted Then
                         SQLCommand = "" & _
                                 " DELETE FROM tblCustomerBusinessUnitStructure" & _
                                 " WHERE CustomerBusinessUnitStructureId = @CustomerBusinessUnitStructureId"

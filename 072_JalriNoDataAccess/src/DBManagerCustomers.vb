@@ -12,6 +12,10 @@ Imports JalriNo.Common.BusinessEntities
 Partial Public Class DBManagerCustomers
     Inherits DBManagerCommon
 
+    Public Sub New(ByVal ConnectionString As String)
+        MyBase.New(ConnectionString)
+    End Sub
+
 #Region " Customer Methods "
 
 #Region " Save Queries "

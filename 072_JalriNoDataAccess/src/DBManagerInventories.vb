@@ -26,7 +26,7 @@ Public Class DBManagerInventories
     <Serializable>
     Public Class SearchInventoryPickingOrdersParam
         Inherits DBManagerCommon.SearchParam
-        Public ProductionTask As ProductionTask
+        Public ProductionTask As JalriNo.Enums.ProductionTask
         Public DateColumnName As String
         Public DateFrom As DateTime
         Public DateTo As DateTime
@@ -181,7 +181,7 @@ Public Class DBManagerInventories
         objComm.CommandText = " SELECT * FROM tblInventoryPickingOrders " &
                               " WHERE (" & SearchParam.DateColumnName & " BETWEEN '" & SearchParam.DateFrom.ToShortDateString & " 00:00' " &
                               " AND '" & SearchParam.DateTo.ToShortDateString & " 23:59') "
-        If SearchParam.ProductionTask <> ProductionTask.Undefined Then
+        If SearchParam.ProductionTask <> JalriNo.Enums.ProductionTask.Undefined Then
             objComm.CommandText &= " AND ProductionTaskId = " & Integer.Parse(SearchParam.ProductionTask).ToString
         End If
         objComm.CommandText &= " ORDER BY " & SearchParam.SortBy & " " & SearchParam.SortMode
@@ -515,10 +515,10 @@ Public Class DBManagerInventories
                 End Try
 
 
-                If oLine.POType = POTypes.FlowerPO Then
+                If oLine.POType = POTypes.Flowers Then
                     objComm.CommandText = "SELECT FullEquivalent FROM qryFlowerOrderLines WHERE POLineId = " & oLine.POLineId.ToString
 
-                ElseIf oLine.POType = POTypes.ProductPO Then
+                ElseIf oLine.POType = POTypes.Products Then
                     objComm.CommandText = "SELECT FullEquivalent FROM qryProductOrderLines WHERE POLineId = " & oLine.POLineId.ToString
                 End If
 
@@ -1883,7 +1883,7 @@ Public Class DBManagerInventories
             'Validate if the item was received from the vendor that is selected
             Dim intPOType As Integer = dtItemPurchaseOrders.Rows(0).Item("POTypeId")
 
-            If (intPOType = POTypes.FlowerPO) Then
+            If (intPOType = POTypes.Flowers) Then
                 'Set the query for flowers 
                 strSQLString = " SELECT VendorId FROM tblFlowerOrders INNER JOIN tblFlowerOrderLines ON " &
                                 " tblFlowerOrders.FlowerOrderId = tblFlowerOrderLines.FlowerOrderId" &
@@ -1928,7 +1928,7 @@ Public Class DBManagerInventories
             objCommand.ExecuteNonQuery()
 
             'Update inTransit column
-            If intPOType = POTypes.FlowerPO Then
+            If intPOType = POTypes.Flowers Then
                 'Set the query for flowers 
                 strSQLString = " UPDATE tblFlowerOrderLines SET  "
                 strSQLString &= " BoxesInTransit = BoxesInTransit - 1"

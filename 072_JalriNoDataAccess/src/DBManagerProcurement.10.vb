@@ -160,7 +160,7 @@ Partial Public Class DBManagerProcurement
             End If
 
             ' VB converts True to -1; Math.Abs turns it into 1, and False stays 0.
-            sbSQL.AppendFormat(Math.Abs(PurchaseOrder.IsRequest) & ",")
+            sbSQL.AppendFormat(Math.Abs(CInt(PurchaseOrder.IsRequest)) & ",")
 
             If PurchaseOrder.SupplyChainRouteId.HasValue Then
                 sbSQL.AppendFormat("{0},", PurchaseOrder.SupplyChainRouteId.Value)
@@ -226,7 +226,7 @@ Partial Public Class DBManagerProcurement
 
                 sbSQL.AppendFormat(",{0}", FormatSQLString(ProductPurchaseOrderLine.Name))
                 ' Same Boolean-to-bit conversion as IsRequest: True becomes 1.
-                sbSQL.AppendFormat(",{0}", Math.Abs(ProductPurchaseOrderLine.Product.IsCombo))
+                sbSQL.AppendFormat(",{0}", Math.Abs(CInt(ProductPurchaseOrderLine.Product.IsCombo)))
                 sbSQL.AppendFormat(",{0}", FormatSQLString(ProductPurchaseOrderLine.BoxCode))
 
                 ' A rejected order stores 0 boxes, and the line object is zeroed too.

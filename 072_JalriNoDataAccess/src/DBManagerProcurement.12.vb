@@ -100,11 +100,5 @@ Partial Public Class DBManagerProcurement
     ''' AddWithValue cannot send Nothing as SQL NULL, so Nothing becomes DBNull.Value. Every
     ''' other value passes through unchanged.
     ''' </summary>
-    Private Shared Function ToDbValue(ByVal value As Object) As Object
-        If value Is Nothing Then
-            Return DBNull.Value
-        End If
-        Return value
-    End Function
 #End Region
 End Class

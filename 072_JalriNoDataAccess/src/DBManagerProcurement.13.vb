@@ -45,7 +45,7 @@ Partial Public Class DBManagerProcurement
                 End If
 
                 If String.IsNullOrEmpty(FlowerOrderShipment.AAO) Then
-                    If FlowerOrderShipment.CompanyType = CompanyTypes.Florist Then
+                    If FlowerOrderShipment.CompanyType = CompanyType.Florist Then
                         ' On insert, the AAO default applies only to florist companies. It is the
                         ' last three digits of the Id, for example Id 12345 gives "345" and Id 7
                         ' gives "7".

@@ -234,7 +234,7 @@ Partial Public Class DBManagerProcurement
         result.Id = CInt(Me.Cast(DataReader("FlowerPurchaseStandingOrderId"), TypeCode.Int32, False))
         result.Reference = CStr(Me.Cast(DataReader("Reference"), TypeCode.String, False))
         result.VendorId = CInt(Me.Cast(DataReader("VendorId"), TypeCode.String, False))
-        result.POType = Enums.POTypes.Normal
+        result.POType = Enums.POTypes.Regular
         result.StartDate = CDate(Me.Cast(DataReader("StartDate"), TypeCode.DateTime, False))
         result.EndDate = CDate(Me.Cast(DataReader("EndDate"), TypeCode.DateTime, False))
         result.IsActive = CBool(Me.Cast(DataReader("IsActive"), TypeCode.Boolean, False))

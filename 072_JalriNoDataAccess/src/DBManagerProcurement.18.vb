@@ -506,19 +506,19 @@ Partial Public Class DBManagerProcurement
 
         Dim FlowerOrderShipmentMonetaryAdjustmentAmount As Decimal
 
-        If FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.ByBox Then
+        If FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerBox Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalBoxes * FlowerOrderShipmentMonetaryAdjustment.Value
-        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.ByFullBox Then
+        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerFullEq Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalFullBoxes * FlowerOrderShipmentMonetaryAdjustment.Value
-        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.ByBunch Then
+        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerBunch Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalBunches * FlowerOrderShipmentMonetaryAdjustment.Value
-        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.ByStem Then
+        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerStem Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalStems * FlowerOrderShipmentMonetaryAdjustment.Value
-        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.ByLine Then
+        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerLine Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalLines * FlowerOrderShipmentMonetaryAdjustment.Value
         ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.Percentage Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalPOAmount * (1 + FlowerOrderShipmentMonetaryAdjustment.Value)
-        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.FixedAmount Then
+        ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerOrder Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = FlowerOrderShipmentMonetaryAdjustment.Value
         End If
 

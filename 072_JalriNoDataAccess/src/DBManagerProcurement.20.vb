@@ -182,7 +182,7 @@ Partial Public Class DBManagerProcurement
 
         ' Flower purchase order lines are in tblFlowerOrderLines and every other PO type is in
         ' tblProductOrderLines. POType picks which table maps FlowerOrderId to POLineId.
-        If POType = POTypeENUM.FlowerPurchaseOrder Then
+        If POType = POTypes.Flowers Then
             SQLQuery = " SELECT DISTINCT(FlowerOrderShipmentId) AS FlowerOrderShipmentId FROM tblFlowerOrderShipmentLines WHERE POTypeId = " + POType.ToString + " AND POLineId IN (SELECT POLINEID FROM tblFlowerOrderLines WHERE FlowerOrderId = " + FlowerOrderId.ToString + ")"
         Else
             SQLQuery = " SELECT DISTINCT(FlowerOrderShipmentId) AS FlowerOrderShipmentId FROM tblFlowerOrderShipmentLines WHERE POTypeId = " + POType.ToString + " AND POLineId IN (SELECT POLINEID FROM tblProductOrderLines WHERE FlowerOrderId = " + FlowerOrderId.ToString + ")"
@@ -219,7 +219,7 @@ Partial Public Class DBManagerProcurement
             Dim SQLQuery As String = ""
             ' Only the lines of this order that belong to this shipment are removed; the
             ' order's lines in other shipments are kept.
-            If POType = POTypeENUM.FlowerPurchaseOrder Then
+            If POType = POTypes.Flowers Then
                 SQLQuery = " DELETE FROM tblFlowerOrderShipmentLines WHERE POLineId IN (SELECT POLineId FROM tblFlowerOrderLines WHERE FlowerOrderId = " + FlowerOrderId.ToString + ")"
                 SQLQuery += " AND FlowerOrderShipmentId = " + FlowerOrderShipmentId.ToString
             Else

@@ -509,7 +509,7 @@ Partial Public Class DBManagerProcurement
     ''' a Long with invariant culture, or a FormatException or OverflowException is thrown. A
     ''' Nothing or blank list gives "", so the IN list is empty.
     ''' </summary>
-    Private Function FormatIdList(ByVal Ids As String) As String
+    Private Shared Function FormatIdList(ByVal Ids As String) As String
         Dim parts As New List(Of String)
         If Ids IsNot Nothing Then
             For Each part As String In Ids.Split(","c)

@@ -86,7 +86,7 @@ Inherits DBManagerCommon
         ' Only these four statuses get a label for the log. Any other id leaves newValue empty.
         If VendorStatusId = ApprovalStatus.Requested Then
           newValue = "Requested"
-        ElseIf VendorStatusId = ApprovalStatus.FullyApproved Then
+        ElseIf VendorStatusId = ApprovalStatus.Approved Then
           newValue = "Fully Approved"
         ElseIf VendorStatusId = ApprovalStatus.PartiallyApproved Then
           newValue = "Partially Approved"

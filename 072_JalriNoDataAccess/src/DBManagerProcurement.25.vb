@@ -190,7 +190,7 @@ Partial Public Class DBManagerProcurement
         Dim _FlowerOrderAdjustmentList As New List(Of FlowerOrderAdjustment)
 
         Select Case POType
-            Case Enums.POTypes.FlowerOrder, Enums.POTypes.ProductOrder
+            Case Enums.POTypes.Flowers, Enums.POTypes.Products
                 SQL = "SELECT * FROM tblFlowerOrdersAdjustments WHERE FlowerOrderId = " & PurchaseOrderId.ToString
         End Select
 

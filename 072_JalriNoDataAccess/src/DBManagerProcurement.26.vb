@@ -122,7 +122,7 @@ Partial Public Class DBManagerProcurement
                     ' is divided by the recipe quantity. Assigning the Double to Int32 rounds, so
                     ' 100 / 25 = 4 and 110 / 25 = 4.4 becomes 4. A zero quantity overflows and
                     ' rolls back the transaction.
-                    If Product.RecipeComponents(0).Recipe.DefaultPackUnit = Enums.PackUnitType.Stems Then
+                    If Product.RecipeComponents(0).Recipe.DefaultPackUnit = JalriNo.Common.BusinessEntities.EnumPackUnits.Stems Then
                         productPack = Product.Pack / Product.RecipeComponents(0).Recipe.Quantity
                     Else
                         productPack = Product.Pack

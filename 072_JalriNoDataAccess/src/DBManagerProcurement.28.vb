@@ -417,7 +417,7 @@ Partial Public Class DBManagerProcurement
 
         ' Any other Status value adds no filter.
         Select Case Status
-            Case StatusFarmRequestBidding.Pending
+            Case StatusFarmRequestBidding.Pendig
                 SQLString &= " AND PendingForBiddingBoxes = 0 "
             Case StatusFarmRequestBidding.Requested
                 SQLString &= " AND PendingForBiddingBoxes > 0 AND (SELECT ISNULL(COUNT(Price),0) FROM tblFarmLinesVendorBids WHERE FarmLineId = qryFarmOrderLines.SubLineId AND VendorId IN(" & sVendorIds & ")) > 0 "
@@ -437,14 +437,6 @@ Partial Public Class DBManagerProcurement
     ''' the SQL. For example, " 7, 12" becomes "7,12". An empty entry or text throws
     ''' FormatException, and a value beyond Long throws OverflowException.
     ''' </summary>
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim parts As String() = Ids.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Long.Parse(parts(i).Trim(), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
-
 
     Public Function GetFarmLineVendorsBids(ByVal SubLineId As Integer) As Object
         Dim strsql As String

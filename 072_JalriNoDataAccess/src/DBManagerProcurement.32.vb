@@ -613,14 +613,14 @@ Partial Public Class DBManagerProcurement
         ' Product lines are also keyed by the FlowerOrderId column. Hardgood lines use
         ' HardgoodOrderId. Any other POType leaves sqlSelect as Nothing.
         Select Case POType
-            Case POTypes.Flower
+            Case POTypes.Flowers
                 sqlSelect = "SELECT FlowerOrderId AS PurchaseOrderId, tblFlowerOrderLines.*, CustomerOwnerId =(SELECT OwnerCompanyId FROM tblCustomers WHERE tblCustomers.CustomerId = tblFlowerOrderLines.CustomerId) "
                 sqlSelect &= "FROM tblFlowerOrderLines WHERE FlowerOrderId = " & PurchaseOrderId.ToString()
-            Case POTypes.Product
+            Case POTypes.Products
                 sqlSelect = "SELECT FlowerOrderId AS PurchaseOrderId, tblProductOrderLines.*, CustomerOwnerId =(SELECT OwnerCompanyId FROM tblCustomers WHERE tblCustomers.CustomerId = tblProductOrderLines.CustomerId) "
                 sqlSelect &= " FROM tblProductOrderLines WHERE FlowerOrderId = " & PurchaseOrderId.ToString()
 
-            Case POTypes.Hardgood
+            Case POTypes.Hardgoods
                 sqlSelect = "SELECT HardgoodOrderId AS PurchaseOrderId, * FROM tblHardgoodOrderLines WHERE HardgoodOrderId = " & PurchaseOrderId.ToString()
         End Select
 

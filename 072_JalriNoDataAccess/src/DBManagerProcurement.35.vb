@@ -54,17 +54,6 @@ Partial Public Class DBManagerProcurement
         Return "[" & column.Replace("]", "]]") & "] " & direction
     End Function
 
-    Private Shared Function FormatIdList(ByVal Ids As String) As String
-        Dim values As New List(Of String)
-        ' Empty entries are dropped and every other entry must parse as an Integer, or
-        ' FormatException is thrown. " 4, 12,,7" gives "4,12,7". An empty or null list gives
-        ' an empty string.
-        For Each item As String In If(Ids, String.Empty).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-            values.Add(Integer.Parse(item.Trim()).ToString())
-        Next
-        Return String.Join(",", values)
-    End Function
-
     Public Function GetFlowerOrdersForShipmentsAddition(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer,
                                                         ByVal DateFrom As String, ByVal DateTo As String, ByVal POType As POTypes,
                                                         ByVal ApproveFlowerOrder As Boolean, ByVal CityId As Integer,

@@ -34,7 +34,7 @@ Partial Public Class DBManagerProcurement
 
         Try
             For Each oLine As FarmOrderLine In FarmOrderLines
-                If oLine.State = ObjectState.Delete Then
+                If oLine.State = ObjectState.Deleted Then
                     DeleteFarmLine(oLine.SubLineId, Command)
                 ElseIf oLine.State = ObjectState.Added Then
                     ' InsertFarmLine sets SubLineId and ComponentId on the same object it was
@@ -67,7 +67,7 @@ Partial Public Class DBManagerProcurement
             Command.Dispose()
             Conn.Dispose()
         End Try
-        lstFarmOrderLinesReturn = FarmOrderLines.Where(Function(x) x.State <> ObjectState.Delete).ToList
+        lstFarmOrderLinesReturn = FarmOrderLines.Where(Function(x) x.State <> ObjectState.Deleted).ToList
         Return lstFarmOrderLinesReturn
 
     End Function

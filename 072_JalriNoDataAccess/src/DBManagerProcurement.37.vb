@@ -22,7 +22,7 @@ Partial Public Class DBManagerProcurement
             purchaseLine.Stems = lineThird.Stems
             purchaseLine.BoxCode = lineThird.BoxCode
             purchaseLine.Boxes = lineThird.Boxes
-            purchaseLine.CostUnit = EnumPackUnits.Bunch
+            purchaseLine.CostUnit = EnumPackUnits.Bunches
             purchaseLine.Cost = 0
             purchaseLine.VendorCode = ""
             purchaseLine.Flower.Id = lineThird.FlowerId
@@ -212,7 +212,7 @@ Partial Public Class DBManagerProcurement
                 For Each rec As Products.BusinessEntities.ThinRecipeComponent In returnProduct.RecipeComponents
                     Dim newQuantity = Convert.ToInt32(dtBoxSizes.Select("BoxSizeCode = '" + BoxSize + "' AND SequenceNumber = " + rec.SequenceNumber + "")(0)("BunchesPerBox"))
 
-                    If returnProduct.DefaultPackUnit = EnumPackUnits.Bunch Then
+                    If returnProduct.DefaultPackUnit = EnumPackUnits.Bunches Then
                         If rec.Recipe.Quantity > 0 Then
                             newQuantity = newQuantity / rec.Recipe.Quantity
                         Else

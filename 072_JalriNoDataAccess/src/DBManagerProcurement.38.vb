@@ -257,7 +257,7 @@ Partial Public Class DBManagerProcurement
                 Dim typePO As String
                 Dim purchaseOrder As Object
 
-                If PoType = POTypes.FlowerPurchase Then
+                If PoType = POTypes.Flowers Then
                     ' FlowerPurchase
                     purchaseOrder = Me.GetFlowerPurchaseOrder(CInt(System.Convert.ToInt64(lsPoItem)))
                     typePO = "JalriNo.BusinessEntities.FlowerPurchaseOrder, JalriNo.BusinessEntities"

@@ -17,7 +17,7 @@ Partial Public Class DBManagerProcurement
         Select Case POType
             ' Flower and Product orders, and any POTypes value that falls numerically between
             ' them, are all read from tblFlowerOrders.
-            Case POTypes.Flower To POTypes.Product
+            Case POTypes.Flowers To POTypes.Products
                 ' The alias gives both tables one PurchaseOrderId column, which is what
                 ' LoadThinPurchaseOrder reads for Id.
                 sSql = "SELECT FlowerOrderId AS PurchaseOrderId, * FROM tblFlowerOrders WHERE FlowerOrderId = " & PurchaseOrderId.ToString()
@@ -151,7 +151,7 @@ Partial Public Class DBManagerProcurement
 
 
             ' VendorStatus is read only for product orders.
-            If .POType = POTypes.Product Then
+            If .POType = POTypes.Products Then
                 .VendorStatus = Cast(DataReader("VendorStatus"), TypeCode.String, False).ToString().Trim()
             End If
 
@@ -193,12 +193,12 @@ Partial Public Class DBManagerProcurement
     Public Function GetFlowerPurchaseOrder(ByVal PurchaseOrderId As Int32) As FlowerPurchaseOrder
         Dim pPurchaseOrder As New FlowerPurchaseOrder
         Dim pThin As PurchaseOrder
-        pThin = GetPurchaseOrder(PurchaseOrderId, POTypes.Flower)
+        pThin = GetPurchaseOrder(PurchaseOrderId, POTypes.Flowers)
         ' When the order is not found, an empty FlowerPurchaseOrder is returned, never Nothing.
         If pThin IsNot Nothing Then
             FillFromThinObject(pThin, pPurchaseOrder)
             pPurchaseOrder.Lines = GetFlowerPurchaseOrderLines(pPurchaseOrder.Id)
-            pPurchaseOrder.Adjustments = GetPurchaseOrderAdjustments(PurchaseOrderId, POTypes.Product)
+            pPurchaseOrder.Adjustments = GetPurchaseOrderAdjustments(PurchaseOrderId, POTypes.Products)
         End If
 
         Return pPurchaseOrder
@@ -207,12 +207,12 @@ Partial Public Class DBManagerProcurement
     Public Function GetProductPurchaseOrder(ByVal PurchaseOrderId As Int32) As ProductPurchaseOrder
         Dim pPurchaseOrder As New ProductPurchaseOrder
         Dim pThin As PurchaseOrder
-        pThin = GetPurchaseOrder(PurchaseOrderId, POTypes.Product)
+        pThin = GetPurchaseOrder(PurchaseOrderId, POTypes.Products)
         ' When the order is not found, an empty ProductPurchaseOrder is returned, never Nothing.
         If pThin IsNot Nothing Then
             FillFromThinObject(pThin, pPurchaseOrder)
             pPurchaseOrder.Lines = GetProductPurchaseOrderLines(pPurchaseOrder.Id)
-            pPurchaseOrder.Adjustments = GetPurchaseOrderAdjustments(PurchaseOrderId, POTypes.Product)
+            pPurchaseOrder.Adjustments = GetPurchaseOrderAdjustments(PurchaseOrderId, POTypes.Products)
         End If
 
         Return pPurchaseOrder

@@ -67,7 +67,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
     Public Function GetHardgoodPurchaseOrder(ByVal PurchaseOrderId As Integer) As HardgoodPurchaseOrder
         Dim po As New HardgoodPurchaseOrder
         'Get the thin purchase order from the general Hardgood and assign to the lines the hardgoods
-        Dim po_ As PurchaseOrder = GetPurchaseOrder(PurchaseOrderId, POTypes.Hardgood)
+        Dim po_ As PurchaseOrder = GetPurchaseOrder(PurchaseOrderId, POTypes.Hardgoods)
         FillFromThinObject(po_, po)
         po.Lines = GetHardgoodPurchaseOrderLines(po.Id)
 
@@ -198,22 +198,22 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
 
         ' Any other POType leaves sql unset, so ExecuteReader fails and Nothing is returned.
         Select Case POType
-            Case JalriNo.Enums.POTypes.Flower
+            Case JalriNo.Enums.POTypes.Flowers
                 ' Each query renames its parent key to PurchaseOrderId so
                 ' LoadPurchaseOrderLine can read one column name. Product lines are also keyed
                 ' by FlowerOrderId.
                 sql = "SELECT FlowerOrderId AS PurchaseOrderId, tblFlowerOrderLines.*, CustomerOwnerId =(SELECT OwnerCompanyId FROM tblCustomers WHERE tblCustomers.CustomerId = tblFlowerOrderLines.CustomerId) "
                 sql &= "FROM tblFlowerOrderLines WHERE FlowerOrderId = " & PurchaseOrderId.ToString
-            Case JalriNo.Enums.POTypes.Product
+            Case JalriNo.Enums.POTypes.Products
                 sql = "SELECT FlowerOrderId AS PurchaseOrderId, tblProductOrderLines.*, CustomerOwnerId =(SELECT OwnerCompanyId FROM tblCustomers WHERE tblCustomers.CustomerId = tblProductOrderLines.CustomerId) "
                 sql &= " FROM tblProductOrderLines WHERE FlowerOrderId = " & PurchaseOrderId.ToString
-            Case JalriNo.Enums.POTypes.Hardgood
+            Case JalriNo.Enums.POTypes.Hardgoods
                 sql = "SELECT HardgoodOrderId AS PurchaseOrderId, * FROM tblHardgoodOrderLines WHERE HardgoodOrderId = " & PurchaseOrderId.ToString
         End Select
 
         cn.Open()
         cmd.Connection = cn
-        cmd.CommandType = Data.CommandType.Text
+        cmd.CommandType = System.Data.CommandType.Text
         cmd.CommandText = sql
 
         Try
@@ -337,7 +337,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
             cn.Open()
             tr = cn.BeginTransaction
             cmd.Connection = cn
-            cmd.CommandType = Data.CommandType.Text
+            cmd.CommandType = System.Data.CommandType.Text
             cmd.Transaction = tr
 
             ' Clearing DateClosed is what reopens the order. The update and the log row below
@@ -423,11 +423,11 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
             cmd.CommandText = "SELECT POType FROM tblFlowerOrders WHERE FlowerOrderId = " & FlowerOrderId.ToString
             poType = CInt(cmd.ExecuteScalar)
 
-            If poType = POTypes.Flower Then
+            If poType = POTypes.Flowers Then
                 cmd.CommandText = "SELECT TOP 1 POLineId FROM tblFlowerOrderLines WHERE AccountPayableLineId IS NOT NULL AND FlowerOrderId = " & FlowerOrderId.ToString
                 If cmd.ExecuteScalar IsNot Nothing Then response = True
 
-            ElseIf poType = POTypes.Product Then
+            ElseIf poType = POTypes.Products Then
                 cmd.CommandText = "SELECT TOP 1 POLineId FROM tblProductOrderLines WHERE AccountPayableLineId IS NOT NULL AND FlowerOrderId = " & FlowerOrderId.ToString
                 If cmd.ExecuteScalar IsNot Nothing Then response = True
             End If

@@ -291,10 +291,10 @@ Partial Public Class DBManagerProcurement
 
 
         Select Case POType
-            Case POTypes.Flower, POTypes.Floral
+            Case POTypes.Flowers, POTypes.Flowers
                 sSQL = "SELECT * FROM tblFlowerOrders WHERE RelatedOrderId = " + RelatedOrderId.ToString
                 sSQL += " AND SentByCompanyId = " + SentByCompanyId.ToString
-            Case POTypes.Hardgood
+            Case POTypes.Hardgoods
                 sSQL = "SELECT * FROM tblHardgoodOrders WHERE RelatedOrderId = " + RelatedOrderId.ToString
                 sSQL += " AND SentByCompanyId = " + SentByCompanyId.ToString
         End Select
@@ -350,11 +350,11 @@ Partial Public Class DBManagerProcurement
         Dim sIds As String = String.Join(",", lIds)
 
         Select Case POType
-            Case POTypes.Flower, POTypes.Floral
+            Case POTypes.Flowers, POTypes.Flowers
                 ' The PurchaseOrderId alias and the constant POType column give both tables
                 ' the same shape for LoadThinPurchaseOrder.
                 sSQL = "SELECT FlowerOrderId AS PurchaseOrderId," + POTypeId.ToString + " AS POType, * FROM tblFlowerOrders WHERE FlowerOrderId IN (" + sIds + ")"
-            Case POTypes.Hardgood
+            Case POTypes.Hardgoods
                 sSQL = "SELECT HardgoodOrderId AS PurchaseOrderId ," + POTypeId.ToString + " AS POType, * FROM tblHardgoodOrders WHERE HardgoodOrderId IN (" + sIds + ")"
         End Select
         cnn.Open()

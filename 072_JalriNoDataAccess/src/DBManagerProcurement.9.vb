@@ -51,7 +51,7 @@ Partial Public Class DBManagerProcurement
         lThisCmd = New SqlCommand
         ' Loaded before this method's connection is opened, so these lines do not come from the
         ' reads below.
-        lFlowerLines = Me.GetPurchaseOrderLines(PurchaseOrderId, POTypes.Flower)
+        lFlowerLines = Me.GetPurchaseOrderLines(PurchaseOrderId, POTypes.Flowers)
         lThisConn.Open()
         lThisCmd.Connection = lThisConn
         Try

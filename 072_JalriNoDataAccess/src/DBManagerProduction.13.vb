@@ -80,7 +80,7 @@ Partial Public Class DBManagerProduction
             ' Convert.ToInt32 rounds that to 1, which is not a multiple of 24, so it becomes 2
             ' days: a first day and a last day. Equal or reversed dates give 0 or fewer days,
             ' so the loop never runs and the break stays 0.
-            TotalDay = Convert.ToInt32(CalculateBreakTotalInHours / 24)
+            TotalDay = System.Convert.ToInt32(CalculateBreakTotalInHours / 24)
             CalculateBreakTotalInHours = CalculateBreakTotalInHours / 24
             'Fin
             'Inicio: Determina el total de dias

@@ -80,7 +80,7 @@ Partial Public Class DBManagerProduction
         Dim myObj As Object = Nothing
         Dim cmd As New SqlCommand
 
-        cmd.Connection = New Data.SqlClient.SqlConnection(ConnString)
+        cmd.Connection = New System.Data.SqlClient.SqlConnection(ConnString)
         cmd.Connection.Open()
         Try
             cmd.CommandText = "SELECT ProductionTableId,Name FROM tblProductionTables WHERE Name = @Name "

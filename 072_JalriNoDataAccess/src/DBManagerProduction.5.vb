@@ -157,7 +157,7 @@ Partial Public Class DBManagerProduction
                     productionWO.NumberOfEmployees = 1
                     sucess = True
                 End If
-            ElseIf TypeId = ResourceType.Group Then
+            ElseIf TypeId = ResourceType.WorkGroup Then
                 ' settear empleados
                 thinEmployees = DbManagerHr.GetThinEmployeesByProductionGroup(Resource)
                 'settear el nombre del grupo

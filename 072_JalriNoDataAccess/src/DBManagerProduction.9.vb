@@ -40,7 +40,7 @@ Partial Public Class DBManagerProduction
                 ' as 0.
                 If ProductionWorkOderEmployee.Employee.SalaryTypeId = Enums.SalaryType.Daily Then
                     DaySalary = ProductionWorkOderEmployee.HourlyRate
-                ElseIf ProductionWorkOderEmployee.Employee.SalaryTypeId = Enums.SalaryType.Hour Then
+                ElseIf ProductionWorkOderEmployee.Employee.SalaryTypeId = Enums.SalaryType.Hourly Then
                     DaySalary = 0
                 End If
                 ' With no boxes to produce, employee pay is 0, and their hours and minutes
@@ -83,7 +83,7 @@ Partial Public Class DBManagerProduction
                     BunchesClosed = Convert.ToInt32(BunchesClosed + ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches)
                 Next
 
-            ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Stems Then
+            ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.ByStems Then
 
                 For Each ProductionWorkOrderLine As ProductionWorkOrderLine In ProductionWorkOrder.Lines
                     ' In Stems mode the weight is stems (boxes * bunches * stems per bunch),
@@ -98,7 +98,7 @@ Partial Public Class DBManagerProduction
                 PaymentAmountByLine = 0
                 If ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Boxes Then
                     BunchesByLineClosed = Convert.ToInt32(ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches)
-                ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Stems Then
+                ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.ByStems Then
                     BunchesByLineClosed = CInt(Convert.ToSingle(ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches) * ProductionWorkOrderLine.SaleOrderLine.StemsPerBunch)
                 End If
                 If BunchesClosed = 0 Then
@@ -151,7 +151,7 @@ Partial Public Class DBManagerProduction
                 For Each ProductionWorkOrderLine As ProductionWorkOrderLine In ProductionWorkOrder.Lines
                     BunchesClosed = Convert.ToInt32(BunchesClosed + ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches)
                 Next
-            ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Stems Then
+            ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.ByStems Then
                 For Each ProductionWorkOrderLine As ProductionWorkOrderLine In ProductionWorkOrder.Lines
                     BunchesClosed = CInt(BunchesClosed + Convert.ToSingle(ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches) * ProductionWorkOrderLine.SaleOrderLine.StemsPerBunch)
                 Next
@@ -162,7 +162,7 @@ Partial Public Class DBManagerProduction
                 PaymentAmountByLine = 0
                 If ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Boxes Then
                     BunchesByLineClosed = Convert.ToInt32(ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches)
-                ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.Stems Then
+                ElseIf ProductionWorkOrder.LinesDistributionMethod = ProductionWorkOrderLinesDistributionMethod.ByStems Then
                     BunchesByLineClosed = CInt(Convert.ToSingle(ProductionWorkOrderLine.BoxesProduced * ProductionWorkOrderLine.SaleOrderLine.Bunches) * ProductionWorkOrderLine.SaleOrderLine.StemsPerBunch)
                 End If
                 If BunchesClosed = 0 Then

@@ -156,7 +156,7 @@ Partial Public Class DBManagerSales
                             saleOrderLine.CustomerUnitOfMeasure = comboProductUnitOfMeasureCode
                         Else
                             If defaultUnitOfMeasureCode Is Nothing Then
-                                If saleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                                If saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                     saleOrderLine.CustomerUnitOfMeasure = "BU"
                                 ElseIf saleOrderLine.PackUnit = EnumPackUnits.Single Then
                                     saleOrderLine.CustomerUnitOfMeasure = "SM"
@@ -167,7 +167,7 @@ Partial Public Class DBManagerSales
                         End If
                     Else
                         If defaultUnitOfMeasureCode Is Nothing Then
-                            If saleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                            If saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                 saleOrderLine.CustomerUnitOfMeasure = "BU"
                             ElseIf saleOrderLine.PackUnit = EnumPackUnits.Single Then
                                 saleOrderLine.CustomerUnitOfMeasure = "SM"
@@ -281,7 +281,7 @@ Partial Public Class DBManagerSales
                                 saleOrderLine.CustomerUnitOfMeasure = comboProductUnitOfMeasureCode
                             Else
                                 If defaultUnitOfMeasureCode Is Nothing Then
-                                    If saleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                                    If saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                         saleOrderLine.CustomerUnitOfMeasure = "BU"
                                     ElseIf saleOrderLine.PackUnit = EnumPackUnits.Single Then
                                         saleOrderLine.CustomerUnitOfMeasure = "SM"
@@ -292,7 +292,7 @@ Partial Public Class DBManagerSales
                             End If
                         Else
                             If defaultUnitOfMeasureCode Is Nothing Then
-                                If saleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                                If saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                     saleOrderLine.CustomerUnitOfMeasure = "BU"
                                 ElseIf saleOrderLine.PackUnit = EnumPackUnits.Single Then
                                     saleOrderLine.CustomerUnitOfMeasure = "SM"

@@ -48,7 +48,7 @@ Partial Public Class DBManagerSales
         generalSettings = dbSettings.GetGeneralSettings
 
         ' Snapshot and approval status steps run only when CompanyTypeId is 1.
-        SnapshotIsActive = Convert.ToInt32(generalSettings.Item("CompanyTypeId"))
+        SnapshotIsActive = System.Convert.ToInt32(generalSettings.Item("CompanyTypeId"))
 
         If (String.IsNullOrEmpty(SaleOrder.CreatedBy)) Then
             SaleOrder.CreatedBy = String.Empty
@@ -309,8 +309,8 @@ Partial Public Class DBManagerSales
                 Dim productionSettings As DataRow = dbSettings.GetProductionSettings()
                 ' Convert.ToBoolean throws on a DBNull setting; that exception is collected like
                 ' any other planning failure.
-                saleOrderToPlanning = Convert.ToBoolean(productionSettings.Item("SaleOrderToPlanning"))
-                Dim allowAutomaticPlannedDates As Boolean = Convert.ToBoolean(productionSettings.Item("AllowAutomaticPlannedDates"))
+                saleOrderToPlanning = System.Convert.ToBoolean(productionSettings.Item("SaleOrderToPlanning"))
+                Dim allowAutomaticPlannedDates As Boolean = System.Convert.ToBoolean(productionSettings.Item("AllowAutomaticPlannedDates"))
 
                 If saleOrderToPlanning Then
                     SaveProductionPlanningOrders(SaleOrder.Lines, SaleOrder.CreatedBy)
@@ -374,7 +374,7 @@ Partial Public Class DBManagerSales
     End Function
 
     Private Sub SendSaleOrderToCylaFenIntegrationQueue(ByVal SaleOrder As SaleOrder)
-        Dim cylaFenEnabled As Boolean = Convert.ToBoolean(ExecuteScalar("SELECT CylaFenContinuousIntegrationEnabled FROM [Settings.Sales]"))
+        Dim cylaFenEnabled As Boolean = System.Convert.ToBoolean(ExecuteScalar("SELECT CylaFenContinuousIntegrationEnabled FROM [Settings.Sales]"))
 
         If cylaFenEnabled Then
             Dim ts As New ParameterizedThreadStart(AddressOf QueueSaleOrder)

@@ -152,7 +152,7 @@ Partial Public Class DBManagerSales
 
                 logCode = "CylaFenIntegration"
 
-                Item.EventType = JalriNo.Common.BusinessEntities.EventLogType.Error_
+                Item.EventType = JalriNo.Common.BusinessEntities.EventLogType.[Error]
                 Item.LogDateTime = Now
                 Item.User = "QueueManager"
                 Item.Category = "Sales"
@@ -263,7 +263,7 @@ Partial Public Class DBManagerSales
             ' Makes one procedure call per line on a shared connection with no transaction, so
             ' calls made before a failure are not undone here.
             For i As Integer = 0 To SaleOrderLines.Count - 1
-                SaleOrderLineId = Convert.ToInt32(SaleOrderLines(i).Id)
+                SaleOrderLineId = System.Convert.ToInt32(SaleOrderLines(i).Id)
 
                 query = " EXEC [dbo].[Production_GenerateProductionPlanningOrderLine] " + SaleOrderLineId.ToString() + ", @UserName"
                 command.CommandText = query
@@ -298,7 +298,7 @@ Partial Public Class DBManagerSales
             ' Uses the same per-line pattern as SaveProductionPlanningOrders, calling the
             ' ForOM procedure instead.
             For i As Integer = 0 To SaleOrderLines.Count - 1
-                SaleOrderLineId = Convert.ToInt32(SaleOrderLines(i).Id)
+                SaleOrderLineId = System.Convert.ToInt32(SaleOrderLines(i).Id)
 
                 query = " EXEC [dbo].[Production_GenerateProductionPlanningOrderLineForOM] " + SaleOrderLineId.ToString() + ", @UserName"
                 command.CommandText = query

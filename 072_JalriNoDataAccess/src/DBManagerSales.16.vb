@@ -311,7 +311,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                             If itemUnitOfMeasure Is Nothing Then
                                 If saleOrderLine.PackUnit = EnumPackUnits.Units Then
                                     saleOrderLine.CustomerUnitOfMeasure = "BU"
-                                ElseIf saleOrderLine.PackUnit = EnumPackUnits.Steams Then
+                                ElseIf saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                     saleOrderLine.CustomerUnitOfMeasure = "SM"
                                 End If
                             Else
@@ -327,7 +327,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                         If itemUnitOfMeasure Is Nothing Then
                             If saleOrderLine.PackUnit = EnumPackUnits.Units Then
                                 saleOrderLine.CustomerUnitOfMeasure = "BU"
-                            ElseIf saleOrderLine.PackUnit = EnumPackUnits.Steams Then
+                            ElseIf saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                 saleOrderLine.CustomerUnitOfMeasure = "SM"
                             End If
                         Else

@@ -492,7 +492,7 @@ Partial Public Class DBManagerSales
             Me.SaveModificationReportItems(SaleOrder.Id, cmp_ModificationReportItems, cn, sqlTransaction)
 
             If SaleOrder.Invoice IsNot Nothing AndAlso SaleOrder.Invoice <> -1 Then
-                If SaleOrder.InvoicingMode = InvoicingMode.PerOrder Then
+                If SaleOrder.InvoicingMode = InvoicingMode.ByOrder Then
                     SqlString = "UPDATE tblInvoices SET TotalAmount = "
                     SqlString &= "ROUND((SELECT SUM(Boxes * Price * Pack) FROM tblOrderLines WHERE OrderId = " & SaleOrder.Id.ToString & "), 2),"
                     SqlString &= "CustomerId = " & SaleOrder.Customer.Id.ToString & ","

@@ -211,8 +211,8 @@ Partial Public Class DBManagerSales
                 tempSaleOrderLine.IntegrationCode = integrationCode
 
                 tempSaleOrderLine.SaveInitialBoxesProjected = SaveInitialBoxesProjected
-                tempSaleOrderLine.Boxes = Convert.ToInt32(dr("Boxes"))
-                tempSaleOrderLine.Pack = Convert.ToInt32(dr("Pack"))
+                tempSaleOrderLine.Boxes = System.Convert.ToInt32(dr("Boxes"))
+                tempSaleOrderLine.Pack = System.Convert.ToInt32(dr("Pack"))
                 If Not dr("AlternativeUPCNameBox") Is DBNull.Value Then
                     tempSaleOrderLine.AlternativeUPCName = dr("AlternativeUPCNameBox").ToString.Trim
                 End If
@@ -220,11 +220,11 @@ Partial Public Class DBManagerSales
 
                 ' For combos, the PackUnit column is ignored and UNI is always used.
                 If CInt(dr("IsCombo")) = 1 Then 'It is Combo, then PackUnit no matters
-                    tempSaleOrderLine.PackUnit = EnumPackUnits.UNI
+                    tempSaleOrderLine.PackUnit = EnumPackUnits.Units
                 Else
-                    tempSaleOrderLine.PackUnit = Convert.ToInt32(dr("PackUnit"))
+                    tempSaleOrderLine.PackUnit = System.Convert.ToInt32(dr("PackUnit"))
                 End If
-                tempSaleOrderLine.Price = Convert.ToDouble(dr("Price"))
+                tempSaleOrderLine.Price = System.Convert.ToDouble(dr("Price"))
                 If Not dr("CustomerReference") Is DBNull.Value Then tempSaleOrderLine.CustomerReference = dr("CustomerReference").ToString.Trim
                 If Not dr("CustomerComments") Is DBNull.Value Then tempSaleOrderLine.CustomerComments = dr("CustomerComments").ToString.Trim
                 If Not dr("RejectComments") Is DBNull.Value Then tempSaleOrderLine.RejectComments = dr("RejectComments").ToString.Trim
@@ -244,7 +244,7 @@ Partial Public Class DBManagerSales
                 If Not dr("DateRejected") Is DBNull.Value Then tempSaleOrderLine.DateRejected = dr("DateRejected")
                 If Not dr("DueUP") Is DBNull.Value Then tempSaleOrderLine.DueUP = dr("DueUP")
 
-                tempSaleOrderLine.CostUnit = Convert.ToInt32(dr("CostUnit"))
+                tempSaleOrderLine.CostUnit = System.Convert.ToInt32(dr("CostUnit"))
 
                 'To add UPCBox information
                 Dim upcComments As String = GetUPComments(CustomerId, slot)

@@ -161,7 +161,7 @@ Partial Public Class DBManagerSales
 
             For Each item As ThinFarmOrderLine In FarmOrderLines
                 SaleOrderLine = (From item2 In SaleOrderLines
-                             Where item2.LineId = item.LineId
+                             Where item2.Id = item.LineId
                              Select item2).FirstOrDefault()
 
                 ' A line id with no sale order line fails here, inside the transaction, so nothing

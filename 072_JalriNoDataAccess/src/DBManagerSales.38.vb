@@ -232,9 +232,9 @@ Partial Public Class DBManagerSales
                         Else
                             If InvoicingUnitOfMeasure Is Nothing Then
                                 'Then try normal invoicing uom?
-                                If SaleOrderLine.PackUnit = EnumPackUnits.Bunch Then
+                                If SaleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                     SaleOrderLine.CustomerUnitOfMeasure = "BU"
-                                ElseIf SaleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                                ElseIf SaleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                     SaleOrderLine.CustomerUnitOfMeasure = "SM"
                                 Else
                                     'Here there is no default to apply
@@ -247,9 +247,9 @@ Partial Public Class DBManagerSales
 
                     Else
                         If InvoicingUnitOfMeasure Is Nothing Then
-                            If SaleOrderLine.PackUnit = EnumPackUnits.Bunch Then
+                            If SaleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                 SaleOrderLine.CustomerUnitOfMeasure = "BU"
-                            ElseIf SaleOrderLine.PackUnit = EnumPackUnits.Stem Then
+                            ElseIf SaleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                 SaleOrderLine.CustomerUnitOfMeasure = "SM"
                             Else
                                 'Here there is no default to apply

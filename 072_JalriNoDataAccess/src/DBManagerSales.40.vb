@@ -176,7 +176,7 @@ Partial Public Class DBManagerSales
             cn.Open()
             trans = cn.BeginTransaction 'abrindo a transa?ao
             cmd.Connection = cn
-            cmd.CommandType = Data.CommandType.Text
+            cmd.CommandType = System.Data.CommandType.Text
             cmd.Transaction = trans 'amarrando a transacao com o command
 
             strSQL = "UPDATE tblSaleStandingOrders SET "

@@ -74,7 +74,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                         ' Select result throws. A DBNull BunchesPerBox throws as well. The Catch
                         ' then takes the component's current Quantity, which still goes through
                         ' the bundle division below.
-                        bunchesPerBox = Convert.ToInt32(oComboBoxSizes.Select("BoxSizeCode = '" & BoxSize & "' AND SequenceNumber = " & item.SequenceNumber & "")(0)("BunchesPerBox"))
+                        bunchesPerBox = System.Convert.ToInt32(oComboBoxSizes.Select("BoxSizeCode = '" & BoxSize & "' AND SequenceNumber = " & item.SequenceNumber & "")(0)("BunchesPerBox"))
                     Catch ex As Exception
                         bunchesPerBox = item.Quantity   ' 5. If the descendant is not a combo then the bunches per box are respected.
                     End Try
@@ -150,7 +150,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                 ' 4. The number of decendants stays the same; the bunches per box are updated.
                 For Each item As ThinRecipeComponent In oProduct.RecipeComponents
                     Try
-                        Dim bunchesPerBox As Integer = Convert.ToInt32(oComboBoxSizes.Select("BoxSizeCode = '" & BoxSize & "' AND SequenceNumber = " & item.SequenceNumber & "")(0)("BunchesPerBox"))
+                        Dim bunchesPerBox As Integer = System.Convert.ToInt32(oComboBoxSizes.Select("BoxSizeCode = '" & BoxSize & "' AND SequenceNumber = " & item.SequenceNumber & "")(0)("BunchesPerBox"))
                         ' I have to divide the bunchs per box betwen the quantity of products, I have the bunchs for a unid of 100
                         ' In a box to arrange the value is for example 6X 100, but if I have to arrage only 10 only neet to put 6 boxes
                         ' I will run the same logic from the products detail
@@ -322,7 +322,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         'Changes the Facilities of the lines that have been selected, and equals to the prevoius/current order's facility
         Dim oCommand As New SqlClient.SqlCommand()
         oCommand.Connection = New SqlClient.SqlConnection(ConnString)
-        oCommand.CommandType = Data.CommandType.StoredProcedure
+        oCommand.CommandType = System.Data.CommandType.StoredProcedure
         ' The stored procedure updates all lines in one call. The Function has no Return, so
         ' callers always get Nothing.
         oCommand.CommandText = "SaveOrderlinesFacilityChanges"
@@ -359,7 +359,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         Dim strResponseError As String
 
         'Order to make a copy
-        NewInstanceOrderId = Convert.ToInt32(sOrderId)
+        NewInstanceOrderId = System.Convert.ToInt32(sOrderId)
 
         ' Get the dates to creste the instances
         DueDates = sDueDates.Split(","c).ToList
@@ -368,7 +368,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         ' entry. A bad entry throws here, before any copy is made, since this loop is outside the
         ' per-date Try.
         For Each dueDate In DueDates
-            Dates.Add(Convert.ToDateTime(dueDate))
+            Dates.Add(System.Convert.ToDateTime(dueDate))
         Next
 
         drSaleSetting = DBMSetting.GetGeneralSettings()
@@ -386,7 +386,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
 
             Dim drCustomerSettings = DBMCustomer.GetCustomerSettings(oSaleOrder.Customer.Id)
 
-            Dim CustomerDueDateCalculationDays As Integer = If(drCustomerSettings.Rows.Count > 0, Convert.ToInt32(drCustomerSettings.Rows(0)("DueDateCalculationDays")), 0)
+            Dim CustomerDueDateCalculationDays As Integer = If(drCustomerSettings.Rows.Count > 0, System.Convert.ToInt32(drCustomerSettings.Rows(0)("DueDateCalculationDays")), 0)
             ' Cannot create a copy if exist instace, in the multistore flag
             If Not isMultiStores Then
                 For Each date01 In Dates

@@ -418,7 +418,7 @@ Partial Public Class DBManagerSales
                     Dim customers As DataTable = GetSalePersonCustomersBasicInfo(CompanyId, UserId)
                     ' The match is on customer id, while the error message shows the account
                     ' number.
-                    Dim filteredCustomers() As Data.DataRow = customers.Select("CustomerId = " & _SaleOrder.Customer.Id.ToString())
+                    Dim filteredCustomers() As System.Data.DataRow = customers.Select("CustomerId = " & _SaleOrder.Customer.Id.ToString())
                     ' Only sales agents (group 2) are checked against their own customer list.
                     ' Any other group gets the order with no customer check.
                     If filteredCustomers.Length = 0 Then
@@ -445,7 +445,7 @@ Partial Public Class DBManagerSales
             If Not _SaleOrder Is Nothing Then
                 If GroupId = 2 Then 'SalesAgent
                     Dim customers As DataTable = GetSalePersonCustomersBasicInfo(CompanyId, UserId)
-                    Dim filteredCustomers() As Data.DataRow = customers.Select("CustomerId = " & _SaleOrder.Customer.Id.ToString())
+                    Dim filteredCustomers() As System.Data.DataRow = customers.Select("CustomerId = " & _SaleOrder.Customer.Id.ToString())
                     If filteredCustomers.Length = 0 Then
                         Throw New Exception("You don't have access to Customer " & _SaleOrder.Customer.AccountNumber.ToString())
                     End If

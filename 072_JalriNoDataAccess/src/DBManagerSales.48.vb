@@ -121,7 +121,7 @@ Partial Public Class DBManagerSales
             da.SelectCommand = cmd
             da.Fill(ds)
             ' Only the first result table is mapped, one SaleOrder per row.
-            Dim result = (From row In ds.Tables(0).Rows.Cast(Of DataRow)() Select MapSaleOrder(row)).ToList()
+            Dim result = CastDataRowsToSaleOrders(ds.Tables(0).Rows.Cast(Of DataRow)(), ds, dbProduct)
             Return result
         Catch ex As Exception
             Throw ex

@@ -296,20 +296,20 @@ Partial Public Class DBManagerSales
                 OrderLine.IntegrationCode = IntegrationCode
                 OrderLine.SaveInitialBoxesProjected = SaveInitialBoxesProjected
 
-                OrderLine.Boxes = Convert.ToInt32(Row.Item("Boxes"))
-                OrderLine.Pack = Convert.ToInt32(Row.Item("Pack"))
+                OrderLine.Boxes = System.Convert.ToInt32(Row.Item("Boxes"))
+                OrderLine.Pack = System.Convert.ToInt32(Row.Item("Pack"))
                 If Not Row.Item("AlternativeUPCNameBox") Is DBNull.Value Then
                     OrderLine.AlternativeUPCName = Row.Item("AlternativeUPCNameBox").ToString().Trim()
                 End If
                 ' IsCombo must not be null. Combo lines always use the Unit pack unit and ignore
                 ' the PackUnit column.
                 If CInt(Row.Item("IsCombo")) = 1 Then
-                    OrderLine.PackUnit = EnumPackUnits.Unit
+                    OrderLine.PackUnit = EnumPackUnits.Units
                 Else
-                    OrderLine.PackUnit = Convert.ToInt32(Row.Item("PackUnit"))
+                    OrderLine.PackUnit = System.Convert.ToInt32(Row.Item("PackUnit"))
                 End If
 
-                OrderLine.Price = Convert.ToDouble(Row.Item("Price"))
+                OrderLine.Price = System.Convert.ToDouble(Row.Item("Price"))
                 If Not Row.Item("CustomerReference") Is DBNull.Value Then
                     OrderLine.CustomerReference = Row.Item("CustomerReference").ToString().Trim
                 End If
@@ -340,7 +340,7 @@ Partial Public Class DBManagerSales
                 If Not Row.Item("DateRejected") Is DBNull.Value Then
                     OrderLine.DateRejected = CDate(Row.Item("DateRejected"))
                 End If
-                OrderLine.CostUnit = Convert.ToInt32(Row.Item("CostUnit"))
+                OrderLine.CostUnit = System.Convert.ToInt32(Row.Item("CostUnit"))
                 ' UPC comments are looked up by customer and SKU and attached to the box label.
                 LineUpcComments = GetUPComments(CustomerId, SKU)
                 If Not Row.Item("RecipeId") Is DBNull.Value Then

@@ -221,7 +221,7 @@ Partial Public Class DBManagerSales
                             SaleOrderLine.CustomerUnitOfMeasure = _ComboInvoicingUnitOfMeasure
                         Else
                             If _InvoicingUnitOfMeasure Is Nothing Then
-                                If SaleOrderLine.PackUnit = EnumPackUnits.Bunch Then
+                                If SaleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                     SaleOrderLine.CustomerUnitOfMeasure = "BU"
                                 ElseIf SaleOrderLine.PackUnit = EnumPackUnits.StemPack Then
                                     SaleOrderLine.CustomerUnitOfMeasure = "SM"
@@ -232,7 +232,7 @@ Partial Public Class DBManagerSales
                         End If
                     Else
                         If _InvoicingUnitOfMeasure Is Nothing Then
-                            If SaleOrderLine.PackUnit = EnumPackUnits.Bunch Then
+                            If SaleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                 SaleOrderLine.CustomerUnitOfMeasure = "BU"
                             ElseIf SaleOrderLine.PackUnit = EnumPackUnits.StemPack Then
                                 SaleOrderLine.CustomerUnitOfMeasure = "SM"

@@ -329,7 +329,7 @@ Partial Public Class DBManagerSales
             For Each dr In SORequestLinesApprovalStatus
                 ' Vendor allocations and their change history are saved only for lines that
                 ' are partially approved or rescheduled and that carry a vendor list.
-                If ((dr.ApprovalStatusId = Int32.Parse(ApprovalStatus.Partial_approved) Or dr.ApprovalStatusId = Int32.Parse(ApprovalStatus.Re_Scheduled)) And (Not dr.RequestLineVendors Is Nothing)) Then
+                If ((dr.ApprovalStatusId = Int32.Parse(ApprovalStatus.PartiallyApproved) Or dr.ApprovalStatusId = Int32.Parse(ApprovalStatus.Re_Scheduled)) And (Not dr.RequestLineVendors Is Nothing)) Then
                     If (dr.RequestLineVendors.Count > 0) Then
                         ' Changes must be read before SaveSORequestLineVendors runs, because
                         ' the comparison reads the stored vendors. Once the new boxes are
@@ -426,18 +426,18 @@ Partial Public Class DBManagerSales
                         ' both output rows update only the first matching item.
                         Dim requestReason = SORequestChangeReasons.Where(Function(p) p.StandingOrderRequestChangeReason = sqlRow("StandingOrderRequestChangeReason").ToString()).Select(Function(i) i).FirstOrDefault()
                         If (Not requestReason Is Nothing) Then
-                            requestReason.StandingOrderRequestChangeReasonId = Convert.ToInt32(sqlRow("StandingOrderRequestChangeReasonId"))
+                            requestReason.StandingOrderRequestChangeReasonId = System.Convert.ToInt32(sqlRow("StandingOrderRequestChangeReasonId"))
                             requestReason.DateCreated = sqlRow("DateCreated").ToString()
                             requestReason.CreatedBy = sqlRow("CreatedBy").ToString()
                         End If
                     ElseIf sqlRow("$action").ToString() = "UPDATE" Then
                         ' Updated rows keep their Id, so they are matched back to the list by
                         ' Id.
-                        Dim requestReason = SORequestChangeReasons.Where(Function(p) p.StandingOrderRequestChangeReasonId = Convert.ToInt32(sqlRow("StandingOrderRequestChangeReasonId"))).Select(Function(i) i).FirstOrDefault()
+                        Dim requestReason = SORequestChangeReasons.Where(Function(p) p.StandingOrderRequestChangeReasonId = System.Convert.ToInt32(sqlRow("StandingOrderRequestChangeReasonId"))).Select(Function(i) i).FirstOrDefault()
                         If (Not requestReason Is Nothing) Then
                             ' ModificationDate and ModifiedBy stay NULL in the output when the
                             ' matched row had no ModifiedBy before and none was supplied.
-                            requestReason.ModificationDate = If(sqlRow("ModificationDate") IsNot DBNull.Value, Convert.ToDateTime(sqlRow("ModificationDate")), New Date?())
+                            requestReason.ModificationDate = If(sqlRow("ModificationDate") IsNot DBNull.Value, System.Convert.ToDateTime(sqlRow("ModificationDate")), New Date?())
                             requestReason.ModifiedBy = If(sqlRow("ModifiedBy") IsNot DBNull.Value, sqlRow("ModifiedBy").ToString(), Nothing)
                         End If
                     End If

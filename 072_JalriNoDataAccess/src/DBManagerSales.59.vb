@@ -74,7 +74,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         Dim SORLineBoxId As Integer
         ' SCOPE_IDENTITY returns a numeric value rather than an int, hence the conversion. It only
         ' returns an identity created in this batch.
-        SORLineBoxId = Convert.ToInt32(Command.ExecuteScalar())
+        SORLineBoxId = System.Convert.ToInt32(Command.ExecuteScalar())
 
         SORLineBox.Id = SORLineBoxId
 
@@ -187,7 +187,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         End With
 
         Dim SORLineBoxHardgoodId As Integer
-        SORLineBoxHardgoodId = Convert.ToInt32(Command.ExecuteScalar())
+        SORLineBoxHardgoodId = System.Convert.ToInt32(Command.ExecuteScalar())
 
         SORLineBoxHardgood.Id = SORLineBoxHardgoodId
 

@@ -602,11 +602,11 @@ Partial Public Class DBManagerSales
                        Dim IsProductGetFromDataSet As Boolean = DBManagerProducts.IsProductGetFromDataSet()
 
 
-                       If currentProductModel = Enums.ActiveProductModel.Original Then
+                       If currentProductModel = Enums.ActiveProductModel.OldModel Then
                            Dim ProductSpecification As Product
                            ProductSpecification = (From Product In dsSaleOrder.Tables(9)
                                                    Where (
-                                                       CType(Product("ProductIdentifier"), Guid?) = SaleOrderLine.Product.ProductIdentifier) Select LoadProduct(Product)).FirstOrDefault()
+                                                       CType(Product("ProductIdentifier"), Guid?) = SaleOrderLine.Product.ProductIdentifier) Select (New al With {.mz = dsSaleOrder, .nc = Me}).LoadProduct(Product)).FirstOrDefault()
 
                        End If
                    End If

@@ -33,6 +33,10 @@ Imports JalriNo.Common.BusinessEntities.Standards
 Partial Public Class DBManagerSales
     Inherits DBManagerCommon
 
+    Public Sub New(ByVal ConnectionString As String)
+        MyBase.New(ConnectionString)
+    End Sub
+
 #Region "Product Substitution"
 
     ''' <summary>

@@ -117,9 +117,9 @@ Partial Public Class DBManagerSales
                         ' its line by item number and box count (Boxes is compared as text).
                         ' Only the first unmatched candidate gets the new Id.
                         Dim reqLine As StandingOrderRequestLine = (From i In SORequestLines Where i.StandingOrderRequestId = SORequestId AndAlso i.ExternalSequenceNumber = row("ItemNumber").ToString AndAlso
-                                                                  i.Boxes = row("Boxes").ToString AndAlso i.CreationDate Is Nothing Select i).FirstOrDefault
+                                                                  i.Boxes = row("Boxes").ToString AndAlso i.CreationDate = Nothing Select i).FirstOrDefault
                         If reqLine IsNot Nothing Then
-                            reqLine.Id = Convert.ToInt32(row("StandingOrderRequestLineId"))
+                            reqLine.Id = System.Convert.ToInt32(row("StandingOrderRequestLineId"))
                             reqLine.DateCreated = CDate(row("CreationDate").ToString)
                             reqLine.CreatedBy = row("CreatedBy").ToString
 
@@ -176,9 +176,9 @@ Partial Public Class DBManagerSales
                 Dim dtAppStatus = GetSORequestLineApprovalStatus(reqLine.Id)
                 ' Rows(0) assumes at least one status row per line. A line with none throws
                 ' here.
-                reqLine.CurrentStatusId = Convert.ToInt32(dtAppStatus.Rows(0)("ApprovalStatusId"))
-                reqLine.BoxesPending = Convert.ToInt32(dtAppStatus.Rows(0)("BoxesPending"))
-                reqLine.BoxesPendingCentral = Convert.ToInt32(dtAppStatus.Rows(0)("BoxesPendingCentral"))
+                reqLine.CurrentStatusId = System.Convert.ToInt32(dtAppStatus.Rows(0)("ApprovalStatusId"))
+                reqLine.BoxesPending = System.Convert.ToInt32(dtAppStatus.Rows(0)("BoxesPending"))
+                reqLine.BoxesPendingCentral = System.Convert.ToInt32(dtAppStatus.Rows(0)("BoxesPendingCentral"))
             Next
         End If
     End Function
@@ -291,7 +291,7 @@ Partial Public Class DBManagerSales
         Dim dbMgrSettings As New DBManagerSettings(ConnString)
         Dim Result As String = ""
         Dim companyTypeId As Integer = CInt(dbMgrSettings.GetGeneralSettings("CompanyTypeId"))
-        Dim rerifyCompId As Integer = Convert.ToInt32(CompanyTypeEnum.Sales)
+        Dim rerifyCompId As Integer = System.Convert.ToInt32(CompanyTypeEnum.Sales)
         ' Only a company whose CompanyTypeId setting equals Sales gets a reference. Any other
         ' type returns an empty string.
         If companyTypeId = rerifyCompId Then

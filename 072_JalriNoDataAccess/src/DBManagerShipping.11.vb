@@ -18,14 +18,6 @@ Partial Public Class DBManagerShipping
     ''' only integers. Example: " 12, 007,3" gives "12,7,3". An empty or non-numeric part throws
     ''' FormatException, and a value outside the Long range throws OverflowException.
     ''' </summary>
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim parts As New List(Of String)
-        For Each part As String In Ids.Split(","c)
-            parts.Add(Long.Parse(part.Trim(), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     ''' <summary>
     ''' Returns the fixed-price file rows for the given shipments. An empty AWB means no AWB
     ''' filter.

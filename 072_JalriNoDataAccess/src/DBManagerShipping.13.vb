@@ -276,7 +276,7 @@ Partial Public Class DBManagerShipping
                         If Not Date.TryParse(Shipdate, lDateDefault) Then
                             lDateOld = lDateDefault
                         Else
-                            lDateOld = Convert.ToDateTime(Shipdate)
+                            lDateOld = System.Convert.ToDateTime(Shipdate)
                         End If
                         ' With the flag set, the split is moved to the shipment's date and the
                         ' shipment line's boxes are left as they are.

@@ -354,7 +354,7 @@ Partial Public Class DBManagerShipping
         End If
 
         ' An ORDER BY is always appended, built from SortBy and SortMode.
-        Command.CommandText &= BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
 
         Try
             DataReader = Command.ExecuteReader()
@@ -432,7 +432,7 @@ Partial Public Class DBManagerShipping
             Command.CommandText &= " AND tblOrderShipments.ShipmentType = NULL"
         End If
 
-        Command.CommandText &= BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
 
         Try
             DataReader = Command.ExecuteReader()
@@ -461,21 +461,4 @@ Partial Public Class DBManagerShipping
     ''' "tblOrderShipments.Name" becomes "[tblOrderShipments].[Name]". SortMode must be empty,
     ''' ASC or DESC, in any case. Anything else throws ArgumentException.
     ''' </summary>
-    Private Shared Function BuildOrderByClause(SortBy As String, SortMode As String) As String
-        Dim Parts As String() = If(SortBy, "").Trim.Split("."c)
-        Using Builder As New SqlClient.SqlCommandBuilder
-            For i As Integer = 0 To Parts.Length - 1
-                ' Existing brackets are stripped first, so "[Name]" is quoted once as "[Name]"
-                ' and not "[[Name]]]".
-                Parts(i) = Builder.QuoteIdentifier(Parts(i).Trim.TrimStart("["c).TrimEnd("]"c))
-            Next
-        End Using
-        ' An empty mode leaves the direction to the server default, which is ascending.
-        Dim Mode As String = If(SortMode, "").Trim.ToUpperInvariant
-        If Mode <> "" AndAlso Mode <> "ASC" AndAlso Mode <> "DESC" Then
-            Throw New ArgumentException("Invalid sort mode.")
-        End If
-        Return " ORDER BY " & String.Join(".", Parts) & " " & Mode
-    End Function
-
 End Class

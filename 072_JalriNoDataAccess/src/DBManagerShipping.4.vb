@@ -116,8 +116,8 @@ Partial Public Class DBManagerShipping
             Next
 
             Dim direction As String = If(SortMode, "").Trim().ToUpperInvariant()
-            If direction <> "ASC" AndAlso direction <> "DESC" Then
-                direction = ""
+            If direction <> "" AndAlso direction <> "ASC" AndAlso direction <> "DESC" Then
+                Throw New ArgumentException("Invalid sort mode.")
             End If
 
             Return String.Join(", ", columns) & " " & direction

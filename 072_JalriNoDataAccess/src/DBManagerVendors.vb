@@ -1369,17 +1369,17 @@ Public Class DBManagerVendors
         Return oSystemCient
     End Function
 
-    Public Function CheckGlobalBusinessUnit(ByVal Code As String) As BusinessEntities.BusinessUnit
-        Dim oBusinessUnit As New BusinessUnit
+    Public Function CheckGlobalBusinessUnit(ByVal Code As String) As JalriNo.Integration.BusinessEntities.BusinessUnit
+        Dim oBusinessUnit As New JalriNo.Integration.BusinessEntities.BusinessUnit
         Dim SQL As String = " SELECT * FROM BusinessCore.BusinessUnits WHERE Code = " & FormatSQLString(Code)
-        oBusinessUnit = GetEntity(Of BusinessUnit)(SQL)
+        oBusinessUnit = GetEntity(Of JalriNo.Integration.BusinessEntities.BusinessUnit)(SQL)
         Return oBusinessUnit
     End Function
 
-    Public Function GetGlobalBusinessUnit(ByVal SystemClientId As String) As BusinessEntities.BusinessUnit
-        Dim oBusinessUnit As New BusinessUnit
+    Public Function GetGlobalBusinessUnit(ByVal SystemClientId As String) As JalriNo.Integration.BusinessEntities.BusinessUnit
+        Dim oBusinessUnit As New JalriNo.Integration.BusinessEntities.BusinessUnit
         Dim SQL As String = " SELECT * FROM BusinessCore.BusinessUnits WHERE BusinessUnitId = " & FormatSQLString(SystemClientId)
-        oBusinessUnit = GetEntity(Of BusinessUnit)(SQL)
+        oBusinessUnit = GetEntity(Of JalriNo.Integration.BusinessEntities.BusinessUnit)(SQL)
         Return oBusinessUnit
     End Function
 

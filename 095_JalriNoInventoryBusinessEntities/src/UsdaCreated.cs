@@ -17,5 +17,6 @@ namespace JalriNo.Inventory.BusinessEntities
         public string ChildGuide { get; set; }
         public string Grower { get; set; }
         public string AWBId { get; set; }
+        public string Importer { get; set; }
     }
 }

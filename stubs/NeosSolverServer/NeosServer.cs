@@ -21,7 +21,6 @@ namespace NeosSolverServer
         private class Job
         {
             public string Password;
-            public string Xml;
             public Task<string> Output;
         }
 
@@ -91,7 +90,7 @@ namespace NeosSolverServer
                     {
                         var xml = (string)args[0];
                         Received.Enqueue(xml);
-                        var job = new Job { Password = Guid.NewGuid().ToString("N").Substring(0, 8), Xml = xml };
+                        var job = new Job { Password = Guid.NewGuid().ToString("N").Substring(0, 8) };
                         job.Output = Task.Run(() => PlainSolver.Solve(xml));
                         int number = Interlocked.Increment(ref lastJob);
                         jobs[number] = job;

@@ -109,11 +109,11 @@ namespace JalriNo.Integration.CylaFen
 
         public void ImportTestSaleOrders()
         {
-            SalesDataAccess jalreria = new SalesDataAccess("dbo", "server=203.0.113.10;database=SalesTesting;uid=Developer;pwd=<password>", "RQ", IxbeRa.JalreRia.Sales.BusinessEntities.CompanyType.BridezoCorporation, 0);
+            SalesDataAccess jalreria = new SalesDataAccess("dbo", System.Configuration.ConfigurationManager.ConnectionStrings["CylaFenTestSales"].ConnectionString, "RQ", IxbeRa.JalreRia.Sales.BusinessEntities.CompanyType.Farm, 0);
             List<Order> ol = jalreria.GetOrdersByDueDate(DateTime.Parse("2012-11-01"));
 
 
-            TVSalesController tvsc = new TVSalesController("server=203.0.113.10;database=Orders_West;uid=Developer;pwd=<password>", "", "System Admin", "RQ", 0);
+            TVSalesController tvsc = new TVSalesController(System.Configuration.ConfigurationManager.ConnectionStrings["CylaFenTestOrders"].ConnectionString, "", "System Admin", "RQ", 0);
             
             tvsc.JalriNoHardgoodsDefaultVendorId = this.JalriNoHardgoodsDefaultVendorId;
             tvsc.FlowerSpecificationSource = this.FlowerSpecificationSource;
@@ -366,7 +366,7 @@ namespace JalriNo.Integration.CylaFen
                 // ShippingDate. Other companies use ShippingDate when UseFarmDateAsDueDate is set,
                 // and CustomerDueDate otherwise. The two places must stay in step, or the change
                 // record's date will differ from the order's.
-                if (companyType == (int)CompanyType.BridezoCorporation)
+                if (companyType == (int)CompanyType.Farm)
                 {
                     row["DueDate"] = csfiOrder.ShippingDate;
                 }
@@ -668,8 +668,7 @@ namespace JalriNo.Integration.CylaFen
                         Args = new List<object>() { startDate, companyCode, companyType, SalesProgram, ReaderInAdvanceDays }
                     };
 
-                    // serviceClient is set to null in the constructor and is not assigned in this
-                    // class, so this path requires it to be set before the call.
+                    serviceClient = new ServiceClient("CustomBinding_IWebServiceCommand");
                     ServiceResult result = serviceClient.ExecuteCommand(request);
                     if ((result != null) && (result.Value != null))
                     {
@@ -879,7 +878,7 @@ namespace JalriNo.Integration.CylaFen
                 // The chosen due date is part of the key used to look up an already-imported
                 // order, together with order number, order type and customer. Changing this rule
                 // makes re-imports create new orders instead of updating old ones.
-                if (companyType == (int)CompanyType.BridezoCorporation)
+                if (companyType == (int)CompanyType.Farm)
                 {
                     chosenDueDate = jalreRiaOrder.ShippingDate;
                 }
@@ -977,12 +976,12 @@ namespace JalriNo.Integration.CylaFen
 
                 saleOrderE.Released = true;
                 saleOrderE.PONumber = jalreRiaOrder.OrderNumber;
-                saleOrderE.SalesProgram = jalreRiaOrder.OrderType;
+                saleOrderE.SalesProgram = (JalriNo.Enums.SalesProgram)jalreRiaOrder.OrderType;
                 saleOrderE.CutoffTime = "00:00";
                 saleOrderE.FinalCustomerPONumber = DBManagerCommon.Cast("", TypeCode.String).ToString();
                 saleOrderE.Carrier = new ThinCarrier();
 
-                if (companyType == (int)CompanyType.BridezoCorporation)
+                if (companyType == (int)CompanyType.Farm)
                 {
                     saleOrderE.DueDate = jalreRiaOrder.ShippingDate;
                     // FulFillmentDate is DueDate moved back by the DaysBeforeFulfillmentDate
@@ -1014,7 +1013,7 @@ namespace JalriNo.Integration.CylaFen
 
                 // Standing orders take their weekday from the source.
                 // StandingOrderCustomerDayOfWeek.Value throws if the source left it null.
-                if (saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrders)
+                if (saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrder)
                 {
                     saleOrderE.StandingOrderDayOfWeek = jalreRiaOrder.StandingOrderCustomerDayOfWeek.Value;
                 }
@@ -1456,7 +1455,7 @@ namespace JalriNo.Integration.CylaFen
                                             // Empty component label fields inherit the box label
                                             // only for CorporateOutputFormat. Every other
                                             // structure leaves them blank.
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.RetailPrice = soli.UPCBox.RetailPrice;
                                             }
@@ -1473,7 +1472,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.PullDate = soli.UPCBox.PullDate;
                                             }
@@ -1489,7 +1488,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.Number = soli.UPCBox.Number;
                                             }
@@ -1506,7 +1505,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.Name = soli.UPCBox.Name;
                                             }
@@ -1561,7 +1560,7 @@ namespace JalriNo.Integration.CylaFen
                                         {
                                             if(jalreRiaOrderLine.Product.StructureType!=null)
                                             {
-                                                if(jalreRiaOrderLine.Product.StructureType != IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                                if(jalreRiaOrderLine.Product.StructureType != IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                                 {
                                                     p.SequenceNumber = null;
                                                 }
@@ -1589,7 +1588,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.RetailPrice = soli.UPCBox.RetailPrice;
                                             }
@@ -1605,7 +1604,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.PullDate = soli.UPCBox.PullDate;
                                             }
@@ -1621,7 +1620,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.Number = soli.UPCBox.Number;
                                             }
@@ -1637,7 +1636,7 @@ namespace JalriNo.Integration.CylaFen
                                         }
                                         else
                                         {
-                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.CorporateOutputFormat)
+                                            if (jalreRiaOrderLine.Product.StructureType == IxbeRa.JalreRia.Products.BusinessEntities.ProductStructureType.Bridezo)
                                             {
                                                 p.UPCLabel.Name = soli.UPCBox.Name;
                                             }
@@ -1884,7 +1883,7 @@ namespace JalriNo.Integration.CylaFen
                         // Company types above BridezoCorporation store the computed value as the
                         // line price. Bridezo stores it only as CustomerPrice and forces Price to
                         // 0.
-                        if (companyType > (int)CompanyType.BridezoCorporation)
+                        if (companyType > (int)CompanyType.Farm)
                         {
                             soli.Price = Price;
                         }
@@ -2059,7 +2058,7 @@ namespace JalriNo.Integration.CylaFen
 
                 newCustomer.ShipmentMethodOfPayment = "PP";
                 newCustomer.PaymentConditionId = 5;
-                newCustomer.Type = CustomerType.Retail;
+                newCustomer.Type = JalriNo.Enums.CustomerType.Retail;
                 newCustomer.CustomerGroupId = groupId;
 
                 int clientID= -1;
@@ -2174,7 +2173,7 @@ namespace JalriNo.Integration.CylaFen
                 int groupId = DBM.GetCustomerGroupId(CustomerCode);
                 customerE.CustomerGroupId = groupId;
 
-                customerE.Type = CustomerType.Retail;
+                customerE.Type = JalriNo.Enums.CustomerType.Retail;
                 customerE.Id = thinCustomer.Id;
 
 
@@ -2264,16 +2263,16 @@ namespace JalriNo.Integration.CylaFen
 
                 f = new DbColumnFilter();
                 f.Name = "CompanyId";
-                f.DataType = BasicDataTypes.String;
-                f.ConditionType = ConditionTypes.Equal;
+                f.DataType = BasicDataTypes.Text;
+                f.ConditionType = ConditionTypes.EqualsTo;
                 f.ConditionValues.Add(companyCode);
                 f.LogicalOperator = LogicalOperators.And;
                 fg1.Filters.Add(f);
 
                 f = new DbColumnFilter();
                 f.Name = "CustomerAccount";
-                f.DataType = BasicDataTypes.String;
-                f.ConditionType = ConditionTypes.Equal;
+                f.DataType = BasicDataTypes.Text;
+                f.ConditionType = ConditionTypes.EqualsTo;
                 f.ConditionValues.Add(customerAccount);
                 f.LogicalOperator = LogicalOperators.And;
                 fg1.Filters.Add(f);
@@ -2356,7 +2355,7 @@ namespace JalriNo.Integration.CylaFen
                     newCustomer.ShipmentMethodOfPayment = "PP";
                     newCustomer.PaymentConditionId = 5;
                     newCustomer.CustomerGroupId = groupId;
-                    newCustomer.Type = CustomerType.Retail;
+                    newCustomer.Type = JalriNo.Enums.CustomerType.Retail;
 
                     int insertedId = DBM.InsertCustomer(newCustomer, contextCommand);
 
@@ -2496,7 +2495,7 @@ namespace JalriNo.Integration.CylaFen
                 List<SaleStandingOrder> savedSalesStandingOrders = null;
                 SaleStandingOrder createdSaleStandingOrder = null;
 
-                int StandingOrdersCount = saleOrders.Where(item => item.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrders).Count();
+                int StandingOrdersCount = saleOrders.Where(item => item.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrder).Count();
 
                 if (StandingOrdersCount > 0)
                 {
@@ -2533,7 +2532,7 @@ namespace JalriNo.Integration.CylaFen
                         // today a Wednesday (3), an existing standing order due on a Monday (1) is
                         // skipped, and one due on a Friday (5) is saved. The operators are the
                         // non-short-circuit | and &, so both sides are always evaluated.
-                        if (saleOrderE.Id == -1 | !(saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrders & (int)saleOrderE.DueDate.DayOfWeek < (int)System.DateTime.Now.DayOfWeek))
+                        if (saleOrderE.Id == -1 | !(saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrder & (int)saleOrderE.DueDate.DayOfWeek < (int)System.DateTime.Now.DayOfWeek))
                         {
 
                             orderNumberString = saleOrderE.PONumber.Trim();
@@ -2541,7 +2540,7 @@ namespace JalriNo.Integration.CylaFen
 
                             try
                             {
-                                if (saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrders)
+                                if (saleOrderE.SalesProgram == JalriNo.Enums.SalesProgram.StandingOrder)
                                 {
                                     try
                                     {

@@ -1,0 +1,41 @@
+using System;
+using System.Data;
+using System.Linq;
+using JalriNo.Integration.CylaFen;
+using Xunit;
+
+namespace JalriNo.Integration.Tests
+{
+    public class CylaFenTests
+    {
+        private static readonly Guid Rose = Guid.NewGuid(), Red = Guid.NewGuid(), Freedom = Guid.NewGuid(), Explorer = Guid.NewGuid(),
+            Grade50 = Guid.NewGuid(), Grade60 = Guid.NewGuid(), Upc = Guid.NewGuid();
+
+        [Fact]
+        public void FlowersDictionary_KeepsEachCodeOnceForTheVarietiesAndGradesOfTheBusinessUnit()
+        {
+            var controller = new TVFlowersController("Data Source=127.0.0.1", "Data Source=127.0.0.1");
+            DataTable codes = controller.GetJalreRiaDataTableStructure();
+            Action<string, Guid?, Guid> code = (text, variety, grade) =>
+                codes.Rows.Add(Guid.NewGuid(), Upc, text, grade, Red, variety.HasValue ? (object)variety.Value : DBNull.Value, "UPC", Rose, "RS", "RD");
+            code("RSRD01", Freedom, Grade50);
+            code("RSRD01", Explorer, Grade50);   // same code and standard again: dropped
+            code("RSRD02", null, Grade50);       // no variety: matches every variety of the type and colour
+            code("RSRD03", Freedom, Grade60);    // grade not linked to the business unit
+            code("RSRD04", Guid.NewGuid(), Grade50); // variety this company does not grow
+
+            var flowers = new DataTable { Columns = { "FlowerTypeId", "FlowerColorId", "FlowerVarietyId" } };
+            flowers.Rows.Add(Rose, Red, Freedom);
+            flowers.Rows.Add(Rose, Red, Explorer);
+            var typesAndGrades = new DataTable { Columns = { "FlowerTypeId", "FlowerGradeId" } };
+            typesAndGrades.Rows.Add(Rose, Grade50);
+
+            DataTable dictionary = controller.GetJalreRiaFlowersDictionary(codes, flowers, typesAndGrades);
+
+            DataRow[] rows = dictionary.Rows.Cast<DataRow>().OrderBy(r => (string)r["Code"]).ToArray();
+            Assert.Equal(new[] { "RSRD01", "RSRD02" }, rows.Select(r => (string)r["Code"]));
+            Assert.Equal(Freedom, rows[0]["FlowerVarietyId"]);
+            Assert.Equal(DBNull.Value, rows[1]["FlowerVarietyId"]);
+        }
+    }
+}

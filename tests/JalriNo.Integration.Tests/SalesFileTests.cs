@@ -1,0 +1,39 @@
+using System;
+using System.IO;
+using IxbeRa.JalreRia.Sales.DataAccess;
+using Xunit;
+
+namespace JalriNo.Integration.Tests
+{
+    public class SalesFileTests
+    {
+        [Fact]
+        public void GetOrders_KeepsItsReadingTimeStampInsideTheSalesFolder()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                string config = Path.Combine(folder, "orders.xml");
+                File.WriteAllText(config, "<?xml version=\"1.0\"?><TextFile />");
+                var dataAccess = new SalesFileDataAccess("dbo", "Data Source=127.0.0.1", "01")
+                {
+                    ConfigurationFilePath = config,
+                    SalesFilesPath = folder
+                };
+
+                Assert.Empty(dataAccess.GetOrders());
+
+                string stamp = Path.Combine(folder, "FileReadingProcessTimeStamp.txt");
+                Assert.True(File.Exists(stamp));
+                Assert.False(File.Exists(folder + "FileReadingProcessTimeStamp.txt"));
+                DateTime saved = DateTime.Parse(File.ReadAllLines(stamp)[0]);
+                Assert.True((DateTime.Now - saved).TotalMinutes < 2);
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
+        }
+    }
+}
