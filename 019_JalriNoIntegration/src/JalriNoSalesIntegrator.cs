@@ -519,7 +519,7 @@ namespace JalriNo.Integration
                 {
                     destinationQuantity = new DestinationQuantity();
                     destinationQuantity.DestinationLocation = new BusinessUnit();
-                    destinationLocation = dbManagerCustomers.GetThinCustomer(saleOrderLineStore.StoreId);
+                    destinationLocation = dbManagerCustomers.GetThinCustomersByIds(new List<int> { saleOrderLineStore.StoreId }).FirstOrDefault();
                     destinationQuantity.DestinationLocation.Code = destinationLocation.AccountNumber;
                     destinationQuantity.DestinationLocation.Name = destinationLocation.Name;
                     destinationQuantity.Price = Convert.ToDecimal(saleOrderLineStore.Price);

@@ -16,6 +16,6 @@ Public Class FlowerPurchaseOrderLine
     Public Property StemsReturned As Integer
     Public Property ExchangeRate As Decimal
     Public Property ProductRecipeId As Integer
-    Public Property FlowerOrderLinesIdentifier As Guid
+    Public Property FlowerOrderLinesIdentifier As Guid?
 
 End Class

@@ -2,14 +2,13 @@ Imports System.Web.Script.Services
 Imports JalriNo.Common.BusinessEntities
 
 ''' <summary>
-''' Employee summary: name, city, social security number and salary (the hourly rate on work orders).
+''' Employee summary (a resource work orders are assigned to): city, social security number and salary (the hourly rate on work orders).
 ''' </summary>
 <Serializable()>
 <ScriptService()>
 Public Class ThinEmployee
-    Inherits BusinessEntity
+    Inherits ThinResource
 
-    Public Property Name As String
     Public Property Salary As Decimal
     Public Property SalaryTypeId As Integer
     Public Property City As String

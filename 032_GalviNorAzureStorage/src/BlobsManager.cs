@@ -8,7 +8,7 @@ using Microsoft.WindowsAzure.Storage.Blob;
 
 namespace GalviNor.Azure.Storage
 {
-    public class BlobsManager : IStorageProvider
+    public class BlobsManager : IStorageBlobProvider
     {
         public string ConnectionString;
         public BlobsManager(string connectionString)
@@ -110,6 +110,12 @@ namespace GalviNor.Azure.Storage
                 }
             }
             return true;
+        }
+        /// <summary>Address of the container (written for 072, which returns it for an uploaded document).</summary>
+        public string GetBlobUri(string containerName)
+        {
+            CloudStorageAccount account = CloudStorageAccount.Parse(this.ConnectionString);
+            return account.CreateCloudBlobClient().GetContainerReference(containerName).Uri.ToString();
         }
         public RuntimeEnvironment GetCurrentRuntimeEnvironment()
         {

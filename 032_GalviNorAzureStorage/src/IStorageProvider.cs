@@ -1,5 +1,5 @@
-// Written for the build: the storage-provider contract that BlobsManager implements and that
-// 068's QualityService and 072's DBManagerSales call (Upload, Download, Delete). Every caller
+// Written for the build: the storage-provider contracts that BlobsManager implements and that
+// 068's QualityService and 072's DBManagerSales call (Upload, Download, Delete, GetBlobUri). Every caller
 // passes false as the fifth argument of Upload, and BlobsManager reads none.
 namespace GalviNor.Azure.CrossCutting
 {
@@ -10,6 +10,12 @@ namespace GalviNor.Azure.CrossCutting
         byte[] Download(string fileName, string containerName);
 
         bool Delete(string fileName, string containerName);
+    }
+
+    /// <summary>A blob store that also tells the address of a container (072's DBManagerSales).</summary>
+    public interface IStorageBlobProvider : IStorageProvider
+    {
+        string GetBlobUri(string containerName);
     }
 
     /// <summary>Where a provider runs.</summary>

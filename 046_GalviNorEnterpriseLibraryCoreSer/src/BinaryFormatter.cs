@@ -677,6 +677,8 @@ namespace GalviNor.EnterpriseLibrary.Core.Serialization
 					{
 						if (type.BaseType == typeof(Enum))
 							type = Enum.GetUnderlyingType(type);
+						else if (Nullable.GetUnderlyingType(type) != null && Nullable.GetUnderlyingType(type).IsEnum)
+							type = Enum.GetUnderlyingType(Nullable.GetUnderlyingType(type));
 
 						if (item.CreateInstance)
 						{
@@ -885,7 +887,8 @@ namespace GalviNor.EnterpriseLibrary.Core.Serialization
 							{
 								try
 								{
-									property.SetValue(instanceObject, value, null);
+									Type enumType = Nullable.GetUnderlyingType(property.PropertyType);
+									property.SetValue(instanceObject, enumType != null && enumType.IsEnum ? Enum.ToObject(enumType, value) : value, null);
 								}
 								catch { }
 							}

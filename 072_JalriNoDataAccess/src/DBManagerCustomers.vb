@@ -23,7 +23,7 @@ Partial Public Class DBManagerCustomers
     '// Save Customer
     Public Function UpdateCustomer(ByVal Customer As BusinessEntities.Customer) As Boolean
 
-        Dim objConnection As New SqlConnection(DBManagerCommon.ConnString)
+        Dim objConnection As New SqlConnection(ConnString)
         Dim objCommand As New SqlCommand
 
         Dim strQuery As String

@@ -96,9 +96,5 @@ Partial Public Class DBManagerProcurement
         Return FlowerOrderShipment
     End Function
 
-    ''' <summary>
-    ''' AddWithValue cannot send Nothing as SQL NULL, so Nothing becomes DBNull.Value. Every
-    ''' other value passes through unchanged.
-    ''' </summary>
 #End Region
 End Class

@@ -437,7 +437,7 @@ Partial Public Class DBManagerProcurement
     ''' standing order id, and the query matches it against FlowerPurchaseStandingOrderId.
     ''' </summary>
     Public Function ExistsRelatedPurchaseOrder(FlowerPurchaseStandingOrderId As Integer, DueDate As Date) As Object
-        Dim Conn As New SqlConnection(DBManagerCommon.ConnString)
+        Dim Conn As New SqlConnection(Me.ConnString)
         Dim Command As New SqlCommand
         Dim Reader As SqlDataReader
         ' The day is bounded by its short date text from 00:00 to 23:59, so only DueDate's date

@@ -495,12 +495,12 @@ Partial Public Class DBManagerProcurement
     End Sub
 
     ''' <summary>
-    ''' Amount is a total times Value according to the application mode. For example, ByBox with 12
-    ''' boxes and a value of 2.50 gives 30. FixedAmount ignores the totals, and a mode not listed
+    ''' Amount is a total times Value according to the application mode. For example, PerBox with 12
+    ''' boxes and a value of 2.50 gives 30. PerOrder ignores the totals, and a mode not listed
     ''' here returns 0.
     ''' </summary>
     Public Function CalculateFlowerOrderShipmentTotalAmount(ByVal FlowerOrderShipmentMonetaryAdjustment As FlowerOrderShipmentMonetaryAdjustment, ByVal TotalBoxes As Integer,
-                                                            ByVal TotalFullBoxes As Integer,
+                                                            ByVal TotalFullBoxes As Decimal,
                                                             ByVal TotalPOAmount As Decimal,
                                                             ByVal TotalStems As Integer, ByVal TotalBunches As Integer, ByVal TotalLines As Integer) As Decimal
 
@@ -517,7 +517,7 @@ Partial Public Class DBManagerProcurement
         ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerLine Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = TotalLines * FlowerOrderShipmentMonetaryAdjustment.Value
         ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.Percentage Then
-            FlowerOrderShipmentMonetaryAdjustmentAmount = TotalPOAmount * (1 + FlowerOrderShipmentMonetaryAdjustment.Value)
+            FlowerOrderShipmentMonetaryAdjustmentAmount = TotalPOAmount * FlowerOrderShipmentMonetaryAdjustment.Value
         ElseIf FlowerOrderShipmentMonetaryAdjustment.ApplicationMode = Enums.ApplicationMode.PerOrder Then
             FlowerOrderShipmentMonetaryAdjustmentAmount = FlowerOrderShipmentMonetaryAdjustment.Value
         End If

@@ -44,7 +44,7 @@ Partial Public Class DBManagerProcurement
     ''' 3 and ProductBoxes 2 add 5 to TotalBoxes and 1 to TotalLines. Every column read here must
     ''' hold a number, because a DBNull throws.
     ''' </summary>
-    Sub CalculateFlowerOrderShipmentTotals(dt As DataTable, ByRef TotalBoxes As Integer, ByRef TotalFullBoxes As Integer _
+    Sub CalculateFlowerOrderShipmentTotals(dt As DataTable, ByRef TotalBoxes As Integer, ByRef TotalFullBoxes As Decimal _
                                            , ByRef TotalPOAmount As Decimal, ByRef TotalStems As Integer, ByRef TotalBunches As Integer _
                                            , ByRef TotalLines As Integer)
         Dim Boxes As Integer

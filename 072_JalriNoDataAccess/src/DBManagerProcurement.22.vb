@@ -436,7 +436,7 @@ Partial Public Class DBManagerProcurement
         Dim Command As New SqlCommand
         Dim dt As DataTable
         Dim Transaction As SqlClient.SqlTransaction
-        dt = GetFlowerOrderShipmentLinesDataTable(FlowerOrderShipmentId, Nothing)
+        dt = GetFlowerOrderShipmentLinesDataTable(FlowerOrderShipmentId)
         Connection.Open()
         Transaction = Connection.BeginTransaction
         Command.Connection = Connection

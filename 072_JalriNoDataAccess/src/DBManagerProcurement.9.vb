@@ -125,7 +125,6 @@ Partial Public Class DBManagerProcurement
         Dim lThisSQLTran As SqlTransaction
         Dim lThisCmd As SqlCommand
         Dim lSQLString As String
-        Dim DBfrecuencies As DBManagerfrecuencies
         Dim lCreationDate As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
         Dim lNewPurchaseOrder As New ProductPurchaseOrder
         Dim lNextNumber As Integer

@@ -410,7 +410,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                     ' This is the working span after the move. If the stored break is as large
                     ' as this span or larger, the break is updated.
                     WorkingTime = DateDiff(DateInterval.Minute, NewDateTime, DateFinished)
-                    BreakMinutes = ProductionWorkOrder.BreakMinutes.Value
+                    BreakMinutes = ProductionWorkOrder.BreakMinutes
 
                     If BreakMinutes >= WorkingTime Then
                         UpdateBreakInProductionWorkOrders(ProductionWorkOrder, oCommand)
@@ -535,7 +535,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                         Throw New Exception("Error update workOrder " & ProductionWorkOrderId.ToString() & " dateFinihed cannot be lesser than dateAssigned")
                     End If
 
-                    BreakMinutes = ProductionWorkOrder.BreakMinutes.Value
+                    BreakMinutes = ProductionWorkOrder.BreakMinutes
 
                     If BreakMinutes >= LimitBreakMinutes Then
                         UpdateBreakInProductionWorkOrders(ProductionWorkOrder, oCommand)

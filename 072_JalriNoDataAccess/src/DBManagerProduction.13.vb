@@ -277,7 +277,7 @@ Partial Public Class DBManagerProduction
                         If ProductionWorkOrderEmployee.DateFinished Is Nothing Or ProductionWorkOrderEmployee.DateAssigned Is Nothing Then
                             ProductionWorkOrderEmployeeTotalInMinutes = 0
                         Else
-                            ProductionWorkOrderEmployeeTotalInMinutes = DateDiff(DateInterval.Minute, ProductionWorkOrderEmployee.DateAssigned, ProductionWorkOrderEmployee.DateFinished)
+                            ProductionWorkOrderEmployeeTotalInMinutes = DateDiff(DateInterval.Minute, ProductionWorkOrderEmployee.DateAssigned.Value, ProductionWorkOrderEmployee.DateFinished.Value)
                         End If
                         'Fin
                         If BreakApplyInWorkOrder <> 0 Then

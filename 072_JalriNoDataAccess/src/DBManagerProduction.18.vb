@@ -91,8 +91,8 @@ Partial Public Class DBManagerProduction
 
         Try
             'setting column mappings as attributes
-            For Each dc As Data.DataColumn In dtOrderLineStatus.Columns
-                dc.ColumnMapping = Data.MappingType.Attribute
+            For Each dc As System.Data.DataColumn In dtOrderLineStatus.Columns
+                dc.ColumnMapping = System.Data.MappingType.Attribute
             Next
             Dim xmlOrderLineStatus As New StringBuilder("")
             Dim stringWriterProductionConfiguration As New StringWriter(xmlOrderLineStatus)

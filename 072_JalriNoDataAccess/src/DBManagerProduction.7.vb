@@ -143,7 +143,7 @@ Partial Public Class DBManagerProduction
         SQL += " tblProductionWorkOrders ON tblProductionWorkOrderLines.ProductionWorkOrderId = tblProductionWorkOrders.ProductionWorkOrderId"
         SQL += " WHERE tblFinalProductInventory.BoxId = @BoxId"
 
-        Using Connection As New SqlConnection(DBManagerProduction.ConnString)
+        Using Connection As New SqlConnection(ConnString)
             Return FillProducedBoxInfo(SQL, BoxId, Connection, Nothing)
         End Using
     End Function
@@ -189,7 +189,7 @@ Partial Public Class DBManagerProduction
         ' gets the new command back.
         Dim ConnectionCreated As Boolean = True
         If Command Is Nothing Then
-            Dim Connection As New SqlConnection(DBManagerProduction.ConnString)
+            Dim Connection As New SqlConnection(ConnString)
             Command = New SqlCommand
             Connection.Open()
             Command.Connection = Connection
@@ -333,7 +333,7 @@ Partial Public Class DBManagerProduction
         Dim SQL As String
         Dim Connection As SqlConnection
         Dim Command As New SqlCommand
-        Connection = New SqlConnection(DBManagerProduction.ConnString)
+        Connection = New SqlConnection(ConnString)
         Command = New SqlCommand With {.CommandType = CommandType.Text}
         Connection.Open()
         Command.Connection = Connection
@@ -390,7 +390,7 @@ Partial Public Class DBManagerProduction
         Return Result
     End Function
     Public Function IsWorkOrderValidForAutoStart(ProductionWorkOrderId As Integer) As Boolean
-        Dim Connection As New SqlConnection(DBManagerProduction.ConnString)
+        Dim Connection As New SqlConnection(ConnString)
         Dim SQL As String = String.Empty
         Dim WorkOrderId As Integer?
         Dim Command As New SqlCommand
@@ -423,7 +423,7 @@ Partial Public Class DBManagerProduction
 
     End Function
     Public Sub UpdateProductionWorkOrderDateAssignedAutomatically(ProductionWorkOrderId As Integer, UserName As String)
-        Dim Connection As New SqlConnection(DBManagerProduction.ConnString)
+        Dim Connection As New SqlConnection(ConnString)
         Dim Command As New SqlCommand
         Dim SQL As String = String.Empty
         Connection.Open()
@@ -462,7 +462,7 @@ Partial Public Class DBManagerProduction
     End Function
     Public Function IsWorkOrderStartedManually(ProductionWorkOrderId As Integer) As Boolean
         Dim Result As Boolean = False
-        Dim Connection As New SqlConnection(DBManagerProduction.ConnString)
+        Dim Connection As New SqlConnection(ConnString)
         Dim Command As New SqlCommand
         Dim SQL As String
         Dim WorkOrderId As Integer?

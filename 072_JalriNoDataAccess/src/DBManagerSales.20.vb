@@ -177,7 +177,7 @@ Partial Public Class DBManagerSales
         sql += If(SaleOrderLine.DefaultVendorId IsNot Nothing, " ,DefaultVendorId = " + FormatSQLString(SaleOrderLine.DefaultVendorId), " ,DefaultVendorId = NULL ")
         sql += If(SaleOrderLine.JulianDate IsNot Nothing, " ,JulianDate = " + FormatSQLString(SaleOrderLine.JulianDate), " ,JulianDate = NULL ")
         sql += If(SaleOrderLine.PullDateTitle IsNot Nothing, " ,PullDateTitle = " + FormatSQLString(SaleOrderLine.PullDateTitle), " ,PullDateTitle = NULL ")
-        sql += If(SaleOrderLine.ProductIdentifier IsNot Nothing, " ,ProductIdentifier = " + FormatSQLString(Convert.ToString(SaleOrderLine.ProductIdentifier)), " ,ProductIdentifier = NULL ")
+        sql += If(SaleOrderLine.ProductIdentifier IsNot Nothing, " ,ProductIdentifier = " + FormatSQLString(System.Convert.ToString(SaleOrderLine.ProductIdentifier)), " ,ProductIdentifier = NULL ")
         sql += " WHERE OrderId = " + FormatSQLString(SaleOrderId)
         sql += " AND LineId = " + FormatSQLString(SaleOrderLine.Id)
 

@@ -79,7 +79,7 @@ Partial Public Class DBManagerSales
         Dim iCustomerMultiStoreBillingMode As Integer = mngrCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
         ' A consolidator-billed customer must have a bill-to or the save stops here. In every
         ' other mode the customer bills itself.
-        If iCustomerMultiStoreBillingMode = CustomerMultiStoreBillingMode.BillToCosolidator Then
+        If iCustomerMultiStoreBillingMode = MultiStoreBillingMode.BillToPredefinedCustomer Then
             Dim _billToId As Integer? = mngrCustomers.GetCustomerBillToId(SaleOrder.Customer.Id, Command)
             If _billToId.HasValue Then
                 SaleOrder.BillToId = _billToId.Value
@@ -108,10 +108,10 @@ Partial Public Class DBManagerSales
             strSQL += "SaleTypeId = " & DBManagerCommon.FormatSQLString(SaleOrder.SaleTypeId) & ","
             ' A VB Boolean True converts to -1, so Math.Abs writes 1 for True and 0 for False.
             ' The same applies to the other Math.Abs flags below.
-            strSQL += "Released = " & Math.Abs(SaleOrder.Released) & ","
+            strSQL += "Released = " & Math.Abs(CInt(SaleOrder.Released)) & ","
             strSQL += "AllowLastTimeChanges = 0, "
             strSQL += "IsMultiStoreOrder = " & DBManagerCommon.FormatSQLString(intStore) & ","
-            strSQL += "StoreAssigned = " & Math.Abs(SaleOrder.Allocated) & ","
+            strSQL += "StoreAssigned = " & Math.Abs(CInt(SaleOrder.Allocated)) & ","
             strSQL += "ShippingMode = " & CInt(SaleOrder.ShippingMode).ToString & ","
             strSQL += "InvoicingMode = " & CInt(SaleOrder.InvoicingMode).ToString & ","
             strSQL += "SalesProgram = " & CInt(SaleOrder.SalesProgram).ToString & ","
@@ -121,7 +121,7 @@ Partial Public Class DBManagerSales
             strSQL += "FinalCustomerId = " & IIf(SaleOrder.FinalCustomerId <> -1, DBManagerCommon.FormatSQLString(SaleOrder.FinalCustomerId), "NULL") & ","
             strSQL += "DeliveryDate = " & DBManagerCommon.FormatSQLString(SaleOrder.DeliveryDate) & ","
             strSQL += "FinalCustomerPONumber = @FinalCustomerPONumber,"
-            strSQL += "StoreAllocationEnabled = " & Math.Abs(SaleOrder.StoreAllocationEnabled) & ","
+            strSQL += "StoreAllocationEnabled = " & Math.Abs(CInt(SaleOrder.StoreAllocationEnabled)) & ","
             ' Adds the customer's transit days for the due date's weekday, e.g. 2 days from a
             ' Monday DueDate gives Wednesday.
             strSQL += "EstimatedDelivery = " & DBManagerCommon.FormatSQLString(SaleOrder.DueDate.AddDays(GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, Command))) & ","
@@ -187,8 +187,8 @@ Partial Public Class DBManagerSales
                 strSQL += "FacilityId = NULL,"
             End If
 
-            strSQL += "IsRealOrder = " & Math.Abs(SaleOrder.IsRealOrder) & ","
-            strSQL += "IsMaster = " & Math.Abs(SaleOrder.IsMaster) & ","
+            strSQL += "IsRealOrder = " & Math.Abs(CInt(SaleOrder.IsRealOrder)) & ","
+            strSQL += "IsMaster = " & Math.Abs(CInt(SaleOrder.IsMaster)) & ","
             If SaleOrder.WeekDay.HasValue Then
                 strSQL += "WeekDay = " & SaleOrder.WeekDay.Value.ToString & ","
             Else
@@ -215,12 +215,12 @@ Partial Public Class DBManagerSales
                 strSQL += "ShippingDay = NULL,"
             End If
             If SaleOrder.IsAutoRenewal.HasValue Then
-                strSQL += "IsAutoRenewal  = " + Math.Abs(SaleOrder.IsAutoRenewal.Value).ToString() + ", "
+                strSQL += "IsAutoRenewal  = " + Math.Abs(CInt(SaleOrder.IsAutoRenewal.Value)).ToString() + ", "
             Else
                 strSQL += "IsAutoRenewal = NULL, "
             End If
             'BB-1279 - ThirdPartyService field added on sales order level to let user mark order as I sold this and it will be fulfilled by other florist.
-            strSQL += "ThirdPartyService = " + Math.Abs(SaleOrder.ThirdPartyService).ToString()
+            strSQL += "ThirdPartyService = " + Math.Abs(CInt(SaleOrder.ThirdPartyService)).ToString()
 
             strSQL += " WHERE OrderId = " & SaleOrder.Id.ToString
 

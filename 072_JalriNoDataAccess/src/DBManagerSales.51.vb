@@ -293,9 +293,9 @@ Partial Public Class DBManagerSales
 
         SaleOrderLine = SaleOrderLine.DeepClone()
         If SaleOrderLine.Id = -1 Then
-            SaleOrderLine = InsertSaleOrderLine_(SaleOrderId, SaleOrderLine, Command)
+            SaleOrderLine = InsertSaleOrderLine(SaleOrderId, SaleOrderLine, Command)
         Else
-            SaleOrderLine = UpdateSaleOrderLine_(SaleOrderId, SaleOrderLine, Command)
+            SaleOrderLine = UpdateSaleOrderLine(SaleOrderId, SaleOrderLine, Command)
         End If
 
         Return SaleOrderLine

@@ -613,7 +613,7 @@ Partial Public Class DBManagerSales
                    ' The category is built only when ProductCategoryId is set. Otherwise it is
                    ' Nothing and no database call is made.
                    If ObjRow("ProductCategoryId") IsNot DBNull.Value Then
-                       SaleOrderLine.ProductCategory = New ProductCategory()
+                       SaleOrderLine.ProductCategory = New JalriNo.Products.BusinessEntities.ProductCategory()
                        SaleOrderLine.ProductCategory.Id = DBManagerCommon.Cast(ObjRow("ProductCategoryId"), TypeCode.Int32, False)
                        SaleOrderLine.ProductCategory.Name = DBManagerCommon.Cast(ObjRow("Name"), TypeCode.String, False)
                        SaleOrderLine.ProductCategory.Code = DBManagerCommon.Cast(ObjRow("ProductCategoryCode"), TypeCode.String, False)

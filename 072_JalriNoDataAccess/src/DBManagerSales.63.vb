@@ -40,10 +40,16 @@ Partial Public Class DBManagerSales
         End Using
     End Function
 
-    Public Function InsertOrderChange(ByVal OrderId As Integer, ByVal ChangedBy As String, ByVal FieldName As String, ByVal OldValue As String, ByVal NewValue As String, ByVal Product As String, ByVal LineId As Integer, ByVal StoreId As Integer, ByRef Command As SqlCommand) As Boolean
-        Dim Item As New ModificationReportItem With {.CreatedBy = ChangedBy, .FieldName = FieldName, .OldValue = OldValue, .NewValue = NewValue,
+    ''' <summary>Logs one change. A value that is no plain value (a list of line vendors) is logged as its JSON.</summary>
+    Public Function InsertOrderChange(ByVal OrderId As Integer, ByVal ChangedBy As String, ByVal FieldName As String, ByVal OldValue As Object, ByVal NewValue As Object, ByVal Product As String, ByVal LineId As Integer, ByVal StoreId As Integer, ByRef Command As SqlCommand) As Boolean
+        Dim Item As New ModificationReportItem With {.CreatedBy = ChangedBy, .FieldName = FieldName, .OldValue = ChangeText(OldValue), .NewValue = ChangeText(NewValue),
                                                      .Product = If(Product = "N/A", "", Product), .LineId = LineId, .StoreId = StoreId}
         Return SaveModificationReportItems(OrderId, New List(Of ModificationReportItem) From {Item}, Command.Connection, Command.Transaction)
+    End Function
+
+    Public Shared Function ChangeText(ByVal Value As Object) As String
+        If Value Is Nothing OrElse TypeOf Value Is IConvertible Then Return CStr(Value)
+        Return Newtonsoft.Json.JsonConvert.SerializeObject(Value)
     End Function
 
 #End Region
@@ -118,7 +124,7 @@ Partial Public Class DBManagerSales
     End Function
 
     ''' <summary>The order of the current tblOrders row with its lines, store orders and adjustments (each read on its own connection).</summary>
-    Protected Function LoadSaleOrder(ByVal DataReader As IDataReader, ByVal ReturnedId As String) As SaleOrder
+    Protected Function LoadSaleOrder(ByVal DataReader As IDataReader, Optional ByVal ReturnedId As String = "") As SaleOrder
         Dim SaleOrder As SaleOrder = RuntimeObject.BuildObjectFromBase(Of SaleOrder)(LoadThinSaleOrder(DataReader, ReturnedId))
         SaleOrder.Lines = GetSaleOrderLines(SaleOrder.Id, ReturnedId)
         SaleOrder.StoreOrders = GetStoreOrders(SaleOrder.Id)
@@ -287,7 +293,7 @@ Partial Public Class DBManagerSales
             Command.Parameters.AddWithValue("@Boxes", Store("StoreBoxes"))
             Command.Parameters.AddWithValue("@User", If(CType(SaleOrder.CreatedBy, Object), DBNull.Value))
             If IsDBNull(Store("StoreOrderId")) Then
-                Command.Parameters.AddWithValue("@StoreOrderId", GetNextID("tblStoreOrders", "StoreOrderId", Command))
+                Command.Parameters.AddWithValue("@StoreOrderId", MyBase.GetNextID("tblStoreOrders", "StoreOrderId", Command))
                 Command.CommandText = "INSERT INTO tblStoreOrders (StoreOrderId, OrderId, StoreId, CreatedBy, DateCreated, AssignedBy, DateAssigned, Boxes, ShippingMode, InvoicingMode) " &
                                       " VALUES (@StoreOrderId, @OrderId, @StoreId, @User, GETDATE(), @User, GETDATE(), @Boxes, @ShippingMode, @InvoicingMode)"
                 Command.Parameters.AddWithValue("@ShippingMode", CInt(SaleOrder.ShippingMode))
@@ -476,13 +482,119 @@ Partial Public Class DBManagerSales
 
 #End Region
 
-    ''' <summary>The company's customers (all for SalesPersonId -1, else those of the sales person or linked to that user).</summary>
+#Region "Sale order and invoice from inventory (SaveSaleOrderAndInvoice)"
+
+    ''' <summary>
+    ''' A new, unsaved order header (Id -1) for the customer, with the customer's company, default
+    ''' carrier and sale type; Invoice holds InvoiceId unless it is -1.
+    ''' </summary>
+    Private Function CreateSalesOrder(ByVal InvoiceId As Integer, ByVal CustomerId As Integer, ByVal PONumber As String, ByVal UserFullName As String, ByVal DueDate As String) As SaleOrder
+        Dim Customer As DataTable
+        Using Connection As New SqlConnection(ConnString), Adapter As New SqlDataAdapter("SELECT CompanyId, DefaultCarrierId, SaleTypeId FROM tblCustomers WHERE CustomerId = @CustomerId", Connection)
+            Adapter.SelectCommand.Parameters.AddWithValue("@CustomerId", CustomerId)
+            Customer = New DataTable
+            Adapter.Fill(Customer)
+        End Using
+        If Customer.Rows.Count = 0 Then Return Nothing
+        Dim SaleOrder As New SaleOrder With {.Id = -1, .PONumber = PONumber, .CreatedBy = UserFullName, .SalesPerson = UserFullName,
+            .Customer = New ThinCustomer With {.Id = CustomerId}, .CustomerId = CustomerId, .FinalCustomerId = -1, .StandingOrderDayOfWeek = -1,
+            .CompanyId = CInt(Cast(Customer.Rows(0)("CompanyId"), TypeCode.Int32, False)),
+            .Carrier = New ThinCarrier With {.Id = CInt(Cast(Customer.Rows(0)("DefaultCarrierId"), TypeCode.Int32, False))},
+            .SaleTypeId = CInt(Cast(Customer.Rows(0)("SaleTypeId"), TypeCode.Int32, False)),
+            .Lines = New List(Of SaleOrderLine), .StoreOrders = New List(Of ThinStoreOrder), .Adjustments = New List(Of OrderAdjustment)}
+        SaleOrder.DueDate = Date.Parse(DueDate)
+        SaleOrder.DeliveryDate = SaleOrder.DueDate
+        If InvoiceId <> -1 Then SaleOrder.Invoice = InvoiceId : SaleOrder.InvoiceId = InvoiceId
+        Return SaleOrder
+    End Function
+
+    ''' <summary>
+    ''' Lines for the purchase order lines sold from procurement or farm inventory: each product PO
+    ''' line gives a new line with its product, box code and pack, priced at its cost, with the
+    ''' boxes given for it (TotalBoxes(i) belongs to OrderLineIds(i)).
+    ''' </summary>
+    Private Function GetPurchaseOrderOrderLine(ByVal OrderLineIds As List(Of String), ByVal TotalBoxes As List(Of String), ByVal SaleOrder As SaleOrder) As SaleOrder
+        If OrderLineIds Is Nothing Then Return SaleOrder
+        Dim Products As New DBManagerProducts(ConnString)
+        If SaleOrder.Lines Is Nothing Then SaleOrder.Lines = New List(Of SaleOrderLine)
+        For i As Integer = 0 To OrderLineIds.Count - 1
+            Dim POLine As New DataTable
+            Using Connection As New SqlConnection(ConnString), Adapter As New SqlDataAdapter("SELECT RecipeId, Name, BoxCode, Pack, Cost FROM tblProductOrderLines WHERE POLineId = @POLineId", Connection)
+                Adapter.SelectCommand.Parameters.AddWithValue("@POLineId", CInt(OrderLineIds(i)))
+                Adapter.Fill(POLine)
+            End Using
+            If POLine.Rows.Count = 0 Then Continue For
+            Dim Row As DataRow = POLine.Rows(0)
+            Dim Line As New SaleOrderLine With {.Id = -1, .OrderId = SaleOrder.Id, .ParentKitId = -1, .GuesstimateLineId = -1,
+                .Product = If(IsDBNull(Row("RecipeId")), Nothing, Products.GetThinProduct(CInt(Row("RecipeId")))),
+                .ProductName = CStr(Cast(Row("Name"), TypeCode.String, False)).Trim(), .BoxCode = CStr(Cast(Row("BoxCode"), TypeCode.String, False)).Trim(),
+                .Pack = CInt(Cast(Row("Pack"), TypeCode.Int32, False)), .Price = CDbl(Cast(Row("Cost"), TypeCode.Double, False)), .Boxes = CInt(TotalBoxes(i)),
+                .CreatedBy = SaleOrder.CreatedBy, .SaleOrderLineStores = New List(Of ThinSaleOrderLineStore), .OrderLineAdjustments = New List(Of OrderLineAdjustment), .SubLines = New List(Of SaleOrderSubLine)}
+            SaleOrder.Lines.Add(Line)
+        Next
+        Return SaleOrder
+    End Function
+
+    ''' <summary>
+    ''' Bills the saved order (064's DBManagerAccounting.CreateInvoices, reached by name as
+    ''' UpdateInvoice reaches it) and then takes the sold boxes out of inventory.
+    ''' </summary>
+    Private Sub CreateInvoice(ByVal SaleOrder As SaleOrder, ByVal UserFullName As String, ByVal BoxIds As List(Of String), ByVal TotalBoxes As List(Of String), ByVal OrderLineIds As List(Of String), ByVal InventorySource As Integer)
+        With New RuntimeObject("JalriNo.Accounting.DataAccess.DBManagerAccounting,JalriNo.Accounting.DataAccess", New Object() {connectionString})
+            .InvokeMethod("CreateInvoices", New Object() {SaleOrder.Id.ToString(), "", UserFullName})
+        End With
+        SaveInvoicedInventoryItems(BoxIds, OrderLineIds, TotalBoxes, SaleOrder, UserFullName, InventorySource, SaleOrder.InvoiceId)
+    End Sub
+
+    ''' <summary>
+    ''' Takes the sold boxes out of inventory. BoxIds(i) lists (comma-separated) the boxes sold for
+    ''' OrderLineIds(i). Final-product boxes (Sales source) move to the order's line of the same
+    ''' product; flower boxes (Procurement, Farm) leave physical inventory for the customer's group,
+    ''' as MoveFlowerBox takes them out. Invoice is the invoice they were billed on, Nothing when the
+    ''' order has none.
+    ''' </summary>
+    Private Sub SaveInvoicedInventoryItems(ByVal BoxIds As List(Of String), ByVal OrderLineIds As List(Of String), ByVal TotalBoxes As List(Of String), ByVal SaleOrder As SaleOrder, ByVal UserFullName As String, ByVal InventorySource As Integer, ByVal Invoice As Integer?)
+        If BoxIds Is Nothing OrElse OrderLineIds Is Nothing Then Return
+        Using Connection As New SqlConnection(ConnString), Command As New SqlCommand()
+            Connection.Open()
+            Command.Connection = Connection
+            Command.Transaction = Connection.BeginTransaction()
+            For i As Integer = 0 To Math.Min(BoxIds.Count, OrderLineIds.Count) - 1
+                Dim LineId As Integer = -1
+                If InventorySource = CInt(InventorySourceType.Sales) Then
+                    Dim Source As SaleOrderLine = GetSaleOrderLine(CInt(OrderLineIds(i)))
+                    Dim Target As SaleOrderLine = SaleOrder.Lines.FirstOrDefault(Function(l) Source IsNot Nothing AndAlso l.Product IsNot Nothing AndAlso Source.Product IsNot Nothing AndAlso l.Product.Id = Source.Product.Id)
+                    If Target Is Nothing Then Continue For
+                    LineId = Target.Id
+                End If
+                For Each BoxId As String In BoxIds(i).Split(","c).Where(Function(b) b.Trim() <> "")
+                    Command.Parameters.Clear()
+                    Command.Parameters.AddWithValue("@BoxId", CInt(BoxId.Trim()))
+                    If InventorySource = CInt(InventorySourceType.Sales) Then
+                        Command.CommandText = "UPDATE tblFinalProductInventory SET LineId = @LineId WHERE BoxId = @BoxId"
+                        Command.Parameters.AddWithValue("@LineId", LineId)
+                    Else
+                        Command.CommandText = "UPDATE tblFlowersInventory SET InPhysicalInventory = NULL, DateOut = GETDATE(), MoveBoxesBy = @User, " &
+                                              " CustomerGroupId = (SELECT CustomerGroupId FROM tblCustomers WHERE CustomerId = @CustomerId) WHERE BoxId = @BoxId"
+                        Command.Parameters.AddWithValue("@User", If(CType(UserFullName, Object), DBNull.Value))
+                        Command.Parameters.AddWithValue("@CustomerId", SaleOrder.Customer.Id)
+                    End If
+                    Command.ExecuteNonQuery()
+                Next
+            Next
+            Command.Transaction.Commit()
+        End Using
+    End Sub
+
+#End Region
+
+    ''' <summary>
+    ''' The company's customers for a sales person: 073's DataManagerCustomers holds this query and
+    ''' is reached by name, as 072 reaches 073's other managers (073 references 072).
+    ''' </summary>
     Public Function GetSalePersonCustomersBasicInfo(ByVal CompanyId As Integer, ByVal SalesPersonId As Integer) As DataTable
-        Dim strSQL As String = "SELECT CustomerId, AccountNumber, Name, CustomerGroupId, OwnerCompanyId FROM tblCustomers WHERE CompanyId = " & CompanyId.ToString
-        If SalesPersonId <> -1 Then
-            strSQL &= " AND (SalesPersonId = " & SalesPersonId.ToString & " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString() & ")) "
-        End If
-        Return GetDataTable(strSQL & " ORDER BY Name", 1000)
+        Return CType(New RuntimeObject("JalriNo.DataAccess.Datasets.DataManagerCustomers,JalriNo.DataAccess.Datasets", New Object() {ConnString}) _
+            .InvokeMethod("GetSalePersonCustomersBasicInfo", New Object() {CompanyId, SalesPersonId}), DataTable)
     End Function
 
 End Class

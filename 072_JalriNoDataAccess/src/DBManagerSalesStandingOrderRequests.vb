@@ -291,7 +291,7 @@ Partial Public Class DBManagerSales
         Dim dbMgrSettings As New DBManagerSettings(ConnString)
         Dim Result As String = ""
         Dim companyTypeId As Integer = CInt(dbMgrSettings.GetGeneralSettings("CompanyTypeId"))
-        Dim rerifyCompId As Integer = System.Convert.ToInt32(CompanyTypeEnum.Sales)
+        Dim rerifyCompId As Integer = System.Convert.ToInt32(CompanyType.Comercializadora)
         ' Only a company whose CompanyTypeId setting equals Sales gets a reference. Any other
         ' type returns an empty string.
         If companyTypeId = rerifyCompId Then

@@ -191,7 +191,7 @@ Public Class DBManagerVendors
         Else
             oSqlCommand.CommandText &= " AND VendorTypeId = " & Int32.Parse(SearchParam.VendorTypeId).ToString
         End If
-        oSqlCommand.CommandText &= " ORDER BY " & QuoteSortColumn(Convert.ToString(SearchParam.SortBy)) & " " & SortDirection(Convert.ToString(SearchParam.SortMode))
+        oSqlCommand.CommandText &= " ORDER BY " & QuoteSortColumn(System.Convert.ToString(SearchParam.SortBy)) & " " & SortDirection(System.Convert.ToString(SearchParam.SortMode))
         Try
             oSqlDataReader = oSqlCommand.ExecuteReader
             While oSqlDataReader.Read

@@ -84,6 +84,28 @@ Partial Public Class DBManagerProducts
         Return Products
     End Function
 
+    ''' <summary>
+    ''' The newest recipe made of this one flower line (type, colour, grade, variety and stems),
+    ''' or Nothing.
+    ''' </summary>
+    Public Function GetFlowerRecipeId(ByVal FlowerTypeId As Integer, ByVal FlowerColorId As Integer, ByVal FlowerGradeId As Integer, ByVal FlowerVarietyId As Integer, ByVal Stems As Integer) As Integer?
+        Dim SQL As String = "SELECT TOP 1 tblRecipes.RecipeId FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId" &
+                            " WHERE tblRecipes.FlowerRecipeId IN (SELECT FlowerRecipeId FROM tblFlowerRecipes GROUP BY FlowerRecipeId HAVING COUNT(*) = 1)" &
+                            " AND tblFlowerRecipes.TypeId = @TypeId AND tblFlowerRecipes.ColorId = @ColorId AND tblFlowerRecipes.GradeId = @GradeId" &
+                            " AND tblFlowerRecipes.VarietyId = @VarietyId AND tblFlowerRecipes.Stems = @Stems ORDER BY tblRecipes.RecipeId DESC"
+        Using cnn As New SqlConnection(ConnString), cmd As New SqlCommand(SQL, cnn)
+            cmd.Parameters.AddWithValue("@TypeId", FlowerTypeId)
+            cmd.Parameters.AddWithValue("@ColorId", FlowerColorId)
+            cmd.Parameters.AddWithValue("@GradeId", FlowerGradeId)
+            cmd.Parameters.AddWithValue("@VarietyId", FlowerVarietyId)
+            cmd.Parameters.AddWithValue("@Stems", Stems)
+            cnn.Open()
+            Dim Value As Object = cmd.ExecuteScalar()
+            If Value Is Nothing OrElse Value Is DBNull.Value Then Return Nothing
+            Return CInt(Value)
+        End Using
+    End Function
+
     Public Function GetProductsByProductsIds(ByVal ProductIds As String) As List(Of Product)
         Return LoadProductsByIds(ProductIds, False)
     End Function

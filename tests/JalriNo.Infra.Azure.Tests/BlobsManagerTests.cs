@@ -25,6 +25,7 @@ namespace JalriNo.Infra.Azure.Tests
             provider.Upload("QualityReports/A1.jpg", content, "image/jpeg", "jalrinocontainer", false);
 
             Assert.Equal(content, provider.Download("QualityReports/A1.jpg", "jalrinocontainer"));
+            Assert.EndsWith("/devstoreaccount1/jalrinocontainer", ((IStorageBlobProvider)provider).GetBlobUri("jalrinocontainer"));
             Assert.True(provider.Delete("QualityReports/A1.jpg", "jalrinocontainer"));
             Assert.False(provider.Delete("QualityReports/A1.jpg", "jalrinocontainer"));
             Assert.Throws<StorageException>(() => provider.Download("QualityReports/A1.jpg", "jalrinocontainer"));
