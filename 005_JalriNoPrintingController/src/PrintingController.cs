@@ -28,11 +28,16 @@ namespace JalriNo.Printing.Controller
         public string ConnectionString { get; set; }
 
         protected JalriNo.DataAccess.DBManagerPrinting DbPrinting { get; set; }
+
+        // The print log; appSettings "printLogPath" points it at a writable file on this machine.
+        private static readonly string LogPrintEventPath = System.Configuration.ConfigurationManager.AppSettings["printLogPath"] ?? @"C:\GalviNor\LogPrintEvent.txt";
+
+        private string printError;
         #endregion
 
         #region Methods
         [DllImport("Winspool.drv", EntryPoint = "SetDefaultPrinter")]
-        private static extern bool SetDefaultPrinter(string printerName);
+        internal static extern bool SetDefaultPrinter(string printerName);
 
         public JalriNo.BusinessEntities.Printer GetPrinterByPrintingTaskAndZone(String printingTaskName, int zoneId)
         {
@@ -53,9 +58,9 @@ namespace JalriNo.Printing.Controller
         {
             try
             {
-                if (File.Exists(@"C:\GalviNor\LogPrintEvent.txt"))
+                if (File.Exists(LogPrintEventPath))
                 {
-                    StreamWriter w = File.AppendText(@"C:\GalviNor\LogPrintEvent.txt");
+                    StreamWriter w = File.AppendText(LogPrintEventPath);
                     w.WriteLine("Hora Impresion " + System.DateTime.Now.ToString() + "\r\n");
                     w.WriteLine("Se va imprimir en " + printerName); 
                     w.WriteLine(script);
@@ -63,7 +68,7 @@ namespace JalriNo.Printing.Controller
                 }
                 else
                 {
-                    StreamWriter sw = new StreamWriter(@"C:\GalviNor\LogPrintEvent.txt");
+                    StreamWriter sw = new StreamWriter(LogPrintEventPath);
                     sw.WriteLine("Hora Evento" + System.DateTime.Now.ToString());
                     sw.WriteLine("Se va imprimir en " + printerName);
                     sw.WriteLine(script);
@@ -78,14 +83,14 @@ namespace JalriNo.Printing.Controller
             {
                 StreamWriter w = null;
 
-                if (File.Exists(@"C:\GalviNor\LogPrintEvent.txt"))
+                if (File.Exists(LogPrintEventPath))
                 {
-                    w = File.AppendText(@"C:\GalviNor\LogPrintEvent.txt");
+                    w = File.AppendText(LogPrintEventPath);
                 }
 
                 else
                 {
-                     w = new StreamWriter(@"C:\GalviNor\LogPrintEvent.txt");
+                     w = new StreamWriter(LogPrintEventPath);
                      w.WriteLine("Hora Evento" + System.DateTime.Now.ToString());
                 }
 
@@ -113,13 +118,13 @@ namespace JalriNo.Printing.Controller
             catch (Exception ex)
             {
                 StreamWriter w = null;
-                if (File.Exists(@"C:\GalviNor\LogPrintEvent.txt"))
+                if (File.Exists(LogPrintEventPath))
                 {
-                    w = File.AppendText(@"C:\GalviNor\LogPrintEvent.txt");
+                    w = File.AppendText(LogPrintEventPath);
                 }
                 else
                 {
-                    w = new StreamWriter(@"C:\GalviNor\LogPrintEvent.txt");
+                    w = new StreamWriter(LogPrintEventPath);
                     w.WriteLine("Hora Evento" + System.DateTime.Now.ToString());
                 }
                 w.WriteLine(ex.Message);
@@ -146,13 +151,13 @@ namespace JalriNo.Printing.Controller
                 StreamWriter w = null;
                 esImpreso = false;
 
-                if (File.Exists(@"C:\GalviNor\LogPrintEvent.txt"))
+                if (File.Exists(LogPrintEventPath))
                 {
-                    w = File.AppendText(@"C:\GalviNor\LogPrintEvent.txt");
+                    w = File.AppendText(LogPrintEventPath);
                 }
                 else
                 {
-                    w = new StreamWriter(@"C:\GalviNor\LogPrintEvent.txt");
+                    w = new StreamWriter(LogPrintEventPath);
                     w.WriteLine("Hora Evento" + System.DateTime.Now.ToString());
                 }
 
@@ -174,10 +179,11 @@ namespace JalriNo.Printing.Controller
             var session = new GalviNor.Core.Services.ServiceSession();
             string exceptionMessage = "";
 
-            ForwarderWinWebServiceCommandClient client = new ForwarderWinWebServiceCommandClient();
+            ForwarderWinWebServiceCommandClient client = null;
 
             try
             {
+                client = new ForwarderWinWebServiceCommandClient();
                 session.SessionId = Guid.NewGuid().ToString();
                 session.UserId = Guid.NewGuid().ToString();
                 session.SystemClientId = Guid.NewGuid().ToString();
@@ -226,7 +232,8 @@ namespace JalriNo.Printing.Controller
                 t.SetApartmentState(ApartmentState.STA);
                 t.IsBackground = false;
                 t.Start(dynamicMemberList);
-                printResults = "true";
+                t.Join();
+                printResults = printError == null ? "true" : "Exception: " + printError;
             }
             catch (Exception ex)
             { printResults = "Exception: " + ex.Message; }
@@ -237,6 +244,8 @@ namespace JalriNo.Printing.Controller
         private void DoWork(object parameters)
         {
             dynamic data = parameters;
+            try
+            {
             var webBrowser = new FormHtmlDoc();
             webBrowser.Printer = (string)data.PrinterName;
             webBrowser.Browser.DocumentText = (string)data.HtmlContent;
@@ -246,6 +255,9 @@ namespace JalriNo.Printing.Controller
             {
                 Application.DoEvents();
             }
+            }
+            catch (Exception ex)
+            { printError = ex.Message; }
         }
 
 

@@ -14,7 +14,6 @@ Public Class FlowerPurchaseOrderLine
 
     Public Property Flower As ThinFlower
     Public Property StemsReturned As Integer
-    Public Property ExchangeRate As Decimal
     Public Property ProductRecipeId As Integer
     Public Property FlowerOrderLinesIdentifier As Guid?
 

@@ -14,6 +14,5 @@ Public Class HardgoodPurchaseOrderLine
 
     Public Property Hardgood As New ThinHardgood
     Public Property CurrencyCode As String
-    Public Property ExchangeRate As Decimal
 
 End Class

@@ -20,6 +20,7 @@ Public Class PurchaseOrderLine
     Public Property Amount As Decimal
     Public Property Freight As Double?
     Public Property VendorCode As String
+    Public Property ExchangeRate As Decimal
     Public Property Reference As String
     Public Property CustomerId As Integer = -1
     Public Property CustomerOwnerId As Integer

@@ -47,7 +47,7 @@ namespace JalriNo.Common.Controller
 						case 1:
 							var newInternalItem = new ObjSyncronize<internalT>()
 							{
-								Action = SyncAction.Edit,
+								Action = SyncAction.Update,
 								ItemSync = (internalT)SyncItem(itemExternal, listInternalTemp[0])
 							};
 
@@ -61,7 +61,7 @@ namespace JalriNo.Common.Controller
 
 							var newItem = new ObjSyncronize<internalT>()
 							{
-								Action = SyncAction.New,
+								Action = SyncAction.Add,
 								ItemSync = (internalT)SyncItem(itemExternal, Activator.CreateInstance(internalT_Type))
 							};
 
@@ -71,7 +71,7 @@ namespace JalriNo.Common.Controller
 
 						// Existen objetos duplicados
 						default:
-							throw new Exception("Existen empleados con EmployeeCode repetidos");
+							throw new Exception("Existen empleados con " + matchPropertyName + " repetidos");
 
 					};
 

@@ -22,7 +22,7 @@ namespace JalriNo.Application.Quality
             DBManagerSettings _dbManagerSettings = new DBManagerSettings(connectionString);
             DBManagerCommon _dbManagerCommon = new DBManagerCommon(connectionString);
 
-            StorageProvider = _dbManagerSettings.GetGeneralSettings()["StorageProvider"].ToString();
+            StorageProvider = DBManagerSettings.GetGeneralSettings()["StorageProvider"].ToString();
             
             var integratorsConnection = _dbManagerCommon.GetIntegratorConnectionsDataRow(StorageProvider);
             var IntegratorConnectionId = (int)integratorsConnection["IntegratorConnectionId"];

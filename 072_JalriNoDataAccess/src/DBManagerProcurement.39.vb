@@ -40,27 +40,21 @@ Partial Public Class DBManagerProcurement
     End Function
 
     ''' <summary>
-    ''' Brings the farm line in step with the purchase order line made from it: the order's vendor,
-    ''' and the line's boxes, pack, box code and cost per unit (a rejected order gives 0 boxes). Runs
-    ''' on the caller's command, so it commits or rolls back with the order.
+    ''' Brings the farm line in step with the purchase order line made from it: the farm line is
+    ''' now sourced from the order's vendor at the line's cost per unit. Its Boxes stay the sale's
+    ''' demand (the callers keep BoxesInPO). Runs on the caller's command, so it commits or rolls
+    ''' back with the order.
     ''' </summary>
     Protected Sub RecalculateFarmOrderLines(ByVal FarmOrderLine As FarmOrderLine, ByVal PurchaseOrder As ProductPurchaseOrder,
                                             ByVal PurchaseOrderLine As ProductPurchaseOrderLine, ByRef Command As SqlCommand)
         If FarmOrderLine Is Nothing Then Return
         FarmOrderLine.VendorId = PurchaseOrder.VendorId
-        FarmOrderLine.Boxes = If(PurchaseOrder.VendorStatus = "Rejected", 0, PurchaseOrderLine.Boxes)
-        FarmOrderLine.Pack = PurchaseOrderLine.Pack
-        FarmOrderLine.BoxCode = PurchaseOrderLine.BoxCode
         FarmOrderLine.Cost = CDec(PurchaseOrderLine.CostPerUnit)
 
         Command.CommandType = CommandType.Text
-        Command.CommandText = "UPDATE tblFarmLines SET VendorId = @VendorId, Boxes = @Boxes, Pack = @Pack, BoxCode = @BoxCode, Cost = @Cost" &
-                              " WHERE SubLineId = @SubLineId"
+        Command.CommandText = "UPDATE tblFarmLines SET VendorId = @VendorId, Cost = @Cost WHERE SubLineId = @SubLineId"
         Command.Parameters.Clear()
         Command.Parameters.AddWithValue("@VendorId", FarmOrderLine.VendorId)
-        Command.Parameters.AddWithValue("@Boxes", FarmOrderLine.Boxes)
-        Command.Parameters.AddWithValue("@Pack", FarmOrderLine.Pack)
-        Command.Parameters.AddWithValue("@BoxCode", If(CObj(FarmOrderLine.BoxCode), DBNull.Value))
         Command.Parameters.AddWithValue("@Cost", FarmOrderLine.Cost)
         Command.Parameters.AddWithValue("@SubLineId", FarmOrderLine.SubLineId)
         Command.ExecuteNonQuery()
@@ -165,7 +159,7 @@ Partial Public Class DBManagerProcurement
         Line.CostPerUnit = CDbl(Cast(DataReader("CostPerUnit"), TypeCode.Double, False))
         Line.Stems = CInt(Cast(DataReader("Stems"), TypeCode.Int32, False))
         Line.Boxes = CInt(Cast(DataReader("Boxes"), TypeCode.Int32, False))
-        Line.Cost = Line.Boxes * Line.Pack * Line.CostPerUnit
+        Line.Cost = CDbl(Cast(DataReader("Cost"), TypeCode.Double, False))
         Line.CustomerId = CInt(Cast(DataReader("CustomerId"), TypeCode.Int32, False))
         Line.SaleStandingOrderId = CInt(Cast(DataReader("SaleStandingOrderId"), TypeCode.Int32, False))
         Line.Days = GetPurchaseStandingOrderLineDays(Line.Id, POTypes.Flowers)
@@ -262,8 +256,8 @@ Partial Public Class DBManagerProcurement
         Shipment.CreatedBy = CStr(Cast(row("CreatedBy"), TypeCode.String, False))
         Shipment.ShipmentDate = CDate(Cast(row("ShipmentDate"), TypeCode.DateTime, False))
         Shipment.Comments = CStr(Cast(row("Comments"), TypeCode.String, False))
-        Shipment.AgencyCost = CDbl(Cast(row("AgencyCost"), TypeCode.Double, False))
-        Shipment.CarrierCost = CDbl(Cast(row("CarrierCost"), TypeCode.Double, False))
+        Shipment.AgencyCost = CDbl(If(Cast(row("AgencyCost"), TypeCode.Double, True), 0))
+        Shipment.CarrierCost = CDbl(If(Cast(row("CarrierCost"), TypeCode.Double, True), 0))
         Shipment.SenToCompanyId = CInt(Cast(row("SentToCompanyId"), TypeCode.Int32, False))
         If dt.Columns.Contains("DateClosed") Then Shipment.DateClosed = CDate(Cast(row("DateClosed"), TypeCode.DateTime, False))
         If dt.Columns.Contains("ClosedBy") Then Shipment.ClosedBy = CStr(Cast(row("ClosedBy"), TypeCode.String, False))

@@ -25,7 +25,7 @@ Partial Public Class DBManagerSales
     ''' Saves report items on the caller's command and transaction. Each item carries its order id
     ''' in Id, as the callers set it.
     ''' </summary>
-    Public Function SaveModificationReportItems(ByVal ModificationReportItems As List(Of ModificationReportItem), ByVal Command As SqlCommand) As Boolean
+    Public Function SaveModificationReportItems(ByVal ModificationReportItems As List(Of ModificationReportItem), ByRef Command As SqlCommand) As Boolean
         For Each OrderItems In ModificationReportItems.GroupBy(Function(item) CInt(item.Id))
             SaveModificationReportItems(OrderItems.Key, OrderItems.ToList(), Command.Connection, Command.Transaction)
         Next
@@ -43,7 +43,7 @@ Partial Public Class DBManagerSales
     ''' <summary>Logs one change. A value that is no plain value (a list of line vendors) is logged as its JSON.</summary>
     Public Function InsertOrderChange(ByVal OrderId As Integer, ByVal ChangedBy As String, ByVal FieldName As String, ByVal OldValue As Object, ByVal NewValue As Object, ByVal Product As String, ByVal LineId As Integer, ByVal StoreId As Integer, ByRef Command As SqlCommand) As Boolean
         Dim Item As New ModificationReportItem With {.CreatedBy = ChangedBy, .FieldName = FieldName, .OldValue = ChangeText(OldValue), .NewValue = ChangeText(NewValue),
-                                                     .Product = If(Product = "N/A", "", Product), .LineId = LineId, .StoreId = StoreId}
+                                                     .Product = Product, .LineId = LineId, .StoreId = StoreId}
         Return SaveModificationReportItems(OrderId, New List(Of ModificationReportItem) From {Item}, Command.Connection, Command.Transaction)
     End Function
 
@@ -149,6 +149,36 @@ Partial Public Class DBManagerSales
             End Using
         End Using
         Return Nothing
+    End Function
+
+    ''' <summary>The first tblOrders row of the customer with this PO number (and, when given, sales program and due day), read by Load; Nothing when none.</summary>
+    Private Function FindOrder(Of T)(ByVal PONumber As String, ByVal Customer As ThinCustomer, ByVal SalesProgram As SalesProgram?, ByVal DueDate As Date?, ByVal Load As Func(Of IDataReader, T)) As T
+        Dim SQL As String = "SELECT TOP 1 * FROM tblOrders WHERE CustomerId = @CustomerId AND PONumber = @PONumber"
+        If SalesProgram.HasValue Then SQL &= " AND SalesProgram = @SalesProgram"
+        If DueDate.HasValue Then SQL &= " AND CAST(DueDate AS DATE) = @DueDate"
+        Using Connection As New SqlConnection(ConnString), Command As New SqlCommand(SQL & " ORDER BY OrderId", Connection)
+            Command.Parameters.AddWithValue("@CustomerId", Customer.Id)
+            Command.Parameters.AddWithValue("@PONumber", If(CType(PONumber, Object), DBNull.Value))
+            If SalesProgram.HasValue Then Command.Parameters.AddWithValue("@SalesProgram", CInt(SalesProgram.Value))
+            If DueDate.HasValue Then Command.Parameters.AddWithValue("@DueDate", DueDate.Value.Date)
+            Connection.Open()
+            Using Reader As SqlDataReader = Command.ExecuteReader()
+                If Reader.Read() Then Return Load(Reader)
+            End Using
+        End Using
+        Return Nothing
+    End Function
+
+    Public Function GetSaleOrder(ByVal PONumber As String, ByVal Customer As ThinCustomer) As SaleOrder
+        Return FindOrder(PONumber, Customer, Nothing, Nothing, Function(Reader) LoadSaleOrder(Reader))
+    End Function
+
+    Public Function GetSaleOrder(ByVal PONumber As String, ByVal SalesProgram As SalesProgram, ByVal DueDate As Date, ByVal Customer As ThinCustomer) As SaleOrder
+        Return FindOrder(PONumber, Customer, SalesProgram, DueDate, Function(Reader) LoadSaleOrder(Reader))
+    End Function
+
+    Public Function GetThinSaleOrder(ByVal PONumber As String, ByVal SalesProgram As SalesProgram, ByVal DueDate As Date, ByVal Customer As ThinCustomer) As ThinSaleOrder
+        Return FindOrder(PONumber, Customer, SalesProgram, DueDate, Function(Reader) LoadThinSaleOrder(Reader, ""))
     End Function
 
     Protected Function LoadThinStoreOrder(ByVal DataReader As IDataReader) As ThinStoreOrder

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 ' DBManagerSettings is the name that 072 (and 064, 068, 073, 096) give to the settings manager
 ' DataManagerSettings (073's DataManagerSettings.vb, compiled into this assembly). This class adds
 ' only what its callers use and DataManagerSettings lacks: the General settings, transaction times,
-' the MRP switch, and reads/writes that run on the caller's command (and its transaction).
+' the MRP switch, and reads/writes that run on the caller's command (and its transaction), as 072, 073 and 096 call them.
 Public Class DBManagerSettings
     Inherits DataManagerSettings
 
@@ -54,19 +54,24 @@ Public Class DBManagerSettings
         Return dr IsNot Nothing AndAlso Not IsDBNull(dr("AllowBomGeneration")) AndAlso CBool(dr("AllowBomGeneration"))
     End Function
 
-    Public Shared Overloads Function GetInventorySettings(ByVal Command As SqlCommand) As DataRow
+    ''' <summary>GetProductSettings as the callers of DBManagerSettings (072, 073, 093, 096) name it and call it, on an instance.</summary>
+    Public Function GetProductsSettings() As DataRow
+        Return GetProductSettings()
+    End Function
+
+    Public Overloads Function GetInventorySettings(ByVal Command As SqlCommand) As DataRow
         Return GetSettingsRow("SELECT * FROM [Settings.Inventory] WHERE Id = 0", Command)
     End Function
 
-    Public Shared Overloads Function GetAccountingSettings(ByVal Command As SqlCommand) As DataRow
+    Public Overloads Function GetAccountingSettings(ByVal Command As SqlCommand) As DataRow
         Return GetSettingsRow("SELECT * FROM [Settings.Accounting] WHERE Id = 0", Command)
     End Function
 
-    Public Shared Overloads Function GetShipmentSettings(ByVal Command As SqlCommand) As DataRow
+    Public Overloads Function GetShipmentSettings(ByVal Command As SqlCommand) As DataRow
         Return GetSettingsRow("SELECT * FROM [Settings.Shipment] WHERE Id = 0", Command)
     End Function
 
-    Public Shared Function GetProcurementSettingsRackSpaces(ByVal Command As SqlCommand) As Integer?
+    Public Function GetProcurementSettingsRackSpaces(ByVal Command As SqlCommand) As Integer?
         Dim dr As DataRow = GetSettingsRow("SELECT RackSpaces FROM [Settings.Procurement] WHERE Id = 0", Command)
         If dr Is Nothing OrElse IsDBNull(dr("RackSpaces")) Then Return Nothing
         Return CInt(dr("RackSpaces"))
@@ -77,13 +82,22 @@ Public Class DBManagerSettings
             UpdateInventoryBoxIdentifierCounter(CInt(BoxIdentifierCounter))
             Return
         End If
+        UpdateInventoryCounter("BoxIdentifierCounter", BoxIdentifierCounter, Command)
+    End Sub
+
+    ''' <summary>Stores the last flowers-inventory box id handed out (GetInventorySettings' FlowersInventoryBoxId), on the caller's command.</summary>
+    Public Sub UpdateInventoryFlowersInventoryBoxId(ByVal FlowersInventoryBoxId As Long, ByRef Command As SqlCommand)
+        UpdateInventoryCounter("FlowersInventoryBoxId", FlowersInventoryBoxId, Command)
+    End Sub
+
+    Private Shared Sub UpdateInventoryCounter(ByVal Column As String, ByVal Value As Long, ByVal Command As SqlCommand)
         Dim CommandText As String = Command.CommandText
         Try
-            Command.CommandText = "UPDATE [Settings.Inventory] SET BoxIdentifierCounter = @BoxIdentifierCounter WHERE Id = 0"
-            Command.Parameters.AddWithValue("@BoxIdentifierCounter", BoxIdentifierCounter)
+            Command.CommandText = "UPDATE [Settings.Inventory] SET " & Column & " = @Counter WHERE Id = 0"
+            Command.Parameters.AddWithValue("@Counter", Value)
             Command.ExecuteNonQuery()
         Finally
-            Command.Parameters.RemoveAt("@BoxIdentifierCounter")
+            Command.Parameters.RemoveAt("@Counter")
             Command.CommandText = CommandText
         End Try
     End Sub

@@ -85,7 +85,7 @@ Partial Public Class DataManagerAccounting
                 SuggestedCost /= RecipeDt.Rows.Count()
             End If
 
-        ElseIf POType.Value = POTypes.FlowerPO Then
+        ElseIf POType.Value = POTypes.Flowers Then
 
             ' This uses the same matching rules as the recipe branch. A weekly cost always wins
             ' over the base cost.
@@ -147,11 +147,11 @@ Partial Public Class DataManagerAccounting
         ' Any other status adds no condition, so invoiced and uninvoiced lines both come back.
         If Status = AccountPayableAuditStatus.All Then
             Sql &= " AND AccountPayableLineId IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.Returned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.NotReturned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-        ElseIf Status = AccountPayableAuditStatus.WithoutInvoice Then
+        ElseIf Status = AccountPayableAuditStatus.Pending Then
             Sql &= " AND AccountPayableLineId IS NULL "
         End If
 
@@ -178,11 +178,11 @@ Partial Public Class DataManagerAccounting
 
         If Status = AccountPayableAuditStatus.All Then
             Sql &= " AND AccountPayableLineId IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.Returned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.NotReturned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-        ElseIf Status = AccountPayableAuditStatus.WithoutInvoice Then
+        ElseIf Status = AccountPayableAuditStatus.Pending Then
             Sql &= " AND AccountPayableLineId IS NULL "
         End If
 
@@ -225,11 +225,11 @@ Partial Public Class DataManagerAccounting
 
         If Status = AccountPayableAuditStatus.All Then
             Sql &= " AND AccountPayableLineId IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.Returned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.NotReturned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-        ElseIf Status = AccountPayableAuditStatus.WithoutInvoice Then
+        ElseIf Status = AccountPayableAuditStatus.Pending Then
             Sql &= " AND AccountPayableLineId IS NULL "
         End If
 
@@ -253,11 +253,11 @@ Partial Public Class DataManagerAccounting
 
         If Status = AccountPayableAuditStatus.All Then
             Sql &= " AND AccountPayableLineId IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.Returned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-        ElseIf Status = AccountPayableAuditStatus.NotReturned Then
+        ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
             Sql &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-        ElseIf Status = AccountPayableAuditStatus.WithoutInvoice Then
+        ElseIf Status = AccountPayableAuditStatus.Pending Then
             Sql &= " AND AccountPayableLineId IS NULL "
         End If
 

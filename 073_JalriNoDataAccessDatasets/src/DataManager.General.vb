@@ -232,7 +232,7 @@ Public Class DataManagerGeneral
                 obj = -1
             End If
         Else
-            obj = Convert.ChangeType(Expression, ExpectedType)
+            obj = System.Convert.ChangeType(Expression, ExpectedType)
         End If
 
         Return obj
@@ -940,7 +940,7 @@ Public Class DataManagerGeneral
                 Dim dtResult As New DataTable()
                 dtResult.TableName = dataTableName
                 Dim columns As List(Of String) = JsonConvert.DeserializeObject(Of JArray)(values("Columns").ToString()).ToObject(Of List(Of String))()
-                Dim dataColumns As Data.DataColumn() = columns.Select(Function(x) New System.Data.DataColumn(x.Trim())).ToArray()
+                Dim dataColumns As System.Data.DataColumn() = columns.Select(Function(x) New System.Data.DataColumn(x.Trim())).ToArray()
                 dtResult.Columns.AddRange(dataColumns)
                 Dim rows As Object = JsonConvert.DeserializeObject(Of JArray)(values("Rows").ToString()).ToObject(Of List(Of List(Of Object))).ToArray()
                 For Each row As List(Of Object) In rows

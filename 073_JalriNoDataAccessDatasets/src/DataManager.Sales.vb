@@ -608,13 +608,6 @@ Partial Public Class DataManagerSales
     End Sub
 
     ''' <summary>
-    ''' Wraps the name in brackets and doubles any closing bracket, so a]b becomes [a]]b].
-    ''' </summary>
-    Private Shared Function QuoteColumnName(ColumnName As String) As String
-        Return "[" & ColumnName.Replace("]", "]]") & "]"
-    End Function
-
-    ''' <summary>
     ''' Turns Nothing into DBNull so the parameter is sent as SQL NULL. Any other value, DBNull
     ''' included, is returned unchanged.
     ''' </summary>

@@ -428,13 +428,4 @@ Partial Public Class DataManagerShipping
         Return HTML
     End Function
 
-    ''' <summary>
-    ''' Convert.ToString turns Nothing and DBNull into an empty string, so missing fields render
-    ''' blank instead of throwing. HtmlEncode escapes &lt;, &gt;, &amp;, and quotes, which keeps
-    ''' data text from adding markup or forming the "&lt;src&gt;" placeholder.
-    ''' </summary>
-    Private Shared Function EncodeHtmlText(value As Object) As String
-        Return WebUtility.HtmlEncode(Convert.ToString(value))
-    End Function
-
 End Class

@@ -275,11 +275,11 @@ Partial Public Class DataManagerAccounting
 
 			If Status = AccountPayableAuditStatus.All Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL "
-			ElseIf Status = AccountPayableAuditStatus.Closed Then
+			ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-			ElseIf Status = AccountPayableAuditStatus.Open Then
+			ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-			ElseIf Status = AccountPayableAuditStatus.View_Pendings Then
+			ElseIf Status = AccountPayableAuditStatus.Pending Then
 				str_Query &= " AND AccountPayableLineId IS NULL "
 			End If
 		End If
@@ -308,11 +308,11 @@ Partial Public Class DataManagerAccounting
 
 			If Status = AccountPayableAuditStatus.All Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL "
-			ElseIf Status = AccountPayableAuditStatus.Closed Then
+			ElseIf Status = AccountPayableAuditStatus.AuditedAndClosed Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NOT NULL "
-			ElseIf Status = AccountPayableAuditStatus.Open Then
+			ElseIf Status = AccountPayableAuditStatus.AuditedAndOpened Then
 				str_Query &= " AND AccountPayableLineId IS NOT NULL AND AuditDateClosed IS NULL "
-			ElseIf Status = AccountPayableAuditStatus.View_Pendings Then
+			ElseIf Status = AccountPayableAuditStatus.Pending Then
 				str_Query &= " AND AccountPayableLineId IS NULL "
 			End If
 		End If

@@ -19,6 +19,14 @@ Partial Public Class DataManagerAccounting
         Discount
     End Enum
 
+    ' tblAccountsPayablesAndPayments.PaymentType, as the payments report names them.
+    Public Enum PaymentTypes As Integer
+        Credit = 0
+        OpenCredit = 1
+        Payment = 2
+        Discount = 3
+    End Enum
+
     Public Enum EDIPaymentStatus
         All = -1
         Pending
@@ -70,7 +78,7 @@ Partial Public Class DataManagerAccounting
                     ObjCommand.CommandText = " UPDATE tblFlowerOrderLines SET AccountPayableLineId = NULL " & _
                                                 " WHERE POLineId = " & Row("POLineId").ToString
 
-                ElseIf Row("POType") = POTypes.ProductOrder Then
+                ElseIf Row("POType") = POTypes.Products Then
 
                     ObjCommand.CommandText = " UPDATE tblProductOrderLines SET AccountPayableLineId = NULL " & _
                                                 " WHERE POLineId = " & Row("POLineId").ToString

@@ -513,19 +513,6 @@ Partial Public Class DataManagerAccounting
         Return Value
     End Function
 
-    ''' <summary>
-    ''' Each comma-separated entry must parse as an Integer, or a FormatException propagates before
-    ''' any SQL runs. The output is the entries rewritten as plain integers, so " 3, 07,12" becomes
-    ''' "3,7,12". An empty string throws as well.
-    ''' </summary>
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim parts As String() = Ids.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Integer.Parse(parts(i).Trim()).ToString()
-        Next
-        Return String.Join(",", parts)
-    End Function
-
 
 #End Region
 

@@ -5,7 +5,7 @@ Imports JalriNo.Inventory.BusinessEntities
 ''' reporting stage.
 ''' </summary> 
 Public Class DataManagerAccountingReports
-    Inherits DataAccess.DataManagerCommon
+    Inherits DataManagerCommon
 
     Public Sub New(ByVal ConnectionString As String)
         MyBase.New(ConnectionString)

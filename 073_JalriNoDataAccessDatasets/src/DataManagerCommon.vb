@@ -8,6 +8,15 @@ Imports iTextSharp.text.pdf
 Public Class DataManagerCommon
     Protected connString As String
     Protected GlobalConnString As String
+    ' The managers' pieces read the connection string kept in connString under these other names too.
+    Protected ConnectionString, _ConnectionString, DBConnectionString, dbCnnString, CnnString, strConnString, gs_ConnectionString, _strConn, _
+              CONNECTION_STRING, strConn, _sConnString, _ApplicationConfiguration, ConnectionStr, StringConnection, mstrConnectionString, msAppConnStr, _
+              Conexion, mvConnectionString, gConnStr, Connection, Connect, cnSQLStirng, _MainConnectionString, _connstring, _
+              VendorId, TokenValue, SqlConnString, Session, Parameters, ConnectionStringBackOffice, ApplicationKey, AppUser, _
+              mConnectionString, MyConnectionString, strConnectionString, dbConnection, con_SQLString, _SqlConnectionString, DataSourceClean, DBNAME, _
+              globalConnStr, _conn, _cnWebFlowerMaterials, Database, DB_CONNECTION_NAME, Constr, ConnectionStringGlobal, gBDConnectionString, _
+              STRCONNECTION, KeyConnectionString, strConnectionStringOLEDB, m_SqlConnectionString, conString, _dataSource, Config, _
+              AppUserB2B, GetCnInsite As String
     Public Const IntNullValue As Integer = -1
 
     Public Class SearchParam
@@ -204,8 +213,30 @@ Public Class DataManagerCommon
     Public Sub New(ByVal ConnectionString As String, Optional ByVal GlobalConnectionString As String = "")
         connString = ConnectionString
         GlobalConnString = GlobalConnectionString
+        Me.ConnectionString = connString : Me._ConnectionString = connString : Me.DBConnectionString = connString : Me.dbCnnString = connString : Me.CnnString = connString : Me.strConnString = connString
+        Me.gs_ConnectionString = connString : Me._strConn = connString : Me.CONNECTION_STRING = connString : Me.strConn = connString : Me._sConnString = connString : Me._ApplicationConfiguration = connString
+        Me.ConnectionStr = connString : Me.StringConnection = connString : Me.mstrConnectionString = connString : Me.msAppConnStr = connString : Me.Conexion = connString : Me.mvConnectionString = connString
+        Me.gConnStr = connString : Me.Connection = connString : Me.Connect = connString : Me.cnSQLStirng = connString : Me._MainConnectionString = connString : Me._connstring = connString
+        Me.VendorId = connString : Me.TokenValue = connString : Me.SqlConnString = connString : Me.Session = connString : Me.Parameters = connString : Me.ConnectionStringBackOffice = connString
+        Me.ApplicationKey = connString : Me.AppUser = connString : Me.mConnectionString = connString : Me.MyConnectionString = connString : Me.strConnectionString = connString : Me.dbConnection = connString
+        Me.con_SQLString = connString : Me._SqlConnectionString = connString : Me.DataSourceClean = connString : Me.DBNAME = connString : Me.globalConnStr = connString : Me._conn = connString
+        Me._cnWebFlowerMaterials = connString : Me.Database = connString : Me.DB_CONNECTION_NAME = connString : Me.Constr = connString : Me.ConnectionStringGlobal = connString : Me.gBDConnectionString = connString
+        Me.STRCONNECTION = connString : Me.KeyConnectionString = connString : Me.strConnectionStringOLEDB = connString : Me.m_SqlConnectionString = connString : Me.conString = connString : Me._dataSource = connString
+        Me.Config = connString : Me.AppUserB2B = connString : Me.GetCnInsite = connString
     End Sub
 #End Region
+
+    Protected Function GetConnString() As String
+        Return connString
+    End Function
+
+    Protected Function GetConnectionString() As String
+        Return connString
+    End Function
+
+    Protected Function BuildConnString(ByVal UseGlobal As Boolean) As String
+        Return If(UseGlobal, GlobalConnString, connString)
+    End Function
 
     Public Function GetDateNowApplyingOffsetTimeZone() As String
 
@@ -466,7 +497,7 @@ Public Class DataManagerCommon
         Dim Model As ActiveProductModel = GetActiveProductModel()
         Dim strSql As String
 
-        If Model = ActiveProductModel.FloraFacile Then
+        If Model = ActiveProductModel.OldModel Then
             strSql = " SELECT " + Pk + "," + Name + " " + _
                         IIf(Pk = Name, " AS FieldName ", "") + _
                         " FROM " + TableName
@@ -515,9 +546,9 @@ Public Class DataManagerCommon
         End Try
 
         If Model = 0 Then
-            Return ActiveProductModel.FloraFacile
+            Return ActiveProductModel.OldModel
         Else
-            Return ActiveProductModel.PlantWareHouse
+            Return ActiveProductModel.NewProductModel
         End If
     End Function
 
@@ -641,7 +672,7 @@ Public Class DataManagerCommon
         Dim store As String = DtInformation.Rows(0)("StoreNumber")
         Dim invoice As String = DtInformation.Rows(0)("Invoice")
         Dim dateInvoiced As String = Convert.ToDateTime(DtInformation.Rows(0)("DateInvoiced")).ToShortDateString
-        Dim Font12 As New Font(Font.FontFamily.HELVETICA, 12, Font.BOLD)
+        Dim Font12 As New Font(Font.HELVETICA, 12, Font.BOLD)
         Dim Criteria1 = {
                          New PdfPCell(MyImage),
                          New PdfPCell(New Phrase("STORE", New Font(Font12))),
@@ -693,7 +724,7 @@ Public Class DataManagerCommon
         Dim row As DataRow = dmcompanies.GetCompanyInfo(CompanyId).Rows(0)
         PdfTbl.SetWidths({120, 180, 110})
         PdfTbl.TotalWidth = 650
-        Dim Font12 As New Font(Font.FontFamily.HELVETICA, 11, Font.NORMAL)
+        Dim Font12 As New Font(Font.HELVETICA, 11, Font.NORMAL)
         Dim shipto = dtInformation.Rows(0)("ShipTo").ToString.Split("_")(0) + Environment.NewLine +
                     dtInformation.Rows(0)("ShipTo").ToString.Split("_")(1) + Environment.NewLine +
                     dtInformation.Rows(0)("ShipTo").ToString.Split("_")(2)
@@ -721,7 +752,7 @@ Public Class DataManagerCommon
 
 
 
-        Dim Font12Bold As New Font(Font.FontFamily.HELVETICA, 12, Font.BOLD)
+        Dim Font12Bold As New Font(Font.HELVETICA, 12, Font.BOLD)
         Dim Criteria3 = {
                          New PdfPCell(New Phrase("Vendor Number", New Font(Font12Bold))),
                          New PdfPCell(New Phrase("P.O #", New Font(Font12Bold))),
@@ -773,7 +804,7 @@ Public Class DataManagerCommon
 
         PdfTbl.TotalWidth = 750
 
-        Dim Font12Bold As New Font(Font.FontFamily.HELVETICA, 12, Font.BOLD)
+        Dim Font12Bold As New Font(Font.HELVETICA, 12, Font.BOLD)
         Dim Criteria1 = {
                          New PdfPCell(New Phrase("Code", New Font(Font12Bold))),
                          New PdfPCell(New Phrase("Description", New Font(Font12Bold))),
@@ -796,7 +827,7 @@ Public Class DataManagerCommon
         Dim row1 As PdfPRow = New PdfPRow(Criteria1)
         PdfTbl.Rows.Add(row1)
 
-        Dim Font10 As New Font(Font.FontFamily.HELVETICA, 10, Font.NORMAL)
+        Dim Font10 As New Font(Font.HELVETICA, 10, Font.NORMAL)
         Dim Criteria2() As PdfPCell
         Dim invoice As String = dtInformation.Rows(0)("Invoice")
         Dim dt = dm.GetAlreZaInvoiceTotals(invoice)

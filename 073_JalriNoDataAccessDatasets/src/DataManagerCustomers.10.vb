@@ -133,7 +133,7 @@ Partial Public Class DataManagerCustomers
         SQL = SQL + " qryAllProducts ON"
         SQL = SQL + " tblCustomerRecipeIdentifiers.RecipeId = qryAllProducts.Code"
         SQL = SQL + " WHERE tblCustomerRecipeIdentifiers.Slot = @Slot"
-        SQL = SQL + " ORDER BY " & FormatOrderBy(SortBy, SortMode)
+        SQL = SQL + FormatOrderBy(SortBy, SortMode)
 
         dtProducts = FillDataTable(SQL, New SqlParameter("@Slot", If(Slot, String.Empty)))
 
@@ -174,7 +174,7 @@ Partial Public Class DataManagerCustomers
         SQL = SQL + " tblCustomerRecipeIdentifiers.RecipeId = qryAllProducts.Code"
         ' Only rows with no CustomerId, as in GetCustomerRecipeIdentifiers.
         SQL = SQL + " WHERE tblCustomerRecipeIdentifiers.CustomerGroupId = " & CustomerGroupId.ToString & " AND tblCustomerRecipeIdentifiers.Slot = @Slot AND tblCustomerRecipeIdentifiers.CustomerId IS NULL "
-        SQL = SQL + " ORDER BY " & FormatOrderBy(SortBy, SortMode)
+        SQL = SQL + FormatOrderBy(SortBy, SortMode)
 
         dtProducts = FillDataTable(SQL, New SqlParameter("@Slot", If(Slot, String.Empty)))
 
@@ -224,7 +224,7 @@ Partial Public Class DataManagerCustomers
             SQL = SQL + " OR qryAllProducts.Name LIKE '%' + @SearchText + '%')"
             SearchParameters.Add(New SqlParameter("@SearchText", SearchParam.SearchText.ToString))
         End If
-        SQL = SQL + " ORDER BY " + FormatOrderBy(SearchParam.SortBy.ToString, SearchParam.SortMode.ToString)
+        SQL = SQL + FormatOrderBy(SearchParam.SortBy.ToString, SearchParam.SortMode.ToString)
         ' The parameter array may be empty when no text filter was added.
         dtProducts = FillDataTable(SQL, SearchParameters.ToArray())
 
@@ -261,7 +261,7 @@ Partial Public Class DataManagerCustomers
         SQL = SQL + " qryCustomers ON qryCustomerRecipeIdentifiers.CustomerId = qryCustomers.CustomerId"
         ' Here CustomerIds holds CustomerRecipeIdentifierId values, not customer ids.
         SQL = SQL + " WHERE qryCustomerRecipeIdentifiers.CustomerRecipeIdentifierId IN (" + FormatIdList(SearchParam.CustomerIds.ToString) + ")"
-        SQL = SQL + " ORDER BY " + FormatOrderBy(SearchParam.SortBy.ToString, SearchParam.SortMode.ToString)
+        SQL = SQL + FormatOrderBy(SearchParam.SortBy.ToString, SearchParam.SortMode.ToString)
 
         Dim dtProducts As DataTable = GetDataTable(SQL)
         Return dtProducts
@@ -779,47 +779,6 @@ Partial Public Class DataManagerCustomers
             End Using
         End Using
         Return dt
-    End Function
-
-    ''' <summary>
-    ''' Re-emits a comma-separated id list with every entry parsed as an integer, so only numbers
-    ''' reach the IN text. " 3, 07,12" becomes "3,7,12". An empty or null list, an empty entry such
-    ''' as "3,,4", or a non-numeric entry throws FormatException; values beyond Integer throw
-    ''' OverflowException.
-    ''' </summary>
-    Private Shared Function FormatIdList(ByVal Ids As String) As String
-        Dim Items() As String = If(Ids, String.Empty).Split(","c)
-        For i As Integer = 0 To Items.Length - 1
-            Items(i) = Integer.Parse(Items(i).Trim(), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", Items)
-    End Function
-
-    ''' <summary>
-    ''' Turns a caller-supplied sort column into quoted identifiers, so only a column reference and
-    ''' an optional direction reach the ORDER BY text. Each dot-separated part is bracketed on its
-    ''' own: "tblX.[Name]" with "desc" becomes "[tblX].[Name] desc".
-    ''' </summary>
-    Private Shared Function FormatOrderBy(ByVal SortBy As String, ByVal SortMode As String) As String
-        Dim Parts() As String = If(SortBy, String.Empty).Split("."c)
-        Using Builder As New SqlCommandBuilder()
-            For i As Integer = 0 To Parts.Length - 1
-                Dim Part As String = Parts(i).Trim()
-                ' Already bracketed parts are unquoted first, because quoting "[Name]" again would
-                ' escape the brackets into the identifier itself.
-                If Part.Length >= 2 AndAlso Part.StartsWith("[") AndAlso Part.EndsWith("]") Then
-                    Part = Builder.UnquoteIdentifier(Part)
-                End If
-                Parts(i) = Builder.QuoteIdentifier(Part)
-            Next
-        End Using
-        Dim Mode As String = If(SortMode, String.Empty).Trim()
-        ' Only ASC, DESC (any case) or an empty mode are accepted; anything else throws
-        ' ArgumentException before any SQL runs.
-        If Mode <> "" AndAlso Not Mode.Equals("ASC", StringComparison.OrdinalIgnoreCase) AndAlso Not Mode.Equals("DESC", StringComparison.OrdinalIgnoreCase) Then
-            Throw New ArgumentException("Invalid sort mode.", "SortMode")
-        End If
-        Return String.Join(".", Parts) & " " & Mode
     End Function
 
 End Class

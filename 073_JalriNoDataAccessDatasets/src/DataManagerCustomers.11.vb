@@ -432,6 +432,25 @@ Partial Public Class DataManagerCustomers
         Return StoreCategory
     End Function
 
+    ''' <summary>The customer's shipping label type (tblCustomers.ShippingLabelTypeId), -1 when the customer has none.</summary>
+    Public Function GetShippingLabelTypeId(ByVal CustomerId As Integer) As Integer
+        Using objConnection As New SqlConnection(Me._conn), objCommand As New SqlCommand("SELECT ShippingLabelTypeId FROM tblCustomers WHERE CustomerId = @CustomerId", objConnection)
+            objCommand.Parameters.AddWithValue("@CustomerId", CustomerId)
+            objConnection.Open()
+            Dim Value As Object = objCommand.ExecuteScalar()
+            If Value Is Nothing OrElse Value Is DBNull.Value Then Return -1
+            Return CInt(Value)
+        End Using
+    End Function
+
+    ''' <summary>The variance days set on the customer's recipe identifier for the slot, Nothing when none is set.</summary>
+    Public Function GetVarianceDaysRecipeIdentifier(ByVal CustomerId As Integer, ByVal Slot As String) As Integer?
+        Dim dt As DataTable = FillDataTable("SELECT TOP 1 VarianceDays FROM tblCustomerRecipeIdentifiers WHERE CustomerId = @CustomerId AND Slot = @Slot AND VarianceDays IS NOT NULL",
+                                           New SqlParameter("@CustomerId", CustomerId), New SqlParameter("@Slot", If(Slot, String.Empty)))
+        If dt.Rows.Count = 0 Then Return Nothing
+        Return CInt(dt.Rows(0)(0))
+    End Function
+
     ''' <summary>
     ''' Gets the CustomerGroups CalendarPeriods that are linked to a particular Year
     ''' </summary>

@@ -5,7 +5,7 @@ Imports JalriNo.Inventory.BusinessEntities
 ''' Flowers reporting stage.
 ''' </summary> 
 Public Class DataManagerFlowersReports
-    Inherits DataAccess.DataManagerCommon
+    Inherits DataManagerCommon
 
     ''' <summary>
     ''' Create a DataManagerFlowersReports object.

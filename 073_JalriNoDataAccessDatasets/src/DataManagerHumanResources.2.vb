@@ -24,7 +24,7 @@ Partial Public Class DataManagerHumanResources
                                     ByVal StudyLevelId As Integer, ByVal Major As String, ByVal Training As String, ByVal arrInsurances() As Integer, _
                                     ByVal arrRetirementId() As Integer, ByVal arrEmployeeCont() As Single, _
                                     ByVal arrEmployeeContType() As Integer, ByVal EmployeeCode As String, ByVal EmployeeKey As String) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Call FormatToSQL(FirstName)
@@ -224,7 +224,7 @@ Partial Public Class DataManagerHumanResources
     End Function
 
     Public Function DeleteEmployee(ByVal Id As Integer) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Dim ts As SqlTransaction
@@ -283,7 +283,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function InsertInsurance(ByVal CompanyId As Integer, ByRef InsuranceId As Integer, ByVal Name As String, ByVal VendorId As Integer, ByVal Premium As Single, _
                                     ByVal EmployerContribution As Single, ByVal PayType As Integer, ByVal DateEligible As Integer, ByVal Comments As String) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Call FormatToSQL(Name)
@@ -310,7 +310,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function UpdateInsurance(ByVal CompanyId As Integer, ByVal InsuranceId As Integer, ByVal Name As String, ByVal VendorId As Integer, ByVal Premium As Single, _
                                     ByVal EmployerContribution As Single, ByVal PayType As Integer, ByVal DateEligible As Integer, ByVal Comments As String) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
 
@@ -342,7 +342,7 @@ Partial Public Class DataManagerHumanResources
         End Try
     End Function
     Public Function DeleteInsurance(ByVal Id As Integer) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Try
@@ -374,7 +374,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function InsertRetirementPlan(ByVal CompanyId As Integer, ByRef RetirementId As Integer, ByVal Name As String, ByVal EmployeeContribution As Single, ByVal EmployerContribution As Single, _
                                     ByVal MaxEmployeeContribution As Single, ByVal MaxEmployerContribution As Single, ByVal DateEligible As Integer, ByVal Comments As String) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Call FormatToSQL(Name)
@@ -402,7 +402,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function UpdateRetirementPlan(ByVal CompanyId As Integer, ByVal RetirementId As Integer, ByVal Name As String, ByVal EmployeeContribution As Single, ByVal EmployerContribution As Single, _
                                     ByVal MaxEmployeeContribution As Single, ByVal MaxEmployerContribution As Single, ByVal DateEligible As Integer, ByVal Comments As String) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
 
@@ -434,7 +434,7 @@ Partial Public Class DataManagerHumanResources
         End Try
     End Function
     Public Function DeleteRetirementPlan(ByVal Id As Integer) As Boolean
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand = New SqlCommand
         Dim sSQL As String
         Try
@@ -466,7 +466,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function InsertAbsence(ByRef Id As Integer, ByVal CompanyId As Integer, ByVal Name As String) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
         Id = Me.GetNextID("tblAbsenceTypes", "AbsenceTypeId")
         sSQL = "INSERT INTO tblAbsenceTypes (AbsenceTypeId, CompanyId, Name) VALUES "
@@ -486,7 +486,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function UpdateAbsence(ByVal Id As Integer, ByVal Name As String) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
 
         sSQL = "UPDATE tblAbsenceTypes SET Name = '" & Name.Replace("'", "`") & "'"
@@ -506,7 +506,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function DeleteAbsence(ByVal Id As Integer) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
 
         sSQL = "DELETE FROM tblAbsenceTypes WHERE AbsenceTypeId = " & Id.ToString
@@ -535,7 +535,7 @@ Partial Public Class DataManagerHumanResources
 
     Public Function InsertEmployeeAbsence(ByRef Id As Integer, ByVal EmployeeId As Integer, ByVal AbsenceTypeId As Integer, ByVal StartDate As String, ByVal FinishDate As String, ByVal Comments As String, ByVal CreatedBy As String) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
         Dim DateCreated As String = Date.Now.ToString
         Id = Me.GetNextID("tblAbsences", "Id", "EmployeeId", EmployeeId.ToString)
@@ -563,7 +563,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function UpdateEmployeeAbsence(ByVal Id As Integer, ByVal EmployeeId As Integer, ByVal AbsenceTypeId As Integer, ByVal StartDate As String, ByVal FinishDate As String, ByVal Comments As String) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
 
         Call FormatToSQL(StartDate)
@@ -591,7 +591,7 @@ Partial Public Class DataManagerHumanResources
     End Function
     Public Function DeleteEmployeeAbsence(ByVal EmployeeId As Integer, ByVal Id As Integer) As Boolean
         Dim sSQL As String
-        Dim Conn As SqlConnection = New SqlConnection(DataManagerHumanResources.ConnString)
+        Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
 
         sSQL = "DELETE FROM tblAbsences WHERE (Id = " & Id.ToString & ")AND(EmployeeId = " & EmployeeId.ToString & ")"

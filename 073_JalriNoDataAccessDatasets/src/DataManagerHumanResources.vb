@@ -50,14 +50,6 @@ Partial Public Class DataManagerHumanResources
         Return objDtRes
 
     End Function
-    Private Function OrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
-        Dim parts() As String = SortBy.Split("."c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = "[" & parts(i).Trim.TrimStart("["c).TrimEnd("]"c).Replace("]", "]]") & "]"
-        Next
-        Dim strMode As String = If(String.Equals(If(SortMode, "").Trim, "DESC", StringComparison.OrdinalIgnoreCase), "DESC", "ASC")
-        Return String.Join(".", parts) & " " & strMode
-    End Function
     Private Function IntegerList(ByVal Ids As String) As String
         Dim parts() As String = Ids.Split(","c)
         For i As Integer = 0 To parts.Length - 1

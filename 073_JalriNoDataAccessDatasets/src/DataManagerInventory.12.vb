@@ -95,14 +95,6 @@ Partial Public Class DataManagerInventory
         Return GetDataTable(SQL)
     End Function
 
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim Values As New List(Of String)
-        For Each Item As String In Ids.Split(","c)
-            Values.Add(Long.Parse(Item).ToString)
-        Next
-        Return String.Join(",", Values)
-    End Function
-
     Public Function GetFlowerInventoryLinesAvailableBoxes(ByVal Inventory As String, ByVal SearchText As String, _
                                                           ByVal AgeFilter As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQL As String = ""

@@ -52,11 +52,11 @@ Partial Public Class DataManagerInventory
                 Dim OrderId As Integer = CInt(drPurchaseOrder("FlowerOrderId"))
 
                 Select Case POId
-                    Case POTypes.Flower
+                    Case POTypes.Flowers
                         dtPurchaseOrderLines = dmProcurement.GetFlowerOrderLines(OrderId, cmd)
-                    Case POTypes.Product
+                    Case POTypes.Products
                         dtPurchaseOrderLines = dmProcurement.GetProductOrderLines(OrderId, cmd)
-                    Case POTypes.Hardgood
+                    Case POTypes.Hardgoods
                         dtPurchaseOrderLines = dmProcurement.GetHardgoodOrderLines(OrderId, cmd)
                 End Select
 
@@ -91,35 +91,35 @@ Partial Public Class DataManagerInventory
                 If Not AccountingDefaultSetting Is Nothing Then
                     ' Payables are touched only in ShipmentRecieve invoice mode. In other modes,
                     ' receiving just stamps dates and writes the change log.
-                    If AccountingDefaultSetting("PurchaseOrdersInvoiceMode") = PurchaseOrderInvoiceMode.ShipmentRecieve Then
+                    If AccountingDefaultSetting("PurchaseOrdersInvoiceMode") = PurchaseOrdersInvoiceMode.ShipmentRecieve Then
                         Select Case POId
-                            Case POTypes.Flower
-                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Flower, cmd)
-                            Case POTypes.Product
-                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Product, cmd)
-                            Case POTypes.Hardgood
-                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Hardgood, cmd)
+                            Case POTypes.Flowers
+                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Flowers, cmd)
+                            Case POTypes.Products
+                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Products, cmd)
+                            Case POTypes.Hardgoods
+                                APId = dmAccounting.GetAccountPayableId(OrderId, POTypes.Hardgoods, cmd)
                         End Select
 
                         ' -1 means the order has no payable yet, so one is inserted. Otherwise the
                         ' existing payable is refreshed from the current lines.
                         If APId <> -1 Then
                             Select Case POId
-                                Case POTypes.Flower
-                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Flower, UserName, dtPurchaseOrderLines, cmd)
-                                Case POTypes.Product
-                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Product, UserName, dtPurchaseOrderLines, cmd)
-                                Case POTypes.Hardgood
-                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Hardgood, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Flowers
+                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Flowers, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Products
+                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Products, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Hardgoods
+                                    result = dmAccounting.UpdateAccountPayableFromPO(APId, OrderId, POTypes.Hardgoods, UserName, dtPurchaseOrderLines, cmd)
                             End Select
                         Else
                             Select Case POId
-                                Case POTypes.Flower
-                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Flower, UserName, dtPurchaseOrderLines, cmd)
-                                Case POTypes.Product
-                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Product, UserName, dtPurchaseOrderLines, cmd)
-                                Case POTypes.Hardgood
-                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Hardgood, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Flowers
+                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Flowers, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Products
+                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Products, UserName, dtPurchaseOrderLines, cmd)
+                                Case POTypes.Hardgoods
+                                    result = dmAccounting.InsertAccountPayableFromPO(APId, OrderId, POTypes.Hardgoods, UserName, dtPurchaseOrderLines, cmd)
                             End Select
                         End If
                     End If

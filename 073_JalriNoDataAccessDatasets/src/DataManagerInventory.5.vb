@@ -508,9 +508,9 @@ Partial Public Class DataManagerInventory
         Select Case POType
             Case POTypes.Flowers
                 dtOrderLines = dmProcurement.GetFlowerOrderLines(OrderId)
-            Case POTypes.Product
+            Case POTypes.Products
                 dtOrderLines = dmProcurement.GetProductOrderLines(OrderId)
-            Case POTypes.Hardgood
+            Case POTypes.Hardgoods
                 dtOrderLines = dmProcurement.GetHardgoodOrderLines(OrderId)
         End Select
 

@@ -28,13 +28,13 @@ Partial Public Class DataManagerInventory
         If bReprint Then
             ' A reprint registers nothing. It fetches the line's boxes using the BoxesReceived
             ' count already stored on the order line.
-            dtBoxesInInventory = GetHardgoodBoxIds(CInt(drProduct("POLineId")), CInt(drProduct("BoxesReceived")))
+            dtBoxesInInventory = GetInInventoryHardgoodBoxIds(CInt(drProduct("POLineId")), CInt(drProduct("BoxesReceived")))
         Else
             Dim Boxes As Integer = BoxesToReceive
             ' The boxes are committed here, before any label is built. If printing fails
             ' afterwards, they stay registered and can be printed again through the reprint path.
             LoadBoxesInHardgoodsInventory(CompanyId, CInt(drProduct("POLineId")), Boxes, CInt(drProduct("Pack")), ZoneId, OrderId)
-            dtBoxesInInventory = GetHardgoodBoxIds(CInt(drProduct("POLineId")), Boxes)
+            dtBoxesInInventory = GetInInventoryHardgoodBoxIds(CInt(drProduct("POLineId")), Boxes)
         End If
         sZPL = ""
         ' When ReleaseLabels is False, the boxes above are still registered even though nothing is
@@ -196,11 +196,11 @@ Partial Public Class DataManagerInventory
         Dim drInventory As DataRow
         Dim sZPL As String = ""
         If bReprint Then
-            dtBoxesInInventory = GetHardgoodBoxIds(CInt(drProduct("POLineId")), CInt(drProduct("BoxesReceived")))
+            dtBoxesInInventory = GetInInventoryHardgoodBoxIds(CInt(drProduct("POLineId")), CInt(drProduct("BoxesReceived")))
         Else
             Dim Boxes As Integer = BoxesToReceive
             LoadBoxesInHardgoodsInventory(CompanyId, CInt(drProduct("POLineId")), Boxes, CInt(drProduct("Pack")), ZoneId, OrderId)
-            dtBoxesInInventory = GetHardgoodBoxIds(CInt(drProduct("POLineId")), Boxes)
+            dtBoxesInInventory = GetInInventoryHardgoodBoxIds(CInt(drProduct("POLineId")), Boxes)
         End If
         sZPL = ""
         If ReleaseLabels Then
@@ -573,6 +573,28 @@ Partial Public Class DataManagerInventory
         Catch ex As Exception
             Return 0
         End Try
+    End Function
+
+    ''' <summary>
+    ''' One row with the hardgood's units in physical inventory (TotalHardgoods) and their cost (HardgoodCost):
+    ''' the boxes of POLineId at the order line's cost, every other box at OldAverageCost. Runs on the caller's command.
+    ''' </summary>
+    Function GetTotalCostByHardgood(HardgoodId As Integer, HardgoodType As String, OldAverageCost As Decimal, POLineId As Integer, ByRef Command As SqlCommand) As DataTable
+        Dim dt As New DataTable
+        Command.CommandText = "SELECT ISNULL(SUM(tblHardgoodsInventory.Pack), 0) AS TotalHardgoods," &
+            " ISNULL(SUM(tblHardgoodsInventory.Pack * CASE WHEN tblHardgoodsInventory.POLineId = @POLineId THEN tblHardgoodOrderLines.Cost ELSE @OldAverageCost END), 0) AS HardgoodCost" &
+            " FROM tblHardgoodsInventory INNER JOIN tblHardgoodOrderLines ON tblHardgoodsInventory.POLineId = tblHardgoodOrderLines.POLineId" &
+            " WHERE tblHardgoodOrderLines.HardgoodId = @HardgoodId AND tblHardgoodOrderLines.Type = @HardgoodType AND tblHardgoodsInventory.InPhysicalInventory = 1"
+        Command.Parameters.Clear()
+        Command.Parameters.AddWithValue("@POLineId", POLineId)
+        Command.Parameters.AddWithValue("@OldAverageCost", OldAverageCost)
+        Command.Parameters.AddWithValue("@HardgoodId", HardgoodId)
+        Command.Parameters.AddWithValue("@HardgoodType", HardgoodType)
+        Using reader As SqlDataReader = Command.ExecuteReader()
+            dt.Load(reader)
+        End Using
+        Command.Parameters.Clear()
+        Return dt
     End Function
 
 End Class

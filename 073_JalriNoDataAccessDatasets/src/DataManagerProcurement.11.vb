@@ -252,7 +252,7 @@ Partial Public Class DataManagerProcurement
 
     End Function
 
-    Public Function GetFarmOrderLines(OrderId As Integer, VendorId As Integer, SequenceNumber As Integer, SortBy As String, SortMode As String) As DataTable
+    Public Overloads Function GetFarmOrderLines(OrderId As Integer, VendorId As Integer, SequenceNumber As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
         Dim dtResults As DataTable
 

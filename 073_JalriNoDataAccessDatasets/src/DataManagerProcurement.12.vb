@@ -303,9 +303,9 @@ Partial Public Class DataManagerProcurement
 
         Dim sSql As String
 
-        If POType = JalriNo.Enums.POTypes.Flower Then
+        If POType = JalriNo.Enums.POTypes.Flowers Then
             sSql = "SELECT * FROM qryFlowerOrderLines WHERE POLineId IN(" & POLineIds & ")"
-        ElseIf POType = JalriNo.Enums.POTypes.Product Then
+        ElseIf POType = JalriNo.Enums.POTypes.Products Then
             sSql = "SELECT * FROM qryProductOrderLines WHERE POLineId IN(" & POLineIds & ")"
         End If
 

@@ -559,7 +559,7 @@ Partial Public Class DataManagerProcurement
 
         End If
 
-        If POType = POTypes.FlowerOrder Then
+        If POType = POTypes.Flowers Then
             sql = sql & " AND POType = 0"
         ElseIf POType = POTypes.Farm Then
             sql = sql & " AND POType = 1"

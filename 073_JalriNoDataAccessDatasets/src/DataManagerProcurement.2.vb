@@ -156,7 +156,7 @@ Partial Public Class DataManagerProcurement
 	Public Overloads Function GetFarmOrderLines(ByVal OrderId As Integer, ByVal VendorId As Integer, ByVal SequenceNumber As Integer?, ByVal OnlyPendingForPreBooking As Boolean) As DataTable
 
 		Dim sql As String
-		Dim dsSettings As New JalriNo.DataAccess.Datasets.DBManagerSettings(Me.ConnectionString)
+		Dim dsSettings As New JalriNo.DataAccess.DBManagerSettings(Me.ConnectionString)
 		Dim ActiveProductModel As Integer = dsSettings.GetProductsSettings("ActiveProductModel")
 
 		If ActiveProductModel = 0 Then

@@ -382,25 +382,6 @@ Partial Public Class DataManagerProcurement
 
 #Region "Private Functions"
 
-    Private Shared Function BuildOrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
-        Dim parts As String() = If(SortBy, "").Trim.Split("."c)
-
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = "[" + parts(i).Trim.TrimStart("["c).TrimEnd("]"c).Replace("]", "]]") + "]"
-        Next
-
-        Dim mode As String = ""
-        If Not SortMode Is Nothing Then
-            If String.Equals(SortMode.Trim, "DESC", StringComparison.OrdinalIgnoreCase) Then
-                mode = " DESC"
-            ElseIf String.Equals(SortMode.Trim, "ASC", StringComparison.OrdinalIgnoreCase) Then
-                mode = " ASC"
-            End If
-        End If
-
-        Return " ORDER BY " + String.Join(".", parts) + mode
-    End Function
-
     Private Sub FillHardgoodOrderChanges(ByVal HardgoodOrderId As Integer, ByVal VendorId As Integer, ByVal DueDate As String, _
     ByVal Reference As String, ByVal Time As String, ByVal Vendor As String, ByVal dtProducts As DataTable, _
     ByRef arrOrderChanges() As OrderChanges)

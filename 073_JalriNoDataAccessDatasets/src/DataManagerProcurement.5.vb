@@ -30,9 +30,9 @@ Partial Public Class DataManagerProcurement
                                   ByVal CreatedBy As String, ByVal ShipToId As Integer,
                                   ByRef dtProducts As DataTable) As Boolean
         Dim Res As Boolean = False
-        Dim connection As New Data.SqlClient.SqlConnection(connString)
-        Dim command As New Data.SqlClient.SqlCommand
-        Dim transaction As Data.SqlClient.SqlTransaction
+        Dim connection As New System.Data.SqlClient.SqlConnection(connString)
+        Dim command As New System.Data.SqlClient.SqlCommand
+        Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
         Dim DateOrdered As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
@@ -201,9 +201,9 @@ Partial Public Class DataManagerProcurement
                                   ByVal Vendor As String, ByVal CreatedBy As String,
                                   ByVal ShipToId As Integer, ByRef dtProducts As DataTable) As Boolean
         Dim Res As Boolean = False
-        Dim connection As New Data.SqlClient.SqlConnection(connString)
-        Dim command As New Data.SqlClient.SqlCommand
-        Dim transaction As Data.SqlClient.SqlTransaction
+        Dim connection As New System.Data.SqlClient.SqlConnection(connString)
+        Dim command As New System.Data.SqlClient.SqlCommand
+        Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
         Dim dr As DataRow
@@ -405,9 +405,9 @@ Partial Public Class DataManagerProcurement
                                       ByVal Time As String, ByVal Comments As String,
                                       ByVal CreatedBy As String, ByRef dtProducts As DataTable) As Boolean
         Dim Res As Boolean = False
-        Dim connection As New Data.SqlClient.SqlConnection(connString)
-        Dim command As New Data.SqlClient.SqlCommand
-        Dim transaction As Data.SqlClient.SqlTransaction
+        Dim connection As New System.Data.SqlClient.SqlConnection(connString)
+        Dim command As New System.Data.SqlClient.SqlCommand
+        Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
         Dim DateOrdered As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
@@ -524,9 +524,9 @@ Partial Public Class DataManagerProcurement
                                       ByVal Vendor As String, ByVal CreatedBy As String,
                                       ByRef dtProducts As DataTable) As Boolean
         Dim Res As Boolean = False
-        Dim connection As New Data.SqlClient.SqlConnection(connString)
-        Dim command As New Data.SqlClient.SqlCommand
-        Dim transaction As Data.SqlClient.SqlTransaction
+        Dim connection As New System.Data.SqlClient.SqlConnection(connString)
+        Dim command As New System.Data.SqlClient.SqlCommand
+        Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
         Dim dr As DataRow

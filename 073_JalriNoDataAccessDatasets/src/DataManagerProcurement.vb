@@ -375,7 +375,7 @@ Partial Public Class DataManagerProcurement
     End Function
 
 
-    Public Function GetFarmOrderLines(ByVal LineId As Integer) As DataTable
+    Public Overloads Function GetFarmOrderLines(ByVal LineId As Integer) As DataTable
         Dim dt As DataTable
         Dim sql As String
         sql = "SELECT *  FROM qryFarmOrderLines WHERE LineId = " + LineId.ToString
@@ -577,7 +577,7 @@ Partial Public Class DataManagerProcurement
             Select VendorId
                 Case 147
                     Dim doc As New Xml.XmlDocument
-                    doc.Load("http://203.0.113.10/Zoom/StatePrebook.asp?Login=USER.SAMPLE&Preventa=" + Reference.ToUpper())
+                    doc.Load(System.Configuration.ConfigurationManager.AppSettings("FarmBoxesStatusUrl") & "/Zoom/StatePrebook.asp?Login=USER.SAMPLE&Preventa=" + Reference.ToUpper())
                     If doc.ChildNodes.Count > 0 Then
                         Dim nodes As XmlNodeList
                         nodes = doc.DocumentElement.GetElementsByTagName("z:row")

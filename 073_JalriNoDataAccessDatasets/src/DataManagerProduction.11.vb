@@ -513,20 +513,6 @@ Partial Public Class DataManagerProduction
     Private Shared ReadOnly PeopleWorkingColumns() As String = {"EmployeeId", "Employee", "WorkGroupId", "WorkGroup", "WorkType", "DateAssigned", "Name", "BoxCode", "Boxes", "Pack", "Payment", "PaymentTypeId"}
 
     ''' <summary>
-    ''' Re-serializes each comma-separated id through Integer.Parse, so the result holds only
-    ''' invariant-culture integers: " 7, 12" becomes "7,12". An empty or non-numeric entry throws
-    ''' FormatException, and so does a null or empty input. A value past Integer range throws
-    ''' OverflowException. Duplicates are kept.
-    ''' </summary>
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim Parts() As String = If(Ids, "").Split(","c)
-        For i As Integer = 0 To Parts.Length - 1
-            Parts(i) = Integer.Parse(Parts(i).Trim(), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", Parts)
-    End Function
-
-    ''' <summary>
     ''' Accepts only ASC, DESC or empty, in any case, and returns it upper-cased. Empty leaves the
     ''' server's default direction.
     ''' </summary>
@@ -538,28 +524,4 @@ Partial Public Class DataManagerProduction
         Return Value
     End Function
 
-    ''' <summary>
-    ''' Builds the ORDER BY list only from names in PeopleWorkingColumns, each optionally followed
-    ''' by ASC or DESC. For example, "employee desc, [Boxes]" becomes "Employee DESC, Boxes". An
-    ''' empty entry, more than two tokens or an unknown name throws ArgumentException.
-    ''' </summary>
-    Private Shared Function OrderByColumns(ByVal SortBy As String) As String
-        Dim Parts() As String = If(SortBy, "").Split(","c)
-        For i As Integer = 0 To Parts.Length - 1
-            Dim Tokens() As String = Parts(i).Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
-            If Tokens.Length = 0 OrElse Tokens.Length > 2 Then
-                Throw New ArgumentException("Invalid sort column.", "SortBy")
-            End If
-            Dim Requested As String = Tokens(0).Trim("["c, "]"c)
-            Dim Column As String = Array.Find(PeopleWorkingColumns, Function(c) String.Equals(c, Requested, StringComparison.OrdinalIgnoreCase))
-            If Column Is Nothing Then
-                Throw New ArgumentException("Invalid sort column.", "SortBy")
-            End If
-            If Tokens.Length = 2 Then
-                Column &= " " & SortDirection(Tokens(1))
-            End If
-            Parts(i) = Column
-        Next
-        Return String.Join(", ", Parts)
-    End Function
 End Class

@@ -321,7 +321,7 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Public Function UpdateEmployeesStartTime(ByVal CompanyId As Integer, ByVal WorkIds As Integer(), ByVal WorkTypes As String(), ByVal StartDates As String()) As Boolean
         Dim sqlUpdate As String
-        Dim cnn As New SqlConnection(sqlConnection)
+        Dim cnn As New SqlConnection(ConnectionString)
         Dim cmm As New SqlCommand
         Dim tran As SqlTransaction
         Dim Counter As Integer
@@ -417,7 +417,7 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Public Function UpdateEmployeesFinishTime(ByVal CompanyId As Integer, ByVal WorkIds As Integer(), ByVal WorkTypes As String(), ByVal FinishDates As String()) As Boolean
         Dim sqlUpdate As String
-        Dim cnn As New SqlConnection(sqlConnection)
+        Dim cnn As New SqlConnection(ConnectionString)
         Dim cmm As New SqlCommand
         Dim tran As SqlTransaction
         Dim Counter As Integer
@@ -493,7 +493,7 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Private Function GetParameterizedDataTable(ByVal sqlSelect As String, ByVal ParamArray Parameters As SqlParameter()) As DataTable
         Dim dta As New DataTable
-        Using cnn As New SqlConnection(sqlConnection)
+        Using cnn As New SqlConnection(ConnectionString)
             Using cmm As New SqlCommand(sqlSelect, cnn)
                 ' An SqlParameter can belong to only one command, so callers must pass new
                 ' parameter objects on each call.
@@ -510,19 +510,6 @@ Partial Public Class DataManagerProduction
         ' SqlClient treats a parameter whose Value is Nothing as not supplied and the command
         ' fails, so Nothing is replaced with String.Empty.
         Return New SqlParameter() {New SqlParameter("@DateFrom", If(DateFrom, String.Empty)), New SqlParameter("@DateTo", If(DateTo, String.Empty))}
-    End Function
-
-    ''' <summary>
-    ''' Turns "12, 7" into "12,7" so the list can go into an IN clause. Only integers get
-    ''' through: an empty item, a non-number or a value outside the Int32 range throws before
-    ''' any SQL runs, and a leading sign is kept.
-    ''' </summary>
-    Private Function ToIdList(ByVal Ids As String) As String
-        Dim parts As String() = Ids.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Integer.Parse(parts(i).Trim, NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
     End Function
 
 End Class

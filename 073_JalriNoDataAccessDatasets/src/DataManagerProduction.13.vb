@@ -589,14 +589,6 @@ Partial Public Class DataManagerProduction
     End Function
 
     'Normaliza una lista de ids separados por comas
-    Private Function ToIdList(ByVal Ids As String) As String
-        Dim parts() As String = Ids.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Integer.Parse(parts(i).Trim, NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     'Arma la clausula ORDER BY a partir de nombres de columnas
     Private Function ToOrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
         If Not Regex.IsMatch(SortBy, "^\s*[\w\.\[\]]+(\s*,\s*[\w\.\[\]]+)*\s*$") Then

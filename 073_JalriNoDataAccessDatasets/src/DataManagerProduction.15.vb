@@ -668,23 +668,6 @@ Partial Public Class DataManagerProduction
     End Function
 
     ''' <summary>
-    ''' Each comma-separated part must parse as Int64 under the invariant culture, or
-    ''' FormatException or OverflowException is thrown. An empty string or a trailing comma also
-    ''' throws. The output is normalised, e.g. " 007, 12" becomes "7,12".
-    ''' </summary>
-    Private Shared Function FormatIdList(ByVal Ids As String) As String
-
-        Dim values As New List(Of String)
-
-        For Each part As String In Ids.Split(","c)
-            values.Add(Long.Parse(part.Trim(), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
-        Next
-
-        Return String.Join(",", values)
-
-    End Function
-
-    ''' <summary>
     ''' Builds an ORDER BY list from SortBy. Example: SortBy "Customer desc, dbo.DueDate" with
     ''' SortMode "ASC" gives "[Customer] DESC, [dbo].[DueDate] ASC".
     ''' </summary>

@@ -503,15 +503,4 @@ Partial Public Class DataManagerProduction
         Return String.Join(", ", columns)
     End Function
 
-    ''' <summary>
-    ''' Blank input returns "", which leaves SQL Server's default ascending order. Otherwise only
-    ''' ASC or DESC are accepted, in any letter case.
-    ''' </summary>
-    Private Shared Function SortDirection(ByVal mode As String) As String
-        If String.IsNullOrWhiteSpace(mode) Then Return ""
-        Dim value As String = mode.Trim().ToUpperInvariant()
-        If value <> "ASC" AndAlso value <> "DESC" Then Throw New ArgumentException("Invalid sort direction.", "mode")
-        Return value
-    End Function
-
 End Class

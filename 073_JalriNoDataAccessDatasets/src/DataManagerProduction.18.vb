@@ -22,7 +22,7 @@ Partial Public Class DataManagerProduction
         Dim strSQL As String = ""
         Dim settingsManager As New DataManagerSettings(Connection)
         Dim productionConfiguration As DataRow = DataManagerSettings.GetProductionSettings()
-        Dim automaticPlannedDatesAreActive As Boolean = Convert.ToBoolean(productionConfiguration.Item("AllowAutomaticPlannedDates"))
+        Dim automaticPlannedDatesAreActive As Boolean = System.Convert.ToBoolean(productionConfiguration.Item("AllowAutomaticPlannedDates"))
         Dim sourceTable As String = "dbo.qryOrderLinesAndWorkOrderLines "
         If (automaticPlannedDatesAreActive) Then
             sourceTable = " dbo.qryOrderLinesAndWorkOrderLinesForBOM "
@@ -592,7 +592,7 @@ Partial Public Class DataManagerProduction
                             ' Labels continue after the boxes already assigned. With
                             ' BoxesAssigned 4 and three new boxes, the LabelIds are 5, 6 and
                             ' 7.
-                            dr.Item("LabelId") = Convert.ToInt32(itemLine.BoxesAssigned + plId)
+                            dr.Item("LabelId") = System.Convert.ToInt32(itemLine.BoxesAssigned + plId)
                             dr.Item("ProductionWorkOrderLineId") = ProdutionWorkOrderLineId
                             plId = plId + 1
                         Next

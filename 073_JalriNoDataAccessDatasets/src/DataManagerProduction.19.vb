@@ -562,7 +562,7 @@ Partial Public Class DataManagerProduction
 
             ' In PerOrder mode the address and PO number are filled once for all boxes.
             ' PerLocation fills them per box inside the loop below.
-            If orderLabelPrintingMode = LabelPrintingMode.PerOrder Then
+            If orderLabelPrintingMode = LabelPrintingMode.ByOrder Then
                 LabelTemplate = LabelTemplate.Replace("<Customer>", boxInfo.Customer.Name)
                 LabelTemplate = LabelTemplate.Replace("<ShippingStreet>", boxInfo.ShippingAddress.Street)
                 LabelTemplate = LabelTemplate.Replace("<ShippingCity>", boxInfo.ShippingAddress.City)

@@ -892,7 +892,7 @@ Partial Public Class DataManagerProduction
 
             Dim dmHardgoods As New DataManagerHardgoods(ConnectionString)
 
-            Label.IntegrationCodeContainer = dmHardgoods.GetHardgoodIntegrationCode(drWorkOrder("RecipeId").ToString, DataManagerHardgoods.HardgoodTypes.Container)
+            Label.IntegrationCodeContainer = dmHardgoods.GetHardgoodIntegrationCode(CInt(drWorkOrder("RecipeId")), DataManagerHardgoods.HardgoodTypes.Container)
             ShippingLabelTemplate = ShippingLabelTemplate.Replace("<IntegrationCodeContainer>", Label.IntegrationCodeContainer)
 
             ' drInventoryBox is still the last row from the first box loop, so this sub-line

@@ -201,7 +201,7 @@ Partial Public Class DataManagerProduction
         ' from 13. For "0000000000001" only the last digit counts, weighted 3, so the checksum
         ' is 3.
         For index As Integer = charLen To 1 Step -1
-            CurrentDigit = Convert.ToInt32(code1.Substring(position - 1, 1))
+            CurrentDigit = System.Convert.ToInt32(code1.Substring(position - 1, 1))
             If index Mod 2 = 0 Then
                 checksum += CurrentDigit * 1
             Else

@@ -685,7 +685,7 @@ Partial Public Class DataManagerProduction
             ' Box mode they are left in LabelName on purpose, so the per-box pass further down
             ' can fill them from each box row. Filling them here would leave that pass nothing
             ' to replace.
-            If ShippingModeShippingLabelsPrinting = Enums.LabelPrintingMode.Order Then
+            If ShippingModeShippingLabelsPrinting = Enums.LabelPrintingMode.ByOrder Then
                 LabelName = LabelName.Replace("<Customer>", oBoxLabels.Customer.Name)
                 LabelName = LabelName.Replace("<ShippingStreet>", oBoxLabels.ShippingAddress.Street)
                 LabelName = LabelName.Replace("<ShippingCity>", oBoxLabels.ShippingAddress.City)

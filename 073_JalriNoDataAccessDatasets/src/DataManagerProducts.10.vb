@@ -309,9 +309,9 @@ Partial Public Class DataManagerProducts
 
         ' Only 0 means Recipe; any other stored value means Products.
         If retVal = 0 Then
-            Return ActiveProductModel.Recipe
+            Return ActiveProductModel.OldModel
         Else
-            Return ActiveProductModel.Products
+            Return ActiveProductModel.NewProductModel
         End If
     End Function
 

@@ -426,10 +426,10 @@ Partial Public Class DataManagerProducts
 
         For Each row As DataRow In dt.Rows
             If Not row("UserCustomerGroups") Is DBNull.Value Then
-                UserCustomers.Add(Convert.ToInt32(row("UserCustomerGroups")))
+                UserCustomers.Add(System.Convert.ToInt32(row("UserCustomerGroups")))
             End If
             If Not row("UserCustomers") Is DBNull.Value Then
-                UserCustomers.Add(Convert.ToInt32(row("UserCustomers")))
+                UserCustomers.Add(System.Convert.ToInt32(row("UserCustomers")))
             End If
         Next
 

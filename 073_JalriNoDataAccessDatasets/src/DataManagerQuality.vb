@@ -2145,7 +2145,7 @@ Public Class DataManagerQuality
         objTable.SetWidths({110, 179, 110, 110, 210})
         objTable.SpacingBefore = 36
         objTable.HorizontalAlignment = Element.ALIGN_CENTER
-        objTable.DefaultCell.Border = Rectangle.NO_BORDER
+        objTable.DefaultCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.DefaultCell.Padding = 1
         objTable.DefaultCell.HorizontalAlignment = Element.ALIGN_LEFT
 
@@ -2155,11 +2155,11 @@ Public Class DataManagerQuality
         objCell.Padding = 10
         objCell.PaddingTop = 2
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objCell = New PdfPCell(New Paragraph(CompanyAddress, fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph("CREDIT No.", fntData))
@@ -2167,7 +2167,7 @@ Public Class DataManagerQuality
 
         objCell = New PdfPCell(New Paragraph(CompanyCity + ", " + CompanyState + " " + CompanyZipCode, fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph("P.O #:", fntData))
@@ -2175,7 +2175,7 @@ Public Class DataManagerQuality
 
         objCell = New PdfPCell(New Paragraph("  ", fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph("Invoice #:", fntData))
@@ -2183,7 +2183,7 @@ Public Class DataManagerQuality
 
         objCell = New PdfPCell(New Paragraph("Phone " + CompanyPhone, fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph("P.O Date:", fntData))
@@ -2192,7 +2192,7 @@ Public Class DataManagerQuality
 
         objCell = New PdfPCell(New Paragraph("Fax " + CompanyFax, fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph("P.O Received:", fntData))
@@ -2200,7 +2200,7 @@ Public Class DataManagerQuality
 
         objCell = New PdfPCell(New Paragraph(IIf(CompanyTollFree <> "", "Toll Free " + CompanyTollFree, ""), fntNoSource))
         objCell.HorizontalAlignment = Element.ALIGN_CENTER
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objTable.AddCell(objCell)
         objTable.AddCell("")
         objTable.AddCell(New Paragraph(IIf(QCControlNumber <> "", "Control No.", ""), fntData))
@@ -2217,16 +2217,16 @@ Public Class DataManagerQuality
         objTable.DefaultCell.PaddingBottom = 3
         objTable.DefaultCell.PaddingLeft = 3
         objTable.AddCell(New Paragraph("Applied To:", fntMiniFooter))
-        objTable.AddCell(New PdfPCell() With {.Border = Rectangle.NO_BORDER})
+        objTable.AddCell(New PdfPCell() With {.Border = iTextSharp.text.Rectangle.NO_BORDER})
         objTable.AddCell(New Paragraph("Report To:", fntMiniFooter))
         objTable.AddCell(New Paragraph(QCVendor, fntGrayLabelSmall))
-        objTable.AddCell(New PdfPCell() With {.Border = Rectangle.NO_BORDER})
+        objTable.AddCell(New PdfPCell() With {.Border = iTextSharp.text.Rectangle.NO_BORDER})
         objTable.AddCell(New Paragraph(QCVendorContact, fntGrayLabelSmall))
         objTable.AddCell(New Paragraph(QCVendorAddress, fntGrayLabelSmall))
-        objTable.AddCell(New PdfPCell() With {.Border = Rectangle.NO_BORDER})
+        objTable.AddCell(New PdfPCell() With {.Border = iTextSharp.text.Rectangle.NO_BORDER})
         objTable.AddCell(New Paragraph(QCVendorEmail, fntGrayLabelSmall))
         objTable.AddCell(New Paragraph(QCVendorCity + ", " + QCVendorState + " " + QCVendorZipCode, fntGrayLabelSmall))
-        objTable.AddCell(New PdfPCell() With {.Border = Rectangle.NO_BORDER})
+        objTable.AddCell(New PdfPCell() With {.Border = iTextSharp.text.Rectangle.NO_BORDER})
         objTable.AddCell(New Paragraph("Phone: " + QCVendorPhone + ", " + "Fax: " + QCVendorFax, fntGrayLabelSmall))
         objDocument.Add(objTable)
 
@@ -2243,7 +2243,7 @@ Public Class DataManagerQuality
         objTable.DefaultCell.PaddingLeft = 3
 
         objCell = New PdfPCell(New Paragraph("Credit Details:", fntData))
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objCell.Colspan = 4
         objCell.PaddingTop = 1
         objCell.PaddingBottom = 3
@@ -2406,7 +2406,7 @@ Public Class DataManagerQuality
 
 
         objCell = New PdfPCell(New Paragraph("Credit Valuing:", fntData))
-        objCell.Border = Rectangle.NO_BORDER
+        objCell.Border = iTextSharp.text.Rectangle.NO_BORDER
         objCell.Colspan = 6
         objCell.PaddingTop = 1
         objCell.PaddingBottom = 3

@@ -489,17 +489,5 @@ Partial Public Class DataManagerSales
         Return SortBy
     End Function
 
-    ''' <summary>
-    ''' A null or blank mode is allowed and adds no direction. The value returned is the one
-    ''' passed in, untrimmed.
-    ''' </summary>
-    Private Shared Function SortDirection(ByVal SortMode As String) As String
-        Dim Mode As String = If(SortMode, "").Trim()
-        If Mode <> "" AndAlso Not Mode.Equals("ASC", StringComparison.OrdinalIgnoreCase) AndAlso Not Mode.Equals("DESC", StringComparison.OrdinalIgnoreCase) Then
-            Throw New ArgumentException("Invalid sort direction.", "SortMode")
-        End If
-        Return SortMode
-    End Function
-
 
 End Class

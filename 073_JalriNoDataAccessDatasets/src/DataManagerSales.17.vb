@@ -55,8 +55,8 @@ Partial Public Class DataManagerSales
         Dim strUPCBox As String
         Dim strRetailPriceBox As String
         Dim strPullDateBox As String
-        Dim alOrderChanges() As OrderChanges
-        Dim OrderChanges As OrderChanges
+        Dim alOrderChanges() As DataManagerProcurement.OrderChanges
+        Dim OrderChanges As DataManagerProcurement.OrderChanges
         Dim dtString As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
         Dim LineId As Integer
         Dim strSaleType As String = GetSaleTypeName(SaleTypeId)

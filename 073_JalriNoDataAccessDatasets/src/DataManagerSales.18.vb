@@ -41,18 +41,6 @@ Partial Public Class DataManagerSales
     End Function
 
     ''' <summary>
-    ''' Only letters, digits and underscore pass, so the name can be pasted as a bare identifier
-    ''' after "tblOrders.". \A and \z allow no trailing newline. Nothing or any other character
-    ''' throws ArgumentException.
-    ''' </summary>
-    Private Shared Function SqlColumnName(ByVal name As String) As String
-        If name Is Nothing OrElse Not Regex.IsMatch(name, "\A\w+\z") Then
-            Throw New ArgumentException("Invalid column name.", "DateColumn")
-        End If
-        Return name
-    End Function
-
-    ''' <summary>
     ''' The sort text may hold word characters, dots, brackets, commas and spaces, as in
     ''' "tblOrders.DueDate, [Customer]". SortMode may be Nothing, blank, ASC or DESC in any case.
     ''' Because the query groups, the sort must name a grouped column or a selected alias such as

@@ -370,7 +370,7 @@ Partial Public Class DataManagerSales
     End Function
 
     Private Sub AddOrderChange(ByVal FieldName As String, ByVal OldValue As String, ByVal NewValue As String, ByVal Product As String, _
-    ByRef arrOrderChanges() As DataManagerSales.OrderChanges)
+    ByRef arrOrderChanges() As DataManagerProcurement.OrderChanges)
 
         Dim nCnt As Integer = 0
         If arrOrderChanges Is Nothing = False Then

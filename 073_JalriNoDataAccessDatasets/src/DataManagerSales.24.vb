@@ -299,7 +299,7 @@ Partial Public Class DataManagerSales
         End If
 
 
-        sql &= " ORDER BY " & BuildOrderBy(SortBy, SortMode)
+        sql &= BuildOrderBy(SortBy, SortMode)
 
         dt = Me.GetDataTable(sql)
 
@@ -309,28 +309,6 @@ Partial Public Class DataManagerSales
 
     Private Shared Function QuoteColumnName(ByVal name As String) As String
         Return String.Join(".", name.Trim().Split("."c).Select(Function(p) "[" & p.Trim().TrimStart("["c).TrimEnd("]"c).Replace("]", "]]") & "]"))
-    End Function
-
-    Private Shared Function BuildOrderBy(ByVal sortBy As String, ByVal sortMode As String) As String
-        Dim mode As String = If(sortMode, "").Trim().ToUpperInvariant()
-        If mode <> "" AndAlso mode <> "ASC" AndAlso mode <> "DESC" Then
-            Throw New ArgumentException("SortMode")
-        End If
-        Dim parts As New List(Of String)
-        For Each item As String In sortBy.Split(","c)
-            Dim column As String = item.Trim()
-            Dim direction As String = ""
-            Dim upper As String = column.ToUpperInvariant()
-            If upper.EndsWith(" ASC") Then
-                direction = " ASC"
-                column = column.Substring(0, column.Length - 4)
-            ElseIf upper.EndsWith(" DESC") Then
-                direction = " DESC"
-                column = column.Substring(0, column.Length - 5)
-            End If
-            parts.Add(QuoteColumnName(column) & direction)
-        Next
-        Return String.Join(", ", parts) & " " & mode
     End Function
 
     Public Function GetPONumber(ByVal OrderId As Integer) As String

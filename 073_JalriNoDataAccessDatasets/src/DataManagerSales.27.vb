@@ -485,18 +485,6 @@ Partial Public Class DataManagerSales
         Return result
     End Function
 
-    Private Shared Function ToIdList(ids As String) As String
-        ' Each comma-separated piece is parsed as a Long in the invariant culture and written
-        ' back out. Only integers reach the SQL, so " 3, 7" becomes "3,7". An empty piece,
-        ' such as the one after a trailing comma in "1,2,", throws FormatException.
-        Return String.Join(",", ids.Split(","c).Select(Function(id) Long.Parse(id.Trim, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)))
-    End Function
-
-    Private Shared Function QuoteIdentifier(name As String) As String
-        ' A closing bracket inside the name is doubled so it cannot end the identifier early.
-        ' "Due]Date" becomes "[Due]]Date]".
-        Return "[" & name.Replace("]", "]]") & "]"
-    End Function
     ''' <summary>
     ''' Obtains an order details
     ''' </summary>

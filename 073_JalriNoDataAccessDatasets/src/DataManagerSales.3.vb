@@ -508,8 +508,8 @@ Partial Public Class DataManagerSales
         Dim oIds As New System.Collections.Generic.List(Of String)
         For Each sId As String In Ids.Split(","c)
             Dim sValue As String = sId.Trim()
-            Dim nId As Integer
-            If Integer.TryParse(sValue, System.Globalization.NumberStyles.AllowLeadingSign, _
+            Dim nId As Long
+            If Long.TryParse(sValue, System.Globalization.NumberStyles.AllowLeadingSign, _
                 System.Globalization.CultureInfo.InvariantCulture, nId) Then
                 oIds.Add(nId.ToString(System.Globalization.CultureInfo.InvariantCulture))
             ElseIf String.Equals(sValue, "NULL", StringComparison.OrdinalIgnoreCase) Then

@@ -73,19 +73,6 @@ Partial Public Class DataManagerSales
     End Function
 
     ''' <summary>
-    ''' Each comma-separated part is trimmed and parsed as Long, so only whole numbers reach the
-    ''' SQL text. " 12, 7" becomes "12,7". An empty string, an empty part such as "3,,4" or a
-    ''' non-numeric part throws FormatException. A value beyond Long throws OverflowException.
-    ''' </summary>
-    Private Function ToIdList(Ids As String) As String
-        Dim parts As New List(Of String)
-        For Each part As String In Ids.Split(","c)
-            parts.Add(Long.Parse(part.Trim()).ToString())
-        Next
-        Return String.Join(",", parts)
-    End Function
-
-    ''' <summary>
     ''' The sort runs on the client through the DataView, and ToTable returns a new table in
     ''' that order. SortBy must name a column of the table, and SortMode is appended after it.
     ''' </summary>

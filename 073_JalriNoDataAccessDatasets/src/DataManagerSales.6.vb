@@ -457,7 +457,7 @@ Partial Public Class DataManagerSales
     Private Sub FillOrderChanges(ByVal OrderId As Integer, ByVal CustomerId As Integer, ByVal CarrierId As Integer, _
                                  ByVal SaleType As String, ByVal DueDate As String, ByVal PONumber As String, _
                                  ByVal CutoffTime As String, ByVal Customer As String, ByVal Carrier As String, _
-                                 ByVal Released As Boolean, ByVal dtProducts As DataTable, ByRef arrOrderChanges As OrderChanges())
+                                 ByVal Released As Boolean, ByVal dtProducts As DataTable, ByRef arrOrderChanges As DataManagerProcurement.OrderChanges())
 
         ' Compares the stored order and its lines with the new values and appends one entry
         ' per changed field to arrOrderChanges. The order must exist, since row 0 is read

@@ -193,8 +193,8 @@ Partial Public Class DataManagerSales
         Dim dr As DataRow
 
         Dim Name, BoxCode, Slot, UPCName, UPC, PullDate, RetailPrice As String
-        Dim alChanges() As OrderChanges
-        Dim oc As OrderChanges
+        Dim alChanges() As DataManagerProcurement.OrderChanges
+        Dim oc As DataManagerProcurement.OrderChanges
         Dim DateChange As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
         Dim OrderLineId As Integer
         Dim sSaleType As String = GetSaleTypeName(SaleTypeId)

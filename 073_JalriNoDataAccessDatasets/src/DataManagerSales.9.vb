@@ -17,7 +17,7 @@ Partial Public Class DataManagerSales
     ''' what is stored for OrderId. The header is compared first, then each line, then each
     ''' store's boxes on that line.
     ''' </summary>
-    Private Sub FillOrderChanges(ByVal OrderId As Integer, ByVal CustomerId As Integer, ByVal CarrierId As Integer, ByVal SaleType As String, ByVal DueDate As String, ByVal PONumber As String, ByVal CutoffTime As String, ByVal Customer As String, ByVal Carrier As String, ByVal Released As Boolean, ByVal dtProducts As DataTable, ByVal dtOrderLinesAndCustomers As DataTable, ByRef arrOrderChanges() As OrderChanges)
+    Private Sub FillOrderChanges(ByVal OrderId As Integer, ByVal CustomerId As Integer, ByVal CarrierId As Integer, ByVal SaleType As String, ByVal DueDate As String, ByVal PONumber As String, ByVal CutoffTime As String, ByVal Customer As String, ByVal Carrier As String, ByVal Released As Boolean, ByVal dtProducts As DataTable, ByVal dtOrderLinesAndCustomers As DataTable, ByRef arrOrderChanges() As DataManagerProcurement.OrderChanges)
 
         Dim sql As String
         sql = "SELECT tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"

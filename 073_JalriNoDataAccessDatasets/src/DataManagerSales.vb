@@ -28,20 +28,6 @@ Public Class DataManagerSales
         Return table
     End Function
 
-    Private Shared Function OrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
-        Dim mode As String = If(SortMode, "").Trim()
-        If mode <> "" AndAlso Not mode.Equals("ASC", StringComparison.OrdinalIgnoreCase) _
-            AndAlso Not mode.Equals("DESC", StringComparison.OrdinalIgnoreCase) Then
-            Throw New ArgumentException("Invalid sort mode.", "SortMode")
-        End If
-        For Each c As Char In If(SortBy, "")
-            If Not (Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "."c OrElse c = "["c OrElse c = "]"c OrElse c = ","c OrElse c = " "c) Then
-                Throw New ArgumentException("Invalid sort column.", "SortBy")
-            End If
-        Next
-        Return " ORDER BY " & SortBy & " " & SortMode
-    End Function
-
     Private Sub FormatToSQL(ByRef Value As String)
         If Value = "" Then
             Value = "NULL"

@@ -16,25 +16,6 @@ Partial Public Class DataManagerSales
     Private Shared ReadOnly OrderByPattern As New Regex("^\s*[\w\.\[\]]+(\s+(ASC|DESC))?\s*(,\s*[\w\.\[\]]+(\s+(ASC|DESC))?\s*)*$", RegexOptions.IgnoreCase)
 
     ''' <summary>
-    ''' Rebuilds a comma-separated id list from parsed Long values. Any item that fails to parse
-    ''' throws ArgumentException, including an empty item ("1,,2", a trailing comma, or an empty
-    ''' string) and a value beyond the Long range. A Nothing argument fails at Split.
-    ''' </summary>
-    Private Shared Function ToIdList(ids As String) As String
-        Dim values As New List(Of String)
-        For Each item As String In ids.Split(","c)
-            Dim value As Long
-            If Not Long.TryParse(item.Trim(), NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, value) Then
-                Throw New ArgumentException("Invalid identifier list.", "ids")
-            End If
-            ' Re-formatting instead of keeping the trimmed text normalises each value, so "
-            ' +007" becomes "7" and only digits and an optional minus reach the SQL.
-            values.Add(value.ToString(CultureInfo.InvariantCulture))
-        Next
-        Return String.Join(",", values)
-    End Function
-
-    ''' <summary>
     ''' sortBy must match OrderByPattern, and Nothing throws. A blank or Nothing sortMode leaves
     ''' the direction empty, so SQL Server sorts ascending. Any other mode than ASC or DESC, in
     ''' any case, throws.

@@ -22,16 +22,6 @@ Imports JalriNo.Integration.Core
 Partial Public Class DataManagerShipping
     Inherits DataManagerCommon
 
-    ''' <summary>
-    ''' Every value that comes from data passes through here before being concatenated, so
-    ''' characters such as &lt;, &amp; or quotes in names cannot break the markup. Encoding also
-    ''' turns &lt; into &amp;lt;, so data can never produce the literal &lt;src&gt; placeholder
-    ''' that the final Replace looks for.
-    ''' </summary>
-    Private Shared Function EncodeHtmlText(ByVal value As String) As String
-        Return Global.System.Net.WebUtility.HtmlEncode(value)
-    End Function
-
 
 #Region "Bill Of Lading 21 Scan Sample (ZENNOTOR KDN - MADERA)"
     ''' <summary>

@@ -887,19 +887,6 @@ Partial Public Class DataManagerShipping
     End Function
 
     ''' <summary>
-    ''' Each entry is parsed as a 64-bit integer and written back in invariant form. For
-    ''' example, " 12,7 " becomes "12,7". Empty entries, non-numbers and values outside Long
-    ''' throw, so only numbers reach an IN list.
-    ''' </summary>
-    Private Shared Function ToIdList(ByVal ids As String) As String
-        Dim parts As String() = ids.Split(","c)
-        For i As Integer = 0 To parts.Length - 1
-            parts(i) = Long.Parse(parts(i), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", parts)
-    End Function
-
-    ''' <summary>
     ''' The comparison ignores case but not surrounding spaces, so callers trim first.
     ''' </summary>
     Private Shared Function IsSortDirection(ByVal value As String) As Boolean

@@ -51,14 +51,6 @@ Partial Public Class DataManagerShipping
         Return dt
     End Function
 
-    Private Function FormatIdList(ByVal Ids As String) As String
-        Dim Parts As String() = Ids.Split(","c)
-        For i As Integer = 0 To Parts.Length - 1
-            Parts(i) = Long.Parse(Parts(i).Trim).ToString
-        Next
-        Return String.Join(",", Parts)
-    End Function
-
     Private Function QuoteSortColumn(ByVal SortBy As String) As String
         Using Builder As New SqlCommandBuilder
             Dim Parts As String() = SortBy.Trim.Split("."c)

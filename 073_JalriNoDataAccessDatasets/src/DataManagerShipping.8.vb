@@ -484,7 +484,7 @@ Partial Public Class DataManagerShipping
             qs &= "dbo.tblInvoicedPOLines.StartSequence, dbo.tblInvoicedPOLines.EndSequence, ISNULL(dbo.tblInvoicedPOLines.CharSequence, '') "
             qs &= "ORDER BY dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence "
 
-        ElseIf ShippingProductGroupingMode = Enums.ShippingProductGroupingMode.Carrier Then
+        ElseIf ShippingProductGroupingMode = Enums.ShippingProductGroupingMode.ByCarrier Then
 
             qs = "SELECT dbo.tblCarriers.CarrierId, dbo.tblCarriers.ShippingPickOrderMode, dbo.tblCarriers.ShortName AS Carrier, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
             qs &= "dbo.tblInvoicedPOLines.BoxSize, SUM(dbo.tblShippingPickOrderLinesBoxesPicked.Boxes) AS Boxes, "

@@ -36,7 +36,7 @@ Partial Public Class DataManagerShipping
             ' The picked-box id is the last sort key, so lines that share an AWB and
             ' StartSequence come out in the same order on every run.
             sSQL &= "ORDER BY dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence, dbo.tblShippingPickOrderLinesBoxesPicked.ShippingPickOrderLineBoxesPickedId "
-        ElseIf ShippingProductGroupingMode = JalriNo.Enums.ShippingProductGroupingMode.Carrier Then
+        ElseIf ShippingProductGroupingMode = JalriNo.Enums.ShippingProductGroupingMode.ByCarrier Then
             sSQL = "SELECT dbo.tblCarriers.CarrierId, dbo.tblCarriers.ShippingPickOrderMode, dbo.tblCarriers.ShortName AS Carrier, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
             sSQL &= "dbo.tblInvoicedPOLines.BoxSize, SUM(dbo.tblShippingPickOrderLinesBoxesPicked.Boxes) AS Boxes, "
             sSQL &= "SUM(dbo.tblShippingPickOrderLinesBoxesPicked.FullBoxes) AS FullBoxes, dbo.tblInvoicedPOLines.InventoryAtSale, dbo.tblInvoicedPOLines.SlotName, "
@@ -146,7 +146,7 @@ Partial Public Class DataManagerShipping
             ' Rows with the same AWB and StartSequence have no further sort key, so their
             ' relative order is not fixed between runs.
             sSQL &= "ORDER BY dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
-        ElseIf ShippingProductGroupingMode = JalriNo.Enums.ShippingProductGroupingMode.Carrier Then
+        ElseIf ShippingProductGroupingMode = JalriNo.Enums.ShippingProductGroupingMode.ByCarrier Then
             sSQL = "SELECT dbo.tblOrders.DueDate, dbo.tblCarriers.CarrierId, dbo.tblCarriers.ShippingPickOrderMode, dbo.tblCarriers.ShortName AS Carrier, dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
             sSQL &= "dbo.tblInvoicedPOLines.BoxSize, SUM(dbo.tblShippingPickOrderLinesBoxesPicked.Boxes) AS Boxes, "
             sSQL &= "SUM(dbo.tblShippingPickOrderLinesBoxesPicked.FullBoxes) AS FullBoxes, dbo.tblInvoicedPOLines.InventoryAtSale, dbo.tblInvoicedPOLines.SlotName, "

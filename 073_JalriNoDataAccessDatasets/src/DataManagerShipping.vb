@@ -81,18 +81,6 @@ Partial Public Class DataManagerShipping
         Return SortBy + " " + mode
     End Function
 
-    ''' <summary>
-    ''' Rebuilds a comma list from parsed integers: " 3, 5,,7" becomes "3,5,7". Any non-numeric
-    ''' entry throws a FormatException.
-    ''' </summary>
-    Private Shared Function ToIdList(ByVal Ids As String) As String
-        Dim values As New List(Of String)
-        For Each part As String In Ids.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-            values.Add(Integer.Parse(part.Trim()).ToString())
-        Next
-        Return String.Join(",", values)
-    End Function
-
     Public Function GetOrderLines(ByVal OrderId As Integer) As DataTable
         Dim dt As DataTable
         Dim Sql As String = ""

@@ -112,7 +112,7 @@ Partial Public Class DataManagerShipping
             sqlQuery &= "ISNULL(dbo.tblCustomers.ZipCode, ''), ISNULL(dbo.tblCustomers.ContactEmail, ''), ISNULL(dbo.tblStoreOrders.PONumber, ''), ISNULL(dbo.tblCustomers.Phone, ''), dbo.tblCarrierGroupsAndBoxWeights.BoxWeight, dbo.tblCarrierGroupsAndBoxWeights.PackType "
             ' Labels come out grouped by AWB and in sequence order within each AWB.
             sqlQuery &= "ORDER BY dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
-        ElseIf (ShippingProductGroupingMode = ShippingProductGroupingMode.Carrier) Then
+        ElseIf (ShippingProductGroupingMode = ShippingProductGroupingMode.ByCarrier) Then
             sqlQuery = "SELECT dbo.tblOrders.OrderId, dbo.tblOrders.DueDate, dbo.tblCarriers.CarrierId, dbo.tblCarriers.ShippingPickOrderMode, dbo.tblCarriers.ShortName AS Carrier, dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
             sqlQuery &= "dbo.tblInvoicedPOLines.BoxSize, SUM(dbo.tblShippingPickOrderLinesBoxesPicked.Boxes) AS Boxes, "
             sqlQuery &= "SUM(dbo.tblShippingPickOrderLinesBoxesPicked.FullBoxes) AS FullBoxes, dbo.tblInvoicedPOLines.InventoryAtSale, dbo.tblInvoicedPOLines.SlotName, "
@@ -283,7 +283,7 @@ Partial Public Class DataManagerShipping
             sqlQuery &= " HAVING SUM(Boxes) > 0 "
             ' Serial sorts as text, so 10/12 comes before 2/4.
             sqlQuery &= " ORDER BY WorkOrderNumber, AWB, Serial ASC"
-        ElseIf (ShippingProductGroupingMode = ShippingProductGroupingMode.Carrier) Then
+        ElseIf (ShippingProductGroupingMode = ShippingProductGroupingMode.ByCarrier) Then
             sqlQuery = " SELECT ShippingPickOrderMode, Carrier, CarrierId, Grower, Flower, Color, SUM(Boxes) AS Boxes, SUM(FullBoxes) AS FullBoxes, PendingBoxes = SUM(Boxes) - SUM(BoxesScanned), SUM(BoxesScanned) AS BoxesScanned"
             sqlQuery &= " ,FullBoxesScanned = (SUM(FullBoxes)/SUM(Boxes)) * SUM(BoxesScanned), FullBoxesPending = SUM(FullBoxes) - (SUM(FullBoxes)/SUM(Boxes)) * SUM(BoxesScanned) "
             ' This ISNULL column has no alias, so unlike the other branch the result has no

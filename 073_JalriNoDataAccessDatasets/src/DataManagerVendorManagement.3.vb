@@ -388,6 +388,16 @@ Partial Public Class DataManagerVendorManagement
 
     End Function
 
+    ''' <summary>True when no other merchandiser than MerchandiserId uses the code.</summary>
+    Private Function ValidateMerchadiserCode(ByVal Code As String, ByVal MerchandiserId As Integer) As Boolean
+        Using cn As New SqlConnection(ConnectionString), cm As New SqlCommand("SELECT MerchandiserId FROM tblMerchandisers WHERE Code = @Code AND MerchandiserId <> @MerchandiserId", cn)
+            cm.Parameters.AddWithValue("@Code", If(Code, String.Empty))
+            cm.Parameters.AddWithValue("@MerchandiserId", MerchandiserId)
+            cn.Open()
+            Return cm.ExecuteScalar Is Nothing
+        End Using
+    End Function
+
     'Validate the name of the merchandiser is unique
     Private Function ValidateNameMerchandiser(ByVal FirstName As String, ByVal LastName As String, ByVal MerchandiserId As Integer) As Boolean
         Dim cn As New SqlConnection(ConnectionString)

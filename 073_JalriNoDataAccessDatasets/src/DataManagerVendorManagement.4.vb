@@ -254,6 +254,30 @@ Partial Public Class DataManagerVendorManagement
         Return GetDataTable(Sql, 3600)
     End Function
 
+    ''' <summary>
+    ''' Units per slot for a calendar period, on the caller's command: the consensus units when the period has a consensus,
+    ''' otherwise the regression units forecast in week WeekForecasted.
+    ''' </summary>
+    Public Function GetForecastUnits(CustomerGroupId As Integer, PeriodId As Integer, PeriodHasConsensus As Boolean, Command As SqlClient.SqlCommand, Optional WeekForecasted As Integer = -1) As DataTable
+        Dim dt As New DataTable
+        If PeriodHasConsensus Then
+            Command.CommandText = "SELECT BuyerItemCode AS Slot, SUM(Units) AS Units FROM tblCustomerGroupStoreWeeklySalesConsensus" &
+                " WHERE PeriodId = @PeriodId AND CustomerGroupId = @CustomerGroupId GROUP BY BuyerItemCode"
+        Else
+            Command.CommandText = "SELECT BuyerItemCode AS Slot, SUM(UnitsRegression) AS Units FROM tblCustomerGroupStoreWeeklySalesProjections" &
+                " WHERE PeriodId = @PeriodId AND CustomerGroupId = @CustomerGroupId AND WeekForecasted = @WeekForecasted GROUP BY BuyerItemCode"
+        End If
+        Command.Parameters.Clear()
+        Command.Parameters.AddWithValue("@PeriodId", PeriodId)
+        Command.Parameters.AddWithValue("@CustomerGroupId", CustomerGroupId)
+        Command.Parameters.AddWithValue("@WeekForecasted", WeekForecasted)
+        Using reader As SqlClient.SqlDataReader = Command.ExecuteReader()
+            dt.Load(reader)
+        End Using
+        Command.Parameters.Clear()
+        Return dt
+    End Function
+
     Public Function GetForecastWeeklySaleOrder(CustomerGroupId As Integer, Year As Integer, Period As Integer,
                                                PeriodWeek As Integer) As DataTable
         Dim Sql As String

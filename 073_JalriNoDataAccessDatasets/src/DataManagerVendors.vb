@@ -852,7 +852,7 @@ Public Class DataManagerVendors
         Dim dr As DataRow
         Dim digitalKey As String
         Dim NewSystemClient As New BusinessEntities.SystemClient
-        Dim BusinessUnit As New BusinessEntities.BusinessUnit
+        Dim BusinessUnit As New JalriNo.Integration.BusinessEntities.BusinessUnit
         Dim NewSystemUser As New List(Of SystemUsers)
         Dim GlobalUserId As SystemUsers
         Dim sb As New System.Text.StringBuilder

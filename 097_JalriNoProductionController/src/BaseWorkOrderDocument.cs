@@ -80,7 +80,7 @@ namespace JalriNo.Production.Controller
                 sb.Append("<td width='077'>" + "-" + "</td>");
             }
             sb.Append("<td width='100' class='title'>Date</td>");
-            sb.Append("<td width='122'>" + productionWorkOrder.EstimatedDateAssignment.ToString("MM/dd/yyyy HH:mm") + "</td>");
+            sb.Append("<td width='122'>" + productionWorkOrder.EstimatedDateAssignment.Value.ToString("MM/dd/yyyy HH:mm") + "</td>");
             if (productionWorkOrder.MainTask != null)
             {
                 sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrder.MainTask.Name.ToString().Trim()) + "</td>");

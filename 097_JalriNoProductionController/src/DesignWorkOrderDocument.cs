@@ -844,7 +844,7 @@ namespace JalriNo.Production.Controller
                 productionWorkOrderHeadDocument.Append("<td width='077'>-</td>");
             }
             productionWorkOrderHeadDocument.Append("<td width='100' class='title'>Date</td>");
-            productionWorkOrderHeadDocument.Append("<td width='106'>" + productionWorkOrder.EstimatedDateAssignment.ToString("MM/dd/yyyy HH:mm") + "</td>");
+            productionWorkOrderHeadDocument.Append("<td width='106'>" + productionWorkOrder.EstimatedDateAssignment.Value.ToString("MM/dd/yyyy HH:mm") + "</td>");
             if (productionWorkOrder.MainTask != null)
                 productionWorkOrderHeadDocument.Append("<td>" + HtmlText(productionWorkOrder.MainTask.Name.ToString().Trim()) + "</td>");
             else

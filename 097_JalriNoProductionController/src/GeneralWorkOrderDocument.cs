@@ -7,8 +7,6 @@ using JalriNo.Hardgoods.BusinessEntities;
 using JalriNo.Products.BusinessEntities;
 using System.Text;
 using System.Net;
-using JalriNo.Customers.BusinessEntities;
-using JalriNo.DataAccess.Datasets;
 using JalriNo.DataAccess;
 using JalriNo.Tools;
 using GenCode128;

@@ -251,8 +251,8 @@ Partial Public Class DBManagerProducts
                     EqualsRecipeId = Recipe.Id
                     Return Nothing
                 Else
-                    Throw New Exception("Recipe '" & Recipe.ProductType.Code & "-" & _
-                                                             Format(Recipe.Id, "#00000") & "' Already exists")
+                    Throw New JalriNo.Exceptions.ExistingProductException("Recipe '" & Recipe.ProductType.Code & "-" & _
+                                                             Format(Recipe.Id, "#00000") & "' Already exists", Recipe.Id)
                 End If
 
             End If

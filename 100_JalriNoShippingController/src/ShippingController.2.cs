@@ -21,12 +21,6 @@ namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        #region Atributes
-        public List<string> ErrorList;
-        public string UserFullName { get; set; }
-        public string ConnectionString { get; set; }     
-        #endregion
-
         public ThinOrderShipment CreateShippingFromFile(DataTable DtRealShipmentLines, string orderShipmentIds)
         {
             #region Introduction
@@ -157,7 +151,7 @@ namespace JalriNo.Shipping.Controller
                             {
                                 tipbox = DtRealShipmentLines.Rows[i]["tipcaja"].ToString().Trim();
                                 DtFilter[0].Boxes = DtFilter[0].Boxes + Convert.ToInt32(DtRealShipmentLines.Rows[i]["ncajas"].ToString().Trim());
-                                DtFilter[0].FullBoxes = dbOrderShipment.GetEquivalentFullBoxes(tipbox.ToString().Trim(), DtFilter[0].Boxes, null);
+                                DtFilter[0].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(tipbox.ToString().Trim(), DtFilter[0].Boxes, null);
                             }
                             else
                             {
@@ -186,7 +180,7 @@ namespace JalriNo.Shipping.Controller
 
                 outSaleOrderId = -1;
                 saleOrder = null;
-                DtRealShipmentLines = SystemData.Data.SortDataTable(DtRealShipmentLines, "Comercia, vuelo, Cliente, Sopo, Flor, Variedad, ccod, Tipcaja, Item ASC");
+                DtRealShipmentLines = JalriNo.Tools.SystemData.Data.SortDataTable(DtRealShipmentLines, "Comercia, vuelo, Cliente, Sopo, Flor, Variedad, ccod, Tipcaja, Item ASC");
 
                 if (DtRealShipmentLines.Rows.Count > 0)
                     comercia = DtRealShipmentLines.Rows[0]["comercia"].ToString().Trim();
@@ -443,7 +437,7 @@ namespace JalriNo.Shipping.Controller
                             {
                                 linefiltered[rowIndex].OrderLineId = line.Id;
                                 linefiltered[rowIndex].Boxes = line.Boxes;
-                                linefiltered[rowIndex].FullBoxes = dbOrderShipment.GetEquivalentFullBoxes(line.BoxCode.ToString().Trim(), linefiltered[rowIndex].Boxes, cmd);
+                                linefiltered[rowIndex].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(line.BoxCode.ToString().Trim(), linefiltered[rowIndex].Boxes, cmd);
                                 rowIndex++;
                             }
                         }

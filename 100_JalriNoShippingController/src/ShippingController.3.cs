@@ -1,5 +1,4 @@
 using GalviNor.Core.Text;
-using GalviNor.Core.Win.DataAccess;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -20,10 +19,6 @@ namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        public string UserFullName { get; set; }  
-        public string ConnectionString { get; set; }
-        public DataTable dtProductCreate = null;
-        public List<ThinProduct> productsNotMatch = null;
         /// <summary>
         /// Builds an unsaved sale order holding a single line from one shipment row. Released is
         /// set before the customer check, so it only matters when an order is returned.
@@ -37,7 +32,7 @@ namespace JalriNo.Shipping.Controller
             ThinCustomer thinCustomer = new ThinCustomer();
             SaleOrderLine saleOrderLine = new SaleOrderLine();            
             DateTime dFulFillmentDate=new DateTime();
-            DataRow drSettings = ds1.GetProductionSettings();
+            DataRow drSettings = DBManagerSettings.GetProductionSettings();
             // Throws if the setting is empty or not numeric, so the whole order creation fails.
             int iDaysBeforeFulfillmentDate = Convert.ToInt32 (drSettings["DaysBeforeFulfillmentDate"].ToString().Trim());
             int DiaWeek = 1;
@@ -357,7 +352,7 @@ namespace JalriNo.Shipping.Controller
                 orderShipmentLine.OrderLineId = SaleOrderLineId;
             }
 
-            orderShipmentLine.FullBoxes = ds.GetEquivalentFullBoxes(strBoxCode.ToString().Trim(), iPendingBoxes, null);
+            orderShipmentLine.FullBoxes = (decimal)ds.GetEquivalentFullBoxes(strBoxCode.ToString().Trim(), iPendingBoxes, null);
             orderShipmentLine.LineNumber = Index;
 
             return orderShipmentLine;

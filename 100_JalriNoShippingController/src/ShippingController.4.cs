@@ -16,12 +16,6 @@ namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        #region Public properties
-        public string ConnectionString { get; set; }
-        public DataTable dtProductCreate;
-        public List<ThinProduct> productsNotMatch;
-        #endregion
-
         #region Public methods
         /// <summary>
         /// Validates the shipment rows in dtOrderShipmentFilesSerialNumbers against open orders and
@@ -143,7 +137,7 @@ namespace JalriNo.Shipping.Controller
                             if (poNumber == "")
                                 salesProgram = SalesProgram.Others;
                             else if (poNumber.Substring(0, 1) == "S" || poNumber.Substring(0, 1) == "D")
-                                salesProgram = SalesProgram.StandingOrders;
+                                salesProgram = SalesProgram.StandingOrder;
                             else if (poNumber.Substring(0, 1) == "P")
                                 salesProgram = SalesProgram.StockOrders;
                             
@@ -224,7 +218,7 @@ namespace JalriNo.Shipping.Controller
                             }
                             #endregion
                             #region Programa Programa Standing orders
-                            else if (salesProgram == SalesProgram.StandingOrders)
+                            else if (salesProgram == SalesProgram.StandingOrder)
                             {
                                     // Reset so that only a resolved id other than -1, or a later
                                     // lookup, counts as a match.

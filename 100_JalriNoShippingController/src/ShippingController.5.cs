@@ -21,14 +21,6 @@ namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        #region Properties
-
-        public string UserFullName { get; set; }
-        public string ConnectionString { get; set; }
-        public DataTable dtProductCreate;
-        public List<ThinProduct> productsNotMatch;
-        #endregion
-
         #region Public Methods
 
         /// <summary>
@@ -348,7 +340,7 @@ namespace JalriNo.Shipping.Controller
                                     // Full boxes are recomputed from the new total rather than
                                     // added up, because the equivalence is asked for by box code
                                     // and count.
-                                    lines[0].FullBoxes = dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), lines[0].Boxes, command);
+                                    lines[0].FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), lines[0].Boxes, command);
                                     lines[0].OrderShipmentSerialNumbers.Add(CreateNewShipmentSerialNumbers(drSerialFile));
                                 }
                                 else
@@ -590,7 +582,7 @@ namespace JalriNo.Shipping.Controller
                 orderShipmentLine.OrderLineId = saleOrderLineId;
             }
 
-            orderShipmentLine.FullBoxes = dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), boxes, command);
+            orderShipmentLine.FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), boxes, command);
             orderShipmentLine.LineNumber = lineNumber;
             orderShipmentLine.OrderShipmentSerialNumbers = new List<ThinOrderShipmentLinesSerialNumber>();
             orderShipmentLine.OrderShipmentSerialNumbers.Add(CreateNewShipmentSerialNumbers(drSerialFile));

@@ -7,12 +7,9 @@ using JalriNo.DataAccess;
 using System.Data;
 using JalriNo.ExternalInterfaces.JalreRia;
 using JalriNo.BusinessEntities;
-using JalriNo.DataAccess.Gr;
 using System.Xml.Serialization;
 using System.Configuration;
-using JalriNo.Customers.BusinessEntities;
 using GrDLC = JalriNo.ExternalInterfaces.JalreRia;
-using WFShippingBsnEntities = JalriNo.Shipping.BusinessEntities;
 using System.Data.SqlClient;
 using System.Data.Common;
 using System.IO;
@@ -26,9 +23,6 @@ namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        public string UserFullName { set; get; }
-        public string ConnectionString { set; get; }
-
         private JalriNo.BusinessEntities.ThinOrderShipmentLinesSerialNumber CreateNewShipmentSerialNumbers(System.Data.DataRow drSerialFile)
         {
             JalriNo.BusinessEntities.ThinOrderShipmentLinesSerialNumber serialsNumber = new ThinOrderShipmentLinesSerialNumber();
@@ -68,13 +62,13 @@ namespace JalriNo.Shipping.Controller
             ThinCustomer customer = new ThinCustomer();
             SaleOrderLine line = new SaleOrderLine();
 
-            drSetting = oManagerSettings.GetProductionSettings();
+            drSetting = DBManagerSettings.GetProductionSettings();
             string accountNumber;
             int daysBeforeFulfillmentDate = Convert.ToInt32 (drSetting["DaysBeforeFulfillmentDate"].ToString().Trim());
             int day = 1;
             int saleOrderId = -1;
                   
-            drSetting = oManagerSettings.GetProductionSettings();
+            drSetting = DBManagerSettings.GetProductionSettings();
 
             accountNumber = drSerialFile["comercia"].ToString().Trim();
             customer = oManagerCustomer.GetThinCustomer(accountNumber);

@@ -13,16 +13,11 @@ using GalviNor.Core.Text;
 using System.Text;
 using System.ComponentModel;
 using JalriNo.BusinessEntities;
-using JalriNo.DataAccess.AddOns;
 
 namespace JalriNo.Shipping.Controller
 {
     public partial class ShippingController : DBManagerCommon
     {
-        #region POND
-        public string CompanyCode { get; set; }
-        #endregion
-        public string ConnectionString { get; set; }
 
         public Boolean SaveWFShipmentOrders_(String CompanyCode, ThinOrderShipment orderShipment,
             int OverwriteQuantities, String TVConnectionString, DataTable dtShipmentOrders)
@@ -631,7 +626,7 @@ namespace JalriNo.Shipping.Controller
                     if (sopoValue == "")
                         salesProgram = Enums.SalesProgram.OpenMarket;
                     else if (sopoValue.Substring(0, 1) == "S" || sopoValue.Substring(0, 1) == "D")
-                        salesProgram = Enums.SalesProgram.Market;
+                        salesProgram = Enums.SalesProgram.OpenMarket;
                     else if (sopoValue.Substring(0, 1) == "P")
                         salesProgram = Enums.SalesProgram.Sample;
                     else

@@ -12,9 +12,8 @@ using System.Data.SqlClient;
 
 namespace JalriNo.Shipping.Controller
 {
-    public class ShippingController : JalriNo.Common.DataAccess.DBManagerCommon
+    public partial class ShippingController : JalriNo.Common.DataAccess.DBManagerCommon
     {
-        public string ConnectionString { get; set; }
 
         /// <summary>
         /// Builds the FixPrice text files, one per AWB

@@ -29,8 +29,6 @@ namespace JalriNo.Shipping.Controller
 
         }
         public string UserFullName { get; set; }
-        public string CompanyCode { get; set; }
-        public string ConnectionString { get; set; }
         public DBManagerSales DbSales { get; set; }
     }
 }

@@ -37,5 +37,24 @@ namespace JalriNo.Integration.Tests
             Assert.Equal(Freedom, rows[0]["FlowerVarietyId"]);
             Assert.Equal(DBNull.Value, rows[1]["FlowerVarietyId"]);
         }
+
+        [Fact]
+        public void ShippingStructure_FitsOpenMarketLinesToTheTVLayout()
+        {
+            var controller = new ShippingController("Data Source=127.0.0.1", "Data Source=127.0.0.1", "System Admin", "RQ");
+            var lines = new DataTable { Columns = { "VendorCode", "BoxSizeCode", "Pack", "Boxes", "Importer", "ProductName", "LineComents", "ShipmentDate", "ExternalSequenceNumber", "FinalCustomerCode" } };
+            lines.Rows.Add(" RSRD01 ", "HB", "250", "3", "IMP", "Freedom Red 50cm Premium Roses", "Deliver before noon to the back door please", "2024-03-15 00:00:00", "7", "IMP0042");
+
+            DataRow row = controller.StructureDt(lines).Rows[0];
+
+            Assert.Equal("RSRD01", row["FlowerCode"]);
+            Assert.Equal("RQ", row["Farm"]);
+            Assert.Equal("Freedom Red 50cm Pre", row["Name"]);
+            Assert.Equal("Deliver before noon to the back door", row["Description"]);
+            Assert.Equal("2024-03-15", row["FlightDate"]);
+            Assert.Equal("007", row["Item"]);
+            Assert.Equal("0042", row["FinalCustomer"]);
+            Assert.Equal("", row["OrderNumber"]);
+        }
     }
 }

@@ -964,7 +964,7 @@ namespace JalriNo.Integration.CylaFen
 
       // A missing or DBNull "AllowProductSubstitution" value makes this cast throw, so the setting
       // must be present and boolean.
-      if ((bool)dbManagerSettings.GetSalesSettings()["AllowProductSubstitution"])
+      if ((bool)DBManagerSettings.GetSalesSettings()["AllowProductSubstitution"])
       {
         allowProductSubstitution = true;
       }

@@ -840,7 +840,7 @@ namespace JalriNo.Integration.CylaFen
 
                 // The setting is read once per order. DBManagerCommon.TryParse decides what an
                 // absent or non-numeric value becomes.
-                int daysBeforeFulfillmentDate = (int)DBManagerCommon.TryParse(dbmSettings.GetProductionSettings()["DaysBeforeFulfillmentDate"], TypeCode.Int32);
+                int daysBeforeFulfillmentDate = (int)DBManagerCommon.TryParse(DBManagerSettings.GetProductionSettings()["DaysBeforeFulfillmentDate"], TypeCode.Int32);
 
                 // For company type 1 with a company code set, the customer code becomes the
                 // trimmed customer code followed by the trimmed final customer code. That combined
@@ -894,7 +894,7 @@ namespace JalriNo.Integration.CylaFen
                     }
                 }
 
-                ThinSaleOrder savedOrder = salesDBManager.GetThinSaleOrder(jalreRiaOrder.OrderNumber, jalreRiaOrder.OrderType, chosenDueDate,thinCustomer);
+                ThinSaleOrder savedOrder = salesDBManager.GetThinSaleOrder(jalreRiaOrder.OrderNumber, (JalriNo.Enums.SalesProgram)jalreRiaOrder.OrderType, chosenDueDate,thinCustomer);
 
                 // When the order already exists, its stored header is copied onto the new entity,
                 // so Id and other saved fields carry over. The fields set below then overwrite the
@@ -1100,10 +1100,10 @@ namespace JalriNo.Integration.CylaFen
                             // saved line is passed in so that it can be reused instead of rebuilt.
                             if (activeProductModel == (int)JalriNo.Common.BusinessEntities.ProductModelType.CustomProducts)
                             {
-                                soli = sDBM.GetSaleOrderLine(jalriNoSaleOrder.DueDate, jalriNoSaleOrder.Customer, jalriNoSaleOrder.SalesProgram, jalriNoSaleOrder.PONumber, (int)DBManagerCommon.Cast(jalreRiaOrderLine.LineNumber, TypeCode.Int32));
-                                if (soli != null && soli.Product != null && soli.Product.Id != 0 && soli.Product.LifeCycle == JalriNo.Common.BusinessEntities.ProductLifeCycle.CustomProduct)
+                                ThinSaleOrderLine savedLine = sDBM.GetSaleOrderLine(jalriNoSaleOrder.DueDate, jalriNoSaleOrder.Customer, jalriNoSaleOrder.SalesProgram, jalriNoSaleOrder.PONumber, (int)DBManagerCommon.Cast(jalreRiaOrderLine.LineNumber, TypeCode.Int32));
+                                if (savedLine != null && savedLine.Product != null && savedLine.Product.Id != 0 && savedLine.Product.LifeCycle == JalriNo.Common.BusinessEntities.ProductLifeCycle.CustomProduct)
                                 {
-                                    savedCustomProduct = pDBM.GetProduct(soli.Product.Id);
+                                    savedCustomProduct = pDBM.GetProduct(savedLine.Product.Id);
                                 }
 
                             }
