@@ -68,6 +68,15 @@ namespace GalviNor.Core.Services.Host
             forwarder.AddServiceEndpoint(typeof(IForwarderWinWebServiceCommand), new BasicHttpBinding { MaxReceivedMessageSize = int.MaxValue, HostNameComparisonMode = HostNameComparisonMode.Exact }, "");
             hosts.Add(forwarder);
 
+            // 040's integration commands (SOAP; DoTransfer reads the SessionID header) and 060's flower service.
+            ServiceHost integration = new ServiceHost(typeof(WinWebServiceIntegrationCommand), new Uri(baseUri, "WinWebServiceIntegrationCommand.svc"));
+            integration.AddServiceEndpoint(typeof(IWinWebServiceIntegrationCommand), new BasicHttpBinding { MaxReceivedMessageSize = int.MaxValue, HostNameComparisonMode = HostNameComparisonMode.Exact }, "");
+            hosts.Add(integration);
+
+            ServiceHost flowers = new ServiceHost(typeof(IxbeRa.JalreRia.Flowers.Services.IFlowerService), new Uri(baseUri, "FlowerService.svc"));
+            flowers.AddServiceEndpoint(typeof(IxbeRa.JalreRia.Flowers.Services.IIFlowerService), new BasicHttpBinding { MaxReceivedMessageSize = int.MaxValue, HostNameComparisonMode = HostNameComparisonMode.Exact }, "");
+            hosts.Add(flowers);
+
             foreach (ServiceHost host in hosts)
                 host.Open();
 

@@ -86,10 +86,7 @@ namespace JalriNo.Common.Controller
 		{
 			var externalType = objectExternal.GetType();
 			var internalTType = objectInternal.GetType();
-			// The result is a fresh instance, not the matched record. Internal properties with no
-			// same-named external property keep their default value and are not carried over from
-			// objectInternal.
-			var rta = Activator.CreateInstance(internalTType);
+			var rta = objectInternal;
 
 			foreach (var propertyInfoInternal in internalTType.GetProperties())
 			{

@@ -30,7 +30,7 @@ Partial Public Class DBManagerAccounting
         Dim ListSaleOrder As List(Of SaleOrder)
         Dim InvoiceDate As String
         Dim ListStoreOrder As List(Of StoreOrder)
-        Dim DataManagerAccountingSettings As New JalriNo.DataAccess.Datasets.DataManagerSettings(Me.ConnString)
+        Dim DataManagerAccountingSettings As New JalriNo.DataAccess.DataManagerSettings(Me.ConnString)
         Dim DataRowAccountingSettings As DataRow
         Dim CurrencyCode As String
         Dim DebitIsPayed As Boolean
@@ -40,7 +40,7 @@ Partial Public Class DBManagerAccounting
         Dim DataManagerCompanies As New JalriNo.DataAccess.Datasets.DataManagerCompanies(Me.ConnString)
         Dim InvoicePassedByB As Boolean = False
 
-        JalriNo.DataAccess.Datasets.DataManagerSettings.ConnString = Me.ConnString
+        JalriNo.DataAccess.DataManagerSettings.ConnString = Me.ConnString
 
         Dim StrBuilder As New System.Text.StringBuilder
         Dim bAllExistingCombinations As Boolean = False

@@ -360,7 +360,7 @@ Partial Public Class DBManagerAccounting
         Dim FlowerPriceLevelsCost As New FlowerPriceLevelCost
         ' Each row creates its own DBManagerFlowers and makes separate type, grade and colour
         ' lookups, plus a variety lookup when the value is not DBNull.
-        Dim DBManagerFlowers As New DBManagerFlowers
+        Dim DBManagerFlowers As New DBManagerFlowers(ConnString)
 
         FlowerPriceLevelsCost.FlowerType = DBManagerFlowers.GetFlowerType(DataReader.Item("FlowerTypeId"))
         FlowerPriceLevelsCost.FlowerGrade = DBManagerFlowers.GetFlowerGrade(DataReader.Item("FlowerGradeId"))

@@ -471,6 +471,14 @@ Partial Public Class DBManagerAccounting
         NET60 = 7
     End Enum
 
+    ' tblAccountPayableLines.AccountingAccountTypeId: flower and product lines 1, hardgood lines 2
+    ' (as 073's DataManagerAccounting receives them).
+    Public Enum AccountingAccountTypes As Integer
+        VariableCost = 1
+        CostOfGoodsSold = 1
+        HardGoods = 2
+    End Enum
+
     Public Enum SaleOrderType As Integer
         [Single] = 0
         Multi = 1

@@ -49,7 +49,7 @@ Partial Public Class DBManagerAccounting
             AccountPayableLines.Code = String.Concat(ProductPurchaseOrderLine.Product.ProductType.Code.ToString, "-", ProductPurchaseOrderLine.Product.Id.ToString)
             AccountPayableLines.Name = ProductPurchaseOrderLine.Product.Name
             AccountPayableLines.UnitOfMeasureCode = "BU"
-            AccountPayableLines.AccountingAccountTypeId = AccountingAccountTypeId.CostOfGoodsSold
+            AccountPayableLines.AccountingAccountTypeId = AccountingAccountTypes.CostOfGoodsSold
             AccountPayableLines.Units = CType((ProductPurchaseOrderLine.Pack * ProductPurchaseOrderLine.Boxes), Decimal)
             AccountPayableLines.UnitCost = CType(ProductPurchaseOrderLine.CostPerUnit, Decimal)
 
@@ -110,7 +110,7 @@ Partial Public Class DBManagerAccounting
             AccountPayableLines.Code = "-"
             AccountPayableLines.Name = HardgoodPurchaseOrderLine.Hardgood.Name
             AccountPayableLines.UnitOfMeasureCode = "CA"
-            AccountPayableLines.AccountingAccountTypeId = AccountingAccountTypeId.HardGoods
+            AccountPayableLines.AccountingAccountTypeId = AccountingAccountTypes.HardGoods
             AccountPayableLines.Units = HardgoodPurchaseOrderLine.Pack
             AccountPayableLines.UnitCost = HardgoodPurchaseOrderLine.CostPerUnit
 
@@ -207,19 +207,19 @@ Partial Public Class DBManagerAccounting
         Dim POType As POTypes = CType(POTypeId.ToString, POTypes)
 
         Select Case POType
-            Case POTypes.FlowerPurchaseOrder
+            Case POTypes.Flowers
                 ' Each PO type takes PurchaseOrderId from its own order lines table, matched
                 ' by POLineId.
                 sSQL = "SELECT tblAccountPayableLines.*, PurchaseOrderId = " + _
                 "(SELECT FlowerOrderId AS PurchaseOrderId FROM tblFlowerOrderLines WHERE tblFlowerOrderLines.POLineId = tblAccountPayableLines.POLineId) "
                 sSQL += "FROM tblAccountPayableLines " + _
                 "WHERE tblAccountPayableLines.AccountPayableId = " + AccountPayableId.ToString
-            Case POTypes.ProductPurchaseOrder
+            Case POTypes.Products
                 sSQL = "SELECT tblAccountPayableLines.*, PurchaseOrderId = " + _
                 "(SELECT FlowerOrderId AS PurchaseOrderId FROM tblProductOrderLines WHERE tblProductOrderLines.POLineId = tblAccountPayableLines.POLineId) "
                 sSQL += " FROM tblAccountPayableLines " + _
                 "WHERE tblAccountPayableLines.AccountPayableId = " + AccountPayableId.ToString
-            Case POTypes.HardgoodPurchaseOrder
+            Case POTypes.Hardgoods
                 sSQL = "SELECT tblAccountPayableLines.*, PurchaseOrderId = " + _
                 "(SELECT FlowerOrderId AS PurchaseOrderId FROM tblHardgoodOrderLines WHERE tblHardgoodOrderLines.POLineId = tblAccountPayableLines.POLineId) "
                 sSQL += " FROM tblAccountPayableLines " + _

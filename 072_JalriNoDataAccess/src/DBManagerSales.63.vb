@@ -240,6 +240,31 @@ Partial Public Class DBManagerSales
         Return ReadStoreOrders("SELECT * FROM tblStoreOrders WHERE StoreOrderId = @Id", StoreOrderId, Nothing).FirstOrDefault()
     End Function
 
+    ''' <summary>
+    ''' The store order with its lines: the order's lines split to this store with boxes, each with
+    ''' the store's boxes and price (LoadThinStoreOrderLine); Nothing when there is no such store order.
+    ''' </summary>
+    Public Function GetStoreOrder(ByVal StoreOrderId As Integer) As StoreOrder
+        Dim Thin As ThinStoreOrder = GetThinStoreOrder(StoreOrderId)
+        If Thin Is Nothing Then Return Nothing
+        Dim StoreOrder As StoreOrder = RuntimeObject.BuildObjectFromBase(Of StoreOrder)(Thin)
+        StoreOrder.Lines = New List(Of ThinSaleOrderLine)
+        Using Connection As New SqlConnection(ConnString), Command As New SqlCommand(
+            "SELECT tblOrderLinesAndCustomers.Boxes AS StoreBoxes, tblOrderLinesAndCustomers.Price AS StorePrice, tblOrderLines.* " &
+            " FROM tblOrderLines INNER JOIN tblOrderLinesAndCustomers ON tblOrderLines.LineId = tblOrderLinesAndCustomers.LineId " &
+            " INNER JOIN tblStoreOrders ON tblOrderLines.OrderId = tblStoreOrders.OrderId AND tblOrderLinesAndCustomers.CustomerId = tblStoreOrders.StoreId " &
+            " WHERE tblStoreOrders.StoreOrderId = @StoreOrderId AND tblOrderLinesAndCustomers.Boxes > 0 ORDER BY tblOrderLines.LineId", Connection)
+            Command.Parameters.AddWithValue("@StoreOrderId", StoreOrderId)
+            Connection.Open()
+            Using Reader As SqlDataReader = Command.ExecuteReader()
+                While Reader.Read()
+                    StoreOrder.Lines.Add(LoadThinStoreOrderLine(Reader))
+                End While
+            End Using
+        End Using
+        Return StoreOrder
+    End Function
+
     Public Function GetStoreOrderInvoiceIntegrationNumber(ByVal StoreOrderId As Integer) As String
         Using Connection As New SqlConnection(ConnString), Command As New SqlCommand("SELECT TOP 1 InvoiceIntegrationNumber FROM tblInvoices WHERE StoreOrderId = @StoreOrderId", Connection)
             Command.Parameters.AddWithValue("@StoreOrderId", StoreOrderId)

@@ -537,7 +537,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
                 ' An order is stored when it is new (Id -1), or when it is not a standing
                 ' order whose due weekday comes before today's weekday.
                 If _saleorder.Id = -1 Or
-                    Not (_saleorder.SalesProgram = JalriNo.Enums.SalesProgram.Standing And CInt(_saleorder.DueDate.DayOfWeek) < CInt(Now.DayOfWeek)) Then
+                    Not (_saleorder.SalesProgram = JalriNo.Enums.SalesProgram.StandingOrder And CInt(_saleorder.DueDate.DayOfWeek) < CInt(Now.DayOfWeek)) Then
 
                     poNumber = _saleorder.PONumber.Trim
 
@@ -606,7 +606,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
         savedSaleOrder = dbManagerSales.SaveSaleOrderFixed(toSaveSaleOrder)
 
         ' Create Standing Orders In Advance
-        If toSaveSaleOrder.SalesProgram = JalriNo.Enums.SalesProgram.Standing Then
+        If toSaveSaleOrder.SalesProgram = JalriNo.Enums.SalesProgram.StandingOrder Then
 
             ' Copies the standing order forward one week at a time. With the default of 3, a
             ' Tuesday due date also produces orders due 7, 14 and 21 days later.
@@ -789,7 +789,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
 
             If ExpectedSalesProgram = JalriNo.Enums.SalesProgram.Prebook Then
                 If valueString = "S" Then Throw New Exception("There is a standing order in a prebook file.")
-            ElseIf ExpectedSalesProgram = JalriNo.Enums.SalesProgram.Standing Then
+            ElseIf ExpectedSalesProgram = JalriNo.Enums.SalesProgram.StandingOrder Then
                 If valueString = "P" Then Throw New Exception("There is a prebook order in a standing order file.")
             ElseIf ExpectedSalesProgram = JalriNo.Enums.SalesProgram.OpenMarket Then
                 Throw New Exception("You can not import open market orders.")

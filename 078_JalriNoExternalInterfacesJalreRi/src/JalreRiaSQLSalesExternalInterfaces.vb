@@ -185,7 +185,7 @@ Public Class JalreRiaSQLSalesExternalInterfaces
 
                 solSaleOrderLine.SKU = drrcp.Item("slot").ToString.Trim
 
-                solSaleOrderLine.PackUnit = EnumPackUnits.Bunch
+                solSaleOrderLine.PackUnit = EnumPackUnits.Bunches
                 solSaleOrderLine.UPCBox = New UPCLabel
 
                 solSaleOrderLine.UPCBox.Number = drrcp.Item("upc").ToString.Trim
@@ -318,7 +318,7 @@ Public Class JalreRiaSQLSalesExternalInterfaces
         ' Only Prebook and Standing select a table name.
         If Program = SalesProgram.Prebook Then
             strTableName = _PrebookOrdersTableName
-        ElseIf Program = SalesProgram.Standing Then
+        ElseIf Program = SalesProgram.StandingOrder Then
             strTableName = _StandingOrdersTableName
         End If
 
@@ -336,7 +336,7 @@ Public Class JalreRiaSQLSalesExternalInterfaces
         Dim strTableName As String = ""
         If Program = SalesProgram.Prebook Then
             strTableName = _PrebookOrdersTableName
-        ElseIf Program = SalesProgram.Standing Then
+        ElseIf Program = SalesProgram.StandingOrder Then
             strTableName = _StandingOrdersTableName
         End If
 
@@ -361,7 +361,7 @@ Public Class JalreRiaSQLSalesExternalInterfaces
             FirstLetter = drPrebook.Item("sopo").ToString.Substring(0, 1).ToUpper
             If ExpectedSalesProgram = SalesProgram.Prebook Then
                 If FirstLetter = "S" Then Throw New Exception("Error: There is a standing order in a prebook file.")
-            ElseIf ExpectedSalesProgram = SalesProgram.Standing Then
+            ElseIf ExpectedSalesProgram = SalesProgram.StandingOrder Then
                 If FirstLetter = "P" Then Throw New Exception("Error: There is a prebook order in a standing order file.")
             ElseIf ExpectedSalesProgram = SalesProgram.OpenMarket Then
                 Throw New Exception("Error: You can not import open market orders.")

@@ -7,7 +7,6 @@ using JalriNo.Common.DataAccess;
 using JalriNo.Farming.OptimizationModel;
 using JalriNo.Enums;
 using JalriNo.Common.BusinessEntities;
-using GalviNor.Core.Win.Data;
 using System.Linq;
 using System.Net.Mail;
 using System.Net.Configuration;

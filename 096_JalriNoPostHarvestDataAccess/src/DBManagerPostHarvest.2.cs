@@ -9,7 +9,6 @@ using JalriNo.Hardgoods.DataAccess;
 using IxbeRa.JalreRia.Flowers.BusinessEntities;
 using JalriNo.Common.DataAccess;
 using JalriNo.DataAccess;
-using GalviNor.Core.Win.Data;
 using IxbeRa.JalreRia.Flowers.DataAccess;
 using JalriNo.Farming.OptimizationModel;
 using JalriNo.General.BusinessEntities;
@@ -563,7 +562,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     invItem.Pack = item.BunchesPerBox;
                     invItem.ContainerCode = item.BoxSizeCode;
                     invItem.DateCreated = DateTime.Now;
-                    invItem = scDb.SaveInventoryItem(invItem, command);
+                    invItem = scDb.SaveInventoryItem(invItem, ref command);
 
                     int farmHarvestZoneId = GetFarmHarvestZoneId(item.FlowerVarietyId, item.FarmHarvestBlockId, command);
 

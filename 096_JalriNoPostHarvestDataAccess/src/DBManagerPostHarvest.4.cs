@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.Linq;
 
 using GalviNor.Core.Data;
-using GalviNor.Core.Data.SqlServerClient;
 using DataView = GalviNor.Core.Data.DataView;
 
 using JalriNo.Common.DataAccess;
@@ -14,7 +13,7 @@ using JalriNo.PostHarvest.BusinessEntities;
 
 namespace JalriNo.PostHarvest.DataAccess
 {
-    public class DBManagerPostHarvest : DBManagerCommon
+    public partial class DBManagerPostHarvest : DBManagerCommon
     {
         #region FarmHarvestReceptionPack
 

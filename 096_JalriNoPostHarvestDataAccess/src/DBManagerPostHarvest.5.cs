@@ -15,9 +15,6 @@ using JalriNo.Flowers.DataAccess;
 using JalriNo.Flowers.BusinessEntities;
 using JalriNo.Hardgoods.DataAccess;
 using JalriNo.Hardgoods.BusinessEntities;
-using GalviNor.Core;
-using GalviNor.Core.Enum;
-using GalviNor.Core.Data;
 using IxbeRa.JalreRia.Flowers.BusinessEntities;
 namespace JalriNo.PostHarvest.DataAccess
 {

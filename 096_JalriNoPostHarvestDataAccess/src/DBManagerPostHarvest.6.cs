@@ -1,6 +1,5 @@
 using JalriNo.Common.DataAccess;
 using JalriNo.DataAccess.Datasets;
-using JalriNo.DataAccess.Datasets.GeneralDataSetTableAdapters;
 using JalriNo.PostHarvest.BusinessEntities;
 using JalriNo.Flowers.BusinessEntities;
 using JalriNo.Flowers.DataAccess;

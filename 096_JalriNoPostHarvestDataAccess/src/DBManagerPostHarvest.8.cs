@@ -43,7 +43,7 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                     // Remission Sales Documents, depends on the document type, there will be a different render method to use.
                 case "Sales":
-                    if ((documentType == DocumentType.Sales) || (documentType == DocumentType.Cancel))
+                    if ((documentType == DocumentType.OrderRemision) || (documentType == DocumentType.OrderCancel))
                         documentTemplateHtml = RenderDocumentSalesRemission(remissionDocumentIds, companyCode, companyName, documentType);
                     else
                         documentTemplateHtml = RenderDocumentSalesReturn(remissionDocumentIds, companyCode, companyName);
@@ -51,14 +51,14 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     // Remission Procurement Documents, depends on the document type, there will be a different render method to use.
                 case "Procurement":
-                    if ((documentType == DocumentType.Sales) || (documentType == DocumentType.Cancel))
+                    if ((documentType == DocumentType.OrderRemision) || (documentType == DocumentType.OrderCancel))
                         documentTemplateHtml = RenderRemisionDocumenteProcurement(remissionDocumentIds, companyCode, companyName,documentType);
                     else
                         documentTemplateHtml = RenderReturnDocumenteProcurement(remissionDocumentIds, companyCode, companyName, documentType);
                     break;
 
                 case "OutputOrder":
-                    if (documentType == DocumentType.Sales)
+                    if (documentType == DocumentType.OrderRemision)
                         documentTemplateHtml = RenderRemisionDocumenteOutputOrders(remissionDocumentIds, companyCode, companyName, documentType);
                     break;
             }
@@ -419,7 +419,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 if (SO.Id != -1)
                 {
 
-                    if (documentType == DocumentType.Cancel)
+                    if (documentType == DocumentType.OrderCancel)
                     {
                         // For void notes, the first order with an empty VoidedBy ends the whole
                         // batch, not just that order, so later ids are never rendered.
@@ -509,7 +509,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
 
 
-            if (documentType == DocumentType.Cancel)
+            if (documentType == DocumentType.OrderCancel)
             {
                 // Void notes get a cancel image above the header.
                 htmlDocuments.Append("<table  style='left:10px;border: 0px gray' cellspacing='0'>");
@@ -550,7 +550,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     // Void notes print every line. Normal remissions skip lines with no boxes, but
                     // those lines still use up a slot and still add to the page totals.
-                    if (documentType == DocumentType.Cancel)
+                    if (documentType == DocumentType.OrderCancel)
                     {
                         // Past the end of the list, the indexer throws and the empty catch drops
                         // the row, so the last page has fewer rows.
@@ -663,14 +663,14 @@ namespace JalriNo.PostHarvest.DataAccess
 
             ActiveProductModel activeProductModel;
             // The stored value 0 maps to LEGACY, and anything else maps to NEW.
-            if ((int.Parse(rowSettings["ActiveProductModel"].ToString())) == (int)ActiveProductModel.LEGACY) //0
+            if ((int.Parse(rowSettings["ActiveProductModel"].ToString())) == (int)ActiveProductModel.OldModel) //0
             {
                 //enum Flower Conv of a number 1 = New Model 0 = Legacy
-                activeProductModel = ActiveProductModel.LEGACY;
+                activeProductModel = ActiveProductModel.OldModel;
             }
             else
             {
-                activeProductModel = ActiveProductModel.NEW;
+                activeProductModel = ActiveProductModel.NewProductModel;
             }
 
 

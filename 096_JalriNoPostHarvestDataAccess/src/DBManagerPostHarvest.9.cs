@@ -353,7 +353,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                 // Bunch cost units are labelled "Ramos", and every other unit is labelled
                 // "Tallos".
-                if (flowerPurchaseOrderLine.CostUnit == JalriNo.Common.BusinessEntities.EnumPackUnits.Bunch)
+                if (flowerPurchaseOrderLine.CostUnit == (int)JalriNo.Common.BusinessEntities.EnumPackUnits.Bunches)
                     type = "Ramos";
                 else
                     type = "Tallos";

@@ -7,7 +7,6 @@ using System.Net.Mail;
 using System.Data.SqlClient;
 using System.Data;
 
-using GalviNor.Core.Win.Data;
 
 using JalriNo.Common.BusinessEntities;
 using JalriNo.Common.DataAccess;

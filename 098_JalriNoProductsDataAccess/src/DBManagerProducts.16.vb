@@ -251,6 +251,30 @@ Partial Public Class DBManagerProducts
         Return Products
     End Function
 
+    ''' <summary>
+    ''' As GetProductInstancesWithBoxSize / GetProductInstances, then each new instance takes
+    ''' PropertyValue for the named property, and its combo component of sequence number
+    ''' ComboSequenceNumbers(i) takes ValuesToChange(i) (as a UPC label value); the instances are
+    ''' read again after the change.
+    ''' </summary>
+    Public Function GetProductInstancesWithBoxSizeAndAllProperties(ByVal ProductTemplates As List(Of ExpandoObject), ByVal UserName As String, ByVal PropertyName As String, ByVal PropertyValue As String, ByVal ValuesToChange As List(Of String), ByVal ComboSequenceNumbers As List(Of Integer)) As List(Of Product)
+        Return GetProductInstancesWithBoxSize(ProductTemplates, UserName).Select(Function(p) SetInstanceProperties(p, PropertyName, PropertyValue, ValuesToChange, ComboSequenceNumbers)).ToList()
+    End Function
+
+    Public Function GetProductInstancesWithAllProperties(ByVal ProductIds As List(Of Integer), ByVal UserName As String, ByVal PropertyName As String, ByVal PropertyValue As String, ByVal ValuesToChange As List(Of String), ByVal ComboSequenceNumbers As List(Of Integer)) As List(Of Product)
+        Return GetProductInstances(ProductIds, UserName).Select(Function(p) SetInstanceProperties(p, PropertyName, PropertyValue, ValuesToChange, ComboSequenceNumbers)).ToList()
+    End Function
+
+    Private Function SetInstanceProperties(ByVal Instance As Product, ByVal PropertyName As String, ByVal PropertyValue As String, ByVal ValuesToChange As List(Of String), ByVal ComboSequenceNumbers As List(Of Integer)) As Product
+        UpdateProductPropertyValue(Instance.Id, PropertyName, PropertyValue)
+        For i As Integer = 0 To ComboSequenceNumbers.Count - 1
+            Dim SequenceNumber As Integer = ComboSequenceNumbers(i)
+            Dim Component As ThinRecipeComponent = Instance.RecipeComponents.FirstOrDefault(Function(c) c.SequenceNumber = SequenceNumber)
+            If Component IsNot Nothing Then UpdateRecipeUPCLabelsPropertyValue(Component.Recipe.Id, PropertyName, ValuesToChange(i))
+        Next
+        Return GetProduct(Instance.Id)
+    End Function
+
 #End Region
 
 #Region "Saving"

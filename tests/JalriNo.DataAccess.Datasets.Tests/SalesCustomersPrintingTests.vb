@@ -1,0 +1,120 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports JalriNo.DataAccess.Datasets
+
+' The pure parts of the sales, customers and printing managers: producibility, the ALDI/COSTCO
+' text files, the CSFI prebook record, the id lists and sort clauses put into SQL, and raw TCP
+' printing. No database is opened.
+Public Class SalesCustomersPrintingTests
+
+    <Fact>
+    Public Sub IsStillProducableCountsCalendarDaysFromToday()
+        Assert.True(DataManagerSales.IsStillProducable(Date.Today.AddDays(2).AddHours(1), 2))
+        Assert.False(DataManagerSales.IsStillProducable(Date.Today.AddDays(1).AddHours(23), 2))
+        Assert.True(DataManagerSales.IsStillProducable(Date.Today, 0))
+        Assert.False(DataManagerSales.IsStillProducable(Date.Today.AddDays(-1), 0))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateTxtFileWritesOnlyTheSectionsOfTheChosenCustomer()
+        Dim layout As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(layout,
+            "<TextFile Type=""FixedWidth"" Delimiter="""" FileExtension=""txt""><Sections>" &
+            "<Section Name=""ALDI Lines""><Columns>" &
+            "<Column Binding=""true"" Value=""Slot"" Length=""6"" WithSpaces=""true"" />" &
+            "<Column Binding=""true"" Value=""Boxes"" Length=""3"" />" &
+            "</Columns></Section>" &
+            "<Section Name=""COTSCO Lines""><Columns><Column Value=""COSTCO"" /></Columns></Section>" &
+            "</Sections></TextFile>")
+        Try
+            Dim data As New DataSet
+            Dim lines As DataTable = data.Tables.Add("Lines")
+            lines.Columns.Add("Slot", GetType(String))
+            lines.Columns.Add("Boxes", GetType(Integer))
+            lines.Rows.Add("A12", 4)
+            lines.Rows.Add("B7", 10)
+            Dim manager As New DataManagerSales(ConnectionString)
+
+            Dim aldi As List(Of Byte()) = manager.GenerateTxtFile("invoices", layout, data, 1)
+            Assert.Equal("A12   4" & vbCrLf & "B7    10" & vbCrLf & vbCrLf, Encoding.ASCII.GetString(aldi.Single()))
+
+            Dim costco As String = Encoding.ASCII.GetString(manager.GenerateTxtFile("invoices", layout, data, 2).Single())
+            Assert.Equal("COSTCO" & vbCrLf & "COSTCO" & vbCrLf & vbCrLf, costco)
+        Finally
+            File.Delete(layout)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetCSFIPrebookOrderScriptLaysTheFieldsOutAtFixedWidths()
+        Dim prebook As New DataManagerSales.CSFIPrebookOrder With {
+            .CompanyCode = "JN  ", .FileType = DataManagerSales.FileType.P, .DateFile = New DateTime(2024, 1, 5, 9, 30, 0),
+            .Number = Space(6), .LineNo = 2, .CreationDate = New Date(2024, 1, 4), .ModificationDate = New Date(2024, 1, 5),
+            .DueDate = New Date(2024, 1, 9), .DueDay = " ", .CustomerCode = "C0042", .PONumber = 12345, .Salesperson = "SP",
+            .ShipTo = Space(5), .BoxSubType = Space(2), .CodeGrower = Space(2), .CodeFlower = "ROSE10", .CodeColor = "ROSE10",
+            .CCOD = "ABCDEFGHI", .BoxType = DataManagerSales.BoxType.F, .UnitsperBox = 25, .Boxes = 3, .Comments = Space(36),
+            .LabelType = Space(2), .ProductName = "Red Rose".PadRight(20), .LabelInfo1 = Space(12), .LabelInfo2 = Space(12),
+            .LabelInfo3 = Space(20), .SleeveType = Space(3), .Food = Space(2), .UPC = Space(14), .CodeMiscellaneous = Space(2),
+            .SlotNumber = Space(10), .Bouquetinformation = True, .ModificationsOnly = " ", .DateModificationAfter = New Date(2024, 1, 5),
+            .SpecifyFOB = True, .FOB = 1.5, .TypeRecord = DataManagerSales.TypeRecord.PREB, .Status = DataManagerSales.Status.NORMAL,
+            .CSFIOperator = 434, .DeliveryDate = Space(6), .OrderType = Space(2), .ColorName = "Red".PadRight(30)}
+
+        Dim record As String = New DataManagerSales(ConnectionString).GetCSFIPrebookOrderScript(prebook)
+
+        Assert.StartsWith("JNP202401050930" & Space(6) & "002" & "20240104" & "20240105" & "20240109" & " " & "C0042" & "0000012345" & "SP", record)
+        Assert.Contains("RO" & "SE" & "FGH" & "F" & "0025" & "003" & "000", record)
+        Assert.Contains("Red Rose", record)
+        Assert.Contains("PREBNORMAL434", record)
+        Assert.EndsWith("ABCD" & "  " & "Red".PadRight(30) & "00012345" & Space(18), record)
+    End Sub
+
+    <Fact>
+    Public Sub ToIdListAllowsOnlyNumbersAndNullIntoAnInList()
+        Assert.Equal("3,7,NULL,12345678901", CallPrivate(Nothing, GetType(DataManagerSales), "ToIdList", " 3, 07,null,12345678901"))
+        Assert.Equal("", CallPrivate(Nothing, GetType(DataManagerSales), "ToIdList", ""))
+        Assert.Throws(Of ArgumentException)(Function() CallPrivate(Nothing, GetType(DataManagerSales), "ToIdList", "1) OR (1=1"))
+    End Sub
+
+    <Fact>
+    Public Sub SortClausesAcceptColumnListsAndRejectAnythingElse()
+        Assert.Equal(" ORDER BY tblOrders.DueDate DESC, [Customer] ASC",
+                     CallPrivate(Nothing, GetType(DataManagerSales), "OrderByClause", "tblOrders.DueDate DESC, [Customer]", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() CallPrivate(Nothing, GetType(DataManagerSales), "OrderByClause", "Name; DROP TABLE tblOrders", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() CallPrivate(Nothing, GetType(DataManagerSales), "BuildOrderBy", "DueDate", "DESC; --"))
+        Assert.Equal("[tblOrders].[Due]]Date]", CallPrivate(Nothing, GetType(DataManagerSales), "SqlColumnName", "tblOrders.[Due]]Date]"))
+
+        Dim customers As New DataManagerCustomers(ConnectionString)
+        Assert.Equal(" ORDER BY Name DESC", CallPrivate(customers, GetType(DataManagerCustomers), "FormatOrderBy", "Name", "DESC"))
+        Assert.Throws(Of ArgumentException)(Function() CallPrivate(customers, GetType(DataManagerCustomers), "FormatOrderBy", "Name' --", "DESC"))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertStringToHexGivesTheFourBytesOfTheNumber()
+        Assert.Equal(New Byte() {&H1B, &HA, 0, 0}, New DataManagerPrinting(ConnectionString).ConvertStringToHex("0A1B"))
+    End Sub
+
+    <Fact>
+    Public Sub PrintOverTcpSendsTheScriptBytesToThePrinter()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Try
+            Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+            Dim received = Threading.Tasks.Task.Run(
+                Function()
+                    Using client As TcpClient = listener.AcceptTcpClient(), buffer As New MemoryStream()
+                        client.GetStream().CopyTo(buffer)
+                        Return buffer.ToArray()
+                    End Using
+                End Function)
+
+            Call New DataManagerPrinting(ConnectionString).Print("127.0.0.1", port, 16, "00C0FFEE")
+
+            Assert.Equal(New Byte() {&HEE, &HFF, &HC0, 0}, received.Result)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+End Class
