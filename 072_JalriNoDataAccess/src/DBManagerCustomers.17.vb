@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-' Members of DBManagerCustomers that DBManagerSales calls and no piece of the class defines.
+' Members of DBManagerCustomers that its callers (DBManagerSales, Carriers, Production, 096) use and no piece of the class defines.
 Partial Public Class DBManagerCustomers
     Inherits DBManagerCommon
 
@@ -18,6 +18,21 @@ Partial Public Class DBManagerCustomers
             Command.Parameters.Clear()
             Command.CommandText = CommandText
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The customer with this id (tblCustomers through LoadCustomer); Nothing when none. Callers
+    ''' passing an id (Carriers, Production, 096) reach this one, not the account-number overload.
+    ''' </summary>
+    Public Function GetCustomer(ByVal CustomerId As Integer) As JalriNo.BusinessEntities.Customer
+        Using Connection As New SqlConnection(ConnString), Command As New SqlCommand("SELECT * FROM tblCustomers WHERE CustomerId = @CustomerId", Connection)
+            Command.Parameters.AddWithValue("@CustomerId", CustomerId)
+            Connection.Open()
+            Using Reader As SqlDataReader = Command.ExecuteReader()
+                If Reader.Read() Then Return LoadCustomer(Reader)
+            End Using
+        End Using
+        Return Nothing
     End Function
 
 End Class

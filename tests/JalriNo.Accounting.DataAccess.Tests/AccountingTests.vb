@@ -9,6 +9,15 @@ Public Class AccountingTests
     Private Const ConnectionString As String = "Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=True"
 
     <Fact>
+    Public Sub SalesReachesTheInvoiceUpdateByNameAndLeavesUninvoicedOrdersAlone()
+        ' 072's DBManagerSales.UpdateInvoice loads this class and method by name after every order
+        ' save; an order that has no invoice yet needs no database.
+        Dim Sales As New JalriNo.DataAccess.DBManagerSales(ConnectionString)
+        Dim Method As Reflection.MethodInfo = GetType(JalriNo.DataAccess.DBManagerSales).GetMethod("UpdateInvoice", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Method.Invoke(Sales, New Object() {New SaleOrder(), Nothing})
+    End Sub
+
+    <Fact>
     Public Sub PayablesFromPurchaseOrdersCostEachLineAndPickItsAccount()
         Dim Accounting As New DBManagerAccounting(ConnectionString)
 

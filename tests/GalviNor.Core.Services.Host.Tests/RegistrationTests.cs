@@ -1,0 +1,117 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using GalviNor.Core.Runtime;
+using GalviNor.Core.Services.Configuration;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+// The host test switches Mono's process-wide configuration while System.Web starts: run the classes one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace GalviNor.Core.Services.Host.Tests
+{
+    /// <summary>
+    /// The registrations in host/App.config (this project's configuration), as the program reads them.
+    /// </summary>
+    public class RegistrationTests
+    {
+        // Their constructors read the active product model from the database (GetActiveProductModel), which this machine lacks.
+        static readonly string[] ConstructorsReadingTheDatabase = { "TVProductsController", "TVSalesController" };
+
+        [Fact]
+        public void EveryRegisteredServiceIsCreatedWithItsConfiguredParameters()
+        {
+            var section = (ServiceBusConfigurationSection)ConfigurationManager.GetSection(ConfigurationManager.AppSettings["serviceBusConfigurationName"]);
+            IObjectContainer<IClass> container = section.GetObjectContainer();
+            var failures = new List<string>();
+
+            foreach (ServiceConfiguration service in section.Services)
+            {
+                IClass serviceClass = container.GetObject(service.Name);
+                string fault = null;
+                try
+                {
+                    // ServiceBus.ExecuteCommand creates each service this way before calling it.
+                    if (serviceClass == null)
+                        fault = "no class named '" + service.ClassName + "'";
+                    else
+                        new RuntimeObject(serviceClass);
+                }
+                catch (TargetInvocationException ex) when (ConstructorsReadingTheDatabase.Contains(service.ClassName))
+                {
+                    // The type and a constructor with the configured parameter names and types were found; the constructor then fails opening the database.
+                    if (!ex.InnerException.StackTrace.Contains("System.Data.SqlClient.SqlConnection.Open"))
+                        fault = ex.InnerException.ToString();
+                }
+                catch (Exception ex)
+                {
+                    fault = (ex.InnerException ?? ex).Message;
+                }
+                if (fault != null)
+                    failures.Add(service.Name + " (class '" + service.ClassName + "'): " + fault);
+            }
+
+            Assert.True(section.Services.Count > 0);
+            Assert.True(failures.Count == 0, string.Join(Environment.NewLine, failures));
+        }
+    }
+
+    /// <summary>
+    /// The program's start with its own App.config, in-process on a free loopback port.
+    /// </summary>
+    public class HostTests : IDisposable
+    {
+        readonly string baseAddress;
+        readonly List<IDisposable> hosts;
+
+        public HostTests()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+
+            baseAddress = "http://127.0.0.1:" + port + "/";
+            hosts = Program.Start(baseAddress);
+        }
+
+        public void Dispose()
+        {
+            foreach (IDisposable host in hosts)
+                host.Dispose();
+        }
+
+        JObject ExecuteCommandText(string service, string method, params object[] args)
+        {
+            string request = JsonConvert.SerializeObject(new { ServiceName = service, MethodName = method, Args = args });
+            var web = (HttpWebRequest)WebRequest.Create(baseAddress + "WinWebServiceCommand.svc/ExecuteCommandText");
+            web.Method = "POST";
+            web.Proxy = null;
+            web.ContentType = "application/json";
+            using (var writer = new StreamWriter(web.GetRequestStream()))
+                writer.Write(JsonConvert.SerializeObject(new { messageText = request }));
+            using (var response = web.GetResponse())
+                return JObject.Parse(JsonConvert.DeserializeObject<string>(new StreamReader(response.GetResponseStream()).ReadToEnd()));
+        }
+
+        [Fact]
+        public void RegisteredServicesThatNeedNoDatabaseAnswerPostedRequests()
+        {
+            JObject script = ExecuteCommandText("SqlDataScriptingService", "NormalizeObject", "dbo.vwOrders");
+            JObject checksum = ExecuteCommandText("UPCABarcodeService", "CalculateChecksumDigit", "03600029145");
+            JObject resources = ExecuteCommandText("SystemAppService", "GetLocalizationResources", "es-CO");
+
+            Assert.Equal("[dbo].[vwOrders]", (string)script["Value"]);
+            Assert.Equal(2, (int)checksum["Value"]);
+            Assert.Equal("es-CO", (string)resources["Value"]["culture"]);
+            Assert.Contains(resources["Value"]["Dictionary"], pair => (string)pair["Key"] == "ApplyGST" && (string)pair["Value"] == "Apply GST");
+        }
+    }
+}
