@@ -616,7 +616,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
         } //SaveProductionUnitTrackingHandwork(*)
 
 
-        private int SaveProductionUnitTrackingHandwork(
+        public int SaveProductionUnitTrackingHandwork(
                                                                             IDbCommand command,
                                                                             int? ProductionUnitTrackingId,
                                                                             int? orderLineId,
@@ -1131,7 +1131,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
             return noSaved;
         }
 
-        private void SaveProductionUnitsTrackingHardgoods(
+        public void SaveProductionUnitsTrackingHardgoods(
                                                                                                 IDbCommand command,
                                                                                                 int? ProductionUnitTrackingHardgoodId,
                                                                                                 int? ProductionUnitTrackingId,
@@ -1386,7 +1386,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
             return ProductionUnitTrackingIdResult;
         } //SaveProductionUnitTracking(*)
 
-        private void SaveProductionUnitsTrackingFlowers(
+        public void SaveProductionUnitsTrackingFlowers(
                                                                                        IDbCommand command,
                                                                                        int id,
                                                                                        int? flowerTypeId,
@@ -1427,7 +1427,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
 
         }
 
-        private void UpdatetblOrderLinesProducts(IDbCommand command,
+        public void UpdatetblOrderLinesProducts(IDbCommand command,
                                                                 int? QuantityProduced,
                                                                 int? totalBunches, int? orderLineProductId)
         {

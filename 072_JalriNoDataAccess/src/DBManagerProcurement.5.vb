@@ -26,7 +26,7 @@ Partial Public Class DBManagerProcurement
         'This is not a thin recipe, it is part of a combo (PurchaseOrderLine), not necessary the first recipe component, ComponentId = RecipeId when the recipe is not a combo
         'So I need to read it from the components of the combo
         Dim dbSettings = New DBManagerSettings(ConnString)
-        Dim ActiveProductModel = CInt(dbSettings.GetProductSettings()("ActiveProductModel"))
+        Dim ActiveProductModel = CInt(dbSettings.GetProductsSettings()("ActiveProductModel"))
         Dim AllowConcatenateAccountAndCustomerIncludeCombo = CType(dbSettings.GetProcurementSettings()("AllowConcatenateAccountAndCustomer"), Boolean)
 
         ' Only some result sets carry a ComponentId column, and reading an absent column throws.

@@ -770,6 +770,8 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
             int quantityProduced = 0;
             int totalQuantityProduced = 0;
             DataTable dt;
+            // The tracking rows are written by 055's data access, on this method's command.
+            var tracking = new JalriNo.PostHarvest.SLDataAccess.PostHarvestDataAccess("dbo", connectionString);
 
             List<int> returnValues = new List<int>();
             #endregion
@@ -829,7 +831,7 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
 
                 // The first save passes -1 as the tracking id and gets back the new id, which the
                 // flower and hardgoods rows below reference.
-                productionUnitTrackingId = SaveProductionUnitTrackingHandwork(command, -1, orderLineId,
+                productionUnitTrackingId = tracking.SaveProductionUnitTrackingHandwork(command, -1, orderLineId,
                                                                               recipeId, orderLineProductId, totalBunches,
                                                                               useReasonId, SerialNumber, Composition,
                                                                               hardgoods, ProductionPlanningOrderLineId,
@@ -859,17 +861,17 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
                                 flowervariety = (int)row["FlowerVarietyId"];
                                 stems = (int)row["Stems"];
 
-                                SaveProductionUnitsTrackingFlowers(command, productionUnitTrackingId, flowerTypeId, flowerGradeId, flowercolor, flowervariety, stems, dateGreeenhouse, Composition, hardgoodsSleeves, hardgoodsNonSleeves, manufacturing, ClassificationPrimaryFlowerId);
+                                tracking.SaveProductionUnitsTrackingFlowers(command, productionUnitTrackingId, flowerTypeId, flowerGradeId, flowercolor, flowervariety, stems, dateGreeenhouse, Composition, hardgoodsSleeves, hardgoodsNonSleeves, manufacturing, ClassificationPrimaryFlowerId);
                             }
                         }
                     }
                 }
                 else
-                    SaveProductionUnitsTrackingFlowers(command, productionUnitTrackingId, flowerTypeId, flowerGradeId, flowerColorId, flowerVarietyId, stemsPerBunch, dateGreeenhouse, Composition, hardgoodsSleeves, hardgoodsNonSleeves, manufacturing,ClassificationPrimaryFlowerId);
+                    tracking.SaveProductionUnitsTrackingFlowers(command, productionUnitTrackingId, flowerTypeId, flowerGradeId, flowerColorId, flowerVarietyId, stemsPerBunch, dateGreeenhouse, Composition, hardgoodsSleeves, hardgoodsNonSleeves, manufacturing,ClassificationPrimaryFlowerId);
                 
                 if (orderLineProductId != null)
                 {
-                    UpdatetblOrderLinesProducts(command, quantityProduced,
+                    tracking.UpdatetblOrderLinesProducts(command, quantityProduced,
                                                 totalBunches, orderLineProductId);
                 }
 
@@ -877,7 +879,7 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
                 // The second save passes the id just created. In this call flowerGradeId and
                 // ClassificationPrimaryFlowerId are given in the reverse order from the first
                 // call.
-                productionUnitTrackingId = SaveProductionUnitTrackingHandwork(command, productionUnitTrackingId,
+                productionUnitTrackingId = tracking.SaveProductionUnitTrackingHandwork(command, productionUnitTrackingId,
                                                                               orderLineId,
                                                                               recipeId, orderLineProductId, totalBunches,
                                                                               useReasonId, SerialNumber, Composition,
@@ -893,7 +895,7 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
                 // Hardgoods rows are written only when the hardgoods text is not null or empty.
                 if (!string.IsNullOrEmpty(hardgoods))
                 {
-                    SaveProductionUnitsTrackingHardgoods(command, -1, productionUnitTrackingId, hardgoods);
+                    tracking.SaveProductionUnitsTrackingHardgoods(command, -1, productionUnitTrackingId, hardgoods);
                 }
 
                 // A null orderLineId makes this comparison false, so the box count is updated only
