@@ -51,10 +51,11 @@ namespace GalviNor.Core.Runtime
             foreach (ConstructorInfo constructor in type.GetConstructors().OrderBy(c => c.GetParameters().Length))
             {
                 ParameterInfo[] parameters = constructor.GetParameters();
-                if (parameters.Length != namedArguments.Count || !parameters.All(p => namedArguments.ContainsKey(p.Name)))
+                // Every named argument must fit a parameter; a parameter left out must be optional.
+                if (!namedArguments.Keys.All(name => parameters.Any(p => p.Name == name)) || !parameters.All(p => namedArguments.ContainsKey(p.Name) || p.IsOptional))
                     continue;
 
-                object[] arguments = parameters.Select(p => CastArgument(namedArguments[p.Name], p.ParameterType)).ToArray();
+                object[] arguments = parameters.Select(p => namedArguments.ContainsKey(p.Name) ? CastArgument(namedArguments[p.Name], p.ParameterType) : p.DefaultValue).ToArray();
                 m_Object = constructor.Invoke(arguments);
                 return;
             }
