@@ -1,4 +1,4 @@
-// Stand-in for the GalviNor.Azure.EventGridV4 wrapper's models (not available): the members 073 sets.
+// The GalviNor.Azure.EventGridV4 wrapper's models: the members 073 sets.
 using System;
 
 namespace GalviNor.Azure.EventGridV4.Models

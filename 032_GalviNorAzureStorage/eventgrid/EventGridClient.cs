@@ -1,4 +1,4 @@
-// Stand-in for the GalviNor.Azure.EventGridV4 wrapper (not available): publishes events to an Event Grid
+// GalviNor.Azure.EventGridV4, the Event Grid wrapper 073 uses: publishes events to an Event Grid
 // topic through the served Azure.Messaging.EventGrid client. Endpoint and key come from the caller
 // (073 reads appSettings EventGridTopicEndpoint / EventGridTopicSASKey).
 using System;
