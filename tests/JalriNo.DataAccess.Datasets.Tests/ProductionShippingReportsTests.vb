@@ -1,0 +1,85 @@
+Imports GalviNor.Core.Services
+Imports JalriNo.DataAccess.Datasets
+
+' The pure parts of the production, HR, shipping and printing managers: the GTIN-14 check
+' digit, the weeks of a year, the pick-list HTML, the built-in UPC label scripts, and a service
+' result whose Data holds several tables. No database is opened.
+Public Class ProductionShippingReportsTests
+
+    <Fact>
+    Public Sub CalculateChecksumDigitGTIN13GivesTheGtin14CheckDigitOfThirteenDigits()
+        Dim production As New DataManagerProduction(ConnectionString)
+        Assert.Equal(2, production.CalculateChecksumDigitGTIN13("1001234567890"))
+        Assert.Equal(7, production.CalculateChecksumDigitGTIN13("0000000000001"))
+        Assert.Equal(-1, production.CalculateChecksumDigitGTIN13("100123456789"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateWeeksOfYearListsSevenDayWeeksUntilTheYearEnds()
+        Dim weeks As DataTable = New DataManagerHumanResources(ConnectionString).CreateWeeksOfYear(2024, New Date(2024, 1, 7))
+
+        Assert.Equal(52, weeks.Rows.Count)
+        Assert.Equal(New Date(2024, 1, 13), weeks.Rows(0)("DateTo"))
+        Assert.Equal(52L, weeks.Rows(51)("Week"))
+        Assert.Equal(New Date(2024, 12, 29), weeks.Rows(51)("DateFrom"))
+        Assert.Equal(New Date(2025, 1, 4), weeks.Rows(51)("DateTo"))
+    End Sub
+
+    <Fact>
+    Public Sub GetStrHTMLForItemsEncodesTheItemsAndAddsUpTheBoxes()
+        Dim items As New DataTable
+        items.Columns.Add("Slot", GetType(String))
+        items.Columns.Add("ProductName", GetType(String))
+        items.Columns.Add("BoxCode", GetType(String))
+        items.Columns.Add("Pack", GetType(Integer))
+        items.Columns.Add("Boxes", GetType(Integer))
+        items.Rows.Add("A12 ", "Roses <Red> & White", "QB", 10, 4)
+        items.Rows.Add(DBNull.Value, DBNull.Value, "HB", 25, 7)
+        Dim shipping As New DataManagerShipping(ConnectionString)
+
+        Dim byBoxCode As DataRow = shipping.getStrHTMLForItems(items, 3).Rows(0)
+        Dim html As String = CStr(byBoxCode("HTML"))
+        Assert.Equal(11, byBoxCode("TotalBoxes"))
+        Assert.Contains("<td><b>A12</b></td><td>Roses &lt;Red&gt; &amp; White</td><td>QBx10</td><td><b>4<b></td>", html)
+        Assert.Contains("<td>-</td><td>-</td><td>HBx25</td>", html)
+        Assert.Equal(1, html.Split({"class='header'>Product<"}, StringSplitOptions.None).Length - 1)
+        Assert.EndsWith("</tr></table>", html)
+
+        Dim byProduct As DataRow = shipping.getStrHTMLForItems(items, 2).Rows(0)
+        Assert.Equal(11, byProduct("TotalBoxes"))
+        Assert.Equal(2, CStr(byProduct("HTML")).Split({"<b>Product</b>"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub GetUPCTextBuildsTheBuiltInLayoutsWithHalfTheQuantityForTwinLabels()
+        Dim printing As New DataManagerPrinting(ConnectionString)
+        Dim model As New JalriNo.BusinessEntities.PrinterModel
+
+        Dim generic As String = printing.GetUPCText(model, 1, "Roses;Dozen", "012345678905", "$9.99", "PD 01/05", "A1", "Colombia", 5, "")
+        Assert.StartsWith(Chr(2) & "Kf0040" & Chr(2) & "LD11" & vbCr & "1B2205500310015" & "01234567890" & vbCr, generic)
+        Assert.Contains("1911S000100001500250023Roses" & vbCr, generic)
+        Assert.DoesNotContain("Dozen", generic)
+        Assert.EndsWith("Q0003" & vbCr & "E", generic)
+
+        Dim purchaseOrder As String = printing.GetUPCText(model, 3, "Tulips", "012345678905", "$5", "Display Until01/05", "A1", "Holland", 4, "")
+        Assert.Contains("<[Dsʺ04ʺʺDISPLAY UNTIL 01/05ʺ]>", purchaseOrder)
+        Assert.Contains("<[Piʺ0002ʺʺ000ʺʺ2:C:6:2:0ʺʺ0ʺ]>", purchaseOrder)
+        Assert.DoesNotContain("'", purchaseOrder)
+    End Sub
+
+    <Fact>
+    Public Sub TransformServiceResultReadsTheFirstTableWhenDataHoldsSeveral()
+        Dim general As New DataManagerGeneral(ConnectionString)
+        Dim result As New ServiceResult With {
+            .Value = "{""Data"":[{""Columns"":["" Slot"",""Boxes""],""Rows"":[[""A1"",3]]},{""Columns"":[""Other""],""Rows"":[]}]}"}
+
+        Dim transformed = CType(CallPrivate(general, GetType(DataManagerGeneral), "TransformServiceResult", result, "GetBoxes"), ServiceResult)
+        Dim table As DataTable = CType(transformed.Value, DataTable)
+        Assert.Equal("GetBoxes", table.TableName)
+        Assert.Equal({"Slot", "Boxes"}, table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal("A1", table.Rows.Cast(Of DataRow).Single()("Slot"))
+
+        Assert.Null(CallPrivate(general, GetType(DataManagerGeneral), "TransformServiceResult", New ServiceResult With {.Value = "{}"}, "GetBoxes"))
+    End Sub
+
+End Class
