@@ -7,16 +7,6 @@ Imports JalriNo.Enums
 ' (tblFinalProductInventoryBoxesReserving) made for a new work order line.
 Partial Public Class DBManagerProduction
 
-    ''' <summary>The value of a column, or Nothing when the reader has no such column.</summary>
-    Private Shared Function ReaderValue(ByVal DataReader As IDataReader, ByVal ColumnName As String) As Object
-        For i As Integer = 0 To DataReader.FieldCount - 1
-            If String.Equals(DataReader.GetName(i), ColumnName, StringComparison.OrdinalIgnoreCase) Then
-                Return DataReader.GetValue(i)
-            End If
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>
     ''' Fills the header columns of tblProductionWorkOrders (as UpdateProductionWorkOrder writes
     ''' them). The lines distribution method is the production setting WorkOrderLinesDistributionMethod.

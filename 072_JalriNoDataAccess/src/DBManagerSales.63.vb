@@ -56,13 +56,6 @@ Partial Public Class DBManagerSales
 
 #Region "Loaders"
 
-    Private Shared Function HasColumn(ByVal DataReader As IDataReader, ByVal Name As String) As Boolean
-        For i As Integer = 0 To DataReader.FieldCount - 1
-            If String.Equals(DataReader.GetName(i), Name, StringComparison.OrdinalIgnoreCase) Then Return True
-        Next
-        Return False
-    End Function
-
     ''' <summary>Builds a ThinSaleOrder from the current tblOrders row. ReturnedId, when numeric, is kept on the order.</summary>
     Protected Function LoadThinSaleOrder(ByVal DataReader As IDataReader, ByVal ReturnedId As String) As ThinSaleOrder
         Dim SaleOrder As New ThinSaleOrder
