@@ -5,9 +5,6 @@ using GalviNor.Core.Runtime;
 using GalviNor.Core.Services;
 using Xunit;
 
-// The host tests switch Mono's process-wide configuration while System.Web starts: run the classes one at a time.
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
 namespace GalviNor.Core.Services.Tests
 {
     /// <summary>
