@@ -102,7 +102,7 @@ Partial Public Class DBManagerShipping
         Dim parts As New System.Collections.Generic.List(Of String)
         For Each part As String In ids.Split(","c)
             If part.Trim <> "" Then
-                parts.Add(Long.Parse(part.Trim, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
+                parts.Add(Integer.Parse(part.Trim, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture))
             End If
         Next
         Return String.Join(",", parts)
