@@ -5,7 +5,7 @@ imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("SystemClientsUsers","System","SystemClientUserId", True)>
+<DatabaseTable("SystemClientsUsers","System","SystemClientUserId")>
 Public Class SystemClientUsers
 
     Protected _SystemClientUserId As String

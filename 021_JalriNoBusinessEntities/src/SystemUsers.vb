@@ -5,7 +5,7 @@ imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("Users","System","UserId", True)>
+<DatabaseTable("Users","System","UserId")>
 Public Class SystemUsers
 
     Protected _UserId As String

@@ -8,7 +8,7 @@ Imports GalviNor.Core.Data
 ''' </summary>
 <Serializable()>
 <ScriptService()>
-<DatabaseTable("tblProductionPlanningOrderLinesHardgoods", "dbo", "ProductionPlanningOrderLinesHardgoodId", True)>
+<DatabaseTable("tblProductionPlanningOrderLinesHardgoods", "dbo", "ProductionPlanningOrderLinesHardgoodId")>
 Public Class ThinProductionPlanningOrderLinesHardgood
     Inherits BusinessEntity
 

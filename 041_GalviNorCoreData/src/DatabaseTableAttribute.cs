@@ -17,6 +17,11 @@ namespace GalviNor.Core.Data
 			this.PrimaryKeyAuto = true;
 		}
 
+		public DatabaseTableAttribute(string name, string schema, string primaryKey)
+			: this(name, schema, primaryKey, true)
+		{
+		}
+
 		public DatabaseTableAttribute(string name, string schema, string primaryKey, bool primaryKeyAuto)
 		{
 			this.Name = name;

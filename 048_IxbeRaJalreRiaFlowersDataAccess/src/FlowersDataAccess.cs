@@ -77,6 +77,11 @@ namespace IxbeRa.JalreRia.Flowers.DataAccess
             return flowerGradeList;
         }
 
+        public List<VariedadFlor> GetFlowerVarieties()
+        {
+            return GetFlowerVarieties("R");
+        }
+
         public List<VariedadFlor> GetFlowerVarieties(string TipoCodigo)
         {
             List<VariedadFlor> flowerVarietyList = new List<VariedadFlor>();

@@ -61,7 +61,7 @@ namespace IxbeRa.JalreRia.Flowers.Services
         public List<VariedadFlor> GetFlowerVarieties()
         {
             var dao = new FlowersDataAccess(prefix, connectionString);
-            return dao.GetFlowerVarieties("R");
+            return dao.GetFlowerVarieties();
         }
 
         /// <summary>

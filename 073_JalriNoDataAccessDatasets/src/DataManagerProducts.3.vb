@@ -300,6 +300,10 @@ Partial Public Class DataManagerProducts
     End Function
 #End Region
 #Region "GetRecipe"
+    Function GetRecipe(ByVal CompanyId As Integer, ByVal RecipeId As Integer) As DataTable
+        Return GetRecipe(CompanyId, RecipeId, Nothing)
+    End Function
+
     ''' <summary>
     ''' Loads one recipe or combo by id within a company. Legacy recipe rows are included only
     ''' when the ActiveProductModel setting is BothLegacyAndNew. Combo rows are always included.

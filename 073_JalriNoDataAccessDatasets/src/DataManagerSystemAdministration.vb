@@ -146,9 +146,9 @@ Public Class DataManagerSystemAdministration
 
         ' These lookups run before the Try, so a missing recipe or line makes Rows(0) throw to
         ' the caller rather than return -1.
-        Dim CurrentNewPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, NewRecipeIdFieldValue, Nothing).Rows(0)
+        Dim CurrentNewPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, NewRecipeIdFieldValue).Rows(0)
         Dim CurrentSale As System.Data.DataRow = MgrSales.GetOrderLines(LineId.ToString).Rows(0)
-        Dim CurrentOldPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, CurrentSale("RecipeId"), Nothing).Rows(0)
+        Dim CurrentOldPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, CurrentSale("RecipeId")).Rows(0)
 
         ' Lines created from a quote keep their recipe, and nothing is written.
         If CurrentSale("QuoteLineId") IsNot DBNull.Value Then
@@ -418,7 +418,7 @@ Public Class DataManagerSystemAdministration
                 Dim productbox2 = mgrSalesDB.ChangeBoxSizeOfProduct(CurrentOrderHossId, RecipeInstanceId, LineId, CStr(FieldValue), "", ChangedBy, cmd)
                 ItemIndex = IIf(productbox2 IsNot Nothing, 1, -1)
             Else
-                Dim CurrentOldPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, RecipeInstanceId, Nothing).Rows(0)
+                Dim CurrentOldPack As System.Data.DataRow = MgrProduct.GetRecipe(CompanyId, RecipeInstanceId).Rows(0)
 
 
                 ' The column name is bracket-quoted for the read, so a field that is not a
