@@ -236,15 +236,16 @@ namespace JalriNo.Integration
             String ProcessStageId = parameters[1];
 
 
-            // A table read by GetData already has a ProcessStageId column, so adding another
-            // throws a DuplicateNameException; this only works on tables without that column. The
+            // A table read by GetData already has a ProcessStageId column, so the column is added
+            // only to tables without it. The
             // default fills the stage in for every existing row.
             DataColumn dataColumn = new DataColumn();
             dataColumn.ColumnName = "ProcessStageId";
             dataColumn.DataType = System.Type.GetType("System.String");
             dataColumn.AllowDBNull = true;
             dataColumn.DefaultValue = ProcessStageId;
-            VendorFlowerFarmEstimates.Columns.Add(dataColumn);
+            if (!VendorFlowerFarmEstimates.Columns.Contains("ProcessStageId"))
+                VendorFlowerFarmEstimates.Columns.Add(dataColumn);
 
             // A column instance can belong to only one table, so the daily table needs its own.
             DataColumn dataColumnD = new DataColumn();
@@ -252,7 +253,8 @@ namespace JalriNo.Integration
             dataColumnD.DataType = System.Type.GetType("System.String");
             dataColumnD.AllowDBNull = true;
             dataColumnD.DefaultValue = ProcessStageId;
-            VendorFlowerFarmDailyEstimates.Columns.Add(dataColumnD);
+            if (!VendorFlowerFarmDailyEstimates.Columns.Contains("ProcessStageId"))
+                VendorFlowerFarmDailyEstimates.Columns.Add(dataColumnD);
 
             // Opened outside the try: a connection failure propagates instead of producing an
             // error event.
