@@ -75,6 +75,18 @@ namespace JalriNo.Integration.Evrizo.DataAccess
                 }
                 throw ex;
             }
+            finally
+            {
+                if (command.Transaction != null)
+                {
+                    command.Transaction.Dispose();
+                }
+                command.Dispose();
+                if (connection != null)
+                {
+                    connection.Dispose();
+                }
+            }
         }
         /// <summary>
         /// Deletes estimates for one week or from it onward, for one group or all, and returns the
