@@ -31,10 +31,10 @@ namespace GalviNor.Core
                 else
                     resultType = underlyingType;
 
-                // Guids go through their text form, since ChangeType cannot convert a Guid
-                // directly; a List<string> is read from text as its items separated by ";".
-                if (value is Guid)
-                    resultObject = System.Convert.ChangeType(value.ToString(), resultType, null);
+                // Guids go through their text form, since ChangeType cannot convert to or from a
+                // Guid; a List<string> is read from text as its items separated by ";".
+                if (value is Guid || resultType == typeof(Guid))
+                    resultObject = resultType == typeof(Guid) ? new Guid(value.ToString()) : System.Convert.ChangeType(value.ToString(), resultType, null);
                 else if (value is string && resultType == typeof(System.Collections.Generic.List<string>))
                     resultObject = new System.Collections.Generic.List<string>(((string)value).Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries));
                 else if (resultType.IsEnum)
