@@ -45,6 +45,7 @@ namespace GalviNor.Core.Runtime
             this.Type = parameter.Type;
             this.Value = parameter.Value;
             this.SerializedValue = parameter.SerializedValue;
+            this.EncryptedValue = parameter.EncryptedValue;
             this.Direction = parameter.Direction;
 
         }
