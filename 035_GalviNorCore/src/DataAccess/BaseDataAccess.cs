@@ -1106,9 +1106,9 @@ namespace GalviNor.Core.DataAccess
             foreach (DataTableUpdateColumn column in args.Columns)
             {
                 if (column != args.Columns[args.Columns.Count - 1])
-                    sqlCommandText += column.Name + " = " + column.Value + ", ";
+                    sqlCommandText += this.dataScripting.NormalizeObject(column.Name) + " = " + this.ValueToSqlCommandText(column.Value) + ", ";
                 else
-                    sqlCommandText += column.Name + " = " + column.Value + " ";
+                    sqlCommandText += this.dataScripting.NormalizeObject(column.Name) + " = " + this.ValueToSqlCommandText(column.Value) + " ";
             }
 
             //Set filters range.
