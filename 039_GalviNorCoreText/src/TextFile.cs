@@ -168,9 +168,8 @@ namespace GalviNor.Core.Text
 
         protected string ReadFileContent(string filePath)
         {
-            // StreamReader reads UTF-8 by default. The text is later re-encoded as ASCII, so
-            // non-ASCII characters become '?' and characters encoded in more than one byte change
-            // the count of positions on the line.
+            // StreamReader reads UTF-8 by default. The text is later re-encoded as UTF-8 for
+            // reading, so every character is kept as read.
             StreamReader streamReader = new StreamReader(filePath);
             StringBuilder buffer = new StringBuilder("");
             try
@@ -355,6 +354,9 @@ namespace GalviNor.Core.Text
 
             if (!string.IsNullOrEmpty(propertyName))
             {
+                if (entity == null)
+                    return null;
+
                 Type entityType = entity.GetType();
 
                 PropertyInfo propertyInfo = entityType.GetProperty(propertyName);
@@ -527,7 +529,7 @@ namespace GalviNor.Core.Text
                         if (!this.IncludeFinalDelimiter)
                         {
                             if (textFile.Type == TextFileType.Delimited && !string.IsNullOrEmpty(textFile.Delimiter))
-                                itemValue = itemValue.TrimEnd(textFile.Delimiter.ToCharArray());
+                                if (itemValue.EndsWith(textFile.Delimiter)) itemValue = itemValue.Substring(0, itemValue.Length - textFile.Delimiter.Length);
                         }
 
                         builder.Append(itemValue + TextFile.EndLine);
@@ -540,7 +542,7 @@ namespace GalviNor.Core.Text
 
         internal DataTable ReadTextFileSection(TextFile textFile, string buffer)
         {
-            MemoryStream stream = new MemoryStream(Encoding.ASCII.GetBytes(buffer));
+            MemoryStream stream = new MemoryStream(Encoding.UTF8.GetBytes(buffer));
             StreamReader streamReader = new StreamReader(stream);
 
             DataTable resultTable = this.BuildDataTableStructure();
@@ -567,7 +569,7 @@ namespace GalviNor.Core.Text
                             // that position equals its Value with every "!" removed. Example:
                             // StartIndex 1, Length 2, Value "H1" matches a line starting with
                             // "H1".
-                            if (line.Substring(identifierColumn.StartIndex - 1, identifierColumn.Length) == identifierColumn.Value.Replace("!", ""))
+                            if (line.Length >= identifierColumn.StartIndex - 1 + identifierColumn.Length && line.Substring(identifierColumn.StartIndex - 1, identifierColumn.Length) == identifierColumn.Value.Replace("!", ""))
                             {
                                 isIdentifierMatch = true;
                                 break;
@@ -582,7 +584,7 @@ namespace GalviNor.Core.Text
                             // ends as no match.
                             if (identifierColumn.Value.StartsWith("!"))
                             {
-                                if (line.Substring(identifierColumn.StartIndex - 1, identifierColumn.Length) == identifierColumn.Value.Replace("!", ""))
+                                if (line.Length >= identifierColumn.StartIndex - 1 + identifierColumn.Length && line.Substring(identifierColumn.StartIndex - 1, identifierColumn.Length) == identifierColumn.Value.Replace("!", ""))
                                 {
                                     isIdentifierMatch = false;
                                     break;
@@ -688,7 +690,7 @@ namespace GalviNor.Core.Text
                 typeColumn = "System.Decimal";
 
             
-            // Blank or whitespace input becomes DBNull for nullable columns. Otherwise the string
+            // Blank or whitespace input becomes DBNull for nullable and non-text columns. Otherwise the string
             // itself is returned unchanged.
             if (!string.IsNullOrWhiteSpace(value))
             {
@@ -727,7 +729,7 @@ namespace GalviNor.Core.Text
                 }
             }
             else {
-                if (column.IsNullable)
+                if (column.IsNullable || column.DateType != TextFileColumnDataType.Text)
                     return DBNull.Value;
                 else
                     return value;
