@@ -96,6 +96,7 @@ namespace GalviNor.Core.Services
                 string[] _companiesCodes = companyCodes.Split(",".ToCharArray());
 
                 Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>> dccEstimateTransfornArgs = new Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>>();
+                Dictionary<DataSyncProcess, List<string>> dccDataSyncProcessBusinessUnits = new Dictionary<DataSyncProcess, List<string>>();
 
                 foreach (BusinessUnitDataSyncProcess item in businessUnitDataSyncConfiguration.BusinessUnitDataSyncProcesses)
                 {
