@@ -651,8 +651,8 @@ namespace GalviNor.Core.DataAccess
                                         || primaryKeyType.FullName == "System.Int32"
                                         || primaryKeyType.FullName == "System.Int64")
                                     {
-                                        command.CommandText = "SELECT (Max(" + primaryKeys[0].ColumnName + ") + 1) " +
-                                                              " FROM [" + databaseNameSchema + "].[" + databaseTableAttribute.Name + "] ";
+                                        command.CommandText = "SELECT (ISNULL(Max(" + primaryKeys[0].ColumnName + "), 0) + 1) " +
+                                                              " FROM [" + databaseNameSchema + "].[" + databaseTableAttribute.Name + "] WITH (UPDLOCK, HOLDLOCK) ";
                                     }
                                     else
                                         command.CommandText = "SELECT NewId(); ";
@@ -679,13 +679,13 @@ namespace GalviNor.Core.DataAccess
                                                         columnValuesClause + ") ";
 
 
-                    command.ExecuteNonQuery();
-
                     if (databaseTableAttribute.PrimaryKeyAuto)
                     {
-                        command.CommandText = "SELECT SCOPE_IDENTITY();";
+                        command.CommandText = command.CommandText + "; SELECT SCOPE_IDENTITY();";
                         primaryKeyValue = Convert.Cast(command.ExecuteScalar(), primaryKeyPropertyInfo.PropertyType);
                     }
+                    else
+                        command.ExecuteNonQuery();
 
                     primaryKeyPropertyInfo.SetValue(entity, primaryKeyValue, null);
 
@@ -1261,9 +1261,9 @@ namespace GalviNor.Core.DataAccess
 			foreach(DataTableUpdateColumn column in args.Columns)
 			{
 				if(column != args.Columns[args.Columns.Count - 1])
-					sqlCommandText = sqlCommandText + column.Name + " = " + column.Value + ", ";
+					sqlCommandText = sqlCommandText + column.Name + " = " + ValueToSqlCommandText(column.Value) + ", ";
 				else
-					sqlCommandText = sqlCommandText + column.Name + " = " + column.Value + " ";
+					sqlCommandText = sqlCommandText + column.Name + " = " + ValueToSqlCommandText(column.Value) + " ";
 			}
 
 			sqlCommandText = sqlCommandText + BuildSqlWhereClause(args.FilterGroups) + ";";
@@ -1461,7 +1461,7 @@ namespace GalviNor.Core.DataAccess
                     if (columnFilter.DataType == BasicDataTypes.String || columnFilter.DataType == BasicDataTypes.DateTime)
                         sqlFilterColumnClause = sqlFilterColumnClause + " = '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
                     else
-                        sqlFilterColumnClause = sqlFilterColumnClause + " = " + columnFilter.ConditionValues[0];
+                        sqlFilterColumnClause = sqlFilterColumnClause + " = " + NumericSqlText(columnFilter.ConditionValues[0]);
 
 					break;
                 case ConditionTypes.NotEqual:
@@ -1469,7 +1469,7 @@ namespace GalviNor.Core.DataAccess
                     if (columnFilter.DataType == BasicDataTypes.String || columnFilter.DataType == BasicDataTypes.DateTime)
                         sqlFilterColumnClause = sqlFilterColumnClause + " <> '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
                     else
-                        sqlFilterColumnClause = sqlFilterColumnClause + " <> " + columnFilter.ConditionValues[0];
+                        sqlFilterColumnClause = sqlFilterColumnClause + " <> " + NumericSqlText(columnFilter.ConditionValues[0]);
 
 
                     break;
@@ -1509,7 +1509,7 @@ namespace GalviNor.Core.DataAccess
 					{
 						foreach(object item in columnFilter.ConditionValues)
 						{
-							sqlFilterColumnClause = sqlFilterColumnClause + item.ToString() + ",";
+							sqlFilterColumnClause = sqlFilterColumnClause + NumericSqlText(item) + ",";
 						}
 					}
 					
@@ -1532,7 +1532,7 @@ namespace GalviNor.Core.DataAccess
 					{
 						foreach(object item in columnFilter.ConditionValues)
 						{
-							sqlFilterColumnClause = sqlFilterColumnClause + item.ToString() + ",";
+							sqlFilterColumnClause = sqlFilterColumnClause + NumericSqlText(item) + ",";
 						}
 					}
 					
@@ -1545,7 +1545,7 @@ namespace GalviNor.Core.DataAccess
                     if (columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " BETWEEN '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "' AND '" + EscapeSqlText(columnFilter.ConditionValues[1]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " BETWEEN " + columnFilter.ConditionValues[0] + " AND " + columnFilter.ConditionValues[1];
+						sqlFilterColumnClause = sqlFilterColumnClause + " BETWEEN " + NumericSqlText(columnFilter.ConditionValues[0]) + " AND " + NumericSqlText(columnFilter.ConditionValues[1]);
 
 
 					break;
@@ -1555,7 +1555,7 @@ namespace GalviNor.Core.DataAccess
 					if(columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " NOT BETWEEN '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "' AND '" + EscapeSqlText(columnFilter.ConditionValues[1]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " NOT BETWEEN " + columnFilter.ConditionValues[0] + " AND " + columnFilter.ConditionValues[1];
+						sqlFilterColumnClause = sqlFilterColumnClause + " NOT BETWEEN " + NumericSqlText(columnFilter.ConditionValues[0]) + " AND " + NumericSqlText(columnFilter.ConditionValues[1]);
 
 					break;
 				case ConditionTypes.GreaterThan:
@@ -1564,7 +1564,7 @@ namespace GalviNor.Core.DataAccess
                     if (columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " > '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " > " + columnFilter.ConditionValues[0];
+						sqlFilterColumnClause = sqlFilterColumnClause + " > " + NumericSqlText(columnFilter.ConditionValues[0]);
 
                     break;
 				case ConditionTypes.GreaterThanOrEqualTo:
@@ -1573,7 +1573,7 @@ namespace GalviNor.Core.DataAccess
 					if(columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " >= '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " >= " + columnFilter.ConditionValues[0];
+						sqlFilterColumnClause = sqlFilterColumnClause + " >= " + NumericSqlText(columnFilter.ConditionValues[0]);
 
 					break;
 				case ConditionTypes.LessThan:
@@ -1582,7 +1582,7 @@ namespace GalviNor.Core.DataAccess
 					if(columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " < '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " < " + columnFilter.ConditionValues[0];
+						sqlFilterColumnClause = sqlFilterColumnClause + " < " + NumericSqlText(columnFilter.ConditionValues[0]);
 
 					break;
 				case ConditionTypes.LessThanOrEqualTo:
@@ -1591,7 +1591,7 @@ namespace GalviNor.Core.DataAccess
 					if(columnFilter.DataType == BasicDataTypes.DateTime)
 						sqlFilterColumnClause = sqlFilterColumnClause + " <= '" + EscapeSqlText(columnFilter.ConditionValues[0]) + "'";
 					else
-						sqlFilterColumnClause = sqlFilterColumnClause + " <= " + columnFilter.ConditionValues[0];
+						sqlFilterColumnClause = sqlFilterColumnClause + " <= " + NumericSqlText(columnFilter.ConditionValues[0]);
 
 
 					break;
@@ -1608,7 +1608,7 @@ namespace GalviNor.Core.DataAccess
 			}
 
             if(columnFilter.IncludeNullValues)
-                sqlFilterColumnClause = sqlFilterColumnClause + " OR " + BuildSqlSelectColumnClause(columnFilter) + " IS NULL";
+                sqlFilterColumnClause = "(" + sqlFilterColumnClause + " OR " + BuildSqlSelectColumnClause(columnFilter) + " IS NULL)";
 
             return sqlFilterColumnClause;
         }
@@ -2184,6 +2184,8 @@ namespace GalviNor.Core.DataAccess
 
                 dataCollectionList = BuildDataCollectionList(reader);
 
+                reader.Close();
+
                 if (command.Parameters != null && command.Parameters.Count > 0 && outParametersFlag)
                 {
                     int i = 0;
@@ -2331,6 +2333,8 @@ namespace GalviNor.Core.DataAccess
                 reader = command.ExecuteReader();
 
                 compactDataList = BuildCompactDataList(reader);
+
+                reader.Close();
 
                 if (command.Parameters != null && command.Parameters.Count > 0 && outParametersFlag)
                 {
@@ -2528,7 +2532,7 @@ namespace GalviNor.Core.DataAccess
                     if (type.IsEnum)
                         returnValue = System.Convert.ChangeType(value, Enum.GetUnderlyingType(type)).ToString();
                     else
-                        returnValue = value.ToString();
+                        returnValue = System.Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
                 }
 
             }
@@ -2542,6 +2546,17 @@ namespace GalviNor.Core.DataAccess
                 return "";
 
             return value.ToString().Replace("'", "''");
+        }
+
+        private string NumericSqlText(object value)
+        {
+            string text = System.Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+            double number;
+
+            if (double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number))
+                return text;
+
+            return "'" + EscapeSqlText(value) + "'";
         }
         #endregion
 
