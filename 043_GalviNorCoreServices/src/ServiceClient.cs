@@ -125,14 +125,14 @@ namespace GalviNor.Core.Services
 
 			System.ServiceModel.Channels.HttpTransportBindingElement httpTransportBindingElement = new System.ServiceModel.Channels.HttpTransportBindingElement();
 			httpTransportBindingElement.ManualAddressing = false;
-			httpTransportBindingElement.MaxBufferPoolSize = 2147483647;
-			httpTransportBindingElement.MaxReceivedMessageSize = 2147483647;
+			httpTransportBindingElement.MaxBufferPoolSize = maxBufferSize;
+			httpTransportBindingElement.MaxReceivedMessageSize = maxBufferSize;
 			httpTransportBindingElement.AllowCookies = false;
 			httpTransportBindingElement.AuthenticationScheme = System.Net.AuthenticationSchemes.Anonymous;
 			httpTransportBindingElement.BypassProxyOnLocal = false;
 			httpTransportBindingElement.DecompressionEnabled = true;
 			httpTransportBindingElement.KeepAliveEnabled = true;
-			httpTransportBindingElement.MaxBufferSize = int.MaxValue;
+			httpTransportBindingElement.MaxBufferSize = maxBufferSize;
 			httpTransportBindingElement.ProxyAuthenticationScheme = System.Net.AuthenticationSchemes.Anonymous;
 			httpTransportBindingElement.Realm = "";
 			httpTransportBindingElement.TransferMode = System.ServiceModel.TransferMode.Buffered;
