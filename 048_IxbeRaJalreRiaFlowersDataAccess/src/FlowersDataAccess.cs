@@ -450,7 +450,13 @@ namespace IxbeRa.JalreRia.Flowers.DataAccess
             bool varietyEvaluation = false;
 
             SqlSelect = "SELECT TOP 1 COD_FLOR FROM SI_FLOR WHERE SERIAL_FLOR='" + EscapeSqlLiteral(flowerTypeCode) + "'";
-            CodigoFlor = ExecuteScalar(SqlSelect).ToString();
+            object codigoFlorVal = ExecuteScalar(SqlSelect);
+            if ((codigoFlorVal == null) || (codigoFlorVal == DBNull.Value))
+            {
+                CodigoFlor = null;
+                return null;
+            }
+            CodigoFlor = codigoFlorVal.ToString();
 
             SqlSelect = " SELECT CodigoProductoBase " +
                          " FROM vwCodigosDeProductos " +
