@@ -67,7 +67,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
             }
             else
             {
-                productBoxRequested = null;
+                productBoxRequested = BuildProductBox(flowerOrProductCode, ccod, productBox.UnitsPerBox);
             }
 
             if (productBoxRequested != null)
@@ -258,8 +258,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
             else //Caso 3: Todas son flores(Bunches ó Tallos) 
             {
                 // When all flower rows have zero bunches, the recipe is read as one product built
-                // from stems or grams per flower. Rows with neither stems nor grams add the
-                // component left over from the previous row, or null if there was none.
+                // from stems or grams per flower. Rows with neither stems nor grams are skipped.
                 if (int.Parse(dtProductComponents.Compute("SUM(Bunches)", "").ToString()) == 0)//Armar con Tallos
                 {
                     Product productComponent = new Product();
@@ -276,7 +275,9 @@ namespace IxbeRa.JalreRia.Products.DataAccess
                         {
                             flowerComponent = BuildFlowerComponent(prodComponentRow["flowercode"].ToString(), 0, decimal.Parse(prodComponentRow["Gramos"].ToString()));
                         }
-                        productComponent.Flowers.Add(flowerComponent);
+                        if (flowerComponent != null)
+                            productComponent.Flowers.Add(flowerComponent);
+                        flowerComponent = null;
                     }
                     productComponent.UnitsPerBox = unitsPerBox;
                     productBox.Products.Add(productComponent);
@@ -450,15 +451,16 @@ namespace IxbeRa.JalreRia.Products.DataAccess
                 else //if(son recetas)
                 {
                     // The running factor is one instance field shared across every recursion
-                    // level. It is multiplied on the way down and only reset to 0 when a call
-                    // finishes, so a sibling recipe processed after a nested one starts from 0,
-                    // not from its parent's factor.
+                    // level. It is multiplied on the way down and restored after each nested call,
+                    // so a sibling recipe starts from its parent's factor.
+                    int parentQuantity = totalQuantity;
                     if (totalQuantity == 0)
                         totalQuantity = int.Parse(productCRow["Bunches"].ToString());
                     else
                         totalQuantity *= int.Parse(productCRow["Bunches"].ToString());
                     
                     GetComplexComboProductComponents(productCRow["FlowerCode"].ToString().Trim(), productCRow["rccod"].ToString().Trim(), dtProductComponents, ref complexComboComponents, depth + 1);
+                    totalQuantity = parentQuantity;
                 }
             }
             // Resetting here runs at the end of every level, including nested calls. The field is
