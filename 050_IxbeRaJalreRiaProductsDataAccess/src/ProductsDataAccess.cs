@@ -772,6 +772,7 @@ namespace IxbeRa.JalreRia.Products.DataAccess
                         if (!string.IsNullOrWhiteSpace(row[col].ToString()))
                         {
                             hardgoodComponent = new HardgoodComponent();
+                            hardgoodComponent.ExtendedProperties = new List<SpecialComment>();
                             hardgoodComponent.Code = row[col].ToString();
                             hardgoodComponent.Quantity = 1;
                             hardgoodComponent.RecipeSequenceNumber = recipeSequenceNumber;
