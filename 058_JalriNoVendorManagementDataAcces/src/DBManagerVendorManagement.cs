@@ -86,7 +86,7 @@ namespace JalriNo.VendorManagement.DataAccess
             item.StoreId = (int)(short)reader["StoreId"];
             // BuyerItemCode is trimmed so callers can compare slots without padding.
             item.Slot = ((string)reader["BuyerItemCode"]).Trim();
-            item.Units = (Decimal?)reader["Units"];
+            item.Units = (Decimal?)Cast(reader["Units"], TypeCode.Decimal, true);
 
             return item;
         }
@@ -158,8 +158,9 @@ namespace JalriNo.VendorManagement.DataAccess
                 {
                     DateTime snapshotDate = (DateTime)ret;
                     cmd.CommandText = " SELECT * FROM dbo.tblCustomerInventorySnapshotItems " +
-                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = '" + snapshotDate.ToString() + "' " +
+                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = @SnapshotDate " +
                         "  AND RTrim(Code) = @Slot ";
+                    cmd.Parameters.AddWithValue("@SnapshotDate", snapshotDate);
 
                     reader = cmd.ExecuteReader();
                     while (reader.Read())
@@ -1055,7 +1056,7 @@ namespace JalriNo.VendorManagement.DataAccess
                 command.Parameters.AddWithValue("@FlowerGradeId", gradeId);
                 command.Parameters.AddWithValue("@FlowerVarietyId", varietyId);
                 command.Parameters.AddWithValue("@FlowerCode", valueFlowerCode);
-                command.Parameters.AddWithValue("@ColorCode", DBNull.Value);
+                command.Parameters.AddWithValue("@ColorCode", valueColorCode);
                 command.Parameters.AddWithValue("@ColorCode1", valueColorCode1);
                 // The -1 and empty values are placeholders, so that one parameter collection can
                 // serve the select, insert and update statements. The real values are set for each
