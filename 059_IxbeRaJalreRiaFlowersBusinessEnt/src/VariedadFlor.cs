@@ -5,10 +5,10 @@ using GalviNor.Core.Data;
 namespace IxbeRa.JalreRia.Flowers.BusinessEntities
 {
 	/// <summary>
-	/// Rows map to SI_FLOR_CALIDAD and are identified by SERIAL_VARIEDAD alone, so updates and
+	/// Rows map to SI_VARIEDAD and are identified by SERIAL_VARIEDAD alone, so updates and
 	/// deletes through this type match on that column only.
 	/// </summary>
-	[DatabaseTable(Name="SI_FLOR_CALIDAD",
+	[DatabaseTable(Name="SI_VARIEDAD",
 		PrimaryKey="SERIAL_VARIEDAD")]
 	[DataContract]
 	public class VariedadFlor
