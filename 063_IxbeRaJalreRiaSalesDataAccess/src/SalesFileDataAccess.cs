@@ -78,6 +78,11 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
         /// </summary>
         private string _standingOrdersFarmCode;
 
+        /// <summary>
+        /// Time the sales files directory was listed in the current reading process
+        /// </summary>
+        private DateTime? _readingStartTime;
+
 
         #endregion
 
@@ -204,12 +209,13 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
 
                 List<Order> partialOrders;
                 //Get the orders in just the files that have been created since the last time the files were read
+                _readingStartTime = DateTime.Now;
                 foreach (FileInfo fileInfo in dInfo.GetFiles())
                 {
                     
                     // Only files created at or after the stored timestamp are read. The stored
-                    // value keeps minutes only, so a file created in the same minute as the last
-                    // save is read again on the next run, and its orders come back a second time.
+                    // value is the time the directory was listed on the last run, kept to
+                    // fractions of a second.
                     if (LastFileReading == null || fileInfo.CreationTime >= LastFileReading)
                     {
                         //If the file extension is xml the data access will assume that the configuration file is being 
@@ -227,7 +233,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                     }
                 }
 
-                //Save the current date to be the timestamp of the last file processed
+                //Save the time the directory was listed to be the timestamp of the last file processed
                 SaveLastFileReadingProcessTimeStamp();
             }
             catch (Exception ex)
@@ -944,7 +950,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
             // time.
             StreamWriter txtReader = new StreamWriter(fastReadingFile.FullName);
             //Format must be the same for both querying and storing purposes
-            txtReader.WriteLine(DateTime.Now.ToString("MM/dd/yyyy HH:mm"));
+            txtReader.WriteLine((_readingStartTime ?? DateTime.Now).ToString("MM/dd/yyyy HH:mm:ss.fffffff"));
             txtReader.Close();
         }
         #endregion
