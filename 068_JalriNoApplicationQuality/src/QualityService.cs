@@ -21,6 +21,7 @@ namespace JalriNo.Application.Quality
         private string logs;
         private string logsDownloading;
         private Dictionary<int,int> RetryCounters;
+        private readonly object logsLock = new object();
         protected QualityRepository<Report> report;
         protected string containerName;
 
@@ -46,6 +47,7 @@ namespace JalriNo.Application.Quality
         public Report SaveReport(Report report)
         {
             var sw = Stopwatch.StartNew();
+            var imageTasks = new List<Task>();
 
             // Prepare images
             foreach(ReportImage image in report.ReportImages)
@@ -73,23 +75,28 @@ namespace JalriNo.Application.Quality
                 // Upload images
                 if (imageClone.State == ReportImage.ObjectState.Added)
                 {
-                    Task.Run(() => uploadImageToAzure(imageClone));
+                    imageTasks.Add(Task.Run(() => uploadImageToAzure(imageClone)));
                 }
                 else if (imageClone.State == ReportImage.ObjectState.Deleted)
                 {
-                    Task.Run(() => deleteImageFromAzure(imageClone));
+                    imageTasks.Add(Task.Run(() => deleteImageFromAzure(imageClone)));
                 }
 
                 // Remove image content
                 image.ImageBase64 = string.Empty;
             }
 
+            Task.WaitAll(imageTasks.ToArray());
+
             // Save Report
             var result = this.report.SaveReport(report);
 
             sw.Stop();
-            logs += string.Format("Time saving report: {0}s\r\n", sw.Elapsed.TotalSeconds);
-            File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "Log.txt", logs);
+            lock (logsLock)
+            {
+                logs += string.Format("Time saving report: {0}s\r\n", sw.Elapsed.TotalSeconds);
+                File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "Log.txt", logs);
+            }
 
             return result;
         }
@@ -165,13 +172,21 @@ namespace JalriNo.Application.Quality
             }
             catch (AggregateException e)
             {
-                if (!RetryCounters.ContainsKey(Thread.CurrentThread.ManagedThreadId))
+                bool retry;
+                lock (RetryCounters)
                 {
-                    RetryCounters.Add(Thread.CurrentThread.ManagedThreadId, 1);
+                    if (!RetryCounters.ContainsKey(Thread.CurrentThread.ManagedThreadId))
+                    {
+                        RetryCounters.Add(Thread.CurrentThread.ManagedThreadId, 1);
+                    }
+                    retry = RetryCounters[Thread.CurrentThread.ManagedThreadId] <= 3;
+                    if (retry)
+                    {
+                        RetryCounters[Thread.CurrentThread.ManagedThreadId] += 1;
+                    }
                 }
-                if (RetryCounters[Thread.CurrentThread.ManagedThreadId] <= 3)
+                if (retry)
                 {
-                    RetryCounters[Thread.CurrentThread.ManagedThreadId] += 1;
                     Thread.Sleep(100);
                     uploadImageToAzure(image);
                 }
@@ -181,15 +196,21 @@ namespace JalriNo.Application.Quality
                 }                
             }
 
-            if (RetryCounters.ContainsKey(Thread.CurrentThread.ManagedThreadId))
+            lock (RetryCounters)
             {
-                RetryCounters.Remove(Thread.CurrentThread.ManagedThreadId);
+                if (RetryCounters.ContainsKey(Thread.CurrentThread.ManagedThreadId))
+                {
+                    RetryCounters.Remove(Thread.CurrentThread.ManagedThreadId);
+                }
             }
 
             sw.Stop();
 
-            logs += string.Format("Time saving image {0}: {1}s\r\n", image.ImageId, sw.Elapsed.TotalSeconds);
-            File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "Log.txt", logs);
+            lock (logsLock)
+            {
+                logs += string.Format("Time saving image {0}: {1}s\r\n", image.ImageId, sw.Elapsed.TotalSeconds);
+                File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "Log.txt", logs);
+            }
         }
     }
 }
