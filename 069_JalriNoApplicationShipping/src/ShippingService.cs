@@ -332,7 +332,7 @@ namespace JalriNo.Application.Shipping
 
                                                 if (newProposals.Count > 0)
                                                 {
-                                                    ListProposalLE = this.SendProposalOrderLE(ordersRequest, token, "ProposeOrders", null);
+                                                    ListProposalLE = this.SendProposalOrderLE(newProposals, token, "ProposeOrders", null);
                                                 }
 
                                                 if (editProposals.Count > 0)
@@ -343,7 +343,7 @@ namespace JalriNo.Application.Shipping
                                                         editIds.Add(proposal.GlobalId.Value);
                                                     }
                                                     this.LockUnLockProposal(editIds, token, "UnLockProposal");
-                                                    ListProposalLE = this.SendProposalOrderLE(ordersRequest, token, "EditProposeOrders", unlockProposals);
+                                                    ListProposalLE.AddRange(this.SendProposalOrderLE(editProposals, token, "EditProposeOrders", unlockProposals));
                                                 }
 
                                                 if (unlockProposals.Count > 0)
