@@ -119,14 +119,14 @@ namespace JalriNo.Farming.OptimizationModel
                 // apply for an unknown GenerationId or when no key has exactly MaxGeneration.
                 if (GenerationsDic[Planting[i].GenerationId] > MaxGeneration) { Planting[i].GenerationId = GenerationsDic.Where(x => x.Value == MaxGeneration).First().Key; }
             }
-            // Varieties must be filled before this runs. GenerationTypeId is not part of the group
-            // key, so the new rows keep the default type, and only the type 0 search below can
-            // match them.
-            Planting = Planting.Where(item => Varieties.Contains(item.FlowerVarietyId)).GroupBy(item => new { item.FlowerVarietyId, item.FacilityId, item.GenerationId, item.TransactionWeek }).Select(k =>
+            // Varieties must be filled before this runs. GenerationTypeId is part of the group
+            // key, so the new rows keep their type, and the search below matches each type.
+            Planting = Planting.Where(item => Varieties.Contains(item.FlowerVarietyId)).GroupBy(item => new { item.FlowerVarietyId, item.FacilityId, item.GenerationTypeId, item.GenerationId, item.TransactionWeek }).Select(k =>
             {
                 var It = new FlowerItemTransactionExplicit();
                 It.FlowerVarietyId = k.Key.FlowerVarietyId;
                 It.FacilityId = k.Key.FacilityId;
+                It.GenerationTypeId = k.Key.GenerationTypeId;
                 It.GenerationId = k.Key.GenerationId;
                 It.TransactionWeek = k.Key.TransactionWeek;
                 It.Quantity = k.Sum(x => x.Quantity);
