@@ -33,7 +33,7 @@ namespace JalriNo.Farming.OptimizationModel
                         Index = Index + VariableString.Substring(i, 1);
                         i++;
 	                }
-                    Indexes.Add(Convert.ToInt16(Index));
+                    Indexes.Add(Convert.ToInt32(Index));
                     i++;
                 }
             }
