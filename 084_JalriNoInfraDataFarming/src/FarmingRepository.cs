@@ -488,8 +488,9 @@ namespace JalriNo.Infra.Data.Farming
                     });
                 }
 
-                // The connection is closed only when this method or its caller created the
-                // Database. A caller-owned Database keeps its connection.
+                reader.Close();
+                // The command's connection is also closed here when this method or its caller
+                // created the Database.
                 if (closeConexion)
                 {
                     Command.Connection.Close(); Command.Dispose();
@@ -541,6 +542,7 @@ namespace JalriNo.Infra.Data.Farming
                         linkedTo = reader.IsDBNull(colLinkedValue) ? null : reader.GetString(colLinkedValue)
                     });
                 }
+                reader.Close();
             }
 
             List<LandAreaselectedValues> allValues = new List<LandAreaselectedValues>();
@@ -696,6 +698,7 @@ namespace JalriNo.Infra.Data.Farming
                         linkedTo = reader.IsDBNull(colLinkedValue) ? null : reader.GetString(colLinkedValue)
                     });
                 }
+                reader.Close();
             }
 
             List<selectedValues> allValues = new List<selectedValues>();
@@ -1002,16 +1005,16 @@ namespace JalriNo.Infra.Data.Farming
                 objDB.AddInParameter(CommandInsert, "DiseaseMonitoringId", DbType.Int32, Convert.ToInt32(entity.Id));
                 objDB.AddInParameter(CommandInsert, "DiseaseMonitoringTypeId", DbType.Int32, entity.DiseaseMonitoringTypeId);
                 objDB.AddInParameter(CommandInsert, "DiseaseId", DbType.Int32, entity.DiseaseId);
-                objDB.AddInParameter(CommandInsert, "_ParentId", DbType.Int32, D);
-                objDB.AddInParameter(CommandInsert, "_Children", DbType.Int32, TimeFrecuencyId);
-                objDB.AddInParameter(CommandInsert, "FlowerTypeId", DbType.Int32, P);
+                objDB.AddInParameter(CommandInsert, "_ParentId", DbType.Int32, !entity._ParentId.HasValue ? DBNull.Value : (object)entity._ParentId);
+                objDB.AddInParameter(CommandInsert, "_Children", DbType.Int32, entity.Children);
+                objDB.AddInParameter(CommandInsert, "FlowerTypeId", DbType.Int32, !entity.FlowerTypeId.HasValue ? DBNull.Value : (object)entity.FlowerTypeId);
                 objDB.AddInParameter(CommandInsert, "CreationUtcDate", DbType.DateTime, entity.CreationUtcDate);
                 objDB.AddInParameter(CommandInsert, "CreationUser", DbType.String, entity.CreationUser);
                 objDB.AddInParameter(CommandInsert, "ModificationUtcDate", DbType.DateTime, entity.ModificationUtcDate);
                 objDB.AddInParameter(CommandInsert, "ModificationUser", DbType.String, entity.ModificationUser);
                 objDB.AddInParameter(CommandInsert, "_Deleted", DbType.DateTime, entity.Deleted);
                 objDB.AddInParameter(CommandInsert, "DeletionUtcDate", DbType.DateTime, entity.DeletionUtcDate);
-                objDB.AddInParameter(CommandInsert, "FlowerVarietyId", DbType.Int32, RefactureId);
+                objDB.AddInParameter(CommandInsert, "FlowerVarietyId", DbType.Int32, !entity.FlowerVarietyId.HasValue ? DBNull.Value : (object)entity.FlowerVarietyId);
                 objDB.AddInParameter(CommandInsert, "UsesGrades", DbType.Boolean, entity.UsesGrades);
                 objDB.ExecuteNonQuery(CommandInsert, transaction);
 
@@ -1038,7 +1041,7 @@ namespace JalriNo.Infra.Data.Farming
                 objDB.AddInParameter(CommandInsert, "DiseaseMonitoringGradeId", DbType.Int32, Convert.ToInt32(entity.Id));
                 objDB.AddInParameter(CommandInsert, "DiseaseMonitoringId", DbType.Int32, DiseaseMonitoringId);
                 objDB.AddInParameter(CommandInsert, "Sequence", DbType.Int32, entity.Sequence);
-                objDB.AddInParameter(CommandInsert, "Weight", DbType.Int32, entity.Weight);
+                objDB.AddInParameter(CommandInsert, "Weight", DbType.Decimal, entity.Weight);
                 objDB.AddInParameter(CommandInsert, "Name", DbType.String, entity.Name);
                 objDB.AddInParameter(CommandInsert, "CreationUser", DbType.String, entity.CreationUser);
                 objDB.AddInParameter(CommandInsert, "CreationUtcDate", DbType.DateTime, entity.CreationUtcDate);
@@ -1090,6 +1093,7 @@ namespace JalriNo.Infra.Data.Farming
                         ObjectState = 1
                     });
                 }
+                reader.Close();
             }
             // Returns null when TEntity is not DiseaseMonitoringSite, because the "as" cast fails.
             return result as List<TEntity>;
@@ -1115,8 +1119,8 @@ namespace JalriNo.Infra.Data.Farming
                 {
                     Id = reader.GetInt32(0);
                     DiseaseMonitoringTypeId = reader.GetInt32(1);
-                    Position = reader.GetOrdinal("Position");
-                    WeekType = reader.GetOrdinal("WeekType");
+                    Position = reader.GetInt32(reader.GetOrdinal("Position"));
+                    WeekType = reader.GetInt32(reader.GetOrdinal("WeekType"));
 
                     result.Add(new DiseaseMonitoringSite()
                     {
@@ -1127,6 +1131,7 @@ namespace JalriNo.Infra.Data.Farming
                         ObjectState = 1
                     });
                 }
+                reader.Close();
             }
             return result as List<TEntity>;
         }
@@ -1173,7 +1178,12 @@ namespace JalriNo.Infra.Data.Farming
                     CreationUtcDate = (DateTime)reader["CreationUtcDate"];
                     CreationUser = reader["CreationUser"].ToString();
                     // These nullable locals are declared outside the loop and are only assigned
-                    // when the column is not NULL. A row with NULL keeps the previous row's value.
+                    // when the column is not NULL. They are reset first, so a row with NULL does
+                    // not keep the previous row's value.
+                    ModificationUtcDate = null;
+                    ModificationUser = string.Empty;
+                    Deleted = null;
+                    DeletionUtcDate = null;
                     if (reader["ModificationUtcDate"] != (object)DBNull.Value)
                         ModificationUtcDate = (DateTime)reader["ModificationUtcDate"];
                     if (reader["ModificationUser"] != (object)DBNull.Value)
@@ -1201,6 +1211,7 @@ namespace JalriNo.Infra.Data.Farming
                         ObjectState = state
                     });
                 }
+                reader.Close();
             }
             // null when TEntity is not Disease.
             return result as List<TEntity>;
@@ -1745,7 +1756,7 @@ namespace JalriNo.Infra.Data.Farming
                             Qty = dr.Field<decimal>("Qty"),
                             Closed = dr.Field<DateTime?>("Closed"),
                             Clean = dr.Field<bool>("Clean"),
-                            ModificationUtcDate = dr.Field<DateTime?>("RecordedUtcDate"),
+                            ModificationUtcDate = dr.Field<DateTime?>("ModificationUtcDate"),
                             DeletionUtcDate = dr.Field<DateTime?>("DeletionUtcDate"),
                             Identifier = dr.Field<Guid>("Identifier"),
                             RecordIdentifier = dr.Field<Guid>("RecordIdentifier")
@@ -1831,6 +1842,7 @@ namespace JalriNo.Infra.Data.Farming
                 {
                     result = reader.GetInt32(0);
                 }
+                reader.Close();
             }
             return result;
         }
@@ -2059,6 +2071,7 @@ namespace JalriNo.Infra.Data.Farming
                         FullCode = reader.GetString(colFullCode)
                     });
                 }
+                reader.Close();
             }
 
             return result;
@@ -2108,6 +2121,7 @@ namespace JalriNo.Infra.Data.Farming
                         Id = reader.GetInt32(colId).ToString(),
                         PlantingAreaId = reader.GetInt32(colPlantingId).ToString(),
                         Sequence = reader.GetInt32(colSequence),
+                        Code = reader.IsDBNull(colCode) ? null : reader.GetString(colCode),
                         CreationUser = reader.GetString(colCreationUser),
                         CreationUtcDateTime = reader.GetDateTime(colCreationUtcDateTime),
                         StartDate = reader.GetDateTime(colStartDate),
@@ -2146,6 +2160,7 @@ namespace JalriNo.Infra.Data.Farming
                     // Reads the last row if several come back. A NULL value throws in GetInt32.
                     result = reader.GetInt32(Column);
                 }
+                reader.Close();
             }
 
             return result;
@@ -2173,6 +2188,7 @@ namespace JalriNo.Infra.Data.Farming
                     Column = reader.GetOrdinal("SysColorIdNext");
                     result = reader.IsDBNull(Column) ? (int?)null : reader.GetInt32(Column);
                 }
+                reader.Close();
             }
 
             return result;
@@ -2216,6 +2232,7 @@ namespace JalriNo.Infra.Data.Farming
                     Column = reader.GetOrdinal("Sequence");
                     result = reader.GetInt32(Column);
                 }
+                reader.Close();
             }
 
             return result;
@@ -2368,33 +2385,33 @@ namespace JalriNo.Infra.Data.Farming
                         {
                             Id = dr.Field<int>("PlantingAreaId").ToString(),
                             LandAreaId = dr.Field<int?>("LandAreaId").ToString(),
-                            FlowerVarietyId = dr.Field<int>("FlowerVarietyId").ToString(),
+                            FlowerVarietyId = dr.IsNull("FlowerVarietyId") ? null : dr.Field<int>("FlowerVarietyId").ToString(),
                             Generation = dr.Field<int?>("Generation"),
-                            PlantingBatchId = dr.Field<int?>("PlantingBatchId").ToString(),
+                            PlantingBatchId = dr.IsNull("PlantingBatchId") ? null : dr.Field<int>("PlantingBatchId").ToString(),
                             QuantityPlanted = dr.Field<decimal>("QuantityPlanted"),
                             QuantityRemoved = dr.Field<decimal>("QuantityRemoved"),
                             QuantityRemaining = dr.Field<decimal?>("QuantityRemaining"),
                             PlantingDate = dr.Field<DateTime?>("PlantingDate"),
-                            PlantingCalendarWeekId =  dr.Field<int?>("PlantingCalendarWeekId").ToString(),
+                            PlantingCalendarWeekId =  dr.IsNull("PlantingCalendarWeekId") ? null : dr.Field<int>("PlantingCalendarWeekId").ToString(),
                             RemovingDate = dr.Field<DateTime?>("RemovingDate"),
-                            RemovingCalendarWeekId = dr.Field<int?>("RemovingCalendarWeekId").ToString(),
-                            SeasonId = dr.Field<int?>("SeasonId").ToString(),
-                            RemovingCauseId = dr.Field<int?>("RemovingCauseId").ToString(),
+                            RemovingCalendarWeekId = dr.IsNull("RemovingCalendarWeekId") ? null : dr.Field<int>("RemovingCalendarWeekId").ToString(),
+                            SeasonId = dr.IsNull("SeasonId") ? null : dr.Field<int>("SeasonId").ToString(),
+                            RemovingCauseId = dr.IsNull("RemovingCauseId") ? null : dr.Field<int>("RemovingCauseId").ToString(),
                             CreationUser = dr.Field<string>("CreationUser"),
                             CreationUtcDateTime = dr.Field<DateTime>("CreationUtcDateTime"),
-                            OwnerEmployeeId = dr.Field<int?>("OwnerEmployeeId").ToString(),
-                            OriginVendorId = dr.Field<int?>("OriginVendorId").ToString(),
+                            OwnerEmployeeId = dr.IsNull("OwnerEmployeeId") ? null : dr.Field<int>("OwnerEmployeeId").ToString(),
+                            OriginVendorId = dr.IsNull("OriginVendorId") ? null : dr.Field<int>("OriginVendorId").ToString(),
                             IsPartial = dr.Field<bool>("IsPartial"),
                             Notes = dr.Field<string>("Notes"),
-                            ParentId = dr.Field<int?>("_ParentId").ToString(),
+                            ParentId = dr.IsNull("_ParentId") ? null : dr.Field<int>("_ParentId").ToString(),
                             Children = dr.Field<int>("_Children"),
                             Level = dr.Field<int>("_Level"),                  
                             Deleted = dr.Field<DateTime?>("_Deleted"),
                             GlobalId = dr.Field<Guid?>("GlobalId"),
                             GlobalModificationUtcDate = dr.Field<DateTime?>("GlobalModificationUtcDate"),
-                            TypeId = dr.Field<int?>("FlowerTypeId").ToString(),
-                            PlantingTypeId = dr.Field<int?>("PlantingTypeId").ToString(),
-                            SeasonYear = dr.Field<int?>("SeasonYear").ToString()
+                            TypeId = dr.IsNull("FlowerTypeId") ? null : dr.Field<int>("FlowerTypeId").ToString(),
+                            PlantingTypeId = dr.IsNull("PlantingTypeId") ? null : dr.Field<int>("PlantingTypeId").ToString(),
+                            SeasonYear = dr.IsNull("SeasonYear") ? null : dr.Field<int>("SeasonYear").ToString()
                            
                         }).ToList();
 
