@@ -442,9 +442,10 @@ namespace JalriNo.Infra.Data.Products
 
             var docs = string.Empty;
 
-            // Unlike GetProductsFromDocumentDB, there is no company filter. The CompanyCode and
-            // LifeCycle arguments are not used.
-            docs = " SELECT * FROM c WHERE c.ExtendedProperties.LifeCycle = 0 " +
+            // As in GetProductsFromDocumentDB, results are limited to the given company. The
+            // LifeCycle argument is not used.
+            docs = " SELECT * FROM c WHERE c.CompanyCode = '" + EscapeQueryValue(CompanyCode) + "'" +
+                " AND c.ExtendedProperties.LifeCycle = 0 " +
                 "AND c.ExtendedProperties.ProductTypeId = '" + productTypeId + "'" ;
             if (ProductName != "")
             {
