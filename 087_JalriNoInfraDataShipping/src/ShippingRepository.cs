@@ -229,7 +229,7 @@ namespace JalriNo.Infra.Data.Shipping
                     string causes = "";
                     // Unlike the sync path, this format is not zero-padded. For example, 7 March
                     // 2024 becomes "3/7/2024".
-                    string Duedate = string.Format("{0:M/d/yyyy}", ShipmentProposal.DueDate);
+                    string Duedate = string.IsNullOrEmpty(ShipmentProposal.DueDate) ? "" : string.Format("{0:M/d/yyyy}", Convert.ToDateTime(ShipmentProposal.DueDate));
 
                     objDB.AddInParameter(command, "OrderLineStatusHistoryId", DbType.Guid, OrderLineGuid);
                     objDB.AddInParameter(command, "OrderLineStatusId", DbType.Guid, OrderLineStatuseGuid);
@@ -761,7 +761,7 @@ namespace JalriNo.Infra.Data.Shipping
                     OrderLineStatus = Ds.Tables[0].AsEnumerable().Select(dr => new ShipmentProposal
                     {
                         OrderLineStatusId = dr.Field<Guid?>("OrderLineStatusId"),
-                        OrderLineId = dr.Field<int>("OrderLineId").ToString(),
+                        OrderLineId = dr.Field<int?>("OrderLineId").ToString(),
                         RequestedDate = dr.Field<DateTime>("RequestedDate"),
                         ManagedDate = dr.Field<DateTime?>("ManagedDate"),
                         Boxes = dr.Field<int>("Boxes"),
