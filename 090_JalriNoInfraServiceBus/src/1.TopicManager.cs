@@ -130,7 +130,7 @@ namespace JalriNo.Infra.ServiceBus
         public bool TopicExists()
         {
             // Get the namespace manager programatically from connection string.
-            NamespaceManager namespaceManager = NamespaceManager.Create();
+            NamespaceManager namespaceManager = NamespaceManager.CreateFromConnectionString(this.connectionString);
 
             return namespaceManager.TopicExists(this.TopicName);
         }
@@ -154,7 +154,7 @@ namespace JalriNo.Infra.ServiceBus
         public void RemoveTopic()
         {
             // Get the namespace manager programatically from connection string.
-            NamespaceManager namespaceManager = NamespaceManager.Create();
+            NamespaceManager namespaceManager = NamespaceManager.CreateFromConnectionString(this.connectionString);
 
             Trace.WriteLine("Removing Topic '{0}'...", this.TopicName);
             if (!namespaceManager.TopicExists(this.TopicName))
@@ -196,7 +196,7 @@ namespace JalriNo.Infra.ServiceBus
         public void CreateTopicSubscription(string destination)
         {
             // Get the namespace manager programatically from connection string.
-            NamespaceManager namespaceManager = NamespaceManager.Create();
+            NamespaceManager namespaceManager = NamespaceManager.CreateFromConnectionString(this.connectionString);
 
             // Create Subscription Rules
             var filter = new SqlFilter(string.Format("Destination='{0}'", destination == null ? null : destination.Replace("'", "''")));
@@ -227,7 +227,7 @@ namespace JalriNo.Infra.ServiceBus
         public void RemoveTopicSubscription(string destination)
         {
             // Get the namespace manager programatically from connection string.
-            NamespaceManager namespaceManager = NamespaceManager.Create();
+            NamespaceManager namespaceManager = NamespaceManager.CreateFromConnectionString(this.connectionString);
 
             namespaceManager.DeleteSubscription(this.TopicName, destination);
         }
@@ -254,7 +254,7 @@ namespace JalriNo.Infra.ServiceBus
         public bool TopicSubscriptionExists(string destination)
         {
             // Get the namespace manager programatically from connection string.
-            NamespaceManager namespaceManager = NamespaceManager.Create();
+            NamespaceManager namespaceManager = NamespaceManager.CreateFromConnectionString(this.connectionString);
 
             if (!namespaceManager.SubscriptionExists(this.TopicName, "AllMessages"))
                 namespaceManager.CreateSubscription(this.TopicName, "AllMessages");
@@ -321,6 +321,14 @@ namespace JalriNo.Infra.ServiceBus
         /// <param name="ContentJson">Value that indicates if the queue is serialized into json or not</param>
         public void TopicMessage(BrokeredMessage message, string destination, string connectionString, bool? ContentJson = null)
         {
+            if (connectionString != this.connectionString)
+            {
+                TopicManager other = new TopicManager(this.TopicName, connectionString);
+                try { other.TopicMessage(message, destination, ContentJson); }
+                finally { other.CloseTopic(); }
+                return;
+            }
+
             if (topicClient == null)
                 topicClient = TopicClient.CreateFromConnectionString(connectionString, this.TopicName);
 
@@ -388,7 +396,7 @@ namespace JalriNo.Infra.ServiceBus
         /// <returns>Received message.</returns>
         public BrokeredMessage ReceiveMessage(string destination)
         {
-            SubscriptionClient topicSubscriptionClient = SubscriptionClient.Create(this.TopicName, destination);
+            SubscriptionClient topicSubscriptionClient = SubscriptionClient.CreateFromConnectionString(this.connectionString, this.TopicName, destination);
 
             // Receive message from subscription.
             Console.WriteLine("Receiving message from Topic...");
@@ -457,6 +465,8 @@ namespace JalriNo.Infra.ServiceBus
                     BrokeredMessage compressMessage = TryUncompressMessage(receivedMessage);
                     if (compressMessage != null)
                     {
+                        // Explicit complete message from queue.
+                        receivedMessage.Complete();
                         // Remove Message from dictionary as completed
                         if (lockedMessages.ContainsKey(receivedMessage.MessageId)) lockedMessages.Remove(receivedMessage.MessageId);
 
@@ -491,7 +501,7 @@ namespace JalriNo.Infra.ServiceBus
         /// <param name="destination">Topic subscription Name where the message is sent.</param>
         public void BeginReceiveMessage(Action<BrokeredMessage> callBack, string destination)
         {
-            SubscriptionClient topicSubscriptionClient = SubscriptionClient.Create(this.TopicName, destination);
+            SubscriptionClient topicSubscriptionClient = SubscriptionClient.CreateFromConnectionString(this.connectionString, this.TopicName, destination);
 
             // Receive message from subscription.
             OnMessageOptions option = new OnMessageOptions();
@@ -605,7 +615,7 @@ namespace JalriNo.Infra.ServiceBus
                     Type typeMsg = Type.GetType(message.ContentType);
                     if (typeMsg != null)
                     {
-                        Stream bodyMessage = message.GetBody<Stream>();
+                        Stream bodyMessage = message.Clone().GetBody<Stream>();
                         DataContractSerializer deserializer = new DataContractSerializer(typeMsg);
                         XmlDictionaryReader xmlReader = XmlDictionaryReader.CreateBinaryReader(bodyMessage, XmlDictionaryReaderQuotas.Max);
                         dynamic bodyObject = deserializer.ReadObject(xmlReader);
@@ -713,6 +723,14 @@ namespace JalriNo.Infra.ServiceBus
                             string decompressed = GZip.UncompressContent(bodyMessage);
                             dynamic bodyObject = JsonConvert.DeserializeObject(decompressed, typeMsg);
                             uncompressMessage = new BrokeredMessage(bodyObject);
+                            uncompressMessage.MessageId = message.MessageId;
+                            uncompressMessage.ContentType = message.ContentType;
+                            foreach (KeyValuePair<string, object> i in message.Properties)
+                                if (i.Key != "Compression") uncompressMessage.Properties.Add(i);
+                        }
+                        else if (message.ContentType == "Json")
+                        {
+                            uncompressMessage = new BrokeredMessage(GZip.UncompressContent(message.GetBody<byte[]>()));
                             uncompressMessage.MessageId = message.MessageId;
                             uncompressMessage.ContentType = message.ContentType;
                             foreach (KeyValuePair<string, object> i in message.Properties)
