@@ -801,7 +801,16 @@ namespace JalriNo.Integration.CylaFen
 
             dataAdapter.SelectCommand = command;
 
-            dataAdapter.Fill(dt);
+            try
+            {
+                dataAdapter.Fill(dt);
+            }
+            finally
+            {
+                cnn.Close();
+                cnn.Dispose();
+                command.Dispose();
+            }
 
             return dt;
         }
