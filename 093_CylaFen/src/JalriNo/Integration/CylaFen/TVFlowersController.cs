@@ -804,11 +804,9 @@ namespace JalriNo.Integration.CylaFen
                 colorCode = "";
                 code = rw["Code"].ToString().Trim();
                 // Codes are split into a two-character type prefix and the remainder as colour. A
-                // four-character code such as "ABCD" gives type "AB" and colour "CD". Any other
-                // length takes Substring(2, 4), which needs at least six characters; a code of
-                // length 0, 1, 3 or 5 throws ArgumentOutOfRangeException and aborts the whole
-                // dataset build. A six-character code "ABCDEF" gives type "AB" and colour "CDEF",
-                // and anything past the sixth character is dropped.
+                // four-character code such as "ABCD" gives type "AB" and colour "CD". A
+                // six-character code "ABCDEF" gives type "AB" and colour "CDEF". A code of two
+                // characters or fewer yields an empty colour.
                 if (code.Length == 4)
                 { 
                     typeCode = code.Substring(0, 2);
@@ -816,8 +814,8 @@ namespace JalriNo.Integration.CylaFen
                 }
                 else
                 { 
-                    typeCode = code.Substring(0, 2);
-                    colorCode = code.Substring(2,4);
+                    typeCode = code.Substring(0, Math.Min(2, code.Length));
+                    colorCode = code.Length > 2 ? code.Substring(2) : "";
                 
                 }
 
