@@ -323,7 +323,7 @@ namespace JalriNo.Integration.CylaFen
       if (jalreriaProductComponent.UnitsPerBox == null)
         throw new Exception("Unidades por caja no validas para la Sub-Receta'" + jalreriaProductComponent.Name + "'");
 
-      if (currentProductBox.Products.Count > 1)
+      if (currentProductBox.Products.Count > 1 || jalreriaProductComponent.UnitOfMeasure == ProductUnitOfMeasure.Stems)
       {
         if (jalreriaProductComponent.StemsPerUnit == null)
           throw new Exception("Informacion faltante de Tallos por ramo, no se puede obtener el empaque en ramos para '" + jalreriaProductComponent.Name + "'");
@@ -337,8 +337,8 @@ namespace JalriNo.Integration.CylaFen
       //Parsing of Groups or Ramos quantity in the created boxProduct.
       if (jalreriaProductComponent.UnitOfMeasure == ProductUnitOfMeasure.Stems)
       {
-        // StemsPerUnit is only checked for null when the box has more than one product, so a
-        // single-product box with a null StemsPerUnit throws here when its unit is stems.
+        // StemsPerUnit is checked for null above whenever the unit is stems, so it has a value
+        // here.
         if (jalreriaProductComponent.StemsPerUnit.Value > 0)
         {
           // Integer division drops any remainder: 125 stems at 10 per unit gives 12. A
