@@ -972,7 +972,7 @@ namespace JalriNo.Integration.CylaFen
                     }
                 }
 
-                saleOrderE.Released = true;
+                saleOrderE.Released = savedOrder != null || this.Released;
                 saleOrderE.PONumber = jalreRiaOrder.OrderNumber;
                 saleOrderE.SalesProgram = (JalriNo.Enums.SalesProgram)jalreRiaOrder.OrderType;
                 saleOrderE.CutoffTime = "00:00";
@@ -1071,6 +1071,7 @@ namespace JalriNo.Integration.CylaFen
                 foreach (OrderLine jalreRiaOrderLine in jalreRiaOrder.Lines)
                 {
                     Pack = null;
+                    thinProduct = null;
                     ProductName = jalreRiaOrderLine.ProductCode;
                     valid = false;
 
@@ -1713,6 +1714,8 @@ namespace JalriNo.Integration.CylaFen
 
                                             soli.Comments = soli.Comments.Replace("<ProductName>", "");
                                         }
+                                    }
+                                }
 
                                         if (jalreRiaProduct.Flowers != null)
                                         {
@@ -1811,9 +1814,6 @@ namespace JalriNo.Integration.CylaFen
                                             soli.Comments = soli.Comments.Replace("<ProductName>", "");
 
                                         }
-
-                                    }
-                                }
 
                             }
                         }
@@ -1972,9 +1972,18 @@ namespace JalriNo.Integration.CylaFen
                 transac.Commit();
 
                 // The change record in the sales database is written only after the commit. If it
-                // fails, the line stays saved in JalriNo, and the exception still reaches the
-                // caller, which then logs the line as not saved.
-                this.SaveOrderLineChangesRecord(savedOrderLine, jalreRiaOrder);
+                // fails, the line stays saved in JalriNo, the failure is logged, and the saved
+                // line is still returned.
+                try
+                {
+                    this.SaveOrderLineChangesRecord(savedOrderLine, jalreRiaOrder);
+                }
+                catch (Exception ex)
+                {
+                    string source = jalreRiaOrder.CustomerCode + "-" + jalreRiaOrder.OrderNumber + "-" + savedOrderLine.ExternalSequenceNumber;
+                    SaveEventLogItem(JalriNo.Common.BusinessEntities.EventLogType.Error, "Sale Order Line", source, "Error guardando registro de cambio de ordenes: " + ex.Message);
+                    ExecutionEvent("Error guardando registro de cambio de ordenes: " + ex.Message + " " + source);
+                }
             }
             catch (Exception e)
             {
