@@ -75,7 +75,7 @@ public class PropertyComparer<T> : IEqualityComparer<T> {
         // Each segment is resolved on the runtime type of the current value rather than on T, so
         // derived-type properties are found; ToArray again forces the walk.
         propertyName.Split('.').Select(s => {
-            obj = obj.GetType().GetProperty(s).GetValue(obj, null);
+            obj = obj == null ? null : obj.GetType().GetProperty(s).GetValue(obj, null);
             return s;
         }).ToArray();
         return obj;
