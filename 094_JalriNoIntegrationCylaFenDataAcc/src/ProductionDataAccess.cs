@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.Data.Common;
+using System.Globalization;
 using JalriNo.DataSync.Configuration;
 using JalriNo.Common.BusinessEntities;
 
@@ -31,10 +32,10 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             string pStandardCodeType = parameters[1].ToString().Trim();
             string paramQuery = "";
 
-            // The date is sent as a short date string in the current culture. Both the
-            // calendar-week lookup and the daily filter compare it in SQL, so the server must read
-            // it in the same date format.
-            string paramCurrentDate = DateTime.Now.ToShortDateString();
+            // The date is sent as an invariant yyyyMMdd string. Both the calendar-week lookup and
+            // the daily filter compare it in SQL, and the server reads this form the same way
+            // under any date format setting.
+            string paramCurrentDate = DateTime.Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture);
             string paramCurrentCalendarId = "";
             string paramStandarCodeId = "";
 
@@ -372,13 +373,11 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             objConbusinessunit.eventLog.User = "Sync";
             ProcessStateChanged(objConbusinessunit);
 
-            // The bulk copy catches its own exceptions and only raises an Error event. A failed
-            // copy does not stop the call to the stored procedure below, which then runs against
-            // whatever the staging tables hold for this session.
-            BulkCopyTableTemporal(dtVendorFlowerFarmEstimates, dtVendorFlowerFarmDailyEstimates, cmd);
-
+            // The bulk copy raises an Error event and rethrows on failure, so a failed copy
+            // skips the call to the stored procedure below.
             try
             {
+                BulkCopyTableTemporal(dtVendorFlowerFarmEstimates, dtVendorFlowerFarmDailyEstimates, cmd);
                 DataSyncEventArgs db = new DataSyncEventArgs();
                 EventLogRecipient er = new EventLogRecipient();
                 db.eventLog.Source = "Estimates Transfer";
@@ -526,6 +525,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 objEssproperties.eventLog.EventType = EventLogType.Error;
                 objEssproperties.eventLog.User = "Sync";
                 ProcessStateChanged(objEssproperties);
+                throw;
             }
         }
 
