@@ -38,41 +38,47 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             DataTable dtShippingCheck = new DataTable();
             daShippingCheck.Fill(dtShippingCheck);
 
-            string idMasterGuideList = "";
-            List<SqlParameter> idMasterGuideParameters = new List<SqlParameter>();
-
-            foreach (DataRow _dr in dtShippingCheck.Rows)
-            {
-                // One named parameter is created per id, for example
-                // @idGuiaMaestra0,@idGuiaMaestra1, so the ids are never put into the SQL text.
-                string parameterName = "@idGuiaMaestra" + idMasterGuideParameters.Count;
-                idMasterGuideList = idMasterGuideList + parameterName + ",";
-                idMasterGuideParameters.Add(new SqlParameter(parameterName, _dr["idguiaMaestra"].ToString().Trim()));
-            }
-
-            idMasterGuideList = idMasterGuideList.TrimEnd(new char[] { ',' });
-
-            if (idMasterGuideList.Length == 0)
-            {
-                // With no pending ids the clause becomes IN(NULL), which matches no row and
-                // returns an empty table instead of a syntax error.
-                idMasterGuideList = "NULL";
-            }
-
-            selectSQL =
-                " SELECT DISTINCT(SI_GS_GUIAS_MAESTRAS.numero) AS guiam " +
-                " FROM SI_GS_GUIAS_MAESTRAS  " +
-                " INNER JOIN SI_GS_DESPACHO_DEV ON " +
-                    " SI_GS_GUIAS_MAESTRAS.numero = SI_GS_DESPACHO_DEV.guiam " +
-                " WHERE SI_GS_GUIAS_MAESTRAS.idguiaMaestra IN(" + idMasterGuideList + ")";
-
-            SqlDataAdapter daShipping = new SqlDataAdapter(selectSQL, tvConnectionString);
-            daShipping.SelectCommand.Parameters.AddRange(idMasterGuideParameters.ToArray());
-
             DataTable dtShipping = new DataTable();
-            daShipping.Fill(dtShipping);
+            // SQL Server accepts at most 2100 parameters per command, so the ids are sent in batches.
+            const int maxParametersPerQuery = 2000;
 
-            return dtShipping;
+            for (int start = 0; start == 0 || start < dtShippingCheck.Rows.Count; start += maxParametersPerQuery)
+            {
+                string idMasterGuideList = "";
+                List<SqlParameter> idMasterGuideParameters = new List<SqlParameter>();
+
+                foreach (DataRow _dr in dtShippingCheck.Rows.Cast<DataRow>().Skip(start).Take(maxParametersPerQuery))
+                {
+                    // One named parameter is created per id, for example
+                    // @idGuiaMaestra0,@idGuiaMaestra1, so the ids are never put into the SQL text.
+                    string parameterName = "@idGuiaMaestra" + idMasterGuideParameters.Count;
+                    idMasterGuideList = idMasterGuideList + parameterName + ",";
+                    idMasterGuideParameters.Add(new SqlParameter(parameterName, _dr["idguiaMaestra"].ToString().Trim()));
+                }
+
+                idMasterGuideList = idMasterGuideList.TrimEnd(new char[] { ',' });
+
+                if (idMasterGuideList.Length == 0)
+                {
+                    // With no pending ids the clause becomes IN(NULL), which matches no row and
+                    // returns an empty table instead of a syntax error.
+                    idMasterGuideList = "NULL";
+                }
+
+                selectSQL =
+                    " SELECT DISTINCT(SI_GS_GUIAS_MAESTRAS.numero) AS guiam " +
+                    " FROM SI_GS_GUIAS_MAESTRAS  " +
+                    " INNER JOIN SI_GS_DESPACHO_DEV ON " +
+                        " SI_GS_GUIAS_MAESTRAS.numero = SI_GS_DESPACHO_DEV.guiam " +
+                    " WHERE SI_GS_GUIAS_MAESTRAS.idguiaMaestra IN(" + idMasterGuideList + ")";
+
+                SqlDataAdapter daShipping = new SqlDataAdapter(selectSQL, tvConnectionString);
+                daShipping.SelectCommand.Parameters.AddRange(idMasterGuideParameters.ToArray());
+
+                daShipping.Fill(dtShipping);
+            }
+
+            return dtShipping.DefaultView.ToTable(true, "guiam");
 
         }
 
