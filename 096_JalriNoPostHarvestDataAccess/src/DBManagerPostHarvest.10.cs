@@ -91,12 +91,12 @@ namespace JalriNo.PostHarvest.DataAccess
                 // break for it has already been appended.
                 if (outputOrder.Id != -1)
                 {
-                    // When a voided document is requested, reaching an order with no VoidedBy ends
-                    // the loop. The ids after it are not rendered.
+                    // When a voided document is requested, an order with no VoidedBy is skipped.
+                    // The ids after it are still rendered.
                     if (documentType == DocumentType.Void)
                     {
                         if (outputOrder.VoidedBy == null)
-                            break;
+                            continue;
                     }
 
                     int rows = outputOrder.OutputOrderLines.Count;
