@@ -35,7 +35,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 if (flowerInventoryLineReturn.Id == -1)
                 {
                     query = "INSERT INTO tblFlowersInventoryLineReturns(FlowerInventoryReturnTypeId, BoxCode, PlannedReturnDate, ProductCode, ProductName, Boxes, CreationUtcDate, ModificationUtcDate, Comments, Length)";
-                    query += " VALUES(" + flowerInventoryLineReturn.FlowerInventoryReturnTypeId.ToString() + ", @BoxCode, '" + flowerInventoryLineReturn.PlannedReturnDate.ToString().Trim() + "'";
+                    query += " VALUES(" + flowerInventoryLineReturn.FlowerInventoryReturnTypeId.ToString() + ", @BoxCode, @PlannedReturnDate";
                     // An empty ProductCode, Comments or null Length is written as a literal NULL.
                     // The @ProductCode and @Comments parameters are still added below, and the SQL
                     // simply leaves them unused in that case.
@@ -49,6 +49,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     sqlCommand.Parameters.AddWithValue("@ProductCode", flowerInventoryLineReturn.ProductCode.Trim());
                     sqlCommand.Parameters.AddWithValue("@ProductName", flowerInventoryLineReturn.ProductName.Trim());
                     sqlCommand.Parameters.AddWithValue("@Comments", flowerInventoryLineReturn.Comments.Trim());
+                    sqlCommand.Parameters.AddWithValue("@PlannedReturnDate", flowerInventoryLineReturn.PlannedReturnDate);
                     sqlCommand.ExecuteNonQuery();
                     // The command is reused for the identity query. Clearing here keeps the insert
                     // parameters from travelling with it.
