@@ -412,6 +412,11 @@ namespace JalriNo.PostHarvest.DataAccess
                 EventLogArgs.Add("MessageSystem", "Error consultando lista de usuario subscritos, descripcion: " + Ex.Message.Substring(0, Math.Min(1000, Ex.Message.Length)));
                 this.SaveEventLogItem(EventLogType.Error, EventLogArgs);
             }
+            finally
+            {
+                ConnGlobo.Close();
+                ConnGlobo.Dispose();
+            }
             return RecipientList;
         }
         /// <summary>
