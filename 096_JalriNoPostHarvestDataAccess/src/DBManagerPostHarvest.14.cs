@@ -294,11 +294,13 @@ namespace JalriNo.PostHarvest.DataAccess
             catch (Exception e)
             {
                 //No funciono el plan toca finalizarlo e informar que no funciono
+                try
+                {
                 Dictionary<string, string> ClosureFinish = new Dictionary<string, string>();
 
                 ClosureFinish.Add("RecipientName", "Plan de Siembra");
-                // Reading Options inside the catch can itself throw. On this thread, such an
-                // exception is not caught anywhere.
+                // Reading Options inside the catch can itself throw. Such an exception is
+                // caught below so that it does not leave this thread.
                 ClosureFinish.Add("UserName", Dts.Tables["Options"].Rows[0].Field<string>("UserName"));
                 ClosureFinish.Add("Category", "Plan de Siembra");
                 ClosureFinish.Add("Source", "Manual Generation");
@@ -310,6 +312,11 @@ namespace JalriNo.PostHarvest.DataAccess
                 ClosureFinish.Add("CentralConnectionString", ExternalConnectionString["CentralConnectionString"]);
 
                 PlantingPlanFinish(ClosureFinish);
+                }
+                catch (Exception)
+                {
+                    // Nothing else can be reported from this thread.
+                }
             }
         }
     }
