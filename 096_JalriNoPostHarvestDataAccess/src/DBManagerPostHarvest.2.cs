@@ -182,7 +182,7 @@ namespace JalriNo.PostHarvest.DataAccess
             sql += " INNER JOIN tblFlowerTypes ON tblFlowerTypes.TypeId = tblFlowers.TypeId ";
             sql += " WHERE 1=1 ";
             // A null list means no filter on that field.
-            if (varieties != null)
+            if (varieties != null && varieties.Count > 0)
             {
                 string flowersIds = "";
                 foreach (int variety in varieties)
