@@ -112,6 +112,9 @@ namespace JalriNo.PostHarvest.DataAccess
             try
             {
 
+                command.CommandText = "CREATE TABLE #MoveBoxIds (BoxId bigint)";
+                command.ExecuteNonQuery();
+
                 if (dumpingReasonId == -1)
                 {
                    
@@ -210,6 +213,10 @@ namespace JalriNo.PostHarvest.DataAccess
 
                         break;
                 }
+
+                command.CommandText = "INSERT INTO #MoveBoxIds (BoxId)" + subCommand;
+                command.ExecuteNonQuery();
+                subCommand = " SELECT BoxId FROM #MoveBoxIds";
 
                 commandText = commandText + subCommand + ")";
 
