@@ -605,13 +605,13 @@ namespace JalriNo.PostHarvest.DataAccess
             }
             else
             {
-                // The update always writes BlockCode and FarmHarvestBlockId as given, including -1
-                // and an empty string, unlike the insert path, which maps them to NULL.
+                // The update maps a block id of -1 and an empty block code to NULL, as the insert
+                // path does.
                 command.CommandText = "  UPDATE tblPostHarvestFlowersDowngrade " +
                     " SET 	" +
                     " FlowerVarietyId = " + postHarvestFlowerDowngrade.FlowerVariety.Id.ToString() +
-                    ", BlockCode='" + postHarvestFlowerDowngrade.BlockCode.ToString().Replace("'", "''") + "'" +
-                    ", FarmHarvestBlockId=" + postHarvestFlowerDowngrade.FarmHarvestBlockId +
+                    ", BlockCode=" + ((postHarvestFlowerDowngrade.FarmHarvestBlockId == -1 || postHarvestFlowerDowngrade.BlockCode == "") ? "NULL" : "'" + postHarvestFlowerDowngrade.BlockCode.ToString().Replace("'", "''") + "'") +
+                    ", FarmHarvestBlockId=" + (postHarvestFlowerDowngrade.FarmHarvestBlockId == -1 ? "NULL" : postHarvestFlowerDowngrade.FarmHarvestBlockId.ToString()) +
                     ", Stems=" + postHarvestFlowerDowngrade.Stems.ToString() +
                     ", SampleStems= " + postHarvestFlowerDowngrade.SampleStems +
                     ", DowngradeEmployeeTable= " + DBManagerCommon.FormatSQLString(postHarvestFlowerDowngrade.DowngradeEmployeeTable) +
