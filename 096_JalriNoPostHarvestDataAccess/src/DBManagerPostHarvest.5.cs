@@ -540,6 +540,10 @@ namespace JalriNo.PostHarvest.DataAccess
                         }
                     }
                 }
+                else
+                {
+                    resultDataTable = allDataTable.Copy();
+                }
             }
             else
             {
@@ -676,6 +680,11 @@ namespace JalriNo.PostHarvest.DataAccess
                                 resultDataTable.AcceptChanges();
                             }
                         }
+                        else
+                        {
+                            resultDataTable.ImportRow(drComposition1);
+                            resultDataTable.AcceptChanges();
+                        }
                     }
                 }
             }
@@ -715,11 +724,14 @@ namespace JalriNo.PostHarvest.DataAccess
 
                 for (length = 0; length < lengthArray; length++)
                 {
-                    string strFlowerType = hardgoodSleevesArray[length];
+                    string strFlowerType = hardgoodSleevesArray[length].Trim();
                     // findElementInArray returns a count of occurrences, not a yes or no. A code
-                    // repeated in arraySleeves adds more than one. The total can therefore reach
-                    // lengthArray even when another code is absent.
-                    count = count + findElementInArray(strFlowerType, arraySleeves);
+                    // counts only when it occurs as often in arraySleeves as in the work group's
+                    // list, so repeated or empty entries cannot make up for an absent code.
+                    if (findElementInArray(strFlowerType, arraySleeves) == findElementInArray(strFlowerType, hardgoodSleevesArray))
+                    {
+                        count = count + 1;
+                    }
                 }
 
                 if (count == lengthArray)
