@@ -30,6 +30,9 @@ namespace JalriNo.PostHarvest.DataAccess
             var myCommand = new System.Data.SqlClient.SqlCommand();
             myCommand.Connection = new System.Data.SqlClient.SqlConnection(ConnString);
             myCommand.Connection.Open();
+            bool _isNewOrder = outputOrder.Id == -1;
+            bool _committed = false;
+            var _newAdjustments = outputOrder.OutputOrderAdjustments == null ? null : outputOrder.OutputOrderAdjustments.FindAll(a => a.Id == -1);
 
             try
             {
@@ -85,7 +88,7 @@ namespace JalriNo.PostHarvest.DataAccess
                                     ",[EmployeeId] = @EmployeeId" +
                                     ",[OutputOrderTypeId] = @OutputOrderTypeId" +
                                 ",[OutputDate] = @OutputDate" +
-                                ",[DateCreated] =GETDATE()" +
+                                ",[DateCreated] = [DateCreated]" +
                                 ",[CreatedBy] = @CreatedBy" +
                                 ", [VoidedBy] = @VoidedBy" +
                                 ", [DateVoided] = @DateVoided" +
@@ -107,6 +110,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 // The commit must come before the reload. GetOutputOrder reads on its own new
                 // connection, so it only sees these rows once they are committed.
                 myCommand.Transaction.Commit();
+                _committed = true;
 
                 //Reload saved Output order
                 outputOrder = GetOutputOrder(outputOrder.Id);
@@ -115,11 +119,18 @@ namespace JalriNo.PostHarvest.DataAccess
             catch (Exception ex)
             {
                 // Every step ran on this transaction, so this undoes the header, line and
-                // adjustment changes together.
-                myCommand.Transaction.Rollback();
-                // The caller's object comes back with the new-order marker, whether or not it was
-                // an update.
-                outputOrder.Id = -1;
+                // adjustment changes together. Nothing is undone once the commit has run.
+                if (!_committed)
+                {
+                    if (myCommand.Transaction != null && myCommand.Transaction.Connection != null)
+                        myCommand.Transaction.Rollback();
+                    // A new order and its new adjustments get the new marker back.
+                    if (_isNewOrder)
+                        outputOrder.Id = -1;
+                    if (_newAdjustments != null)
+                        foreach (var adjustment in _newAdjustments)
+                            adjustment.Id = -1;
+                }
                 throw ex;
             }
             finally
@@ -564,14 +575,15 @@ namespace JalriNo.PostHarvest.DataAccess
             OutputOrderAdjustments _OutputOrder = new OutputOrderAdjustments();
             var _adjustmenModeProviderType = new AdjustmentModeProviderType();
 
-            // Amount is not read back here, so loaded adjustments keep the default value of
-            // Amount.
+            // Amount is read back here, so loaded adjustments keep their stored Amount.
             _OutputOrder.Id = (int)reader["OutputOrderAdjustmentId"];
             _OutputOrder.OutputOrderId = (int)reader["OutputOrderId"];
             _OutputOrder.AdjustmentTypeId = (int)reader["AdjustmentTypeId"];
             _OutputOrder.AdjustmentName = (string)reader["AdjustmentName"];
             _OutputOrder.AdjustmentModeProviderTypeId = (int)reader["AdjustmentApplicationModeId"];
             _OutputOrder.Value = (decimal)reader["Value"];
+            if (reader["Amount"] != DBNull.Value)
+                _OutputOrder.Amount = (decimal)reader["Amount"];
 
             return _OutputOrder;
         }
