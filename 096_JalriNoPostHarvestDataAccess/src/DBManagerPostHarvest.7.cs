@@ -26,6 +26,8 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             FlowerAssortmentsDefinition flowerAssortmentsDefinitionTemp = new FlowerAssortmentsDefinition();
             List<FlowerAssortmentsDefinition> flowerAssortmentsDefinitionList = new List<FlowerAssortmentsDefinition>();
+            List<FlowerAssortmentsDefinition> insertedDefinitions = new List<FlowerAssortmentsDefinition>();
+            List<FlowerAssortmentsDefinitionItems> insertedItems = new List<FlowerAssortmentsDefinitionItems>();
             SqlCommand command = new SqlCommand();
             command.Connection = new SqlConnection(ConnString);
             command.Connection.Open();
@@ -37,6 +39,9 @@ namespace JalriNo.PostHarvest.DataAccess
                 {
                     // An Id of -1 marks a definition that has no row yet. Any other value is
                     // treated as an existing key.
+                    if (flowerAssortmentsDefinition.Id == -1) insertedDefinitions.Add(flowerAssortmentsDefinition);
+                    foreach (FlowerAssortmentsDefinitionItems item in flowerAssortmentsDefinition.FlowerAssortmentsDefinitionItemLines)
+                        if (item.Id == -1) insertedItems.Add(item);
                     if (flowerAssortmentsDefinition.Id == -1) flowerAssortmentsDefinitionTemp = InsertFlowerAssortmentsDefinition(flowerAssortmentsDefinition, command);
                     else flowerAssortmentsDefinitionTemp = UpdateFlowerAssortmentsDefinition(flowerAssortmentsDefinition, command);
                 }
@@ -44,6 +49,8 @@ namespace JalriNo.PostHarvest.DataAccess
                 // All definitions and their lines are written in one transaction, so a failure on
                 // any of them rolls back every one.
                 command.Transaction.Commit();
+                insertedDefinitions.Clear();
+                insertedItems.Clear();
                 // Definitions are read again after the commit. Inserted ones have their new ids by
                 // now, so the reread finds them.
                 foreach (FlowerAssortmentsDefinition flowerAssortmentsDefinition in flowerAssortmentsDefinitions)
@@ -51,6 +58,10 @@ namespace JalriNo.PostHarvest.DataAccess
             }
             catch (Exception ex)
             {
+                foreach (FlowerAssortmentsDefinition definition in insertedDefinitions)
+                    definition.Id = -1;
+                foreach (FlowerAssortmentsDefinitionItems item in insertedItems)
+                    item.Id = -1;
                 command.Transaction.Rollback();
                 throw ex;
             }
@@ -158,9 +169,7 @@ namespace JalriNo.PostHarvest.DataAccess
             }
             catch (Exception ex)
             {
-                // An update failure also sets Id to -1, so a retry of this object inserts a new
-                // row instead of updating the old one.
-                flowerAssortmentsDefinition.Id = -1;
+                // An update failure keeps the Id, so a retry of this object updates the same row.
                 throw ex;
             }
 
@@ -185,18 +194,18 @@ namespace JalriNo.PostHarvest.DataAccess
                     flowerAssortmentsDefinitionItem.FlowerAssortmentDefinitionId = flowerAssortmentsDefinition.Id;
                 }
 
-                // Stale lines are removed only when at least one line already has an id. If every
-                // line is new, or the list is empty, no existing lines are deleted. Example: ids
+                // Stale lines are removed here. If every line is new, or the list is empty, all
+                // existing lines of this definition are deleted. Example: ids
                 // 4, -1, 7 build "4,7," here, which is trimmed to "4,7", so every other line of
                 // this definition is deleted.
+                sqlStr = "DELETE tblFlowerAssortmentsDefinitionItems WHERE FlowerAssortmentDefinitionId  = " + flowerAssortmentsDefinition.Id.ToString();
                 if (idIn != "")
                 {
                     idIn = idIn.Substring(0, idIn.Length - 1);
-                    sqlStr = "DELETE tblFlowerAssortmentsDefinitionItems WHERE FlowerAssortmentDefinitionId  = " + flowerAssortmentsDefinition.Id.ToString() +
-                        " AND FlowerAssortmentDefinitionItemId NOT IN (" + idIn.ToString() + ")";
-                    command.CommandText = sqlStr;
-                    command.ExecuteNonQuery();
+                    sqlStr = sqlStr + " AND FlowerAssortmentDefinitionItemId NOT IN (" + idIn.ToString() + ")";
                 }
+                command.CommandText = sqlStr;
+                command.ExecuteNonQuery();
 
                 foreach (FlowerAssortmentsDefinitionItems flowerAssortmentsDefinitionItem in flowerAssortmentsDefinition.FlowerAssortmentsDefinitionItemLines)
                 {
