@@ -229,8 +229,8 @@ namespace JalriNo.PostHarvest.DataAccess
                 index = index + 1;
             }
             htmlDocuments.Append("<tr style='height:15px'>");
-            // SubTotalStems is filled by GetHTMLReturnDocumentSales, which adds Boxes, not stems,
-            // even though the label says stems.
+            // SubTotalStems is filled by GetHTMLReturnDocumentSales, which adds the returned stems
+            // of each line on this page.
             htmlDocuments.Append("<td colspan='2' style='text-align:center; background-color:white;'><b>SUBTOTAL DE TALLOS: </b>" + SubTotalStems.ToString() + "</td>");
             htmlDocuments.Append("<td colspan='3' style='text-align:right; background-color:white;'><b>TOTAL TALLOS: </b></td>");
             htmlDocuments.Append("<td style='text-align:right; background-color:white;'>" + totalStemsRetorned.ToString() + "</td>");
@@ -283,10 +283,13 @@ namespace JalriNo.PostHarvest.DataAccess
                 else
                     dtRecipeFlowers = DmProducts.GetRecipeFlowers(Id);
 
-                // Rows[0] is read without checking the count. If no recipe row exists, this
-                // throws, and the caller's empty catch drops the line.
-                descriptionFlower = dtRecipeFlowers.Rows[0]["Flower"].ToString().Trim();
-                descriptionColor = dtRecipeFlowers.Rows[0]["Color"].ToString().Trim();
+                // When no recipe row is found, the flower and colour cell shows just the
+                // separating space.
+                if (dtRecipeFlowers.Rows.Count > 0)
+                {
+                    descriptionFlower = dtRecipeFlowers.Rows[0]["Flower"].ToString().Trim();
+                    descriptionColor = dtRecipeFlowers.Rows[0]["Color"].ToString().Trim();
+                }
 
                 // Calculates the unit of the line.
                 htmlDocuments.Append("<tr style='height:15px'>");
@@ -320,7 +323,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
                 htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
                 htmlDocuments.Append("</tr>");
-                SubTotalBoxes = SubTotalBoxes + saleOrderLine.Boxes;
+                SubTotalBoxes = SubTotalBoxes + saleOrderLine.StemsReturned;
             }
 
             return htmlDocuments.ToString();
@@ -421,11 +424,11 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     if (documentType == DocumentType.Cancel)
                     {
-                        // For void notes, the first order with an empty VoidedBy ends the whole
-                        // batch, not just that order, so later ids are never rendered.
+                        // For void notes, an order with an empty VoidedBy is skipped and the
+                        // remaining ids are still rendered.
                         if (SO.VoidedBy == "")
                         {
-                            break;
+                            continue;
                         }
                     }
 
