@@ -268,7 +268,7 @@ namespace JalriNo.Production.Controller
                 sb.Append("<td class='title'>Payment</td>");
                 // Payment is formatted as currency with thousands separators and two decimals, so
                 // 1234.5 prints as $1,234.50.
-                sb.Append("<td>" + productionWorkOrderLine.PaymentAmount.ToString("$#,###,###,###0.00") + "</td>");
+                sb.Append("<td>" + (blViewPayment ? productionWorkOrderLine.PaymentAmount.ToString("$#,###,###,###0.00") : "-") + "</td>");
                 sb.Append("<td class='title'>Retail Price</td>");
                 sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString()) + "</td>");
                 sb.Append("</tr>");
