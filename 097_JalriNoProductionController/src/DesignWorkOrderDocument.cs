@@ -735,9 +735,9 @@ namespace JalriNo.Production.Controller
                         countLines += 2;
 
                         // The filter runs against the hardgood table for the same product. If a
-                        // component has no hardgood rows, CopyToDataTable throws.
+                        // component has no hardgood rows, an empty table is used.
                         recipeComponentRows = ((DataTable)hardgoodDataSet[productId.ToString() + workOrderDetail.SaleOrderLine.Product.IsCombo.ToString()]).Select("RecipeId = " + recipeComponent["RecipeId"].ToString());
-                        System.Data.DataTable recipeHardgoods = recipeComponentRows.CopyToDataTable<DataRow>();
+                        System.Data.DataTable recipeHardgoods = recipeComponentRows.Length > 0 ? recipeComponentRows.CopyToDataTable<DataRow>() : new DataTable();
 
                         foreach (DataRow hardgood in recipeHardgoods.Rows)
                         {
