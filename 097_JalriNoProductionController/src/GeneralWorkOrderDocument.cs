@@ -210,16 +210,13 @@ namespace JalriNo.Production.Controller
                 objSaleOrder = SalesController.GetThinSaleOrder(objProductionWorkOrderLine.SaleOrderLine.OrderId);
 
 
-                // iPageNum starts at 1 and only GetProductionWorkOrderPagesDocument raises it, so
-                // this branch is never reached on the first pass and no page break is added here;
-                // line rows themselves never advance iCurrentLine.
-                if (iPageNum > 1)
+                // Adds a page break between two line tables once the running line count reaches
+                // the end of the current page; each line row advances iCurrentLine by one.
+                if (iCurrentLine >= iPageNum * CountLinesPerPage)
                 {
-                    // When reached, this would force the count to a page boundary, e.g. page 2
-                    // with 50 lines per page gives 150, which exceeds 50 * 2 and so triggers a
-                    // break.
-                    iCurrentLine = (iPageNum + 1) * CountLinesPerPage;
+                    strFormat.Append("</table>");
                     strFormat.Append(GetProductionWorkOrderPagesDocument(ref iCurrentLine, ref iPageNum, productionWorkOrder.Id));
+                    strFormat.Append("<table class='tableClass' border='0' cellspacing='1'>");
                 }
 
 
@@ -255,6 +252,7 @@ namespace JalriNo.Production.Controller
                 if (blViewPayment)
                     strFormat.Append("<td width='60'>" + objProductionWorkOrderLine.PaymentAmount.ToString("$#,###,###,###0.00") + "</td>");
                 strFormat.Append("</tr>");
+                iCurrentLine++;
             }
 
 
