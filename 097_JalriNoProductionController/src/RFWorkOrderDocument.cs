@@ -245,9 +245,9 @@ namespace JalriNo.Production.Controller
                         recipeComponents = this.ProductsController.GetRecipeComponents(saleOrderLineProductId, blComboSaleOrderLine);
                         stringBuilderTemp.Append("<table class='tableClass' cellspacing='1'>");
                         stringBuilderTemp.Append("<tr>");
-                        // In the non-combo branch strRecipeName is only assigned by earlier combo
-                        // lines. It is empty until a combo line has run, and after that it repeats
-                        // the last combo recipe name.
+                        // In the non-combo branch strRecipeName is taken from this product's own
+                        // recipe components, so it never repeats an earlier line's recipe name.
+                        strRecipeName = recipeComponents.Count > 0 ? recipeComponents[0].Recipe.Name : "";
                         stringBuilderTemp.Append("<td width='516px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana'  width='315px'  class='items' colspan=2><b> Receta: " + WebUtility.HtmlEncode(strRecipeName) + " (" + quantityBunchesToProduce.ToString() + " Ramos )</b></td>");
                         stringBuilderTemp.Append("</tr>");
                         stringBuilderTemp.Append("<tr>");
