@@ -135,9 +135,8 @@ namespace JalriNo.Production.Controller
                     //Query to get the Boxes to produce from a Group of Boxes and Products
                     int boxesToProduceSum = productionWorkOrder.Lines.Where(item => item.SaleOrderLine.Product.Id == productId && item.SaleOrderLine.BoxCode == boxes).Select(item => item.BoxesToProduce).Sum();
 
-                    // Only the last box code with a positive sum is kept; sums from earlier box
-                    // codes of the same product are overwritten, not added.
-                    if (boxesToProduceSum > 0) { boxesToProduce = boxesToProduceSum; }
+                    // Positive sums from every box code of the same product are added together.
+                    if (boxesToProduceSum > 0) { boxesToProduce = boxesToProduce + boxesToProduceSum; }
                 }
 
                 //Query to get all the work order lines with same ProductId
