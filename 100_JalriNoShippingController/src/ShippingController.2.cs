@@ -108,10 +108,15 @@ namespace JalriNo.Shipping.Controller
                         }
                         else if (string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["sopo"].ToString().Trim()) & string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["Item"].ToString().Trim()))
                         {
+                            comercia = DtRealShipmentLines.Rows[i]["comercia"].ToString().Trim();
                             chainprodlist = string.Format("{0:MM/dd/yyyy}", DtRealShipmentLines.Rows[i]["fechafin"]);
                             chainprodlist = FormatShipmentDueDate(DtRealShipmentLines.Rows[i]["fechafin"]);
-                            sql = " (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + itmcode;
+                            sql = " (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "'";
                             SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.ToString().Trim());
+                        }
+                        else
+                        {
+                            continue;
                         }
 
                         if (SaleOrderLineId == -1)
@@ -206,6 +211,7 @@ namespace JalriNo.Shipping.Controller
                             saleOrder.Lines = new List<SaleOrderLine>();
                             saleOrder = CreateSaleOrder(DrRealShipmentLine, comercia, DtRealShipmentLines);
                             saleOrder.Lines[saleOrder.Lines.Count - 1].Id = idp;
+                            sopo = saleOrder.PONumber;
 
                             if (DrRealShipmentLine["sopo"].ToString().Trim() == "")
                             {
@@ -330,6 +336,11 @@ namespace JalriNo.Shipping.Controller
                                 if (orderline.Count > 0)
                                 {
                                     ExternalInterfaces.JalreRia.JalreRiaProductsExternalInterface extrProdsInt = new ExternalInterfaces.JalreRia.JalreRiaProductsExternalInterface(UserFullName, ConnectionString, filePath, filePath);
+                                    hlbr = DrRealShipmentLine["codcaja"].ToString().Trim();
+                                    if (DrRealShipmentLine["ccod"].ToString().Trim() != "")
+                                    {
+                                        hlbr = hlbr + "-" + DrRealShipmentLine["ccod"].ToString().Trim();
+                                    }
                                     try
                                     {
                                         product = extrProdsInt.GetProduct(DrRealShipmentLine["codcaja"].ToString().Trim(), DrRealShipmentLine["ccod"].ToString().Trim(), hlbr, DrRealShipmentLine["sleeve"].ToString().Trim(), DrRealShipmentLine["food"].ToString().Trim(), DrRealShipmentLine["miscellane"].ToString().Trim(), DrRealShipmentLine["tiplabel"].ToString().Trim(),
