@@ -240,8 +240,7 @@ namespace JalriNo.Shipping.Controller
             RetailPrice = DrRealShipmentLine["infor1"].ToString();
             PullDate = DrRealShipmentLine["infor2"].ToString();
 
-            // For non-combo lines the box label fields are set from the Component strings. Those
-            // are still empty here, so this clears the values copied from the row above.
+            // For non-combo lines the box label fields keep the trimmed values read from the row.
             if (saleOrderLine.Product.IsCombo)
             {
                 saleOrderLine.UPCBox.Number = UpcNumber;
@@ -250,9 +249,9 @@ namespace JalriNo.Shipping.Controller
             }
             else
             {
-                saleOrderLine.UPCBox.Number = ComponentUpcNumber;
-                saleOrderLine.UPCBox.RetailPrice = ComponentRetailPrice;
-                saleOrderLine.UPCBox.PullDate = ComponentPullDate;
+                saleOrderLine.UPCBox.Number = UpcNumber.Trim();
+                saleOrderLine.UPCBox.RetailPrice = RetailPrice.Trim();
+                saleOrderLine.UPCBox.PullDate = PullDate.Trim();
             }
 
             saleOrderLine.UPCBox.Comments = Comments;
@@ -263,13 +262,11 @@ namespace JalriNo.Shipping.Controller
                 int iRecipeComponentIndex = 0;
                 product = dbManagerProducts.GetProduct (saleOrderLine.Product.Id);
                 // Component values in a combo row are separated by '¦' and matched to recipe
-                // components by position. Only Name comes from the row; the other three arrays
-                // split strings that are still empty, so they hold one element each. Any component
-                // past the first then indexes out of range.
+                // components by position. All four arrays are split from the row's values.
                 Names = Name.Split(caDelimeter);
-                UpcNumbers = ComponentUpcNumber.Split(caDelimeter);
-                PullDates = ComponentPullDate.Split(caDelimeter);
-                RetailPrices = ComponentRetailPrice.Split(caDelimeter);
+                UpcNumbers = UpcNumber.Split(caDelimeter);
+                PullDates = PullDate.Split(caDelimeter);
+                RetailPrices = RetailPrice.Split(caDelimeter);
 
                 foreach (ThinRecipeComponent recipeComponent in product.RecipeComponents)
                 {
