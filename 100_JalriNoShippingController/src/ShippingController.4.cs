@@ -131,15 +131,16 @@ namespace JalriNo.Shipping.Controller
                             year = DueDate.Year.ToString();
                             year = year.ToString().Trim();
                             // The first letter of the PO picks the program: empty means Others, S
-                            // or D means standing orders, P means stock orders. salesProgram is
-                            // declared outside the loop, so any other first letter keeps the value
-                            // from the previous row, or the initial value on the first row.
+                            // or D means standing orders, P means stock orders. Any other first
+                            // letter gets the initial value of salesProgram on every row.
                             if (poNumber == "")
                                 salesProgram = SalesProgram.Others;
                             else if (poNumber.Substring(0, 1) == "S" || poNumber.Substring(0, 1) == "D")
                                 salesProgram = SalesProgram.StandingOrder;
                             else if (poNumber.Substring(0, 1) == "P")
                                 salesProgram = SalesProgram.StockOrders;
+                            else
+                                salesProgram = new SalesProgram();
                             
                             #region Programa Otros
                             if (salesProgram == SalesProgram.Others)
