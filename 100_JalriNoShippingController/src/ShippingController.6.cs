@@ -57,7 +57,7 @@ namespace JalriNo.Shipping.Controller
             DBManagerCustomers oManagerCustomer = new DBManagerCustomers(ConnectionString);
             DBManagerSettings oManagerSettings = new DBManagerSettings(connectionString);
             DataRow drSetting;
-            DateTime shipmentDate = new DateTime();
+            DateTime shipmentDate = DateTime.Now.Date;
             SaleOrder saleOrder = new SaleOrder();
             ThinCustomer customer = new ThinCustomer();
             SaleOrderLine line = new SaleOrderLine();
@@ -93,7 +93,7 @@ namespace JalriNo.Shipping.Controller
                 }
                 day = Convert.ToInt32(drSerialFile["dia"].ToString().Trim());
                 shipmentDate = shipmentDate.AddDays(day == 7 ? 0 : day);
-                shipmentDate = DateTime.Now.Date;
+                shipmentDate = shipmentDate.Date;
                 // Rows holding exactly this date text are treated as having no end date, and
                 // today's date is used instead.
                 if (drSerialFile["fechafin"].ToString().Trim() != "12/30/1899 12:00:00 AM")
@@ -249,6 +249,7 @@ namespace JalriNo.Shipping.Controller
 
                         if (saleOrderIds.Count > 0) {
                             foreach (int fksaleOderLine in saleOrderIds) {
+                                updated = fksaleOderLine;
                                 if (updated != -1)
                                     break;
                             }
@@ -448,6 +449,8 @@ namespace JalriNo.Shipping.Controller
                         if (existingLines.ToList().Count <= 0)
                         {
                             line.ExternalSequenceNumber = i;
+                            if (i > externalSequenceNumber)
+                                externalSequenceNumber = i;
                             break;
                         }
                     }
@@ -495,12 +498,6 @@ namespace JalriNo.Shipping.Controller
                     // rewritten.
                     if (AddBoxCostToFile(dtFileSerialNumbers))
                     {
-                        // The original file is deleted before the new table is written.
-                        if (File.Exists(path.ToString () + "\\" + filesNames[i]))
-                        {
-                            File.Delete(path.ToString() + "\\" + filesNames[i]);
-                        }
-
                         fileName = filesNames[i];
                         // The new name replaces the last character before the dot with "d". For
                         // example, "envio1c.dbf" becomes "envio1d.dbf". A name without a dot or
@@ -514,6 +511,12 @@ namespace JalriNo.Shipping.Controller
                         {
                             // One failed write stops the remaining files from being processed.
                             return false;
+                        }
+
+                        // The original file is deleted once the new table has been written.
+                        if (!string.Equals(fileName, filesNames[i], StringComparison.OrdinalIgnoreCase) && File.Exists(path.ToString () + "\\" + filesNames[i]))
+                        {
+                            File.Delete(path.ToString() + "\\" + filesNames[i]);
                         }
                     }
                     
