@@ -147,9 +147,8 @@ namespace JalriNo.Shipping.Controller
                     {
                         DataTable dt = null;
                         DataRow[] drs = null;
-                        // The filter compares the trimmed name, so stored values must match
-                        // without surrounding spaces to be selected.
-                        drs = dtOrdersOM.Select("Customer = '" + itemx.ToString().Trim() + "'");
+                        // The rows are matched on the exact stored customer value.
+                        drs = dtOrdersOM.Rows.Cast<DataRow>().Where(dRow => dRow["Customer"].ToString() == itemx).ToArray();
 
                         DataTable dtCustomer = new DataTable();
                         foreach (DataColumn column in dtOrdersOM.Columns)
@@ -387,7 +386,7 @@ namespace JalriNo.Shipping.Controller
                         {
                             DataTable dt = null;
                             DataRow[] drs = null;
-                            drs = dtOrderShipmentOrdersOM.Select("Customer = '" + itemx.ToString().Trim() + "'");
+                            drs = dtOrderShipmentOrdersOM.Rows.Cast<DataRow>().Where(dRow => dRow["Customer"].ToString() == itemx).ToArray();
 
                             DataTable dtCustomer = new DataTable();
                             foreach (DataColumn column in dtOrderShipmentOrdersOM.Columns)
