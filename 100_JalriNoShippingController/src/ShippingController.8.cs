@@ -372,8 +372,8 @@ namespace JalriNo.Shipping.Controller
 
             try
             {
-                // The command gets a second, new connection. The adapter uses that one, but only
-                // sqlCon is closed in the finally, so this second connection is left open.
+                // The command gets a second, new connection. The adapter uses that one, and the
+                // finally closes it along with sqlCon.
                 sqlComando.Connection = new SqlConnection(TVConnectionString);
                 sqlComando.Connection.Open();
                 commandText = "SELECT Sum(ncajas) as ncajas, comercia, item, Id_Pedido,FechaVue, SOPO, TipCaja,flor,unitporcaj,variedad, Id, ";
@@ -413,6 +413,7 @@ namespace JalriNo.Shipping.Controller
             }
             finally
             {
+                sqlComando.Connection.Close();
                 sqlCon.Close();
                 sqlComando.Dispose();
             }
