@@ -167,8 +167,8 @@ namespace GalviNor.Core.DataAccess
                                         || primaryKeyType.FullName == "System.Int32"
                                         || primaryKeyType.FullName == "System.Int64")
                                     {
-                                        command.CommandText = "SELECT (Max(" + primaryKeys[0].ColumnName + ") + 1) " +
-                                                              " FROM [" + databaseNameSchema + "].[" + databaseTableAttribute.Name + "] ";
+                                        command.CommandText = "SELECT (ISNULL(Max(" + primaryKeys[0].ColumnName + "), 0) + 1) " +
+                                                              " FROM [" + databaseNameSchema + "].[" + databaseTableAttribute.Name + "] WITH (UPDLOCK, HOLDLOCK) ";
                                     }
                                     else
                                         command.CommandText = "SELECT NewId(); ";
