@@ -195,13 +195,13 @@ namespace GalviNor.Core.DataAccess
                                                         columnValuesClause + ") ";
 
 
-                    command.ExecuteNonQuery();
-
                     if (databaseTableAttribute.PrimaryKeyAuto)
                     {
-                        command.CommandText = "SELECT SCOPE_IDENTITY();";
+                        command.CommandText = command.CommandText + "; SELECT SCOPE_IDENTITY();";
                         primaryKeyValue = Convert.Cast(command.ExecuteScalar(), primaryKeyPropertyInfo.PropertyType);
                     }
+                    else
+                        command.ExecuteNonQuery();
 
                     primaryKeyPropertyInfo.SetValue(entity, primaryKeyValue, null);
 
