@@ -1708,6 +1708,7 @@ namespace GalviNor.Core.DataAccess
                 //Execute data reader to get multiple result sets into multiple data collections.
                 reader = command.ExecuteReader();
                 dataCollectionList = this.BuildDataCollectionList(reader);
+                reader.Close();
 
                 //Set out arguments if there are not null and readed from data source.
                 //Mutiple output parameters could make a complex set of logic into the database source.
@@ -1873,6 +1874,7 @@ namespace GalviNor.Core.DataAccess
                 //Execute data reader to get multiple result sets into multiple data collections.
                 reader = command.ExecuteReader();
                 compactListData = this.BuildCompactDataList(reader);
+                reader.Close();
 
                 //Set out arguments if there are not null and readed from data source.
                 //Mutiple output parameters could make a complex set of logic into the database source.
@@ -2175,6 +2177,7 @@ namespace GalviNor.Core.DataAccess
                 //Execute data reader to get multiple result sets into multiple data collections.
                 reader = command.ExecuteReader();
                 expandoObjectslList = this.BuildExpandoObjectsList(reader);
+                reader.Close();
 
                 //Set out arguments if there are not null and readed from data source.
                 //Mutiple output parameters could make a complex set of logic into the database source.
