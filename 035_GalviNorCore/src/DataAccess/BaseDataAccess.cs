@@ -2058,7 +2058,7 @@ namespace GalviNor.Core.DataAccess
                     if(valueType.IsEnum)
                         result = System.Convert.ChangeType(value, Enum.GetUnderlyingType(valueType)).ToString();
                     else
-                        result = value.ToString();
+                        result = System.Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
 
