@@ -88,7 +88,7 @@ namespace GalviNor.Core.Tests
             var update = new UpdateDataTableArgs { TableName = "tblOrders", Columns = { new DataTableUpdateColumn { Name = "Status", Value = "2" } } };
             Assert.Throws<Exception>(() => dataAccess.BuildSqlCommandText(update));
             update.FilterGroups.Add(new DbColumnFilterGroup { Filters = { new DbColumnFilter("OrderId", LogicalOperators.And, BasicDataTypes.Number, ConditionTypes.EqualsTo) { ConditionValues = { 9 } } } });
-            Assert.Equal("UPDATE [dbo].[tblOrders] SET Status = 2  WHERE (OrderId = 9);", dataAccess.BuildSqlCommandText(update));
+            Assert.Equal("UPDATE [dbo].[tblOrders] SET [Status] = '2'  WHERE (OrderId = 9);", dataAccess.BuildSqlCommandText(update));
         }
 
         [Fact]
