@@ -23,6 +23,8 @@ namespace GalviNor.Core.Tests
             Assert.Equal(SortDirections.Descending, Convert.Cast(2, typeof(SortDirections)));
             Guid id = Guid.NewGuid();
             Assert.Equal(id.ToString(), Convert.Cast(id, typeof(string)));
+            Assert.Equal(id, Convert.Cast(id, typeof(Guid?)));
+            Assert.Equal(id, Convert.Cast(id.ToString(), typeof(Guid)));
             Assert.Equal("ab", Convert.Cast("  ab ", typeof(string)));
             Assert.Null(Convert.Cast("   ", typeof(string)));
             Assert.Throws<FormatException>(() => Convert.Cast("x", typeof(int)));
