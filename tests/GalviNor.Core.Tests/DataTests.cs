@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
+using System.Threading;
 using GalviNor.Core.Data;
 using GalviNor.Core.Data.Scripting;
 using GalviNor.Core.DataAccess;
@@ -89,6 +91,27 @@ namespace GalviNor.Core.Tests
             Assert.Throws<Exception>(() => dataAccess.BuildSqlCommandText(update));
             update.FilterGroups.Add(new DbColumnFilterGroup { Filters = { new DbColumnFilter("OrderId", LogicalOperators.And, BasicDataTypes.Number, ConditionTypes.EqualsTo) { ConditionValues = { 9 } } } });
             Assert.Equal("UPDATE [dbo].[tblOrders] SET [Status] = '2'  WHERE (OrderId = 9);", dataAccess.BuildSqlCommandText(update));
+        }
+
+        class ValueScript : BaseDataAccess
+        {
+            public ValueScript() : base("Data Source=127.0.0.1") { }
+            public string Text(object value) { return ValueToSqlCommandText(value); }
+        }
+
+        [Fact]
+        public void ValueToSqlCommandText_WritesDecimalsWithAPointUnderACommaCulture()
+        {
+            CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                Thread.CurrentThread.CurrentCulture = new CultureInfo("es-CO");
+                Assert.Equal("2.5", new ValueScript().Text(2.5m));
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
 
         [Fact]
