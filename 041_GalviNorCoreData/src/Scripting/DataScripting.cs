@@ -122,7 +122,7 @@ namespace GalviNor.Core.Data.Scripting
             if (value == null)
                 return "";
 
-            string text = value.ToString();
+            string text = System.Convert.ToString(value, CultureInfo.InvariantCulture);
             decimal number;
 
             if (decimal.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out number))
