@@ -803,7 +803,7 @@ namespace GalviNor.Core.Text
 
                     // Here the final delimiter is trimmed whatever IncludeFinalDelimiter says.
                     if (textFile.Type == TextFileType.Delimited && !string.IsNullOrEmpty(textFile.Delimiter))
-                        itemValue = itemValue.TrimEnd(textFile.Delimiter.ToCharArray());
+                        if (itemValue.EndsWith(textFile.Delimiter)) itemValue = itemValue.Substring(0, itemValue.Length - textFile.Delimiter.Length);
 
                     builder.Append(itemValue + TextFile.EndLine);
 
@@ -867,7 +867,7 @@ namespace GalviNor.Core.Text
                     }
 
                     if (textFile.Type == TextFileType.Delimited && !string.IsNullOrEmpty(textFile.Delimiter))
-                        itemValue = itemValue.TrimEnd(textFile.Delimiter.ToCharArray());
+                        if (itemValue.EndsWith(textFile.Delimiter)) itemValue = itemValue.Substring(0, itemValue.Length - textFile.Delimiter.Length);
 
                     builder.Append(itemValue + TextFile.EndLine);
                 }
@@ -900,7 +900,7 @@ namespace GalviNor.Core.Text
                     }
 
                     if (textFile.Type == TextFileType.Delimited && !string.IsNullOrEmpty(textFile.Delimiter))
-                        itemValue = itemValue.TrimEnd(textFile.Delimiter.ToCharArray());
+                        if (itemValue.EndsWith(textFile.Delimiter)) itemValue = itemValue.Substring(0, itemValue.Length - textFile.Delimiter.Length);
 
                     builder.Append(itemValue + TextFile.EndLine);
                 }
@@ -934,7 +934,7 @@ namespace GalviNor.Core.Text
                     }
 
                     if (textFile.Type == TextFileType.Delimited && !string.IsNullOrEmpty(textFile.Delimiter))
-                        itemValue = itemValue.TrimEnd(textFile.Delimiter.ToCharArray());
+                        if (itemValue.EndsWith(textFile.Delimiter)) itemValue = itemValue.Substring(0, itemValue.Length - textFile.Delimiter.Length);
 
                     builder.Append(itemValue + TextFile.EndLine);
                 }
