@@ -50,6 +50,25 @@ namespace GalviNor.Core.Tests
         }
 
         [Fact]
+        public void Delimited_KeepsTrailingEmptyFieldsAndAMissingPathPart()
+        {
+            var file = new TextFile { ItemsSource = new List<Shipment> { new Shipment { Code = "A1" } } };
+            file.Sections.Add(new TextFileSection { Columns = { Bound("Code", "Code"), Bound("Farm", "Farm.Name"), Bound("Note", "Farm.Name") } });
+            Assert.Equal("A1,,\r\n", file.BuildTextFile());
+
+            var table = new DataTable();
+            table.Columns.Add("Code");
+            table.Columns.Add("Note");
+            table.Rows.Add("A1", null);
+            var data = new DataSet();
+            data.Tables.Add(table);
+            file.ItemsSource = data.Tables;
+            file.Sections[0].Columns.RemoveAt(2);
+            file.Sections[0].Columns[1] = Bound("Note", "Note");
+            Assert.Equal("A1,\r\n\r\n", file.BuildTextFile());
+        }
+
+        [Fact]
         public void FixedWidth_FromDataRowsPadsFields()
         {
             var table = new DataTable();
@@ -123,6 +142,37 @@ namespace GalviNor.Core.Tests
                 Assert.Equal(125.50m, lines.Rows[0]["Price"]);
                 Assert.Equal(2, lines.Rows[1]["Id"]);
                 Assert.Equal(0.03m, lines.Rows[1]["Price"]);
+            }
+            finally
+            {
+                File.Delete(path);
+            }
+        }
+
+        [Fact]
+        public void ReadTextFile_KeepsAccentsAndReadsBlankNumbersAndShortLines()
+        {
+            string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".txt");
+            File.WriteAllText(path, "H1M\u00fcller 07\r\nH1N\u00fa\u00f1ez    \r\nT\r\n");
+            try
+            {
+                var file = new TextFile { Type = TextFileType.FixedWidth };
+                file.Sections.Add(new TextFileSection
+                {
+                    Name = "Headers",
+                    IdentifierColumns = new List<TextFileColumn> { new TextFileColumn { StartIndex = 1, Length = 2, Value = "H1" } },
+                    Columns =
+                    {
+                        new TextFileColumn { HeaderName = "Farm", StartIndex = 3, Length = 6 },
+                        new TextFileColumn { HeaderName = "Boxes", StartIndex = 10, Length = 2, DateType = TextFileColumnDataType.Number }
+                    }
+                });
+
+                DataTable headers = file.ReadTextFile(path).Tables["Headers"];
+
+                Assert.Equal("M\u00fcller", headers.Rows[0]["Farm"]);
+                Assert.Equal(7, headers.Rows[0]["Boxes"]);
+                Assert.Equal(DBNull.Value, headers.Rows[1]["Boxes"]);
             }
             finally
             {
