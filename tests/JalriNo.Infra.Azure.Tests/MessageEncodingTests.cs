@@ -69,5 +69,26 @@ namespace JalriNo.Infra.Azure.Tests
             Assert.Equal("GZip", large.Properties["Compression"]);
             Assert.Equal("Json", large.ContentType);
         }
+
+        [Fact]
+        public void LargeTopicTextMessageComesBack()
+        {
+            var manager = new TopicManager("shipmentproposals", ConnectionString);
+            string text = new string('y', 300000);
+
+            BrokeredMessage received = Invoke(manager, "TryUncompressMessage", Invoke(manager, "TryCompressMessage", text));
+
+            Assert.Equal(text, received.GetBody<string>());
+        }
+
+        [Fact]
+        public void SmallTopicMessageKeepsItsBodyWhenSentAsIs()
+        {
+            var manager = new TopicManager("shipmentproposals", ConnectionString);
+
+            BrokeredMessage sent = Invoke(manager, "TryCompressMessage", NewMessage(new Payload { Name = "rose", Count = 5 }));
+
+            Assert.Equal("rose", sent.GetBody<Payload>().Name);
+        }
     }
 }
