@@ -39,8 +39,6 @@ namespace JalriNo.Farming.OptimizationModel
                 }
             }
             // Regrouping after the generation clamp merges rows that now share a key.
-            // GenerationTypeId is part of the key but is not copied to the result, so it comes out
-            // as its default value.
             PlantingBalance = (from item in PlantingBalance
                                group item by new
                                {
@@ -54,6 +52,7 @@ namespace JalriNo.Farming.OptimizationModel
                                {
                                    FlowerVarietyId = k.Key.FlowerVarietyId,
                                    FacilityId = k.Key.FacilityId,
+                                   GenerationTypeId = k.Key.GenerationTypeId,
                                    GenerationId = k.Key.GenerationId,
                                    TransactionWeek = k.Key.TransactionWeek,
                                    Quantity = k.Sum(x => x.Quantity)
@@ -69,8 +68,7 @@ namespace JalriNo.Farming.OptimizationModel
                     InventoryBalance[i].GenerationId = GenerationsDic.Where(x => x.Value == GenerationsDic[GenerationByVariety[InventoryBalance[i].FlowerVarietyId]] + 1).First().Key;
 
             }
-            // As with planting, GenerationTypeId groups the rows but is not carried into the
-            // result.
+            // GenerationTypeId groups the rows but is not carried into the result.
             InventoryBalance = (from item in InventoryBalance
                                group item by new
                                {
