@@ -193,7 +193,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND Summary.FlowerVarietyId IN(" + flowersIds + ") ";
             }
-            if (flowers != null)
+            if (flowers != null && flowers.Count > 0)
             {
                 string flowerTypesIds = "";
                 foreach (int flower in flowers)
@@ -204,7 +204,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND tblFlowerTypes.TypeId IN(" + flowerTypesIds + ") ";
             }
-            if (blocks != null)
+            if (blocks != null && blocks.Count > 0)
             {
                 string blockIds = "";
                 foreach (int block in blocks)
@@ -215,7 +215,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND Summary.FarmHarvestBlockId IN(" + blockIds + ") ";
             }
-            if (employees != null)
+            if (employees != null && employees.Count > 0)
             {
                 string employeeIds = "";
                 foreach (int employee in employees)
@@ -294,7 +294,7 @@ namespace JalriNo.PostHarvest.DataAccess
             sql += " INNER JOIN tblFlowerTypes ON tblFlowerTypes.TypeId = tblFlowers.TypeId ";
             // Leaves out groups where every printed label already has a box.
             sql += " where received<>printed ";
-            if (varieties != null)
+            if (varieties != null && varieties.Count > 0)
             {
                 string flowersIds = "";
                 foreach (int variety in varieties)
@@ -305,7 +305,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND Summary.FlowerVarietyId IN(" + flowersIds + ") ";
             }
-            if (flowers != null)
+            if (flowers != null && flowers.Count > 0)
             {
                 string flowerTypesIds = "";
                 foreach (int flower in flowers)
@@ -316,7 +316,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND tblFlowerTypes.TypeId IN(" + flowerTypesIds + ") ";
             }
-            if (blocks != null)
+            if (blocks != null && blocks.Count > 0)
             {
                 string blockIds = "";
                 foreach (int block in blocks)
@@ -327,7 +327,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 }
                 sql += " AND Summary.FarmHarvestBlockId IN(" + blockIds + ") ";
             }
-            if (employees != null)
+            if (employees != null && employees.Count > 0)
             {
                 string employeeIds = "";
                 foreach (int employee in employees)
