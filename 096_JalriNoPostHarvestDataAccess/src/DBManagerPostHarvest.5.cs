@@ -772,8 +772,11 @@ namespace JalriNo.PostHarvest.DataAccess
 
                 for (length = 0; length < lengthArray; length++)
                 {
-                    string strFlowerType = hardgoodNonSleevesArray[length];
-                    count = count + findElementInArray(strFlowerType, arrayNonSleeves);
+                    string strFlowerType = hardgoodNonSleevesArray[length].Trim();
+                    if (findElementInArray(strFlowerType, arrayNonSleeves) == findElementInArray(strFlowerType, hardgoodNonSleevesArray))
+                    {
+                        count = count + 1;
+                    }
                 }
 
                 if (count == lengthArray)
