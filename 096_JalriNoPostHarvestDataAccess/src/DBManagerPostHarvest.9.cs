@@ -180,10 +180,10 @@ namespace JalriNo.PostHarvest.DataAccess
                 {
                     if (documentType == JalriNo.Enums.DocumentType.VoidInvoice)
                     {
-                        // For voided documents, reaching an order whose VoidedBy is empty exits
-                        // the whole loop with break, so none of the ids after it are rendered.
+                        // For voided documents, an order whose VoidedBy is empty is skipped and
+                        // the ids after it are still rendered.
                         if (flowerPurchaseOrder.VoidedBy == "")
-                            break;
+                            continue;
                     }
 
                     totalLines = flowerPurchaseOrder.Lines.Count; //Fila dependiendo del documento
@@ -472,10 +472,10 @@ namespace JalriNo.PostHarvest.DataAccess
                 {
 					if (documentType == JalriNo.Enums.DocumentType.VoidInvoice)
 					{
-						// Here an order counts as not voided when VoidedBy is null. Reaching one
-						// exits the loop over all ids.
+						// Here an order counts as not voided when VoidedBy is null. Such an order
+						// is skipped and the ids after it are still rendered.
 						if (flowerPurchaseOrder.VoidedBy == null)
-							break;
+							continue;
 					}
 
 					totalLines = flowerPurchaseOrder.Lines.Count; //Fila dependiendo del documento
