@@ -236,7 +236,7 @@ namespace JalriNo.Production.Controller
                 productionWorkOrderDocument.Append("<td class='title'>Pack</td>");
                 productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.Pack.ToString().Trim() + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>Payment</td>");
-                productionWorkOrderDocument.Append("<td>" + workOrderDetail.PaymentAmount.ToString("$#,###,###,###0.00") + "</td>");
+                productionWorkOrderDocument.Append("<td>" + (blViewPayment ? workOrderDetail.PaymentAmount.ToString("$#,###,###,###0.00") : "-") + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
 
                 countLines += 2;
