@@ -179,14 +179,14 @@ namespace JalriNo.Shipping.Controller
                 operation = id.ToString().Trim();
 
                 // The first letter of sopo picks the program: empty means standing order, S or D
-                // means week program, and P means basic program. Any other first letter leaves
-                // salesProgram as it was for the previous row, because it is declared outside the
-                // loop.
+                // means week program, and P means basic program. Any other first letter gets the
+                // initial value of salesProgram, the basic program, on every row.
                 if (whereStr == "") salesProgram = SalesProgram.StandingOrder;  // standing orders
                 else
                     if (whereStr.Substring(0, 1) == "S" | whereStr.Substring(0, 1) == "D") salesProgram = SalesProgram.WeekProgram;  //week program 
                     else
                         if (whereStr.Substring(0, 1) == "P") salesProgram = SalesProgram.BasicProgram;  // other orders with ponumbers
+                        else salesProgram = SalesProgram.BasicProgram;
                 switch (salesProgram)
                 {
                     case SalesProgram.BasicProgram:
