@@ -115,14 +115,15 @@ namespace JalriNo.Shipping.Controller
                             vueloString = vuelo.Year.ToString().Trim();
 
                             // The first letter of sopo picks the program: empty means domestic, S
-                            // or D means weekly, P means standing. Any other letter keeps the
-                            // program of the previous row, because flagSalesProgram is not reset
-                            // per row.
+                            // or D means weekly, P means standing. Any other letter gets the
+                            // initial value of flagSalesProgram, standing, on every row.
                             if (sopo == "")
                                 flagSalesProgram = SalesProgram.OrderMain;
                             else if ((sopo.Substring(0, 1) == "S") || (sopo.Substring(0, 1) == "D"))
                                 flagSalesProgram = SalesProgram.OrderTO;
                             else if (sopo.Substring(0, 1) == "P")
+                                flagSalesProgram = SalesProgram.OrderRF;
+                            else
                                 flagSalesProgram = SalesProgram.OrderRF;
 
                             switch (flagSalesProgram)
