@@ -17,5 +17,17 @@ namespace JalriNo.Controllers.Tests
             Assert.False(manager.hardgoodNonSleevesHaveEqualComposition("12,15,20", new[] { "12", "15" }));
             Assert.True(manager.hardgoodNonSleevesHaveEqualComposition(" 7 , 9", new[] { "9", "7" }));
         }
+
+        [Fact]
+        public void HardgoodCompositionCountsEachCodeAsOftenAsTheWorkGroupLists()
+        {
+            var manager = new DBManagerPostHarvest("Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=True");
+
+            // A work group without sleeves ("" becomes two empty entries) against an order with one.
+            Assert.False(manager.hardgoodSleevesHaveEqualComposition("12", new[] { "", "" }));
+            Assert.False(manager.hardgoodSleevesHaveEqualComposition("12,12", new[] { "12", "15" }));
+            Assert.False(manager.hardgoodNonSleevesHaveEqualComposition("12", new[] { "", "" }));
+            Assert.False(manager.hardgoodNonSleevesHaveEqualComposition("12,12", new[] { "12", "15" }));
+        }
     }
 }

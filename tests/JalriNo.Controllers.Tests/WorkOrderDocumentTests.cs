@@ -85,5 +85,30 @@ namespace JalriNo.Controllers.Tests
             Assert.Contains("Sleeve", html);
             Assert.Contains("<b>Total Hardgoods</b></td><td align='center'><b>2.5</b>", html);
         }
+
+        [Fact]
+        public void BaseDocumentHidesPaymentWhenNotAskedFor()
+        {
+            var document = new BaseWorkOrderDocument { SalesController = new GivenSales(), ProductsController = new GivenProducts(), CustomersController = new CustomersController("") };
+
+            string html = document.GetHTMLWorkOrderDocument(GivenWorkOrder(), false);
+
+            Assert.Contains("<td class='title'>Payment</td><td>-</td>", html);
+            Assert.DoesNotContain(1234.5m.ToString("$#,###,###,###0.00"), html);
+        }
+
+        [Fact]
+        public void GeneralDocumentBreaksPagesBetweenLineTables()
+        {
+            var workOrder = GivenWorkOrder();
+            for (int i = 1; i < 45; i++)
+                workOrder.Lines.Add(workOrder.Lines[0]);
+            var document = new GeneralWorkOrderDocument { SalesController = new GivenSales() };
+
+            string html = document.GetHTMLWorkOrderDocument(workOrder, false);
+
+            Assert.Contains("</table><div style='page-break-after:always'>", html);
+            Assert.Contains("<b>Page No.</b> 2 of 2", html);
+        }
     }
 }
