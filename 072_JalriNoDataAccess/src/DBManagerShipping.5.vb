@@ -519,9 +519,7 @@ Partial Public Class DBManagerShipping
                 Me.FormatSQLString(OrderShipmentLine.LineNumber) & _
             ") "
 
-            Command.ExecuteNonQuery()
-
-            Command.CommandText = " SELECT SCOPE_IDENTITY() "
+            Command.CommandText &= "; SELECT SCOPE_IDENTITY() "
             OrderShipmentLine.Id = Integer.Parse(Command.ExecuteScalar())
 
         Else
