@@ -140,12 +140,12 @@ namespace JalriNo.VendorManagement.DataAccess
             {
                 object ret;
                 // Step one finds the newest snapshot date on or before snapshotDateTo that has a
-                // row for this slot. The date is written with the current culture's ToString, so
-                // the server must read that text back as the same date.
+                // row for this slot.
                 cmd.CommandText = " SELECT TOP 1 SnapshotDate FROM dbo.tblCustomerInventorySnapshotItems " +
-                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate <= '" + snapshotDateTo.ToString() + "' " +
+                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate <= @SnapshotDateTo " +
                         "  AND RTrim(Code) = @Slot " +
                         "  ORDER BY SnapshotDate DESC ";
+                cmd.Parameters.AddWithValue("@SnapshotDateTo", snapshotDateTo);
                 // The slot is trimmed here and the column is right-trimmed in SQL, so trailing
                 // spaces on either side do not stop a match.
                 cmd.Parameters.AddWithValue("@Slot", slot.Trim());
@@ -209,8 +209,9 @@ namespace JalriNo.VendorManagement.DataAccess
                 // Rows must match the snapshot date exactly. The time part is part of the
                 // comparison, so a date that differs only by its time returns nothing.
                 cmd.CommandText = " SELECT * FROM dbo.tblCustomerInventorySnapshotItems " +
-                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = '" + snapshotDate.ToString() + "' " +
+                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = @SnapshotDate " +
                     "  AND RTrim(Code) = @Slot ";
+                cmd.Parameters.AddWithValue("@SnapshotDate", snapshotDate);
                 cmd.Parameters.AddWithValue("@Slot", slot.Trim());
 
                 reader = cmd.ExecuteReader();
@@ -259,7 +260,8 @@ namespace JalriNo.VendorManagement.DataAccess
                 // This returns every slot in the snapshot for the customer at that exact date and
                 // time.
                 cmd.CommandText = " SELECT * FROM dbo.tblCustomerInventorySnapshotItems " +
-                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = '" + snapshotDate.ToString() + "' ";
+                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = @SnapshotDate ";
+                cmd.Parameters.AddWithValue("@SnapshotDate", snapshotDate);
                 reader = cmd.ExecuteReader();
                 while (reader.Read())
                 {
@@ -436,9 +438,10 @@ namespace JalriNo.VendorManagement.DataAccess
                 // GetLastCustomerInventorySnapshotItems, but returns only the date. It returns
                 // null when the slot has no snapshot on or before the given date.
                 cmd.CommandText = " SELECT TOP 1 SnapshotDate FROM dbo.tblCustomerInventorySnapshotItems " +
-                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate <= '" + snapshotDateTo.ToString() + "' " +
+                        " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate <= @SnapshotDateTo " +
                         "  AND RTrim(Code) = @Slot " +
                         "  ORDER BY SnapshotDate DESC ";
+                cmd.Parameters.AddWithValue("@SnapshotDateTo", snapshotDateTo);
                 cmd.Parameters.AddWithValue("@Slot", slot.Trim());
                 ret = cmd.ExecuteScalar();
 
@@ -581,8 +584,9 @@ namespace JalriNo.VendorManagement.DataAccess
                 // instead of 0. That lets callers tell a missing snapshot apart from a zero
                 // quantity.
                 cmd.CommandText = " SELECT SUM(Quantity) FROM dbo.tblCustomerInventorySnapshotItems " +
-                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = '" + snapshotDate.ToString() + "' " +
+                    " WHERE CustomerId = " + customerId.ToString() + " AND SnapshotDate = @SnapshotDate " +
                     "  AND RTrim(Code) = @Slot ";
+                cmd.Parameters.AddWithValue("@SnapshotDate", snapshotDate);
                 cmd.Parameters.AddWithValue("@Slot", slot.Trim());
                 result = cmd.ExecuteScalar();
 
@@ -735,12 +739,12 @@ namespace JalriNo.VendorManagement.DataAccess
 
             try
             {
-                // The filter covers the whole calendar day from 00:00 to 23:59, using the short
-                // date format of the current culture. Only the first matching row becomes the
-                // result, and the result is null when none match.
+                // The filter covers the whole calendar day from 00:00 to 23:59, with the date
+                // written month first as elsewhere in this class. Only the first matching row
+                // becomes the result, and the result is null when none match.
                 cmd.CommandText = " SELECT * FROM dbo.tblVendorManagementStoreAllocation " +
-                    " WHERE StoreId = " + storeId.ToString() + " AND Date >= '" + date.ToShortDateString() + " 00:00' " +
-                    " AND Date <= '" + date.ToShortDateString() + " 23:59' ";
+                    " WHERE StoreId = " + storeId.ToString() + " AND Date >= '" + date.ToString("MM/dd/yyyy") + " 00:00' " +
+                    " AND Date <= '" + date.ToString("MM/dd/yyyy") + " 23:59' ";
 
                 reader = cmd.ExecuteReader();
                 if (reader.Read())
@@ -790,7 +794,7 @@ namespace JalriNo.VendorManagement.DataAccess
                     // is reused, so saving a snapshot twice updates the rows instead of adding
                     // duplicates.
                     cmd.CommandText = " SELECT CustomerInventorySnapshotItemId FROM [dbo].[tblCustomerInventorySnapshotItems] " +
-                     " WHERE [CustomerId] = " + item.CustomerId.ToString() + " AND [SnapshotDate] = '" + item.SnapshotDate.ToString() + "' " +
+                     " WHERE [CustomerId] = " + item.CustomerId.ToString() + " AND [SnapshotDate] = @FoundSnapshotDate " +
                      "AND RTrim([Code]) = @Code AND RTrim([Identifier]) = @Identifier";
                     // Clearing here matters because the insert and update statements below add
                     // their parameters to the same collection. Without the clear, the second item
@@ -798,6 +802,7 @@ namespace JalriNo.VendorManagement.DataAccess
                     cmd.Parameters.Clear();
                     cmd.Parameters.AddWithValue("@Code", item.Code.Trim().ToString());
                     cmd.Parameters.AddWithValue("@Identifier", item.Identifier.Trim().ToString());
+                    cmd.Parameters.AddWithValue("@FoundSnapshotDate", item.SnapshotDate);
                     object obj = cmd.ExecuteScalar();
 
                     if (obj != null && obj != System.DBNull.Value)
