@@ -4,11 +4,11 @@ namespace IxbeRa.JalreRia.Flowers.BusinessEntities
     using GalviNor.Core.Data;
 
     /// <summary>
-    /// Thin record for SI_FLOR_CALIDAD that carries only the flower serial and color fields; its
+    /// Thin record for SI_VARIEDAD that carries only the flower serial and color fields; its
     /// declared key SERIAL_VARIEDAD is not among the mapped properties.
     /// </summary>
     [DataContract]
-    [DatabaseTable(Name = "SI_FLOR_CALIDAD", PrimaryKey = "SERIAL_VARIEDAD")]
+    [DatabaseTable(Name = "SI_VARIEDAD", PrimaryKey = "SERIAL_VARIEDAD")]
     public class ThinVariedadFlor
     {
         private string serialFlor;
