@@ -35,5 +35,34 @@ namespace JalriNo.Integration.Tests
                 Directory.Delete(folder, true);
             }
         }
+
+        [Fact]
+        public void GetOrders_DoesNotReadAgainAFileReadOnTheLastRun()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                string config = Path.Combine(folder, "orders.xml");
+                File.WriteAllText(config, "<?xml version=\"1.0\"?><TextFile><Sections><Section Name=\"Orders\" /></Sections></TextFile>");
+                File.WriteAllText(Path.Combine(folder, "sales.txt"), "");
+                var dataAccess = new SalesFileDataAccess("dbo", "Data Source=127.0.0.1", "01")
+                {
+                    ConfigurationFilePath = config,
+                    SalesFilesPath = folder
+                };
+                int filesRead = 0;
+                dataAccess.ExecutionEvent += (productCode, flowerCode, message) => filesRead++;
+
+                dataAccess.GetOrders();
+                dataAccess.GetOrders();
+
+                Assert.Equal(1, filesRead);
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
+        }
     }
 }
