@@ -452,7 +452,8 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                 if (String.IsNullOrWhiteSpace(productBox.ComCcod))
                 {
                     //Build box structure to contain all the products in one box, supporting format previous to single recipe/box
-                    productBox.Products = productDA.GetProductBox(productBox).Products;
+                    ProductBox productBoxOut = productDA.GetProductBox(productBox);
+                    productBox.Products = productBoxOut != null ? productBoxOut.Products : null;
                     productBox.StructureType = ProductStructureType.Multiple;
 
 
