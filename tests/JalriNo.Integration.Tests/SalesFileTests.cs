@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.IO;
 using IxbeRa.JalreRia.Sales.DataAccess;
 using Xunit;
@@ -63,6 +64,26 @@ namespace JalriNo.Integration.Tests
             {
                 Directory.Delete(folder, true);
             }
+        }
+
+        private class LineReader : SalesFileDataAccess
+        {
+            public LineReader() : base("dbo", "Data Source=127.0.0.1", "01") { }
+            public IxbeRa.JalreRia.Products.BusinessEntities.ProductBox Read(DataSet data) { return BuildProductBox("PO1", "1", data); }
+        }
+
+        [Fact]
+        public void BuildProductBox_BouquetLineWithoutCcod_GivesABoxWithoutProducts()
+        {
+            var lines = new DataTable("Lines");
+            foreach (string column in new[] { "PONumber", "ItemNumber", "FlowerCode", "ColorCode", "Ccod", "ProductName", "UnitsPerBox", "BoxType",
+                "Upc", "Slot", "TextLabel1", "TextLabel2", "TextLabel3", "Comments", "CcodCom", "AsStems" })
+                lines.Columns.Add(column);
+            lines.Rows.Add("PO1", "1", "BQ", "01", "", "Bouquet", "12", "QB", "", "", "", "", "", "", "", "N");
+            var data = new DataSet();
+            data.Tables.Add(lines);
+
+            Assert.Null(new LineReader().Read(data).Products);
         }
     }
 }
