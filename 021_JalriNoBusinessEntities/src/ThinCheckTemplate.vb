@@ -1,5 +1,0 @@
-#Region "Base Entities"
-#End Region
-
-#Region "Complex Entities"
-#End Region
