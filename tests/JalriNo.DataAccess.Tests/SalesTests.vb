@@ -20,7 +20,7 @@ Public Class SalesTests
 
     <Fact>
     Public Sub GetSaleOrderLineUPCEndsEachComboLabelWithTheSeparator()
-        ' As the combo line insert (DBManagerSales.12) writes it and the production labels read it.
+        ' As the combo line insert (DBManagerSales.InsertSaleOrderIntercom) writes it and the production labels read it.
         Dim Line As New ThinSaleOrderLine With {.UPCProducts = New List(Of JalriNo.Products.BusinessEntities.ProductSpecification) From {
             New JalriNo.Products.BusinessEntities.ProductSpecification With {.UPCLabel = New JalriNo.Products.BusinessEntities.UPCLabel With {.Number = "a", .PullDate = "12"}},
             New JalriNo.Products.BusinessEntities.ProductSpecification With {.UPCLabel = New JalriNo.Products.BusinessEntities.UPCLabel With {.Number = "b"}}}}
