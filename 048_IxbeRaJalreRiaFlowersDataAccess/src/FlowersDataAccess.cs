@@ -602,12 +602,12 @@ namespace IxbeRa.JalreRia.Flowers.DataAccess
         /// </summary>
         public List<AllocationsDiaTotal> GetFarmHarvestEstimates(string DimEmp)
         {
-            List<AllocationsDiaTotal> dfvfdfv = new List<AllocationsDiaTotal>();
+            List<AllocationsDiaTotal> harvestEstimates = new List<AllocationsDiaTotal>();
             string sqlSelect = "   SELECT   CuotaTallos,isnull([color+1],'') ColorMasUno, Flor,Color,Semana,Week,Comercia,DiaPronost  FROM AllocationsDiaTotal WHERE dimemp ='" + EscapeSqlLiteral(DimEmp) + "' AND DiaPronost>=GETDATE() ";
 
-            dfvfdfv = GetEntities<AllocationsDiaTotal>(sqlSelect);
+            harvestEstimates = GetEntities<AllocationsDiaTotal>(sqlSelect);
 
-            return dfvfdfv;
+            return harvestEstimates;
         }
 
         #endregion
