@@ -73,10 +73,7 @@ Public Class OrderLineEcommerseApprovalStatus
     <XmlElement("OrderDueDate")>
     Public Property OrderDueDate() As Nullable(Of DateTime)
         Get
-            ' Nullable(Of Date) is a value type, so the local is a copy of the field. Returning it
-            ' gives the same value, Nothing included, which means no due date.
-            Dim date1 As Nullable(Of Date) = Me._OrderDueDate
-            Return date1
+            Return Me._OrderDueDate
         End Get
         Set(ByVal value As Nullable(Of DateTime))
             Me._OrderDueDate = value
