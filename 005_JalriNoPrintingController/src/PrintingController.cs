@@ -198,7 +198,7 @@ namespace JalriNo.Printing.Controller
                 requestBytes = formatterBinary.Serialize(serviceRequest);
                 resultBytes = client.ExecuteCommandBytes(requestBytes);
 
-                myResult = (GalviNor.Core.Services.ServiceResult)formatterBinary.Deserialize((byte[])resultBytes);
+                myResult = (GalviNor.Core.Services.ServiceResult)formatterBinary.Deserialize(resultBytes);
 
                 if (myResult.Exception != null)
                 {

@@ -17,7 +17,7 @@ namespace GalviNor.Core.Serialization
         public override ObjectType Deserialize<ObjectType>(object objectSerialized)
         {
             GalviNor.EnterpriseLibrary.Core.Serialization.BinaryFormatter binaryFormatter = new GalviNor.EnterpriseLibrary.Core.Serialization.BinaryFormatter();
-            return (ObjectType)(object)binaryFormatter.Deserialize((byte[])objectSerialized);
+            return (ObjectType)binaryFormatter.Deserialize((byte[])objectSerialized);
         }
         public override object Deserialize(object objectSerialized, Type objectType)
         {
