@@ -74,12 +74,12 @@ Public Class Customer
     Protected _AllowMixPallets As Integer = 0
     Protected _Alias As String
     ''' <summary>
-    ''' Enum fields with no initializer, and those set to 0 below, start at the member whose value
+    ''' Enum fields with no initializer start at the member whose value
     ''' is 0. If an enum has no such member, the property reads as an unnamed value.
     ''' </summary>
     Protected _Type As JalriNo.Enums.CustomerType
-    Protected _InvoicingMode As JalriNo.Enums.InvoicingMode = 0
-    Protected _ShippingMode As JalriNo.Enums.ShippingMode = 0
+    Protected _InvoicingMode As JalriNo.Enums.InvoicingMode = JalriNo.Enums.InvoicingMode.Single
+    Protected _ShippingMode As JalriNo.Enums.ShippingMode = JalriNo.Enums.ShippingMode.Single
     Protected _MultiStoreBillingMode As JalriNo.Enums.MultiStoreBillingMode
     ''' <summary>
     ''' Flat address and contact fields, kept apart from Location and Contact. Nothing in this class
