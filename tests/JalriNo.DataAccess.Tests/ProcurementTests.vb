@@ -1,4 +1,4 @@
-' Pure parts of 072's procurement, carrier, printing and JalreRia managers (helper P72). No test
+' Pure parts of 072's procurement, carrier, printing and JalreRia managers. No test
 ' here reaches SQL Server: the managers get a connection string to a closed loopback port, and
 ' only code that runs before any connection opens is called.
 Public Class ProcurementTests
