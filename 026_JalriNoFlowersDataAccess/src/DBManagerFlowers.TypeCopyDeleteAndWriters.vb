@@ -1,6 +1,6 @@
 ' Members that the other DBManagerFlowers pieces call and no piece held: the flower-type
-' copy/delete and the variety row writer follow the colour versions in DBManagerFlowers.6.vb,
-' the grade-code writer follows SaveFlowerColorCode in DBManagerFlowers.12.vb.
+' copy/delete and the variety row writer follow the colour versions in DBManagerFlowers.ThinFlowerColors.vb,
+' the grade-code writer follows SaveFlowerColorCode in DBManagerFlowers.SaveFlowerColorAndGrades.vb.
 Partial Public Class DBManagerFlowers
     Inherits DBManagerCommon
 
