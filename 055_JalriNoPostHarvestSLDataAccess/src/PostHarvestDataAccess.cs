@@ -1512,7 +1512,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
         public int DeleteHarvestReceptionItem(int HarvestReceptionItemId, string BarCode)
         {
             IDbCommand command = null;
-            int skr;
+            int rowsDeleted;
             try
             {
                 command = CreateCommand();
@@ -1524,9 +1524,9 @@ namespace JalriNo.PostHarvest.SLDataAccess
 
 
                 command.CommandText = " DELETE FROM [dbo].[tblFarmHarvestReceptions] " + " where FarmHarvestReceptionId = " + HarvestReceptionItemId;
-                skr = command.ExecuteNonQuery();
+                rowsDeleted = command.ExecuteNonQuery();
                 command.CommandText = " Delete From tblFlowersInventory where ForeignBarCode = '" + EscapeSqlText(BarCode) + "'";
-                skr = command.ExecuteNonQuery();
+                rowsDeleted = command.ExecuteNonQuery();
 
                 command.Transaction.Commit();
             }
@@ -1540,7 +1540,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
                 CloseCommand(command);
             }
 
-            return skr;
+            return rowsDeleted;
         }
 
         public bool IsBunchConsecutiveAlreadyUsed(string serialNumber)

@@ -42,7 +42,7 @@ namespace JalriNo.Infra.Data.Shipping
             // becomes null here and fails at the first member access, inside the try.
             ShipmentProposal ShipmentProposal = item as ShipmentProposal;
 
-            Guid sugla = Guid.Empty;
+            Guid savedId = Guid.Empty;
 
             // This starts at 0, not null, so if no lookup runs, the "> 0" and "== 0" checks below
             // still have a value to compare.
@@ -183,10 +183,10 @@ namespace JalriNo.Infra.Data.Shipping
 
                     // The procedure must return a value that parses as a Guid. A null result or
                     // any other text throws here, and the transaction is rolled back.
-                    sugla = Guid.Parse(objDB.ExecuteScalar(command, transaction).ToString());
+                    savedId = Guid.Parse(objDB.ExecuteScalar(command, transaction).ToString());
 
                     transaction.Commit();
-                    return sugla;
+                    return savedId;
                 }
                 catch (Exception Ex)
                 {
@@ -213,7 +213,7 @@ namespace JalriNo.Infra.Data.Shipping
 
             ShipmentProposal ShipmentProposal = item as ShipmentProposal;
 
-            Guid sugla = Guid.Empty;
+            Guid savedId = Guid.Empty;
             DbConnection connection = objDB.CreateConnection();
 
             using (DbCommand command = objDB.GetStoredProcCommand("SaveOrdersRequest"))
@@ -281,10 +281,10 @@ namespace JalriNo.Infra.Data.Shipping
                         }
                     }
 
-                    sugla = Guid.Parse(objDB.ExecuteScalar(command, transaction).ToString());
+                    savedId = Guid.Parse(objDB.ExecuteScalar(command, transaction).ToString());
 
                     transaction.Commit();
-                    return sugla;
+                    return savedId;
                 }
                 catch (Exception Ex)
                 {
@@ -332,7 +332,7 @@ namespace JalriNo.Infra.Data.Shipping
         protected Guid SaveReceivedOrderLinesShipmentStatuses(TEntity item, Database objDB)
         {
 
-            Guid sugla = Guid.Empty;
+            Guid savedId = Guid.Empty;
             SqlCommand command = new SqlCommand();
             DbConnection connection = objDB.CreateConnection();
             var data = item as ShipmentChange;
@@ -523,7 +523,7 @@ namespace JalriNo.Infra.Data.Shipping
 
                             // All detail executions share one transaction, so a failure on any
                             // detail rolls back the ones already run.
-                            sugla = Guid.Parse(objDB.ExecuteScalar(command1, transaction).ToString());
+                            savedId = Guid.Parse(objDB.ExecuteScalar(command1, transaction).ToString());
                             // These parameters must be removed before the next detail adds them
                             // again, because the same names would otherwise be added a second
                             // time. OrderLineId is removed only when present, since it is never
@@ -542,7 +542,7 @@ namespace JalriNo.Infra.Data.Shipping
                             }
                         }
                         transaction.Commit();
-                        return sugla;
+                        return savedId;
                     }
                     else
                     {
@@ -621,9 +621,9 @@ namespace JalriNo.Infra.Data.Shipping
                             }
                         }
 
-                        sugla = Guid.Parse(objDB.ExecuteScalar(command1, transaction).ToString());
+                        savedId = Guid.Parse(objDB.ExecuteScalar(command1, transaction).ToString());
                         transaction.Commit();
-                        return sugla;
+                        return savedId;
                     }
                 }
                 catch (Exception Ex)
