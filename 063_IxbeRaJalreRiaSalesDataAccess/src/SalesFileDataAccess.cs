@@ -267,7 +267,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                 try
                 {
                     order.OrderNumber = orderRow["PONumber"].ToString();
-                    order.CustomerCode = orderRow["Importer"].ToString().ToString() + orderRow["CustomerCode"].ToString();
+                    order.CustomerCode = orderRow["Importer"].ToString() + orderRow["CustomerCode"].ToString();
                     order.OrderTypeCode = orderRow["SalesProgram"].ToString();
 
                     order.PONumber = orderRow["CustomerPONumber"].ToString();
@@ -281,7 +281,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                     }
                     else
                     {
-                        order.CustomerCode = orderRow["Importer"].ToString().ToString() + orderRow["CustomerCode"].ToString();
+                        order.CustomerCode = orderRow["Importer"].ToString() + orderRow["CustomerCode"].ToString();
                         order.FinalCustomerCode = null;
                     }
                     //Set the order type, which can be either special customer or standing. Also, if the order

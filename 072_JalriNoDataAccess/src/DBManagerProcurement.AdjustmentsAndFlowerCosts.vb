@@ -318,7 +318,7 @@ Partial Public Class DBManagerProcurement
                                             ByVal FlowerVarietyId As Integer, _
                                             ByVal DueDate As Date) As Nullable(Of Decimal)
 
-        Dim oValue = Me.GetScalar("SELECT [dbo].[GetFlowerCost](" + FlowerTypeId.ToString.ToString + "," + _
+        Dim oValue = Me.GetScalar("SELECT [dbo].[GetFlowerCost](" + FlowerTypeId.ToString + "," + _
                                          FlowerGradeId.ToString + "," + _
                                          FlowerColorId.ToString + "," + _
                                          FlowerVarietyId.ToString + "," + _
@@ -344,7 +344,7 @@ Partial Public Class DBManagerProcurement
                                             ByVal DueDate As Date, _
                                             ByRef Command As SqlCommand) As Nullable(Of Decimal)
 
-        Dim oValue As Object = Me.GetScalar("SELECT [dbo].[GetFlowerCost](" + FlowerTypeId.ToString.ToString + "," + _
+        Dim oValue As Object = Me.GetScalar("SELECT [dbo].[GetFlowerCost](" + FlowerTypeId.ToString + "," + _
                                          FlowerGradeId.ToString + "," + _
                                          FlowerColorId.ToString + "," + _
                                          FlowerVarietyId.ToString + "," + _
@@ -366,7 +366,7 @@ Partial Public Class DBManagerProcurement
                                         ByVal FlowerVarietyId As Integer, _
                                         ByVal WeekId As Integer) As Nullable(Of Decimal)
 
-        Dim oValue = Me.GetScalar("SELECT [dbo].[GetWeeklyFlowerCost](" & FlowerTypeId.ToString.ToString & "," & _
+        Dim oValue = Me.GetScalar("SELECT [dbo].[GetWeeklyFlowerCost](" & FlowerTypeId.ToString & "," & _
                                          FlowerGradeId.ToString & "," & _
                                          FlowerColorId.ToString & "," & _
                                          FlowerVarietyId.ToString & "," & _

@@ -241,7 +241,7 @@ Partial Public Class DBManagerProduction
                     If ThinSaleOrder.LabelPrintingMode = LabelPrintingMode.EachStoreIndependent Then
                         ' In each-store mode, boxes go to the lowest CustomerId that still has
                         ' pending boxes.
-                        CustomerId = CInt(CInt(StoresTable.Compute("MIN(CustomerId)", "PendingBoxes > 0")).ToString)
+                        CustomerId = CInt(StoresTable.Compute("MIN(CustomerId)", "PendingBoxes > 0"))
                     Else
                         CustomerId = Nothing
                     End If

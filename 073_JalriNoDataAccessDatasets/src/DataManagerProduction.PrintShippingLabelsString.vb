@@ -422,7 +422,7 @@ Partial Public Class DataManagerProduction
         ' The initials are the first letter of each space-separated word, so "Work Group Two"
         ' gives "WGT".
         If ProductionEmployee <> "" Then
-            Dim strArrayEmployee As String() = ProductionEmployee.Split(CStr(" ").ToCharArray()(0))
+            Dim strArrayEmployee As String() = ProductionEmployee.Split(" "c)
             Dim StrWorkLine As String = Nothing
             For Each element As String In strArrayEmployee
                 StrWorkLine = StrWorkLine + element.Substring(0, 1)

@@ -362,9 +362,9 @@ Partial Public Class DataManagerSales
             Result = cmdTemp.ExecuteScalar
 
             If Not Result Is Nothing Then
-                Return CBool(True)
+                Return True
             Else
-                Return CBool(False)
+                Return False
             End If
         Catch ex As Exception
             Throw ex

@@ -214,7 +214,7 @@ Partial Public Class DBManagerProducts
         Recipe.ModifiedBy = ""
         Recipe.LifeCycle = ProductLifeCycle.Production
         Recipe.ParentId = -1
-        Recipe.ParentIsCombo = CBool(False)
+        Recipe.ParentIsCombo = False
         Recipe.UPC = ""
         Recipe.UPCPrice = 0
         Recipe.DefaultManufacture = 0
