@@ -16,8 +16,7 @@ namespace JalriNo.Common.Controller
         /// </summary>
         public int PrintSpecialOrderLabels(int storeOrderId)
         {
-            int rtnId = 0;
-            return rtnId;
+            return 0;
         }
 
 

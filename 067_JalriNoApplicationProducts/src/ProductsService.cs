@@ -39,28 +39,19 @@ namespace JalriNo.Application.Products
         public List<Product> GetProductsFromDocumentDB(string CompanyCode, string LifeCycle, string ProductTypeCode,
             string ProductName, string IntegrationCode)
         {
-            var oProducts = new List<Product>();
-            // The initial empty list is replaced by the repository result, so this method adds no
-            // empty-list fallback of its own.
-            oProducts = ProductsRepository.GetProductsFromDocumentDB(CompanyCode, LifeCycle, ProductTypeCode,
+            return ProductsRepository.GetProductsFromDocumentDB(CompanyCode, LifeCycle, ProductTypeCode,
                 ProductName, IntegrationCode).ToList();
-            return oProducts;
         }
 
         public Product GetProductByIntegrationCodeFromDocumentDB(string IntegrationCode)
         {
-            var oProduct = new Product();
-            // The result replaces the new Product, so whatever the repository returns for an
-            // unknown code is passed on as is.
-            oProduct = ProductsRepository.GetProductByIntegrationCodeFromDocumentDB(IntegrationCode);
-            return oProduct;
+            // Whatever the repository returns for an unknown code is passed on as is.
+            return ProductsRepository.GetProductByIntegrationCodeFromDocumentDB(IntegrationCode);
         }
 
         public Product GetProductByProductIdFromDocumentDB(string ProductId)
         {
-            var oProduct = new Product();
-            oProduct = ProductsRepository.GetProductByProductIdFromDocumentDB(ProductId);
-            return oProduct;
+            return ProductsRepository.GetProductByProductIdFromDocumentDB(ProductId);
         }
 
         /// <summary>
@@ -97,19 +88,15 @@ namespace JalriNo.Application.Products
 
         public string GetMessagesFromTableStorage(string partitionKey, string rowKey)
         {
-            string message = string.Empty;
-            message = ProductsTableStorageRepository.GetMessagesFromTableStorage(partitionKey, rowKey);
-            return message;
+            return ProductsTableStorageRepository.GetMessagesFromTableStorage(partitionKey, rowKey);
         }
 
         public List<Product> GetBulkProductsFromDocumentDB(string CompanyCode, string LifeCycle,
             string ProductTypeCode, string ProductName,
             string IntegrationCode, string Status)
         {
-            var oProducts = new List<Product>();
-            oProducts = ProductsRepository.GetBulkProductsFromDocumentDB(CompanyCode, LifeCycle, ProductTypeCode,
+            return ProductsRepository.GetBulkProductsFromDocumentDB(CompanyCode, LifeCycle, ProductTypeCode,
                 ProductName, IntegrationCode, Status).ToList();
-            return oProducts;
         }
     }
 }
