@@ -109,12 +109,12 @@ Partial Public Class DBManagerAccounting
 
     ''' <summary>
     ''' Called (by name, from 072's DBManagerSales.UpdateInvoice) inside the transaction that saves
-    ''' the order: an order that is already invoiced gets its sales invoice (type 0) refilled from the
+    ''' the order: an order that is already invoiced gets its sales invoice (InvoiceType.Invoice) refilled from the
     ''' saved order; an order without an invoice is left alone.
     ''' </summary>
     Public Sub UpdateInvoiceFromSaleOrder(ByVal SaleOrder As SaleOrder, ByVal Command As SqlCommand)
         If Not SaleOrder.Invoice.HasValue OrElse SaleOrder.Invoice.Value <= 0 Then Return
-        Dim Invoice As Invoice = GetInvoice(0, SaleOrder.Invoice.Value, Command)
+        Dim Invoice As Invoice = GetInvoice(InvoiceType.Invoice, SaleOrder.Invoice.Value, Command)
         If Invoice.Id = -1 Then Return
         FillInvoiceFromOrder(Invoice, SaleOrder, Command, If(Invoice.InvoiceBy, Invoice.CreatedBy))
         SaveInvoice(Invoice, Command)

@@ -55,9 +55,9 @@ namespace JalriNo.Shipping.Controller
                     DateTime.Now.Day.ToString("#00") +
                     DateTime.Now.Month.ToString("#00") +
                     DateTime.Now.Year.ToString().Substring(2, 2);
-            saleOrder.SalesProgram = (SalesProgram)2;
+            saleOrder.SalesProgram = SalesProgram.OpenMarket;
             saleOrder.CutoffTime = "00:00";
-            if (DateTime.Now.DayOfWeek != 0)
+            if (DateTime.Now.DayOfWeek != DayOfWeek.Sunday)
                 dFulFillmentDate = DateTime.Now.AddDays(Convert.ToInt32(DateTime.Now.DayOfWeek) * -1);
             
             DiaWeek = Convert.ToInt32(DrRealShipmentLine["dia"].ToString().Trim());
