@@ -606,7 +606,7 @@ Partial Public Class DBManagerSales
                            Dim ProductSpecification As Product
                            ProductSpecification = (From Product In dsSaleOrder.Tables(9)
                                                    Where (
-                                                       CType(Product("ProductIdentifier"), Guid?) = SaleOrderLine.Product.ProductIdentifier) Select (New al With {.mz = dsSaleOrder, .nc = Me}).LoadProduct(Product)).FirstOrDefault()
+                                                       CType(Product("ProductIdentifier"), Guid?) = SaleOrderLine.Product.ProductIdentifier) Select (New ProductRowScope With {.SaleOrderData = dsSaleOrder, .Manager = Me}).LoadProduct(Product)).FirstOrDefault()
 
                        End If
                    End If

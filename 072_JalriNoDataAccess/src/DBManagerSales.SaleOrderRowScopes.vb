@@ -6,46 +6,46 @@ Imports JalriNo.Products.BusinessEntities
 Partial Public Class DBManagerSales
     Inherits DBManagerCommon
 
-    Partial Friend NotInheritable Class al
-        Public mz As DataSet
-        Public nc As DBManagerSales
+    Partial Friend NotInheritable Class ProductRowScope
+        Public SaleOrderData As DataSet
+        Public Manager As DBManagerSales
 
-        Friend Function LoadProduct(y As DataRow) As Product
+        Friend Function LoadProduct(productRow As DataRow) As Product
             Dim prod As New Product()
-            prod.Id = nc.FormatLoadEntitieInteger(y("RecipeId"))
-            prod.Name = nc.FormatLoadEntitieString(y("Name"))
-            prod.IntegrationCode = nc.FormatLoadEntitieString(y("IntegrationCode"))
-            prod.Box.BoxCode = nc.FormatLoadEntitieString(y("BoxCode"))
-            prod.Pack = nc.FormatLoadEntitieInteger(y("Pack"))
-            prod.Season.Id = nc.FormatLoadEntitieInteger(y("SeasonId"))
-            prod.Collection.Id = nc.FormatLoadEntitieInteger(y("CollectionId"))
-            prod.Specifications = nc.FormatLoadEntitieString(y("Specifications"))
+            prod.Id = Manager.FormatLoadEntitieInteger(productRow("RecipeId"))
+            prod.Name = Manager.FormatLoadEntitieString(productRow("Name"))
+            prod.IntegrationCode = Manager.FormatLoadEntitieString(productRow("IntegrationCode"))
+            prod.Box.BoxCode = Manager.FormatLoadEntitieString(productRow("BoxCode"))
+            prod.Pack = Manager.FormatLoadEntitieInteger(productRow("Pack"))
+            prod.Season.Id = Manager.FormatLoadEntitieInteger(productRow("SeasonId"))
+            prod.Collection.Id = Manager.FormatLoadEntitieInteger(productRow("CollectionId"))
+            prod.Specifications = Manager.FormatLoadEntitieString(productRow("Specifications"))
             ' IsCombo, ProductId and LifeCycle are converted directly with no DBNull check, so
             ' a null in any of them throws InvalidCastException.
-            prod.IsCombo = CBool(y("IsCombo"))
-            prod.ProductType = nc.GetProductType(CInt(y("ProductId")))
+            prod.IsCombo = CBool(productRow("IsCombo"))
+            prod.ProductType = Manager.GetProductType(CInt(productRow("ProductId")))
             ' Stems is read as a string and then converted with CInt, so the text must be
             ' numeric or the conversion throws.
-            prod.Quantity = CInt(nc.FormatLoadEntitieString(y("Stems")))
-            prod.DefaultPackUnit = nc.FormatLoadEntitieInteger(y("PackUnit"))
-            prod.OwnerId = nc.FormatLoadEntitieInteger(y("OwnerCompanyId"))
-            prod.ForeignId = nc.FormatLoadEntitieInteger(y("ForeignId"))
-            prod.DateModified = nc.FormatLoadEntitieDate(y("DateModified"))
-            prod.ModifiedBy = nc.FormatLoadEntitieString(y("ModifiedBy"))
-            prod.LastDateSold = CDate(DBManagerCommon.Cast(y("LastDateSold"), TypeCode.DateTime, False))
-            prod.LastDateBought = CDate(DBManagerCommon.Cast(y("LastDateBought"), TypeCode.DateTime, False))
+            prod.Quantity = CInt(Manager.FormatLoadEntitieString(productRow("Stems")))
+            prod.DefaultPackUnit = Manager.FormatLoadEntitieInteger(productRow("PackUnit"))
+            prod.OwnerId = Manager.FormatLoadEntitieInteger(productRow("OwnerCompanyId"))
+            prod.ForeignId = Manager.FormatLoadEntitieInteger(productRow("ForeignId"))
+            prod.DateModified = Manager.FormatLoadEntitieDate(productRow("DateModified"))
+            prod.ModifiedBy = Manager.FormatLoadEntitieString(productRow("ModifiedBy"))
+            prod.LastDateSold = CDate(DBManagerCommon.Cast(productRow("LastDateSold"), TypeCode.DateTime, False))
+            prod.LastDateBought = CDate(DBManagerCommon.Cast(productRow("LastDateBought"), TypeCode.DateTime, False))
             ' CType to an enum does not check the value, so a LifeCycle number with no
             ' ProductLifeCycle member is kept as it is.
-            prod.LifeCycle = CType(CInt(y("LifeCycle")), ProductLifeCycle)
-            prod.ParentId = CInt(DBManagerCommon.Cast(y("ParentRecipeId"), TypeCode.Int32, False))
-            prod.ParentIsCombo = CBool(DBManagerCommon.Cast(y("ParentIsCombo"), TypeCode.Boolean, False))
+            prod.LifeCycle = CType(CInt(productRow("LifeCycle")), ProductLifeCycle)
+            prod.ParentId = CInt(DBManagerCommon.Cast(productRow("ParentRecipeId"), TypeCode.Int32, False))
+            prod.ParentIsCombo = CBool(DBManagerCommon.Cast(productRow("ParentIsCombo"), TypeCode.Boolean, False))
             ' When DefaultManufacture is DBNull, the product keeps whatever default its
             ' constructor gave it.
-            If y("DefaultManufacture") IsNot DBNull.Value Then prod.DefaultManufacture = Convert.ToInt32(y("DefaultManufacture"))
+            If productRow("DefaultManufacture") IsNot DBNull.Value Then prod.DefaultManufacture = Convert.ToInt32(productRow("DefaultManufacture"))
             ' Guid.Parse throws FormatException when the text is not a GUID. A DBNull
             ' identifier becomes Nothing instead.
-            If y("Identifier") IsNot DBNull.Value Then
-                prod.Identifier = Guid.Parse(y("Identifier").ToString())
+            If productRow("Identifier") IsNot DBNull.Value Then
+                prod.Identifier = Guid.Parse(productRow("Identifier").ToString())
             Else
                 prod.Identifier = Nothing
             End If
@@ -56,38 +56,38 @@ Partial Public Class DBManagerSales
             ' table 11. Both resolve the component's recipe from table 12 by RecipeId, so
             ' these positional indexes depend on the order of the result sets in the DataSet.
             If prod.IsCombo Then
-                mz.Tables(10).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = prod.Id).Select(
-                    Function(z As DataRow)
+                SaleOrderData.Tables(10).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = prod.Id).Select(
+                    Function(componentRow As DataRow)
                         Dim component As New ThinRecipeComponent()
-                        component.Recipe.Id = CInt(z("RecipeId"))
-                        component.Recipe = mz.Tables(12).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = z("RecipeId")).Select(
+                        component.Recipe.Id = CInt(componentRow("RecipeId"))
+                        component.Recipe = SaleOrderData.Tables(12).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = componentRow("RecipeId")).Select(
                             Function(recipeRow As DataRow)
                                 Dim recipeEntity As New Recipe()
-                                recipeEntity.Id = nc.FormatLoadEntitieInteger(recipeRow("RecipeId"))
-                                recipeEntity.Name = nc.FormatLoadEntitieString(recipeRow("Name"))
-                                recipeEntity.IntegrationCode = nc.FormatLoadEntitieString(recipeRow("IntegrationCode"))
-                                recipeEntity.Box.BoxCode = nc.FormatLoadEntitieString(recipeRow("BoxCode"))
-                                recipeEntity.Season.Id = nc.FormatLoadEntitieInteger(recipeRow("SeasonId"))
-                                recipeEntity.Collection.Id = nc.FormatLoadEntitieInteger(recipeRow("CollectionId"))
-                                recipeEntity.Specifications = nc.FormatLoadEntitieString(recipeRow("Specifications"))
+                                recipeEntity.Id = Manager.FormatLoadEntitieInteger(recipeRow("RecipeId"))
+                                recipeEntity.Name = Manager.FormatLoadEntitieString(recipeRow("Name"))
+                                recipeEntity.IntegrationCode = Manager.FormatLoadEntitieString(recipeRow("IntegrationCode"))
+                                recipeEntity.Box.BoxCode = Manager.FormatLoadEntitieString(recipeRow("BoxCode"))
+                                recipeEntity.Season.Id = Manager.FormatLoadEntitieInteger(recipeRow("SeasonId"))
+                                recipeEntity.Collection.Id = Manager.FormatLoadEntitieInteger(recipeRow("CollectionId"))
+                                recipeEntity.Specifications = Manager.FormatLoadEntitieString(recipeRow("Specifications"))
                                 recipeEntity.IsCombo = CBool(recipeRow("IsCombo"))
-                                recipeEntity.ProductType = nc.GetProductType(CInt(recipeRow("ProductId")))
-                                recipeEntity.DefaultPackUnit = nc.FormatLoadEntitieInteger(recipeRow("PackUnit"))
+                                recipeEntity.ProductType = Manager.GetProductType(CInt(recipeRow("ProductId")))
+                                recipeEntity.DefaultPackUnit = Manager.FormatLoadEntitieInteger(recipeRow("PackUnit"))
                                 ' -1 keeps a missing Stems value apart from a real zero count.
                                 If recipeRow("Stems") Is DBNull.Value Then
                                     recipeEntity.Quantity = -1
                                 Else
-                                    recipeEntity.Quantity = nc.FormatLoadEntitieInteger(recipeRow("Stems"))
+                                    recipeEntity.Quantity = Manager.FormatLoadEntitieInteger(recipeRow("Stems"))
                                 End If
                                 If recipeRow("Stems") Is DBNull.Value Then
                                     recipeEntity.Pack = -1
                                 Else
-                                    recipeEntity.Pack = nc.FormatLoadEntitieInteger(recipeRow("Pack"))
+                                    recipeEntity.Pack = Manager.FormatLoadEntitieInteger(recipeRow("Pack"))
                                 End If
-                                recipeEntity.OwnerId = nc.FormatLoadEntitieInteger(recipeRow("OwnerCompanyId"))
-                                recipeEntity.ForeignId = nc.FormatLoadEntitieInteger(recipeRow("ForeignId"))
-                                recipeEntity.DateModified = nc.FormatLoadEntitieDate(recipeRow("DateModified"))
-                                recipeEntity.ModifiedBy = nc.FormatLoadEntitieString(recipeRow("ModifiedBy"))
+                                recipeEntity.OwnerId = Manager.FormatLoadEntitieInteger(recipeRow("OwnerCompanyId"))
+                                recipeEntity.ForeignId = Manager.FormatLoadEntitieInteger(recipeRow("ForeignId"))
+                                recipeEntity.DateModified = Manager.FormatLoadEntitieDate(recipeRow("DateModified"))
+                                recipeEntity.ModifiedBy = Manager.FormatLoadEntitieString(recipeRow("ModifiedBy"))
                                 ' Flower and hardgood components are left as Nothing here, so
                                 ' callers must load them or check for Nothing before they use
                                 ' them.
@@ -104,43 +104,43 @@ Partial Public Class DBManagerSales
                                 End Try
                                 Return recipeEntity
                             End Function)
-                        component.Quantity = CInt(nc.FormatLoadEntitieString(z("Quantity")))
-                        If z("SequenceNumber") IsNot DBNull.Value Then component.SequenceNumber = nc.FormatLoadEntitieString(z("SequenceNumber"))
+                        component.Quantity = CInt(Manager.FormatLoadEntitieString(componentRow("Quantity")))
+                        If componentRow("SequenceNumber") IsNot DBNull.Value Then component.SequenceNumber = Manager.FormatLoadEntitieString(componentRow("SequenceNumber"))
                         prod.RecipeComponents.Add(component)
                         Return Nothing
                     End Function)
             Else
-                mz.Tables(11).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = prod.Id).Select(
-                    Function(z As DataRow)
+                SaleOrderData.Tables(11).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = prod.Id).Select(
+                    Function(componentRow As DataRow)
                         Dim component As New ThinRecipeComponent()
-                        component.Recipe.Id = CInt(z("RecipeId"))
-                        component.Recipe = mz.Tables(12).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = z("RecipeId")).Select(
+                        component.Recipe.Id = CInt(componentRow("RecipeId"))
+                        component.Recipe = SaleOrderData.Tables(12).Rows.Cast(Of DataRow)().Where(Function(row As DataRow) row("RecipeId") = componentRow("RecipeId")).Select(
                             Function(recipeRow As DataRow)
                                 Dim recipeEntity As New Recipe()
-                                recipeEntity.Id = nc.FormatLoadEntitieInteger(recipeRow("RecipeId"))
-                                recipeEntity.Name = nc.FormatLoadEntitieString(recipeRow("Name"))
-                                recipeEntity.IntegrationCode = nc.FormatLoadEntitieString(recipeRow("IntegrationCode"))
-                                recipeEntity.Box.BoxCode = nc.FormatLoadEntitieString(recipeRow("BoxCode"))
-                                recipeEntity.Season.Id = nc.FormatLoadEntitieInteger(recipeRow("SeasonId"))
-                                recipeEntity.Collection.Id = nc.FormatLoadEntitieInteger(recipeRow("CollectionId"))
-                                recipeEntity.Specifications = nc.FormatLoadEntitieString(recipeRow("Specifications"))
+                                recipeEntity.Id = Manager.FormatLoadEntitieInteger(recipeRow("RecipeId"))
+                                recipeEntity.Name = Manager.FormatLoadEntitieString(recipeRow("Name"))
+                                recipeEntity.IntegrationCode = Manager.FormatLoadEntitieString(recipeRow("IntegrationCode"))
+                                recipeEntity.Box.BoxCode = Manager.FormatLoadEntitieString(recipeRow("BoxCode"))
+                                recipeEntity.Season.Id = Manager.FormatLoadEntitieInteger(recipeRow("SeasonId"))
+                                recipeEntity.Collection.Id = Manager.FormatLoadEntitieInteger(recipeRow("CollectionId"))
+                                recipeEntity.Specifications = Manager.FormatLoadEntitieString(recipeRow("Specifications"))
                                 recipeEntity.IsCombo = CBool(recipeRow("IsCombo"))
-                                recipeEntity.ProductType = nc.GetProductType(CInt(recipeRow("ProductId")))
-                                recipeEntity.DefaultPackUnit = nc.FormatLoadEntitieInteger(recipeRow("PackUnit"))
+                                recipeEntity.ProductType = Manager.GetProductType(CInt(recipeRow("ProductId")))
+                                recipeEntity.DefaultPackUnit = Manager.FormatLoadEntitieInteger(recipeRow("PackUnit"))
                                 If recipeRow("Stems") Is DBNull.Value Then
                                     recipeEntity.Quantity = -1
                                 Else
-                                    recipeEntity.Quantity = nc.FormatLoadEntitieInteger(recipeRow("Stems"))
+                                    recipeEntity.Quantity = Manager.FormatLoadEntitieInteger(recipeRow("Stems"))
                                 End If
                                 If recipeRow("Stems") Is DBNull.Value Then
                                     recipeEntity.Pack = -1
                                 Else
-                                    recipeEntity.Pack = nc.FormatLoadEntitieInteger(recipeRow("Pack"))
+                                    recipeEntity.Pack = Manager.FormatLoadEntitieInteger(recipeRow("Pack"))
                                 End If
-                                recipeEntity.OwnerId = nc.FormatLoadEntitieInteger(recipeRow("OwnerCompanyId"))
-                                recipeEntity.ForeignId = nc.FormatLoadEntitieInteger(recipeRow("ForeignId"))
-                                recipeEntity.DateModified = nc.FormatLoadEntitieDate(recipeRow("DateModified"))
-                                recipeEntity.ModifiedBy = nc.FormatLoadEntitieString(recipeRow("ModifiedBy"))
+                                recipeEntity.OwnerId = Manager.FormatLoadEntitieInteger(recipeRow("OwnerCompanyId"))
+                                recipeEntity.ForeignId = Manager.FormatLoadEntitieInteger(recipeRow("ForeignId"))
+                                recipeEntity.DateModified = Manager.FormatLoadEntitieDate(recipeRow("DateModified"))
+                                recipeEntity.ModifiedBy = Manager.FormatLoadEntitieString(recipeRow("ModifiedBy"))
                                 recipeEntity.FlowerRecipe.FlowerComponents = Nothing
                                 recipeEntity.HardgoodRecipe.HardgoodComponents = Nothing
                                 recipeEntity.LifeCycle = CType(CInt(recipeRow("LifeCycle")), ProductLifeCycle)
@@ -154,8 +154,8 @@ Partial Public Class DBManagerSales
                                 End Try
                                 Return recipeEntity
                             End Function)
-                        component.Quantity = CInt(nc.FormatLoadEntitieString(z("Quantity")))
-                        If z("SequenceNumber") IsNot DBNull.Value Then component.SequenceNumber = nc.FormatLoadEntitieString(z("SequenceNumber"))
+                        component.Quantity = CInt(Manager.FormatLoadEntitieString(componentRow("Quantity")))
+                        If componentRow("SequenceNumber") IsNot DBNull.Value Then component.SequenceNumber = Manager.FormatLoadEntitieString(componentRow("SequenceNumber"))
                         prod.RecipeComponents.Add(component)
                         Return Nothing
                     End Function)
@@ -170,7 +170,7 @@ Partial Public Class DBManagerSales
     ''' </summary>
     Friend NotInheritable Class GroupRowScope
         Public GroupRow As DataRow
-        Public Owner As al
+        Public Owner As ProductRowScope
         Public GroupFilter As Func(Of DataRow, Boolean)
         Public OrderFilter As Func(Of DataRow, Boolean)
         Public SecondOrderFilter As Func(Of DataRow, Boolean)
