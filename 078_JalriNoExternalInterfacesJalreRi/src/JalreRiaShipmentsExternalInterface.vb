@@ -2399,7 +2399,6 @@ Public Class JalreRiaShipmentsExternalInterface
 
         Dim matchPotentials As List(Of Integer)
         Dim FractionPerBox As Decimal
-        Dim oferso As Boolean = False
         Dim equBreakValue As Integer
         Dim equNeed As Decimal
         Dim drSplitOrderShipmentsUpdate As DataRow

@@ -747,13 +747,13 @@ namespace JalriNo.Infra.Data.Shipping
         {
             List<ShipmentProposal> OrderLineStatus = new List<ShipmentProposal>();
 
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
             if (globalId == Guid.Empty)
                 return OrderLineStatus;
 
-            using (DbCommand cmd = dbxb.GetSqlStringCommand("Select * from tblOrderLineStatuses Where GlobalId = '" + globalId + "'"))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand("Select * from tblOrderLineStatuses Where GlobalId = '" + globalId + "'"))
             {
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
 
                 if (Ds.Tables.Count > 0)
                 {
@@ -788,7 +788,7 @@ namespace JalriNo.Infra.Data.Shipping
                 // This runs one extra query for each status row to load its causes.
                 foreach (ShipmentProposal Temp in OrderLineStatus)
                 {
-                    CausesById(Temp.OrderLineStatusId, dbxb, Ds, Temp);
+                    CausesById(Temp.OrderLineStatusId, sqlDatabase, Ds, Temp);
                 }
             }
 
@@ -804,11 +804,11 @@ namespace JalriNo.Infra.Data.Shipping
         {
             List<OrderLineStatuses> OrderLineStatus = new List<OrderLineStatuses>();
 
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
 
-            using (DbCommand cmd = dbxb.GetSqlStringCommand("select * from PendingStatusForMessages"))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand("select * from PendingStatusForMessages"))
             {
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
 
                 if (Ds.Tables.Count > 0)
                 {
@@ -857,12 +857,12 @@ namespace JalriNo.Infra.Data.Shipping
         /// </summary>
         public List<string> GetCausesBymessage(Database cone, List<int> RequestCauseId)
         {
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
             List<string> Causes = new List<string>();
 
-            using (DbCommand cmd = dbxb.GetSqlStringCommand("select name from tblrequestcauses where RequestCauseId in(" + string.Join(",", RequestCauseId.Select(x => x.ToString()).ToList()) + ")"))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand("select name from tblrequestcauses where RequestCauseId in(" + string.Join(",", RequestCauseId.Select(x => x.ToString()).ToList()) + ")"))
             {
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
 
                 if (Ds.Tables.Count > 0)
                 {
@@ -880,12 +880,12 @@ namespace JalriNo.Infra.Data.Shipping
         /// </summary>
         public string GetEnpointCompany(string cone, string code)
         {
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
             string path = "";
-            using (DbCommand cmd = dbxb.GetSqlStringCommand("Select code,ServicePath,WebFlowerPath From  [System].[BusinessUnitConfiguration] inner join[BusinessCore].[BusinessUnits] on[System].[BusinessUnitConfiguration].BusinessUnitId = [BusinessCore].[BusinessUnits].BusinessUnitId where code = @code"))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand("Select code,ServicePath,WebFlowerPath From  [System].[BusinessUnitConfiguration] inner join[BusinessCore].[BusinessUnits] on[System].[BusinessUnitConfiguration].BusinessUnitId = [BusinessCore].[BusinessUnits].BusinessUnitId where code = @code"))
             {
-                dbxb.AddInParameter(cmd, "code", DbType.String, code ?? string.Empty);
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                sqlDatabase.AddInParameter(cmd, "code", DbType.String, code ?? string.Empty);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
                
                 if (Ds.Tables.Count > 0)
                 {
@@ -907,7 +907,7 @@ namespace JalriNo.Infra.Data.Shipping
         public List<string> GetUsersEmail(string Type, string Order)
         {
             List<string> Causes = new List<string>(); 
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
             string query = "";
             switch (Type.Trim())
             {
@@ -921,14 +921,14 @@ namespace JalriNo.Infra.Data.Shipping
                     break;
             }
 
-            using (DbCommand cmd = dbxb.GetSqlStringCommand(query))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand(query))
             {
                 if (Type.Trim() == "UC")
                 {
-                    dbxb.AddInParameter(cmd, "Order", DbType.String, (object)Order ?? DBNull.Value);
+                    sqlDatabase.AddInParameter(cmd, "Order", DbType.String, (object)Order ?? DBNull.Value);
                 }
 
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
 
                 if (Ds.Tables.Count > 0)
                 {
@@ -946,12 +946,12 @@ namespace JalriNo.Infra.Data.Shipping
         public List<UsersEmail> users(string WorkOrder) {
 
             List<UsersEmail> UsersEmail = new List<UsersEmail>();
-            SqlDatabase dbxb = new SqlDatabase(stringConnection);
+            SqlDatabase sqlDatabase = new SqlDatabase(stringConnection);
          
-            using (DbCommand cmd = dbxb.GetSqlStringCommand("GetUsersMessage @WorkOrder"))
+            using (DbCommand cmd = sqlDatabase.GetSqlStringCommand("GetUsersMessage @WorkOrder"))
             {
-                dbxb.AddInParameter(cmd, "WorkOrder", DbType.String, (object)WorkOrder ?? DBNull.Value);
-                DataSet Ds = dbxb.ExecuteDataSet(cmd);
+                sqlDatabase.AddInParameter(cmd, "WorkOrder", DbType.String, (object)WorkOrder ?? DBNull.Value);
+                DataSet Ds = sqlDatabase.ExecuteDataSet(cmd);
 
                 if (Ds.Tables[0].Rows.Count>0)
                 {
@@ -971,17 +971,17 @@ namespace JalriNo.Infra.Data.Shipping
 
         /// <summary>
         /// Replaces item.Causes with the rows for this status id. The guard checks the caller's
-        /// dataset rather than DsxB, and a null id produces an empty string literal in the query.
+        /// dataset rather than causesData, and a null id produces an empty string literal in the query.
         /// </summary>
         private static void CausesById(Guid? OderLineStatusId, SqlDatabase Db, DataSet dataset, ShipmentProposal item)
         {
-            using (DbCommand cmdxb = Db.GetSqlStringCommand("Select * from tblOrderLineStatusCauses Where OrderLineStatusId = '" + OderLineStatusId + "'"))
+            using (DbCommand causesCommand = Db.GetSqlStringCommand("Select * from tblOrderLineStatusCauses Where OrderLineStatusId = '" + OderLineStatusId + "'"))
             {
-                DataSet DsxB = Db.ExecuteDataSet(cmdxb);
+                DataSet causesData = Db.ExecuteDataSet(causesCommand);
                 if (dataset.Tables.Count > 0)
                 {
                     DataTable dtData = new DataTable("data");
-                    dtData = DsxB.Tables[0];
+                    dtData = causesData.Tables[0];
                     item.Causes = dtData.AsEnumerable().Select(dr => new RequestAuthorizationCauses
                     {
                         OrderLineShipmentStatusId = dr.Field<int>("OrderLineStatusCauseId").ToString(),

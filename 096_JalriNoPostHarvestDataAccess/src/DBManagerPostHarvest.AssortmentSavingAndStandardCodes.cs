@@ -499,13 +499,13 @@ namespace JalriNo.PostHarvest.DataAccess
             //JalreRia Name
             FlowerSpecification flowerSpecification = new FlowerSpecification();
 
-            DataManagerJalreRia dtgrchia = new DataManagerJalreRia(connectionString);
+            DataManagerJalreRia dataManagerJalreRia = new DataManagerJalreRia(connectionString);
 
             //Jalreria flowers
             fileName = System.Configuration.ConfigurationSettings.AppSettings["connStringJalreRia"];
             FlowersDataAccess fc = new FlowersDataAccess("dbo", fileName);
 
-            sqlStr = dtgrchia.GetJalreRiaFlowersCode(flowerId, gradeId, colorId, varietyId);
+            sqlStr = dataManagerJalreRia.GetJalreRiaFlowersCode(flowerId, gradeId, colorId, varietyId);
             if (sqlStr != null)
             {
                 flowerSpecification = fc.GetFlowerComercialSpecificationByComercialCode(sqlStr);
