@@ -1,3 +1,5 @@
+using System;
+using System.Runtime.InteropServices;
 using System.IO;
 using System.Linq;
 using GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing;
@@ -40,6 +42,28 @@ namespace JalriNo.GS1.Controller
             }
         }
 
+
+        /// <summary>
+        /// Sets Image to a GDI copy of the bitmap, then frees the copy's GDI handle and the bitmap.
+        /// gdi32 is Windows only: Mono has no DeleteObject, so there the handle is not freed.
+        /// </summary>
+        internal void CopyFromBitmap(System.Drawing.Bitmap bitmap)
+        {
+            IntPtr hBitmap = bitmap.GetHbitmap();
+            try
+            {
+                Image = System.Drawing.Image.FromHbitmap(hBitmap);
+            }
+            finally
+            {
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT)
+                    DeleteObject(hBitmap);
+                bitmap.Dispose();
+            }
+        }
+
+        [DllImport("gdi32.dll")]
+        private static extern bool DeleteObject(IntPtr hObject);
 
         /// <summary>
         /// Image.FromFile keeps the file locked until the image is disposed.

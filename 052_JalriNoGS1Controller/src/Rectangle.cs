@@ -1,7 +1,6 @@
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
-using System.Runtime.InteropServices;
 using Font = System.Drawing.Font;
 using GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing;
 
@@ -62,24 +61,10 @@ namespace JalriNo.GS1.Controller
             graphics.Dispose();
 
             //Copy the temporary image to the final Image object
-            IntPtr hBitmap = tempBitmap.GetHbitmap();
-            try
-            {
-                image.Image = System.Drawing.Image.FromHbitmap(hBitmap);
-            }
-            finally
-            {
-                // gdi32 is Windows only: Mono has no DeleteObject
-                if (Environment.OSVersion.Platform == PlatformID.Win32NT)
-                    DeleteObject(hBitmap);
-                tempBitmap.Dispose();
-            }
+            image.CopyFromBitmap(tempBitmap);
 
             return image;
         }
-
-        [DllImport("gdi32.dll")]
-        private static extern bool DeleteObject(IntPtr hObject);
 
 
         #region Implementation
