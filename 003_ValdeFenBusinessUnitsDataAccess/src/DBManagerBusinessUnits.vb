@@ -24,11 +24,11 @@ Public Class DBManagerBusinessUnits
             cmd.CommandText = strSQLstatement
             ' A Nothing code is sent as DBNull, and Code = NULL matches no row.
             cmd.Parameters.AddWithValue("@Code", If(CObj(Code), DBNull.Value))
-            ' No matching row makes ExecuteScalar return Nothing; ToString then throws, and the
-            ' Catch returns empty text.
-            GetBusinessUnitByCode = cmd.ExecuteScalar.ToString
+            ' No matching row makes ExecuteScalar return Nothing, which is returned as
+            ' empty text.
+            GetBusinessUnitByCode = If(cmd.ExecuteScalar, "").ToString
         Catch ex As Exception
-            GetBusinessUnitByCode = ""
+            Throw
         Finally
             cnt.Close()
             cmd.Dispose()
