@@ -93,13 +93,13 @@ Public Class ThinFlower
             Dim fullName As String = Type.Name.Trim
 
             'Agregamos el grado
-            If Not Grade Is Nothing Then
+            If Not Grade Is Nothing AndAlso Not Grade.Name Is Nothing Then
                 ' Blank names and "-" are skipped, so a placeholder part adds nothing to the name.
                 If Not String.IsNullOrEmpty(Grade.Name.Trim) AndAlso Grade.Name.Trim <> "-" Then fullName += " " & Grade.Name.Trim
             End If
 
             'Agregamos el color
-            If Not Color Is Nothing Then
+            If Not Color Is Nothing AndAlso Not Color.Name Is Nothing Then
                 If Not String.IsNullOrEmpty(Color.Name.Trim) AndAlso Color.Name.Trim <> "-" Then fullName += " " & Color.Name.Trim
             End If
 
