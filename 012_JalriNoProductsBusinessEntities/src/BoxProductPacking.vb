@@ -66,7 +66,7 @@ Public Class BoxProductPacking : Inherits GlobalBusinessEntity
 
     Public Property FlowerGradeId As Integer
         Get
-            Return _FlowerGradeId
+            Return _FlowerGradeId.GetValueOrDefault(-1)
         End Get
         Set(value As Integer)
             _FlowerGradeId = value
@@ -75,7 +75,7 @@ Public Class BoxProductPacking : Inherits GlobalBusinessEntity
 
     Public Property FlowerVarietyId As Integer
         Get
-            Return _FlowerVarietyId
+            Return _FlowerVarietyId.GetValueOrDefault(-1)
         End Get
         Set(value As Integer)
             _FlowerVarietyId = value
