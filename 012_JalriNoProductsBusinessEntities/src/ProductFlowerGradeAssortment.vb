@@ -94,7 +94,7 @@ Public Class ProductFlowerGradeAssortment
 
     Public Property CustomerId() As Integer
         Get
-            Return _CustomerId
+            Return _CustomerId.GetValueOrDefault(-1)
         End Get
         Set(ByVal value As Integer)
             _CustomerId = value
@@ -112,7 +112,7 @@ Public Class ProductFlowerGradeAssortment
 
     Public Property FinalCustomerId() As Integer
         Get
-            Return _FinalCustomerId
+            Return _FinalCustomerId.GetValueOrDefault(-1)
         End Get
         Set(ByVal value As Integer)
             _FinalCustomerId = value
