@@ -75,7 +75,7 @@ Public Class ThinInvoice
     Public Property InvoiceBy As String
 
     <DataMember()> _
-    <DatabaseColumn(ColumnName:="InvoiceBy", AllowNullValue:=True)> _
+    <DatabaseColumn(ColumnName:="OrderShipmentId", AllowNullValue:=True)> _
     Public Property OrderShipmentId As Nullable(Of Integer)
 
     ''' <summary>
