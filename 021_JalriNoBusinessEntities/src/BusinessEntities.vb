@@ -358,9 +358,9 @@ Public Class OrderLineChangeDateAttribute
     ''' </summary>
     Public Property NewRequestDate As Date
         Get
-            ' Reading this before it is set throws InvalidOperationException, because the
+            ' Reading this before it is set returns the default Date value, because the
             ' nullable has no value. That includes a serializer reading a fresh instance.
-            Return Me._NewRequestDate.Value
+            Return Me._NewRequestDate.GetValueOrDefault()
         End Get
         Set(ByVal value As Date)
             _NewRequestDate = value
