@@ -1440,10 +1440,10 @@ Public Class ThinCustomerGroupProductCategoryItem
     Protected _Price As String = 0
     Public Property Price() As Single
         Get
-            Return _Price
+            Return Single.Parse(_Price, System.Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Single)
-            _Price = value
+            _Price = value.ToString("R", System.Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 
