@@ -48,9 +48,9 @@ Public Class OrderLineQuickAssignmentAttributes
     ''' </summary>
     Public Property AssignmentDate As Date
         Get
-            ' Throws InvalidOperationException if read before it is set, including when a
+            ' Returns the default Date if read before it is set, including when a
             ' serializer reads a new instance.
-            Return Me._AssignmentDate.Value
+            Return Me._AssignmentDate.GetValueOrDefault()
         End Get
         Set(ByVal value As Date)
             _AssignmentDate = value
