@@ -1,12 +1,12 @@
 Imports GalviNor.Core.Data
 
 ''' <summary>
-''' Mapped to the System.SystemClientsUsers table, keyed on SystemClientId. Key, Name, Code and
+''' Mapped to the System.SystemClients table, keyed on SystemClientId. Key, Name, Code and
 ''' IsActive are declared non-nullable.
 ''' </summary>
 <Serializable()>
 <System.Web.Script.Services.ScriptService()>
-<DatabaseTable(Schema := "System", Name := "SystemClientsUsers", PrimaryKey := "SystemClientId")>
+<DatabaseTable(Schema := "System", Name := "SystemClients", PrimaryKey := "SystemClientId")>
 Public Class SystemClient
     Protected _SystemClientId As String
     Protected _Name As String
