@@ -784,7 +784,7 @@ Public Class ThinSaleOrderLine
             Return _BoxesShipped
         End Get
         Set(value As Integer?)
-            _BoxesShipped = value
+            _BoxesShipped = value.GetValueOrDefault()
         End Set
     End Property
 
