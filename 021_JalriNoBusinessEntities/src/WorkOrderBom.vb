@@ -49,7 +49,7 @@ Public Class WorkOrderBom
             Return _orderLineId
         End Get
         Set(value As String)
-            _orderLineId = value
+            Integer.TryParse(value, _orderLineId)
         End Set
     End Property
 #End Region
