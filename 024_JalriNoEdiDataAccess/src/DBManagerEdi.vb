@@ -465,11 +465,11 @@ Public Class DBManagerEdi
             YCTran.Commit()
             result = True
         Catch ex As Exception
-            YCTran.Rollback()
+            If YCTran IsNot Nothing Then YCTran.Rollback()
             result = False
         Finally
             cn.Close()
-            YCTran.Dispose()
+            If YCTran IsNot Nothing Then YCTran.Dispose()
             myCommand.Dispose()
             cn.Dispose()
         End Try
