@@ -57,7 +57,7 @@ Public Class CalendarWeek
     End Property
     Public Property SeasonId() As Integer
         Get
-            Return Me._SeasonId
+            Return Me._SeasonId.GetValueOrDefault(-1)
         End Get
         Set(ByVal value As Integer)
             Me._SeasonId = value
