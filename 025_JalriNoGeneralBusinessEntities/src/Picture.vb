@@ -58,7 +58,7 @@ Public Class Picture
 
 	Public Property Sequence() As Integer
 		Get
-			Return Me._Sequence
+			Return Me._Sequence.GetValueOrDefault()
 		End Get
 		Set(ByVal value As Integer)
 			Me._Sequence = value
@@ -67,7 +67,7 @@ Public Class Picture
 
 	Public Property Size() As Integer
 		Get
-			Return Me._Size
+			Return Me._Size.GetValueOrDefault()
 		End Get
 		Set(ByVal value As Integer)
 			Me._Size = value
