@@ -130,14 +130,16 @@ Partial Public Class DBManagerFlowers
             End If
             command.ExecuteNonQuery()
 
-            For Each tempFlowerTypeCode In FlowerType.TypeCodes
+            For Each tempFlowerTypeCode In ReturnValue.TypeCodes
                 tempFlowerTypeCode.FlowerTypeId = ReturnValue.Id
-                tempFlowerTypeCode = SaveFlowerTypeCode(tempFlowerTypeCode, command)
+                tempFlowerTypeCode.Id = SaveFlowerTypeCode(tempFlowerTypeCode, command).Id
             Next
 
             objTrans.Commit()
         Catch ex As Exception
-            command.Transaction.Rollback()
+            If command.Transaction IsNot Nothing Then
+                command.Transaction.Rollback()
+            End If
             Throw ex
         Finally
             command.Connection.Close()
