@@ -141,11 +141,11 @@ Partial Public Class DBManagerFlowers
             tran.Commit()
         Catch ex As Exception
             WeeklyFlowerCostCoefficients = Nothing
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
@@ -247,7 +247,7 @@ Partial Public Class DBManagerFlowers
 
         strSQL &= " WHERE qryProductionPlanningOrderLineProductsFlowers.IsPrimary = 1 AND qryProductionPlanningOrderLineProductsFlowers.FlowerTypeId = " & FlowerTypeId.ToString & " AND "
 
-        strSQL &= " qryProductionPlanningOrderLineProductsFlowers.DatePlanned >= '" & DatePlanned.ToShortDateString & " 00:00' AND qryProductionPlanningOrderLineProductsFlowers.DatePlanned <= '" & DatePlanned.ToShortDateString & " 23:59' "
+        strSQL &= " qryProductionPlanningOrderLineProductsFlowers.DatePlanned >= '" & DatePlanned.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND qryProductionPlanningOrderLineProductsFlowers.DatePlanned < '" & DatePlanned.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' "
 
         strSQL &= " AND qryProductionPlanningOrderLineProductsFlowers.TotaStems > 0"
 
