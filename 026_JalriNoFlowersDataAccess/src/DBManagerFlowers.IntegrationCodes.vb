@@ -132,7 +132,13 @@ Partial Public Class DBManagerFlowers
                         Where FlowerVarietyCodes.FlowerVarietyId = FlowerVarietyId _
                         AndAlso FlowerVarietyCodes.CodeType.Code = CodeType _
                         AndAlso FlowerVarietyCodes.CodeType.Standard.Code = StandardCode _
-                        Select FlowerVarietyCodes).ToList().Item(0)
+                        Select FlowerVarietyCodes).FirstOrDefault()
+
+                If FlowerVarietyCode Is Nothing Then
+                    Response.Done = False
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.ToString.Trim & "'" & vbNewLine
+                    Exit For
+                End If
 
                 Response.Done = CheckFlowerVarietyByIntegrationCode(FlowerVarietyCode, CodeTypeId, StandardId, ExternalFlowerVarietyId)
                 If Response.Done Then
@@ -153,7 +159,13 @@ Partial Public Class DBManagerFlowers
                         Where FlowerColorCodes.FlowerColorId = FlowerColorId _
                         AndAlso FlowerColorCodes.CodeType.Code = CodeType _
                         AndAlso FlowerColorCodes.CodeType.Standard.Code = StandardCode _
-                        Select FlowerColorCodes).ToList().Item(0)
+                        Select FlowerColorCodes).FirstOrDefault()
+
+                If FlowerColorCode Is Nothing Then
+                    Response.Done = False
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower color = '" & ThinFlowerComponent.Flower.Color.Name.ToString.Trim & "'" & vbNewLine
+                    Exit For
+                End If
 
                 Response.Done = CheckFlowerColorByIntegrationCode(FlowerColorCode, CodeTypeId, StandardId, ExternalFlowerColorId)
                 If Response.Done Then
@@ -174,7 +186,13 @@ Partial Public Class DBManagerFlowers
                         Where FlowerTypeCodes.FlowerTypeId = FlowerTypeId _
                         AndAlso FlowerTypeCodes.CodeType.Code = CodeType _
                         AndAlso FlowerTypeCodes.CodeType.Standard.Code = StandardCode _
-                        Select FlowerTypeCodes).ToList().Item(0)
+                        Select FlowerTypeCodes).FirstOrDefault()
+
+                If FlowerTypeCode Is Nothing Then
+                    Response.Done = False
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower type = '" & ThinFlowerComponent.Flower.Type.Name.ToString.Trim & "'" & vbNewLine
+                    Exit For
+                End If
 
                 Response.Done = CheckFlowerTypeByIntegrationCode(FlowerTypeCode, CodeTypeId, StandardId, ExternalFlowerTypeId)
                 If Response.Done Then
@@ -195,7 +213,13 @@ Partial Public Class DBManagerFlowers
                         Where FlowerGradeCodes.FlowerGradeId = FlowerGradeId _
                         AndAlso FlowerGradeCodes.CodeType.Code = CodeType _
                         AndAlso FlowerGradeCodes.CodeType.Standard.Code = StandardCode _
-                        Select FlowerGradeCodes).ToList().Item(0)
+                        Select FlowerGradeCodes).FirstOrDefault()
+
+                If FlowerGradeCode Is Nothing Then
+                    Response.Done = False
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower grade = '" & ThinFlowerComponent.Flower.Grade.Name.ToString.Trim & "'" & vbNewLine
+                    Exit For
+                End If
 
                 Response.Done = CheckFlowerGradeByIntegrationCode(FlowerGradeCode, CodeTypeId, StandardId, ExternalFlowerGradeId)
                 If Response.Done Then
