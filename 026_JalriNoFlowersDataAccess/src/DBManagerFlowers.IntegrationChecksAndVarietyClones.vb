@@ -212,7 +212,16 @@ Partial Public Class DBManagerFlowers
         Dim DeleteSQL As String = ""
 
         DeleteSQL = " DELETE FROM  tblFlowerTypesAndColors  WHERE  CAST( tblFlowerTypesAndColors.TypeId AS VARCHAR)    + '-' + CAST( tblFlowerTypesAndColors.ColorId AS VARCHAR) IN  ( SELECT   CAST(TypeId AS VARCHAR)   +'-'+  CAST(ColorId AS VARCHAR) from tblFlowerTypesAndColors   WHERE   CAST(tblFlowerTypesAndColors.TypeId  AS VARCHAR) +'-' + CAST(tblFlowerTypesAndColors.ColorId  AS VARCHAR)  NOT IN (select CAST(TypeId AS VARCHAR) +'-' + CAST(PrimaryColorId AS VARCHAR)  from tblflowers) ) "
-        ExecuteNonQuery(DeleteSQL)
+        Dim Connection As New SqlConnection(Me.ConnString)
+        Dim Command As New SqlCommand(DeleteSQL, Connection)
+        Connection.Open()
+        Try
+            Return Command.ExecuteNonQuery()
+        Finally
+            Connection.Close()
+            Command.Dispose()
+            Connection.Dispose()
+        End Try
 
     End Function
     ''' <summary>
@@ -428,7 +437,8 @@ Partial Public Class DBManagerFlowers
                 FlowerVarietyClone.Name = FlowerVarietyClone.Name.ToString & " " & FlowerVarietyClone.CloneDate.Year.ToString & " " & week.ToString
 
                 ' New ids are the highest existing id plus one, or 1 when the table is empty.
-                SqlStatement.Append("SELECT ISNULL(MAX(FlowerVarietyCloneId), 0) + 1 FROM tblFlowerVarietyClones")
+                SqlStatement.Append("SELECT ISNULL(MAX(FlowerVarietyCloneId), 0) + 1 FROM tblFlowerVarietyClones WITH (UPDLOCK, HOLDLOCK)")
+                Command.Transaction = Connection.BeginTransaction()
                 Command.CommandText = SqlStatement.ToString()
                 FlowerVarietyClone.Id = Command.ExecuteScalar
 
@@ -456,6 +466,7 @@ Partial Public Class DBManagerFlowers
                 Command.Parameters.AddWithValue("@CreatedBy", If(FlowerVarietyClone.CreatedBy, ""))
                 Command.Parameters.AddWithValue("@ModifiedBy", If(FlowerVarietyClone.ModifiedBy, ""))
                 Command.ExecuteNonQuery()
+                Command.Transaction.Commit()
 
             Else
                 ' The update leaves CreatedBy untouched and does not append the year and week
