@@ -76,11 +76,11 @@ Partial Public Class DBManagerFlowers
             objTransaction.Commit()
             Result = True
         Catch ex As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             Result = False
         Finally
             objConnection.Close()
-            objTransaction.Dispose()
+            If objTransaction IsNot Nothing Then objTransaction.Dispose()
             objCommand.Dispose()
             objConnection.Dispose()
         End Try
@@ -157,11 +157,11 @@ Partial Public Class DBManagerFlowers
             objTransaction.Commit()
             Result = True
         Catch ex As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             Result = False
         Finally
             objConnection.Close()
-            objTransaction.Dispose()
+            If objTransaction IsNot Nothing Then objTransaction.Dispose()
             objCommand.Dispose()
             objConnection.Dispose()
         End Try
@@ -321,11 +321,11 @@ Partial Public Class DBManagerFlowers
             objTransaction.Commit()
             Result = True
         Catch
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             Result = False
         Finally
             objConnection.Close()
-            objTransaction.Dispose()
+            If objTransaction IsNot Nothing Then objTransaction.Dispose()
             objCommand.Dispose()
             objConnection.Dispose()
         End Try
@@ -391,11 +391,12 @@ Partial Public Class DBManagerFlowers
         Dim ResultList As New List(Of FlowerColor)
         strCommand = "SELECT * FROM tblFlowerColors "
         ' Column names cannot be passed as parameters, so the sort text is spliced into ORDER
-        ' BY. It is used only when the combined "SortBy SortMode" contains nothing but word
-        ' characters, whitespace, commas, dots and square brackets. For example, "Name" with
+        ' BY. It is used only when the combined "SortBy SortMode" is a comma-separated list of
+        ' column names, each optionally dotted or bracketed and optionally followed by ASC or
+        ' DESC. For example, "Name" with
         ' "DESC" gives " ORDER BY Name DESC", while a value containing ";" or "'" falls back
         ' to the default.
-        If Not String.IsNullOrEmpty(SortBy) AndAlso Regex.IsMatch(SortBy & " " & SortMode, "^[\w\s,\.\[\]]*$") Then
+        If Not String.IsNullOrEmpty(SortBy) AndAlso Regex.IsMatch(SortBy & " " & SortMode, "^\s*(\w+|\[[\w\s]+\])(\.(\w+|\[[\w\s]+\]))*(\s+(ASC|DESC))?(\s*,\s*(\w+|\[[\w\s]+\])(\.(\w+|\[[\w\s]+\]))*(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase) Then
             strCommand &= " ORDER BY " & SortBy & " " & SortMode
         Else
             ' An empty or Nothing SortBy, or any pair failing the pattern, quietly sorts by
