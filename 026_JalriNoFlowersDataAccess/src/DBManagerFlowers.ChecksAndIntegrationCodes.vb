@@ -699,7 +699,9 @@ Partial Public Class DBManagerFlowers
             End If
 
             ' sortBy is quoted as one identifier, so it can name a single column only.
-            cmd.CommandText &= " ORDER BY " & QuoteSortColumn(sortBy) & " " & sortDirection
+            If Not String.IsNullOrWhiteSpace(sortBy) Then
+                cmd.CommandText &= " ORDER BY " & QuoteSortColumn(sortBy) & " " & sortDirection
+            End If
 
             dr = cmd.ExecuteReader
 
