@@ -464,8 +464,12 @@ Partial Public Class DBManagerFlowers
             If FlowerValidate = -1 Then
                 FlowerType.Id = GetNextID("tblFlowerTypes", "TypeId")
             Else
-                FlowerType = GetThinFlowerType(FlowerValidate)
-                ConnString = tmpConnString
+                Try
+                    ConnString = GlobalConnString
+                    FlowerType = GetThinFlowerType(FlowerValidate)
+                Finally
+                    ConnString = tmpConnString
+                End Try
                 Call CopyThinFlowerType(FlowerType)
                 Return FlowerType
             End If
@@ -533,6 +537,7 @@ Partial Public Class DBManagerFlowers
             End If
 
         Catch exTransaction As Exception
+            If ConnectionTransaction IsNot Nothing Then ConnectionTransaction.Dispose()
             ' An insert is undone by a delete, and an update by rewriting the snapshot, in
             ' every DB that was written.
             For Each connstr As String In ConnStringList
@@ -541,7 +546,7 @@ Partial Public Class DBManagerFlowers
                 Command.Connection = ConnectionTransaction
 
                 If Action = 0 Then
-                    Call DeleteThinFlowerType(FlowerFromDB.Id, JalriNoModule.FlowerTypes)
+                    Call DeleteThinFlowerType(FlowerType.Id, Command)
                 Else
                     Call SaveThinFlowerType(FlowerFromDB, Command, Action)
                 End If
@@ -552,8 +557,10 @@ Partial Public Class DBManagerFlowers
             ' keep the Id from the failed insert.
             FlowerType.Id = FlowerId
             Dim LastConnDB As String
-            If ConnStringList.Count > 0 Then
+            If ConnStringList.Count > 0 AndAlso ConnStringList.Count <= CompaniesList.Count Then
                 LastConnDB = CompaniesList(ConnStringList.Count - 1).Code
+            ElseIf ConnStringList.Count > 0 Then
+                LastConnDB = "current DB"
             Else
                 LastConnDB = "Global DB"
             End If
