@@ -294,6 +294,7 @@ Partial Public Class DBManagerFlowers
             FlowerColorIds += FlowerColorId.ToString + ","
         Next
         FlowerColorIds = FlowerColorIds.TrimEnd(","c)
+        If FlowerColorIds = "" Then Return FlowerColors
 
         MyConnection.Open()
         MyCommand.Connection = MyConnection
@@ -350,13 +351,21 @@ Partial Public Class DBManagerFlowers
                 ConnString = GlobalConnString
             End If
             If ExistingId = -1 Then
-                FlowerColor.Id = CInt(GetNextID("tblFlowerColors", "ColorId"))
+                Try
+                    FlowerColor.Id = CInt(GetNextID("tblFlowerColors", "ColorId"))
+                Finally
+                    ConnString = OriginalConnString
+                End Try
             Else
-                FlowerColor = GetThinFlowerColor(ExistingId)
-                ' ConnString must be restored before the copy, because CopyThinFlowerColor
-                ' writes to whatever ConnString points at.
-                ConnString = OriginalConnString
-                CopyThinFlowerColor(FlowerColor)
+                Try
+                    ConnString = GlobalConnString
+                    FlowerColor = GetThinFlowerColor(ExistingId)
+                Finally
+                    ' ConnString must be restored before the copy, because CopyThinFlowerColor
+                    ' writes to whatever ConnString points at.
+                    ConnString = OriginalConnString
+                End Try
+                If GetThinFlowerColor(ExistingId) Is Nothing Then CopyThinFlowerColor(FlowerColor)
                 Return FlowerColor
             End If
             ConnString = OriginalConnString
@@ -410,6 +419,7 @@ Partial Public Class DBManagerFlowers
             End If
 
         Catch ex As Exception
+            If MyConnection IsNot Nothing Then MyConnection.Dispose()
             ' Inserts are undone by deleting the new Id, and updates by rewriting the values
             ' read before the first write. Deletes run in the order the writes succeeded.
             For Each StrConn As String In ListOfConnStringsUpdated
@@ -481,8 +491,12 @@ Partial Public Class DBManagerFlowers
         Dim OriginalConnString As String = ConnString
         ConnString = GlobalConnString
         Dim Sql As String = "SELECT ColorId FROM tblFlowerColors WHERE Name = " + FormatSQLString(FlowerColorName)
-        Dim Result As Object = GetScalar(Sql)
-        ConnString = OriginalConnString
+        Dim Result As Object
+        Try
+            Result = GetScalar(Sql)
+        Finally
+            ConnString = OriginalConnString
+        End Try
         If Result Is Nothing Or Result Is DBNull.Value Then Result = -1
         Return CInt(Result)
     End Function
@@ -518,6 +532,7 @@ Partial Public Class DBManagerFlowers
                 DeleteThinFlowerColor(FlowerColor.Id, MyCommand)
                 ListOfConnStringsUpdated.Add(GlobalConnString)
                 For Each ThinCompany As ThinCompany In ListThinCompanies
+                    MyConnection.Dispose()
                     MyConnection = New SqlConnection(ThinCompany.ConnString)
                     MyConnection.Open()
                     MyCommand.Connection = MyConnection
@@ -537,6 +552,7 @@ Partial Public Class DBManagerFlowers
             ' from the server.
             If IsDeletingKey Then
                 For Each StrConn As String In ListOfConnStringsUpdated
+                    MyConnection.Dispose()
                     MyConnection = New SqlConnection(StrConn)
                     MyConnection.Open()
                     MyCommand.Connection = MyConnection
