@@ -210,12 +210,20 @@ Partial Public Class DBManagerFlowers
             ' Any id other than -1 from the validation is loaded and returned without
             ' inserting anything.
             If VarietyId = -1 Then
-                FlowerVariety.Id = GetNextID("tblFlowers", "FlowerId")
+                Try
+                    FlowerVariety.Id = GetNextID("tblFlowers", "FlowerId")
+                Catch
+                    ConnString = OldGlobalConnString
+                    Throw
+                End Try
             Else
-                FlowerVariety = GetThinFlowerVariety(VarietyId)
-                ' Put back before CopyThinFlowerVariety so that call sees the original
-                ' ConnString.
-                ConnString = OldGlobalConnString
+                Try
+                    FlowerVariety = GetThinFlowerVariety(VarietyId)
+                Finally
+                    ' Put back before CopyThinFlowerVariety so that call sees the original
+                    ' ConnString.
+                    ConnString = OldGlobalConnString
+                End Try
                 CopyThinFlowerVariety(FlowerVariety)
                 Return FlowerVariety
             End If
@@ -290,6 +298,10 @@ Partial Public Class DBManagerFlowers
             End If
 
         Catch ex As Exception
+
+            If Connection IsNot Nothing Then
+                Connection.Dispose()
+            End If
 
             For Each ConnString As String In DBsConnStrings
                 Connection = New SqlConnection(ConnString)
