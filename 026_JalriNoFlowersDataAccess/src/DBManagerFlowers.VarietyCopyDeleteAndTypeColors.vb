@@ -26,9 +26,12 @@ Partial Public Class DBManagerFlowers
         "WHERE Variety = " + FormatSQLString(FlowerVariety.Name) + " " + _
         "AND TypeId = " + FormatSQLString(FlowerVariety.TypeId) + " " + _
         "AND PrimaryColorId = " + FormatSQLString(FlowerVariety.PrimaryColorId)
-        Dim Value As Object = GetScalar(SQL)
-
-        ConnString = TmpString
+        Dim Value As Object
+        Try
+            Value = GetScalar(SQL)
+        Finally
+            ConnString = TmpString
+        End Try
         If Value Is Nothing Or Value Is DBNull.Value Then
             Value = -1
         End If
@@ -72,6 +75,7 @@ Partial Public Class DBManagerFlowers
 
                 For Each Company As ThinCompany In Companies
 
+                    Connection.Dispose()
                     Connection = New SqlConnection(Company.ConnString)
                     Connection.Open()
                     Command.Connection = Connection
@@ -98,6 +102,7 @@ Partial Public Class DBManagerFlowers
                 ' This only happens for global modules.
                 For Each ConnStr As String In UsedConnStrings
 
+                    Connection.Dispose()
                     Connection = New SqlConnection(ConnStr)
                     Connection.Open()
                     Command.Connection = Connection
@@ -114,8 +119,10 @@ Partial Public Class DBManagerFlowers
                 UsedConnStrings.Count, "Variety", "delete"))
             Throw ex
         Finally
-            Connection.Close()
-            Connection.Dispose()
+            If Connection IsNot Nothing Then
+                Connection.Close()
+                Connection.Dispose()
+            End If
             Command.Dispose()
         End Try
 
@@ -209,7 +216,12 @@ Partial Public Class DBManagerFlowers
             ' everything it references is in place first.
             For Each Color As ThinFlowerColor In UsedColors
                 SaveThinFlowerColor(Color, Command, 0)
-                SaveThinFlowerTypeAndColor(FlowerVariety.TypeId, Color.Id, Command)
+                ' Each colour is linked to the type of every copied variety that uses it.
+                Dim LinkedTypes As New List(Of Integer)
+                LinkColorToType(Color.Id, FlowerVariety, LinkedTypes, Command)
+                For Each UsedVariety As ThinFlowerVariety In UsedSubstitutes
+                    LinkColorToType(Color.Id, UsedVariety, LinkedTypes, Command)
+                Next
             Next
 
             For Each UsedVariety As ThinFlowerVariety In UsedSubstitutes
@@ -220,10 +232,14 @@ Partial Public Class DBManagerFlowers
             Tx.Commit()
 
         Catch ex As Exception
-            Tx.Rollback()
+            If Tx IsNot Nothing Then
+                Tx.Rollback()
+            End If
             Throw ex
         Finally
-            Tx.Dispose()
+            If Tx IsNot Nothing Then
+                Tx.Dispose()
+            End If
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
@@ -341,6 +357,18 @@ Partial Public Class DBManagerFlowers
         Substitutes.Add(SubstituteToAdd)
     End Sub
 
+    ''' <summary>
+    ''' Links the colour to the variety's type when the variety uses it and that type is not yet linked.
+    ''' </summary>
+    Private Sub LinkColorToType(ByVal ColorId As Integer, ByVal Variety As ThinFlowerVariety, ByVal LinkedTypes As List(Of Integer), ByVal [Command] As SqlCommand)
+        Dim UsesColor As Boolean = Variety.PrimaryColorId = ColorId OrElse _
+            (Variety.SecondaryColorId.HasValue AndAlso Variety.SecondaryColorId.Value = ColorId)
+        If UsesColor AndAlso Not LinkedTypes.Contains(Variety.TypeId) Then
+            SaveThinFlowerTypeAndColor(Variety.TypeId, ColorId, [Command])
+            LinkedTypes.Add(Variety.TypeId)
+        End If
+    End Sub
+
 
 #End Region
 
@@ -441,6 +469,7 @@ Partial Public Class DBManagerFlowers
         Catch ex As Exception
             Throw ex
         Finally
+            ConnString = TmpConnString
             If Not Connection.State = ConnectionState.Closed Then
                 Connection.Close()
             End If
