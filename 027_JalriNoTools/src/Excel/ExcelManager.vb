@@ -42,11 +42,11 @@ Public Class ExcelManager
         Try
             cnObject.Open()
             daObject.Fill(dtData)
-            If System.IO.File.Exists(NewFileName) Then System.IO.File.Delete(NewFileName)
         Catch ex As Exception
             Throw ex
         Finally
             cnObject.Close()
+            If System.IO.File.Exists(NewFileName) Then System.IO.File.Delete(NewFileName)
         End Try
         Return dtData
     End Function
@@ -107,6 +107,8 @@ Public Class ExcelManager
             Next
         Catch ex As Exception
             Throw ex
+        Finally
+            excelConnection1.Close()
         End Try
         Return myDataSet
     End Function
@@ -115,7 +117,7 @@ Public Class ExcelManager
                                        ByVal SQLQueryString As String, Optional ByVal x64 As Boolean = False) As DataTable
 
         Dim dtData As DataTable = New DataTable
-        If Environment.Is64BitOperatingSystem Then
+        If x64 OrElse Environment.Is64BitProcess Then
             x64 = True
         Else
             x64 = False
