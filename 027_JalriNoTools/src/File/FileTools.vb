@@ -8,16 +8,23 @@ Public Class FileTools
         Dim reqFTP As FtpWebRequest
         reqFTP = CType(WebRequest.Create(FTPFilePath), FtpWebRequest)
         Dim fs As FileStream = System.IO.File.OpenRead(SourceFilePath)
-        Dim buffer(0 To CInt(fs.Length) - 1) As Byte
-        reqFTP.Method = WebRequestMethods.Ftp.UploadFile
-        reqFTP.Credentials = New NetworkCredential(UserName, Password)
-        fs.Read(buffer, 0, buffer.Length)
-        fs.Close()
-        fs = Nothing
-        Dim reqStream As IO.Stream = reqFTP.GetRequestStream
-        reqStream.Write(buffer, 0, buffer.Length)
-        reqStream.Close()
-        reqFTP = Nothing
+        Try
+            Dim buffer(0 To CInt(fs.Length) - 1) As Byte
+            reqFTP.Method = WebRequestMethods.Ftp.UploadFile
+            reqFTP.Credentials = New NetworkCredential(UserName, Password)
+            fs.Read(buffer, 0, buffer.Length)
+            fs.Close()
+            fs = Nothing
+            Dim reqStream As IO.Stream = reqFTP.GetRequestStream
+            Try
+                reqStream.Write(buffer, 0, buffer.Length)
+            Finally
+                reqStream.Close()
+            End Try
+            reqFTP = Nothing
+        Finally
+            If fs IsNot Nothing Then fs.Close()
+        End Try
     End Sub
 
 End Class
