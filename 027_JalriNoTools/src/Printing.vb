@@ -13,44 +13,44 @@ Public Class Printing
     <DllImport("winspool.drv", EntryPoint:="OpenPrinterA", SetLastError:=True, _
         CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
     Private Shared Function OpenPrinter(<MarshalAs(UnmanagedType.VBByRefStr)> _
-      ByRef pPrinterName As String, ByRef phPrinter As Integer, _
+      ByRef pPrinterName As String, ByRef phPrinter As IntPtr, _
       ByVal pDefault As Integer) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="StartDocPrinterA", SetLastError:=True, _
       CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function StartDocPrinter(ByVal hPrinter As Integer, ByVal Level As Integer, _
+    Private Shared Function StartDocPrinter(ByVal hPrinter As IntPtr, ByVal Level As Integer, _
       ByRef pDocInfo As DOC_INFO_1) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="StartPagePrinter", SetLastError:=True, _
       CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function StartPagePrinter(ByVal hPrinter As Integer) As Integer
+    Private Shared Function StartPagePrinter(ByVal hPrinter As IntPtr) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="WritePrinter", SetLastError:=True, _
       CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function WritePrinter(ByVal hPrinter As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> _
+    Private Shared Function WritePrinter(ByVal hPrinter As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> _
       ByRef pBuf As String, _
       ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="EndDocPrinter", SetLastError:=True, _
        CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function EndDocPrinter(ByVal hPrinter As Integer) As Integer
+    Private Shared Function EndDocPrinter(ByVal hPrinter As IntPtr) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="EndPagePrinter", SetLastError:=True, _
       CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function EndPagePrinter(ByVal hPrinter As Integer) As Integer
+    Private Shared Function EndPagePrinter(ByVal hPrinter As IntPtr) As Integer
     End Function
 
     <DllImport("winspool.drv", EntryPoint:="ClosePrinter", SetLastError:=True, _
       CharSet:=CharSet.Ansi, ExactSpelling:=True)> _
-    Private Shared Function ClosePrinter(ByVal hPrinter As Integer) As Integer
+    Private Shared Function ClosePrinter(ByVal hPrinter As IntPtr) As Integer
     End Function
     Public Function Print(ByVal PrinterName As String, ByVal Text As String) As Boolean
-        Dim hPrinter As Integer
+        Dim hPrinter As IntPtr
         Dim lRet As Integer
         Dim di As DOC_INFO_1 = Nothing
         Dim Written As Integer
@@ -61,12 +61,15 @@ Public Class Printing
             di.pOutputFile = Nothing
             di.pDatatype = Nothing
             lRet = StartDocPrinter(hPrinter, 1, di)
-            StartPagePrinter(hPrinter)
-            WritePrinter(hPrinter, Text, Len(Text), Written)
+            If lRet = 0 Then
+                ClosePrinter(hPrinter)
+                Return False
+            End If
+            Dim ok As Boolean = StartPagePrinter(hPrinter) <> 0 AndAlso WritePrinter(hPrinter, Text, Len(Text), Written) <> 0
             EndPagePrinter(hPrinter)
-            EndDocPrinter(hPrinter)
+            ok = EndDocPrinter(hPrinter) <> 0 AndAlso ok
             ClosePrinter(hPrinter)
-            Return True
+            Return ok
         Catch
             Return False
         End Try
@@ -77,6 +80,7 @@ Public Class Printing
         Dim ProcessStartInfo = New ProcessStartInfo(AcrobatReaderApplicationPath, "/t " & Chr(34) & PDFToPrintPath & Chr(34) & " " & Chr(34) & DefaultPrinterName & Chr(34))
         ProcessObject.StartInfo = ProcessStartInfo
         ProcessObject.Start()
+        ProcessObject.Dispose()
     End Sub
 
 End Class
