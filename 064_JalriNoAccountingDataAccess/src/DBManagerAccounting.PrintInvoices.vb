@@ -346,8 +346,13 @@ Partial Public Class DBManagerAccounting
                 ' The path is a plain concatenation, so LogosFolder must end with a separator. The
                 ' logo is loaded again for each page only to get newW and newH for the 160px cell.
                 reader = New StreamReader(LogosFolder & companyLogo)
-                DataManagerGeneral.GetBestImageBounding(Image.FromStream(reader.BaseStream), 160, 160, newW, newH)
-                reader.Close()
+                Try
+                    Using logoImage As Image = Image.FromStream(reader.BaseStream)
+                        DataManagerGeneral.GetBestImageBounding(logoImage, 160, 160, newW, newH)
+                    End Using
+                Finally
+                    reader.Close()
+                End Try
 
                 ' bt moves down by PageTopMargin for every page of every order, so the page divs
                 ' stack. For example, with a margin of 11, the tops are 0, 11, 22, and so on.
