@@ -76,8 +76,8 @@ Partial Public Class DBManagerAccounting
         ListSaleOrder = New List(Of SaleOrder)
         ListStoreOrder = New List(Of StoreOrder)
 
-        ' An empty id string splits into one empty element, not zero elements, so the loops
-        ' below still run once and CInt("") throws.
+        ' An empty id string splits into one empty element, not zero elements, so the order
+        ' loop below still runs once and CInt("") throws. An empty store order id string is skipped.
         OrderIdsArray = OrderIds.Split(","c)
         StoresOrdersIdArray = StoreOrderIds.Split(","c)
 
@@ -102,7 +102,7 @@ Partial Public Class DBManagerAccounting
 
             'Load Stores Orders List (BusinessEntities.StoreOrder)''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
-            If StoresOrdersIdArray.Length > 0 Then
+            If StoreOrderIds <> "" Then
 
                 For L As Integer = 1 To StoresOrdersIdArray.Length
 
@@ -138,7 +138,7 @@ Partial Public Class DBManagerAccounting
             ' A store order is picked only when its parent OrderId is also in OrderIds. A
             ' store order id passed without its parent order is ignored.
             Query = Query & " FROM tblStoreOrders WHERE OrderId IN (" & String.Join(",", OrderIdList.ToArray()) & ")"
-            Query = Query & " AND StoreOrderId IN (" & String.Join(",", StoreOrderIdList.ToArray()) & ")"
+            Query = Query & " AND StoreOrderId IN (" & If(StoreOrderIdList.Count > 0, String.Join(",", StoreOrderIdList.ToArray()), "NULL") & ")"
             Query += " AND Invoice IS NULL"
 
             DtInvoicesData = Me.GetDataTable(Query)
@@ -237,9 +237,6 @@ Partial Public Class DBManagerAccounting
                     Next
 
                 End If
-
-                Command.CommandText = Query
-                Command.ExecuteNonQuery()
 
                 'Increment for the next invoice
                 InvoiceId += 1
@@ -424,7 +421,9 @@ Partial Public Class DBManagerAccounting
 
         Catch ex As Exception
 
-            Command.Transaction.Rollback()
+            If Command.Transaction IsNot Nothing Then
+                Command.Transaction.Rollback()
+            End If
             Return False
 
         Finally
