@@ -322,8 +322,10 @@ Partial Public Class DBManagerAccounting
 
             dr = cmm.ExecuteReader()
 
+            ' The union selects no PriceLevelMatrixId, so each row takes the costs stored with no
+            ' matrix (matrix 0 reads PriceLevelMatrixId IS NULL).
             While dr.Read()
-                FlowersPriceLevelsCostList.Add(LoadFlowerPriceLevelsCost(dr))
+                FlowersPriceLevelsCostList.Add(LoadFlowerPriceLevelsCost(dr, 0))
             End While
 
         Catch e As Exception
@@ -370,8 +372,8 @@ Partial Public Class DBManagerAccounting
 
         FlowerVarid = Nothing
 
-        ' The generic row from the union carries -1, not DBNull, so it arrives here as -1.
-        ' GetPriceLevelsCost treats that the same as no variety.
+        ' The rows come from tblFlowersPriceLevels. A NULL variety leaves FlowerVarid Nothing,
+        ' which GetPriceLevelsCost reads as no variety, and the row's own matrix is read too.
         If DataReader.Item("FlowerVarietyId") Is DBNull.Value = False Then
             FlowerVarid = DataReader.Item("FlowerVarietyId")
             FlowerPriceLevelsCost.FlowerVariety = DBManagerFlowers.GetFlowerVariety(DataReader.Item("FlowerVarietyId"))
@@ -602,11 +604,11 @@ Partial Public Class DBManagerAccounting
             ' The exception is rethrown, so the caller gets no return value. Items saved
             ' before the failure may still hold Ids from inserts that were rolled back.
             FlowersPriceLevelsCost = Nothing
-            trn.Rollback()
+            If Not trn Is Nothing Then trn.Rollback()
             Throw e
         Finally
             cnn.Close()
-            trn.Dispose()
+            If Not trn Is Nothing Then trn.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
