@@ -98,14 +98,15 @@ Partial Public Class DBManagerAccounting
                 SQLCmd.CommandText &= " AND BankAccountId = " + SearchParam.BankAccountId.ToString + " "
             End If
         Else
-            SQLCmd.CommandText &= " DatePaid BETWEEN '" + _
-                                                 SearchParam.DatePaidFrom.ToShortDateString + " 00:00'  AND '" + _
-                                                 SearchParam.DatePaidTo.ToShortDateString + " 23:59' "
+            SQLCmd.CommandText &= " DatePaid >= @DatePaidFrom AND DatePaid < @DatePaidTo "
+            SQLCmd.Parameters.AddWithValue("@DatePaidFrom", SearchParam.DatePaidFrom.Date)
+            SQLCmd.Parameters.AddWithValue("@DatePaidTo", SearchParam.DatePaidTo.Date.AddDays(1))
 
             If SearchParam.BusinessId <> -1 Then
-                SQLCmd.CommandText &= " AND BankAccountId = '" + _
-                                            SearchParam.BankAccountId.ToString + "' " + _
-                                            " AND BusinessId = @BusinessId "
+                If SearchParam.BankAccountId <> -1 Then
+                    SQLCmd.CommandText &= " AND BankAccountId = " + SearchParam.BankAccountId.ToString + " "
+                End If
+                SQLCmd.CommandText &= " AND BusinessId = @BusinessId "
                 SQLCmd.Parameters.AddWithValue("@BusinessId", SearchParam.BusinessId)
             End If
         End If
@@ -159,7 +160,7 @@ Partial Public Class DBManagerAccounting
 
         SQLConnString.Open()
         SQLCmd.Connection = SQLConnString
-        SQLCmd.CommandText = "SELECT * FROM BankChecks"
+        SQLCmd.CommandText = "SELECT * FROM tblBankChecks"
         Try
             DataReaderBankChecks = SQLCmd.ExecuteReader
 
@@ -370,9 +371,12 @@ Partial Public Class DBManagerAccounting
                                                                  " WHERE CheckId = " + BankCheck.Id.ToString + _
                                                                  " DELETE FROM tblAccountsPayablesAndPayments" + _
                                                                  " WHERE CheckId = " + BankCheck.Id.ToString + _
+                                                                 " AND EXISTS (SELECT CheckId FROM tblBankChecks WHERE CheckId = " + BankCheck.Id.ToString + _
+                                                                 " AND MONTH(DatePaid) = MONTH(GETDATE()) AND YEAR(DatePaid) = YEAR(GETDATE()))" + _
                                                                  " DELETE FROM tblBankChecks" + _
                                                                  " WHERE CheckId = " + BankCheck.Id.ToString + _
                                                                  " AND MONTH(DatePaid) = MONTH(GETDATE())" + _
+                                                                 " AND YEAR(DatePaid) = YEAR(GETDATE())" + _
                                                                  " UPDATE tblAccountsPayables SET " + _
                                                                  " TotalPaid = (SELECT IsNull(SUM(Amount),0) AS Amount" + _
                                                                                " FROM tblAccountsPayablesAndPayments WHERE AccountPayableId = tblAccountsPayables.AccountPayableId) " + _
