@@ -104,7 +104,7 @@ Partial Public Class DBManagerAccounting
         SQLQuery = SQLQuery & " PONumber, DueDate, CarrierId, TotalBoxes, TotalAmount, Invoice, LocalProduction, "
         SQLQuery = SQLQuery & " LocalInvoicing, BillOfLading FROM qryStoreOrdersToInvoice "
         SQLQuery = SQLQuery & Condition
-        SQLQuery = SQLQuery & " ORDER BY " & SortBy & " " & SortMode
+        SQLQuery = SQLQuery & " ORDER BY " & CheckedOrderByText(SortBy) & " " & CheckedOrderByText(SortMode)
 
 
         ' PART III - GET RETURN
@@ -202,11 +202,18 @@ Partial Public Class DBManagerAccounting
                 SQLQuery = SQLQuery & " AND Invoice IS NULL "
             End If
         End If
-        SQLQuery = SQLQuery & " ORDER BY " & Sort
+        SQLQuery = SQLQuery & " ORDER BY " & CheckedOrderByText(Sort)
 
         ' PART III - GET RETURN
         Table = Me.GetDataTable(SQLQuery)
         Return Table
+    End Function
+
+    Private Function CheckedOrderByText(ByVal Text As String) As String
+        If Text IsNot Nothing AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(Text, "^[A-Za-z0-9_\s,\.\[\]]*$") Then
+            Throw New ArgumentException("Invalid sort text.")
+        End If
+        Return Text
     End Function
 
 #End Region
