@@ -95,6 +95,7 @@ Partial Public Class DBManagerAccounting
         Dim Command As SqlCommand
         Dim Connection As SqlConnection
         Dim Transaction As SqlTransaction
+        Dim NewAccountPayables As New List(Of AccountPayable)
 
         If Not ContextCommand Is Nothing Then
             Command = ContextCommand
@@ -113,6 +114,7 @@ Partial Public Class DBManagerAccounting
 
                 If oAccountPayable.Id = -1 Then
                     oAccountPayable.Id = GetNextID("tblAccountsPayables", "AccountPayableId", Command)
+                    NewAccountPayables.Add(oAccountPayable)
 
                     Command.CommandText = " SELECT COUNT(*) from tblAccountsPayables WHERE POId = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POId) + " AND POType = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POType)
                     If Command.ExecuteScalar = 0 Then
@@ -189,6 +191,12 @@ Partial Public Class DBManagerAccounting
                 Transaction.Commit()
             End If
         Catch ex As Exception
+            For Each oNewAccountPayable As AccountPayable In NewAccountPayables
+                oNewAccountPayable.Id = -1
+                For Each oNewLine As AccountPayableLines In oNewAccountPayable.Lines
+                    oNewLine.Id = -1
+                Next
+            Next
             If ContextCommand Is Nothing Then
                 Transaction.Rollback()
             End If
