@@ -224,6 +224,11 @@ Partial Public Class DBManagerAccounting
                 "(SELECT FlowerOrderId AS PurchaseOrderId FROM tblHardgoodOrderLines WHERE tblHardgoodOrderLines.POLineId = tblAccountPayableLines.POLineId) "
                 sSQL += " FROM tblAccountPayableLines " + _
                 "WHERE tblAccountPayableLines.AccountPayableId = " + AccountPayableId.ToString
+            Case Else
+                ' Freight and other payables have no order lines table to take a PurchaseOrderId
+                ' from, so only their own lines are read.
+                sSQL = "SELECT * FROM tblAccountPayableLines WHERE AccountPayableId = @AccountPayableId"
+                oCommand.Parameters.AddWithValue("@AccountPayableId", AccountPayableId)
         End Select
 
         oConnection.Open()
@@ -237,10 +242,9 @@ Partial Public Class DBManagerAccounting
                 AccountPayableLines.Add(AccountPayableLine)
             End While
         Catch ex As Exception
-            ' Any failure returns Nothing, not an empty list. That includes a PO type with no
-            ' Case, where CommandText stays Nothing. LoadAccountsPayable stores this result
-            ' directly in Lines, so callers must check it for Nothing.
-            AccountPayableLines = Nothing
+            ' Any failure is passed to the caller. LoadAccountsPayable stores a successful
+            ' result directly in Lines.
+            Throw
         Finally
             If DataReader IsNot Nothing AndAlso (Not DataReader.IsClosed) Then
                 DataReader.Close()
