@@ -211,7 +211,10 @@ Partial Public Class DBManagerAccounting
             SaveInvoice(Invoice, _Command)
             Trans.Commit()
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans.Connection IsNot Nothing Then
+                Trans.Rollback()
+            End If
+            Throw
         Finally
             _Command.Connection.Close()
             _Command.Dispose()
@@ -255,7 +258,7 @@ Partial Public Class DBManagerAccounting
                 If UseInvoiceNumberUniqueKey Then
                     InvoiceNumber = GetNextID("tblInvoices", "Invoice")
                 Else
-                    InvoiceNumber = GetNextID("tblInvoices", "Invoice", "InvoiceTypeId", "2")
+                    InvoiceNumber = GetNextID("tblInvoices", "Invoice", "InvoiceTypeId", ThinInvoice.InvoiceTypeId.ToString)
                 End If
             Else
                 InvoiceNumber = ThinInvoice.Invoice
