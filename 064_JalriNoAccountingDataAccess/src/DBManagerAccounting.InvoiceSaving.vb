@@ -34,6 +34,9 @@ Partial Public Class DBManagerAccounting
         'If command is passed by argument, use it
         If Not _Command Is Nothing Then
             Command = _Command
+        Else
+            Command.Connection = New SqlConnection(ConnString)
+            Command.Connection.Open()
         End If
 
         Try
@@ -55,7 +58,7 @@ Partial Public Class DBManagerAccounting
             End If
             Throw ex
         Finally
-            If Command Is Nothing Then
+            If _Command Is Nothing Then
                 Command.Connection.Close()     'Close de internal connection
                 Command.Connection.Dispose()   'Dispose de object
                 Command.Dispose()               'Dispose de command
@@ -200,12 +203,25 @@ Partial Public Class DBManagerAccounting
 
         Sql += (" WHERE InvoiceTypeId =" + FormatSQLString(Invoice.InvoiceTypeId)) + " AND Invoice = " + FormatSQLString(Invoice.Invoice)
 
+        Dim IsInternalCommand As Boolean = Command Is Nothing
+        If IsInternalCommand Then
+            Command = New SqlClient.SqlCommand()
+            Command.Connection = New SqlConnection(ConnString)
+            Command.Connection.Open()
+        End If
+
         Try
             Command.CommandText = Sql
             Command.ExecuteNonQuery()
             Invoice.Id = Invoice.Invoice
         Catch ex As Exception
             Throw ex
+        Finally
+            If IsInternalCommand Then
+                Command.Connection.Close()
+                Command.Connection.Dispose()
+                Command.Dispose()
+            End If
         End Try
 
         Return Invoice
