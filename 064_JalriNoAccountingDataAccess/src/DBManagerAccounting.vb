@@ -290,7 +290,9 @@ Partial Public Class DBManagerAccounting
         BillPayment.CreatedBy = CStr(DBManagerCommon.Cast(DataReader("CreatedBy"), TypeCode.String, False))
         BillPayment.DateCreated = CDate(DBManagerCommon.Cast(DataReader("DateCreated"), TypeCode.DateTime, False))
 
-        BillPayment.Check = GetThinBankCheck(CInt(DataReader("CheckId")))
+        If Not IsDBNull(DataReader("CheckId")) Then
+            BillPayment.Check = GetThinBankCheck(CInt(DataReader("CheckId")))
+        End If
 
         Return BillPayment
     End Function
@@ -305,7 +307,7 @@ Partial Public Class DBManagerAccounting
 
         Cnn.Open()
         Cmd.Connection = Cnn
-        Cmd.CommandText = "SELECT * FROM AccountsPayablesAndPayments WHERE PaymentId = " & PaymentId.ToString
+        Cmd.CommandText = "SELECT * FROM tblAccountsPayablesAndPayments WHERE PaymentId = " & PaymentId.ToString
 
         Try
             DR = Cmd.ExecuteReader()
