@@ -168,7 +168,7 @@ Public Class DBManagerCarriers
                 Carrier = Nothing
             End If
         Catch ex As Exception
-            Carrier = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close() : DataReader.Dispose()
             DBConn.Close()
@@ -224,7 +224,7 @@ Public Class DBManagerCarriers
 
         Dim SortMode As String = (SearchParam.SortMode & "").Trim.ToUpperInvariant
         If SortMode <> "ASC" AndAlso SortMode <> "DESC" Then SortMode = ""
-        DBComm.CommandText += " ORDER BY " & QuoteSortColumn(SearchParam.SortBy & "") & " " & SortMode
+        If (SearchParam.SortBy & "").Trim <> "" Then DBComm.CommandText += " ORDER BY " & QuoteSortColumn(SearchParam.SortBy & "") & " " & SortMode
         Try
             DataReader = DBComm.ExecuteReader
             While DataReader.Read
@@ -257,7 +257,7 @@ Public Class DBManagerCarriers
                 Carriers.Add(Carrier)
             Loop
         Catch ex As Exception
-            Carriers = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close() : DataReader.Dispose()
             DBConn.Close()
@@ -528,7 +528,7 @@ Public Class DBManagerCarriers
                 CarrierGroups.Add(LoadThinCarrierGroup(DataReader))
             Loop
         Catch ex As Exception
-            CarrierGroups = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close() : DataReader.Dispose()
             DBConn.Close()
@@ -653,7 +653,7 @@ Public Class DBManagerCarriers
             ZipCode = ZipCode.Trim
         End If
         SQLQuery = "  SELECT ISNULL(COUNT(*),0) FROM tblZipCodes "
-        SQLQuery += " WHERE RTRIM(ZipCode) = '" + FormatSQLString(ZipCode) + "' "
+        SQLQuery += " WHERE RTRIM(ZipCode) = " + FormatSQLString(ZipCode) + " "
         DBConn.Open()
         DBComm.Connection = DBConn
         DBComm.CommandText = SQLQuery
@@ -839,6 +839,7 @@ Public Class DBManagerCarriers
 
 
                     DBConn.Open()
+                    Try
                     DBComm.CommandText = SQLQuery
                     DBComm.Connection = DBConn
                     DataReader = DBComm.ExecuteReader
@@ -859,6 +860,12 @@ Public Class DBManagerCarriers
                         DBConn.Dispose()
                         Throw New Exception("There is issue getting nearest carrier for '" & Customer.AccountNumber & "' on " & DeliveryDate.DayOfWeek.ToString & ".")
                     End If
+                    Finally
+                        If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
+                        DBConn.Close()
+                        DBComm.Dispose()
+                        DBConn.Dispose()
+                    End Try
                 Else
                     Throw New Exception("There is no shipping service available to attend customer '" & Customer.AccountNumber & "' on " & DeliveryDate.DayOfWeek.ToString & ".")
                 End If
@@ -979,7 +986,7 @@ Public Class DBManagerCarriers
                 GetCustomerCarrier = Nothing
             End If
         Catch ex As Exception
-            GetCustomerCarrier = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close() : DataReader.Dispose()
             DBConn.Close()
@@ -1003,6 +1010,7 @@ Public Class DBManagerCarriers
         Try
             DBComm.ExecuteNonQuery()
         Catch ex As Exception
+            Throw
         Finally
             DBConn.Close()
             DBComm.Dispose()
