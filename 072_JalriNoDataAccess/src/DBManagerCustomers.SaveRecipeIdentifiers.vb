@@ -163,13 +163,17 @@ Partial Public Class DBManagerCustomers
                         SQL &= "NULL,"
                     End If
 
-                    If IsNothing(CustomerRecipeIdentifier.Weight) Then
+                    If IsNothing(CustomerRecipeIdentifier.Weight) OrElse CustomerRecipeIdentifier.Weight = -1 Then
                         SQL &= "NULL,"
                     Else
                         SQL += FormatSQLString(CustomerRecipeIdentifier.Weight.ToString.Trim) + ","
                     End If
 
-                    SQL += FormatSQLString(CustomerRecipeIdentifier.Stock.ToString.Trim) + ")"
+                    If IsNothing(CustomerRecipeIdentifier.Stock) OrElse CustomerRecipeIdentifier.Stock = -1 Then
+                        SQL &= "NULL)"
+                    Else
+                        SQL += FormatSQLString(CustomerRecipeIdentifier.Stock.ToString.Trim) + ")"
+                    End If
 
                     Command.CommandText = SQL
                     Command.ExecuteNonQuery()
@@ -390,7 +394,7 @@ Partial Public Class DBManagerCustomers
         ' the group.
         Dim CustomerCondition As String = If(CustomerRecipeIdentifier.Customer IsNot Nothing AndAlso Not String.IsNullOrEmpty(CustomerRecipeIdentifier.Customer.Id), "AND Customer.CustomerId = @CustomerId", "")
         Dim SQL As String = String.Format(";WITH #Dates AS (
-                                    SELECT DISTINCT Customer.Slot, Dates.StartDate, Dates.EndDate
+                                    SELECT DISTINCT Customer.CustomerRecipeIdentifierId, Customer.Slot, Dates.StartDate, Dates.EndDate
                                     FROM tblCustomerRecipeIdentifiers AS Customer
                                     INNER JOIN tblCustomerRecipeIdentifierDates AS Dates ON Dates.CustomerRecipeIdentifierId = Customer.CustomerRecipeIdentifierId 
                                     WHERE Customer.CustomerGroupId = @CustomerGroupId AND Customer.Slot = @Slot {0} 
