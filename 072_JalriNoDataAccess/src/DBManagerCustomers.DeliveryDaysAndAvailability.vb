@@ -33,7 +33,7 @@ Partial Public Class DBManagerCustomers
             oCmd.CommandText = sSQL
             ' Each scalar query runs twice, once for the NULL test and once for the value.
             If Not oCmd.ExecuteScalar() Is DBNull.Value Then
-                Result.PullDateTitle = oCmd.ExecuteScalar.ToString
+                Result.PullDateTitle = Convert.ToString(oCmd.ExecuteScalar())
             Else
                 Result.PullDateTitle = ""
             End If
@@ -42,7 +42,7 @@ Partial Public Class DBManagerCustomers
             sSQL = sSQL & " WHERE GroupId = (SELECT GroupId FROM qryGroupsAndCustomers WHERE CustomerId = " & CustomerId.ToString & ")"
             oCmd.CommandText = sSQL
             If Not oCmd.ExecuteScalar() Is DBNull.Value Then
-                Result.PullDateFormat = oCmd.ExecuteScalar.ToString
+                Result.PullDateFormat = Convert.ToString(oCmd.ExecuteScalar())
             Else
                 Result.PullDateFormat = ""
             End If
@@ -376,7 +376,7 @@ Partial Public Class DBManagerCustomers
                 ' A shipping weekday later than the delivery weekday belongs to the previous
                 ' week. Wednesday delivery with Friday shipping first gives the Friday after,
                 ' and going back 7 days gives the Friday five days before.
-                If oNextDay Then
+                If oNextDay OrElse oDayOfWeekFromInputDate = DayOfWeek.Sunday Then
                     oResultAux = oResult.Value
                     oResult = oResultAux.AddDays(-7)
                 End If
@@ -436,7 +436,7 @@ Exit_Function:
         Catch ex As Exception
             Throw ex
         Finally
-            If Not oDR.IsClosed Then
+            If oDR IsNot Nothing AndAlso Not oDR.IsClosed Then
                 oDR.Close()
             End If
             oConn.Close()
