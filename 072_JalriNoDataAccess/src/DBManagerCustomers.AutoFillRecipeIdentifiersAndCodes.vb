@@ -158,7 +158,7 @@ Partial Public Class DBManagerCustomers
                                                                  EDIVendorAccountNumber, Command)
             DBTransaction.Commit()
         Catch ex As Exception
-            DBTransaction.Rollback()
+            If DBTransaction IsNot Nothing Then DBTransaction.Rollback()
             Throw ex
         Finally
             ' The connection and command are released in Finally whether the update committed
@@ -281,12 +281,13 @@ Partial Public Class DBManagerCustomers
                                 TempCustomer = Nothing
                             End If
                             TempCustomerGroup.Id = CustomerGroupId
+                            If CustomerGroupId < 0 Then TempCustomerGroup = Nothing
                             RecipeIdentifierComponent.Id = -1
                             RecipeIdentifierComponent.Customer = TempCustomer
                             RecipeIdentifierComponent.CustomerGroup = TempCustomerGroup
                             RecipeIdentifierComponent.Product = New ThinProduct()
                             RecipeIdentifierComponent.Product.Id = newRecipe.RecipeComponents(comp).Recipe.Id
-                            RecipeIdentifierComponent.Product.Name = newRecipe.Name
+                            RecipeIdentifierComponent.Product.Name = newRecipe.RecipeComponents(comp).Recipe.Name
                             RecipeIdentifierComponent.Product.ProductType = newRecipe.RecipeComponents(comp).Recipe.ProductType
                             RecipeIdentifierComponent.Product.Season = newRecipe.RecipeComponents(comp).Recipe.Season
                             RecipeIdentifierComponent.Product.Pack = newRecipe.RecipeComponents(comp).Quantity
@@ -300,7 +301,7 @@ Partial Public Class DBManagerCustomers
                             RecipeIdentifierComponent.DefaultPack = newRecipe.RecipeComponents(comp).Quantity
                             RecipeIdentifierComponent.Price = -1
                             RecipeIdentifierComponent.Name = newRecipe.RecipeComponents(comp).Recipe.Name
-                            RecipeIdentifierComponent.EdiInternalVendorAccountId = EDIVendorAccountNumber
+                            RecipeIdentifierComponent.EdiInternalVendorAccountId = recipeIdentifier.EdiInternalVendorAccountId
                             RecipeIdentifierComponent.FinalPrice = FinalPrice
                             MultilineRecipeIdentifiers.Add(RecipeIdentifierComponent)
                         Next
@@ -465,7 +466,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If Not Reader.IsClosed Then Reader.Close()
+            If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Reader.Close()
             DBConnection.Close()
             DBConnection.Dispose()
             Command.Dispose()
@@ -505,9 +506,9 @@ Partial Public Class DBManagerCustomers
                     RetVal = System.Convert.ToInt32(Command.ExecuteScalar())
                 End If
             End If
-        Catch ex As Exception
-            ' Any query failure gives the same Nothing as a missing row, so callers cannot
-            ' tell the two apart; a failed Open sits outside the Try and still throws.
+        Catch ex As InvalidCastException
+            ' A NULL CenterId gives the same Nothing as a missing row; query failures and a
+            ' failed Open still throw.
             RetVal = Nothing
         Finally
             DBConnection.Close()
@@ -534,11 +535,11 @@ Partial Public Class DBManagerCustomers
 
 
         Try
-            ' No matching row gives Nothing; a NULL BoxCode or a query error also ends as
-            ' Nothing through the Catch.
+            ' No matching row gives Nothing; a NULL BoxCode also ends as Nothing through the
+            ' Catch, while query errors are thrown.
             RetVal = CType(Command.ExecuteScalar(), String)
 
-        Catch ex As Exception
+        Catch ex As InvalidCastException
             RetVal = Nothing
         Finally
             DBConnection.Close()
