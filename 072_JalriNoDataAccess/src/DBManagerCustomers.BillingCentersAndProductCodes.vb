@@ -104,7 +104,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If Not reader.IsClosed Then reader.Close()
+            If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
