@@ -52,7 +52,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then dr.Close()
+            If (dr IsNot Nothing AndAlso Not dr.IsClosed) Then dr.Close()
             cn.Close()
             cn.Dispose()
             cmd.Dispose()
@@ -104,7 +104,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then dr.Close()
+            If (dr IsNot Nothing AndAlso Not dr.IsClosed) Then dr.Close()
             cn.Close()
             cn.Dispose()
             cmd.Dispose()
@@ -230,7 +230,7 @@ Partial Public Class DBManagerCustomers
             Dim RecordCount As String = cmd.ExecuteScalar().ToString
             Return RecordCount
         Catch ex As Exception
-            Return 0
+            Return ""
         Finally
             cmd.Connection.Close()
             cmd.Connection.Dispose()
@@ -349,7 +349,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then dr.Close()
+            If (dr IsNot Nothing AndAlso Not dr.IsClosed) Then dr.Close()
             cn.Close()
             cn.Dispose()
             cmd.Dispose()
