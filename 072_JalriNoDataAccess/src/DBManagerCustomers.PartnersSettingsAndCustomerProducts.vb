@@ -752,10 +752,14 @@ Partial Public Class DBManagerCustomers
             sPrebookDates = Nothing
             Throw ex
         Finally
-            reader.Close()
+            If reader IsNot Nothing Then
+                reader.Close()
+            End If
             connection.Close()
             command.Dispose()
-            reader.Dispose()
+            If reader IsNot Nothing Then
+                reader.Dispose()
+            End If
             connection.Dispose()
         End Try
         Return sPrebookDates
