@@ -155,8 +155,9 @@ Partial Public Class DBManagerCustomers
 
 
     ''' <summary>
-    ''' Entries that do not parse as Long are dropped, so only digits reach the SQL text. For
-    ''' example, "12, x,7" becomes "12,7". Null input is treated as an empty list.
+    ''' Entries that do not parse as Long are dropped, so only digits, or NULL for an empty list,
+    ''' reach the SQL text. For example, "12, x,7" becomes "12,7". Null input is treated as an
+    ''' empty list.
     ''' </summary>
     Public Function CustomerCentersAndStores(CustomersId As String) As DataTable
         Dim storeIds As New List(Of String)
@@ -164,6 +165,7 @@ Partial Public Class DBManagerCustomers
             Dim parsedId As Long
             If Long.TryParse(storeId.Trim(), parsedId) Then storeIds.Add(parsedId.ToString())
         Next
+        If storeIds.Count = 0 Then storeIds.Add("NULL")
         Dim sqlCommand = "SELECT DISTINCT CenterId, DistributionCenter, GroupId FROM [qryCustomerCentersAndStores] WHERE StoreId in(" & String.Join(",", storeIds) & ")"
         Return MyBase.GetDataTable(sqlCommand)
     End Function
