@@ -25,7 +25,7 @@ Partial Public Class DBManagerCustomers
             strSQL = "UPDATE tblCustomers SET "
             strSQL += " AccountNumber = " + FormatSQLString(Customer.AccountNumber)
             If Customer.Name.Length > 150 Then
-                strSQL += ", Name = " + FormatSQLString(Customer.Name.Substring(0, 149))
+                strSQL += ", Name = " + FormatSQLString(Customer.Name.Substring(0, 150))
             Else
                 strSQL += ", Name = " + FormatSQLString(Customer.Name)
             End If
@@ -160,7 +160,7 @@ Partial Public Class DBManagerCustomers
 
         If intStateId = -1 Then intStateId = InsertState(Location.State).Id
 
-        If intStateId = -1 OrElse intCountryId = -1 Then Return True
+        If intStateId = -1 OrElse intCountryId = -1 Then Return False
 
         DirectCast(Location.State, ThinState).Id = intStateId
         DirectCast(DirectCast(Location.State, ThinState).Country, Country).Id = intCountryId
