@@ -39,7 +39,7 @@ Partial Public Class DBManagerCustomers
             strSql += "(0 ," + intIDCustomer.ToString() + "," + FormatSQLString(Customer.AccountNumber)
 
             If Customer.Name.Length > 150 Then
-                strSql += "," + FormatSQLString(Customer.Name.Substring(0, 149))
+                strSql += "," + FormatSQLString(Customer.Name.Substring(0, 150))
             Else
                 strSql += "," + FormatSQLString(Customer.Name)
             End If
