@@ -41,7 +41,7 @@ Partial Public Class DBManagerCustomers
 
                 sql += "(0 ," + retValue.ToString() + "," + FormatSQLString(Customer.AccountNumber)
                 If Customer.Name.Length > 150 Then
-                    sql += "," + FormatSQLString(Customer.Name.Substring(0, 149))
+                    sql += "," + FormatSQLString(Customer.Name.Substring(0, 150))
                 Else
                     sql += "," + FormatSQLString(Customer.Name)
                 End If
@@ -269,7 +269,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If Not dtrResults.IsClosed Then dtrResults.Close()
+            If dtrResults IsNot Nothing AndAlso Not dtrResults.IsClosed Then dtrResults.Close()
             cnn.Close()
             cnn.Dispose()
             cmdToExecute.Dispose()
@@ -309,7 +309,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If Not dtrResults.IsClosed Then dtrResults.Close()
+            If dtrResults IsNot Nothing AndAlso Not dtrResults.IsClosed Then dtrResults.Close()
             cnn.Close()
             cnn.Dispose()
             cmdToExecute.Dispose()
@@ -359,7 +359,7 @@ Partial Public Class DBManagerCustomers
             Catch ex As Exception
                 Throw ex
             Finally
-                If Not dtrResults.IsClosed Then dtrResults.Close()
+                If dtrResults IsNot Nothing AndAlso Not dtrResults.IsClosed Then dtrResults.Close()
                 cnn.Close()
                 cnn.Dispose()
                 cmdToExecute.Dispose()
