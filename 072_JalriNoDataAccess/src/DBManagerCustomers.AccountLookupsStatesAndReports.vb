@@ -56,7 +56,7 @@ Partial Public Class DBManagerCustomers
             Throw ex
         Finally
             ' DEsCarga de Datos
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             DbConn.Close()
             DbConn.Dispose()
             DbCmd.Dispose()
@@ -176,7 +176,7 @@ Partial Public Class DBManagerCustomers
         Catch Ex As Exception
             Throw Ex
         Finally
-            If Not DbReader.IsClosed Then DbReader.Close()
+            If DbReader IsNot Nothing AndAlso Not DbReader.IsClosed Then DbReader.Close()
             Dbconn.Close()
             Dbconn.Dispose()
             DbCmd.Dispose()
@@ -337,7 +337,7 @@ Partial Public Class DBManagerCustomers
             Throw ex
         Finally
             ' Close connection
-            If Not DbReader.IsClosed Then DbReader.Close()
+            If DbReader IsNot Nothing AndAlso Not DbReader.IsClosed Then DbReader.Close()
             Dbconn.Close()
             Dbconn.Dispose()
             DbCmd.Dispose()
@@ -634,7 +634,7 @@ Partial Public Class DBManagerCustomers
             Throw ex
         Finally
             ' Close Connection
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             DbConn.Close()
             DbConn.Dispose()
             DbCmd.Dispose()
