@@ -174,7 +174,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then
+            If (Not dr Is Nothing AndAlso Not dr.IsClosed) Then
                 dr.Close()
             End If
 
@@ -210,7 +210,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then
+            If (Not dr Is Nothing AndAlso Not dr.IsClosed) Then
                 dr.Close()
             End If
 
@@ -380,7 +380,8 @@ Partial Public Class DBManagerCustomers
         cmd.CommandText = strSQL
 
         Try
-            result = CType(cmd.ExecuteScalar, String)
+            Dim value As Object = cmd.ExecuteScalar
+            If Not value Is DBNull.Value Then result = CType(value, String)
         Catch ex As Exception
             Throw ex
         Finally
@@ -498,6 +499,7 @@ Partial Public Class DBManagerCustomers
         Try
             cmd.ExecuteNonQuery()
         Catch ex As Exception
+            Throw ex
         Finally
             cnn.Close()
             cmd.Dispose()
@@ -540,7 +542,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then
+            If (Not dr Is Nothing AndAlso Not dr.IsClosed) Then
                 dr.Close()
             End If
 
