@@ -107,10 +107,10 @@ Public Class DBManagerPrinting
             If Not ZoneId < 0 Then
                 Cmd.CommandText = " SELECT AllowSpecificZones  FROM tblPrintingTasks  WHERE Name = @PrintingTaskName"
                 ' With no task row, ExecuteScalar gives Nothing, and the task query below then
-                ' finds no row either. Any non-null AllowSpecificZones value, whatever it holds,
-                ' takes the zone path.
-                Dim AllowSpecificZones As String = CStr(Cmd.ExecuteScalar)
-                If AllowSpecificZones IsNot Nothing AndAlso Not AllowSpecificZones Is DBNull.Value Then
+                ' finds no row either. Only a non-null AllowSpecificZones value that converts to
+                ' True takes the zone path.
+                Dim AllowSpecificZones As Object = Cmd.ExecuteScalar
+                If AllowSpecificZones IsNot Nothing AndAlso Not AllowSpecificZones Is DBNull.Value AndAlso CBool(AllowSpecificZones) Then
                     ' The @PrintingTaskName parameter added above stays on the command and serves
                     ' each query in turn.
                     Cmd.CommandText = " SELECT IsNull(Count(*),0)  FROM tblPrintingTaskAndStorageZones INNER JOIN tblPrintingTasks   ON tblPrintingTaskAndStorageZones.PrintingTaskId = tblPrintingTasks.PrintingTaskId  WHERE tblPrintingTasks.Name = @PrintingTaskName   AND tblPrintingTaskAndStorageZones.StorageZoneId = " & ZoneId.ToString
@@ -272,8 +272,8 @@ Public Class DBManagerPrinting
         Cmd.Connection.Open()
         Cmd.CommandType = CommandType.Text
         Cmd.CommandText = SqlCode
-        DataReader = Cmd.ExecuteReader
         Try
+            DataReader = Cmd.ExecuteReader
             DataReader.Read()
             PrinterModel.Id = DataReader("PrinterModelId")
             PrinterModel.Name = DataReader("Name")
@@ -320,7 +320,7 @@ Public Class DBManagerPrinting
         Dim RetailPrice, PullDat, UPCComments As String
         Dim PullDate2 As String = ""
         Dim ProductId As Integer
-        Dim ob As Object = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate
+        Dim ob As Object = New DBManagerProduction(ConnString).UsePullDateCoded(New DBManagerSales(ConnString).GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId).Customer.Id)
 
         Dim lstUpc As String
         UPCComments = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim
@@ -349,10 +349,9 @@ Public Class DBManagerPrinting
             End If
 
 
-            ' When the box's PullDate converts to 1, a pull date of exactly two characters is
+            ' When the customer's group has PullDateCoded 1, a pull date of exactly two characters is
             ' split into one character per placeholder: "AB" gives <PullDate> "A" and <PullDate2>
-            ' "B". Any other length blanks both. A value that does not convert to Integer throws
-            ' here.
+            ' "B". Any other length blanks both.
             If Not ob Is Nothing AndAlso Not ob Is DBNull.Value AndAlso CType(ob, Integer) = 1 Then
                 lstUpc = PullDat
                 If Not lstUpc.Trim.Length <> 2 Then
@@ -391,8 +390,8 @@ Public Class DBManagerPrinting
                 Quantity = ProductionWorkOrderLine.BoxesToProduce * ProductSpecification.Product.Quantity
 
 
-                ' The test still reads the box's PullDate, while the text that is split comes from
-                ' each entry's label.
+                ' The test reads the customer's group setting, while the text that is split comes
+                ' from each entry's label.
                 If Not ob Is Nothing AndAlso Not ob Is DBNull.Value AndAlso CType(ob, Integer) = 1 Then
 
                     lstUpc = PullDat
@@ -896,8 +895,8 @@ Public Class DBManagerPrinting
         Cmd.Connection.Open()
         Cmd.CommandType = CommandType.Text
         Cmd.CommandText = SqlCode
-        DataReader = Cmd.ExecuteReader
         Try
+            DataReader = Cmd.ExecuteReader
             DataReader.Read()
             PrinterModel.Id = DataReader("PrinterModelId")
             PrinterModel.Name = DataReader("Name")
