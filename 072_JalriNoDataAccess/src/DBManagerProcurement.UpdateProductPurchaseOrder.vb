@@ -568,11 +568,13 @@ Partial Public Class DBManagerProcurement
             End If
 
 
-            POLineIds = POLineIds.TrimEnd(","c)
-            'Delete Flower Order Line Adjustments
-            SQL = " DELETE FROM tblProductOrderLinesAdjustments WHERE POLineId IN (" & POLineIds & ")"
-            Cmd.CommandText = SQL
-            Cmd.ExecuteNonQuery()
+            If Not String.IsNullOrEmpty(POLineIds) Then
+                POLineIds = POLineIds.TrimEnd(","c)
+                'Delete Flower Order Line Adjustments
+                SQL = " DELETE FROM tblProductOrderLinesAdjustments WHERE POLineId IN (" & POLineIds & ")"
+                Cmd.CommandText = SQL
+                Cmd.ExecuteNonQuery()
+            End If
 
             'Delete Adjustments
             SQL = " DELETE FROM tblFlowerOrdersAdjustments WHERE FlowerOrderId = " &
@@ -592,11 +594,11 @@ Partial Public Class DBManagerProcurement
             Trans.Commit()
         Catch ex As Exception
             ProductPurchaseOrderCopy = Nothing
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Throw ex
         Finally
             Conn.Close()
-            Trans.Dispose()
+            If Trans IsNot Nothing Then Trans.Dispose()
             Cmd.Dispose()
             Conn.Dispose()
         End Try
