@@ -79,7 +79,7 @@ Partial Public Class DBManagerProcurement
                                   " ShipmentDate = " + FormatSQLString(FlowerOrderShipment.ShipmentDate) + "," + _
                                   " AgencyCost = " + FormatSQLString(FlowerOrderShipment.AgencyCost) + "," + _
                                   " CarrierCost = " + FormatSQLString(FlowerOrderShipment.CarrierCost) + ", " + _
-                                  " SentToCompanyId = " + FormatSQLString(FlowerOrderShipment.SenToCompanyId) + " " + _
+                                  " SentToCompanyId = " + If(FlowerOrderShipment.SenToCompanyId >= 0, FormatSQLString(FlowerOrderShipment.SenToCompanyId), "NULL") + " " + _
                                   " WHERE FlowerOrderShipmentId = " + FormatSQLString(FlowerOrderShipment.Id)
                 cmd.Parameters.AddWithValue("@AWBNumber", ToDbValue(FlowerOrderShipment.AWBNumber))
                 cmd.Parameters.AddWithValue("@Comments", ToDbValue(FlowerOrderShipment.Comments))
