@@ -168,9 +168,10 @@ Partial Public Class DBManagerProcurement
                 ' When ReadOnlyBool is True the count is skipped and numLines stays 0, so the
                 ' header is updated even if the shipment already has lines.
                 If Not ReadOnlyBool Then
-                    ' CountShipmentLines returns 0 on any error, so a failed count lets the header
-                    ' update go ahead.
-                    numLines = CountShipmentLines(FlowerOrderShipment.Id, Command)
+                    ' The count runs on this command, so a failed count raises an error and the
+                    ' header update does not go ahead.
+                    Command.CommandText = " SELECT COUNT(*) FROM tblFlowerOrderShipmentLines WHERE FlowerOrderShipmentId = " + FlowerOrderShipment.Id.ToString
+                    numLines = CInt(Command.ExecuteScalar)
                 End If
 
                 If numLines = 0 Then
@@ -199,7 +200,7 @@ Partial Public Class DBManagerProcurement
                                             " ShipmentDate = " + FormatSQLString(FlowerOrderShipment.ShipmentDate) + "," + _
                                             " AgencyCost = " + FormatSQLString(FlowerOrderShipment.AgencyCost) + "," + _
                                             " CarrierCost = " + FormatSQLString(FlowerOrderShipment.CarrierCost) + ", " + _
-                                            " SentToCompanyId = " + FormatSQLString(FlowerOrderShipment.SenToCompanyId) + " "
+                                            " SentToCompanyId = " + If(FlowerOrderShipment.SenToCompanyId >= 0, FormatSQLString(FlowerOrderShipment.SenToCompanyId), "NULL") + " "
 
                     If FlowerOrderShipment.SupplyChainRouteId <> -1 Then
                         Command.CommandText += ",SupplyChainRouteId =" + FormatSQLString(FlowerOrderShipment.SupplyChainRouteId)
