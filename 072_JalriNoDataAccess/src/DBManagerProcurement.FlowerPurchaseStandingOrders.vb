@@ -180,10 +180,10 @@ Partial Public Class DBManagerProcurement
             ' Any failure rolls back every statement in this save, and the caller gets Nothing
             ' instead of an exception.
             result = Nothing
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            If dbTransaction IsNot Nothing Then dbTransaction.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
