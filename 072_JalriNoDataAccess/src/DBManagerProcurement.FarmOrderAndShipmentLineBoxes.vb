@@ -182,8 +182,10 @@ Partial Public Class DBManagerProcurement
                 ' lines link to this header.
                 FarmOrder.FarmOrderId = Integer.Parse(Comm.ExecuteScalar)
 
+                BoxesInPO = 0
                 For Each FarmOrderLine As FarmOrderLine In FarmOrder.Lines
                     FarmOrderLine.FarmOrderId = FarmOrder.FarmOrderId
+                    BoxesInPO += FarmOrderLine.Boxes
                 Next
 
                 ' Passing Comm puts the line inserts in this transaction. SaveFarmOrderLines then
@@ -201,14 +203,14 @@ Partial Public Class DBManagerProcurement
 
             Tran.Commit()
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             FarmOrders = Nothing
             Throw ex
         Finally
             Conn.Close()
             Conn.Dispose()
             Comm.Dispose()
-            Tran.Dispose()
+            If Tran IsNot Nothing Then Tran.Dispose()
         End Try
 
         Return FarmOrders
