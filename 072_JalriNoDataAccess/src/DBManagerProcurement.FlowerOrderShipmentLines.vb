@@ -23,13 +23,15 @@ Partial Public Class DBManagerProcurement
             SQLQuery = " SELECT BoxesInPO FROM qryFarmOrderLines WHERE LineId = " + LineId.ToString
             cmd.CommandType = CommandType.Text
             cmd.CommandText = SQLQuery
-            ' Integer.Parse fails on a missing row or a NULL BoxesInPO, and the Catch turns
-            ' that into 0. So this never returns Nothing despite the nullable return type. The
+            ' A missing row or a NULL BoxesInPO returns 0. So this never returns Nothing
+            ' despite the nullable return type. The
             ' connection is opened before the Try, so a failure to open still throws to the
             ' caller.
-            Return Integer.Parse(cmd.ExecuteScalar)
+            Dim BoxesInPO As Object = cmd.ExecuteScalar
+            If BoxesInPO Is Nothing OrElse BoxesInPO Is DBNull.Value Then Return 0
+            Return Integer.Parse(BoxesInPO)
         Catch ex As Exception
-            Return 0
+            Throw ex
         Finally
             '5) Close and Release objects
             conn.Close()
@@ -65,11 +67,12 @@ Partial Public Class DBManagerProcurement
             SQLQuery += " WHERE tblFarmLines.LineId = " + LineId.ToString
             cmd.CommandType = CommandType.Text
             cmd.CommandText = SQLQuery
-            ' SUM over no matching rows gives NULL, which fails to parse and comes back as 0,
-            ' the same as any query error.
-            Return Integer.Parse(cmd.ExecuteScalar)
+            ' SUM over no matching rows gives NULL, which comes back as 0.
+            Dim BoxesInPO As Object = cmd.ExecuteScalar
+            If BoxesInPO Is Nothing OrElse BoxesInPO Is DBNull.Value Then Return 0
+            Return Integer.Parse(BoxesInPO)
         Catch ex As Exception
-            Return 0
+            Throw ex
         Finally
             '5) Close and Release objects
             conn.Close()
@@ -114,7 +117,7 @@ Partial Public Class DBManagerProcurement
             SQLQuery += DBManagerProcurement.FormatSQLString(POLineId) + ","
             SQLQuery += DBManagerProcurement.FormatSQLString(POType) + ","
             SQLQuery += DBManagerProcurement.FormatSQLString(Boxes) + ","
-            SQLQuery += FullBoxes.ToString + ","
+            SQLQuery += FullBoxes.ToString(System.Globalization.CultureInfo.InvariantCulture) + ","
             SQLQuery += "GETDATE()" + ","
             ' StartSequenceNumber, EndSequenceNumber and Reference start as NULL. The sequence
             ' numbers are written afterwards by
@@ -161,16 +164,18 @@ Partial Public Class DBManagerProcurement
             If count > 0 Then
                 SQLQuery = " SELECT MAX(EndSequenceNumber) AS MaxEndSequenceNumber FROM tblFlowerOrderShipmentLines WHERE FlowerOrderShipmentId = " + FlowerOrderShipmentId.ToString
                 Command.CommandText = SQLQuery
-                ' If every line still has a NULL EndSequenceNumber, MAX returns NULL and CInt
-                ' throws. The Catch then returns Nothing, the same as when there are no lines
-                ' at all.
-                iEndSequenceNumber = CInt(Command.ExecuteScalar)
+                ' If every line still has a NULL EndSequenceNumber, MAX returns NULL and the
+                ' result stays Nothing, the same as when there are no lines at all.
+                Dim MaxEndSequenceNumber As Object = Command.ExecuteScalar
+                If MaxEndSequenceNumber IsNot Nothing AndAlso MaxEndSequenceNumber IsNot DBNull.Value Then
+                    iEndSequenceNumber = CInt(MaxEndSequenceNumber)
+                End If
             End If
 
             Return iEndSequenceNumber
 
         Catch ex As Exception
-            Return Nothing
+            Throw ex
         End Try
     End Function
     Public Function GetFlowerOrderShipmentIdsByFlowerOrder(ByVal FlowerOrderId As Integer, ByVal POType As Integer, Optional ByVal ContextCommand As SqlClient.SqlCommand = Nothing) As List(Of Integer)
@@ -283,13 +288,11 @@ Partial Public Class DBManagerProcurement
             '3) Set the sql command
             _Comm.CommandText = SQLQuery
 
-            ' The object is converted implicitly to Integer, so a missing row gives 0. The
-            ' Nothing in the Catch also becomes 0, so callers cannot tell a missing row from a
-            ' failed query.
+            ' The object is converted implicitly to Integer, so a missing row gives 0.
             Return _Comm.ExecuteScalar()
 
         Catch ex As Exception
-            Return Nothing
+            Throw ex
         Finally
             '5) Close and Release objects
             _Conn.Close()
@@ -523,18 +526,18 @@ Partial Public Class DBManagerProcurement
             Dim SQLQuery As String = " SELECT ClosedBy FROM tblFlowerOrderShipments WHERE FlowerOrderShipmentId = " + FlowerOrderShipmentId.ToString
             cmd.CommandType = CommandType.Text
             cmd.CommandText = SQLQuery
-            ' A NULL ClosedBy turns into "" through DBNull.ToString, so the shipment counts as
-            ' open. For a missing shipment, ExecuteScalar returns Nothing and the ToString
-            ' call throws; the Catch then also reports it as open. Only a non-empty ClosedBy
+            ' A NULL ClosedBy turns into "" through Convert.ToString, so the shipment counts as
+            ' open. For a missing shipment, ExecuteScalar returns Nothing, which Convert.ToString
+            ' also turns into "", so it is reported as open too. Only a non-empty ClosedBy
             ' means closed.
-            StatusTypeId = cmd.ExecuteScalar.ToString
+            StatusTypeId = System.Convert.ToString(cmd.ExecuteScalar)
             If StatusTypeId <> "" Then
                 Return True
             Else
                 Return False
             End If
         Catch ex As Exception
-            Return False
+            Throw ex
         Finally
             '5) Close and Release objects
             conn.Close()
@@ -550,16 +553,16 @@ Partial Public Class DBManagerProcurement
             Dim SQLQuery As String = " SELECT ClosedBy FROM tblFlowerOrderShipments WHERE FlowerOrderShipmentId = " + FlowerOrderShipmentId.ToString
             Command.CommandType = CommandType.Text
             Command.CommandText = SQLQuery
-            ' Same rules as the overload above: a NULL ClosedBy, a missing shipment or any
-            ' error all read as open.
-            StatusTypeId = Command.ExecuteScalar.ToString
+            ' Same rules as the overload above: a NULL ClosedBy or a missing shipment
+            ' reads as open.
+            StatusTypeId = System.Convert.ToString(Command.ExecuteScalar)
             If StatusTypeId <> "" Then
                 Return True
             Else
                 Return False
             End If
         Catch ex As Exception
-            Return False
+            Throw ex
         End Try
     End Function
 #End Region
