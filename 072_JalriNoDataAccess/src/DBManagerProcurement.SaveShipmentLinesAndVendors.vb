@@ -227,14 +227,13 @@ Partial Public Class DBManagerProcurement
         Dim dbCommand As New SqlCommand
         Dim dbTran As SqlTransaction
 
-        dbCon.Open()
-
         Dim lstExisting As New List(Of String)
         Dim count As Integer = 0
         Dim lstExistingVendorById As New List(Of Integer)
 
 
         If VendorIds.Count > 0 Then
+            dbCon.Open()
             If swShipmentVendor Then
                 'Check if already exist
                 For j As Integer = 0 To VendorIds.Count - 1
@@ -242,6 +241,7 @@ Partial Public Class DBManagerProcurement
                     ' twice in one call.
                     If lstExistingVendorById.Contains(VendorIds.Item(j)) = False Then lstExistingVendorById.Add(VendorIds.Item(j))
                 Next
+                Try
                 For I = 0 To lstExistingVendorById.Count - 1
                     ' These existence checks run before the transaction is opened.
                     sql = "SELECT COUNT(VendorId) FROM tblFlowerOrderShipmentsVendors"
@@ -260,6 +260,11 @@ Partial Public Class DBManagerProcurement
                         End If
                     End If
                 Next
+                Catch
+                    dbCommand.Dispose()
+                    dbCon.Dispose()
+                    Throw
+                End Try
             End If
             dbTran = dbCon.BeginTransaction()
             dbCommand.Connection = dbCon
@@ -330,9 +335,8 @@ Partial Public Class DBManagerProcurement
 
         Dim dbTran As SqlTransaction
 
-        dbCon.Open()
-
         If VendorIds.Count > 0 Then
+            dbCon.Open()
             dbTran = dbCon.BeginTransaction()
             dbCommand.Connection = dbCon
             dbCommand.CommandType = CommandType.Text
@@ -406,6 +410,7 @@ Partial Public Class DBManagerProcurement
         Dim lstExisting As New List(Of String)
         Dim exist As Boolean = False
 
+        Try
         'Check if already exist
         sql = "SELECT COUNT(VendorId) FROM tblFlowerOrderShipmentsVendors"
         sql &= " WHERE FlowerOrderShipmentId = " & FlowerOrderShipmentId.ToString() & " AND VendorId=" & VendorId.ToString() & ""
@@ -419,7 +424,6 @@ Partial Public Class DBManagerProcurement
             End If
         End If
 
-        Try
             If Not exist Then
                 sql = "INSERT INTO tblFlowerOrderShipmentsVendors (FlowerOrderShipmentId, VendorId, HomeAWB"
                 sql &= ") VALUES ("
