@@ -526,9 +526,10 @@ Partial Public Class DBManagerProcurement
 
         Dim Conn As New SqlConnection(ConnString)
         Dim Command As New SqlCommand()
-        Dim Transaction As SqlTransaction
+        Dim Transaction As SqlTransaction = Nothing
         Dim SQLQuery As String
         Dim tempID As Integer
+        Dim insertedRows As New List(Of DataRow)
 
         Try
             Conn.Open()
@@ -553,6 +554,7 @@ Partial Public Class DBManagerProcurement
                     Command.CommandText = SQLQuery
                     tempID = Command.ExecuteScalar
                     drProductOrderLinesFlowerFarms("ProductOrderLineFlowerFarmId") = tempID
+                    insertedRows.Add(drProductOrderLinesFlowerFarms)
 
                     ' Accepts changes on the whole table, not just this row, so RowState no longer
                     ' shows which rows were edited.
@@ -566,16 +568,19 @@ Partial Public Class DBManagerProcurement
                 End If
             Next
             ' All rows commit together and any failure rolls back every insert and update. Keys
-            ' already written into the table for rolled-back inserts stay in it.
+            ' written back for rolled-back inserts are reset to -1.
             Transaction.Commit()
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
+            For Each drInserted As DataRow In insertedRows
+                drInserted("ProductOrderLineFlowerFarmId") = -1
+            Next
             Throw ex
         Finally
             Conn.Close()
             Conn.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
         Return dtProductOrderLinesFlowerFarms
@@ -586,9 +591,10 @@ Partial Public Class DBManagerProcurement
 
         Dim Conn As New SqlConnection(ConnString)
         Dim Command As New SqlCommand()
-        Dim Transaction As SqlTransaction
+        Dim Transaction As SqlTransaction = Nothing
         Dim SQLQuery As New StringBuilder
         Dim tempID As Integer
+        Dim insertedRows As New List(Of DataRow)
 
         Try
             Conn.Open()
@@ -616,6 +622,7 @@ Partial Public Class DBManagerProcurement
                     tempID = Command.ExecuteScalar()
 
                     drProductOrderLinesDeliveryLocations("ProductOrderLineDeliveryLocationId") = tempID
+                    insertedRows.Add(drProductOrderLinesDeliveryLocations)
 
                     dtProductOrderLinesDeliveryLocations.AcceptChanges()
                 Else
@@ -628,17 +635,20 @@ Partial Public Class DBManagerProcurement
                     Command.ExecuteNonQuery()
                 End If
             Next
-            ' Committed as one unit; after a rollback the table may still hold keys from inserts
-            ' that were undone.
+            ' Committed as one unit; after a rollback rows from inserts that were undone get -1
+            ' back as their key.
             Transaction.Commit()
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
+            For Each drInserted As DataRow In insertedRows
+                drInserted("ProductOrderLineDeliveryLocationId") = -1
+            Next
             Throw ex
         Finally
             Conn.Close()
             Conn.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
         Return dtProductOrderLinesDeliveryLocations
