@@ -48,13 +48,13 @@ Inherits DBManagerCommon
 
       objTrans.Commit()
     Catch ex As Exception
-      objTrans.Rollback()
+      If objTrans IsNot Nothing Then objTrans.Rollback()
       Throw ex
     Finally
       Connection.Close()
       Connection.Dispose()
       Command.Dispose()
-      objTrans.Dispose()
+      If objTrans IsNot Nothing Then objTrans.Dispose()
     End Try
   End Sub
 
@@ -159,13 +159,13 @@ Inherits DBManagerCommon
 
       objTrans.Commit()
     Catch ex As Exception
-      objTrans.Rollback()
+      If objTrans IsNot Nothing Then objTrans.Rollback()
       Throw ex
     Finally
       Connection.Close()
       Connection.Dispose()
       Command.Dispose()
-      objTrans.Dispose()
+      If objTrans IsNot Nothing Then objTrans.Dispose()
     End Try
   End Sub
 
@@ -205,13 +205,13 @@ Inherits DBManagerCommon
 
       objTrans.Commit()
     Catch ex As Exception
-      objTrans.Rollback()
+      If objTrans IsNot Nothing Then objTrans.Rollback()
       Throw ex
     Finally
       Connection.Close()
       Connection.Dispose()
       Command.Dispose()
-      objTrans.Dispose()
+      If objTrans IsNot Nothing Then objTrans.Dispose()
     End Try
 
     ' True is returned only after a commit. Any failure rethrows instead of returning False.
@@ -321,13 +321,13 @@ Inherits DBManagerCommon
 
       objTrans.Commit()
     Catch ex As Exception
-      objTrans.Rollback()
+      If objTrans IsNot Nothing Then objTrans.Rollback()
       Throw ex
     Finally
       Connection.Close()
       Connection.Dispose()
       Command.Dispose()
-      objTrans.Dispose()
+      If objTrans IsNot Nothing Then objTrans.Dispose()
     End Try
   End Sub
 
@@ -369,13 +369,13 @@ Inherits DBManagerCommon
       objTrans.Commit()
       Return True
     Catch ex As Exception
-      objTrans.Rollback()
+      If objTrans IsNot Nothing Then objTrans.Rollback()
       Return False
     Finally
       Connection.Close()
       Connection.Dispose()
       Command.Dispose()
-      objTrans.Dispose()
+      If objTrans IsNot Nothing Then objTrans.Dispose()
     End Try
   End Function
 
