@@ -32,7 +32,7 @@ Partial Public Class DBManagerProcurement
         Try
             Count = Command.ExecuteScalar()
         Catch ex As Exception
-            Count = 0
+            Throw
         End Try
 
         If Count = 0 Then
@@ -103,7 +103,7 @@ Partial Public Class DBManagerProcurement
             Next
 
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             Conn.Close()
             Conn.Dispose()
