@@ -152,7 +152,7 @@ Partial Public Class DBManagerProcurement
                             sb.Append(", Stems = " & FormatSQLString(CType(line.Stems, Object)))
                             sb.Append(", CostUnit = " & FormatSQLString(CType(line.CostUnit, Object)))
                             sb.Append(", CostPerUnit = " & FormatSQLString(CType(line.CostPerUnit, Object)))
-                            sb.Append(", RelatedLineId = " & FormatSQLString(CType(line.RelatedLineId, Object)))
+                            sb.Append(", RelatedLineId = " & IIf(line.RelatedLineId <> -1, FormatSQLString(CType(line.RelatedLineId, Object)), "NULL"))
                             ' For FOBLocationId, 0 (not -1) means "none" and is stored as
                             ' NULL.
                             sb.Append(", FOBLocationId = " & IIf(line.FOBLocationId = 0, "NULL", FormatSQLString(CType(line.FOBLocationId, Object))))
@@ -361,12 +361,12 @@ Partial Public Class DBManagerProcurement
             ' The exception is not rethrown. Callers learn of a failed save only from the
             ' Nothing return value.
             UpdatedFlowerPurchaseOrder = Nothing
-            SqlTrans.Rollback()
+            If SqlTrans IsNot Nothing Then SqlTrans.Rollback()
         Finally
             ' Runs on both success and failure, so the connection is always closed and
             ' disposed.
             SqlConn.Close()
-            SqlTrans.Dispose()
+            If SqlTrans IsNot Nothing Then SqlTrans.Dispose()
             SqlCmd.Dispose()
             SqlConn.Dispose()
         End Try
