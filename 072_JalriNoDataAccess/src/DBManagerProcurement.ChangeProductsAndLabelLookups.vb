@@ -189,12 +189,12 @@ Partial Public Class DBManagerProcurement
 
             sqlQuery = "SELECT LineId FROM tblFarmLines WHERE SubLineId = " + SubLineId.ToString
             Command.CommandText = sqlQuery
-            ' Returns 0 when no row matches or the query fails. Callers then carry on with LineId
-            ' 0.
+            ' Returns 0 when no row matches. A failed query throws to the caller, so a transaction
+            ' using this command can roll back.
             Result = Command.ExecuteScalar()
 
         Catch ex As Exception
-
+            Throw
         End Try
         Return Result
 
