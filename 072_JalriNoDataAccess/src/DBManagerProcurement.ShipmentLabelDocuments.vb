@@ -376,12 +376,12 @@ Partial Public Class DBManagerProcurement
             strQuery = "SELECT BoxCode FROM tblProductOrderLines WHERE POLineId = " & POLineId.ToString()
             Command.CommandText = strQuery
 
-            ' No matching row makes ExecuteScalar return Nothing, and the resulting exception is
-            ' caught, so a missing line, a null BoxCode and a failed query all return "". The
+            ' No matching row makes ExecuteScalar return Nothing, which becomes "", so a missing
+            ' line and a null BoxCode both return "". A failed query is passed to the caller. The
             ' caller's CommandText is overwritten, and its connection and transaction are used.
-            strBoxCode = Command.ExecuteScalar().ToString().Trim()
+            strBoxCode = System.Convert.ToString(Command.ExecuteScalar()).Trim()
         Catch ex As Exception
-            strBoxCode = ""
+            Throw
         End Try
         Return strBoxCode
     End Function
@@ -393,11 +393,11 @@ Partial Public Class DBManagerProcurement
             strQuery = "SELECT BoxCode FROM tblFlowerOrderLines WHERE POLineId = " & POLineId.ToString()
             Command.CommandText = strQuery
 
-            ' No matching row, a null BoxCode and a failed query all return "" here. The caller's
-            ' CommandText is replaced.
-            strBoxCode = Command.ExecuteScalar().ToString().Trim()
+            ' No matching row and a null BoxCode both return "" here. A failed query is passed to
+            ' the caller. The caller's CommandText is replaced.
+            strBoxCode = System.Convert.ToString(Command.ExecuteScalar()).Trim()
         Catch ex As Exception
-            strBoxCode = ""
+            Throw
         End Try
         Return strBoxCode
     End Function
