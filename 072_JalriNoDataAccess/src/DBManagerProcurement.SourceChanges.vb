@@ -76,7 +76,7 @@ Partial Public Class DBManagerProcurement
                 tran.Commit()
             Catch ex As Exception
                 '  There was an error. Rollback transaction
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
                 ReturnValue = False
                 Throw ex
             Finally
@@ -84,7 +84,7 @@ Partial Public Class DBManagerProcurement
                 cn.Close()
                 cn.Dispose()
                 .Dispose()
-                tran.Dispose()
+                If tran IsNot Nothing Then tran.Dispose()
             End Try
         End With
 
@@ -151,7 +151,7 @@ Partial Public Class DBManagerProcurement
                 tran.Commit()
             Catch ex As Exception
                 '  There was an error. Rollback transaction
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
                 ReturnValue = -1
                 Throw ex
             Finally
@@ -159,7 +159,7 @@ Partial Public Class DBManagerProcurement
                 cn.Close()
                 cn.Dispose()
                 .Dispose()
-                tran.Dispose()
+                If tran IsNot Nothing Then tran.Dispose()
             End Try
         End With
 
@@ -377,14 +377,14 @@ Partial Public Class DBManagerProcurement
 
         Dim ReturnValue As New List(Of JalriNo.Common.BusinessEntities.EventLogItem)
         Dim FlowerOrderShipmentLinesDT As New DataTable
-        Dim POLineIdList As String
+        Dim POLineIdList As String = ""
         Dim IntegrationCodesDT As New DataTable
         FlowerOrderShipmentLinesDT = GetThinFlowerOrderShipmentLinesDataTable(FlowerOrderShipmentId, Nothing)
         For Each DR As DataRow In FlowerOrderShipmentLinesDT.Rows
             POLineIdList &= DR.Item("POLineId").ToString & ","
         Next
         POLineIdList = POLineIdList.ToString.TrimEnd(","c)
-        IntegrationCodesDT = GetIntegrationProductOrderLines(POLineIdList)
+        If POLineIdList <> "" Then IntegrationCodesDT = GetIntegrationProductOrderLines(POLineIdList)
         For Each DR As DataRow In IntegrationCodesDT.Rows
             Dim StrValue As String = ""
             Dim RecipeId As Integer
@@ -494,7 +494,7 @@ Partial Public Class DBManagerProcurement
                 tran.Commit()
             Catch ex As Exception
                 '  There was an error. Rollback transaction
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
                 ReturnValue = False
                 Throw ex
             Finally
@@ -502,7 +502,7 @@ Partial Public Class DBManagerProcurement
                 cn.Close()
                 cn.Dispose()
                 .Dispose()
-                tran.Dispose()
+                If tran IsNot Nothing Then tran.Dispose()
             End Try
         End With
 
