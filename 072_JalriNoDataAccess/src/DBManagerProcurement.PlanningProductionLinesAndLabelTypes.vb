@@ -191,7 +191,7 @@ Partial Public Class DBManagerProcurement
                                 cmdText = cmdText & dr("OrderLineId").ToString() & ","
                                 cmdText = cmdText & dr("ProductionPlanningOrderId").ToString() & ","
                                 cmdText = cmdText & "1" & ","
-                                cmdText = cmdText & dr("Units").ToString() & ","
+                                cmdText = cmdText & dr("Units").ToString().Replace(",", ".") & ","
                                 cmdText = cmdText & OthersBoxes.ToString() & ","
                                 cmdText = cmdText & " GETDATE(),"
                                 cmdText += FormatSQLString(dr("CreatedBy")) + ","
@@ -230,12 +230,12 @@ Partial Public Class DBManagerProcurement
                                     Else
                                         cmdText = cmdText & " NULL" & ","
                                     End If
-                                    cmdText = cmdText & dr2("Stems").ToString() & ","
+                                    cmdText = cmdText & dr2("Stems").ToString().Replace(",", ".") & ","
                                     cmdText = cmdText & "GETDATE()" & ","
                                     cmdText += FormatSQLString(dr2("CreatedBy")) + ","
                                     cmdText = cmdText & "0" & ","
                                     cmdText = cmdText & dr2("SequenceNumber").ToString() & ","
-                                    cmdText = cmdText & dr2("Bunches").ToString() & ")"
+                                    cmdText = cmdText & dr2("Bunches").ToString().Replace(",", ".") & ")"
                                     Command.CommandText = cmdText
                                     Command.ExecuteNonQuery()
                                 Next
@@ -262,14 +262,14 @@ Partial Public Class DBManagerProcurement
 
             Transact.Commit()
         Catch ex As Exception
-            Transact.Rollback()
+            If Transact IsNot Nothing Then Transact.Rollback()
             Result = False
             Throw ex
         Finally
             SqlConnection1.Close()
             SqlConnection1.Dispose()
             Command.Dispose()
-            Transact.Dispose()
+            If Transact IsNot Nothing Then Transact.Dispose()
         End Try
         Return Result
     End Function
