@@ -216,7 +216,7 @@ Partial Public Class DBManagerProcurement
         SaleOrderLineBoxes = saleOrderBoxes
 
         SQL = ""
-        SQL = " SELECT SUM(Boxes) FROM tblFarmLines WHERE LineId = " & FarmOrderLine.LineId.ToString & " AND VendorId IS NOT NULL"
+        SQL = " SELECT ISNULL(SUM(Boxes), 0) FROM tblFarmLines WHERE LineId = " & FarmOrderLine.LineId.ToString & " AND VendorId IS NOT NULL"
         Command.CommandText = SQL
         farmOrderLineBoxes = CInt(Command.ExecuteScalar())
 
@@ -639,6 +639,7 @@ Partial Public Class DBManagerProcurement
                 ListIdPendingBoxes.Add(New KeyValuePair(Of Integer, Integer)(CInt(dreader("SubLineId")), CInt(dreader("PendingBoxes"))))
             End While
         Catch ex As Exception
+            Throw
         Finally
             If Not dreader Is Nothing Then
                 If Not dreader.IsClosed Then
@@ -682,8 +683,15 @@ Partial Public Class DBManagerProcurement
         ' All ids go to the procedure as one string.
         sqlCmd.Parameters.AddWithValue("@FlowerOrderShipmentsId", FlowerOrderShipmentIds.ToString)
 
-        sqlAdp.SelectCommand = sqlCmd
-        sqlAdp.Fill(dt)
+        Try
+            sqlAdp.SelectCommand = sqlCmd
+            sqlAdp.Fill(dt)
+        Finally
+            sqlConnect.Close()
+            sqlAdp.Dispose()
+            sqlCmd.Dispose()
+            sqlConnect.Dispose()
+        End Try
 
 
         Return dt
