@@ -147,7 +147,7 @@ Partial Public Class DBManagerProcurement
         SQLcmd = "UPDATE tblFarmLines SET"
         SQLcmd &= " Boxes = " & Boxes.ToString
         SQLcmd &= ", Pack = " & Pack.ToString
-        SQLcmd &= ", Cost = " & Cost.ToString
+        SQLcmd &= ", Cost = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
         SQLcmd &= ", BoxCode = @BoxCode"
         SQLcmd &= " WHERE SubLineId = " & SubLineId.ToString
 
@@ -191,7 +191,7 @@ Partial Public Class DBManagerProcurement
 
         If VendorId > 0 Then
             SQLcmd = "UPDATE tblFarmLines SET VendorId = " & VendorId.ToString
-            SQLcmd &= ", DateAssigned = '" & DateAssigned.ToString & "', AssignedBy = @AssignedBy "
+            SQLcmd &= ", DateAssigned = '" & DateAssigned.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', AssignedBy = @AssignedBy "
             SQLcmd &= " WHERE SubLineId IN (" & FarmLines & ")"
             Command.Parameters.AddWithValue("@AssignedBy", AssignedBy.Trim)
         Else
@@ -432,11 +432,11 @@ Partial Public Class DBManagerProcurement
             Next
             tran.Commit()
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             command.Dispose()
             sqlConnection.Dispose()
         End Try
