@@ -248,9 +248,9 @@ Partial Public Class DBManagerProcurement
             End While
 
         Catch ex As Exception
-            ' Any failure, including one in a single line, returns Nothing rather than a partial
-            ' list. Callers must check for Nothing.
-            POLines = Nothing
+            ' Any failure, including one in a single line, is passed to the caller rather than
+            ' returning a partial list.
+            Throw
         Finally
             ' The reader is closed before its connection.
             If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then
