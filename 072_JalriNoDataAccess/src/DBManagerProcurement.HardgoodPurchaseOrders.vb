@@ -265,11 +265,11 @@ Partial Public Class DBManagerProcurement
             Next
             Tran.Commit()
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            Tran.Dispose()
+            If Tran IsNot Nothing Then Tran.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
