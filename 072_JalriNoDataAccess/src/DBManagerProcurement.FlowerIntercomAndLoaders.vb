@@ -17,7 +17,7 @@ Partial Public Class DBManagerProcurement
     Public Function InsertFlowerPOIntercom(ByVal PurchaseOrder As FlowerPurchaseOrder, ByVal Company As ThinCompany) As FlowerPurchaseOrder
         Dim SQLconnect As New SqlConnection(ConnString)
         Dim SQLCommand As New SqlCommand
-        Dim Transaction As SqlTransaction
+        Dim Transaction As SqlTransaction = Nothing
         Dim Query As String
         Dim NewPurchaseOrder As New FlowerPurchaseOrder
         Dim POId As Integer
@@ -148,10 +148,15 @@ Partial Public Class DBManagerProcurement
 
             Transaction.Commit()
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then
+                Transaction.Rollback()
+            End If
+            Throw
         Finally
             SQLconnect.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then
+                Transaction.Dispose()
+            End If
             SQLCommand.Dispose()
             SQLconnect.Dispose()
         End Try
