@@ -66,6 +66,7 @@ Partial Public Class DBManagerProcurement
             i = i + 1
         Catch be As Exception
             Dim backgroundEx As Exception = be
+            i = attempts
             ' Up to three retries follow the first failure, with 2 seconds between them, so
             ' one order is tried at most four times.
             While success = False AndAlso numberOfAttempts < 3
@@ -146,11 +147,11 @@ Partial Public Class DBManagerProcurement
             tran.Commit()
 
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
