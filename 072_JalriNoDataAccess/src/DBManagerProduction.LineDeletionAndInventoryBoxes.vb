@@ -78,6 +78,7 @@ Partial Public Class DBManagerProduction
         Dim strSQL As String
         Dim aux As String
         Dim Boxes As Object
+        Dim RemovedBoxes As Object
         Dim cont As Integer = 0
 
         Dim planningorderline As New ProductionPlanningOrderLine
@@ -93,14 +94,17 @@ Partial Public Class DBManagerProduction
         Try
             If aux <> "" Then
                 aux = aux.Remove(aux.Length - 1, 1)
+                strSQL = " SELECT ISNULL(SUM(Boxes),0) FROM [tblProductionPlanningOrderLines] WHERE ProductionPlanningOrderLineId NOT IN (" & aux & ") AND ProductionPlanningOrderId = " & ProductionPlanningOrder.Id.ToString & " AND ProductionPlanningOrderBatchId = " & ProductionPlanningOrderBatchId.ToString
+                Command.CommandText = strSQL
+                RemovedBoxes = Command.ExecuteScalar()
                 strSQL = " DELETE [tblProductionPlanningOrderLines] WHERE ProductionPlanningOrderLineId NOT IN (" & aux & ") AND ProductionPlanningOrderId = " & ProductionPlanningOrder.Id.ToString
                 Command.CommandText = strSQL
                 Command.ExecuteNonQuery()
-                ' Only the remaining lines of the given batch count. With lines of 3 and 4 boxes
-                ' in it, 7 is subtracted from the batch's stored Boxes.
+                ' Only the remaining lines of the given batch decide whether it is kept. Removed
+                ' lines of 3 and 4 boxes in it subtract 7 from the batch's stored Boxes.
                 Boxes = ProductionPlanningOrder.ProductionPlanningOrderLines.Where(Function(planning As ProductionPlanningOrderLine) planning.ProductionPlanningOrderBatchId = ProductionPlanningOrderBatchId).Select(Function(planning) planning.Boxes).Sum()
                 If Boxes > 0 Then
-                    strSQL = " UPDATE [tblProductionPlanningOrdersBatch] SET Boxes = Boxes - " & CInt(Boxes).ToString & " WHERE ProductionPlanningOrderBatchId = " & ProductionPlanningOrderBatchId.ToString
+                    strSQL = " UPDATE [tblProductionPlanningOrdersBatch] SET Boxes = Boxes - " & CInt(RemovedBoxes).ToString & " WHERE ProductionPlanningOrderBatchId = " & ProductionPlanningOrderBatchId.ToString
                     Command.CommandText = strSQL
                     Command.ExecuteNonQuery()
                 Else
@@ -123,6 +127,9 @@ Partial Public Class DBManagerProduction
             Else
                 'Eliminar el encabezado de la orden de producción cuando ya no tiene contenidos. 
                 'Si no por alguna razón los contenidos son 0 al momento de cargar una OP el link de OP llenando solo la línea, no llevará a la OP previamente creada
+                strSQL = " DELETE [tblProductionPlanningOrderLines] WHERE ProductionPlanningOrderId = " & ProductionPlanningOrder.Id.ToString
+                Command.CommandText = strSQL
+                Command.ExecuteNonQuery()
                 strSQL = " DELETE [tblProductionPlanningOrdersBatch] WHERE ProductionPlanningOrderId = " & ProductionPlanningOrder.Id.ToString
                 ' Batches are removed before the header row they refer to through
                 ' ProductionPlanningOrderId.
@@ -437,10 +444,10 @@ Partial Public Class DBManagerProduction
         Dim strSQL As String = ""
         ' Unlike the active list, finished orders are included, but only orders with at least one
         ' employee. Single quotes in the dates are doubled before they go into the literals. The
-        ' range runs from 00:00 of the first day to 23:59 of the last, so anything after 23:59:00
-        ' on the last day is left out.
+        ' range runs from 00:00 of the first day up to, but not including, 00:00 of the day after
+        ' the last, so the whole last day is included.
         strSQL = "SELECT * FROM tblProductionWorkOrders WHERE NumberOfEmployees > 0 AND ProductionGroup IS NOT NULL AND (DateAssigned IS NOT NULL)" &
-                                                                                " AND DateAssigned BETWEEN '" & InitialDate.ToString.Replace("'", "''") & " 00:00' AND '" & FinalDate.ToString.Replace("'", "''") & " 23:59'"
+                                                                                " AND DateAssigned >= '" & InitialDate.ToString.Replace("'", "''") & " 00:00' AND DateAssigned < DATEADD(day, 1, '" & FinalDate.ToString.Replace("'", "''") & " 00:00')"
         Dim Dr As DataTable = Me.GetDataTable(strSQL)
         Return Dr
     End Function
@@ -488,15 +495,18 @@ Partial Public Class DBManagerProduction
             While sqlreader.Read()
                 resultas = LoadThinProductionWorkOrderLineDATE(sqlreader)
             End While
-
+            Dim date1 As String = resultas(1)
+            Dim datepart1 As String = resultas(0)
+            ' The reader is closed before q runs because both commands share Conn, and a connection
+            ' takes no other command while a reader is open unless MARS is enabled.
+            sqlreader.Close()
         Catch ex As Exception
-
+            If sqlreader IsNot Nothing Then sqlreader.Close()
+            q.Connection.Close()
+            q.Connection.Dispose()
+            q.Dispose()
+            Throw ex
         End Try
-        Dim date1 As String = resultas(1)
-        Dim datepart1 As String = resultas(0)
-        ' The reader is closed before q runs because both commands share Conn, and a connection
-        ' takes no other command while a reader is open unless MARS is enabled.
-        sqlreader.Close()
 
 
         Try
