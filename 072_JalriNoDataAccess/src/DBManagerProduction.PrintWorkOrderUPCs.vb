@@ -64,11 +64,19 @@ Partial Public Class DBManagerProduction
             Loop
 
         Catch ex As Exception
+            conn.Close()
+            Throw
         End Try
         ' Index 1 is taken as the finished date and index 0 as the assigned date. If no row
         ' was read the list is empty and Item throws ArgumentOutOfRangeException.
-        FechaFinalizar = DateFinished.Item(1)
-        FechaAsignar = DateFinished.Item(0)
+        Try
+            FechaFinalizar = DateFinished.Item(1)
+            FechaAsignar = DateFinished.Item(0)
+        Catch ex As ArgumentOutOfRangeException
+            reader.Close()
+            conn.Close()
+            Throw
+        End Try
         ' The reader must be closed before cmd2 is used again, because a connection holds only
         ' one open reader unless multiple active result sets are enabled.
         reader.Close()
@@ -119,6 +127,7 @@ Partial Public Class DBManagerProduction
 
             Try
                 FullCustomerNameValue = cmd.ExecuteScalar()
+                If FullCustomerNameValue Is Nothing Then FullCustomerNameValue = ""
             Catch ex As Exception
                 ' A failed query leaves an empty string, which Split turns into a list holding
                 ' one empty entry.
