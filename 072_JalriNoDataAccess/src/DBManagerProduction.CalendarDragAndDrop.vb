@@ -135,6 +135,13 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                             End If
                         End If
 
+                        Sql = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateAssigned <= " + FormatSQLString(FirstDate) + " AND DateFinished >= " + FormatSQLString(LastDate)
+                        Sql += " AND ProductionWorkOrderId <> " & ProductionWorkOrderId.ToString() & " AND EmployeeId = " & EmployeeId.ToString()
+                        oCommand.CommandText = Sql
+                        If CInt(oCommand.ExecuteScalar()) > 0 Then
+                            Throw New Exception("Error: Work order cannot be changed because there is and employee(" & ProductionWorkOrderEmployee.Employee.Name.ToString & ") that has worked time in this interval.")
+                        End If
+
                         'Updating Emmployee dates
                         UpdateDatesInProductionWorkOrder(ProductionWorkOrder, EmployeeId, FirstDate, LastDate, oCommand)
                     Else
@@ -194,16 +201,16 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
 
         Finally
 
-            ' oCommand is disposed here even when it is the caller's ContextCommand.
+            ' oCommand is disposed here only when this method created it.
             oConn.Close()
 
             If (ContextCommand Is Nothing) Then
                 oTran.Dispose()
+                oCommand.Dispose()
             End If
 
 
             oConn.Dispose()
-            oCommand.Dispose()
 
         End Try
 
@@ -255,13 +262,12 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
     End Function
 
     ''' <summary>
-    ''' Any failure in the query or the parse leaves the function's default value, 0, which
-    ''' reads the same as no overlap.
+    ''' Any failure in the query or the parse is passed on to the caller.
     ''' </summary>
     Public Function GetNumbersOfIntervalsInDateAssigned(FirstDate As DateTime, LastDate As DateTime, ProductionWorkOrderId As Integer, EmployeeId As Integer, ByRef Command As SqlCommand) As Integer
 
         Try
-            Dim SQL As String = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateAssigned BETWEEN '" & FirstDate & "' AND '" & LastDate & "'"
+            Dim SQL As String = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateAssigned BETWEEN " + FormatSQLString(FirstDate) + " AND " + FormatSQLString(LastDate)
             SQL += " AND ProductionWorkOrderId <> " & ProductionWorkOrderId.ToString() & " AND EmployeeId = " & EmployeeId.ToString()
 
             Command.CommandText = SQL
@@ -271,19 +277,19 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
             Return GetNumbersOfIntervalsInDateAssigned
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
 
     ''' <summary>
-    ''' Any failure leaves the default value 0, the same as in
+    ''' Any failure is passed on to the caller, the same as in
     ''' GetNumbersOfIntervalsInDateAssigned.
     ''' </summary>
     Public Function GetNumbersOfIntervalsInDateFinished(FirstDate As DateTime, LastDate As DateTime, ProductionWorkOrderId As Integer, EmployeeId As Integer, ByRef Command As SqlCommand) As Integer
 
         Try
-            Dim SQL As String = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateFinished BETWEEN '" & FirstDate & "' AND '" & LastDate & "'"
+            Dim SQL As String = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateFinished BETWEEN " + FormatSQLString(FirstDate) + " AND " + FormatSQLString(LastDate)
             SQL += " AND ProductionWorkOrderId <> " & ProductionWorkOrderId.ToString() & " AND EmployeeId = " & EmployeeId.ToString()
 
             Command.CommandText = SQL
@@ -293,7 +299,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
             Return GetNumbersOfIntervalsInDateFinished
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -582,7 +588,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                     Else
 
                         ' The finish moved later or stayed the same. The new finish must not
-                        ' pass the latest start of this employee's other orders that begin
+                        ' pass the earliest start of this employee's other orders that begin
                         ' after this row starts.
                         For Each ProductionWorkOrderEmployee In ProductionWorkOrder.Employees
 
@@ -591,7 +597,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
 
                             'Checking if there is a product with dateAssigned after the employee's dateAssigned
                             'throw exception telling that the workorder can not be updated because the dates overlap product dates
-                            Sql = " SELECT MAX(DateAssigned) AS DateAssigned FROM tblProductionWorkOrderEmployees "
+                            Sql = " SELECT MIN(DateAssigned) AS DateAssigned FROM tblProductionWorkOrderEmployees "
                             Sql += " WHERE EmployeeId = " & EmployeeId.ToString() & " AND ProductionWorkOrderId <> " & ProductionWorkOrderId.ToString()
                             Sql += " AND DateAssigned > " + FormatSQLString(ProductionWorkOrderEmployee.DateAssigned)
 
@@ -605,8 +611,8 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                                 EmployeeDateAssigned2 = Nothing
                             End Try
 
-                            ' When such an order exists and the check passes, this employee's
-                            ' finish moves even if it did not match the order's finish.
+                            ' When such an order exists, only an employee whose finish matched
+                            ' the order's finish is checked and moved, as with the start above.
                             If EmployeeDateAssigned2.HasValue Then
 
                                 Dim EmployeeDateAssignedValue As DateTime = EmployeeDateAssigned2.Value
@@ -615,11 +621,12 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                                 ' A difference of 0 is allowed. For example, if another order
                                 ' starts at 15:00, a new finish of 15:00 passes but 15:10
                                 ' throws.
-                                If TimeDifference < 0 Or TimeDifference = 0 Then
-
-                                    UpdateEmployeeDateFinished(ProductionWorkOrderId, NewDateTime, EmployeeId, oCommand)
-                                Else
-                                    Throw New Exception("Error: Work order finsih time cannot be changed because there is and employee(" & ProductionWorkOrderEmployee.Employee.Name.ToString & ") that has worked time in this interval.")
+                                If ProductionWorkOrder.DateFinished = ProductionWorkOrderEmployee.DateFinished Then
+                                    If TimeDifference < 0 Or TimeDifference = 0 Then
+                                        UpdateEmployeeDateFinished(ProductionWorkOrderId, NewDateTime, EmployeeId, oCommand)
+                                    Else
+                                        Throw New Exception("Error: Work order finsih time cannot be changed because there is and employee(" & ProductionWorkOrderEmployee.Employee.Name.ToString & ") that has worked time in this interval.")
+                                    End If
                                 End If
 
                             Else
