@@ -76,16 +76,15 @@ Partial Public Class DBManagerProduction
             'Fin
             'Inicio: Se convierte los minutos en horas y este resultado se convierte en dias
             CalculateBreakTotalInHours = CalculateBreakTotalInMinutes / 60
-            ' Minutes become a day count here. 1800 minutes is 30 hours, or 1.25 days.
-            ' Convert.ToInt32 rounds that to 1, which is not a multiple of 24, so it becomes 2
-            ' days: a first day and a last day. Equal or reversed dates give 0 or fewer days,
-            ' so the loop never runs and the break stays 0.
+            ' The day count comes from the calendar dates the order spans. An order from 22:00
+            ' to 04:00 the next day spans 2 days: a first day and a last day. Equal or reversed
+            ' dates give 0 or fewer days, so the loop never runs and the break stays 0.
             TotalDay = System.Convert.ToInt32(CalculateBreakTotalInHours / 24)
             CalculateBreakTotalInHours = CalculateBreakTotalInHours / 24
             'Fin
             'Inicio: Determina el total de dias
-            If CalculateBreakTotalInHours > 0 And CalculateBreakTotalInHours <= 1 Then
-                TotalDay = 1
+            If CalculateBreakTotalInHours > 0 Then
+                TotalDay = DateFinished.Date.Subtract(DateAssigned.Date).Days + 1
             Else
                 If TotalDay Mod 24 = 0 Then
                     TotalDay = TotalDay
@@ -286,6 +285,8 @@ Partial Public Class DBManagerProduction
                             ' an employee who worked 240 minutes a share of 15. Employees
                             ' missing either date get 0.
                             BreakMinutes = (ProductionWorkOrderEmployeeTotalInMinutes / CalculateBreakTotalInMinutes) * BreakApplyInWorkOrder
+                        Else
+                            BreakMinutes = 0
                         End If
                         ' TotalBreakMinutes is the sum of the employee shares. It is stored
                         ' apart from the order's own BreakMinutes and is reset after each
@@ -314,6 +315,7 @@ Partial Public Class DBManagerProduction
                     TotalBreakMinutes = Nothing
                 Else
                     ListOfProductionWorkOrderAssigned.Add(ProductionWorkOrderId)
+                    Index += 1
                 End If
             Next
             Transaction.Commit()
@@ -399,7 +401,8 @@ Partial Public Class DBManagerProduction
             ' A NULL DateFinished makes CDate throw, and the catch turns that into false. An
             ' error while opening the connection is raised to the caller, because the open
             ' happens before the Try.
-            DateFinished = CDate(Command.ExecuteScalar)
+            Dim Result As Object = Command.ExecuteScalar
+            If Result IsNot Nothing Then DateFinished = CDate(Result)
         Catch ex As Exception
             DateFinished = Nothing
         Finally
@@ -426,7 +429,8 @@ Partial Public Class DBManagerProduction
             Command.CommandText = " SELECT DateAssigned FROM tblProductionWorkOrders WHERE ProductionWorkOrderId = " & ProductionWorkOrderId.ToString
             ' Reads DateAssigned. A NULL value makes CDate throw, and the catch turns that
             ' into false.
-            DateFinished = CDate(Command.ExecuteScalar)
+            Dim Result As Object = Command.ExecuteScalar
+            If Result IsNot Nothing Then DateFinished = CDate(Result)
         Catch ex As Exception
             DateFinished = Nothing
         Finally
