@@ -439,8 +439,8 @@ Partial Public Class DBManagerProduction
     Public Function GetProductionPlanningOrdersBatchDataTable(ByVal DatePlanned As Date, ByVal CustomerId As Integer, ByVal Material As POTypes, _
                                                               Optional ByVal OnlyPendingToClose As Boolean = False) As DataTable
         ' The range covers the whole planned day. CustomerId is compared with ImporterId.
-        Dim sqlQuery As String = "SELECT * FROM qryProductionPlanningOrdersBatchs WHERE DatePlanned BETWEEN '" & Format(DatePlanned, "MM/dd/yyyy") & " 00:00' AND '" & _
-            Format(DatePlanned, "MM/dd/yyyy") & " 23:59'  AND ImporterId = " & CustomerId.ToString
+        Dim sqlQuery As String = "SELECT * FROM qryProductionPlanningOrdersBatchs WHERE DatePlanned >= '" & Format(DatePlanned, "MM/dd/yyyy") & " 00:00' AND DatePlanned < '" & _
+            Format(DatePlanned.Date.AddDays(1), "MM/dd/yyyy") & " 00:00'  AND ImporterId = " & CustomerId.ToString
 
         ' Both materials add the same open-batch filter. Any other material throws, but only
         ' when OnlyPendingToClose is set.
