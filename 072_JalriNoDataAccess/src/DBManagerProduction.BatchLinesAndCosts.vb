@@ -45,10 +45,11 @@ Partial Public Class DBManagerProduction
                 lstProductionPlanningOrder.Add(oProductionPlanningOrderLine)
             End While
         Catch ex As Exception
-            ' An exception during the read leaves the list with only the lines read before it, and
-            ' that partial list is still returned.
+            ' An exception during the read closes the connection and is rethrown, so no partial
+            ' list is returned.
             oCmd.Connection.Close()
             oCmd.Connection.Dispose()
+            Throw ex
         Finally
             If oCmd.Connection.State = ConnectionState.Open Then
                 oCmd.Connection.Close()
@@ -342,13 +343,13 @@ Partial Public Class DBManagerProduction
             oRetval = True
         Catch ex As Exception
             oRetval = False
-            t.Rollback()
+            If t IsNot Nothing Then t.Rollback()
             ' After the rollback the exception is rethrown, so callers see the exception rather
             ' than a False return.
             Throw ex
         Finally
             oCn.Close()
-            t.Dispose()
+            If t IsNot Nothing Then t.Dispose()
             oCmd.Dispose()
             oCn.Dispose()
         End Try
@@ -391,7 +392,7 @@ Partial Public Class DBManagerProduction
             SQL = " SELECT tblProductionPlanningOrderLines.ReferenceLineId, ISNULL(SUM(ISNULL(tblProductionUnitsTracking.Units, 0)),0) AS Units " & _
                    " FROM tblProductionUnitsTracking INNER JOIN tblProductionPlanningOrderLines ON tblProductionUnitsTracking.ProductionPlanningOrderLineId = tblProductionPlanningOrderLines.ProductionPlanningOrderLineId " & _
                    " INNER JOIN tblProductionPlanningOrders ON tblProductionPlanningOrders.ProductionPlanningOrderId = tblProductionPlanningOrderLines.ProductionPlanningOrderId " & _
-                   " WHERE tblProductionPlanningOrders.DatePlanned BETWEEN '" & Format(ManufacturingDate, "MM/dd/yyyy") & " 00:00' AND '" & Format(ManufacturingDate, "MM/dd/yyyy") & " 23:59' GROUP BY tblProductionPlanningOrderLines.ReferenceLineId"
+                   " WHERE tblProductionPlanningOrders.DatePlanned >= '" & ManufacturingDate.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblProductionPlanningOrders.DatePlanned < '" & ManufacturingDate.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' GROUP BY tblProductionPlanningOrderLines.ReferenceLineId"
             Return GetDataTable(SQL)
 
         Catch ex As Exception
