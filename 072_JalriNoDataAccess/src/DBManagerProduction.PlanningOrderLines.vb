@@ -506,7 +506,7 @@ Partial Public Class DBManagerProduction
                 boxesProductionPlanningOrderLine = CType(cmd.ExecuteScalar, Integer)
 
 
-                If existsManufactureProductionPlanning <> 1 Then
+                If existsManufactureProductionPlanning <> 0 Then
 
                     ' Existing manufacture rows are marked deleted with a timestamp rather than
                     ' removed. The log then records the old box count as OldValue and 0 as
@@ -651,12 +651,16 @@ Partial Public Class DBManagerProduction
             Status = True
 
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then
+                transaction.Rollback()
+            End If
             Status = False
             Throw ex
         Finally
             Conn.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then
+                transaction.Dispose()
+            End If
             cmd.Dispose()
             Conn.Dispose()
         End Try
