@@ -85,14 +85,14 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             _CommitedTransaction = False
             Throw ex
         Finally
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
         Return _CommitedTransaction
     End Function
@@ -104,7 +104,7 @@ Partial Public Class DBManagerProduction
     ''' </summary>
     Protected Function ValidateProductionPlanningOrderLinesBoxes(ByVal OrderLineId As Integer, ByVal ScenarioId As Integer, ByRef Command As SqlCommand) As Boolean
         Dim SQL As String
-        SQL = " Select SUM(Boxes) FROM tblProductionPlanningOrderLines WHERE OrderLineId = " & OrderLineId.ToString() & " And Status = 1 And ScenarioId = " & ScenarioId.ToString()
+        SQL = " Select ISNULL(SUM(Boxes), 0) FROM tblProductionPlanningOrderLines WHERE OrderLineId = " & OrderLineId.ToString() & " And Status = 1 And ScenarioId = " & ScenarioId.ToString()
         Command.CommandText = SQL
         Dim TotalBoxesPlanned As Integer = CInt(Command.ExecuteScalar())
 
@@ -169,7 +169,7 @@ Partial Public Class DBManagerProduction
                 ' The sum must be read before the rows are zeroed below, or 0 would be added to
                 ' BoxesRejected. For example, rows holding 3 and 4 boxes on a line with
                 ' BoxesRejected 2 leave it at 9.
-                SQL = " Select SUM(Boxes) FROM tblProductionPlanningOrderLines WHERE OrderLineId = " & OrderLineId.ToString()
+                SQL = " Select ISNULL(SUM(Boxes), 0) FROM tblProductionPlanningOrderLines WHERE OrderLineId = " & OrderLineId.ToString()
                 Command.CommandText = SQL
                 BoxesForReject = CInt(Command.ExecuteScalar())
 
@@ -198,14 +198,14 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             _CommitedTransaction = False
             Throw ex
         Finally
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
         Return _CommitedTransaction
     End Function
@@ -448,14 +448,14 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             _CommitedTransaction = False
             Throw ex
         Finally
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
         Return _CommitedTransaction
     End Function
@@ -638,13 +638,13 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
     End Sub
