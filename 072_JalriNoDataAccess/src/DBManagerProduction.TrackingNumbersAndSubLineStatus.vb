@@ -70,13 +70,13 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
             Con.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
     End Sub
 
@@ -169,13 +169,13 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
             Con.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
     End Sub
 
@@ -217,13 +217,13 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
             Con.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
     End Sub
@@ -270,7 +270,7 @@ Partial Public Class DBManagerProduction
                 ' PO numbers are compared as bytes, so a value that differs only in letter
                 ' case does not match. Weight must also match, so sublines of one PO with
                 ' different weights are told apart by the Weigth column of the input row.
-                SQLStmt += " WHERE CAST(PONumber AS VARBINARY(1000))  = CAST(" + DBManagerCommon.FormatSQLString(PONumber) + " AS VARBINARY(1000)) AND Weight = " + Weigth.ToString()
+                SQLStmt += " WHERE CAST(PONumber AS VARBINARY(1000))  = CAST(" + DBManagerCommon.FormatSQLString(PONumber) + " AS VARBINARY(1000)) AND Weight = " + Weigth.ToString(Globalization.CultureInfo.InvariantCulture)
                 SQLStmt += " GROUP BY CAST(ponumber as varbinary(1000)), qryOrderSubLines.OrderSubLineId, qryOrderSubLines.Boxes "
                 dt = Me.GetDataTable(SQLStmt, Command)
                 ' For each input row at most one subline receives the tracking number: the
@@ -293,7 +293,7 @@ Partial Public Class DBManagerProduction
                                 ' neither saved nor reported back.
                                 If ((dr("TrackingNumber").ToString().Trim() <> "-0") And (dr("TrackingNumber").ToString().Trim() <> "-1") And (dr("TrackingNumber").ToString().Trim() <> "0")) Then
                                     ' validando si existe el tracking number
-                                    If (Me.ExistTrackingNumber(dr("TrackingNumber").ToString().Trim())) Then
+                                    If (Me.ExistTrackingNumber(dr("TrackingNumber").ToString().Trim(), Command)) Then
                                         listTrackingNumbersExists.Add(dr("TrackingNumber").ToString().Trim())
                                     Else
                                         Me.InsertTrackingNumbersSublines(OrderSubLineId, dr("TrackingNumber").ToString(), UserName, Command)
@@ -311,13 +311,13 @@ Partial Public Class DBManagerProduction
             Return listTrackingNumbersExists
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
             Con.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
     End Function
@@ -435,7 +435,7 @@ Partial Public Class DBManagerProduction
             End If
 
         Catch ex As Exception
-            cmd.Transaction.Rollback()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
@@ -612,13 +612,13 @@ Partial Public Class DBManagerProduction
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Con.Close()
             Con.Dispose()
             Command.Dispose()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
         End Try
 
     End Sub
@@ -696,7 +696,7 @@ Partial Public Class DBManagerProduction
         Return Result
     End Function
 
-    Private Function ExistTrackingNumber(ByVal TrackingNumber As String) As Boolean
+    Private Function ExistTrackingNumber(ByVal TrackingNumber As String, ByVal Command As SqlClient.SqlCommand) As Boolean
         Dim Sqlstmt As String
         Dim Result As New [Nullable](Of Integer)
         Dim bolResult As Boolean = False
@@ -704,7 +704,7 @@ Partial Public Class DBManagerProduction
         ' Single quotes are doubled so the value stays inside the string literal. The match is
         ' exact and covers all sublines.
         Sqlstmt = "SELECT COUNT(TrackingNumber) AS CountTrackingNumber FROM tblTrackingNumbersSublines WHERE TrackingNumber = '" + TrackingNumber.ToString().Replace("'", "''") + "'"
-        Result = GetScalar(Sqlstmt)
+        Result = GetScalar(Sqlstmt, Command)
         If (Result > 0) Then
             bolResult = True
         End If
@@ -716,7 +716,7 @@ Partial Public Class DBManagerProduction
         ' This divides the total stems of the work order by its TotalHoursWorked, and a NULL
         ' hour total gives 0. Example: one line of 10 boxes × 4 bunches × 25 stems is 1000
         ' stems, which over 8 hours gives 125.
-        Dim SQLStatement As String = " SELECT isnull((SUM(tblProductionWorkOrderLines.BoxesToProduce * StemsPerBunch * Bunches) / tblProductionWorkOrders.TotalHoursWorked),0) AS StemsPerHourPerEmployee "
+        Dim SQLStatement As String = " SELECT isnull((SUM(tblProductionWorkOrderLines.BoxesToProduce * StemsPerBunch * Bunches) / NULLIF(tblProductionWorkOrders.TotalHoursWorked, 0)),0) AS StemsPerHourPerEmployee "
         SQLStatement &= " FROM tblProductionWorkOrders"
         SQLStatement &= " INNER JOIN tblProductionWorkOrderLines ON tblProductionWorkOrders.productionWorkOrderId = tblProductionWorkOrderLines.productionWorkOrderId"
         SQLStatement &= " INNER JOIN tblOrderLines ON tblProductionWorkOrderLines.OrderLineId = tblOrderLines.LineId"
