@@ -46,7 +46,7 @@ Partial Public Class DBManagerProduction
 
         Finally
 
-            If Not rd.IsClosed Then rd.Close()
+            If rd IsNot Nothing AndAlso Not rd.IsClosed Then rd.Close()
             cnn.Close()
             cnn.Dispose()
             cmd.Dispose()
@@ -106,7 +106,7 @@ Partial Public Class DBManagerProduction
 
         Finally
 
-            rd.Close()
+            If rd IsNot Nothing Then rd.Close()
             cnn.Close()
             cnn.Dispose()
             cmd.Dispose()
@@ -250,7 +250,7 @@ Partial Public Class DBManagerProduction
 
         Finally
 
-            rd.Close()
+            If rd IsNot Nothing Then rd.Close()
             cnn.Close()
             cnn.Dispose()
             cmd.Dispose()
@@ -290,7 +290,7 @@ Partial Public Class DBManagerProduction
 
         Finally
 
-            rd.Close()
+            If rd IsNot Nothing Then rd.Close()
             cnn.Close()
             cnn.Dispose()
             cmd.Dispose()
@@ -354,7 +354,7 @@ Partial Public Class DBManagerProduction
 
         Finally
 
-            rd.Close()
+            If rd IsNot Nothing Then rd.Close()
             cnn.Close()
             cnn.Dispose()
             cmd.Dispose()
@@ -476,8 +476,8 @@ Partial Public Class DBManagerProduction
 
             ' Each row appends a new copy of the template, and the Replace calls below run
             ' over the whole accumulated text. This works only when earlier labels have no
-            ' tags left. A tag left unreplaced in an earlier copy, such as <GS1-128> outside
-            ' type 21, takes the value of a later row.
+            ' tags left. A tag left unreplaced in an earlier copy takes the value of a later
+            ' row, so type 21 clears <GS1-128> when the UPC is too short.
             strList &= Script
             ' Only for shipping label type 21 and a UPC of at least 11 characters. The check
             ' digit is computed over 13 digits: "10" plus the first 11 UPC characters. For UPC
@@ -506,6 +506,8 @@ Partial Public Class DBManagerProduction
                     UPC.Number = ""
                 End If
 
+            ElseIf Customer.ShippingLabelTypeId = 21 Then
+                strList = strList.Replace("<GS1-128>", "")
             End If
 
             ' This is one database call per box row.
