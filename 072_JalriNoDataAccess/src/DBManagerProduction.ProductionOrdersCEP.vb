@@ -411,7 +411,7 @@ Partial Public Class DBManagerProduction
                     comments1truncado2 = If(comments1.Length > 50, comments1.Substring(50, comments1.Length - 50), "")
 
 
-                    Capuchon1 = If(Capuchon2 <> "", Capuchon1, Capuchon2)
+                    Capuchon1 = If(Capuchon1 <> "", Capuchon1, Capuchon2)
                     ' When Assembly2 is empty, Assembly3 moves up into the second slot.
                     ' Capuchon3 is not written to the sheet on its own.
                     Capuchon2 = If(Capuchon2 <> "", Capuchon2, Capuchon3)
@@ -443,8 +443,9 @@ Partial Public Class DBManagerProduction
                         Dim conditions(cantvarurt, 2) As String
 
 
+                        Dim flowerConditions As List(Of FlowerRecipeCondition) = floweritems.FlowerRecipeConditions.FindAll(Function(hc As FlowerRecipeCondition) (hc.ProductComponentConditionType.ProductComponentCategory.ProductComponentType.Code = "Flower"))
                         For j As Integer = 1 To (cantvarurt + 1)
-                            Dim flower As FlowerRecipeCondition = floweritems.FlowerRecipeConditions.Find(Function(hc As FlowerRecipeCondition) (hc.ProductComponentConditionType.ProductComponentCategory.ProductComponentType.Code = "Flower"))
+                            Dim flower As FlowerRecipeCondition = If(flowerConditions.Count >= j, flowerConditions(j - 1), Nothing)
 
                             If Not IsNothing(flower) Then
 
