@@ -164,14 +164,14 @@ Partial Public Class DBManagerProduction
         Command.Transaction = myTx
         Command.CommandTimeout = 300
 
-        'DELETE tblProductionworkorderadditionaltasks ANTES DE EJECUTAR EL TRY PARA QUE BORRE LOS ANTERIORES
+        Try
+        'DELETE tblProductionworkorderadditionaltasks AL INICIO DEL TRY PARA QUE BORRE LOS ANTERIORES
         sql = " DELETE tblProductionWorkOrderAdditionalTasks WHERE ProductionWorkOrderId = " + ProductionWorkOrder.Id.ToString
         Command.CommandText = sql
         ' The delete runs on the transactional command, so a failure while inserting rolls the old
         ' rows back in as well.
         Command.ExecuteNonQuery()
 
-        Try
             For Each additionalTask In ProductionWorkOrder.AdditionalTasks
                 ' Each key is fetched through the same command, so it sees rows inserted earlier
                 ' in this transaction.
@@ -272,9 +272,8 @@ Partial Public Class DBManagerProduction
             Command.CommandText = Sql
             boxes = Integer.Parse(Command.ExecuteScalar)
         Catch ex As Exception
-            ' Any failure is reported as 0, so 0 can mean either nothing printed or a failed
-            ' query.
-            boxes = 0
+            ' Any failure is passed on to the caller, so 0 means nothing printed.
+            Throw
         End Try
         Return boxes
     End Function
