@@ -67,11 +67,11 @@ Partial Public Class DBManagerProduction
         For Each OrderLine As ProductionWorkOrderLine In ProductionWorkOrder.Lines
             ' Only lines with a programming get BOM rows.
             If (OrderLine.ProgrammingId > 0) Then
-                ' A saved line must match both the sale order line and the ProgrammingId, or
-                ' FirstOrDefault returns Nothing and reading Id throws. A merged line keeps the
+                ' A saved line is matched by the sale order line only, since lines sharing a sale
+                ' order line were merged into one saved line. A merged line keeps the
                 ' ProgrammingId of the first line in its group.
                 OrderLine.Id = RetVal.FirstOrDefault(Function(x)
-                                                         Return x.SaleOrderLine.Id = OrderLine.SaleOrderLine.Id And (x.ProgrammingId = OrderLine.ProgrammingId)
+                                                         Return x.SaleOrderLine.Id = OrderLine.SaleOrderLine.Id
                                                      End Function).Id
 
                 Command.CommandType = CommandType.Text
