@@ -118,11 +118,8 @@ Partial Public Class DBManagerProduction
         Dim cnn As New SqlConnection(Me.ConnString)
         Dim trn As SqlTransaction
         Dim cmd As New SqlCommand
-        cnn.Open()
-        trn = cnn.BeginTransaction()
         cmd.Connection = cnn
         cmd.CommandType = CommandType.Text
-        cmd.Transaction = trn
 
         '1) Obtener la orden de produccion
         productionWO = Me.GetProductionWorkOrder(ProductionWorkOrderId)
@@ -196,6 +193,9 @@ Partial Public Class DBManagerProduction
         End If
 
         If sucess = True Then
+            cnn.Open()
+            trn = cnn.BeginTransaction()
+            cmd.Transaction = trn
             Try
                 'Actulizar la orden de produccion
                 UpdateProductionWorkOrder(productionWO, cmd, False)
@@ -479,8 +479,13 @@ Partial Public Class DBManagerProduction
         End While
         ' The order needs at least one row in tblProductionWorkorderEmployees. With none, Ids
         ' stays empty and this index throws before the try block starts.
-        tmpStr = Ids(0)
         reader.Close()
+        If Ids.Count = 0 Then
+            cn.Close()
+            cn.Dispose()
+            cmd.Dispose()
+        End If
+        tmpStr = Ids(0)
 
         Try
             CommandText = ""
