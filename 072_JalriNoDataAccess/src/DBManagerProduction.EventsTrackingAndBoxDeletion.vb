@@ -21,6 +21,7 @@ Partial Public Class DBManagerProduction
         Dim cmd As New SqlCommand
         Connection.Open()
         cmd.Connection = Connection
+        Try
 
         CommandText = " SELECT DISTINCT tblProductionWorkOrders.ProductionWorkOrderId,tblProductionWorkOrders.ProductionGroupId,tblProductionWorkOrderEmployees.DateAssigned,tblProductionWorkOrderEventsTracking.ProductionWorkOrderEventsTrackingId "
         CommandText &= " FROM tblProductionWorkOrders "
@@ -78,6 +79,11 @@ Partial Public Class DBManagerProduction
 
         End If
 
+        Finally
+            Connection.Close()
+            Connection.Dispose()
+            cmd.Dispose()
+        End Try
 
     End Sub
 
