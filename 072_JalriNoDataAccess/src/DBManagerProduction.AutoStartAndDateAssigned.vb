@@ -21,15 +21,16 @@ Partial Public Class DBManagerProduction
             For Each ProductionWorkOrder As ProductionWorkOrder In ProductionWorkOrders
                 Dim IsWorkOrderStartedManuallyVar As Boolean = IsWorkOrderStartedManually(ProductionWorkOrder.Id)
                 If IsWorkOrderStartedManuallyVar = True Then
-                    ' This is Return, not Continue For. The first order reported as started
-                    ' manually ends the method, and orders after it in the list are not examined.
-                    Return
+                    ' This is Continue For. An order reported as started manually is skipped,
+                    ' and orders after it in the list are still examined.
+                    Continue For
                 End If
 
                 SQL = " SELECT BoxesToProduce "
                 SQL += " FROM tblProductionWorkOrders"
                 SQL += " WHERE ProductionWorkOrderId = @ProductionWorkOrderIdProduced AND ProductionGroupId = @ProductionGroupIdProduced"
 
+                Command.Parameters.Clear()
                 Command.CommandText = SQL
                 Command.Parameters.AddWithValue("@ProductionWorkOrderIdProduced", ProductionWorkOrder.Id)
                 Command.Parameters.AddWithValue("@ProductionGroupIdProduced", ProductionWorkOrder.ProductionGroupId)
@@ -173,10 +174,10 @@ Partial Public Class DBManagerProduction
     End Function
     Public Function GetObjectIndexOf(ProductionWorkOrderLines As List(Of ProductionWorkOrderLine), ProductionWorkOrderLineId As Integer) As Integer
         Dim myIndex = 0
+        GetObjectIndexOf = -1
         For Each item As ProductionWorkOrderLine In ProductionWorkOrderLines
             If item.Id = ProductionWorkOrderLineId Then
-                ' The last matching index wins. When nothing matches, the function returns 0, the
-                ' same as a match at the first position.
+                ' The last matching index wins. When nothing matches, the function returns -1.
                 GetObjectIndexOf = myIndex
             End If
             myIndex += 1
