@@ -122,7 +122,7 @@ Partial Public Class DBManagerProduction
             Command.CommandText = Query
             Count = Integer.Parse(Command.ExecuteScalar)
         Catch ex As Exception
-
+            Throw
         End Try
         ' True when no employee rows with an empty DateFinished remain. The count goes through the
         ' given command, so it runs inside that command's transaction.
@@ -190,7 +190,7 @@ Partial Public Class DBManagerProduction
     Public Function FinishProductionWorkOrder(ProductionWorkOrderId As Integer, Optional ByVal ContextCommand As SqlClient.SqlCommand = Nothing) As ProductionWorkOrder
         Dim ProductionWorkOrder As ProductionWorkOrder
         ProductionWorkOrder = GetProductionWorkOrder(ProductionWorkOrderId)
-        Return FinishProductionWorkOrder(ProductionWorkOrder)
+        Return FinishProductionWorkOrder(ProductionWorkOrder, ContextCommand)
     End Function
 
     Public Function UpdateBoxesProduced(ProductionWorkOrder As ProductionWorkOrder, ByRef Command As SqlCommand) As ProductionWorkOrder
