@@ -34,6 +34,8 @@ Partial Public Class DBManagerProduction
                 WorkOrderDates = LoadThinProductionWorkOrderLineDATE(DataReader)
             End While
         Catch ex As Exception
+            If DataReader IsNot Nothing Then DataReader.Close()
+            Throw
         End Try
 
         DateFinishedText = WorkOrderDates(1)
@@ -89,7 +91,7 @@ Partial Public Class DBManagerProduction
                 Dim SQL As String = " UPDATE tblProductionWorkOrderEmployees SET "
                 SQL += " BaseHourlyRate = " + FormatSQLString(ProductionWorkOrderEmployee.BaseHourlyRate) + ","
                 SQL += " HourlyRate = " + FormatSQLString(ProductionWorkOrderEmployee.HourlyRate)
-                SQL &= " WHERE ProductionWorkOrderEmployeeId = " + ProductionWorkOrderEmployee.Employee.Id.ToString() + " AND ProductionWorkOrderId = " + ProductionWorkOrder.Id.ToString() + " AND DateAssigned IS NULL"
+                SQL &= " WHERE ProductionWorkOrderEmployeeId = " + ProductionWorkOrderEmployee.Id.ToString() + " AND ProductionWorkOrderId = " + ProductionWorkOrder.Id.ToString() + " AND DateAssigned IS NULL"
                 EmployeeIds &= ProductionWorkOrderEmployee.Employee.Id.ToString() & ","
                 Command.CommandText = SQL
                 Command.ExecuteNonQuery()
@@ -219,8 +221,8 @@ Partial Public Class DBManagerProduction
 
         Dim DateFromText As String = If(Convert.ToString(filters.DateFrom), String.Empty).Replace("'", "''")
         Dim DateToText As String = If(Convert.ToString(filters.DateTo), String.Empty).Replace("'", "''")
-        ' The range covers DateFrom from midnight through DateTo at 23:59:00, taken as whole days.
-        SQLQuery &= $" WHERE qualifications.DateCreated >= '{DateFromText} 00:00:00' AND qualifications.DateCreated <= '{DateToText} 23:59:00'"
+        ' The range covers DateFrom from midnight through the end of DateTo, taken as whole days.
+        SQLQuery &= $" WHERE qualifications.DateCreated >= '{DateFromText} 00:00:00' AND qualifications.DateCreated < DATEADD(day, 1, '{DateToText} 00:00:00')"
 
         ' -1 in WorkOrder, Result or Process means no filter on that field.
         If filters.WorkOrder <> -1 Then
@@ -421,7 +423,7 @@ Partial Public Class DBManagerProduction
 
             sqlCommand.Transaction.Commit()
         Catch ex As Exception
-            sqlCommand.Transaction.Rollback()
+            If sqlCommand.Transaction IsNot Nothing Then sqlCommand.Transaction.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
