@@ -47,7 +47,7 @@ Partial Public Class DBManagerProduction
 									& " tblOrderLines_2.OrderId AS CurrentOwnerSaleOrderId, tblOrders_2.DueDate AS CurrentOwnerSaleOrderDueDate, tblCustomers_2.Name AS CurrentOwnerSaleOrderCustomerName, " _
 									& " tblOrders.DueDate AS ParentSaleOrderDueDate, tblCustomers.Name AS ParentSaleOrderCustomerName, tblStoreOrders.StoreOrderId, " _
 									& " tblStoreOrders.PONumber, tblOrders.PONumber AS ParentSaleOrderPONumber, tblOrders_2.PONumber AS CurrentOwnerSaleOrderPONumber, tblFinalProductInventory.LineId AS OrderLineId " _
-									& ", tblFinalProductInventory.WorkOrderId AS ProductionWorkOrderId" _
+									& ", tblFinalProductInventory.WorkOrderId AS ProductionWorkOrderId, tblFinalProductInventory.WorkOrderId AS ProductionWorkOrderLineId, CAST(0 AS bit) AS AllowPrintBatchShippingLabel" _
 									& " FROM tblFinalProductInventory INNER JOIN tblWorkOrders ON tblFinalProductInventory.WorkOrderId = tblWorkOrders.WorkOrderId " _
 									& " INNER JOIN tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId INNER JOIN " _
 									& " tblOrderLines AS tblOrderLines_2 ON tblFinalProductInventory.LineId = tblOrderLines_2.LineId INNER JOIN " _
@@ -106,7 +106,8 @@ Partial Public Class DBManagerProduction
 									& " tblOrders_2.DueDate AS CurrentOwnerSaleOrderDueDate, tblCustomers_2.Name AS CurrentOwnerSaleOrderCustomerName, " _
 									& " tblOrders.DueDate AS ParentSaleOrderDueDate, tblCustomers.Name AS ParentSaleOrderCustomerName, tblStoreOrders.StoreOrderId, " _
 									& " tblStoreOrders.PONumber, tblOrders.PONumber AS ParentSaleOrderPONumber, tblOrders_2.PONumber AS CurrentOwnerSaleOrderPONumber, " _
-									& " tblProductionWorkOrderLines.OrderLineId, tblProductionWorkOrderLines.ProductionWorkOrderId, tblProductionWorkOrderLines.ProductionWorkOrderLineId " _
+									& " tblProductionWorkOrderLines.OrderLineId, tblProductionWorkOrderLines.ProductionWorkOrderId, tblProductionWorkOrderLines.ProductionWorkOrderLineId, " _
+									& " [dbo].[GetPrintBatchSettingByWorkOrderLine]( tblProductionWorkOrderLines.ProductionWorkOrderLineId ) AS AllowPrintBatchShippingLabel " _
 									& " FROM tblOrders INNER JOIN " _
 									& " tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " _
 									& " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId INNER JOIN " _
@@ -167,7 +168,7 @@ Partial Public Class DBManagerProduction
 									& " tblOrders.DueDate AS ParentSaleOrderDueDate, tblCustomers.Name AS ParentSaleOrderCustomerName, tblStoreOrders.StoreOrderId, " _
 									& " tblStoreOrders.PONumber, tblOrders.PONumber AS ParentSaleOrderPONumber, tblOrders_2.PONumber AS CurrentOwnerSaleOrderPONumber, " _
 									& " tblProductionWorkOrderLines.OrderLineId, tblProductionWorkOrderLines.ProductionWorkOrderId, tblProductionWorkOrderLines.ProductionWorkOrderLineId, " _
-									& " CASE WHEN dbo.tblFinalProductInventory.Status = NULL " _
+									& " CASE WHEN dbo.tblFinalProductInventory.Status IS NULL " _
 									& " THEN '[Not Defined]' WHEN dbo.tblFinalProductInventory.Status = - 2 THEN 'Shipped' WHEN dbo.tblFinalProductInventory.Status = - 1 THEN 'In Production' " _
 									& " WHEN dbo.tblFinalProductInventory.Status >= 0 THEN dbo.tblStorageZones.Name WHEN dbo.tblFinalProductInventory.Status = 0 THEN '[Not Defined]' END AS StatusName, " _
 									& " [dbo].[GetPrintBatchSettingByWorkOrderLine]( tblProductionWorkOrderLines.ProductionWorkOrderLineId ) AS AllowPrintBatchShippingLabel " _
@@ -272,7 +273,8 @@ Partial Public Class DBManagerProduction
 		ParentCommand.CommandText = "Select tblFinalProductInventory.*, tblWorkOrders.LineId As WorkOrderLineId, tblOrderLines.OrderId As ParentSaleOrderId, " _
 									& " tblOrderLines_2.OrderId As CurrentOwnerSaleOrderId, tblOrders_2.DueDate As CurrentOwnerSaleOrderDueDate, tblCustomers_2.Name As CurrentOwnerSaleOrderCustomerName, " _
 									& " tblOrders.DueDate As ParentSaleOrderDueDate, tblCustomers.Name As ParentSaleOrderCustomerName, tblStoreOrders.StoreOrderId, " _
-									& " tblStoreOrders.PONumber, tblOrders.PONumber As ParentSaleOrderPONumber, tblOrders_2.PONumber As CurrentOwnerSaleOrderPONumber " _
+									& " tblStoreOrders.PONumber, tblOrders.PONumber As ParentSaleOrderPONumber, tblOrders_2.PONumber As CurrentOwnerSaleOrderPONumber, " _
+									& " tblWorkOrders.LineId As OrderLineId, tblFinalProductInventory.WorkOrderId As ProductionWorkOrderLineId, CAST(0 As bit) As AllowPrintBatchShippingLabel " _
 									& " FROM tblFinalProductInventory INNER JOIN tblWorkOrders On tblFinalProductInventory.WorkOrderId = tblWorkOrders.WorkOrderId " _
 									& " INNER JOIN tblOrderLines On tblWorkOrders.LineId = tblOrderLines.LineId INNER JOIN " _
 									& " tblOrderLines As tblOrderLines_2 On tblFinalProductInventory.LineId = tblOrderLines_2.LineId INNER JOIN " _
@@ -326,6 +328,8 @@ Partial Public Class DBManagerProduction
 		' compared with ProductionWorkOrderLineId, and the excluded set is the production work
 		' order lines of this same sale order line.
 		ParentCommand.CommandText = " Select tblProductionWorkOrderLines.OrderLineId As WorkOrderLineId, tblOrderLines.OrderId As ParentSaleOrderId, " _
+									& " tblProductionWorkOrderLines.OrderLineId, tblProductionWorkOrderLines.ProductionWorkOrderLineId, " _
+									& " [dbo].[GetPrintBatchSettingByWorkOrderLine]( tblProductionWorkOrderLines.ProductionWorkOrderLineId ) As AllowPrintBatchShippingLabel, " _
 									& " tblOrderLines_2.OrderId As CurrentOwnerSaleOrderId, " _
 									& " tblOrders_2.DueDate As CurrentOwnerSaleOrderDueDate, tblCustomers_2.Name As CurrentOwnerSaleOrderCustomerName, " _
 									& " tblOrders.DueDate As ParentSaleOrderDueDate, tblCustomers.Name As ParentSaleOrderCustomerName, tblStoreOrders.StoreOrderId, " _
