@@ -97,7 +97,8 @@ Partial Public Class DBManagerSales
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     SetPaymentTextParameter(cm, "@UserTransaction", UserTransaction)
-                    cm.ExecuteNonQuery()
+                    cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
+                    Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
                     If OrderId IsNot Nothing Then
                         Dim ori As New ModificationReportItem
                         ori.Id = OrderId
@@ -114,9 +115,7 @@ Partial Public Class DBManagerSales
                     cm.CommandText = strSQL
                     cm.ExecuteNonQuery()
                     'Get the last ID
-                    strSQL = "SELECT MAX(PaymentId) FROM tblInvoicesAndPayments"
-                    cm.CommandText = strSQL
-                    Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
+                    Dim lastId As Integer = newPaymentId
 
                     For Each oPayment As OrderLinePayment In Payments(i).OrderLinePayments
                         ' Only positive allocations are stored. A zero or negative line is skipped
@@ -191,9 +190,8 @@ Partial Public Class DBManagerSales
                     cm.ExecuteNonQuery()
                 End If
             End If
-            ' The collected report items are saved only when the last invoice processed has an
-            ' order. Items gathered for earlier invoices depend on that too.
-            If OrderId IsNot Nothing Then
+            ' The collected report items are saved when any invoice processed has an order.
+            If ModificationReport.Count > 0 Then
                 SaveModificationReportItems(ModificationReport, cm)
             End If
             t.Commit()
@@ -374,9 +372,10 @@ Partial Public Class DBManagerSales
                         ori.FieldName = "Payment"
                         ori.NewValue = FormatCurrency(PayAmount, 2)
                         ModificationReport.Add(ori)
-                        ' The report list is never cleared, so each call receives every item
-                        ' collected so far in this method.
+                        ' The report list is cleared after each save, so each call receives only
+                        ' the items collected since the previous save.
                         SaveModificationReportItems(ModificationReport, cm)
+                        ModificationReport.Clear()
                     End If
 
                     i += 1
@@ -412,8 +411,7 @@ Partial Public Class DBManagerSales
         Dim DifferentCreditAmount As Decimal
         Dim ModificationReport As New List(Of ModificationReportItem)
 
-        ' Keeps the unrounded original amount for the comparison that decides whether excess
-        ' credit is written.
+        ' Keeps the unrounded original amount.
         Dim CreditAmountBack As Decimal = New Decimal(CreditAmount)
 
         PayOffDate = FormatSQLString(PayOffDate)
@@ -473,8 +471,8 @@ Partial Public Class DBManagerSales
                     AuxType = CreditTypeId
                 End If
 
-                ' Compares against the unrounded original amount, not the capped one.
-                If EnableCreditsBiggerThanInvoice = True AndAlso RealBalance < CreditAmountBack Then
+                ' Writes the excess only when the rounded amount exceeds the balance.
+                If EnableCreditsBiggerThanInvoice = True AndAlso DifferentCreditAmount > 0 Then
 
                     strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId, UserTransaction) VALUES "
                     strSQL &= "(" & Credit.InvoiceTypeId.ToString & "," & Credit.Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayOffDate & ",@RefNumber"
@@ -484,7 +482,7 @@ Partial Public Class DBManagerSales
                     cm.CommandText = strSQL
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
-                    SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction, String.Empty))
+                    SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
                     cm.ExecuteNonQuery()
 
                     strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & DifferentCreditAmount.ToString
@@ -492,14 +490,15 @@ Partial Public Class DBManagerSales
                     cm.CommandText = strSQL
                     cm.ExecuteNonQuery()
 
-                    Dim ori As New ModificationReportItem
-                    ' This path requires the invoice to have an order. Without one, .Value throws
-                    ' and the whole credit is rolled back and reported as False.
-                    ori.Id = OrderId.Value
-                    ori.CreatedBy = UserTransaction
-                    ori.FieldName = "Open Credit"
-                    ori.NewValue = FormatCurrency(DifferentCreditAmount.ToString, 2)
-                    ModificationReport.Add(ori)
+                    ' The report item is added only when the invoice has an order.
+                    If OrderId IsNot Nothing Then
+                        Dim ori As New ModificationReportItem
+                        ori.Id = OrderId.Value
+                        ori.CreatedBy = UserTransaction
+                        ori.FieldName = "Open Credit"
+                        ori.NewValue = FormatCurrency(DifferentCreditAmount.ToString, 2)
+                        ModificationReport.Add(ori)
+                    End If
 
                 End If
 
@@ -510,7 +509,7 @@ Partial Public Class DBManagerSales
                 cm.CommandText = strSQL
                 SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                 SetPaymentTextParameter(cm, "@Comments", Comments)
-                SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction, String.Empty))
+                SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
                 cm.ExecuteNonQuery()
 
                 'Update Balance and total invoices
@@ -573,11 +572,11 @@ Partial Public Class DBManagerSales
             Return True
 
         Catch ex As Exception
-            t.Rollback()
+            If t IsNot Nothing Then t.Rollback()
             Return False
         Finally
             cn.Close()
-            t.Dispose()
+            If t IsNot Nothing Then t.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
