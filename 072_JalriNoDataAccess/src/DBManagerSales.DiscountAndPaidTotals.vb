@@ -15,7 +15,7 @@ Partial Public Class DBManagerSales
         Dim sqlTrans As SqlTransaction
         Dim strSubTypeId As String = "NULL"
 
-        Dim strDate As String = ReferenceDate.ToString
+        Dim strDate As String = ReferenceDate.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         strDate = FormatSQLString(strDate)
         RefNumber = FormatSQLString(RefNumber)
         Comments = FormatSQLString(Comments)
@@ -59,7 +59,7 @@ Partial Public Class DBManagerSales
                 SQLStr = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId) VALUES "
                 SQLStr = SQLStr & "(" & InvoiceTypeId.ToString & "," & Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," _
                             & strDate & "," & RefNumber
-                SQLStr = SQLStr & ",5,3," & DiscountAmount.ToString & "," & Comments & "," & strSubTypeId & ")"
+                SQLStr = SQLStr & ",5,3," & DiscountAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Comments & "," & strSubTypeId & ")"
                 cmd.CommandText = SQLStr
                 cmd.ExecuteNonQuery()
 
@@ -68,7 +68,7 @@ Partial Public Class DBManagerSales
                 ' TotalPaid grows by the same amount that was inserted as a payment. Both
                 ' statements share one transaction, so an error rolls both back and the function
                 ' returns False.
-                SQLStr = SQLStr & " TotalPaid=TotalPaid+" & DiscountAmount.ToString
+                SQLStr = SQLStr & " TotalPaid=TotalPaid+" & DiscountAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SQLStr = SQLStr & " WHERE InvoiceTypeId=" & InvoiceTypeId.ToString
                 SQLStr = SQLStr & " AND Invoice=" & Invoice.ToString
                 cmd.CommandText = SQLStr
@@ -79,11 +79,11 @@ Partial Public Class DBManagerSales
             Return True
 
         Catch ex As Exception
-            sqlTrans.Rollback()
+            If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             Return False
         Finally
             sqlConnection1.Close()
-            sqlTrans.Dispose()
+            If sqlTrans IsNot Nothing Then sqlTrans.Dispose()
             cmd.Dispose()
             sqlConnection1.Dispose()
         End Try
@@ -161,7 +161,7 @@ Partial Public Class DBManagerSales
             Return Total
 
         Catch ex As Exception
-
+            Throw
         Finally
             sqlConnection1.Close()
             cmd.Dispose()
@@ -238,6 +238,7 @@ Partial Public Class DBManagerSales
         'Comparar la compañia tambien, ya que puede ser venta directa
         SQlStr = "SELECT OrderId FROM tblOrders WHERE RelatedOrderId = " & RelatedOrderId.ToString
         SQlStr = SQlStr & " AND SentByCompanyId = " & SentByCompanyId.ToString
+        Try
         sqlConnection1.Open()
         cmd.Connection = sqlConnection1
         cmd.CommandText = SQlStr
@@ -252,9 +253,11 @@ Partial Public Class DBManagerSales
             OrderId = obj
         End If
 
+        Finally
         sqlConnection1.Close()
         cmd.Dispose()
         sqlConnection1.Dispose()
+        End Try
 
         Return OrderId
     End Function
@@ -269,6 +272,7 @@ Partial Public Class DBManagerSales
         ' when none match.
         SQlStr = "SELECT OrderId FROM tblOrders WHERE DateTransferred IS NULL AND SentBy IS NULL AND " & _
         " RelatedOrderId = " & RelatedOrderId.ToString
+        Try
         sqlConnection1.Open()
         cmd.Connection = sqlConnection1
         cmd.CommandText = SQlStr
@@ -281,9 +285,11 @@ Partial Public Class DBManagerSales
             OrderId = obj
         End If
 
+        Finally
         sqlConnection1.Close()
         cmd.Dispose()
         sqlConnection1.Dispose()
+        End Try
 
         Return OrderId
     End Function
@@ -296,6 +302,7 @@ Partial Public Class DBManagerSales
         Dim SQlStr As String
         SQlStr = "SELECT IsMultiStoreOrder FROM tblOrders WHERE " & _
         " OrderId = " & OrderId.ToString
+        Try
         sqlConnection1.Open()
         cmd.Connection = sqlConnection1
         cmd.CommandText = SQlStr
@@ -309,9 +316,11 @@ Partial Public Class DBManagerSales
             isMultiStore = obj
         End If
 
+        Finally
         sqlConnection1.Close()
         cmd.Dispose()
         sqlConnection1.Dispose()
+        End Try
 
         Return isMultiStore
     End Function
