@@ -208,7 +208,7 @@ Partial Public Class DBManagerSales
                 strSQL = strSQL + "," + saleOrderLine.Boxes.ToString
                 strSQL = strSQL + "," + saleOrderLine.Pack.ToString
                 strSQL = strSQL + "," + CType(saleOrderLine.PackUnit, String)
-                strSQL = strSQL + "," + saleOrderLine.Price.ToString
+                strSQL = strSQL + "," + saleOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL = strSQL + "," + Abs((CInt(saleOrderLine.Product.IsCombo))).ToString
                 strSQL = strSQL + "," + GetStems(saleOrderLine.Product, cmd).ToString
                 strSQL = strSQL + "," + GetRoseStems(saleOrderLine.Product, cmd).ToString
@@ -339,12 +339,14 @@ Partial Public Class DBManagerSales
                         upcBoxPullDate = ""
                         upcBoxName = ""
 
-                        For Each productSpecification In saleOrderLine.UPCProducts
-                            upcBoxNumber = upcBoxNumber & productSpecification.UPCLabel.Number.ToString & "¦"
-                            upcBoxName = upcBoxName & productSpecification.UPCLabel.Name.ToString & "¦"
-                            upcBoxRetailPrice = upcBoxRetailPrice & productSpecification.UPCLabel.RetailPrice.ToString & "¦"
-                            upcBoxPullDate = upcBoxPullDate & productSpecification.UPCLabel.PullDate.ToString & "¦"
-                        Next
+                        If saleOrderLine.UPCProducts IsNot Nothing Then
+                            For Each productSpecification In saleOrderLine.UPCProducts
+                                upcBoxNumber = upcBoxNumber & productSpecification.UPCLabel.Number.ToString & "¦"
+                                upcBoxName = upcBoxName & productSpecification.UPCLabel.Name.ToString & "¦"
+                                upcBoxRetailPrice = upcBoxRetailPrice & productSpecification.UPCLabel.RetailPrice.ToString & "¦"
+                                upcBoxPullDate = upcBoxPullDate & productSpecification.UPCLabel.PullDate.ToString & "¦"
+                            Next
+                        End If
                         upcBoxPullDate = CStr(FormatSQLString(upcBoxPullDate))
                         upcBoxNumber = CStr(FormatSQLString(upcBoxNumber))
                         upcBoxName = CStr(FormatSQLString(upcBoxName))
@@ -426,18 +428,23 @@ Partial Public Class DBManagerSales
                 If itemIsCorrect Then
                     lineId += 1
                 End If
+                itemIsCorrect = True
+                Call SaveOrderLinesProducts(saleOrderLine, cmd)
             Next
-            Call SaveOrderLinesProducts(saleOrderLine, cmd)
 
             transaction.Commit()
             Return SaleOrder
 
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then
+                transaction.Rollback()
+            End If
             Return Nothing
         Finally
             conn.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then
+                transaction.Dispose()
+            End If
             cmd.Dispose()
             conn.Dispose()
 
