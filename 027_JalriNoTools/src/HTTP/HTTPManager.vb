@@ -20,15 +20,22 @@ Public Class HTTPManager
         reqStream = req.GetRequestStream()
 
         Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(XmlString)
-        reqStream.Write(bytes, 0, bytes.Length)
-        reqStream.Close()
+        Try
+            reqStream.Write(bytes, 0, bytes.Length)
+        Finally
+            reqStream.Close()
+        End Try
         reqStream = Nothing
 
         Dim resp As WebResponse = req.GetResponse()
-        reqStream = resp.GetResponseStream()
-        Dim stream As StreamReader = New StreamReader(reqStream, System.Text.Encoding.ASCII)
-        Dim Response As String = stream.ReadToEnd()
-        resp.Close()
+        Dim Response As String
+        Try
+            reqStream = resp.GetResponseStream()
+            Dim stream As StreamReader = New StreamReader(reqStream, System.Text.Encoding.ASCII)
+            Response = stream.ReadToEnd()
+        Finally
+            resp.Close()
+        End Try
 
         Return Response
     End Function
@@ -91,9 +98,13 @@ Public Class HTTPManager
         Dim url As String = _Uri
         Dim RequestPage As HttpWebRequest = HttpWebRequest.Create(url)
         Dim Webresponse As HttpWebResponse = RequestPage.GetResponse()
-        Dim sr As New StreamReader(Webresponse.GetResponseStream())
-        Dim pagehtml As String = sr.ReadToEnd()
-        Webresponse.Close()
+        Dim pagehtml As String
+        Try
+            Dim sr As New StreamReader(Webresponse.GetResponseStream())
+            pagehtml = sr.ReadToEnd()
+        Finally
+            Webresponse.Close()
+        End Try
         Return pagehtml
     End Function
 
