@@ -88,7 +88,7 @@ Public Class HTTPManager
             'Close the response and stream objects here
             'to make their computer resources available
             'to other applications.
-            httpResponse.Close()
+            If httpResponse IsNot Nothing Then httpResponse.Close()
         End Try
 
         Return FileName
