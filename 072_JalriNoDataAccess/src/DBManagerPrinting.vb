@@ -6,20 +6,20 @@ Imports JalriNo.Common.BusinessEntities
 Public Class DBManagerPrinting
     Inherits JalriNo.Common.DataAccess.DBManagerCommon
     Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" _
-        (ByVal pPrinterName As String, ByRef phPrinter As Integer, ByVal pDefault As Integer) As Integer
+        (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Integer) As Integer
     Private Declare Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" _
-        (ByVal hPrinter As Integer, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
+        (ByVal hPrinter As IntPtr, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
     Private Declare Function StartPagePrinter Lib "winspool.drv" _
-        (ByVal hPrinter As Integer) As Integer
+        (ByVal hPrinter As IntPtr) As Integer
     Private Declare Function WritePrinter Lib "winspool.drv" _
-        (ByVal hPrinter As Integer, ByVal pBuf As String, ByVal cdBuf As Integer, _
+        (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Integer, _
         ByRef pcWritten As Integer) As Integer
     Private Declare Function EndDocPrinter Lib "winspool.drv" _
-        (ByVal hPrinter As Integer) As Integer
+        (ByVal hPrinter As IntPtr) As Integer
     Private Declare Function EndPagePrinter Lib "winspool.drv" _
-        (ByVal hPrinter As Integer) As Integer
+        (ByVal hPrinter As IntPtr) As Integer
     Private Declare Function ClosePrinter Lib "winspool.drv" _
-        (ByVal hPrinter As Integer) As Integer
+        (ByVal hPrinter As IntPtr) As Integer
 
 
     Private Structure DOC_INFO_1
@@ -33,7 +33,7 @@ Public Class DBManagerPrinting
     ''' printer opens.
     ''' </summary>
     Public Shared Function Print(ByVal PrinterName As String, ByVal Text As String) As Boolean
-        Dim lhPrinter, lResult, lReturn, lpcWritten As Integer
+        Dim lhPrinter As IntPtr, lResult, lReturn, lpcWritten As Integer
         Dim MyDocInfo As DOC_INFO_1
         Try
             lReturn = OpenPrinter(PrinterName, lhPrinter, 0)
@@ -825,7 +825,7 @@ Public Class DBManagerPrinting
     ''' succeeded and nothing threw; the results of the later calls are not examined.
     ''' </summary>
     Public Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
-        Dim lhPrinter, lResult, lReturn, lpcWritten As Integer
+        Dim lhPrinter As IntPtr, lResult, lReturn, lpcWritten As Integer
         Dim MyDocInfo As DOC_INFO_1
 
         Try
