@@ -85,7 +85,7 @@ Partial Public Class DBManagerShipping
 
     Private Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
         Try
-            Dim hPrinter As Integer
+            Dim hPrinter As IntPtr
 
             Dim iStatus As Integer
             Dim iJob As Integer

@@ -15,13 +15,13 @@ Partial Public Class DBManagerShipping
     Inherits DBManagerCommon
 
 #Region "Dll imports"
-    Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As Int32, ByVal pDefault As Int32) As Int32
-    Private Declare Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As Int32, ByVal Level As Int32, ByRef pDocInfo As DOC_INFO_1) As Int32
-    Private Declare Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
-    Private Declare Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As Int32, ByVal pBuf As String, ByVal cdBuf As Int32, ByRef pcWritten As Int32) As Int32
-    Private Declare Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
-    Private Declare Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
-    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
+    Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Int32) As Int32
+    Private Declare Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As IntPtr, ByVal Level As Int32, ByRef pDocInfo As DOC_INFO_1) As Int32
+    Private Declare Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
+    Private Declare Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Int32, ByRef pcWritten As Int32) As Int32
+    Private Declare Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
+    Private Declare Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
+    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
 #End Region
 
     Public Sub New(ByVal ConnectionString As String)
