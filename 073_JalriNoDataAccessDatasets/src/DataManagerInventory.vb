@@ -24,13 +24,13 @@ Partial Public Class DataManagerInventory
 
 #Region " Printer API "
 
-    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As Integer, ByVal pDefault As Integer) As Integer
-    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As Integer, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
-    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As Integer, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
-    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
+    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Integer) As Integer
+    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As IntPtr, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
+    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
+    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
 
 #End Region
 
@@ -107,7 +107,7 @@ Partial Public Class DataManagerInventory
     ''' cannot be opened or a call throws. Results of the later spooler calls are not checked.
     ''' </summary>
     Private Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
-        Dim hPrinter As Integer
+        Dim hPrinter As IntPtr
         Dim hJob As Integer
         Dim PrinterStat As Integer
         Dim pcWritten As Integer
