@@ -47,19 +47,19 @@ Public Class DataManagerPrinting
     ''' Declare without a charset marshals strings as ANSI, which matches the A entry points named
     ''' in the aliases.
     ''' </summary>
-    Private Declare Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As Integer, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
-    Private Declare Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As Integer, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
-    Private Declare Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As Integer, ByVal pDefault As Integer) As Integer
-    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
+    Private Declare Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As IntPtr, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
+    Private Declare Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
+    Private Declare Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Integer) As Integer
+    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
     ''' <summary>
     ''' This sends Text as one raw job to an installed Windows printer, looked up by name.
     ''' </summary>
     Public Function Print(ByVal PrinterName As String, ByVal Text As String) As Boolean
 
-        Dim hPrinter As Integer
+        Dim hPrinter As IntPtr
         Dim lngRet As Integer
         Try
             ' OpenPrinter returns 0 on failure, and 0 equals False, so the method returns False.
@@ -2284,7 +2284,7 @@ Public Class DataManagerPrinting
     Private Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
 
         Dim lngRet, i As Integer
-        Dim hPrinter As Integer
+        Dim hPrinter As IntPtr
 
         Try
             lngRet = OpenPrinter(PrinterName, hPrinter, 0)
