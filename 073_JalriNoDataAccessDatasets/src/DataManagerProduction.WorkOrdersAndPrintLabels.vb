@@ -571,7 +571,7 @@ Partial Public Class DataManagerProduction
     ' Send Text To Printer
     Private Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
         Try
-            Dim lngHandle As Integer, hPrinter As Integer
+            Dim lngHandle As Integer, hPrinter As IntPtr
             lngHandle = OpenPrinter(PrinterName, hPrinter, 0)
             ' OpenPrinter returns 0 when the printer cannot be opened.
             If lngHandle = 0 Then

@@ -19,13 +19,13 @@ Partial Public Class DataManagerProduction
     ''' Ansi declarations bind to the "A" entry points and marshal String arguments as ANSI
     ''' text.
     ''' </summary>
-    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As Integer, ByVal pDefault As Integer) As Integer
-    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As Integer, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
-    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As Integer, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
-    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
-    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Integer
+    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Integer) As Integer
+    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As IntPtr, ByVal Level As Integer, ByRef pDocInfo As DOC_INFO_1) As Integer
+    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Integer, ByRef pcWritten As Integer) As Integer
+    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
+    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Integer
 
     ''' <summary>
     ''' These two arrays are parallel: the task at index i has the code at index i, e.g.
