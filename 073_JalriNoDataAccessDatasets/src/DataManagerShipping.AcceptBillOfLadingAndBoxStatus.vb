@@ -210,7 +210,7 @@ Partial Public Class DataManagerShipping
 
     Public Function PrintLabels(ByVal PrinterName As String, ByVal Text As String) As Boolean
 
-        Dim hPrinter As Integer
+        Dim hPrinter As IntPtr
         Dim JobId As Integer
         Dim Result As Integer
         Dim Written As Integer

@@ -34,19 +34,19 @@ Partial Public Class DataManagerShipping
     ''' These are Win32 spooler calls for raw printing. Ansi marshals the strings as single-byte
     ''' text, and WritePrinter's cdBuf is the byte count.
     ''' </summary>
-    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As Int32, ByVal pDefault As Int32) As Int32
+    Private Declare Ansi Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As Int32) As Int32
 
-    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As Int32, ByVal Level As Int32, ByRef pDocInfo As DOC_INFO_1) As Int32
+    Private Declare Ansi Function StartDocPrinter Lib "winspool.drv" Alias "StartDocPrinterA" (ByVal hPrinter As IntPtr, ByVal Level As Int32, ByRef pDocInfo As DOC_INFO_1) As Int32
 
-    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
+    Private Declare Ansi Function StartPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
 
-    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As Int32, ByVal pBuf As String, ByVal cdBuf As Int32, ByRef pcWritten As Int32) As Int32
+    Private Declare Ansi Function WritePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr, ByVal pBuf As String, ByVal cdBuf As Int32, ByRef pcWritten As Int32) As Int32
 
-    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
+    Private Declare Ansi Function EndDocPrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
 
-    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
+    Private Declare Ansi Function EndPagePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
 
-    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Int32) As Int32
+    Private Declare Ansi Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Int32
 
     Public Sub New(ByVal ConnectionString As String)
         MyBase.New(ConnectionString, "")
