@@ -14,6 +14,13 @@ Public Class ThinFlowerTests
         Assert.Equal("Rose", flower.CompleteName)
     End Sub
 
+    <Fact>
+    Public Sub CompleteNameOfANewFlowerIsItsTypeName()
+        Dim flower As New ThinFlower
+        flower.Type.Name = "Rose"
+        Assert.Equal("Rose", flower.CompleteName)
+    End Sub
+
 End Class
 
 Public Class EmployeeDailyTimeAttendanceTests
@@ -99,6 +106,14 @@ Public Class SerializationTests
         Assert.Equal(30D, copy.Lines(0).Amount)
         Assert.Equal("P1", copy.StoreOrders(0).PONumber)
         Assert.Equal(New Date(2024, 5, 1), copy.StoreOrders(0).EstimatedDelivery.Value)
+    End Sub
+
+    <Fact>
+    Public Sub CalendarWeekWithoutASeasonRoundTrips()
+        Dim serializer As New GalviNor.Core.Serialization.JsonSerializer()
+        Dim copy = serializer.Deserialize(Of CalendarWeek)(serializer.Serialize(New CalendarWeek With {.Week = 5}))
+        Assert.Equal(5, copy.Week)
+        Assert.Equal(-1, copy.SeasonId)
     End Sub
 
 End Class
