@@ -462,7 +462,11 @@ Partial Public Class DBManagerFlowers
                 ConnString = GlobalConnString
             End If
             If FlowerValidate = -1 Then
-                FlowerType.Id = GetNextID("tblFlowerTypes", "TypeId")
+                Try
+                    FlowerType.Id = GetNextID("tblFlowerTypes", "TypeId")
+                Finally
+                    ConnString = tmpConnString
+                End Try
             Else
                 Try
                     ConnString = GlobalConnString
@@ -470,7 +474,7 @@ Partial Public Class DBManagerFlowers
                 Finally
                     ConnString = tmpConnString
                 End Try
-                Call CopyThinFlowerType(FlowerType)
+                If GetThinFlowerType(FlowerValidate) Is Nothing Then Call CopyThinFlowerType(FlowerType)
                 Return FlowerType
             End If
             ' Restored before saving, because the no-companies branch and the local branch
