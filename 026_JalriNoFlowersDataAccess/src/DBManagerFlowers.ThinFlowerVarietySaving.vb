@@ -218,6 +218,7 @@ Partial Public Class DBManagerFlowers
                 End Try
             Else
                 Try
+                    ConnString = GlobalConnString
                     FlowerVariety = GetThinFlowerVariety(VarietyId)
                 Finally
                     ' Put back before CopyThinFlowerVariety so that call sees the original
@@ -312,7 +313,7 @@ Partial Public Class DBManagerFlowers
                 ' An add is undone by deleting the new id; an update is undone by saving the
                 ' old values.
                 If IsGlobalAdd = 0 Then
-                    DeleteThinFlowerVariety(FlowerVariety.Id, JalriNoModule.Flowers)
+                    DeleteThinFlowerVariety(FlowerVariety.Id, Command)
                 Else
                     SaveThinFlowerVariety(OldFlowerVariety, Command, IsGlobalAdd)
                 End If
