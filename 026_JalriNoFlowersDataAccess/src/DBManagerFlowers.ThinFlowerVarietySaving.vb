@@ -225,7 +225,7 @@ Partial Public Class DBManagerFlowers
                     ' ConnString.
                     ConnString = OldGlobalConnString
                 End Try
-                CopyThinFlowerVariety(FlowerVariety)
+                If GetThinFlowerVariety(VarietyId) Is Nothing Then CopyThinFlowerVariety(FlowerVariety)
                 Return FlowerVariety
             End If
 
