@@ -87,7 +87,7 @@ Partial Public Class DBManagerFlowers
             Throw New Exception
         Catch ex As Exception
             command.Connection.Close()
-            command.Transaction.Rollback()
+            If command.Transaction IsNot Nothing Then command.Transaction.Rollback()
             Throw ex
         Finally
             ' Closing a SqlConnection that still has an uncommitted transaction rolls that
@@ -313,7 +313,7 @@ Partial Public Class DBManagerFlowers
             Throw New Exception
         Catch ex As Exception
             command.Connection.Close()
-            command.Transaction.Rollback()
+            If command.Transaction IsNot Nothing Then command.Transaction.Rollback()
             Throw ex
         Finally
             command.Connection.Close()
