@@ -69,7 +69,7 @@ Partial Public Class DBManagerFlowers
             ' colour.
             For Each FC As FlowerColorCode In FlowerColor.ColorCodes
                 FC.FlowerColorId = FlowerColor.Id
-                SaveFlowerColorCode(FC, command)
+                FC.Id = SaveFlowerColorCode(FC, command).Id
             Next
 
             ' The commit runs only after the colour row and all its codes are written.
@@ -109,7 +109,6 @@ Partial Public Class DBManagerFlowers
     Private Function SaveFlowerColorCode(ByVal FlowerColorCode As FlowerColorCode, Optional ByVal command As SqlCommand = Nothing) As FlowerColorCode
         Dim _sqlCommand As String
         Dim bCloseConn As Boolean = False
-        Dim result = CType(FlowerColorCode.DeepClone(), FlowerColorCode)
         FlowerColorCode = CType(FlowerColorCode.DeepClone(), FlowerColorCode)
 
         If command Is Nothing Then
@@ -175,7 +174,7 @@ Partial Public Class DBManagerFlowers
                 command.Dispose()
             End If
         End Try
-        Return result
+        Return FlowerColorCode
     End Function
 
     ''' <summary>
@@ -295,7 +294,7 @@ Partial Public Class DBManagerFlowers
             command.ExecuteNonQuery()
             command.Parameters.Clear()
 
-            For Each FG As FlowerGradeCode In FlowerGrade.GradeCodes
+            For Each FG As FlowerGradeCode In flower.GradeCodes
                 ' flower.Id holds the new GradeId after an insert and the existing one after
                 ' an update, because the clone copied it.
                 FG.FlowerGradeId = flower.Id
