@@ -450,13 +450,12 @@ Partial Public Class DBManagerFlowers
                 SqlStatement.Append(FlowerVarietyClone.FlowerVariety.Id.ToString + ",")
                 SqlStatement.Append("@Name,")
                 SqlStatement.Append(FlowerVarietyClone.LaboratoryVendorId.ToString + ",")
-                ' Dates are written as literal text in the current culture's short date
-                ' format, so the server must read that format. The time part of CloneDate and
-                ' CreationUtcDate is dropped here, while DateModified keeps its full CStr text
-                ' including the time.
-                SqlStatement.Append("'" + FlowerVarietyClone.CloneDate.ToShortDateString + "',")
+                ' CloneDate and CreationUtcDate are written as yyyyMMdd text, which the server
+                ' reads the same under any language setting; their time part is dropped here.
+                ' DateModified keeps its full CStr text including the time.
+                SqlStatement.Append("'" + FlowerVarietyClone.CloneDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "',")
                 SqlStatement.Append(IIf(FlowerVarietyClone.IsActive, 1, 0).ToString + ",")
-                SqlStatement.Append("'" + FlowerVarietyClone.CreationUtcDate.ToShortDateString() + "',")
+                SqlStatement.Append("'" + FlowerVarietyClone.CreationUtcDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "',")
                 SqlStatement.Append("@CreatedBy,")
                 SqlStatement.Append("@ModifiedBy,")
                 SqlStatement.Append("'" + CStr(FlowerVarietyClone.DateModified) + "')")
@@ -475,9 +474,9 @@ Partial Public Class DBManagerFlowers
                 SqlStatement.Append("FlowerVarietyId=" + FlowerVarietyClone.FlowerVariety.Id.ToString() + ",")
                 SqlStatement.Append("Name=@Name,")
                 SqlStatement.Append("LaboratoryVendorId=" + FlowerVarietyClone.LaboratoryVendorId.ToString() + ",")
-                SqlStatement.Append("CloneDate='" + FlowerVarietyClone.CloneDate.ToShortDateString().Trim() + "',")
+                SqlStatement.Append("CloneDate='" + FlowerVarietyClone.CloneDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "',")
                 SqlStatement.Append("IsActive=" + (IIf(FlowerVarietyClone.IsActive, 1, 0)).ToString() + ",")
-                SqlStatement.Append("CreationUtcDate='" + FlowerVarietyClone.CreationUtcDate.ToShortDateString().Trim() + "',")
+                SqlStatement.Append("CreationUtcDate='" + FlowerVarietyClone.CreationUtcDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "',")
                 SqlStatement.Append("ModifiedBy=@ModifiedBy,")
                 SqlStatement.Append("DateModified='" + FlowerVarietyClone.DateModified.ToString().Trim() + "' ")
                 SqlStatement.Append("WHERE FlowerVarietyCloneId=" + FlowerVarietyClone.Id.ToString())
