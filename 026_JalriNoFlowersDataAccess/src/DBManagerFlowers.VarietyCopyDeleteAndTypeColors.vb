@@ -392,7 +392,7 @@ Partial Public Class DBManagerFlowers
             Command.CommandText = "SELECT * FROM tblFlowerColors WHERE ColorId " & _
 "NOT IN (SELECT ColorId FROM tblFlowerTypesAndColors " & _
 "                  WHERE TypeId = " & FlowerTypeId.ToString & ")" & _
-" ORDER BY " & QuoteSortColumn(SortBy) & " " & SortMode.ToString
+If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortMode.ToString)
 
             Reader = Command.ExecuteReader
             While Reader.Read
