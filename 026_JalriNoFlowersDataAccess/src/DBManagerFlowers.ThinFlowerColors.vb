@@ -565,8 +565,10 @@ Partial Public Class DBManagerFlowers
                                                      "Flower Color", _
                                                      "delete"))
         Finally
-            MyConnection.Close()
-            MyConnection.Dispose()
+            If MyConnection IsNot Nothing Then
+                MyConnection.Close()
+                MyConnection.Dispose()
+            End If
             MyCommand.Dispose()
         End Try
     End Sub
