@@ -54,6 +54,7 @@ Partial Public Class DBManagerFlowers
                 MyConnection.Close()
             Next
         Catch ex As Exception
+            If MyConnection IsNot Nothing Then MyConnection.Dispose()
             If IsDeletingKey Then
                 For Each StrConn As String In ListOfConnStringsUpdated
                     MyConnection = New SqlConnection(StrConn)
