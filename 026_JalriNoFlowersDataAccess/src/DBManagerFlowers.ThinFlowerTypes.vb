@@ -620,8 +620,12 @@ Partial Public Class DBManagerFlowers
         ' and put back afterwards.
         ConnString = GlobalConnString
         Dim SqlScript As String = "SELECT TypeId FROM tblFlowerTypes WHERE Name = " + FormatSQLString(FlowerTypeName)
-        Dim FlowerTypeId As Object = GetScalar(SqlScript)
-        ConnString = tmpConnString
+        Dim FlowerTypeId As Object
+        Try
+            FlowerTypeId = GetScalar(SqlScript)
+        Finally
+            ConnString = tmpConnString
+        End Try
         If FlowerTypeId Is Nothing Or FlowerTypeId Is DBNull.Value Then
             FlowerTypeId = -1
         End If
