@@ -204,6 +204,7 @@ Partial Public Class DBManagerFlowers
         Dim Tx As SqlTransaction
         Dim UsedColors As New List(Of ThinFlowerColor)
         Dim UsedSubstitutes As New List(Of ThinFlowerVariety)
+        Dim CurrentConnString As String = ConnString
         Try
             Connection.Open()
             Tx = Connection.BeginTransaction
@@ -240,6 +241,7 @@ Partial Public Class DBManagerFlowers
             If Tx IsNot Nothing Then
                 Tx.Dispose()
             End If
+            ConnString = CurrentConnString
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
