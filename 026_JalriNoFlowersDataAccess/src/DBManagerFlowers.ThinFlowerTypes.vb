@@ -380,8 +380,7 @@ Partial Public Class DBManagerFlowers
     ''' </summary>
 
     ''' <summary>
-    ''' The list must hold at least one id. An empty list produces "IN ()", which SQL Server
-    ''' rejects.
+    ''' An empty list returns an empty list without querying.
     ''' </summary>
     Public Function GetThinGenericFlowerTypesByIds(ByVal ListFlowerTypeIds As List(Of Integer)) As List(Of ThinFlowerType)
         Dim Connection As New SqlConnection(ConnString)
@@ -394,6 +393,7 @@ Partial Public Class DBManagerFlowers
             StringIds &= ID.ToString & ","
         Next
         StringIds = StringIds.TrimEnd(","c)
+        If StringIds = "" Then Return FlowerTypes
 
         Connection.Open()
 
