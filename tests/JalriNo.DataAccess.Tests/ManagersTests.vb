@@ -1,5 +1,6 @@
 ' The pure parts of the shipping manager and the CSFI due date: box serials in base 36 and CSFI
-' due dates. No connection is ever opened. (Procurement totals, ZIP codes: ProcurementTests.)
+' due dates, and generic flower colours of no ids. No connection is ever opened.
+' (Procurement totals, ZIP codes: ProcurementTests.)
 Public Class ManagersTests
 
     Private Const ConnectionString As String = SalesTests.ConnectionString
@@ -20,6 +21,12 @@ Public Class ManagersTests
         Assert.Equal("G2024", Procurement.GetCSFIDueDate("7/ 2024 "))
         Assert.Equal("L24", Procurement.GetCSFIDueDate("12/24"))
         Assert.Equal("24", Procurement.GetCSFIDueDate("13/24"))
+    End Sub
+
+    <Fact>
+    Public Sub GenericFlowerColorsOfNoIdsAreNone()
+        Dim Flowers As New JalriNo.Flowers.DataAccess.DBManagerFlowers(ConnectionString)
+        Assert.Empty(Flowers.GetThinGenericFlowerColorsByIds(New List(Of Integer)))
     End Sub
 
 End Class
