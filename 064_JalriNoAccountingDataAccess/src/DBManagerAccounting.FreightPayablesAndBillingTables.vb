@@ -133,7 +133,7 @@ Partial Public Class DBManagerAccounting
         SQLQuery = SQLQuery & " PONumber, DueDate, CarrierId, TotalBoxes, TotalAmount, Invoice, LocalProduction, "
         SQLQuery = SQLQuery & " LocalInvoicing, BillOfLading FROM qryStoreOrdersToInvoice "
         SQLQuery = SQLQuery & Condition
-        SQLQuery = SQLQuery & " ORDER BY " & SortBy & " " & SortMode
+        SQLQuery = SQLQuery & " ORDER BY " & CheckedOrderByText(SortBy) & " " & CheckedOrderByText(SortMode)
 
 
         ' PART III - GET RETURN
