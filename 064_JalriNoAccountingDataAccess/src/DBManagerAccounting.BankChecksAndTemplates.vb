@@ -113,7 +113,7 @@ Partial Public Class DBManagerAccounting
 
 
         ' Add the order by clause
-        SQLCmd.CommandText &= " ORDER BY " + SearchParam.SortBy + " " + SearchParam.SortMode
+        SQLCmd.CommandText &= " ORDER BY " + CheckedOrderByText(SearchParam.SortBy) + " " + CheckedOrderByText(SearchParam.SortMode)
 
 
         Try
