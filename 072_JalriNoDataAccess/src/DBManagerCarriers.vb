@@ -287,7 +287,7 @@ Public Class DBManagerCarriers
                 Carriers.Add(Carrier)
             Loop
         Catch ex As Exception
-            Carriers = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close() : DataReader.Dispose()
             DBConn.Close()
