@@ -282,9 +282,13 @@ Partial Public Class DataManagerSales
 
                 Dim imgl As New StreamReader(LogosFolder + sLogo)
 
-                DataManagerGeneral.GetBestImageBounding(System.Drawing.Image.FromStream(imgl.BaseStream), 160, 160, nImgWidth, nImgHeight)
-
-                imgl.Close()
+                Try
+                    Using oLogo As System.Drawing.Image = System.Drawing.Image.FromStream(imgl.BaseStream)
+                        DataManagerGeneral.GetBestImageBounding(oLogo, 160, 160, nImgWidth, nImgHeight)
+                    End Using
+                Finally
+                    imgl.Close()
+                End Try
 
                 sResult &= "<div style='position:absolute;width:8in;height:11in;" & _
                     "top:" & TotalAmount.ToString() & "in'>"
