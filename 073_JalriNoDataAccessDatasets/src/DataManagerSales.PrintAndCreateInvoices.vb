@@ -592,7 +592,7 @@ Partial Public Class DataManagerSales
 
             sSQL &= " SELECT OrderId, StoreOrderId, CustomerId = (SELECT CustomerId FROM tblOrders WHERE OrderId = tblStoreOrders.OrderId) "
             sSQL &= " FROM tblStoreOrders WHERE OrderId IN (" & sOrderIdList & ")"
-            sSQL &= " AND StoreOrderId IN (" & sStoreOrderIdList & ")"
+            sSQL &= " AND StoreOrderId IN (" & If(sStoreOrderIdList = "", "NULL", sStoreOrderIdList) & ")"
             sSQL &= " AND Invoice IS NULL"
 
             dt = GetDataTable(sSQL)
