@@ -681,13 +681,13 @@ Partial Public Class DataManagerSales
             trans.Commit()
 
         Catch ex As Exception
-            trans.Rollback()
+            If Not trans Is Nothing Then trans.Rollback()
             Throw ex
         Finally
             cn.Close()
             cmd.Dispose()
             cn.Dispose()
-            trans.Dispose()
+            If Not trans Is Nothing Then trans.Dispose()
         End Try
     End Sub
 
