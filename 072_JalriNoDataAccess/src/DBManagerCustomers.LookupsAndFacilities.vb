@@ -136,7 +136,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then dr.Close()
+            If (dr IsNot Nothing AndAlso Not dr.IsClosed) Then dr.Close()
             cn.Close()
             cn.Dispose()
             cmd.Dispose()
