@@ -307,7 +307,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then
+            If (Not dr Is Nothing AndAlso Not dr.IsClosed) Then
                 dr.Close()
             End If
             cnn.Close()
@@ -419,7 +419,7 @@ Partial Public Class DBManagerCustomers
         Catch ex As Exception
             Throw ex
         Finally
-            If (Not dr.IsClosed) Then
+            If (Not dr Is Nothing AndAlso Not dr.IsClosed) Then
                 dr.Close()
             End If
             cnn.Close()
