@@ -132,14 +132,9 @@ Partial Public Class DBManagerSales
                                 strSQL &= oPayment.StoreId.ToString & ","
                             End If
                             strSQL &= oPayment.Amount.ToString & ")"
-                            cm.CommandText = strSQL
-                            cm.ExecuteNonQuery()
+                            cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                             'Get the last ID
-                            strSQL = "SELECT MAX(OrderLinePaymentId) FROM tblInvoicePaymentsAndOrderLines"
-                            cm.CommandText = strSQL
-                            ' Read right after the order-line insert, so the PO-line rows below
-                            ' belong to this order line.
                             Dim LastOrderLinePaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                             'Now the PO Invoice Line payments
@@ -315,11 +310,11 @@ Partial Public Class DBManagerSales
                     strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, UserTransaction) VALUES "
                     strSQL &= "(" & Payments(i).InvoiceTypeId.ToString & "," & Payments(i).Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayoffStr & ",@RefNumber"
                     strSQL &= "," & PaymentType.ToString & ",2," & PayAmount.ToString & ",@Comments,@UserTransaction)"
-                    cm.CommandText = strSQL
+                    cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction, String.Empty))
-                    cm.ExecuteNonQuery()
+                    Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                     'Update Balance and total invoices
                     strSQL = "UPDATE tblInvoices SET "
@@ -330,9 +325,7 @@ Partial Public Class DBManagerSales
                     cm.ExecuteNonQuery()
 
                     'Get the last ID
-                    strSQL = "SELECT MAX(PaymentId) FROM tblInvoicesAndPayments"
-                    cm.CommandText = strSQL
-                    Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
+                    Dim lastId As Integer = newPaymentId
 
                     For Each oPayment As OrderLinePayment In Payments(i).OrderLinePayments
                         If oPayment.Amount > 0 Then
@@ -345,12 +338,9 @@ Partial Public Class DBManagerSales
                                 strSQL &= oPayment.StoreId.ToString & ","
                             End If
                             strSQL &= oPayment.Amount.ToString & ")"
-                            cm.CommandText = strSQL
-                            cm.ExecuteNonQuery()
+                            cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                             'Get the last ID
-                            strSQL = "SELECT MAX(OrderLinePaymentId) FROM tblInvoicePaymentsAndOrderLines"
-                            cm.CommandText = strSQL
                             Dim LastOrderLinePaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                             'Now the PO Invoice Line payments
@@ -506,11 +496,11 @@ Partial Public Class DBManagerSales
                 strSQL &= "(" & Credit.InvoiceTypeId.ToString & "," & Credit.Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayOffDate & ",@RefNumber"
                 strSQL &= ", 0, 0," & CreditAmount.ToString & ",@Comments," & AuxType & ",@UserTransaction)"
 
-                cm.CommandText = strSQL
+                cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                 SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                 SetPaymentTextParameter(cm, "@Comments", Comments)
                 SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
-                cm.ExecuteNonQuery()
+                Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                 'Update Balance and total invoices
                 strSQL = "UPDATE tblInvoices SET "
@@ -521,9 +511,7 @@ Partial Public Class DBManagerSales
                 cm.ExecuteNonQuery()
 
                 'Get the last ID
-                strSQL = "SELECT MAX(PaymentId) FROM tblInvoicesAndPayments"
-                cm.CommandText = strSQL
-                Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
+                Dim lastId As Integer = newPaymentId
 
                 For Each oPayment As OrderLinePayment In Credit.OrderLinePayments
                     ' Line and PO-line amounts are stored as given, without the rounding the
@@ -537,12 +525,9 @@ Partial Public Class DBManagerSales
                             strSQL &= oPayment.StoreId.ToString & ","
                         End If
                         strSQL &= oPayment.Amount.ToString & ")"
-                        cm.CommandText = strSQL
-                        cm.ExecuteNonQuery()
+                        cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                         'Get the last ID
-                        strSQL = "SELECT MAX(OrderLinePaymentId) FROM tblInvoicePaymentsAndOrderLines"
-                        cm.CommandText = strSQL
                         Dim LastOrderLinePaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                         'Now the PO Invoice Line payments
