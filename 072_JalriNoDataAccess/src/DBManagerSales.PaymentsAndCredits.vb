@@ -205,8 +205,7 @@ Partial Public Class DBManagerSales
 
     ''' <summary>
     ''' Processes every entry regardless of the Payment total. Any overpayment on an invoice becomes
-    ''' open credit for that invoice immediately, before its applied row is written. When the
-    ''' argument is omitted, UserTransaction is the text "NULL", not a database null.
+    ''' open credit for that invoice immediately, before its applied row is written.
     ''' </summary>
     Public Sub ApplyPaymentByLines(ByVal CustomerId As Integer, ByVal RefNumber As String, ByVal PaymentType As Integer, ByVal Payment As Double, ByVal Payments As List(Of Payment),
                           ByVal Comments As String, ByVal ReferenceDate As Date, ByVal CustomerGroupId As Integer, Optional ByVal UserTransaction As String = "NULL")
@@ -274,7 +273,7 @@ Partial Public Class DBManagerSales
                             SetPaymentTextParameter(cm, "@Comments", Comments)
                             ' A Nothing user is stored as an empty string here rather than as
                             ' NULL.
-                            SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction, String.Empty))
+                            SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
                             cm.ExecuteNonQuery()
 
                             'Update Balance and total invoices
@@ -313,7 +312,7 @@ Partial Public Class DBManagerSales
                     cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
-                    SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction, String.Empty))
+                    SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
                     Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
 
                     'Update Balance and total invoices
