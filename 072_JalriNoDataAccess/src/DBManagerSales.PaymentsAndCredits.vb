@@ -27,7 +27,7 @@ Partial Public Class DBManagerSales
         Dim cn As New SqlConnection(ConnString)
         Dim cm As New SqlCommand
         Dim t As SqlTransaction
-        Dim PayoffStr As String = ReferenceDate.ToString
+        Dim PayoffStr As String = ReferenceDate.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         Dim IsNullOrderId As Object, OrderId As Integer?
         Dim ModificationReport As New List(Of ModificationReportItem)
         PayoffStr = FormatSQLString(PayoffStr)
@@ -77,7 +77,7 @@ Partial Public Class DBManagerSales
                     '########################################################
                     If PaymentType = 1 Then
                         'Update Balance and total invoices
-                        strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit - " & PayAmount.ToString
+                        strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit - " & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         ' PaymentType 1 pays from the customer's existing open credit, so that
                         ' credit shrinks by each amount applied.
                         strSQL &= " WHERE CustomerId = " & CustomerId.ToString
@@ -90,7 +90,7 @@ Partial Public Class DBManagerSales
                     ' PaymentDate comes from the server clock through the database function.
                     ' ReferenceDate is the caller's date, already formatted by FormatSQLString.
                     strSQL &= "(" & Payments(i).InvoiceTypeId.ToString & "," & Payments(i).Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayoffStr & ",@RefNumber"
-                    strSQL &= "," & PaymentType.ToString & ",2," & PayAmount.ToString & ",@Comments,@UserTransaction)"
+                    strSQL &= "," & PaymentType.ToString & ",2," & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments,@UserTransaction)"
                     cm.CommandText = strSQL
                     ' The same command is reused on every pass, so each text parameter is replaced
                     ' rather than added again.
@@ -109,7 +109,7 @@ Partial Public Class DBManagerSales
                     End If
                     'Update Balance and total invoices
                     strSQL = "UPDATE tblInvoices SET "
-                    strSQL &= " TotalPaid = TotalPaid + " & PayAmount.ToString
+                    strSQL &= " TotalPaid = TotalPaid + " & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= " WHERE InvoiceTypeId = " & Payments(i).InvoiceTypeId.ToString
                     strSQL &= " AND Invoice = " & Payments(i).Invoice.ToString
                     cm.CommandText = strSQL
@@ -131,7 +131,7 @@ Partial Public Class DBManagerSales
                             Else
                                 strSQL &= oPayment.StoreId.ToString & ","
                             End If
-                            strSQL &= oPayment.Amount.ToString & ")"
+                            strSQL &= oPayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                             cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                             'Get the last ID
@@ -142,7 +142,7 @@ Partial Public Class DBManagerSales
                                 If PoLinePayment.Amount > 0 Then
                                     PoLinePayment.Amount = Math.Round(PoLinePayment.Amount, 2)
                                     strSQL = "INSERT INTO tblInvoicePaymentsAndInvoicedPOLines (OrderLinePaymentId, POInvoiceId, POInvoiceLineId, Amount) VALUES "
-                                    strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString & ")"
+                                    strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                                     cm.CommandText = strSQL
                                     cm.ExecuteNonQuery()
                                 End If
@@ -162,14 +162,14 @@ Partial Public Class DBManagerSales
                     Payment = Math.Round(Payment, 2)
                     strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments) VALUES "
                     strSQL &= "(" & LastInvoiceType.ToString & "," & LastInvoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayoffStr & ",@RefNumber"
-                    strSQL &= "," & PaymentType.ToString & ",1," & Payment.ToString & ",@Comments)"
+                    strSQL &= "," & PaymentType.ToString & ",1," & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments)"
                     cm.CommandText = strSQL
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     cm.ExecuteNonQuery()
 
                     'Update Balance and total invoices
-                    strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & Payment.ToString
+                    strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= " WHERE CustomerId = " & CustomerId.ToString
                     ' OrderId here is the one read for the last invoice processed.
                     If OrderId IsNot Nothing Then
@@ -219,7 +219,7 @@ Partial Public Class DBManagerSales
         Dim cn As New SqlConnection(ConnString)
         Dim cm As New SqlCommand
         Dim t As SqlTransaction
-        Dim PayoffStr As String = ReferenceDate.ToString
+        Dim PayoffStr As String = ReferenceDate.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         Dim IsNullOrderId As Object, OrderId As Integer?
         Dim ModificationReport As New List(Of ModificationReportItem)
 
@@ -267,7 +267,7 @@ Partial Public Class DBManagerSales
                             PayoffAmount = Math.Round(PayoffAmount, 2)
                             strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, UserTransaction) VALUES "
                             strSQL &= "(" & LastInvoiceType.ToString & "," & LastInvoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayoffStr & ",@RefNumber"
-                            strSQL &= "," & PaymentType.ToString & ",1," & PayoffAmount.ToString & ",@Comments,@UserTransaction)"
+                            strSQL &= "," & PaymentType.ToString & ",1," & PayoffAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments,@UserTransaction)"
                             cm.CommandText = strSQL
                             SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                             SetPaymentTextParameter(cm, "@Comments", Comments)
@@ -277,7 +277,7 @@ Partial Public Class DBManagerSales
                             cm.ExecuteNonQuery()
 
                             'Update Balance and total invoices
-                            strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & PayoffAmount.ToString
+                            strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & PayoffAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                             strSQL &= " WHERE CustomerId = " & CustomerId.ToString
                             cm.CommandText = strSQL
                             cm.ExecuteNonQuery()
@@ -300,7 +300,7 @@ Partial Public Class DBManagerSales
                     '########################################################
                     If PaymentType = 1 Then
                         'Update Balance and total invoices
-                        strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit - " & PayAmount.ToString
+                        strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit - " & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         strSQL &= " WHERE CustomerId = " & CustomerId.ToString
                         cm.CommandText = strSQL
                         cm.ExecuteNonQuery()
@@ -308,7 +308,7 @@ Partial Public Class DBManagerSales
                     End If
                     strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, UserTransaction) VALUES "
                     strSQL &= "(" & Payments(i).InvoiceTypeId.ToString & "," & Payments(i).Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayoffStr & ",@RefNumber"
-                    strSQL &= "," & PaymentType.ToString & ",2," & PayAmount.ToString & ",@Comments,@UserTransaction)"
+                    strSQL &= "," & PaymentType.ToString & ",2," & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments,@UserTransaction)"
                     cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
@@ -317,7 +317,7 @@ Partial Public Class DBManagerSales
 
                     'Update Balance and total invoices
                     strSQL = "UPDATE tblInvoices SET "
-                    strSQL &= " TotalPaid = TotalPaid + " & PayAmount.ToString
+                    strSQL &= " TotalPaid = TotalPaid + " & PayAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= " WHERE InvoiceTypeId = " & Payments(i).InvoiceTypeId.ToString
                     strSQL &= " AND Invoice = " & Payments(i).Invoice.ToString
                     cm.CommandText = strSQL
@@ -336,7 +336,7 @@ Partial Public Class DBManagerSales
                             Else
                                 strSQL &= oPayment.StoreId.ToString & ","
                             End If
-                            strSQL &= oPayment.Amount.ToString & ")"
+                            strSQL &= oPayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                             cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                             'Get the last ID
@@ -347,7 +347,7 @@ Partial Public Class DBManagerSales
                                 If PoLinePayment.Amount > 0 Then
                                     PoLinePayment.Amount = Math.Round(PoLinePayment.Amount, 2)
                                     strSQL = "INSERT INTO tblInvoicePaymentsAndInvoicedPOLines (OrderLinePaymentId, POInvoiceId, POInvoiceLineId, Amount) VALUES "
-                                    strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString & ")"
+                                    strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                                     cm.CommandText = strSQL
                                     cm.ExecuteNonQuery()
                                 End If
@@ -395,7 +395,7 @@ Partial Public Class DBManagerSales
         Dim cn As New SqlConnection(ConnString)
         Dim cm As New SqlCommand
         Dim t As SqlTransaction
-        Dim PayOffDate As String = ReferenceDate.ToString
+        Dim PayOffDate As String = ReferenceDate.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         Dim IsNullOrderId As Object, OrderId As Integer?
         Dim DifferentCreditAmount As Decimal
         Dim ModificationReport As New List(Of ModificationReportItem)
@@ -467,14 +467,14 @@ Partial Public Class DBManagerSales
                     strSQL &= "(" & Credit.InvoiceTypeId.ToString & "," & Credit.Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayOffDate & ",@RefNumber"
                     ' PaymentType 0 with AccountType 1 marks the excess moved to open credit. The
                     ' applied row below uses AccountType 0.
-                    strSQL &= ", 0, 1," & DifferentCreditAmount.ToString & ",@Comments," & AuxType & ",@UserTransaction)"
+                    strSQL &= ", 0, 1," & DifferentCreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments," & AuxType & ",@UserTransaction)"
                     cm.CommandText = strSQL
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
                     cm.ExecuteNonQuery()
 
-                    strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & DifferentCreditAmount.ToString
+                    strSQL = "UPDATE tblCustomers SET OpenCredit = OpenCredit + " & DifferentCreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= " WHERE CustomerId = " & CustomerId.ToString
                     cm.CommandText = strSQL
                     cm.ExecuteNonQuery()
@@ -493,7 +493,7 @@ Partial Public Class DBManagerSales
 
                 strSQL = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId, UserTransaction) VALUES "
                 strSQL &= "(" & Credit.InvoiceTypeId.ToString & "," & Credit.Invoice.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & PayOffDate & ",@RefNumber"
-                strSQL &= ", 0, 0," & CreditAmount.ToString & ",@Comments," & AuxType & ",@UserTransaction)"
+                strSQL &= ", 0, 0," & CreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",@Comments," & AuxType & ",@UserTransaction)"
 
                 cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                 SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
@@ -503,7 +503,7 @@ Partial Public Class DBManagerSales
 
                 'Update Balance and total invoices
                 strSQL = "UPDATE tblInvoices SET "
-                strSQL &= " TotalPaid = TotalPaid + " & CreditAmount.ToString
+                strSQL &= " TotalPaid = TotalPaid + " & CreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE InvoiceTypeId = " & Credit.InvoiceTypeId.ToString
                 strSQL &= " AND Invoice = " & Credit.Invoice.ToString
                 cm.CommandText = strSQL
@@ -523,7 +523,7 @@ Partial Public Class DBManagerSales
                         Else
                             strSQL &= oPayment.StoreId.ToString & ","
                         End If
-                        strSQL &= oPayment.Amount.ToString & ")"
+                        strSQL &= oPayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                         cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
 
                         'Get the last ID
@@ -533,7 +533,7 @@ Partial Public Class DBManagerSales
                         For Each PoLinePayment As InvoicedPOLinePayment In oPayment.InvoicedPOLinePayments
                             If PoLinePayment.Amount > 0 Then
                                 strSQL = "INSERT INTO tblInvoicePaymentsAndInvoicedPOLines (OrderLinePaymentId, POInvoiceId, POInvoiceLineId, Amount) VALUES "
-                                strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString & ")"
+                                strSQL &= "(" & LastOrderLinePaymentId.ToString & "," & PoLinePayment.POInvoiceId.ToString & "," & PoLinePayment.POInvoiceLineId.ToString & "," & PoLinePayment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                                 cm.CommandText = strSQL
                                 cm.ExecuteNonQuery()
                             End If
