@@ -328,7 +328,7 @@ Partial Public Class DBManagerSales
                     strSQL = strSQL + "," + saleOrderLine.Boxes.ToString
                     strSQL = strSQL + "," + saleOrderLine.Pack.ToString
                     strSQL = strSQL + "," + CType(saleOrderLine.PackUnit, String)
-                    strSQL = strSQL + "," + CType(saleOrderLine.Price, String)
+                    strSQL = strSQL + "," + saleOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL = strSQL + "," + Abs((CInt(saleOrderLine.Product.IsCombo))).ToString
                     strSQL = strSQL + "," + flowerStems.ToString
                     strSQL = strSQL + "," + roseStems.ToString
