@@ -262,12 +262,12 @@ Partial Public Class DBManagerProcurement
 
         Try
             ' CInt(Nothing) is 0 in VB, so a PO line with no shipment returns 0, not Nothing.
-            ' Nothing comes back only when the query fails or FlowerOrderShipmentId is NULL.
+            ' A failed query or a NULL FlowerOrderShipmentId throws to the caller.
             ' If several rows match, the first one the server returns wins.
             iFlowerOrderShipmentId = CInt(Command.ExecuteScalar)
             Return iFlowerOrderShipmentId
         Catch ex As Exception
-            Return Nothing
+            Throw ex
         End Try
     End Function
     Public Function GetFlowerOrderShipmentIdByPOLineId(ByVal POLineId As Integer, ByVal POType As Integer) As Integer
