@@ -275,13 +275,13 @@ Partial Public Class DBManagerProcurement
             DeleteProductPurchaseStandingOrders = True
 
         Catch ex As Exception
-            dbTran.Rollback()
+            If dbTran IsNot Nothing Then dbTran.Rollback()
             DeleteProductPurchaseStandingOrders = False
         Finally
             dbConn.Close()
             dbConn.Dispose()
             dbCmd.Dispose()
-            dbTran.Dispose()
+            If dbTran IsNot Nothing Then dbTran.Dispose()
         End Try
 
     End Function
@@ -364,13 +364,13 @@ Partial Public Class DBManagerProcurement
 
 
         Catch ex As Exception
-            dbTran.Rollback()
+            If dbTran IsNot Nothing Then dbTran.Rollback()
 
         Finally
             dbConn.Close()
             dbConn.Dispose()
             dbCmd.Dispose()
-            dbTran.Dispose()
+            If dbTran IsNot Nothing Then dbTran.Dispose()
         End Try
 
     End Sub
@@ -431,13 +431,13 @@ Partial Public Class DBManagerProcurement
             CancelFlowerOrder = True
 
         Catch ex As Exception
-            dbTran.Rollback()
+            If dbTran IsNot Nothing Then dbTran.Rollback()
             CancelFlowerOrder = False
         Finally
             dbConn.Close()
             dbConn.Dispose()
             dbCmd.Dispose()
-            dbTran.Dispose()
+            If dbTran IsNot Nothing Then dbTran.Dispose()
         End Try
 
     End Function
@@ -497,14 +497,14 @@ Partial Public Class DBManagerProcurement
 
 
         Catch ex As Exception
-            dbTran.Rollback()
+            If dbTran IsNot Nothing Then dbTran.Rollback()
             Throw ex
 
         Finally
             dbConn.Close()
             dbCmd.Dispose()
             dbConn.Dispose()
-            dbTran.Dispose()
+            If dbTran IsNot Nothing Then dbTran.Dispose()
 
         End Try
 
