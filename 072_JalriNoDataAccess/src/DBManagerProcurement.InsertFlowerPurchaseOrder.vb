@@ -338,11 +338,11 @@ Partial Public Class DBManagerProcurement
             ' The rollback removes every row written above. The caller gets the exception,
             ' never a Nothing result.
             thinPurchaseOrder = Nothing
-            sqlTrans.Rollback()
+            If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             Throw ex
         Finally
             sqlConn.Close()
-            sqlTrans.Dispose()
+            If sqlTrans IsNot Nothing Then sqlTrans.Dispose()
             sqlCmd.Dispose()
             sqlConn.Dispose()
         End Try
