@@ -145,7 +145,7 @@ Partial Public Class DBManagerProcurement
             Next
             trn.Commit()
         Catch ex As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             Throw ex
         Finally
             connection.Close()
