@@ -223,10 +223,10 @@ Partial Public Class DBManagerProcurement
             ' Any failure in the header, line or day writes lands here, and none of those changes
             ' are kept.
             _ProductPurchaseStandingOrder = Nothing
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
