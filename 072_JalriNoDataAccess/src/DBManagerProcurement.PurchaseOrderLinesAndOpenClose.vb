@@ -370,11 +370,11 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
             tr.Commit()
             response = True
         Catch ex As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             response = False
         Finally
             cn.Close()
-            tr.Dispose()
+            If tr IsNot Nothing Then tr.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
