@@ -388,10 +388,10 @@ Partial Public Class DBManagerProcurement
             ' On failure the error is not rethrown and the caller gets Nothing, so callers
             ' must check for Nothing rather than catch an exception.
             t = Nothing
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
         Finally
             _conn.Close()
-            _trans.Dispose()
+            If _trans IsNot Nothing Then _trans.Dispose()
             _comm.Dispose()
             _conn.Dispose()
         End Try
