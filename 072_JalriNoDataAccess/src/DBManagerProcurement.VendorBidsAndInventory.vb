@@ -126,7 +126,7 @@ Partial Public Class DBManagerProcurement
             ' undoes every bid in the list.
             Transaction.Commit()
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Return False
         Finally
             Connection.Close()
