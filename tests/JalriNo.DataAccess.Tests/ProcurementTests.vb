@@ -54,6 +54,22 @@ Public Class ProcurementTests
         Assert.Equal(Decimal.Parse(Expected, Globalization.CultureInfo.InvariantCulture), db.CalculateFlowerOrderShipmentTotalAmount(Adjustment, 12, 3D, 200D, 500, 40, 4))
     End Sub
 
+    ' SaveFlowerOrderShipmentLines under a comma-decimal culture: 1.5 full boxes stay one value of the INSERT.
+    ' The command has no connection, so it fails at ExecuteNonQuery, after its text is built.
+    <Fact>
+    Public Sub ShipmentLineFullBoxesStayOneValueUnderACommaCulture()
+        Dim db As New DBManagerProcurement(NoServer)
+        Dim Command As New System.Data.SqlClient.SqlCommand
+        Dim previous = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CO")
+        Try
+            Assert.ThrowsAny(Of Exception)(Sub() db.SaveFlowerOrderShipmentLines(7, 12, 0, 3, 1.5D, Command))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = previous
+        End Try
+        Assert.Contains("VALUES (7,12,0,3,1.5,GETDATE(),", Command.CommandText)
+    End Sub
+
     <Theory>
     <InlineData("12345-6789", "12345")>
     <InlineData("501", "00501")>
