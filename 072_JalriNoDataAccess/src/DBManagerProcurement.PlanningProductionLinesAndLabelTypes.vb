@@ -309,14 +309,14 @@ Partial Public Class DBManagerProcurement
             Result = True
             Transact.Commit()
         Catch ex As Exception
-            Transact.Rollback()
+            If Transact IsNot Nothing Then Transact.Rollback()
             Result = False
             Throw ex
         Finally
             SqlConnection1.Close()
             SqlConnection1.Dispose()
             Command.Dispose()
-            Transact.Dispose()
+            If Transact IsNot Nothing Then Transact.Dispose()
         End Try
         Return Result
     End Function
@@ -400,13 +400,13 @@ Partial Public Class DBManagerProcurement
             Transact.Commit()
         Catch ex As Exception
             Result = ""
-            Transact.Rollback()
+            If Transact IsNot Nothing Then Transact.Rollback()
             Throw ex
         Finally
             SqlConnection1.Close()
             SqlConnection1.Dispose()
             Command.Dispose()
-            Transact.Dispose()
+            If Transact IsNot Nothing Then Transact.Dispose()
         End Try
         Return Result
     End Function
