@@ -213,7 +213,7 @@ Partial Public Class DBManagerProcurement
             Result = Command.ExecuteScalar()
 
         Catch ex As Exception
-            Result = 0
+            Throw
 
         End Try
         Return Result
