@@ -144,10 +144,10 @@ Partial Public Class DBManagerSales
             Command.CommandText = CommandString
 
             ' Uses the caller's command with its connection and transaction, and replaces its
-            ' CommandText. Any failure is swallowed, and a missing line converts to 0; both return
-            ' 0.
+            ' CommandText. A missing line converts to 0. A failure is passed to the caller.
             OrderId = Command.ExecuteScalar()
         Catch ex As Exception
+            Throw
         End Try
 
         Return OrderId
