@@ -102,8 +102,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
     End Function
 
     ''' <summary>
-    ''' Returns an empty list when the order has no lines and Nothing when the read fails, so
-    ''' callers must check for both.
+    ''' Returns an empty list when the order has no lines. A failed read is passed to the caller.
     ''' </summary>
     Function GetHardgoodPurchaseOrderLines(ByVal OrderId As Integer) As List(Of HardgoodPurchaseOrderLine)
 
@@ -128,7 +127,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
                 lst.Add(line)
             End While
         Catch ex As Exception
-            lst = Nothing
+            Throw
         Finally
             If dr IsNot Nothing AndAlso Not dr.IsClosed Then
                 dr.Close()
@@ -196,7 +195,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
         Dim sql As String
         Dim lst As New List(Of PurchaseOrderLine)
 
-        ' Any other POType leaves sql unset, so ExecuteReader fails and Nothing is returned.
+        ' Any other POType leaves sql unset, so ExecuteReader fails and the error is passed on.
         Select Case POType
             Case JalriNo.Enums.POTypes.Flowers
                 ' Each query renames its parent key to PurchaseOrderId so
@@ -222,7 +221,7 @@ Public Partial Class DBManagerProcurement : Inherits JalriNo.Common.DataAccess.D
                 lst.Add(LoadPurchaseOrderLine(dr))
             End While
         Catch ex As Exception
-            lst = Nothing
+            Throw
         Finally
             If dr IsNot Nothing AndAlso Not dr.IsClosed Then
                 dr.Close()
