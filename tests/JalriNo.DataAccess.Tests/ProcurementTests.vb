@@ -79,6 +79,20 @@ Public Class ProcurementTests
         Assert.Equal(Expected, DBManagerCarriers.FormatZIPCode(ZIPCode))
     End Sub
 
+    ' UpdateFarmLine writes the cost into its SQL text; no connection is set, so only the text is checked.
+    <Fact>
+    Public Sub FarmLineCostIsWrittenWithAPointInACommaCulture()
+        Dim Command As New Data.SqlClient.SqlCommand
+        Dim Saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.ThrowsAny(Of Exception)(Sub() GetType(DBManagerProcurement).GetMethod("UpdateFarmLine", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New DBManagerProcurement(NoServer), New Object() {7, 2, 10, 12.5F, "HB", Command}))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Saved
+        End Try
+        Assert.Contains(", Cost = 12.5, ", Command.CommandText)
+    End Sub
+
     <Fact>
     Public Sub PrinterScriptTagsBecomeControlCharacters()
         Assert.Equal(Chr(2) & "L" & Chr(27) & "D11" & Chr(3), DBManagerPrinting.ReplaceSpecialChars("<STX>L<ESC>D11<ETX>"))
