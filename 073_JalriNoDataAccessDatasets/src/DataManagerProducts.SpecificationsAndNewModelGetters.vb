@@ -128,6 +128,7 @@ Partial Public Class DataManagerProducts
                 ' ExecuteScalar returns only the first column of the first row, so when both
                 ' tables match with different texts, only one of them is used.
                 Specification = cmd.ExecuteScalar
+                If Specification Is Nothing Then Specification = ""
             Catch ex As Exception
                 ' A failed query leaves an empty specification. Split then yields one empty
                 ' element, so the list holds a single "".
