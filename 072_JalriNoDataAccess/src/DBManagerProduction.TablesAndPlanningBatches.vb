@@ -393,7 +393,7 @@ Partial Public Class DBManagerProduction
                 " tblOrderLines ON tblOrderLinesAndCustomers.LineId = tblOrderLines.LineId INNER JOIN " & _
                 " tblStoreOrders ON tblOrderLines.OrderId = tblStoreOrders.OrderId AND tblOrderLinesAndCustomers.CustomerId = tblStoreOrders.StoreId INNER JOIN " & _
                 " tblOrders ON tblOrders.OrderId = tblStoreOrders.OrderId " & _
-                " WHERE tblOrders.DueDate ='" & Format(DueDate, "MM/dd/yyyy") & "' AND " & _
+                " WHERE tblOrders.DueDate ='" & DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & _
                 " tblStoreOrders.StoreId = " & StoreId.ToString
 
             If cmd.ExecuteScalar() IsNot DBNull.Value Then
@@ -439,8 +439,8 @@ Partial Public Class DBManagerProduction
     Public Function GetProductionPlanningOrdersBatchDataTable(ByVal DatePlanned As Date, ByVal CustomerId As Integer, ByVal Material As POTypes, _
                                                               Optional ByVal OnlyPendingToClose As Boolean = False) As DataTable
         ' The range covers the whole planned day. CustomerId is compared with ImporterId.
-        Dim sqlQuery As String = "SELECT * FROM qryProductionPlanningOrdersBatchs WHERE DatePlanned >= '" & Format(DatePlanned, "MM/dd/yyyy") & " 00:00' AND DatePlanned < '" & _
-            Format(DatePlanned.Date.AddDays(1), "MM/dd/yyyy") & " 00:00'  AND ImporterId = " & CustomerId.ToString
+        Dim sqlQuery As String = "SELECT * FROM qryProductionPlanningOrdersBatchs WHERE DatePlanned >= '" & DatePlanned.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND DatePlanned < '" & _
+            DatePlanned.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'  AND ImporterId = " & CustomerId.ToString
 
         ' Both materials add the same open-batch filter. Any other material throws, but only
         ' when OnlyPendingToClose is set.
