@@ -448,7 +448,7 @@ Partial Public Class DBManagerProduction
 
             sqlCommand.Transaction.Commit()
         Catch ex As Exception
-            sqlCommand.Transaction.Rollback()
+            If sqlCommand.Transaction IsNot Nothing Then sqlCommand.Transaction.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
@@ -472,7 +472,7 @@ Partial Public Class DBManagerProduction
 
             sqlCommand.Transaction.Commit()
         Catch ex As Exception
-            sqlCommand.Transaction.Rollback()
+            If sqlCommand.Transaction IsNot Nothing Then sqlCommand.Transaction.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
@@ -506,7 +506,7 @@ Partial Public Class DBManagerProduction
             sqlCommand.Transaction.Commit()
 
         Catch ex As Exception
-            sqlCommand.Transaction.Rollback()
+            If sqlCommand.Transaction IsNot Nothing Then sqlCommand.Transaction.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
@@ -536,7 +536,7 @@ Partial Public Class DBManagerProduction
             Next
             sqlCommand.Transaction.Commit()
         Catch ex As Exception
-            sqlCommand.Transaction.Rollback()
+            If sqlCommand.Transaction IsNot Nothing Then sqlCommand.Transaction.Rollback()
             Throw ex
         Finally
             sqlConnection.Close()
