@@ -21,7 +21,7 @@ Partial Public Class DBManagerProduction
             AdminItemsToOperationLine(operationLine, controlItem, String.Empty, False, cmd)
             cmd.Transaction.Commit()
         Catch ex As Exception
-            cmd.Transaction.Rollback()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
             Throw ex
         Finally
             cn.Close()
@@ -87,7 +87,7 @@ Partial Public Class DBManagerProduction
 
             cmd.Transaction.Commit()
         Catch ex As Exception
-            cmd.Transaction.Rollback()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
             Throw ex
         Finally
             cn.Close()
