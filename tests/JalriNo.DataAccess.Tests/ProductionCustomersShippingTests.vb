@@ -79,6 +79,14 @@ Public Class ProductionCustomersShippingTests
     End Sub
 
     <Fact>
+    Public Sub ABoxOfALineNotLoadedFindsNoIndex()
+        Dim Production As New DBManagerProduction(SalesTests.ConnectionString)
+        Dim Lines As New List(Of ProductionWorkOrderLine) From {New ProductionWorkOrderLine With {.Id = 5}}
+        ' 0 would be the first line's place, so a missing line must not give it.
+        Assert.Equal(-1, Production.GetObjectIndexOf(Lines, 6))
+    End Sub
+
+    <Fact>
     Public Sub UsdaLabelsShowTheRackAndThePlaceInIt()
         Dim Shipping As New DBManagerShipping(SalesTests.ConnectionString)
         Assert.Equal("R:2-2", CallInstance(Shipping, "GetRack", 7, 5))
