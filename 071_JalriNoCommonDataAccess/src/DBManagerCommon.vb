@@ -325,7 +325,7 @@ Public Class DBManagerCommon
                         returnString = 0
                     End If
                 Else
-                    returnString = Value.ToString
+                    returnString = System.Convert.ToString(Value, System.Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
         End If

@@ -91,7 +91,7 @@ Public Class DataManagerCommon
                     SQLValue = 0
                 End If
             Else
-                SQLValue = Value.ToString()
+                SQLValue = System.Convert.ToString(Value, System.Globalization.CultureInfo.InvariantCulture)
             End If
         End If
 
