@@ -36,6 +36,17 @@ Public Class DBManagerCommonTests
     End Sub
 
     <Fact>
+    Public Sub FormatSQLStringWritesDecimalsWithAPointUnderACommaCulture()
+        Dim Saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("12.5", DBManagerCommon.FormatSQLString(12.5D))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FormatUIStringTrimsFormatsAndReplacesNulls()
         Assert.Equal("", DBManagerCommon.FormatUIString(DBNull.Value))
         Assert.Equal("Rose", DBManagerCommon.FormatUIString(" Rose "))
