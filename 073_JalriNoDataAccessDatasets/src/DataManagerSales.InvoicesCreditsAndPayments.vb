@@ -750,10 +750,9 @@ Partial Public Class DataManagerSales
 
                 sQuery = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId, UserTransaction) VALUES "
                 sQuery += "(" & InvoiceTypeId.ToString & "," & Invoice.ToString & ",GetDate()," & sReferenceDate & "," & RefNumber
-                ' UserTransaction is always wrapped in quotes, so the default "NULL" is stored
-                ' as the text 'NULL', not as a database NULL. A negative DiscountTypeId leaves
-                ' SubTypeId as SQL NULL.
-                sQuery += ",5,3," & DiscountAmount.ToString & "," & Comments & "," & sDiscountTypeId & ", '" & Replace(UserTransaction, "'", "''") & "')"
+                ' The default UserTransaction "NULL" is stored as a database NULL. A negative
+                ' DiscountTypeId leaves SubTypeId as SQL NULL.
+                sQuery += ",5,3," & DiscountAmount.ToString & "," & Comments & "," & sDiscountTypeId & ", " & If(UserTransaction = "NULL", "NULL", "'" & Replace(UserTransaction, "'", "''") & "'") & ")"
 
                 cmWFDB.CommandText = sQuery
                 cmWFDB.ExecuteNonQuery()
