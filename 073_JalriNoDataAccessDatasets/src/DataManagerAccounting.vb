@@ -357,12 +357,8 @@ Partial Public Class DataManagerAccounting
                     Query = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId) VALUES "
                     Query = Query & "(" & CStr(CreditType) & " ," & Invoice.ToString & ",GETDATE(), GETDATE()," & RefNumber
                     Query = Query & "," & CInt(PaymentMethods.Check).ToString & "," & CInt(AccountType.Credit).ToString & "," & PaymentAmount.ToString & "," & Comments & "," & SubTypeId & ")"
-                    Command.CommandText = Query
-                    Command.ExecuteNonQuery()
-
                     'Get the Id for the Check
-                    Query = "SELECT MAX(PaymentId) FROM tblInvoicesAndPayments "
-                    Command.CommandText = Query
+                    Command.CommandText = Query & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                     PaymentId = Command.ExecuteScalar
 
                     Query = "UPDATE tblInvoices SET "

@@ -920,13 +920,8 @@ Partial Public Class DataManagerSales
                 ' type in SubTypeId from being deleted.
                 sSql &= ",0,0," & CreditAmount.ToString & "," & Comments & "," & strCreditTyepeId & ")"
 
-                Command.CommandText = sSql
-                Command.ExecuteNonQuery()
-
-
-                ' The highest PaymentId is stored on the adjustment, and its status becomes 2.
-                sSql = "SELECT MAX(PaymentId) FROM tblInvoicesAndPayments "
-                Command.CommandText = sSql
+                ' The new row's PaymentId is stored on the adjustment, and its status becomes 2.
+                Command.CommandText = sSql & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                 PaymentId = CInt(Command.ExecuteScalar())
 
                 '========================================
