@@ -206,9 +206,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " PrimaryFlowerTypeId, PrimaryFlowerColorId, FlowerType, PrimaryFlowerColor, NULL AS FlowerVarietyId, NULL AS FlowerVariety ";
             strQuery += " FROM  qryProductionPlanningOrderLineProductsPrimaryFlowers ";
             strQuery += " WHERE  qryProductionPlanningOrderLineProductsPrimaryFlowers.PrimaryFlowerTypeId = " + flowerTypeId.ToString() + " AND ";
-            // The day runs from 00:00 to 23:59 as text, so rows timed within the last minute of
-            // the day fall outside the range.
-            strQuery += " qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned >= '" + datePlanned.ToShortDateString() + " 00:00' AND qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned <= '" + datePlanned.ToShortDateString() + " 23:59' ";
+            strQuery += " qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned >= '" + datePlanned.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' AND qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned < '" + datePlanned.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' ";
             strQuery += " AND qryProductionPlanningOrderLineProductsPrimaryFlowers.TotalStems > 0 ";
             // Rows with a NULL colour or a colour of 0 or more are kept, and colour -1 is
             // excluded.
@@ -220,7 +218,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " PrimaryFlowerTypeId, PrimaryFlowerColorId, FlowerType, PrimaryFlowerColor, FlowerVarietyId, FlowerVariety";
             strQuery += " FROM  qryProductionPlanningOrderLineProductsPrimaryFlowers ";
             strQuery += " WHERE  qryProductionPlanningOrderLineProductsPrimaryFlowers.PrimaryFlowerTypeId = " + flowerTypeId.ToString() + " AND ";
-            strQuery += " qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned >= '" + datePlanned.ToShortDateString() + " 00:00' AND qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned <= '" + datePlanned.ToShortDateString() + " 23:59' ";
+            strQuery += " qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned >= '" + datePlanned.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' AND qryProductionPlanningOrderLineProductsPrimaryFlowers.DatePlanned < '" + datePlanned.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' ";
             strQuery += " AND qryProductionPlanningOrderLineProductsPrimaryFlowers.TotalStems > 0 ";
             strQuery += " AND (qryProductionPlanningOrderLineProductsPrimaryFlowers.PrimaryFlowerColorId IS NULL OR qryProductionPlanningOrderLineProductsPrimaryFlowers.PrimaryFlowerColorId > -1) ";
             strQuery += " AND VarietyLevel = 1";
@@ -271,7 +269,7 @@ namespace JalriNo.PostHarvest.DataAccess
         public DataTable GetProductionPlanningOrderLineProductsPrimaryFlowersDataTable(int flowerTypeId, DateTime datePlanned, string orderBy, string sortBy)
         {
             string strQuery = "SELECT * FROM qryProductionPlanningOrderLineProductsPrimaryFlowers WHERE PrimaryFlowerTypeId = " + flowerTypeId.ToString();
-            strQuery += " AND DatePlanned >= '" + datePlanned.ToShortDateString() + " 00:00' AND DatePlanned <= '" + datePlanned.ToShortDateString() + " 23:59' ";
+            strQuery += " AND DatePlanned >= '" + datePlanned.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' AND DatePlanned < '" + datePlanned.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' ";
             strQuery += "  AND (PrimaryFlowerColorId IS NULL OR PrimaryFlowerColorId > -1 ) AND TotalStems > 0";
 
             DataTable oDataTable = GetDataTable(strQuery);
@@ -309,7 +307,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " tblFlowers.FlowerId = tblProductionUnitsTrackingFlowers.FlowerVarietyId LEFT OUTER JOIN ";
             strQuery += " tblFlowerGrades ON dbo.tblProductionUnitsTrackingFlowers.FlowerGradeId = tblFlowerGrades.GradeId";
             strQuery += " WHERE tblProductionUnitsTracking.OrderLineId IS NULL AND tblProductionUnitsTracking.OrderLineProductId IS NULL AND ";
-            strQuery += " tblProductionUnitsTracking.RecipeId IS NULL AND FlowerTypeId = " + flowerTypeId.ToString() + " AND tblProductionUnitsTracking.DateCreated >= '" + manufectureDate.ToShortDateString() + " 00:00' AND tblProductionUnitsTracking.DateCreated <= '" + manufectureDate.ToShortDateString() + " 23:59'";
+            strQuery += " tblProductionUnitsTracking.RecipeId IS NULL AND FlowerTypeId = " + flowerTypeId.ToString() + " AND tblProductionUnitsTracking.DateCreated >= '" + manufectureDate.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' AND tblProductionUnitsTracking.DateCreated < '" + manufectureDate.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'";
             strQuery += " GROUP By tblFlowerTypes.Name, tblFlowerColors.Name, tblFlowerGrades.Name, tblFlowers.Variety, tblProductionUnitsTrackingFlowers.StemsPerBunch, Composition, ";
             strQuery += " HardgoodsSleeves, hardgoodsNonSleeves, FlowerTypeId, FlowerColorId, FlowerGradeId, FlowerVarietyId";
             strQuery += " UNION ";
@@ -323,7 +321,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " FROM tblProductionUnitsTracking INNER JOIN ";
             strQuery += " tblFlowerTypes ON tblProductionUnitsTracking.PrimaryFlowerTypeId = tblFlowerTypes.TypeId ";
             strQuery += " WHERE tblProductionUnitsTracking.OrderLineId IS NULL AND tblProductionUnitsTracking.OrderLineProductId IS NULL AND ";
-            strQuery += " tblProductionUnitsTracking.RecipeId IS NULL AND tblProductionUnitsTracking.PrimaryFlowerTypeId = " + flowerTypeId.ToString() + " AND tblProductionUnitsTracking.DateCreated >= '" + manufectureDate.ToShortDateString() + " 00:00' AND tblProductionUnitsTracking.DateCreated <= '" + manufectureDate.ToShortDateString() + " 23:59'";
+            strQuery += " tblProductionUnitsTracking.RecipeId IS NULL AND tblProductionUnitsTracking.PrimaryFlowerTypeId = " + flowerTypeId.ToString() + " AND tblProductionUnitsTracking.DateCreated >= '" + manufectureDate.Date.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "' AND tblProductionUnitsTracking.DateCreated < '" + manufectureDate.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'";
             strQuery += " AND tblProductionUnitsTracking.PrimaryFlowerColorId IS NULL ";
             strQuery += " GROUP BY  tblFlowerTypes.Name, tblProductionUnitsTracking.PrimaryStemsPerBunch, tblProductionUnitsTracking.PrimaryFlowerTypeId ";
            
