@@ -119,12 +119,6 @@ Partial Public Class DBManagerFlowers
                 Dim FlowerTypeCode As FlowerTypeCode
                 Dim FlowerGradeCode As FlowerGradeCode
 
-                If ThinFlowerComponent.Flower.Variety.FlowerVarietyCodes.Count = 0 Then
-                    Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.ToString.Trim & "'" & vbNewLine
-                    Exit For
-                End If
-
                 ' Picks the code whose owner id, code type and standard all match the split
                 ' FlowerCodeType. Only the first match is used.
                 FlowerVarietyCode = (From FlowerVarietyCodes _
@@ -145,12 +139,6 @@ Partial Public Class DBManagerFlowers
                     ThinFlowerComponent.Flower.Variety.Id = ExternalFlowerVarietyId
                 Else
                     Response.EventLog = "Error: Destination database does not contain a integration code for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.ToString.Trim & "'"
-                    Exit For
-                End If
-
-                If ThinFlowerComponent.Flower.Color.FlowerColorCodes.Count = 0 Then
-                    Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower color = '" & ThinFlowerComponent.Flower.Color.Name.ToString.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -175,12 +163,6 @@ Partial Public Class DBManagerFlowers
                     Exit For
                 End If
 
-                If ThinFlowerComponent.Flower.Type.FlowerTypeCodes.Count = 0 Then
-                    Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower type = '" & ThinFlowerComponent.Flower.Type.Name.ToString.Trim & "'" & vbNewLine
-                    Exit For
-                End If
-
                 FlowerTypeCode = (From FlowerTypeCodes _
                         In ThinFlowerComponent.Flower.Type.FlowerTypeCodes _
                         Where FlowerTypeCodes.FlowerTypeId = FlowerTypeId _
@@ -199,12 +181,6 @@ Partial Public Class DBManagerFlowers
                     ThinFlowerComponent.Flower.Type.Id = ExternalFlowerTypeId
                 Else
                     Response.EventLog = "Error: Destination database does not contain a integration code for flower type = '" & ThinFlowerComponent.Flower.Type.Name.ToString.Trim & "'" & vbNewLine
-                    Exit For
-                End If
-
-                If ThinFlowerComponent.Flower.Grade.FlowerGradeCodes.Count = 0 Then
-                    Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower grade = '" & ThinFlowerComponent.Flower.Grade.Name.ToString.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
