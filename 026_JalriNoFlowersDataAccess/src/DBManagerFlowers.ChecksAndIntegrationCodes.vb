@@ -699,9 +699,7 @@ Partial Public Class DBManagerFlowers
             End If
 
             ' sortBy is quoted as one identifier, so it can name a single column only.
-            If Not String.IsNullOrWhiteSpace(sortBy) Then
-                cmd.CommandText &= " ORDER BY " & QuoteSortColumn(sortBy) & " " & sortDirection
-            End If
+            cmd.CommandText &= SortClause(sortBy, sortDirection)
 
             dr = cmd.ExecuteReader
 

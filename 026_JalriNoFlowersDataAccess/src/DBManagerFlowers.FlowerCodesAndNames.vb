@@ -497,7 +497,7 @@ Partial Public Class DBManagerFlowers
 
         ' The sort column is always bracket-quoted. The direction is limited to ASC, DESC or
         ' nothing, so neither value can add other SQL text.
-        sql += conditions + If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " + QuoteSortColumn(SortBy) + " " + SortDirectionKeyword(SortMode))
+        sql += conditions + SortClause(SortBy, SortDirectionKeyword(SortMode))
 
         Return GetDataTable(sql)
 

@@ -90,7 +90,7 @@ Partial Public Class DBManagerFlowers
             MyCommand.CommandText = "SELECT * FROM tblFlowerColors WHERE ColorId IN " + _
                                     "(SELECT ColorId FROM tblFlowerTypesAndColors " + _
                                     " WHERE TypeId = " + FlowerTypeId.ToString() + ")" + _
-                                    If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " + QuoteSortColumn(SortBy) + " " + SortMode.ToString())
+                                    SortClause(SortBy, SortMode.ToString())
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
                 FlowerColor = LoadFlowerColor(MyDataReader)
@@ -123,7 +123,7 @@ Partial Public Class DBManagerFlowers
                                     "(SELECT DISTINCT ColorId FROM qryFlowerTypesAndColors " + _
                                     " WHERE ColorId >= 0 " + _
                                     " AND TypeId = " + FlowerTypeId.ToString() + ") " + _
-                                    If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " + QuoteSortColumn(SortBy) + " " + OrderDirection(SortMode))
+                                    SortClause(SortBy, OrderDirection(SortMode))
 
             MyDataReader = MyCommand.ExecuteReader()
             While MyDataReader.Read
@@ -169,7 +169,7 @@ Partial Public Class DBManagerFlowers
         Dim MyDataReader As SqlDataReader
         Dim ListOfThinFlowerColors As New List(Of ThinFlowerColor)
         Dim FlowerColor As ThinFlowerColor = Nothing
-        Dim OrderByClause As String = If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " + QuoteSortColumn(SortBy) + " " + OrderDirection(SortMode))
+        Dim OrderByClause As String = SortClause(SortBy, OrderDirection(SortMode))
         Dim ColorIdList As String = ""
         If FlowerColorIds <> "" Then
             ColorIdList = FormatIdList(FlowerColorIds)

@@ -394,7 +394,7 @@ Partial Public Class DBManagerFlowers
             Command.CommandText = "SELECT * FROM tblFlowerColors WHERE ColorId " & _
 "NOT IN (SELECT ColorId FROM tblFlowerTypesAndColors " & _
 "                  WHERE TypeId = " & FlowerTypeId.ToString & ")" & _
-If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortMode.ToString)
+SortClause(SortBy, SortMode.ToString)
 
             Reader = Command.ExecuteReader
             While Reader.Read
@@ -642,6 +642,15 @@ If(String.IsNullOrWhiteSpace(SortBy), "", " ORDER BY " & QuoteSortColumn(SortBy)
             Next
         End Using
         Return String.Join(".", Parts)
+    End Function
+
+    ''' <summary>
+    ''' The ORDER BY clause for the quoted SortBy column and its direction, or "" when SortBy is
+    ''' blank, so a blank sort column gives no ORDER BY.
+    ''' </summary>
+    Private Shared Function SortClause(ByVal SortBy As String, ByVal Direction As String) As String
+        If String.IsNullOrWhiteSpace(SortBy) Then Return ""
+        Return " ORDER BY " & QuoteSortColumn(SortBy) & " " & Direction
     End Function
 #End Region
 
