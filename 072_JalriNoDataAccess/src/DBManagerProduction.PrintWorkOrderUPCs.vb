@@ -62,18 +62,13 @@ Partial Public Class DBManagerProduction
             Do While reader.Read
                 DateFinished = LoadThinProductionWorkOrderLineDATE(reader)
             Loop
-
-        Catch ex As Exception
-            conn.Close()
-            Throw
-        End Try
-        ' Index 1 is taken as the finished date and index 0 as the assigned date. If no row
-        ' was read the list is empty and Item throws ArgumentOutOfRangeException.
-        Try
+            ' Index 1 is taken as the finished date and index 0 as the assigned date. If no row
+            ' was read the list is empty and Item throws ArgumentOutOfRangeException.
             FechaFinalizar = DateFinished.Item(1)
             FechaAsignar = DateFinished.Item(0)
-        Catch ex As ArgumentOutOfRangeException
-            reader.Close()
+
+        Catch ex As Exception
+            ' Closing the connection also closes the reader.
             conn.Close()
             Throw
         End Try
