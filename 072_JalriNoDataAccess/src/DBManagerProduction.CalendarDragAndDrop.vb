@@ -107,8 +107,7 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
                     NumbersOfIntervalsInDateFinished = GetNumbersOfIntervalsInDateFinished(FirstDate, LastDate, ProductionWorkOrderId, EmployeeId, oCommand)
 
                     ' The two counts only catch other orders that start or end inside the new
-                    ' range. An order that encloses the whole range is checked separately at
-                    ' 112.
+                    ' range. An order that encloses the whole range is checked separately below.
                     If NumbersOfIntervalsInDateAssigned = 0 And NumbersOfIntervalsInDateFinished = 0 Then
 
                         ' This is the new length in minutes. For example, 08:00 to 12:30 gives
@@ -124,17 +123,8 @@ Partial Public Class DBManagerProduction : Inherits DBManagerCommon
 
 
                         'Checking if the work is runinng
-                        Dim RunninWorkOrderId As Integer? = GetMaxProductionWorkOrderId(FirstDate, ProductionWorkOrderId, EmployeeId, oCommand)
-                        Dim RunninWorkOrderId2 As Integer? = GetMinProductionWorkOrderId(LastDate, ProductionWorkOrderId, EmployeeId, oCommand)
-
-                        ' When either query finds no row, its function returns Nothing and the
-                        ' enclosing check is skipped.
-                        If (RunninWorkOrderId.HasValue And RunninWorkOrderId2.HasValue) Then
-                            If (RunninWorkOrderId = RunninWorkOrderId2) Then
-                                Throw New Exception("Error: Work order cannot be changed because there is and employee(" & ProductionWorkOrderEmployee.Employee.Name.ToString & ") that has worked time in this interval.")
-                            End If
-                        End If
-
+                        ' Any other order of this employee that starts by FirstDate and finishes
+                        ' at or after LastDate encloses the new range.
                         Sql = " SELECT COUNT(*) FROM tblProductionWorkOrderEmployees WHERE DateAssigned <= " + FormatSQLString(FirstDate) + " AND DateFinished >= " + FormatSQLString(LastDate)
                         Sql += " AND ProductionWorkOrderId <> " & ProductionWorkOrderId.ToString() & " AND EmployeeId = " & EmployeeId.ToString()
                         oCommand.CommandText = Sql
