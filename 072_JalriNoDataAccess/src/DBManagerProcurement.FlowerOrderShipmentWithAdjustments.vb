@@ -168,10 +168,9 @@ Partial Public Class DBManagerProcurement
                 ' When ReadOnlyBool is True the count is skipped and numLines stays 0, so the
                 ' header is updated even if the shipment already has lines.
                 If Not ReadOnlyBool Then
-                    ' The count runs on this command, so a failed count raises an error and the
-                    ' header update does not go ahead.
-                    Command.CommandText = " SELECT COUNT(*) FROM tblFlowerOrderShipmentLines WHERE FlowerOrderShipmentId = " + FlowerOrderShipment.Id.ToString
-                    numLines = CInt(Command.ExecuteScalar)
+                    ' CountShipmentLines passes a failed count on, so the header update does not
+                    ' go ahead.
+                    numLines = CountShipmentLines(FlowerOrderShipment.Id, Command)
                 End If
 
                 If numLines = 0 Then
@@ -278,8 +277,7 @@ Partial Public Class DBManagerProcurement
 
     ''' <summary>
     ''' Runs on the caller's command, so it takes part in the caller's transaction. It replaces
-    ''' CommandText but leaves existing parameters in place. Any failure yields 0 instead of an
-    ''' exception.
+    ''' CommandText but leaves existing parameters in place. A failure is passed to the caller.
     ''' </summary>
     Public Function CountShipmentLines(ByVal FlowerOrderShipmentId As Integer, ByRef Command As SqlCommand) As Integer
 
@@ -293,7 +291,7 @@ Partial Public Class DBManagerProcurement
             linesCount = CInt(Command.ExecuteScalar)
 
         Catch ex As Exception
-            linesCount = 0
+            Throw
         End Try
 
         Return linesCount
