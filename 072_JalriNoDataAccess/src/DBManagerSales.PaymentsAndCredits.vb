@@ -98,7 +98,7 @@ Partial Public Class DBManagerSales
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     SetPaymentTextParameter(cm, "@UserTransaction", UserTransaction)
                     cm.CommandText = strSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
-                    Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
+                    Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
                     If OrderId IsNot Nothing Then
                         Dim ori As New ModificationReportItem
                         ori.Id = OrderId
@@ -114,8 +114,6 @@ Partial Public Class DBManagerSales
                     strSQL &= " AND Invoice = " & Payments(i).Invoice.ToString
                     cm.CommandText = strSQL
                     cm.ExecuteNonQuery()
-                    'Get the last ID
-                    Dim lastId As Integer = newPaymentId
 
                     For Each oPayment As OrderLinePayment In Payments(i).OrderLinePayments
                         ' Only positive allocations are stored. A zero or negative line is skipped
@@ -313,7 +311,7 @@ Partial Public Class DBManagerSales
                     SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                     SetPaymentTextParameter(cm, "@Comments", Comments)
                     SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
-                    Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
+                    Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
 
                     'Update Balance and total invoices
                     strSQL = "UPDATE tblInvoices SET "
@@ -322,9 +320,6 @@ Partial Public Class DBManagerSales
                     strSQL &= " AND Invoice = " & Payments(i).Invoice.ToString
                     cm.CommandText = strSQL
                     cm.ExecuteNonQuery()
-
-                    'Get the last ID
-                    Dim lastId As Integer = newPaymentId
 
                     For Each oPayment As OrderLinePayment In Payments(i).OrderLinePayments
                         If oPayment.Amount > 0 Then
@@ -499,7 +494,7 @@ Partial Public Class DBManagerSales
                 SetPaymentTextParameter(cm, "@RefNumber", RefNumber)
                 SetPaymentTextParameter(cm, "@Comments", Comments)
                 SetPaymentTextParameter(cm, "@UserTransaction", If(UserTransaction = "NULL", Nothing, If(UserTransaction, String.Empty)))
-                Dim newPaymentId As Integer = CType(cm.ExecuteScalar, Integer)
+                Dim lastId As Integer = CType(cm.ExecuteScalar, Integer)
 
                 'Update Balance and total invoices
                 strSQL = "UPDATE tblInvoices SET "
@@ -508,9 +503,6 @@ Partial Public Class DBManagerSales
                 strSQL &= " AND Invoice = " & Credit.Invoice.ToString
                 cm.CommandText = strSQL
                 cm.ExecuteNonQuery()
-
-                'Get the last ID
-                Dim lastId As Integer = newPaymentId
 
                 For Each oPayment As OrderLinePayment In Credit.OrderLinePayments
                     ' Line and PO-line amounts are stored as given, without the rounding the
