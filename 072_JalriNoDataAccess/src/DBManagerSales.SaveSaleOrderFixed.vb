@@ -61,22 +61,24 @@ Partial Public Class DBManagerSales
         SaleOrder = SaleOrder.DeepClone
 
 
-        conn.Open()
-        transcn = conn.BeginTransaction
         cmd.Connection = conn
-        cmd.Transaction = transcn
-
-        Dim accountingSettings As DataRow = dbSettings.GetAccountingSettings(cmd)
-        Dim customerApprovalRequired As Boolean = dbCust.GetCustomerApprovalRequired(SaleOrder.Customer.Id, cmd)
-        Dim saleOrderRelationshipMode As Boolean = accountingSettings.Item("SaleOrderRelationShipMode")
-
-        If saleOrderRelationshipMode = True Then
-            SaleOrder.SaleOrderRelationShipMode = 1
-        Else
-            SaleOrder.SaleOrderRelationShipMode = 0
-        End If
+        Dim customerApprovalRequired As Boolean
 
         Try
+            conn.Open()
+            transcn = conn.BeginTransaction
+            cmd.Transaction = transcn
+
+            Dim accountingSettings As DataRow = dbSettings.GetAccountingSettings(cmd)
+            customerApprovalRequired = dbCust.GetCustomerApprovalRequired(SaleOrder.Customer.Id, cmd)
+            Dim saleOrderRelationshipMode As Boolean = accountingSettings.Item("SaleOrderRelationShipMode")
+
+            If saleOrderRelationshipMode = True Then
+                SaleOrder.SaleOrderRelationShipMode = 1
+            Else
+                SaleOrder.SaleOrderRelationShipMode = 0
+            End If
+
             ' Taken before the save while new lines still carry Id -1, so the snapshot gets the
             ' product ids of the lines added in this call.
             ArraylIst = SaleOrder.Lines.Where(Function(x) x.Id = -1).Select(Function(obj) obj.Product.Id).ToList()
@@ -95,12 +97,6 @@ Partial Public Class DBManagerSales
 
             UpdateInvoice(SaleOrder, cmd)
 
-            ' Commit the transaction
-            cmd.Transaction.Commit()
-            ' Set only after the commit; it decides whether collected errors are returned in Tags
-            ' or thrown.
-            saved = True
-
             ' GetHashCode on an enum yields its underlying integer. The new order id is used, so
             ' this runs after the insert: order 1520 without a PO number becomes OM1520.
             If SalesProgram.OpenMarket.GetHashCode() = SaleOrder.SalesProgram AndAlso String.IsNullOrEmpty(SaleOrder.PONumber) Then
@@ -112,6 +108,12 @@ Partial Public Class DBManagerSales
                 cmd.Parameters.AddWithValue("@OrderId", SaleOrder.Id)
                 cmd.ExecuteNonQuery()
             End If
+
+            ' Commit the transaction
+            cmd.Transaction.Commit()
+            ' Set only after the commit; it decides whether collected errors are returned in Tags
+            ' or thrown.
+            saved = True
 
         Catch ex As Exception
             ' Rolls back, logs the error to the event log, then rethrows, so no follow-up step
@@ -216,9 +218,9 @@ Partial Public Class DBManagerSales
                                     OrderLineApprovalStatus.StatusDateApplied = Now()
                                     OrderLineApprovalStatus.Boxes = line.Boxes
                                     OrderLineApprovalStatus.ApprovalStatusId = 0
-                                    OrderLineApprovalStatus.UserName = User.UserName.ToString()
+                                    OrderLineApprovalStatus.UserName = If(IsNothing(User), SaleOrder.CreatedBy.Trim(), User.UserName.ToString())
                                     OrderLineApprovalStatus.Price = line.Price
-                                    OrderLineApprovalStatus.UserId = User.Id
+                                    OrderLineApprovalStatus.UserId = If(IsNothing(User), 0, User.Id)
                                     OrderLineApprovalStatus.IsthirdPartyVendor = If(isthirdParty, 0, 1)
                                     OrderLinesApprovalStatus.Add(OrderLineApprovalStatus)
                                 End If
@@ -281,9 +283,9 @@ Partial Public Class DBManagerSales
                                     OrderLineApprovalStatus.StatusDateApplied = Now()
                                     OrderLineApprovalStatus.Boxes = line.Boxes
                                     OrderLineApprovalStatus.ApprovalStatusId = 0
-                                    OrderLineApprovalStatus.UserName = User.UserName.ToString()
+                                    OrderLineApprovalStatus.UserName = If(IsNothing(User), SaleOrder.CreatedBy.Trim(), User.UserName.ToString())
                                     OrderLineApprovalStatus.Price = line.Price
-                                    OrderLineApprovalStatus.UserId = User.Id
+                                    OrderLineApprovalStatus.UserId = If(IsNothing(User), 0, User.Id)
                                     OrderLinesApprovalStatus.Add(OrderLineApprovalStatus)
                                 End If
 
