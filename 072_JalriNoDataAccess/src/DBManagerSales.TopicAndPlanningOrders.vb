@@ -31,9 +31,10 @@ Partial Public Class DBManagerSales
 
         Dim iteration As Integer = 0
         Dim salesQueued As Boolean = False
+        Dim published As Boolean = False
 
         ' Any failure after the publish also enters the retry path, including the timestamp
-        ' update and the fault cleanup, and the order is published again.
+        ' update and the fault cleanup, but the order is not published again.
         Try
             tm = New JalriNo.Infra.ServiceBus.TopicManager("CylaFen")
 
@@ -52,6 +53,7 @@ Partial Public Class DBManagerSales
             msg.MessageId = Guid.NewGuid().ToString()
 
             tm.TopicMessage(msg, "SalesOrders")
+            published = True
             UpdateLastUtcDateQueued(SaleOrder)
 
             For Each Line As SaleOrderLine In SaleOrder.Lines
@@ -64,12 +66,12 @@ Partial Public Class DBManagerSales
             ' Retries run only when the topic manager and company code were obtained. A
             ' failure before that point logs the error at once and never retries.
             If Not SaleOrder Is Nothing AndAlso Not tm Is Nothing AndAlso Not companyCode Is Nothing Then
-                ' At most three retries follow the first attempt, so one order can be
-                ' published up to four times in total.
+                ' At most three retries follow the first attempt; once a publish succeeds,
+                ' later attempts only repeat the timestamp update and fault cleanup.
                 While Not salesQueued AndAlso iteration < 3
                     iteration = iteration + 1
-                    ' Each attempt builds a new message with a fresh MessageId, so repeated
-                    ' publishes of the same order carry different ids.
+                    ' Each attempt builds a new message with a fresh MessageId, since a sent
+                    ' BrokeredMessage cannot be sent again.
                     Dim msg = New BrokeredMessage(SaleOrder)
                     msg.ContentType = "JalriNo.BusinessEntities.SaleOrder, JalriNo.BusinessEntities"
                     msg.Properties.Add("Type", SaleOrder.GetType().ToString())
@@ -78,7 +80,10 @@ Partial Public Class DBManagerSales
 
 
                     Try
-                        tm.TopicMessage(msg, "SalesOrders")
+                        If Not published Then
+                            tm.TopicMessage(msg, "SalesOrders")
+                            published = True
+                        End If
                         UpdateLastUtcDateQueued(SaleOrder)
 
                         For Each Line As SaleOrderLine In SaleOrder.Lines
@@ -167,11 +172,11 @@ Partial Public Class DBManagerSales
             trans.Commit()
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
@@ -238,11 +243,11 @@ Partial Public Class DBManagerSales
             trans.Commit()
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
