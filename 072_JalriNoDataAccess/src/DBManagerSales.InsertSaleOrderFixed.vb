@@ -67,10 +67,10 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         ' companies (type 2), where the result is discarded and InvoiceId equals OrderId.
         InvoiceId = IIf(companyType = Century, OrderId, Me.GetNextID("tblOrders", "InvoiceId", Command))
 
-        ' Rebuilding the value from its MM/dd/yyyy text drops the time of day, so the order is
+        ' Keeping only the date part drops the time of day, so the order is
         ' stored at midnight.
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") & " 00:00"
-        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.ToString("MM/dd/yyyy") & " 00:00"
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
+        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.Date
 
         Dim customerOutputType As DataTable = dbManagerCustomers.GetCustomerById(SaleOrder.Customer.Id)
         ' If the customer row is not found, outputType stays 0 for the consecutive lookup.
@@ -155,7 +155,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         sqlStr += IIf(SaleOrder.StandingOrderDayOfWeek <> -1, SaleOrder.StandingOrderDayOfWeek.ToString, "NULL") + ","
 
         If SaleOrder.FulFillmentDate.HasValue Then
-            SaleOrder.FulFillmentDate = Date.Parse(SaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy") & " 00:00")
+            SaleOrder.FulFillmentDate = SaleOrder.FulFillmentDate.Value.Date
             sqlStr += DBManagerCommon.FormatSQLString(SaleOrder.FulFillmentDate) + ","
         Else
             ' Without an explicit fulfillment date, the production setting is subtracted from
@@ -344,7 +344,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                 comboCustomerUnitOfMeasureStatus = dbManagerGeneral.IsUnitOfMeasureEDIEnable(saleOrderLine.CustomerUnitOfMeasure, Command)
 
                 If Not comboCustomerUnitOfMeasureStatus Then
-                    Throw New Exception("Customer unit of measure '" & saleOrderLine.CustomerUnitOfMeasure.ToString & "' is not valid for EDI standard.")
+                    Throw New Exception("Customer unit of measure '" & saleOrderLine.CustomerUnitOfMeasure & "' is not valid for EDI standard.")
                 End If
             End If
 
