@@ -242,7 +242,7 @@ Partial Public Class DBManagerSales
                         Cmd &= NextId.ToString & ","
                         Cmd &= OrderLineAdjustment.LineId.ToString & ","
                         Cmd &= OrderLineAdjustment.AdjustmentId.ToString & ","
-                        Cmd &= OrderLineAdjustment.Amount.ToString & ")"
+                        Cmd &= OrderLineAdjustment.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
                         Command.CommandText = Cmd
                         Command.ExecuteNonQuery()
