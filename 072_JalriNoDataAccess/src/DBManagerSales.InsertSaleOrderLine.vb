@@ -58,7 +58,7 @@ Partial Public Class DBManagerSales
         End If
 
         If SaleOrderLine.ProductName.Length > 50 Then
-            productName = SaleOrderLine.ProductName.ToUpper().Substring(0, 49)
+            productName = SaleOrderLine.ProductName.ToUpper().Substring(0, 50)
         Else
             productName = SaleOrderLine.ProductName.ToUpper
         End If
