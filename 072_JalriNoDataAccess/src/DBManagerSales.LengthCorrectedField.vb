@@ -30,6 +30,10 @@ Partial Public Class DBManagerSales
             Command.Parameters.Remove(ColumnNameParameter)
         End Try
 
+        If String.IsNullOrEmpty(Lenght) Then
+            Return Text
+        End If
+
         If Text.Length <= Lenght Then
             Return Text
         Else
