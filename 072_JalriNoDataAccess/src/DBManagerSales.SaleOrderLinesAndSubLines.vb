@@ -225,7 +225,6 @@ Partial Public Class DBManagerSales
 		Dim DataReader As SqlDataReader
 		Dim SubLines As New List(Of SaleOrderSubLine)
 		Dim ListOfIds As String
-		Connection.Open()
 		Command.Connection = Connection
 
 		For Each LineId In LineIds
@@ -236,6 +235,7 @@ Partial Public Class DBManagerSales
 		ListOfIds = ListOfIds.Remove(ListOfIds.Length - 1, 1)
 
 		Try
+			Connection.Open()
 			Command.CommandText = "SELECT * FROM [tblOrderSubLines] WHERE LineId IN (" + ListOfIds + ") ORDER BY LineId ASC "
 
 			DataReader = Command.ExecuteReader
@@ -312,7 +312,10 @@ Partial Public Class DBManagerSales
 			Throw New ArgumentException("Invalid sort mode.", "sortMode")
 		End If
 
-		Command = "SELECT * FROM [qryOrderSubLines] WHERE LineId IN ( " + ListOfIds + ")" + " ORDER BY " + sortBy + " " + sortMode
+		Command = "SELECT * FROM [qryOrderSubLines] WHERE LineId IN ( " + ListOfIds + ")"
+		If Not String.IsNullOrWhiteSpace(sortBy) Then
+			Command += " ORDER BY " + sortBy + " " + sortMode
+		End If
 
 		DataTable = GetDataTable(Command, 900)
 
