@@ -41,7 +41,7 @@ Partial Public Class DBManagerSales
         End If
 
         If SaleOrderLine.ProductName.Length > 50 Then
-            name = SaleOrderLine.ProductName.ToUpper().Substring(0, 49)
+            name = SaleOrderLine.ProductName.ToUpper().Substring(0, 50)
         Else
             name = SaleOrderLine.ProductName.ToUpper()
         End If
