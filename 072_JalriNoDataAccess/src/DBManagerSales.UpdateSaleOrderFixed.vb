@@ -73,8 +73,8 @@ Partial Public Class DBManagerSales
         Dim listOrderMods = GetModificationReportItems_2(SaleOrder, CompanyType)
 
         ' Fix Time Zone
-        SaleOrder.DueDate = CDate((SaleOrder.DueDate).ToString("MM/dd/yyyy") + " 00:00")
-        SaleOrder.DeliveryDate = CDate((SaleOrder.DeliveryDate).ToString("MM/dd/yyyy") + " 00:00")
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
+        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.Date
 
         Dim iCustomerMultiStoreBillingMode As Integer = mngrCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
         ' A consolidator-billed customer must have a bill-to or the save stops here. In every
@@ -303,7 +303,7 @@ Partial Public Class DBManagerSales
                 If IsEDICustomer Then
                     IsUnitOfMeasureEDIEnable = mngrGenerals.IsUnitOfMeasureEDIEnable(line.CustomerUnitOfMeasure, Command)
                     If IsUnitOfMeasureEDIEnable = False Then
-                        Throw New Exception("Customer unit of measure '" & line.CustomerUnitOfMeasure.ToString & "' is not valid for EDI standard.")
+                        Throw New Exception("Customer unit of measure '" & line.CustomerUnitOfMeasure & "' is not valid for EDI standard.")
                     End If
                 End If
                 line = SaveSaleOrderLine(SaleOrder.Id, line, Command)
