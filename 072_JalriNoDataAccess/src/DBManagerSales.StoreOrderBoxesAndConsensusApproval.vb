@@ -41,10 +41,9 @@ Partial Public Class DBManagerSales
 			_Command.CommandText = "SELECT Boxes FROM tblOrderLinesAndCustomers WHERE LineId = " & _
 			 LineId.ToString & " AND CustomerId = " & StoreId.ToString
 
-			' True only when a row exists and its Boxes is not NULL. Otherwise the insert branch
+			' True when a row exists, even if its Boxes is NULL. Otherwise the insert branch
 			' is taken.
-			_IsUpdate = Not _Command.ExecuteScalar() Is Nothing AndAlso _
-						Not _Command.ExecuteScalar() Is DBNull.Value
+			_IsUpdate = Not _Command.ExecuteScalar() Is Nothing
 
 			Try
 				' A missing row or a NULL Boxes cannot convert to Integer, so the previous count
@@ -114,7 +113,7 @@ Partial Public Class DBManagerSales
 					_NewPrice = 0
 				End If
 
-				_Command.CommandText = "UPDATE tblOrderLines SET Price = " & _NewPrice.ToString & " WHERE LineId = " & LineId.ToString
+				_Command.CommandText = "UPDATE tblOrderLines SET Price = " & _NewPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE LineId = " & LineId.ToString
 
 				_Command.ExecuteNonQuery()
 
@@ -134,7 +133,7 @@ Partial Public Class DBManagerSales
 					_NewPrice = 0
 				End If
 
-				_Command.CommandText = "UPDATE tblOrderLines SET CustomerPrice = " & _NewPrice.ToString & " WHERE LineId = " & LineId.ToString
+				_Command.CommandText = "UPDATE tblOrderLines SET CustomerPrice = " & _NewPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE LineId = " & LineId.ToString
 
 				_Command.ExecuteNonQuery()
 
@@ -295,26 +294,29 @@ Partial Public Class DBManagerSales
 			_Query = _Query & " WHERE CustomerId = " & CustomerId.ToString
 		End If
 
-		_Query = _Query & " AND DueDate >= '" & Now.ToString("MM/dd/yyyy") & " 00:00'"
+		_Query = _Query & " AND DueDate >= '" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
 
 		_Query = _Query & " ORDER BY InvoiceId ASC "
 
-		_Conn.Open()
-		_Command.Connection = _Conn
-		_Command.CommandText = _Query
+		Try
+			_Conn.Open()
+			_Command.Connection = _Conn
+			_Command.CommandText = _Query
 
-		_DBDataReader = _Command.ExecuteReader
+			_DBDataReader = _Command.ExecuteReader
 
-		While _DBDataReader.Read
+			While _DBDataReader.Read
 
-			_SaleOrderIds.Add(Integer.Parse(_DBDataReader("OrderId")))
+				_SaleOrderIds.Add(Integer.Parse(_DBDataReader("OrderId")))
 
-		End While
+			End While
 
-		_DBDataReader.Close()
-		_Conn.Close()
-		_Conn.Dispose()
-		_Command.Dispose()
+		Finally
+			If Not _DBDataReader Is Nothing Then _DBDataReader.Close()
+			_Conn.Close()
+			_Conn.Dispose()
+			_Command.Dispose()
+		End Try
 
 		Return _SaleOrderIds
 
