@@ -196,6 +196,7 @@ Partial Public Class DBManagerSales
 
 #End Region
 
+        Try
 #Region "Gets the saleorderline"
 
         lisrSaleOrderLineIdList = New List(Of Integer)
@@ -215,7 +216,6 @@ Partial Public Class DBManagerSales
 
         Dim ModificationReport As New List(Of ModificationReportItem)
         Dim modrow As ModificationReportItem
-        Try
             'Product is a recipe is not top level recipe (product is equal to recipe)
             If Product.IsCombo Then
                 'updates the recipe
