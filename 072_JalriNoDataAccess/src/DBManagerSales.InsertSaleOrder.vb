@@ -44,7 +44,7 @@ Partial Public Class DBManagerSales
 
         Dim orderId As Integer = GetNextID("tblOrders", "OrderId")
         Dim invoiceId As Integer = GetNextID("tblOrders", "InvoiceId")
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") & " 00:00"
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
         Dim strCurrentUserId As String = FormatSQLString(SaleOrder.CreatedBy)
 
         SqlConn.Open()
@@ -169,7 +169,7 @@ Partial Public Class DBManagerSales
                 SqlNewOrder &= "," & Line.Boxes.ToString
                 SqlNewOrder &= "," & Line.Pack.ToString
                 SqlNewOrder &= "," & CInt(Line.PackUnit)
-                SqlNewOrder &= "," & Line.Price.ToString
+                SqlNewOrder &= "," & Line.Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SqlNewOrder &= "," & Math.Abs(CInt(Line.Product.IsCombo)).ToString
                 SqlNewOrder &= "," & GetStems(Line.Product, SqlCmd).ToString
                 SqlNewOrder &= "," & GetRoseStems(Line.Product, SqlCmd).ToString
