@@ -85,7 +85,7 @@ Partial Public Class DBManagerSales
                 'Enforce the 50 characters limit for the product name
                 productName = tmpSaleOrderLine.ProductName.Trim
                 If productName.Length > 50 Then
-                    productName = FormatSQLString(productName.ToUpper.Substring(0, 49))
+                    productName = FormatSQLString(productName.ToUpper.Substring(0, 50))
                 Else
                     productName = FormatSQLString(productName.ToUpper)
                 End If
@@ -370,7 +370,7 @@ Partial Public Class DBManagerSales
                         SqlString &= " LastDateSold = GETDATE() "
                         SqlString &= " WHERE ComboId = " & tmpSaleOrderLine.Product.Id.ToString & ";"
                         If tmpSaleOrderLine.Product.ParentId <> -1 Then
-                            SqlString = "UPDATE tblCombos SET "
+                            SqlString &= " UPDATE tblCombos SET "
                             SqlString &= " LastDateSold = GETDATE() "
                             SqlString &= " WHERE ComboId = " & tmpSaleOrderLine.Product.ParentId.ToString & ";"
                         End If
@@ -391,7 +391,7 @@ Partial Public Class DBManagerSales
                         SqlString &= tmpStoreOrderLine.StoreId.ToString & ", "
                         SqlString &= tmpStoreOrderLine.Boxes.ToString & ", "
                         SqlString &= tmpStoreOrderLine.Price.ToString & ", "
-                        SqlString &= tmpStoreOrderLine.CustomerPrice.ToString & ", "
+                        SqlString &= IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice) & ", "
                         SqlString &= " GETDATE() , "
                         SqlString &= tmpStoreOrderLine.Boxes.ToString & ", "
                         SqlString &= IIf(tmpStoreOrderLine.ExternalSequenceNumber <> -1, tmpStoreOrderLine.ExternalSequenceNumber.ToString, "NULL") & ", "
