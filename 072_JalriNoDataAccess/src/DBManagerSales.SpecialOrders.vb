@@ -156,7 +156,9 @@ Partial Public Class DBManagerSales
         Connection.Open()
         Command.Connection = Connection
         Command.CommandText = " SELECT * FROM tblSpecialOrders " & _
-                " WHERE DeliveryDate BETWEEN '" & SearchParam.DateFrom & "' AND '" & SearchParam.DateTo & "' "
+                " WHERE DeliveryDate BETWEEN @DateFrom AND @DateTo "
+        Command.Parameters.AddWithValue("@DateFrom", SearchParam.DateFrom)
+        Command.Parameters.AddWithValue("@DateTo", SearchParam.DateTo)
 
         If Not String.IsNullOrEmpty(SearchParam.SearchText) Then
             Dim iSearchText As Integer
