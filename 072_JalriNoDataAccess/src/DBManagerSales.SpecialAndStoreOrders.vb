@@ -79,9 +79,9 @@ Partial Public Class DBManagerSales
             Command.CommandText &= " AND tblCustomers.CustomerId = " & CustomerId.ToString
         End If
 
-        Command.CommandText &= " ORDER BY " & BuildSortClause(SearchParam.SortBy, SearchParam.SortMode) & " "
         Dim DBReader As SqlDataReader = Nothing
         Try
+            Command.CommandText &= " ORDER BY " & BuildSortClause(SearchParam.SortBy, SearchParam.SortMode) & " "
             DBReader = Command.ExecuteReader
             While DBReader.Read
                 ReturnValue.Add(LoadSpecialOrder(DBReader))
@@ -168,12 +168,13 @@ Partial Public Class DBManagerSales
 
             Command.CommandText = SQLStatement
             Command.ExecuteNonQuery()
+            UpdateStoreOrderLines(DirectCast(StoreOrder, StoreOrder), Command)
 
             'BOXES
             Dim BoxesTotal As Integer
             ' The three totals below only count allocation rows of this store within this sale
-            ' order's lines. They are read before UpdateStoreOrderLines runs, so they reflect
-            ' the rows as they stand at this point in the transaction.
+            ' order's lines. They are read after UpdateStoreOrderLines runs, so they include
+            ' the line changes saved above in the same transaction.
             Command.CommandText = " SELECT SUM(ISNULL(Boxes, 0)) AS Boxes FROM tblOrderLinesAndCustomers " & _
                                     "WHERE LineId IN( SELECT LineId FROM tblOrderLines " & _
                                     "WHERE OrderId = " & StoreOrderInDb.Id.ToString & ") AND CustomerId = " & StoreOrder.StoreId.ToString
@@ -196,14 +197,13 @@ Partial Public Class DBManagerSales
                                     " WHERE tblOrderLinesAndCustomers.LineId IN(SELECT LineId FROM tblOrderLines WHERE OrderId = " & StoreOrderInDb.Id.ToString & ") AND tblOrderLinesAndCustomers.Customerid = " & StoreOrder.StoreId.ToString
             AmountTotal = CSng(TryParse(Command.ExecuteScalar, TypeCode.Single, False))
 
-            Command.CommandText = "UPDATE tblStoreOrders SET Units = " & UnitsTotal.ToString & ", Amount = " & AmountTotal.ToString & ", Boxes = " & BoxesTotal.ToString & " WHERE StoreOrderId = " & StoreOrder.Id.ToString
+            Command.CommandText = "UPDATE tblStoreOrders SET Units = " & UnitsTotal.ToString & ", Amount = " & AmountTotal.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", Boxes = " & BoxesTotal.ToString & " WHERE StoreOrderId = " & StoreOrder.Id.ToString
             Command.ExecuteNonQuery()
 
             StoreOrder.EstimatedDelivery = Format(StoreOrder.EstimatedDelivery, "MM/dd/yyyy")
             StoreOrder.TotalUnits = UnitsTotal
             StoreOrder.TotalBoxes = BoxesTotal
             StoreOrder.TotalAmount = CDec(AmountTotal)
-            UpdateStoreOrderLines(DirectCast(StoreOrder, StoreOrder), Command)
             Transaction.Commit()
         Catch ex As Exception
             Transaction.Rollback()
