@@ -62,13 +62,14 @@ Partial Public Class DBManagerSales
                 ' A line id of -1 is stored as NULL in the log.
                 Command.Parameters.AddWithValue("@LineId", If(OrderLineId <> -1, CObj(OrderLineId), DBNull.Value))
                 Command.ExecuteNonQuery()
+                i += 1
             Next
             Command.Parameters.Clear()
             Transaction.Commit()
             Success = True
         Catch ex As Exception
             Success = False
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Conn.Close()
@@ -141,7 +142,7 @@ Partial Public Class DBManagerSales
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Conn.Close()
@@ -270,11 +271,16 @@ Partial Public Class DBManagerSales
         ' transaction.
         Command.CommandText = SQLCommand
         ' The cast from the scalar happens inside the Try. An order with no lines (SUM returns
-        ' NULL) or any query error yields 0 instead of an exception.
+        ' NULL) yields 0, and query errors propagate to the caller.
         Try
-            GetOrderTotalAmount = Command.ExecuteScalar
+            Dim result As Object = Command.ExecuteScalar
+            If result Is Nothing OrElse result Is DBNull.Value Then
+                GetOrderTotalAmount = 0
+            Else
+                GetOrderTotalAmount = CDec(result)
+            End If
         Catch ex As Exception
-            GetOrderTotalAmount = Nothing
+            Throw ex
         End Try
 
     End Function
@@ -388,9 +394,9 @@ Partial Public Class DBManagerSales
             Loop
 
         Catch ex As Exception
-            ' Query errors are swallowed and return Nothing, the same result as when no row is
-            ' found. A failure to open the connection is not caught and propagates.
-            GetSaleOrderLine = Nothing
+            ' Query and mapping errors propagate to the caller. A failure to open the
+            ' connection is not caught and propagates.
+            Throw ex
         Finally
             If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then
                 Reader.Close()
