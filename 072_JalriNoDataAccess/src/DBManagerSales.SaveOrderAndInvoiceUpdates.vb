@@ -249,7 +249,7 @@ Partial Public Class DBManagerSales
                 'To add UPCBox information
                 Dim upcComments As String = GetUPComments(CustomerId, slot)
 
-                If tempSaleOrderLine.Product.IsCombo Then
+                If tempSaleOrderLine.Product IsNot Nothing AndAlso tempSaleOrderLine.Product.IsCombo Then
                     tempSaleOrderLine.UPCBox.Number = upcNameBox
                     tempSaleOrderLine.UPCBox.RetailPrice = retailPriceBox
                     tempSaleOrderLine.UPCBox.PullDate = pullDateBox
@@ -556,7 +556,7 @@ Partial Public Class DBManagerSales
             ExecuteNonQuery(strQuery, Command)
 
         Catch ex As Exception
-            success = True
+            success = False
         End Try
 
 
@@ -574,7 +574,7 @@ Partial Public Class DBManagerSales
         Try
             ExecuteNonQuery(strQuery, Command)
         Catch ex As Exception
-            success = True
+            success = False
         End Try
         Return success
     End Function
