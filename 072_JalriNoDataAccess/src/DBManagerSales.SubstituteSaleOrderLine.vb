@@ -79,7 +79,7 @@ Partial Public Class DBManagerSales
                 If LineId >= 0 Then
                     lineIds.Add(LineId)
                     If saleOrderLine Is Nothing Then
-                        saleOrderLine = GetSaleOrderLines(lineIds)(0)
+                        saleOrderLine = GetSaleOrderLines(lineIds).FirstOrDefault()
                     End If
                 Else
                     saleOrderLine = Nothing
@@ -304,7 +304,7 @@ Partial Public Class DBManagerSales
                                     ' gives 1.2 * 150 / 12 = 15. A zero in either divisor makes
                                     ' SQL Server raise an error, and the whole substitution rolls
                                     ' back.
-                                    command.CommandText &= " UPDATE tblOrderLines SET Price = ((" & StemsPerBunch.ToString & " / " & QuantityBunches.ToString() & ") *  Stems) / Bunches WHERE LineId = " & LineId.ToString()
+                                    command.CommandText &= " UPDATE tblOrderLines SET Price = ((" & StemsPerBunch.ToString(System.Globalization.CultureInfo.InvariantCulture) & " / " & QuantityBunches.ToString(System.Globalization.CultureInfo.InvariantCulture) & ") *  Stems) / Bunches WHERE LineId = " & LineId.ToString()
                                     command.ExecuteNonQuery()
                                 End If
 
@@ -596,7 +596,7 @@ Partial Public Class DBManagerSales
                             End If
                             reportItem.LineId = saleOrderLine.Id
                             items.Add(reportItem)
-                            If Comments.Trim <> saleOrderLine.Comments.Trim Then
+                            If If(Comments, "").Trim <> If(saleOrderLine.Comments, "").Trim Then
                                 ' The code is the old product's category code, a dash and its Id
                                 ' padded to five digits, e.g. Id 42 gives "<category code>-00042".
                                 ' Every audit row below uses the old product.
@@ -606,8 +606,8 @@ Partial Public Class DBManagerSales
                                 reportItem.LineId = saleOrderLine.Id
                                 reportItem.Product = ProductFlorida
                                 reportItem.FieldName = "Comments"
-                                reportItem.OldValue = saleOrderLine.Comments.Trim
-                                reportItem.NewValue = Comments.Trim
+                                reportItem.OldValue = If(saleOrderLine.Comments, "").Trim
+                                reportItem.NewValue = If(Comments, "").Trim
                                 reportItem.CreatedBy = userModification
                                 items.Add(reportItem)
                             End If
