@@ -253,7 +253,7 @@ Partial Public Class DBManagerSales
                                     ' price 10 with StemsPerBunch 25 gives 0.4 per stem; 0.4 * 300
                                     ' Stems / 12 Bunches = 10. A Bunches or StemsPerBunch of 0
                                     ' makes SQL Server raise a divide-by-zero error.
-                                    Command.CommandText += " UPDATE tblOrderLines SET Price = ((" + Price.ToString() + " / " + StemsPerBunch.ToString() + ") *  Stems) / Bunches WHERE LineId = " + LineId.ToString()
+                                    Command.CommandText += " UPDATE tblOrderLines SET Price = ((" + Price.ToString(System.Globalization.CultureInfo.InvariantCulture) + " / " + StemsPerBunch.ToString(System.Globalization.CultureInfo.InvariantCulture) + ") *  Stems) / Bunches WHERE LineId = " + LineId.ToString()
                                     Command.ExecuteNonQuery()
                                 End If
                                 Dim IndexProduct As Integer = 0
