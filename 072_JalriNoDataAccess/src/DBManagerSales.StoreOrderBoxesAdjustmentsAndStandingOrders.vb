@@ -51,7 +51,7 @@ Partial Public Class DBManagerSales
             Try
                 ' Only the specification's name is trimmed. ProductName must already be
                 ' trimmed to match.
-                If ProductName = ProductSpecification.Product.Name.Trim Then
+                If ProductSpecification.Product IsNot Nothing AndAlso ProductSpecification.Product.Name IsNot Nothing AndAlso ProductName = ProductSpecification.Product.Name.Trim Then
                     counter = counter + 1
                 End If
             Catch ex As Exception
@@ -261,7 +261,7 @@ Partial Public Class DBManagerSales
                             Command.ExecuteNonQuery()
 
 
-                            queryString = "UPDATE tblStoreorders SET Amount = " & amount.ToString
+                            queryString = "UPDATE tblStoreorders SET Amount = " & amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                             queryString = queryString & "WHERE StoreOrderId = " & storeOrderId.ToString
                             Command.CommandText = queryString
                             Command.ExecuteNonQuery()
@@ -556,8 +556,7 @@ Partial Public Class DBManagerSales
         For Each row As DataRow In Lines.Rows
             LineIds += row("LineId").ToString + ","
         Next
-        ' An order with no lines leaves LineIds empty. The IN list then fails to parse, and
-        ' the delete rolls back and rethrows.
+        ' An order with no lines leaves LineIds empty. The line-level delete is then skipped.
         LineIds = LineIds.TrimEnd(",")
 
         Connection.Open()
@@ -574,9 +573,11 @@ Partial Public Class DBManagerSales
 
             ' Line-level links go first, before the order-level adjustment row they refer to
             ' is removed.
-            Query = "DELETE FROM tblOrderLinesAdjustments WHERE OrderAdjustmentId = " & OrderAdjustmentId.ToString & " AND OrderLineId IN (" & LineIds & ")"
-            Command.CommandText = Query
-            Command.ExecuteNonQuery()
+            If LineIds <> "" Then
+                Query = "DELETE FROM tblOrderLinesAdjustments WHERE OrderAdjustmentId = " & OrderAdjustmentId.ToString & " AND OrderLineId IN (" & LineIds & ")"
+                Command.CommandText = Query
+                Command.ExecuteNonQuery()
+            End If
 
             Query = "DELETE FROM tblOrdersAdjustments WHERE OrderId = " & OrderId.ToString & " AND AdjustmentTypeId = " & AdjustmentTypeId.ToString
             Command.CommandText = Query
