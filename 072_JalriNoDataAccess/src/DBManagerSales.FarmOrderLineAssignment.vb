@@ -53,7 +53,7 @@ Partial Public Class DBManagerSales
 
         Try
             strApprovedBy = Command.ExecuteScalar.ToString()
-        Catch ex As Exception
+        Catch ex As NullReferenceException
             strApprovedBy = ""
         End Try
 
@@ -79,7 +79,7 @@ Partial Public Class DBManagerSales
 
         Try
             strRejectedBy = Command.ExecuteScalar.ToString()
-        Catch ex As Exception
+        Catch ex As NullReferenceException
             strRejectedBy = ""
         End Try
 
@@ -149,15 +149,17 @@ Partial Public Class DBManagerSales
             '*** VALIDATE BOXES TO ASSIGN ***
             Dim ValidateBoxesToAssignResult As Object
             Dim AssignedBoxes As Integer
-            ' Only the line id of the first entry is checked against its ordered boxes. An empty
-            ' list throws an index error here, inside the Try, so the transaction is rolled back.
+            ' Each distinct line id in the list is checked against its ordered boxes, inside the
+            ' Try, so a failure rolls the transaction back.
             ' Both quick-assignment callers only call this method when the list has at least one
             ' entry.
-            ValidateBoxesToAssignResult = ValidateBoxesToAssign(Command, FarmOrderLines(0).LineId, AssignedBoxes, FarmOrderLines)
+            For Each ValidateLineId As Integer In FarmOrderLines.Select(Function(x) x.LineId).Distinct()
+                ValidateBoxesToAssignResult = ValidateBoxesToAssign(Command, ValidateLineId, AssignedBoxes, FarmOrderLines)
 
-            If ValidateBoxesToAssignResult = False Then
-                Throw New Exception("UnavailableBoxesException=" + AssignedBoxes.ToString())
-            End If
+                If ValidateBoxesToAssignResult = False Then
+                    Throw New Exception("UnavailableBoxesException=" + AssignedBoxes.ToString())
+                End If
+            Next
 
             For Each item As ThinFarmOrderLine In FarmOrderLines
                 SaleOrderLine = (From item2 In SaleOrderLines
