@@ -266,7 +266,7 @@ Partial Public Class DBManagerSales
                     ' Raising here stops the loop after earlier lines were already saved on this
                     ' command.
                     If Not IsEDIUnitOfMeasure Then
-                        Throw New Exception("Customer unit of measure '" & SaleOrderLine.CustomerUnitOfMeasure.ToString() & "' is not valid for EDI standard.")
+                        Throw New Exception("Customer unit of measure '" & SaleOrderLine.CustomerUnitOfMeasure & "' is not valid for EDI standard.")
                     End If
                 End If
 
