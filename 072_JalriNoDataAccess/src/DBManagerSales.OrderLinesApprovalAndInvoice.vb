@@ -150,8 +150,9 @@ Partial Public Class DBManagerSales
         Cmd &= " WHERE IndexId >= " & ((Params.PageNumber - 1) * Params.ItemsPerPage + 1).Value &
             " AND IndexId <= " & ((Params.PageNumber - 1) * Params.ItemsPerPage + Params.ItemsPerPage).Value
 
-        ' The same sort key is reused so the row carrying TotalItems comes back as Rows(0).
-        Cmd &= " ORDER BY " & OrderBy
+        ' IndexId already follows the sort key, so ordering by it keeps that order and brings the row
+        ' carrying TotalItems back as Rows(0).
+        Cmd &= " ORDER BY IndexId"
         Cmd &= " DROP TABLE #tempOrders "
 
         result = MyBase.GetDataTable(Cmd, 15 * 60)
