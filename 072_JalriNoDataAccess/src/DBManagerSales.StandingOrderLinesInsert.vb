@@ -188,7 +188,7 @@ Partial Public Class DBManagerSales
             strSQL = strSQL & "IsActive = " & FormatSQLString(_rValue.IsActive) & ","
             strSQL = strSQL & "DateModified = " & FormatSQLString(_rValue.DateModified) & ","
             strSQL = strSQL & "ModifiedBy = " & FormatSQLString(_rValue.ModifiedBy) & ","
-            If _rValue.CarrierId = 0 Then
+            If _rValue.CarrierId = 0 OrElse _rValue.CarrierId = -1 Then
                 strSQL = strSQL & "CarrierId = NULL,"
             Else
                 strSQL = strSQL & "CarrierId = " & FormatSQLString(_rValue.CarrierId) & ","
@@ -220,7 +220,12 @@ Partial Public Class DBManagerSales
                     UpDateSaleStandingOrderLineBoxes(_line, cmd)
 
                     For Each standingProduct As SaleStandingOrderLineProduct In _line.SaleStandingOrderLinesProducts
-                        UpDateSaleStandingOrderLineProduct(standingProduct, cmd)
+                        If standingProduct.Id = -1 Then
+                            standingProduct.SaleStandingOrderLineId = _line.Id
+                            InsertSaleStandingOrderLineProduct(standingProduct, cmd)
+                        Else
+                            UpDateSaleStandingOrderLineProduct(standingProduct, cmd)
+                        End If
                     Next
                 Else
                     'INSERT
@@ -245,10 +250,10 @@ Partial Public Class DBManagerSales
             _rValue = GetSaleStandingOrders(_rValue.Id)
         Catch ex As Exception
             _rValue = Nothing
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
