@@ -142,6 +142,7 @@ Partial Public Class DBManagerSales
             End If
         Catch ex As Exception
             SaleStandingOrder = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then
                 DataReader.Close()
@@ -201,6 +202,7 @@ Partial Public Class DBManagerSales
             Loop
         Catch ex As Exception
             SaleStandingOrderLines = Nothing
+            Throw
         Finally
             If Not DataReader Is Nothing AndAlso Not DataReader.IsClosed Then
                 DataReader.Close()
