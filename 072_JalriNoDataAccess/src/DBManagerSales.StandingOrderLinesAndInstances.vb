@@ -102,7 +102,7 @@ Partial Public Class DBManagerSales
             returnList = Nothing
             Throw ex
         Finally
-            If Not dr.IsClosed Then dr.Close()
+            If dr IsNot Nothing AndAlso Not dr.IsClosed Then dr.Close()
             cn.Close()
             cn.Dispose()
             cmd.Dispose()
