@@ -291,7 +291,7 @@ Partial Public Class DBManagerSales
 
         Dim SqlReader As SqlDataReader
         Dim saleOrderLine As ThinSaleOrderLine
-        Dim postfix As String
+        Dim postfix As String = " (1 = 1) "
         ' A "P" global order searches from the year before to the year after DueDate, so year Y
         ' covers Y-1 through Y+1.
         If PONumber.StartsWith("P") And Program = SalesProgram.GlobalOrder Then
