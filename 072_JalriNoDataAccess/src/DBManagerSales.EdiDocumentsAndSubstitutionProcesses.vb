@@ -70,7 +70,7 @@ Partial Public Class DBManagerSales
     Public Function GetSaleOrderLineId(OrderId As Integer, RecipeId As Integer, Price As Double) As Integer
         Dim Id As Integer = -1
         Dim Sql As String = "SELECT ISNULL(LineId,-1) AS LineId FROM tblOrderLines "
-        Sql += " WHERE OrderId =" + OrderId.ToString() + " AND RecipeId = " + RecipeId.ToString() + " AND Price = " + Price.ToString()
+        Sql += " WHERE OrderId =" + OrderId.ToString() + " AND RecipeId = " + RecipeId.ToString() + " AND Price = " + Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
         Dim DtData As DataTable = Me.GetDataTable(Sql)
         If (DtData.Rows.Count > 0) Then
             Id = Convert.ToInt32(DtData.Rows(0)("LineId"))
@@ -82,7 +82,7 @@ Partial Public Class DBManagerSales
         Dim Id As Integer = -1
         Dim Sql As String = "SELECT ISNULL(LineId,-1) AS LineId FROM tblOrderLines "
         Sql += " INNER JOIN tblCombos ON tblCombos.ComboId = tblOrderLines.RecipeId  "
-        Sql += " WHERE OrderId =" + OrderId.ToString() + " AND tblCombos.ParentRecipeId = " + RecipeId.ToString() + " AND Price = " + Price.ToString()
+        Sql += " WHERE OrderId =" + OrderId.ToString() + " AND tblCombos.ParentRecipeId = " + RecipeId.ToString() + " AND Price = " + Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         Dim DtData As DataTable = Me.GetDataTable(Sql)
         If (DtData.Rows.Count > 0) Then
@@ -261,6 +261,8 @@ Partial Public Class DBManagerSales
             Command.Dispose()
             Connection.Dispose()
         End Try
+
+        Return ResultOk
     End Function
 
     Public Function UpdateEdiDocumentIsShared(DocumentId As String, isShared As Boolean)
@@ -378,6 +380,7 @@ Partial Public Class DBManagerSales
                 "WHERE OrderLineProductSustitutionProcessesId = " + Id.ToString()
             Command.CommandText = Sql
             Command.ExecuteNonQuery()
+            Result = True
         Catch ex As Exception
             Result = False
             Throw ex
