@@ -378,8 +378,8 @@ Partial Public Class DBManagerSales
     End Function
 
     ''' <summary>
-    ''' Returns only the first box row found for the line. Any error also returns Nothing, the
-    ''' same result as when no box exists.
+    ''' Returns only the first box row found for the line, or Nothing when no box exists. Any
+    ''' error is passed on to the caller.
     ''' </summary>
     Public Function GetSaleOrderLineBox(LineId As Integer) As BusinessEntities.SaleOrderLineBox
 
@@ -402,7 +402,7 @@ Partial Public Class DBManagerSales
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If (readerVendorproduct IsNot Nothing) Then
                 If Not readerVendorproduct.IsClosed Then
