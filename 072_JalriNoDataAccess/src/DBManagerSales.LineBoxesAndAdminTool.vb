@@ -59,9 +59,9 @@ Partial Public Class DBManagerSales
                 SaleOrderLineBoxHardgoods.Add(SaleOrderLineBoxHardgood)
             Loop
         Catch ex As Exception
-            ' On any failure the list is Nothing. An empty list means the box has no
+            ' Any failure is passed to the caller. An empty list means the box has no
             ' hardgoods.
-            SaleOrderLineBoxHardgoods = Nothing
+            Throw
         Finally
             If DataReader IsNot Nothing Then
                 If Not DataReader.IsClosed Then
@@ -106,25 +106,26 @@ Partial Public Class DBManagerSales
             HardgoodIds &= SaleOrderLineBoxHardgood.Id.ToString & ","
         Next
 
-        ' An empty hardgood list skips the delete entirely, so clearing the list in memory
-        ' leaves every stored hardgood row of that box in place.
+        ' An empty hardgood list deletes every stored hardgood row of that box.
         If HardgoodIds <> "" Then
             HardgoodIds = HardgoodIds.TrimEnd(CChar(","))
-
-            Try
-                ' Keeps the table in step with the box in memory: rows of this box whose ids
-                ' are not in the list are removed. For example, ids 5 and 9 keep those two
-                ' rows and delete the rest of the box.
-                SQL = " DELETE FROM tblOrderLinesBoxHardgoods WHERE OrderLineBoxHardgoodId NOT IN(" & HardgoodIds.ToString & ")"
-                SQL += " AND OrderLineBoxId = " + FormatSQLString(SaleOrderLineBox.Id)
-
-                Command.CommandText = SQL
-                Command.ExecuteNonQuery()
-            Catch ex As Exception
-                Throw ex
-            Finally
-            End Try
         End If
+
+        Try
+            ' Keeps the table in step with the box in memory: rows of this box whose ids
+            ' are not in the list are removed. For example, ids 5 and 9 keep those two
+            ' rows and delete the rest of the box.
+            SQL = " DELETE FROM tblOrderLinesBoxHardgoods WHERE OrderLineBoxId = " + FormatSQLString(SaleOrderLineBox.Id)
+            If HardgoodIds <> "" Then
+                SQL += " AND OrderLineBoxHardgoodId NOT IN(" & HardgoodIds.ToString & ")"
+            End If
+
+            Command.CommandText = SQL
+            Command.ExecuteNonQuery()
+        Catch ex As Exception
+            Throw ex
+        Finally
+        End Try
 
     End Sub
 
@@ -248,7 +249,6 @@ Partial Public Class DBManagerSales
         Dim Connection As New SqlConnection(ConnString)
         Dim Command As New SqlCommand
         Dim SQL As String
-        Connection.Open()
         Dim UPCLabelBox As UPCLabel
         Dim UPCLabelBunch As UPCLabel
         Command.Connection = Connection
@@ -259,6 +259,7 @@ Partial Public Class DBManagerSales
         Dim _ProductName As String = SaleOrderLine.ProductName.Trim()
 
         Try
+            Connection.Open()
             ' Without a product, every box label field is Nothing, and those values are what
             ' get written.
             If SaleOrderLine.Product IsNot Nothing Then
@@ -302,7 +303,6 @@ Partial Public Class DBManagerSales
         Dim Connection As New SqlConnection(ConnString)
         Dim Command As New SqlCommand
         Dim SQL As String
-        Connection.Open()
         Dim UPCLabelBox As UPCLabel
         Dim UPCLabelBunch As UPCLabel
         Command.Connection = Connection
@@ -311,6 +311,7 @@ Partial Public Class DBManagerSales
         Dim _ProductName As String = SaleOrderLine.ProductName.Trim()
 
         Try
+            Connection.Open()
             If SaleOrderLine.Product IsNot Nothing Then
                 UPCLabelBox = GetSaleOrderLineUPCBox(SaleOrderLine)
             Else
@@ -511,9 +512,9 @@ Partial Public Class DBManagerSales
         myQuery = " SELECT DISTINCT tblOrders.OrderId, tblOrderLinesAndCustomers.CustomerId, [dbo].[GetCustomerCode]('Store',tblOrderLinesAndCustomers.CustomerId) AS StoreNumber "
         myQuery &= " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId "
         myQuery &= " INNER JOIN tblOrderLinesAndCustomers ON tblOrderLines.LineId = tblOrderLinesAndCustomers.LineId "
-        ' Spans whole days, from 00:00 on DueDateFrom to 23:59 on DueDateTo. Any time part of
+        ' Spans whole days, from 00:00 on DueDateFrom to the end of DueDateTo. Any time part of
         ' the two Date arguments is ignored.
-        myQuery &= " WHERE (tblOrders.DueDate >= '" & DueDateFrom.ToString("MM/dd/yyyy") & " 00:00') AND (tblOrders.DueDate <= '" & DueDateTo.ToString("MM/dd/yyyy") & " 23:59') AND "
+        myQuery &= " WHERE (tblOrders.DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "') AND (tblOrders.DueDate < '" & DueDateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "') AND "
 
         myQuery &= " (tblOrderLinesAndCustomers.CustomerId IN (" & allstores & ")) "
         Try
