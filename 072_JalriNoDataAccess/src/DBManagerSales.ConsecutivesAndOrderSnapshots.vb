@@ -29,11 +29,11 @@ Partial Public Class DBManagerSales
 #Region "Methods"
 
     ''' <summary>
-    ''' Dates are sent month first, e.g. 3 February 2024 becomes '02/03/2024'.
+    ''' Dates are sent as yyyyMMdd, e.g. 3 February 2024 becomes '20240203'.
     ''' </summary>
     Public Function GetSpecialOrdersByStoreOrderId(StoreOrderId As Integer, DeliveryDateFrom As Date, DeliveryDateTo As Date) As DataTable
 
-        Dim strSQL As String = $"EXEC GetSpecialOrdersByStoreOrder {StoreOrderId.ToString()}, '{DeliveryDateFrom.ToString("MM/dd/yyyy")}', '{DeliveryDateTo.ToString("MM/dd/yyyy")}'"
+        Dim strSQL As String = $"EXEC GetSpecialOrdersByStoreOrder {StoreOrderId.ToString()}, '{DeliveryDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)}', '{DeliveryDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)}'"
 
 
         Dim dtResul As DataTable = GetDataTable(strSQL)
@@ -579,7 +579,7 @@ Partial Public Class DBManagerSales
     End Function
 
     Public Function GetCustomerIdForLocalMarketRemission(OrderId As Integer) As Integer
-        Dim result As Int16
+        Dim result As Integer
         Using conn As New SqlConnection(ConnString)
             Using cmd As New SqlCommand("GetCustomerIdForLocalMarketRemission", conn)
                 cmd.CommandType = CommandType.StoredProcedure
