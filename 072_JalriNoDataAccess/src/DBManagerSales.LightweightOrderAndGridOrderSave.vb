@@ -525,17 +525,17 @@ Partial Public Class DBManagerSales
 
         cmd.Connection = conn
         cmd.Transaction = tran
-        ' The Connection and Transaction are set on cmd first. SqlClient rejects a command on a
-        ' connection with an open local transaction unless that transaction is assigned to it.
-        AccountingSettings = SettingsManager.GetAccountingSettings(cmd)
-        SaleOrderRelationShipMode = CBool(AccountingSettings("SaleOrderRelationShipMode"))
-
-        If SaleOrderRelationShipMode Then
-            SaleOrder.SaleOrderRelationShipMode = 1
-        Else
-            SaleOrder.SaleOrderRelationShipMode = 0
-        End If
         Try
+            ' The Connection and Transaction are set on cmd first. SqlClient rejects a command on a
+            ' connection with an open local transaction unless that transaction is assigned to it.
+            AccountingSettings = SettingsManager.GetAccountingSettings(cmd)
+            SaleOrderRelationShipMode = CBool(AccountingSettings("SaleOrderRelationShipMode"))
+
+            If SaleOrderRelationShipMode Then
+                SaleOrder.SaleOrderRelationShipMode = 1
+            Else
+                SaleOrder.SaleOrderRelationShipMode = 0
+            End If
             ' -1 is the id of an order not yet stored.
             If SaleOrder.Id = -1 Then
                 SaleOrder = InsertSaleOrderFixed_(SaleOrder, cmd)
