@@ -284,10 +284,14 @@ Partial Public Class DBManagerSales
             End If
 
             Dim iLineStoreCounter As Integer = 0
-            ' Store rows are paired by position within the line. The edited line is expected to
-            ' hold at least as many store rows as the stored line.
+            ' Store rows are paired by position within the line. The loop stops at the shorter of
+            ' the two store lists, so stored rows without an edited counterpart get no entry.
             If oSaleOrderLine.SaleOrderLineStores IsNot Nothing Then
                 For Each oSaleOrderLineStore In oSaleOrderLine.SaleOrderLineStores
+                    If SaleOrder.Lines(iLineCounter).SaleOrderLineStores Is Nothing OrElse Not iLineStoreCounter < SaleOrder.Lines(iLineCounter).SaleOrderLineStores.Count Then
+                        Exit For
+                    End If
+
                     ' Store entries reuse the names "Boxes" and "Price" from the line level.
                     ' StoreId is what tells them apart from line entries.
                     If oSaleOrderLineStore.Boxes <> SaleOrder.Lines(iLineCounter).SaleOrderLineStores(iLineStoreCounter).Boxes Then
