@@ -55,8 +55,8 @@ Partial Public Class DBManagerSales
 
         ' Drops the time of day. For example, a due date of 03/07/2024 14:30 becomes
         ' 03/07/2024 00:00.
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") & " 00:00"
-        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.ToString("MM/dd/yyyy") & " 00:00"
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
+        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.Date
         ' Billing mode 2 bills a separate bill-to account. If it is missing, the method throws
         ' before anything is written.
         Dim CustomerBillMode As Integer = dbManagerCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
@@ -247,7 +247,7 @@ Partial Public Class DBManagerSales
                 If _IsEDITradingPartner Then
                     isValid = dbManagerGeneral.IsUnitOfMeasureEDIEnable(SaleOrderLine.CustomerUnitOfMeasure, Command)
                     If Not isValid Then
-                        Throw New Exception("Customer unit of measure '" & SaleOrderLine.CustomerUnitOfMeasure.ToString & "' is not valid for EDI standard.")
+                        Throw New Exception("Customer unit of measure '" & SaleOrderLine.CustomerUnitOfMeasure & "' is not valid for EDI standard.")
                     End If
                 End If
                 SaleOrderLine = SaveSaleOrderLine_(SaleOrder.Id, SaleOrderLine, Command)
