@@ -48,8 +48,8 @@ Partial Public Class DBManagerSales
                     box.ProductId = line.Product.Id
                     box.BoxCode = line.Product.Box.BoxCode
                     boxes.Add(box)
-                    ' Index 0 is read below, so the lookup must return at least one product per
-                    ' line, or the copy fails.
+                    ' Index 0 is read below only when the lookup returns a product. Otherwise
+                    ' the line keeps its original product, pack and bunches.
                     products = dbProducts.GetProductInstancesWithBoxSizeAndCustomer(boxes,
                                     UserName,
                                     CustomerId)
@@ -58,12 +58,14 @@ Partial Public Class DBManagerSales
                     line.Id = -1
 
                     ' setting product
-                    line.Product = products(0)
-                    ' Copied lines start as proposed products. Pack and bunches both take the
-                    ' re-fetched product's pack.
-                    line.Product.LifeCycle = ProductLifeCycle.Proposed
-                    line.Pack = products(0).Pack
-                    line.Bunches = products(0).Pack
+                    If products IsNot Nothing AndAlso products.Count > 0 Then
+                        line.Product = products(0)
+                        ' Copied lines start as proposed products. Pack and bunches both take the
+                        ' re-fetched product's pack.
+                        line.Product.LifeCycle = ProductLifeCycle.Proposed
+                        line.Pack = products(0).Pack
+                        line.Bunches = products(0).Pack
+                    End If
                 Next
                 ' set new ID
                 order.Id = -1
@@ -194,9 +196,10 @@ Partial Public Class DBManagerSales
                     ' stored code (for example '-' for an empty code) is copied back onto the
                     ' matching list item.
                     If dr("$action").ToString() = "UPDATE" Or dr("$action").ToString = "INSERT" Then
-                        ' Items are matched on VendorId only. The first item with that vendor
-                        ' receives the code.
-                        Dim SaleOrderLinesVendor = SaleOrderLineVendors.Where(Function(obj) obj.VendorId = dr("VendorId").ToString()).Select(Function(i) i).FirstOrDefault()
+                        ' Items are matched on VendorId and VendorCode. An empty code matches a
+                        ' stored '-'. The first matching item receives the code.
+                        Dim storedCode As String = dr("VendorCode").ToString()
+                        Dim SaleOrderLinesVendor = SaleOrderLineVendors.Where(Function(obj) obj.VendorId = dr("VendorId").ToString() AndAlso (If(obj.VendorCode, String.Empty) = storedCode OrElse (If(obj.VendorCode, String.Empty) = String.Empty AndAlso storedCode = "-"))).Select(Function(i) i).FirstOrDefault()
                         If Not SaleOrderLinesVendor Is Nothing Then
                             SaleOrderLinesVendor.VendorCode = dr("VendorCode").ToString()
                         End If
