@@ -122,9 +122,8 @@ Partial Public Class DBManagerSales
 
 
         Catch ex As Exception
-            ' An error and a missing request both return Nothing, so callers cannot tell them
-            ' apart.
-            Return Nothing
+            ' An error reaches the caller, so only a missing request returns Nothing.
+            Throw
         Finally
             If Not reader Is Nothing AndAlso Not reader.IsClosed Then
                 reader.Close()
