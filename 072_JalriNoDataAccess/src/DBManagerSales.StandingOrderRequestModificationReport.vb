@@ -170,7 +170,7 @@ Partial Public Class DBManagerSales
             End If
 
             'select correct product integration code
-            If Not oRowModified("RecipeId") Is Nothing Then
+            If Not IsDBNull(oRowModified("RecipeId")) AndAlso Not oRowModified("RecipeId") Is Nothing Then
                 ' This code is stamped as Product on every item raised for this line, so all
                 ' report rows for one line share it.
                 productNewIntegrationCodeEC = GetSORLineIntegrationCode(CInt(oRowModified("RecipeId")))
@@ -317,7 +317,7 @@ Partial Public Class DBManagerSales
             If oRowModified("FarmComments").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.FarmComments.ToString.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
-                oItem.FieldName = "Comments"
+                oItem.FieldName = "FarmComments"
                 oItem.OldValue = If(oRowModified("FarmComments").Trim = String.Empty, "-", oRowModified("FarmComments").Trim)
                 oItem.NewValue = If(oLineProcessing.FarmComments.Trim = String.Empty, "-", oLineProcessing.FarmComments.Trim)
                 oItem.LineId = oLineProcessing.Id
