@@ -319,9 +319,9 @@ Partial Public Class DBManagerSales
 
         ' The statuses above are committed on their own connection before this point. A
         ' failure while saving vendors leaves those statuses in place.
+        Dim cmdvendor As New SqlClient.SqlCommand
+        Dim cnxvendor As New SqlClient.SqlConnection(ConnString)
         Try
-            Dim cmdvendor As New SqlClient.SqlCommand
-            Dim cnxvendor As New SqlClient.SqlConnection(ConnString)
             cnxvendor.Open()
 
             cmdvendor.Connection = cnxvendor
@@ -356,6 +356,10 @@ Partial Public Class DBManagerSales
 
         Catch ex As Exception
             Throw ex
+        Finally
+            cnxvendor.Close()
+            cmdvendor.Dispose()
+            cnxvendor.Dispose()
         End Try
 
     End Function
@@ -364,7 +368,6 @@ Partial Public Class DBManagerSales
         If SORequestChangeReasons.Count > 0 Then
             Dim cmd As New SqlCommand()
             Dim cnx As New SqlConnection(ConnString)
-            cnx.Open()
             cmd.Connection = cnx
 
             Dim sqlDT As New DataTable()
@@ -413,8 +416,16 @@ Partial Public Class DBManagerSales
 	                                        INSERT(StandingOrderRequestChangeReason, CreatedBy, DateCreated, IsActive)
 	                                        VALUES(Source.StandingOrderRequestChangeReason, Source.CreatedBy, GETDATE(), Source.IsActive)
                                         OUTPUT $action, inserted.StandingOrderRequestChangeReasonId, inserted.StandingOrderRequestChangeReason, inserted.CreatedBy, inserted.DateCreated, inserted.ModifiedBy, inserted.ModificationDate;"
-            ' Fill returns the OUTPUT rows, one for each inserted or updated reason.
-            sqlDA.Fill(sqlDT)
+            Try
+                cnx.Open()
+                ' Fill returns the OUTPUT rows, one for each inserted or updated reason.
+                sqlDA.Fill(sqlDT)
+            Finally
+                cnx.Close()
+                sqlDA.Dispose()
+                cmd.Dispose()
+                cnx.Dispose()
+            End Try
 
             If sqlDT.Rows.Count > 0 Then
                 For Each sqlRow As DataRow In sqlDT.Rows
