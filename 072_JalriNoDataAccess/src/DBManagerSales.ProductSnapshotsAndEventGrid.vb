@@ -43,6 +43,7 @@ Partial Public Class DBManagerSales
             Dim dt As New DataTable
             Dim da As New SqlClient.SqlDataAdapter
             da.SelectCommand = command
+            Try
             Dim sql As String = String.Empty
 
             For Each SORequestChangeType As StandingOrderRequestChangeType In SORequestChangeTypes
@@ -91,7 +92,7 @@ Partial Public Class DBManagerSales
                         End If
                     ElseIf R.Item("$action").ToString = "UPDATE" Then
                         Dim item As StandingOrderRequestChangeType = (From i As StandingOrderRequestChangeType In SORequestChangeTypes
-                                                                      Where i.StandingOrderRequestChangeTypeId > 0).Select(Function(i) i).FirstOrDefault
+                                                                      Where i.StandingOrderRequestChangeTypeId = Convert.ToInt32(R("StandingOrderRequestChangeTypeId"))).Select(Function(i) i).FirstOrDefault
                         If item IsNot Nothing Then
                             item.ModificationDate = If(R("ModificationDate") IsNot DBNull.Value, Convert.ToDateTime(R("ModificationDate")), Nothing)
                             item.ModifiedBy = If(R("ModifiedBy") IsNot DBNull.Value, R("ModifiedBy").ToString(), Nothing)
@@ -99,6 +100,12 @@ Partial Public Class DBManagerSales
                     End If
                 Next
             End If
+            Finally
+                da.Dispose()
+                command.Dispose()
+                cnn.Close()
+                cnn.Dispose()
+            End Try
         End If
 
         Return SORequestChangeTypes
@@ -490,6 +497,7 @@ Partial Public Class DBManagerSales
                 ' GetResponse throws a WebException for an error status, and that exception
                 ' reaches the caller through the Catch below.
                 Dim response As System.Net.WebResponse = request.GetResponse()
+                response.Close()
 
             End If
 
