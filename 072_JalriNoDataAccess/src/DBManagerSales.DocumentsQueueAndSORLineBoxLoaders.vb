@@ -203,8 +203,8 @@ Partial Public Class DBManagerSales
 
                 If providerBlob IsNot Nothing Then
                     providerBlob.Upload(fullNameFile, File, documentContentType, Folder, False)
-                    ' The URI returned is built from the folder alone, not from fullNameFile.
-                    Return providerBlob.GetBlobUri(Folder)
+                    ' The URI returned is the folder URI followed by fullNameFile.
+                    Return providerBlob.GetBlobUri(Folder).ToString().TrimEnd("/"c) + "/" + fullNameFile
                 Else
                     Throw New ArgumentException("Error - Getting Storage Provider")
                 End If
