@@ -272,7 +272,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
             DeletedItemsCount = Command.ExecuteNonQuery
             SQLTrans.Commit()
 
-            If DeletedItemsCount > 0 Then
+            If TypeDelete = 1 AndAlso DeletedItemsCount > 0 Then
                 Command.Parameters.Clear()
                 Command.CommandText = "DELETE FROM tblSORLinesBoxes WHERE SORLineBoxId = @SORLineBoxId"
                 With Command.Parameters
