@@ -129,12 +129,12 @@ Partial Public Class DBManagerSales
         End If
 
         If Not dtOrder.Rows(0)("FulfillmentDate") Is DBNull.Value AndAlso SaleOrder.FulFillmentDate.HasValue Then
-            If Date.Parse(dtOrder.Rows(0)("DueDate")).ToString("M/dd/yyyy") <> SaleOrder.FulFillmentDate.Value.ToString("M/dd/yyyy") Then
+            If Date.Parse(dtOrder.Rows(0)("FulfillmentDate")).ToString("M/dd/yyyy") <> SaleOrder.FulFillmentDate.Value.ToString("M/dd/yyyy") Then
                 modificationReport = New ModificationReportItem()
 
 
                 modificationReport.FieldName = "Fullfillment date"
-                modificationReport.OldValue = Date.Parse(dtOrder.Rows(0)("DueDate")).ToString("M/dd/yyyy")
+                modificationReport.OldValue = Date.Parse(dtOrder.Rows(0)("FulfillmentDate")).ToString("M/dd/yyyy")
                 modificationReport.NewValue = SaleOrder.FulFillmentDate.Value.ToShortDateString()
 
                 modificationReportItems.Add(modificationReport)
@@ -401,6 +401,8 @@ Partial Public Class DBManagerSales
                 If dtOrder.Rows(0)("FacilityId").ToString() <> "" OrElse Not IsDBNull(dtOrder.Rows(0)("FacilityId")) Then
                     If dtOrder.Rows(0)("SalesProgram").ToString() = "2" AndAlso CompanyType = 2 Then
                         facilityOld = dbManagerC.GetFacilityOpenMarketById(dtOrder.Rows(0)("FacilityId"))
+                    Else
+                        facilityOld = dbManagerC.GetFacilityById(dtOrder.Rows(0)("FacilityId"))
                     End If
                 Else
                     facilityOld = dbManagerC.GetFacilityById(dtOrder.Rows(0)("FacilityId"))
@@ -408,7 +410,9 @@ Partial Public Class DBManagerSales
 
                 If SaleOrder.Facility.Id.ToString() <> "" OrElse Not IsDBNull(SaleOrder.Facility.Id) Then
                     If SaleOrder.SalesProgram.ToString() = "2" AndAlso CompanyType = 2 Then
-                        facilityNew = dbManagerC.GetFacilityOpenMarketById(dtOrder.Rows(0)("FacilityId"))
+                        facilityNew = dbManagerC.GetFacilityOpenMarketById(SaleOrder.Facility.Id)
+                    Else
+                        facilityNew = dbManagerC.GetFacilityById(SaleOrder.Facility.Id)
                     End If
                 Else
                     facilityNew = dbManagerC.GetFacilityById(SaleOrder.Facility.Id)
@@ -486,7 +490,7 @@ Partial Public Class DBManagerSales
             Dim line = (From item In SaleOrder.Lines Where item.ArraivalLineId = CInt(drline("LineId")) Select item).FirstOrDefault()
 
             If line IsNot Nothing Then
-                If Not drline("RecipeId") Is Nothing Then
+                If Not IsDBNull(drline("RecipeId")) Then
                     ' The product code is the category code, a dash, and the recipe id padded to
                     ' five digits. For example, RecipeId 42 gives "<category>-00042". Every item
                     ' for this line carries it in Product.
@@ -679,7 +683,7 @@ Partial Public Class DBManagerSales
                 ' A missing customer price counts as 0, so NULL against 0 is no change.
                 Dim customerPrice As Decimal? = line.CustomerPrice
 
-                If drline("CustomerUnitPrice") Is Nothing Then
+                If IsDBNull(drline("CustomerUnitPrice")) Then
                     drline("CustomerUnitPrice") = 0
                 End If
 
@@ -802,14 +806,13 @@ Partial Public Class DBManagerSales
                 End If
 
                 ' Stored store rows are paired with line.SaleOrderLineStores by position, not by
-                ' StoreId. Both lists must therefore be in the same order, and the edited list
-                ' needs at least as many entries as there are stored rows, or indexing past its
-                ' end throws ArgumentOutOfRangeException. Stored rows beyond the edited list's end
-                ' are never reached.
+                ' StoreId. Both lists must therefore be in the same order. Stored rows beyond the
+                ' edited list's end are not compared.
                 dtStores = GetSaleOrderLineStores_2(CInt(drline("LineId")))
                 counterStore = 0
                 If dtStores.Rows.Count > 0 Then
                     For Each drStore In dtStores.Rows
+                        If counterStore >= line.SaleOrderLineStores.Count Then Exit For
 
                         ' A NULL stored box count counts as 0, so NULL against 0 is no change.
                         ' Only the in-memory row is altered.
