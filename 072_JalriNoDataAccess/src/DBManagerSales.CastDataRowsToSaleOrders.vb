@@ -191,7 +191,7 @@ Partial Public Class DBManagerSales
                Else
                    thinSaleOrder.SaleOrderRelationShipMode = 0
                End If
-               thinSaleOrder.LabelPrintingMode = CInt(q("LabelPrintingMode"))
+               thinSaleOrder.LabelPrintingMode = DBManagerCommon.Cast(q("LabelPrintingMode"), TypeCode.Int32, False)
                thinSaleOrder.DateTransferred = CDate(DBManagerCommon.Cast(q("DateTransferred"), TypeCode.DateTime, False))
                If q("SalesProgram") Is Nothing OrElse q("SalesProgram") Is DBNull.Value Then
                    thinSaleOrder.SalesProgram = 0
@@ -729,7 +729,7 @@ Partial Public Class DBManagerSales
                    thinStoreOrder.IsTemporary = CBool(DBManagerCommon.Cast(r("IsTemporary"), TypeCode.Boolean, False))
                    thinStoreOrder.IsAllocated = CBool(DBManagerCommon.Cast(r("IsAllocated"), TypeCode.Boolean, False))
                    thinStoreOrder.TotalBoxes = CInt(DBManagerCommon.Cast(r("Boxes"), TypeCode.Int32, False))
-                   thinStoreOrder.TotalAmount = CDec(DBManagerCommon.Cast(r("Amount"), TypeCode.Single, False))
+                   thinStoreOrder.TotalAmount = CDec(DBManagerCommon.Cast(r("Amount"), TypeCode.Decimal, False))
                    thinStoreOrder.TotalUnits = CInt(DBManagerCommon.Cast(r("Units"), TypeCode.Int32, False))
                    thinStoreOrder.EstimatedDelivery = DBManagerCommon.Cast(r("EstimatedDelivery"), TypeCode.DateTime, False)
                    thinStoreOrder.DueDate = CDate(DBManagerCommon.Cast(r("DueDate"), TypeCode.DateTime, False))
