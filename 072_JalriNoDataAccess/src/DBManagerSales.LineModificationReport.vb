@@ -201,11 +201,11 @@ Partial Public Class DBManagerSales
                     ' Comments are compared only when the edited comment is set. Clearing a
                     ' comment to Nothing is never reported.
                     If NewSaleOrderLine.Comments IsNot Nothing Then
-                        If CType(SaleOrderLine, ThinSaleOrderLine).Comments.Trim.ToLower.Replace(" ", "") <> NewSaleOrderLine.Comments.Trim.ToLower.Replace(" ", "") Then
+                        If If(CType(SaleOrderLine, ThinSaleOrderLine).Comments, "").Trim.ToLower.Replace(" ", "") <> NewSaleOrderLine.Comments.Trim.ToLower.Replace(" ", "") Then
                             ModificationReportItem = New ModificationReportItem
                             ModificationReportItem.Product = ProductName
                             ModificationReportItem.FieldName = "Comments"
-                            ModificationReportItem.OldValue = CType(SaleOrderLine, ThinSaleOrderLine).Comments.Trim
+                            ModificationReportItem.OldValue = If(CType(SaleOrderLine, ThinSaleOrderLine).Comments, "").Trim
                             ModificationReportItem.NewValue = NewSaleOrderLine.Comments.Trim
                             ModificationReportItem.LineId = NewSaleOrderLine.Id
                             ModificationReportItems.Add(ModificationReportItem)
