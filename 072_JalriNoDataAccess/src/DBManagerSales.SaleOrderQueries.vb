@@ -611,14 +611,19 @@ Partial Public Class DBManagerSales
             WithoutContext = False
         End If
 
-        ' The command always gets a new connection here, even a command passed in by the caller.
-        ' Its type, text and parameters are changed, and @LineId is appended without clearing the
-        ' existing parameters.
+        ' A new connection is used only when the command has none; a command passed in by the
+        ' caller keeps its own connection and transaction. Its type, text and parameters are
+        ' changed, and existing parameters are cleared before @LineId is added.
         Using SqlConnection As New SqlConnection(ConnString)
-            ContextCommand.Connection = SqlConnection
-            ContextCommand.Connection.Open()
+            If WithoutContext OrElse ContextCommand.Connection Is Nothing Then
+                ContextCommand.Connection = SqlConnection
+            End If
+            If ContextCommand.Connection.State <> ConnectionState.Open Then
+                ContextCommand.Connection.Open()
+            End If
             ContextCommand.CommandType = CommandType.StoredProcedure
             ContextCommand.CommandText = "dbo.GetThinSaleOrderLine"
+            ContextCommand.Parameters.Clear()
             ContextCommand.Parameters.Add(New SqlParameter("@LineId", LineId))
 
             Dim Reader As Object = ContextCommand.ExecuteReader()
@@ -626,6 +631,7 @@ Partial Public Class DBManagerSales
                 ' When several rows come back the last one wins; no rows leaves Nothing.
                 Line = LoadThinSaleOrderLine(Reader)
             End While
+            Reader.Close()
 
         End Using
 
