@@ -610,11 +610,15 @@ Partial Public Class DBManagerSales
         Catch ex As Exception
             ' Any failure in the block undoes the insert and every line move. Callers get -1, the
             ' same value as the invoice or bill-of-lading refusal.
-            OrderTransaction.Rollback()
+            If OrderTransaction IsNot Nothing Then
+                OrderTransaction.Rollback()
+            End If
             Result = -1
         Finally
             Command.Dispose()
-            OrderTransaction.Dispose()
+            If OrderTransaction IsNot Nothing Then
+                OrderTransaction.Dispose()
+            End If
             Connection.Close()
             Connection.Dispose()
         End Try
