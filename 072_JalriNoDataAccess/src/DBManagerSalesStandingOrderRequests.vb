@@ -121,6 +121,7 @@ Partial Public Class DBManagerSales
                         If reqLine IsNot Nothing Then
                             reqLine.Id = System.Convert.ToInt32(row("StandingOrderRequestLineId"))
                             reqLine.DateCreated = CDate(row("CreationDate").ToString)
+                            reqLine.CreationDate = CDate(row("CreationDate").ToString)
                             reqLine.CreatedBy = row("CreatedBy").ToString
 
                             Me.InsertSORequestChange(reqLine.StandingOrderRequestId, reqLine.Id, reqLine.CreatedBy, "Addition", "-", reqLine.Boxes, reqLine.VendorCode, RequestVersion, Cmd)
@@ -159,9 +160,9 @@ Partial Public Class DBManagerSales
 
                             reqLine.SORLineBox = SaveSORLineBox(reqLine.Id, reqLine.SORLineBox, DirectCast(user, BusinessEntities.ThinUser).CompleteName, Cmd)
 
-                            ' reqLine.Product must not be Nothing here, and currentCode
+                            ' A line without a product takes no snapshot, and currentCode
                             ' supplies the company code for the snapshot.
-                            If reqLine.Id <> -1 Then
+                            If reqLine.Id <> -1 AndAlso reqLine.Product IsNot Nothing Then
                                 dbMgrProduct.SaveProductSnapshot(reqLine.Product.Id, currentCode, reqLine.CreatedBy)
                             End If
                         End If
