@@ -23,7 +23,7 @@ Partial Public Class DBManagerShipping
     Inherits DBManagerCommon
 
     Public Shared Function ToNumBase(ByVal num As String, ByVal nBase As Integer, ByVal conSeparador As Boolean, ByVal trimStart As Boolean) As String
-        Dim Salida As String                ' Variable de trabajo
+        Dim Salida As String = ""           ' Variable de trabajo
         Dim Decimal_numero As ULong         ' Auxiliar de conversión
         Decimal_numero = Convert.ToUInt64(num)
         ' En el caso de que el numero sea 0 devolvemos el 0
@@ -37,15 +37,13 @@ Partial Public Class DBManagerShipping
         End If
 
         Dim contSeparador As Integer = 0
-        Dim numberAux As Double = Decimal_numero
+        Dim numberAux As ULong = Decimal_numero
 
         ' Aquí comenzamos con la conversión
         While (numberAux > 0)
-            Dim Entre As Double
             Dim Resto As Integer
-            Entre = (numberAux / nBase)
-            numberAux = Math.Floor(Entre)
-            Resto = Convert.ToInt32((Entre - numberAux) * nBase)
+            Resto = CInt(numberAux Mod CULng(nBase))
+            numberAux = numberAux \ CULng(nBase)
             If Resto > 9 Then
                 Salida += ChrW(Resto + 55)
             Else
@@ -145,7 +143,14 @@ Partial Public Class DBManagerShipping
     End Function
 
     Public Function UpdateOrderShipmentToZero(ByVal OrderShipmentIds As String, Optional ByVal Command As SqlCommand = Nothing) As Boolean
+        Dim OwnConnection As SqlConnection = Nothing
         Try
+            If Command Is Nothing Then
+                OwnConnection = New SqlConnection(ConnString)
+                OwnConnection.Open()
+                Command = OwnConnection.CreateCommand()
+                Command.Transaction = OwnConnection.BeginTransaction()
+            End If
             Dim IdList As String = FormatIdList(OrderShipmentIds.ToString().Trim())
             Command.CommandText = " DELETE tblOrderShipmentLinesSerialNumbers " _
                 & " WHERE OrderShipmentLineId in( SELECT OrderShipmentLineId FROM tblOrderShipmentLines " _
@@ -163,8 +168,14 @@ Partial Public Class DBManagerShipping
                 & "  Active = 0 " _
                 & " WHERE OrderShipmentId IN (" + IdList + ")"
             Command.ExecuteNonQuery()
+            If OwnConnection IsNot Nothing Then Command.Transaction.Commit()
         Catch ex As Exception
             Return False
+        Finally
+            If OwnConnection IsNot Nothing Then
+                Command.Dispose()
+                OwnConnection.Dispose()
+            End If
         End Try
         Return True
     End Function
@@ -313,7 +324,7 @@ Partial Public Class DBManagerShipping
             cdw.Transaction.Commit()
         Catch ex As Exception
             cdw.Transaction.Rollback()
-            Return Nothing
+            Throw
         Finally
             cdw.Connection.Close()
             cdw.Connection.Dispose()
@@ -428,7 +439,7 @@ Partial Public Class DBManagerShipping
 
         Dim result As String
 
-        If Not CompanyPropertyValLst.Rows(0)("Value") Is DBNull.Value Then
+        If CompanyPropertyValLst.Rows.Count > 0 AndAlso Not CompanyPropertyValLst.Rows(0)("Value") Is DBNull.Value Then
             result = CompanyPropertyValLst.Rows(0)("Value").ToString().Trim()
         Else
             result = ""
@@ -469,7 +480,7 @@ Partial Public Class DBManagerShipping
 
     Public Function GetCountShipmentSerialized(ByVal DateFrom As String, ByVal DateTo As String) As Integer
         Dim Query As String = "  SELECT COUNT(*) FROM qryOrderShipmentLinesSerialNumbers "
-        Query += " WHERE ShipmentDate BETWEEN '" & DateFrom.ToString().Replace("'", "''") + " 00:00' AND '" + DateTo.ToString().Replace("'", "''") + " 00:00' "
+        Query += " WHERE ShipmentDate BETWEEN '" & DateFrom.ToString().Replace("'", "''") + " 00:00' AND '" + DateTo.ToString().Replace("'", "''") + " 23:59' "
 
         Query += " AND MasterAWBNumber IS NOT NULL "
 
