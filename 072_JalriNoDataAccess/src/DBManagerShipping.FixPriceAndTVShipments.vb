@@ -105,7 +105,7 @@ Partial Public Class DBManagerShipping
             Next
             _trans.Commit()
         Catch ex As Exception
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             ive = False
         Finally
             _connection.Close()
@@ -144,7 +144,7 @@ Partial Public Class DBManagerShipping
             _cmd.CommandTimeout = 300
             ' The reset must run before the saves, or the saved counts would be wiped.
             Query = "UPDATE tblOrderShipmentLines SET Boxes= 0, FullBoxes = 0 WHERE OrderShipmentId IN ("
-            Query = Query & "SELECT OrderShipmentId FROM tblOrderShipments WHERE ShipmentDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59')"
+            Query = Query & "SELECT OrderShipmentId FROM tblOrderShipments WHERE ShipmentDate BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
             _cmd.CommandText = Query
             _cmd.ExecuteNonQuery()
             For Each it As ThinOrderShipmentLine In OrderShipmentLines
@@ -153,6 +153,7 @@ Partial Public Class DBManagerShipping
             _trans.Commit()
         Catch ex As Exception
             _trans.Rollback()
+            ive = False
         Finally
             _connection.Close()
             _connection.Dispose()
@@ -238,6 +239,7 @@ Partial Public Class DBManagerShipping
 
         Dim ConnectionObject As New SqlConnection(ConnString)
         Dim Cmd As New SqlCommand
+        Dim SavedLines As New List(Of ImporterShipmentLine)
 
         Try
 
@@ -248,7 +250,7 @@ Partial Public Class DBManagerShipping
 
             For Each ImporterShipmentLine As ImporterShipmentLine In ImporterShipmentLines
 
-                ImporterShipmentLine = SaveImporterShipmentLine(ImporterShipmentLine, Cmd)
+                SavedLines.Add(SaveImporterShipmentLine(ImporterShipmentLine, Cmd))
 
             Next
 
@@ -256,7 +258,7 @@ Partial Public Class DBManagerShipping
 
         Catch ex As Exception
 
-            Cmd.Transaction.Rollback()
+            If Cmd.Transaction IsNot Nothing Then Cmd.Transaction.Rollback()
 
             Return Nothing
         Finally
@@ -265,7 +267,7 @@ Partial Public Class DBManagerShipping
             Cmd.Dispose()
         End Try
 
-        Return ImporterShipmentLines
+        Return SavedLines
 
     End Function
 
@@ -318,7 +320,7 @@ Partial Public Class DBManagerShipping
             ' stay open.
             If UseLocalTransaction Then
                 If Command.Connection.State <> ConnectionState.Closed Then Command.Connection.Close()
-                Command.Transaction.Dispose()
+                If Command.Transaction IsNot Nothing Then Command.Transaction.Dispose()
                 Command.Connection.Dispose()
                 Command.Dispose()
             End If
