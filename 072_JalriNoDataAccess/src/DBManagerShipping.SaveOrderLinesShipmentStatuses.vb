@@ -47,7 +47,7 @@ Partial Public Class DBManagerShipping
                 Else
                     OrderId = Integer.Parse(SQLComm.ExecuteScalar())
                 End If
-            Catch ex As Exception
+            Catch ex As Exception When Not TypeOf ex Is SqlException
                 OrderId = Nothing
             End Try
 
@@ -84,7 +84,7 @@ Partial Public Class DBManagerShipping
                     If ShipmentChange.ShipmentDetailList(0).OrderType = "S" Or ShipmentChange.ShipmentDetailList(0).OrderType = "P" Then
                         SQLComm.CommandText = " SELECT COUNT(*) FROM tblOrderLineShipmentStatuses "
                         SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                        SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                        SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                         SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                         SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                         SQLComm.CommandText += " And Date = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.DateOption)
@@ -103,7 +103,7 @@ Partial Public Class DBManagerShipping
                         Else
                             SQLComm.CommandText = " UPDATE tblOrderLineShipmentStatuses Set Boxes = " + ShipmentChange.ShipmentDetailList(0).Boxes.ToString()
                             SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                             SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                             SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And Date = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.DateOption)
@@ -172,7 +172,7 @@ Partial Public Class DBManagerShipping
                     If ShipmentChange.ShipmentDetailList(0).OrderType = "S" Or ShipmentChange.ShipmentDetailList(0).OrderType = "P" Then
                         SQLComm.CommandText = " Select COUNT(*) FROM tblOrderLineShipmentStatuses "
                         SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                        SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                        SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                         SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                         SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                         SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -194,7 +194,7 @@ Partial Public Class DBManagerShipping
                         Else
                             SQLComm.CommandText = " Select ISNULL(SUM(Boxes),0) FROM tblOrderLineShipmentStatuses "
                             SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                             SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                             SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -205,7 +205,7 @@ Partial Public Class DBManagerShipping
 
                             SQLComm.CommandText = " UPDATE tblOrderLineShipmentStatuses Set Boxes = " + TotalBoxes.ToString()
                             SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                             SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                             SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -232,7 +232,7 @@ Partial Public Class DBManagerShipping
 
                             SQLComm.ExecuteNonQuery()
                         Else
-                            SQLComm.CommandText = " UPDATE tblOrderLineShipmentStatuses Set Boxes = " + ShipmentChange.ShipmentDetailList(0).Boxes.ToString()
+                            SQLComm.CommandText = " UPDATE tblOrderLineShipmentStatuses Set Boxes = Boxes + " + ShipmentChange.ShipmentDetailList(0).Boxes.ToString()
                             SQLComm.CommandText += " WHERE Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
                             SQLComm.CommandText += " And Date = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.DateOption)
@@ -285,7 +285,7 @@ Partial Public Class DBManagerShipping
                         If ShipmentChange.ShipmentDetailList(0).OrderType = "S" Or ShipmentChange.ShipmentDetailList(0).OrderType = "P" Then
                             SQLComm.CommandText = " Select ISNULL(SUM(Boxes),0) FROM tblOrderLineShipmentStatuses "
                             SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                             SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                             SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -295,7 +295,7 @@ Partial Public Class DBManagerShipping
                             If TotalBoxes = ShipmentChange.ShipmentDetailList(0).Boxes Or TotalBoxes = 0 Then
                                 SQLComm.CommandText = " DELETE FROM tblOrderLineShipmentStatuses "
                                 SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                                SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                                SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                                 SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                                 SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                                 SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -307,7 +307,7 @@ Partial Public Class DBManagerShipping
 
                                 SQLComm.CommandText = " UPDATE tblOrderLineShipmentStatuses Set Boxes = " + TotalBoxes.ToString()
                                 SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                                SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                                SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                                 SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                                 SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                                 SQLComm.CommandText += " And ShipmentGroup = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentGroup)
@@ -347,7 +347,7 @@ Partial Public Class DBManagerShipping
                         If ShipmentChange.ShipmentDetailList(0).OrderType = "S" Or ShipmentChange.ShipmentDetailList(0).OrderType = "P" Then
                             SQLComm.CommandText = " DELETE FROM tblOrderLineShipmentStatuses "
                             SQLComm.CommandText += " WHERE DueUc >= '" + DueD + " 00:00' "
-                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:00' "
+                            SQLComm.CommandText += " AND DueUC <= '" + DueD + " 23:59' "
                             SQLComm.CommandText += " And OrderNumber = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).OrderNumber.ToString())
                             SQLComm.CommandText += " And Item = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.ShipmentDetailList(0).Item.ToString())
                             SQLComm.CommandText += " And Date = " + JalriNo.Common.DataAccess.DBManagerCommon.FormatSQLString(ShipmentChange.DateOption)
@@ -368,7 +368,7 @@ Partial Public Class DBManagerShipping
             SQLComm.Transaction.Commit()
 
         Catch ex As Exception
-            SQLComm.Transaction.Rollback()                           ' Rollback all actions in case an error occurs, to prevent mismatch.
+            If SQLComm.Transaction IsNot Nothing Then SQLComm.Transaction.Rollback() ' Rollback all actions in case an error occurs, to prevent mismatch.
             Throw New Exception(ex.ToString())
         Finally
             SQLConn.Close()
