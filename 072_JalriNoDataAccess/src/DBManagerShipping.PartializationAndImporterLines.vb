@@ -24,20 +24,20 @@ Partial Public Class DBManagerShipping
         Dim dtOrdersWithoutStatuses As New DataTable
         Dim sql As String = ""
 
-        cn.Open()
-        cmd.Connection = cn
-
         sql = " Select * FROM tblOrderLineShipmentStatuses WHERE OrderLineId IS NULL AND OrderType <> 'O'"
         dtOrdersWithoutStatuses = GetDataTable(sql)
+
+        cn.Open()
+        cmd.Connection = cn
 
         Try
             If dtOrdersWithoutStatuses.Rows.Count > 0 Then
                 For Each r As DataRow In dtOrdersWithoutStatuses.Rows
                     Dim fecha As String
 
-                    ' fecha is DueUc's ToString text. The bounds below append 00:00 and 23:59 to
+                    ' fecha is DueUc as M/d/yyyy text. The bounds below append 00:00 and 23:59 to
                     ' it, so SQL Server must be able to read that text as a date.
-                    fecha = String.Format("{0:M/d/yyyy}", r!DueUc.ToString)
+                    fecha = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:M/d/yyyy}", r!DueUc)
 
                     cmd.Parameters.Clear()
                     cmd.CommandText = " SELECT OrderId FROM tblOrders WHERE PONumber = @PONumber"
@@ -273,7 +273,7 @@ Partial Public Class DBManagerShipping
                         Dim lDateOld As Date
 
 
-                        If Not Date.TryParse(Shipdate, lDateDefault) Then
+                        If Not Date.TryParse(Shipdate, lDateOld) Then
                             lDateOld = lDateDefault
                         Else
                             lDateOld = System.Convert.ToDateTime(Shipdate)
