@@ -255,13 +255,17 @@ Partial Public Class DBManagerShipping
             Result = True
 
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then
+                Tran.Rollback()
+            End If
             ' Any failure, including the more-than-one-box case, comes back as False with the
             ' transaction rolled back. The exception is not passed on.
             Result = False
         Finally
             cn.Close()
-            Tran.Dispose()
+            If Tran IsNot Nothing Then
+                Tran.Dispose()
+            End If
             cn.Dispose()
             cmd.Dispose()
         End Try
@@ -432,6 +436,7 @@ Partial Public Class DBManagerShipping
         Dim cmd As New SqlCommand
         Dim Tran As SqlTransaction
         Dim CoolerWorkOrderLine As CoolerWorkOrderLine
+        Dim SavedLines As New List(Of CoolerWorkOrderLine)
 
         cn.Open()
         Tran = cn.BeginTransaction()
@@ -483,6 +488,7 @@ Partial Public Class DBManagerShipping
                     CoolerWorkOrderLine.PackageDeliveryLines = SavePackageDeliveryLine(CoolerWorkOrderLine.PackageDeliveryLines, CoolerWorkOrderLine.ShippingPickOrderId, cmd)
                 End If
 
+                SavedLines.Add(CoolerWorkOrderLine)
             Next
 
             ' Setting Release and the grouping mode in the same transaction means a pick order is
@@ -504,7 +510,7 @@ Partial Public Class DBManagerShipping
             cmd.Dispose()
         End Try
 
-        Return CoolerWorkOrderLines
+        Return SavedLines
     End Function
 
     Public Function GetPackageDeliveryId(ByVal ShippingPickOrderId As Integer, ByVal PackageDeliveryNumber As Integer, ByVal Command As SqlCommand) As Integer
