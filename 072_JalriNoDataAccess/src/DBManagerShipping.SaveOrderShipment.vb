@@ -48,7 +48,7 @@ Partial Public Class DBManagerShipping
         End If
 
         If SearchParam.SearchText <> "" Then
-            cmd.CommandText &= "AND (CONVERT(nvarchar(20), OrderShipmentId) LIKE @SearchText OR " _
+            cmd.CommandText &= " AND (CONVERT(nvarchar(20), OrderShipmentId) LIKE @SearchText OR " _
                      & "tblOrderShipments.Name LIKE @SearchText OR " _
                      & "tblCarriers.Name LIKE @SearchText " _
                      & " OR tblOrderShipments.OrderShipmentId  IN (SELECT DISTINCT OrderShipmentId FROM qryOrderShipmentLines " _
@@ -57,15 +57,17 @@ Partial Public Class DBManagerShipping
         End If
 
         If SearchParam.DateFrom.ToShortDateString() <> "" Then
-            cmd.CommandText &= " AND (ShipmentDate BETWEEN '" & SearchParam.DateFrom.ToShortDateString() &
-                " 00:00:00 AM'  AND '" & SearchParam.DateTo.ToShortDateString() & " 11:59:00 PM') "
+            cmd.CommandText &= " AND (ShipmentDate >= '" & SearchParam.DateFrom.ToShortDateString() &
+                " 00:00:00 AM'  AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToShortDateString() & " 00:00:00 AM') "
         End If
 
         If SearchParam.CarrierId <> -1 Then
             cmd.CommandText &= " AND tblOrderShipments.CarrierId = " & Int32.Parse(SearchParam.CarrierId).ToString()
         End If
 
-        cmd.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        If Not String.IsNullOrWhiteSpace(SearchParam.SortBy) Then
+            cmd.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        End If
 
         Try
 
