@@ -54,7 +54,7 @@ Partial Public Class DBManagerShipping
         Catch exception As Exception
             Throw exception
         Finally
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
@@ -89,7 +89,7 @@ Partial Public Class DBManagerShipping
         Catch exception As Exception
             Throw exception
         Finally
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
@@ -117,7 +117,7 @@ Partial Public Class DBManagerShipping
         Catch exception As Exception
             Throw exception
         Finally
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Connection.Close()
             Command.Dispose()
             Connection.Dispose()
@@ -295,7 +295,7 @@ Partial Public Class DBManagerShipping
         Catch exception As Exception
             Throw exception
         Finally
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Connection.Close()
             Connection.Dispose()
             Command.Dispose()
@@ -321,7 +321,7 @@ Partial Public Class DBManagerShipping
         Catch exception As Exception
             Throw exception
         Finally
-            If Not DataReader.IsClosed Then DataReader.Close()
+            If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then DataReader.Close()
             Connection.Close()
             Command.Dispose()
             Connection.Dispose()
