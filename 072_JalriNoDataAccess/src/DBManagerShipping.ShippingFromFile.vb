@@ -65,7 +65,7 @@ Partial Public Class DBManagerShipping
                         ElseIf row("comsopo").ToString.Trim() <> "" Then
                             VCode = row("comsopo").ToString.Trim
                             Customer = row("comercia").ToString.Trim
-                            VCode = VCode.Replace(Customer, "")
+                            If Customer <> "" Then VCode = VCode.Replace(Customer, "")
                             pNumber = CInt(row("Item").ToString.Trim()).ToString().Trim()
                             OrderLocation = "tblOrders.PONumber = '" & VCode.Replace("'", "''") & "' AND tblOrderLines.ExternalSequenceNumber = " & pNumber
                         Else
@@ -125,7 +125,7 @@ Partial Public Class DBManagerShipping
                         End If
 
                         'Validar que no exceda boxes pendientes por envio
-                        Dim BoxesPendingByShipment As Integer = Math.Abs(IntBoxes - GetBoxesInShipping(IntOrderLineId, Command))
+                        Dim BoxesPendingByShipment As Integer = GetBoxesInShipping(IntOrderLineId, Command)
 
                         ThinOrderShipmentLine.OrderShipmentId = NewShipment.Id
                         ThinOrderShipmentLine.OrderLineId = IntOrderLineId
@@ -447,12 +447,15 @@ Partial Public Class DBManagerShipping
 
         Try
 
-            Command.CommandText = "  SELECT Convert(Decimal(12,3)," + Boxes.ToString("#0.000") + ")*FullEquivalentFactor  "
+            Command.CommandText = "  SELECT Convert(Decimal(12,3)," + Boxes.ToString("#0.000", System.Globalization.CultureInfo.InvariantCulture) + ")*FullEquivalentFactor  "
             Command.CommandText += " FROM tblBoxes INNER JOIN tblBoxSizes ON tblBoxes.BoxSizeCode = tblBoxSizes.BoxSizeCode "
             Command.CommandText += " WHERE RTRIM(BoxCode) = '" + BoxCode.Trim().Replace("'", "''") + "'"
 
 
-            Return Double.Parse(Command.ExecuteScalar())
+            ' A box code not in tblBoxes gives no row: it counts as 0 full boxes.
+            Dim FullBoxes As Object = Command.ExecuteScalar()
+            If FullBoxes Is Nothing Then Return 0
+            Return Double.Parse(FullBoxes)
         Catch ex As Exception
             Throw ex
         Finally
