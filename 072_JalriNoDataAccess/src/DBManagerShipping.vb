@@ -299,9 +299,9 @@ Partial Public Class DBManagerShipping
                 Query += FormatSQLString(ShippingPickOrder.Name) + ","
                 ' The dates are sent as month-first strings. Changing this format changes how the
                 ' server reads them.
-                Query += FormatSQLString(ShippingPickOrder.PickingDate.ToString("MM/dd/yyyy")) + ","
-                Query += FormatSQLString(ShippingPickOrder.ShippingDate.ToString("MM/dd/yyyy")) + ","
-                Query += FormatSQLString(ShippingPickOrder.DeliveryDate.ToString("MM/dd/yyyy")) + ","
+                Query += FormatSQLString(ShippingPickOrder.PickingDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
+                Query += FormatSQLString(ShippingPickOrder.ShippingDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
+                Query += FormatSQLString(ShippingPickOrder.DeliveryDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += FormatSQLString(ShippingPickOrder.Comments) + ","
                 Query += FormatSQLString(ShippingPickOrder.CreatedBy) + ","
                 Query &= ShippingPickOrder.FullBoxesPerPickingOrder.ToString & ","
@@ -316,9 +316,9 @@ Partial Public Class DBManagerShipping
             Else
                 Query = "UPDATE tblShippingPickOrders SET "
                 Query += "Name = " + FormatSQLString(ShippingPickOrder.Name) + ","
-                Query += "PickingDate = " + FormatSQLString(ShippingPickOrder.PickingDate.ToString("MM/dd/yyyy")) + ","
-                Query += "ShippingDate = " + FormatSQLString(ShippingPickOrder.ShippingDate.ToString("MM/dd/yyyy")) + ","
-                Query += "DeliveryDate = " + FormatSQLString(ShippingPickOrder.DeliveryDate.ToString("MM/dd/yyyy")) + ","
+                Query += "PickingDate = " + FormatSQLString(ShippingPickOrder.PickingDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
+                Query += "ShippingDate = " + FormatSQLString(ShippingPickOrder.ShippingDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
+                Query += "DeliveryDate = " + FormatSQLString(ShippingPickOrder.DeliveryDate.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += "Comments = " + FormatSQLString(ShippingPickOrder.Comments) + ","
                 Query += "FullBoxesPerPickingOrder = " + ShippingPickOrder.FullBoxesPerPickingOrder.ToString & ","
                 Query += "CarrierGroupId = " + ShippingPickOrder.CarrierGroup.Id.ToString & " "
