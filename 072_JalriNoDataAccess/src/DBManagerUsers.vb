@@ -63,7 +63,7 @@ Public Class DBManagerUsers
 
         Catch Ex As Exception
 
-            User = Nothing
+            Throw
 
         Finally
 
@@ -492,7 +492,7 @@ Public Class DBManagerUsers
 
         Catch Ex As Exception
             'we rollback the transaction
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             systemUsers = Nothing
         Finally
             Conn.Close()
@@ -640,7 +640,7 @@ Public Class DBManagerUsers
             End While
 
         Catch Ex As Exception
-            Return Nothing
+            Throw
         Finally
 
             If DataReader IsNot Nothing AndAlso Not DataReader.IsClosed Then
@@ -943,7 +943,7 @@ Public Class DBManagerUsers
 
                 Next
 
-                DeleteEventIds = DeleteEventIds.Remove(0, 1)
+                If DeleteEventIds.Length > 0 Then DeleteEventIds = DeleteEventIds.Remove(0, 1)
                 Command.Parameters.Add("@RegisterType", RegisterType)
                 Command.Parameters.Add("@UserId", user.Id)
                 Command.Parameters.Add("@EventLogUserIds", DeleteEventIds.ToString)
@@ -1248,7 +1248,7 @@ Public Class DBManagerUsers
             Command.CommandText = SQLdt
             Command.ExecuteNonQuery()
         Catch ex As Exception
-
+            Throw
         Finally
             Conn.Close()
             Conn.Dispose()
@@ -1322,7 +1322,7 @@ Public Class DBManagerUsers
 
         Try
             If Command.Connection.State = ConnectionState.Closed Then Command.Connection.Open()
-            Email = Command.ExecuteScalar.ToString
+            Email = Convert.ToString(Command.ExecuteScalar)
             Return Email
 
         Catch ex As Exception
