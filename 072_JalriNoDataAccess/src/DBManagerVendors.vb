@@ -92,7 +92,7 @@ Public Class DBManagerVendors
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not oSqlDataReader Is Nothing AndAlso Not oSqlDataReader.IsClosed Then
                 oSqlDataReader.Close()
@@ -121,7 +121,7 @@ Public Class DBManagerVendors
         Catch ex As Exception
             Throw ex
         Finally
-            If oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
+            If Not oSqlDataReader Is Nothing AndAlso oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
             oSqlConnection.Close()
             oSqlCommand.Dispose()
             oSqlConnection.Dispose()
@@ -155,7 +155,7 @@ Public Class DBManagerVendors
         Catch ex As Exception
             Throw ex
         Finally
-            If oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
+            If Not oSqlDataReader Is Nothing AndAlso oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
             oSqlConnection.Close()
             oSqlCommand.Dispose()
             oSqlConnection.Dispose()
@@ -270,7 +270,7 @@ Public Class DBManagerVendors
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not oDataReader Is Nothing AndAlso Not oDataReader.IsClosed Then
                 oDataReader.Close()
@@ -524,7 +524,7 @@ Public Class DBManagerVendors
         Catch ex As Exception
             Throw ex
         Finally
-            If oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
+            If Not oSqlDataReader Is Nothing AndAlso oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
             oSqlConnection.Close()
             oSqlCommand.Dispose()
             oSqlConnection.Dispose()
@@ -548,7 +548,7 @@ Public Class DBManagerVendors
         Catch ex As Exception
             Throw ex
         Finally
-            If oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
+            If Not oSqlDataReader Is Nothing AndAlso oSqlDataReader.IsClosed = False Then oSqlDataReader.Close()
             oSqlConnection.Close()
             oSqlConnection.Dispose()
             oSqlCommand.Dispose()
@@ -750,7 +750,7 @@ Public Class DBManagerVendors
                             " ," & FormatSQLString(FlowerFarm.Name) & _
                             " ,GETDATE()" & _
                             " ," & FormatSQLString(FlowerFarm.CreatedBy) & _
-                            " ," & FormatSQLString(CType(FlowerFarm.State, BusinessEntity).Id) & _
+                            " ," & If(FlowerFarm.State Is Nothing, "NULL", FormatSQLString(CType(FlowerFarm.State, BusinessEntity).Id)) & _
                             " ," & FormatSQLString(FlowerFarm.Address) & _
                             " ," & FormatSQLString(FlowerFarm.City) & _
                             " ," & FormatSQLString(FlowerFarm.Phone) & _
@@ -809,7 +809,7 @@ Public Class DBManagerVendors
                     " ,[Name] = " & FormatSQLString(FlowerFarm.Name) & _
                     " ,[DateModified] = GETDATE()" & _
                     " ,[ModifiedBy] = " & FormatSQLString(FlowerFarm.ModifiedBy) & _
-                    " ,[StateId] = " & FormatSQLString(CType(FlowerFarm.State, BusinessEntity).Id) & _
+                    " ,[StateId] = " & If(FlowerFarm.State Is Nothing, "NULL", FormatSQLString(CType(FlowerFarm.State, BusinessEntity).Id)) & _
                     " ,[Address] = " & FormatSQLString(FlowerFarm.Address) & _
                     " ,[City] = " & FormatSQLString(FlowerFarm.City) & _
                     " ,[Phone] = " & FormatSQLString(FlowerFarm.Phone) & _
@@ -851,6 +851,7 @@ Public Class DBManagerVendors
 
     Private Sub ShyncSavedFlowerFarmVarieties(ByVal FlowerFarm As FlowerFarm, ByVal ContextCommand As SqlClient.SqlCommand)
         Dim ExcludedItemsString As String = ""
+        If FlowerFarm.Varieties Is Nothing Then Exit Sub
         For Each FarmVariety As FlowerFarmVariety In FlowerFarm.Varieties
             If Not FarmVariety.Id = -1 Then
                 ExcludedItemsString &= FarmVariety.Id.ToString & ","
@@ -860,6 +861,9 @@ Public Class DBManagerVendors
             ExcludedItemsString = ExcludedItemsString.Remove(ExcludedItemsString.Length - 1, 1)
             ContextCommand.CommandText = "DELETE FROM tblFlowerFarmsFlowerVarieties WHERE FlowerFarmFlowerVarietyId NOT IN" & _
                                             "(" & ExcludedItemsString & ")" & " AND FlowerFarmId = " & FlowerFarm.Id.ToString
+            ContextCommand.ExecuteNonQuery()
+        Else
+            ContextCommand.CommandText = "DELETE FROM tblFlowerFarmsFlowerVarieties WHERE FlowerFarmId = " & FlowerFarm.Id.ToString
             ContextCommand.ExecuteNonQuery()
         End If
     End Sub
@@ -875,6 +879,9 @@ Public Class DBManagerVendors
             ExcludedItemsString = ExcludedItemsString.Remove(ExcludedItemsString.Length - 1, 1)
             ContextCommand.CommandText = "DELETE FROM tblFlowerFarmsPersonContacts WHERE FlowerFarmPersonContactId NOT IN" & _
                                             "(" & ExcludedItemsString & ")" & " AND FlowerFarmId = " & FlowerFarm.Id.ToString
+            ContextCommand.ExecuteNonQuery()
+        Else
+            ContextCommand.CommandText = "DELETE FROM tblFlowerFarmsPersonContacts WHERE FlowerFarmId = " & FlowerFarm.Id.ToString
             ContextCommand.ExecuteNonQuery()
         End If
     End Sub
@@ -1013,7 +1020,7 @@ Public Class DBManagerVendors
                 oObjects.Add(LoadFlowerFarmVariety(oSqlDataReader))
             End While
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not oSqlDataReader Is Nothing AndAlso Not oSqlDataReader.IsClosed Then oSqlDataReader.Close()
             oSqlConnection.Close()
@@ -1425,7 +1432,7 @@ Public Class DBManagerVendors
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not oSqlDataReader Is Nothing AndAlso Not oSqlDataReader.IsClosed Then
                 oSqlDataReader.Close()
@@ -1481,12 +1488,12 @@ Public Class DBManagerVendors
             Next
             oSqlTransaction.Commit()
         Catch ex As Exception
-            oSqlTransaction.Rollback()
+            If oSqlTransaction IsNot Nothing Then oSqlTransaction.Rollback()
             Throw ex
         Finally
             oSqlConnection.Close()
             oSqlCommand.Dispose()
-            oSqlTransaction.Dispose()
+            If oSqlTransaction IsNot Nothing Then oSqlTransaction.Dispose()
             oSqlConnection.Dispose()
         End Try
     End Sub
