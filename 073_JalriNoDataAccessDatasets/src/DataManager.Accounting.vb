@@ -30,7 +30,7 @@ Partial Public Class DataManagerAccounting
         Dim BaseFlowerCostDr As DataRow
         Dim RecipeDr As DataRow
 
-        Dim SqlQueryWeekId As String = "SELECT dbo.GetWeeklyCalendarWeekId('" & DueDate & "') AS WeekId"
+        Dim SqlQueryWeekId As String = "SELECT dbo.GetWeeklyCalendarWeekId('" & DueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "') AS WeekId"
 
         ' Both weekly-cost queries below filter on this week id, so costs from other weeks never
         ' match.
