@@ -33,7 +33,7 @@ Public Class DataManagerGeneral
         End If
 
         If strReturn <> "" Then
-            strReturn = Left(strReturn, strReturn.Length - 1)
+            strReturn = Left(strReturn, strReturn.Length - strSeparator.Length)
         End If
 
         Return strReturn
@@ -115,7 +115,7 @@ Public Class DataManagerGeneral
                 If Value = CDate(Nothing) Then
                     strReturn = "NULL"
                 Else
-                    strReturn = "'" & Value.ToString & "'"
+                    strReturn = "'" & DirectCast(Value, Date).ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
             Else
                 strReturn = Value.ToString
@@ -172,7 +172,7 @@ Public Class DataManagerGeneral
     Public Shared Sub GetBestImageBounding(ByVal Image As Image, ByVal ContainerWidth As Long, ByVal ContainerHeight As Long, ByRef BestImageWidth As Long, ByRef BestImageHeight As Long)
         Dim FixWidth As Long, FixHeight As Long
         Dim ImageWidth As Long, ImageHeight As Long
-        Dim ImageRatio As Long, ContainerRatio As Long, Margin As Long
+        Dim ImageRatio As Double, ContainerRatio As Double, Margin As Long
         Dim OrgImageHeight As Long, OrgImageWidth As Long
 
         FixWidth = ContainerWidth
@@ -273,7 +273,7 @@ Public Class DataManagerGeneral
             oCmd.CommandType = CommandType.Text
             AdjustmentTypeId = GetNextID("tblAdjustmentTypes", "AdjustmentTypeId")
             strSQL = "INSERT INTO tblAdjustmentTypes (AdjustmentTypeId,Name, AdjustmentApplicationModeId, DefaultValue, Comments) VALUES "
-            strSQL &= "(" & AdjustmentTypeId.ToString & "," & Name & "," & ApplicationMode.ToString & "," & DefaultValue.ToString & "," & Comments & ")"
+            strSQL &= "(" & AdjustmentTypeId.ToString & "," & Name & "," & ApplicationMode.ToString & "," & DefaultValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Comments & ")"
 
             oCmd.CommandText = strSQL
             oCmd.ExecuteNonQuery()
@@ -397,7 +397,7 @@ Public Class DataManagerGeneral
         For Each RecipeId In RecipeIds
             strIds &= RecipeId.ToString & ","
         Next
-        If strIds.Length > 0 Then strIds = strIds.Substring(0, strIds.Length - 1)
+        If strIds.Length > 0 Then strIds = strIds.Substring(0, strIds.Length - 1) Else strIds = "NULL"
         strSql = " SELECT tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems "
         strSql &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
         strSql &= " WHERE RecipeId IN(" & strIds & ") "
@@ -904,7 +904,13 @@ Public Class DataManagerGeneral
         Dim dataResponse As Stream = responseHttpBase.GetResponseStream()
         Dim read As New StreamReader(dataResponse)
 
-        Dim responseFromServer As String = read.ReadToEnd()
+        Dim responseFromServer As String
+        Try
+            responseFromServer = read.ReadToEnd()
+        Finally
+            read.Close()
+            responseHttpBase.Close()
+        End Try
         Dim rpse As ServiceResult = Nothing
 
         If Not String.IsNullOrEmpty(responseFromServer) Then
