@@ -92,7 +92,7 @@ Public Class DataManagerHardgoods
                 Case HardgoodTypes.Candle
                     code = "CD"
                 Case HardgoodTypes.Cardboard
-                    code = "CB"
+                    code = "CR"
                 Case HardgoodTypes.Other
                     code = "HG"
             End Select
@@ -195,11 +195,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -258,11 +258,11 @@ Public Class DataManagerHardgoods
 
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -274,7 +274,7 @@ Public Class DataManagerHardgoods
         Dim sql As String
 
         sql = "SELECT * FROM tblSleeves" _
-         & " WHERE VendorCode = '" & DataManagerCommon.FormatSQLString(VendorCode) & " AND " _
+         & " WHERE VendorCode = '" & DataManagerCommon.FormatSQLString(VendorCode) & "' AND " _
         & " CompanyId=" & DataManagerCommon.FormatSQLString(CompanyId)
         Dim dt As DataTable = GetDataTable(sql)
 
@@ -342,13 +342,17 @@ Public Class DataManagerHardgoods
                 where = Mid(where, 5, Len(where))
             End If
         End If
-        If seasonsWhere <> "" And where <> "" Then
+        If seasons <> "" And seasonsWhere = "" Then
+            sql = "SELECT * FROM qrySleeves WHERE 1 = 0"
+        ElseIf seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qrySleeves WHERE " & where
             sql &= " AND SleeveId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf seasonsWhere <> "" Then
             sql = "SELECT * FROM qrySleeves WHERE "
             sql &= " SleeveId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf where <> "" Then
             sql = "SELECT * FROM qrySleeves WHERE " & where
@@ -479,11 +483,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -544,11 +548,11 @@ Public Class DataManagerHardgoods
 
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -619,10 +623,12 @@ Public Class DataManagerHardgoods
         If seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryContainers WHERE " & where
             sql &= " AND ContainerId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf seasonsWhere <> "" Then
             sql = "SELECT * FROM qryContainers WHERE "
             sql &= " ContainerId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf where <> "" Then
             sql = "SELECT * FROM qryContainers WHERE " & where
@@ -719,11 +725,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -876,11 +882,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -924,11 +930,11 @@ Public Class DataManagerHardgoods
 
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1071,11 +1077,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1133,11 +1139,11 @@ Public Class DataManagerHardgoods
             dbTransaction.Commit()
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1195,10 +1201,12 @@ Public Class DataManagerHardgoods
         If seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryPicks WHERE " & where
             sql &= " AND PickId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf seasonsWhere <> "" Then
             sql = "SELECT * FROM qryPicks WHERE "
             sql &= " PickId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf where <> "" Then
             sql = "SELECT * FROM qryPicks WHERE " & where
@@ -1293,11 +1301,11 @@ Public Class DataManagerHardgoods
             Return (True)
         Catch ex As Exception
             id = -1
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1355,11 +1363,11 @@ Public Class DataManagerHardgoods
             dbTransaction.Commit()
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1417,10 +1425,12 @@ Public Class DataManagerHardgoods
         If seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryCandles WHERE " & where
             sql &= " AND CandleId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf seasonsWhere <> "" Then
             sql = "SELECT * FROM qryCandles WHERE "
             sql &= " CandleId IN (" & seasonsWhere & ")"
+            sql &= " AND CompanyId = " & CompanyId.ToString()
             sql &= " ORDER BY Name"
         ElseIf where <> "" Then
             sql = "SELECT * FROM qryCandles WHERE " & where
@@ -1721,9 +1731,8 @@ Public Class DataManagerHardgoods
            & " ORDER BY " & OrderBy
         End If
 
-        fs = New IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write)
-
         dt = GetDataTable(sql)
+        fs = New IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write)
         ds.Tables.Add(dt)
         ds.WriteXml(fs)
         fs.Close()
@@ -1833,11 +1842,11 @@ Public Class DataManagerHardgoods
 
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -1989,11 +1998,11 @@ Public Class DataManagerHardgoods
 
             Return (True)
         Catch ex As Exception
-            dbTransaction.Rollback()
+            dbTransaction?.Rollback()
             Return (False)
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            dbTransaction?.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -2369,19 +2378,21 @@ Public Class DataManagerHardgoods
 
         dbConnection = New SqlConnection(ConnectionString)
         dbCommand = New SqlCommand
-        dbConnection.Open()
-        dbCommand.Connection = dbConnection
+        Try
+            dbConnection.Open()
+            dbCommand.Connection = dbConnection
 
-        sql = "DELETE FROM " & tableName & " WHERE " & field & "=" & HardgoodId.ToString
-        dbCommand.CommandText = sql
-        If dbCommand.ExecuteNonQuery > 0 Then
-            hardgoodDeleted = True
-        End If
+            sql = "DELETE FROM " & tableName & " WHERE " & field & "=" & HardgoodId.ToString
+            dbCommand.CommandText = sql
+            If dbCommand.ExecuteNonQuery > 0 Then
+                hardgoodDeleted = True
+            End If
+        Finally
+            dbConnection.Close()
 
-        dbConnection.Close()
-
-        dbCommand.Dispose()
-        dbConnection.Dispose()
+            dbCommand.Dispose()
+            dbConnection.Dispose()
+        End Try
 
         Return hardgoodDeleted
     End Function
@@ -2478,18 +2489,20 @@ Public Class DataManagerHardgoods
 
         If sql <> "" Then
             Dim dbCommand As New SqlCommand(sql, dbConnection)
-            dbCommand.Connection.Open()
-            dbDataAdapter = New SqlDataAdapter(sql, dbConnection)
-            dbDataAdapter.Fill(dt)
-            dbConnection.Close()
-            If dt.Rows.Count > 0 Then
-                HardgoodIntegrationCode = dt.Rows(0).Item("IntegrationCode")
-            End If
-
-            dbCommand.Dispose()
-            dbDataAdapter.Dispose()
-            dbConnection.Close()
-            dbConnection.Dispose()
+            Try
+                dbCommand.Connection.Open()
+                dbDataAdapter = New SqlDataAdapter(sql, dbConnection)
+                dbDataAdapter.Fill(dt)
+                dbConnection.Close()
+                If dt.Rows.Count > 0 Then
+                    HardgoodIntegrationCode = dt.Rows(0).Item("IntegrationCode")
+                End If
+            Finally
+                dbCommand.Dispose()
+                dbDataAdapter?.Dispose()
+                dbConnection.Close()
+                dbConnection.Dispose()
+            End Try
         End If
 
         Return HardgoodIntegrationCode
