@@ -461,7 +461,7 @@ Partial Public Class DataManagerProcurement
                 "         CostUnitType = CASE qryFlowerOrderLines.CostUnit WHEN '1' THEN 'S' WHEN '2' THEN 'B' END," &
                 "         SubTotalStems = (qryFlowerOrderLines.Boxes * qryFlowerOrderLines.StemsPerBox)," &
                 "         SubTotalBunches = (qryFlowerOrderLines.Boxes * qryFlowerOrderLines.Pack)," &
-                "         TotalStems = (qryFlowerOrderLines.Boxes * qryFlowerOrderLines.StemsPerBox)," &
+                "         TotalStems = (SELECT SUM(qryAllLines.Boxes * qryAllLines.StemsPerBox) FROM qryFlowerOrderLines AS qryAllLines WHERE qryAllLines.FlowerOrderId = qryFlowerOrderLines.FlowerOrderId)," &
                 "         TotalBunches = (SELECT SUM(Boxes * Pack) FROM tblFlowerOrderLines WHERE tblFlowerOrderLines.FlowerOrderId = qryFlowerOrderLines.FlowerOrderId)," &
                 "         TotalBoxes = (SELECT SUM(Boxes) FROM tblFlowerOrderLines WHERE tblFlowerOrderLines.FlowerOrderId = qryFlowerOrderLines.FlowerOrderId)," &
                 "         TotalAmount = ROUND((SELECT SUM(Convert(float,Boxes) * Convert(float,Pack) * Cost) FROM tblFlowerOrderLines WHERE tblFlowerOrderLines.FlowerOrderId = qryFlowerOrderLines.FlowerOrderId),2), " &
@@ -542,7 +542,7 @@ Partial Public Class DataManagerProcurement
         If FarmSubLineId <> -1 Then
             ' COUNT(OriginalrecipeID) counts only non-null values. The result is True only
             ' when the matching line with this RecipeId has an original recipe recorded.
-            SQLText = " SELECT Count(OriginalrecipeID) FROM tblOrderLines WHERE  LineId=(SELECT LineId FROM tblFarmLines WHERE  SubLineId=" & OrderLineId.ToString().Trim() & ") AND RecipeId = " & RecipeId.ToString().Trim()
+            SQLText = " SELECT Count(OriginalrecipeID) FROM tblOrderLines WHERE  LineId=(SELECT LineId FROM tblFarmLines WHERE  SubLineId=" & FarmSubLineId.ToString().Trim() & ") AND RecipeId = " & RecipeId.ToString().Trim()
         Else
             SQLText = " SELECT Count(OriginalrecipeID) FROM tblOrderLines WHERE  LineId=" & OrderLineId.ToString().Trim() & " AND RecipeId = " & RecipeId.ToString().Trim()
         End If
