@@ -48,14 +48,17 @@ Partial Public Class DataManagerSales
             For Each drLine As DataRow In dtVendorManagementGroupStoreDailySalesLines.Rows
                 cmdSave.Parameters.Clear()
                 ' The lookup matches any stored row on the same calendar day as DateSold,
-                ' because the range runs from 00:00 to 23:59 of that date. A line sold at
+                ' because the range runs from the start of that date up to the start of the
+                ' next. A line sold at
                 ' 14:15 matches a stored row from 09:00 the same day. Text keys are trimmed on
                 ' both sides before comparing.
                 cmdSave.CommandText = " SELECT VendorManagementGroupStoreDailySaleId FROM tblVendorManagementGroupStoreDailySales " &
                           "WHERE  RTRIM(StoreNumber) = @StoreNumber AND " &
-                                    " (DateSold BETWEEN '" & Date.Parse(drLine("DateSold")).ToShortDateString & " 00:00' AND '" & Date.Parse(drLine("DateSold")).ToShortDateString & " 23:59') AND " &
+                                    " (DateSold >= @DateSoldFrom AND DateSold < @DateSoldTo) AND " &
                                  " RTRIM(BuyerItemCode) = @BuyerItemCode AND " &
                                  " RTRIM(UPCCode) = @UPCCode"
+                cmdSave.Parameters.AddWithValue("@DateSoldFrom", Date.Parse(drLine("DateSold")).Date)
+                cmdSave.Parameters.AddWithValue("@DateSoldTo", Date.Parse(drLine("DateSold")).Date.AddDays(1))
                 cmdSave.Parameters.AddWithValue("@StoreNumber", drLine("StoreNumber").ToString.Trim)
                 cmdSave.Parameters.AddWithValue("@BuyerItemCode", drLine("BuyerItemCode").ToString.Trim())
                 cmdSave.Parameters.AddWithValue("@UPCCode", drLine("UPCCode").ToString.Trim())
@@ -126,6 +129,7 @@ Partial Public Class DataManagerSales
             tnxSave.Commit()
         Catch ex As Exception
             tnxSave.Rollback()
+            Throw
         Finally
             cnnSave.Close()
             cmdSave.Dispose()
@@ -167,14 +171,14 @@ Partial Public Class DataManagerSales
             tnxSave.Commit()
 
         Catch ex As Exception
-            tnxSave.Rollback()
+            If tnxSave IsNot Nothing Then tnxSave.Rollback()
             Throw ex
         Finally
             cnnSave.Close()
             cmdSave.Dispose()
             cnnSave.Dispose()
 
-            tnxSave.Dispose()
+            If tnxSave IsNot Nothing Then tnxSave.Dispose()
         End Try
 
         Return dtsSave
@@ -205,14 +209,14 @@ Partial Public Class DataManagerSales
             tnxSave.Commit()
 
         Catch ex As Exception
-            tnxSave.Rollback()
+            If tnxSave IsNot Nothing Then tnxSave.Rollback()
             Throw ex
         Finally
             cnnSave.Close()
             cmdSave.Dispose()
             cnnSave.Dispose()
 
-            tnxSave.Dispose()
+            If tnxSave IsNot Nothing Then tnxSave.Dispose()
         End Try
 
 
@@ -465,6 +469,7 @@ Partial Public Class DataManagerSales
             tnxSave.Commit()
         Catch ex As Exception
             tnxSave.Rollback()
+            Throw
         Finally
             cnnSave.Close()
             cmdSave.Dispose()
