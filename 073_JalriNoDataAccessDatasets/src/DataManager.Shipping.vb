@@ -53,7 +53,7 @@ Partial Public Class DataManagerShipping
                 ' least six digits. For example, 4521 gives "004521" and 1234567 stays "1234567".
                 PONumber = StoreOrderId.ToString("#000000")
             End If
-            dateOrder = Date.Parse(CStr(row("DueDate"))).ToString("MM/dd/yyyy")
+            dateOrder = Date.Parse(CStr(row("DueDate"))).Date
         End If
         Dim UPC As String
         Dim Boxes As Integer
@@ -326,7 +326,7 @@ Partial Public Class DataManagerShipping
         HTML += "<td>" & EncodeHtmlText(customerBillingAddress.City) & ", " & EncodeHtmlText(customerBillingAddress.StateCode) & " " & EncodeHtmlText(customerBillingAddress.ZipCode) & "</td>"
         HTML += "</tr>"
         HTML += "<tr>"
-        HTML += "<td style='text-align:center;vertical-align:top'>" & EncodeHtmlText(CompanyAddress.State) & "</td>"
+        HTML += "<td style='text-align:center;vertical-align:top'>" & EncodeHtmlText(CompanyAddress.Phone) & "</td>"
         HTML += "<td></td>"
         HTML += "<td></td>"
         HTML += "</tr>"
