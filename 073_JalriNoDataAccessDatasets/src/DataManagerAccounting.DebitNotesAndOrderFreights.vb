@@ -98,7 +98,7 @@ Partial Public Class DataManagerAccounting
 
 			str_SQL = "INSERT INTO tblAccountsPayables (AccountPayableId, POType, POId, VendorId, Invoice, Reference, DueDate, DateReceived, 
 						AmountToPay, CreatedBy, DateCreated, DateClosed, Comments) VALUES "
-			str_SQL &= "(" & intDebitNoteId.ToString & ",4," & OrderId.ToString & "," & VendorId.ToString & "," & Invoice & "," & Reference & "," & vDate & "," & vDate & "," & Amount.ToString & "," & CreatedBy & ", GETDATE(),'" & DateClosed.ToString & "'," & Comments & ")"
+			str_SQL &= "(" & intDebitNoteId.ToString & ",4," & OrderId.ToString & "," & VendorId.ToString & "," & Invoice & "," & Reference & "," & vDate & "," & vDate & "," & Amount.ToString & "," & CreatedBy & ", GETDATE(),'" & DateClosed.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Comments & ")"
 
 			dcm_SQL.CommandText = str_SQL
 			dcm_SQL.ExecuteNonQuery()
@@ -200,8 +200,8 @@ Partial Public Class DataManagerAccounting
 		If GetPending Then
 			str_SQL &= " AND Balance > 0 "
 		Else
-			str_SQL &= " AND (DueDate BETWEEN '" & DateFrom.ToShortDateString & " 00:00'"
-			str_SQL &= " AND '" & DateTo.ToShortDateString & " 23:59')"
+			str_SQL &= " AND (DueDate BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+			str_SQL &= " AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
 		End If
 
 		If Not VendorId = -1 Then
