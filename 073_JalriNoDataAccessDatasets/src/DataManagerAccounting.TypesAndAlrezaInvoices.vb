@@ -106,17 +106,21 @@ Partial Public Class DataManagerAccounting
                 AccountPayableIds += AccountPayableId + ","
             Next
 
-            AccountPayableIds = AccountPayableIds.Substring(0, AccountPayableIds.Length - 1)
+            If lstAccountPayableId.Count > 0 Then
 
-            ' Only payables touched in this call are removed, and only those with no lines left.
-            ' It runs inside the same transaction, so the count already reflects the deletes
-            ' above.
-            ObjCommand.CommandText = " DELETE FROM tblAccountsPayables" & _
-                                    " WHERE " & _
-                                    " (SELECT COUNT(*) FROM tblAccountPayableLines WHERE tblAccountPayableLines.AccountPayableId  = tblAccountsPayables.AccountPayableId) = 0 AND " & _
-                                    " tblAccountsPayables.AccountPayableId IN(" + AccountPayableIds + ") "
+                AccountPayableIds = AccountPayableIds.Substring(0, AccountPayableIds.Length - 1)
 
-            ObjCommand.ExecuteNonQuery()
+                ' Only payables touched in this call are removed, and only those with no lines left.
+                ' It runs inside the same transaction, so the count already reflects the deletes
+                ' above.
+                ObjCommand.CommandText = " DELETE FROM tblAccountsPayables" & _
+                                        " WHERE " & _
+                                        " (SELECT COUNT(*) FROM tblAccountPayableLines WHERE tblAccountPayableLines.AccountPayableId  = tblAccountsPayables.AccountPayableId) = 0 AND " & _
+                                        " tblAccountsPayables.AccountPayableId IN(" + AccountPayableIds + ") "
+
+                ObjCommand.ExecuteNonQuery()
+
+            End If
 
             ObjTransaction.Commit()
 
