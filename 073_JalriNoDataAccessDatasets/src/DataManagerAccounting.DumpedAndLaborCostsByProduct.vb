@@ -33,11 +33,11 @@ Partial Public Class DataManagerAccounting
             CustomerGroupIds = New String(CustomerGroupIds.Where(Function(c) (c >= "0"c AndAlso c <= "9"c) OrElse c = "-"c OrElse c = ","c OrElse c = " "c).ToArray())
         End If
 
-        ' The range runs from DateFrom 00:00 through DateTo 23:59:00. The dates must be text SQL
+        ' This range runs from DateFrom 00:00 up to the end of DateTo. The dates must be text SQL
         ' Server can convert once " 00:00" or " 23:59" is appended.
         SQLQuery = "SELECT DISTINCT tblProductOrderLines.POLineId FROM tblProductOrderLines  " & _
                     " INNER JOIN dbo.tblFlowersInventory ON dbo.tblFlowersInventory.POLineId = dbo.tblProductOrderLines.POLineId" & _
-                    " WHERE tblFlowersInventory.DateOut BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59'"
+                    " WHERE tblFlowersInventory.DateOut >= '" & DateFrom & " 00:00' AND tblFlowersInventory.DateOut < DATEADD(day, 1, '" & DateTo & " 00:00')"
 
         Dim tblPOLineIds As DataTable = GetDataTable(SQLQuery)
 
@@ -102,11 +102,10 @@ Partial Public Class DataManagerAccounting
         End If
 
         ' Every id list must have at least one entry, because each one is pasted into an IN (...)
-        ' and an empty list would stop the batch from parsing. If any single list is empty, for
-        ' example no bulk quality credits in the range, the whole report comes back empty even
-        ' when the other parts have data.
-        If tblBulkQualityCreditIds.Rows.Count > 0 _
-            AndAlso tblProductQualityCreditIds.Rows.Count > 0 _
+        ' and an empty list would stop the batch from parsing. An empty bulk quality credit list
+        ' is written as NULL and matches nothing. If any other single list is empty, the whole
+        ' report comes back empty even when the other parts have data.
+        If tblProductQualityCreditIds.Rows.Count > 0 _
             AndAlso tblPOLineIds2.Rows.Count > 0 _
             AndAlso tblPOLineIds.Rows.Count > 0 _
             AndAlso tblOrderIds.Rows.Count > 0 _
@@ -114,8 +113,8 @@ Partial Public Class DataManagerAccounting
             AndAlso tblOrderLines.Rows.Count > 0 Then
 
 
-            ' The same build-and-trim pattern repeats for each list, and every list is known to be
-            ' non-empty from the check above.
+            ' The same build-and-trim pattern repeats for each list, and every list except the bulk
+            ' quality credits is known to be non-empty from the check above.
             For Each RowtblPOLineIds As DataRow In tblPOLineIds.Rows
                 POLineIdsCond = POLineIdsCond + RowtblPOLineIds("POLineId").ToString + ","
             Next
@@ -149,7 +148,7 @@ Partial Public Class DataManagerAccounting
                 BulkQualityCreditIdsCond = BulkQualityCreditIdsCond + RowtblBulkQualityCreditIds("QualityCreditId").ToString + ","
             Next
 
-            BulkQualityCreditIdsCond = Left(BulkQualityCreditIdsCond, BulkQualityCreditIdsCond.Length - 1)
+            BulkQualityCreditIdsCond = If(BulkQualityCreditIdsCond.Length > 0, Left(BulkQualityCreditIdsCond, BulkQualityCreditIdsCond.Length - 1), "NULL")
 
             For Each RowOrderLine As DataRow In tblOrderLines.Rows
 
@@ -317,11 +316,12 @@ Partial Public Class DataManagerAccounting
             SQLQuery += " AND QualityCreditsBulk.GradeId = FlowerCostsBulk.GradeId "
             SQLQuery += " AND QualityCreditsBulk.ColorId = FlowerCostsBulk.ColorId "
             SQLQuery += " AND QualityCreditsBulk.VarietyId = FlowerCostsBulk.VarietyId"
+            SQLQuery += " AND (QualityCreditsBulk.GroupId = FlowerCostsBulk.GroupId OR (QualityCreditsBulk.GroupId IS NULL AND FlowerCostsBulk.GroupId IS NULL))"
             SQLQuery += " LEFT OUTER JOIN #tempSalesAmountsBulk AS SalesAmounts"
-            SQLQuery += " ON QualityCreditsBulk.TypeId = SalesAmounts.TypeID "
-            SQLQuery += " AND QualityCreditsBulk.GradeId = SalesAmounts.GradeId "
-            SQLQuery += " AND QualityCreditsBulk.ColorId = SalesAmounts.ColorId "
-            SQLQuery += " AND QualityCreditsBulk.VarietyId = SalesAmounts.VarietyId" & vbCrLf & vbCrLf
+            SQLQuery += " ON FlowerCostsBulk.TypeId = SalesAmounts.TypeID "
+            SQLQuery += " AND FlowerCostsBulk.GradeId = SalesAmounts.GradeId "
+            SQLQuery += " AND FlowerCostsBulk.ColorId = SalesAmounts.ColorId "
+            SQLQuery += " AND FlowerCostsBulk.VarietyId = SalesAmounts.VarietyId" & vbCrLf & vbCrLf
 
             SQLQuery += "SELECT * FROM #tempTotalsRowsProducts"
             ' Any occurrence of "-1" in the text turns the group filter off. CustomerGroupIds must
@@ -478,10 +478,10 @@ Partial Public Class DataManagerAccounting
             SQLQuery += " AND t1.ColorId = t2.ColorId "
             SQLQuery += " AND t1.VarietyId = t2.VarietyId"
             SQLQuery += " LEFT OUTER JOIN #tempSalesAmounts AS t3"
-            SQLQuery += " ON t1.TypeId = t3.TypeID "
-            SQLQuery += " AND t1.GradeId = t3.GradeId "
-            SQLQuery += " AND t1.ColorId = t3.ColorId "
-            SQLQuery += " AND t1.VarietyId = t3.VarietyId"
+            SQLQuery += " ON t2.TypeId = t3.TypeID "
+            SQLQuery += " AND t2.GradeId = t3.GradeId "
+            SQLQuery += " AND t2.ColorId = t3.ColorId "
+            SQLQuery += " AND t2.VarietyId = t3.VarietyId"
 
             If (CustomerGroupIds.IndexOf("-1") < 0) Then
                 SQLQuery += " WHERE t2.GroupId IN (" + CustomerGroupIds + ")"
@@ -522,9 +522,9 @@ Partial Public Class DataManagerAccounting
         command.Connection = con
 
         ' The two integers are written into the text as numbers, while the dates are sent as
-        ' parameters. Because of the GROUP BY, more than one IsCombo or Name combination gives
-        ' several rows, and ExecuteScalar returns only the first row's sum.
-        command.CommandText = "SELECT SUM(tblProductionWorkOrderLines.BoxesProduced*tblBoxes.LaborCost) AS LaborCost" + _
+        ' parameters. The GROUP BY is on the single RecipeId, so all matching lines add into one
+        ' row.
+        command.CommandText = "SELECT ISNULL(SUM(tblProductionWorkOrderLines.BoxesProduced*tblBoxes.LaborCost),0) AS LaborCost" + _
                                 " FROM tblOrderLines INNER JOIN tblOrders ON tblOrderLines.OrderId = tblOrders.OrderID" + _
                                 " INNER JOIN tblProductionWorkOrderLines ON tblProductionWorkOrderLines.OrderLineId = tblOrderLines.LineId" + _
                                 " INNER JOIN tblProductionWorkOrders ON tblProductionWorkOrderLines.ProductionWorkOrderId = tblProductionWorkOrders.ProductionWorkOrderId" + _
@@ -533,7 +533,7 @@ Partial Public Class DataManagerAccounting
                                 " WHERE tblProductionWorkOrders.DateAssigned BETWEEN @DateFrom AND @DateTo" + _
                                 " AND CustomerGroupId " + IIf(CustomerGroupId = -2, " IS NULL", " = " & CustomerGroupId.ToString) + _
                                 " AND RecipeId = " + RecipeId.ToString + _
-                                " GROUP BY tblOrderLines.RecipeId,tblOrderLines.IsCombo,tblOrderLines.Name"
+                                " GROUP BY tblOrderLines.RecipeId"
         ' " 00:00" and " 23:59" are appended as in the other reports, and SQL Server converts the
         ' text when comparing it with DateAssigned.
         command.Parameters.AddWithValue("@DateFrom", DateFrom & " 00:00")
@@ -541,11 +541,10 @@ Partial Public Class DataManagerAccounting
 
         Try
             ' When no lines match there is no row, ExecuteScalar returns Nothing, and that becomes
-            ' 0. Any query error also gives 0, so a 0 result covers both no labor and a failed
-            ' query.
+            ' 0. Any query error is passed on to the caller.
             val = command.ExecuteScalar()
         Catch ex As Exception
-            val = 0
+            Throw
         Finally
             ' Finally closes and disposes the connection and command whether the query succeeded
             ' or not.
