@@ -34,9 +34,9 @@ Partial Public Class DataManagerAccounting
                 GetQualityCreditsBulk += CSng(dr("Cost"))
             End While
         Catch ex As Exception
-            ' Any failure, including date text SQL Server cannot convert, returns 0. Callers
-            ' cannot tell an error from zero credits.
-            GetQualityCreditsBulk = 0
+            ' Any failure, including date text SQL Server cannot convert, is passed on to the
+            ' caller.
+            Throw
         Finally
             connection.Close()
             command.Dispose()
@@ -71,7 +71,7 @@ Partial Public Class DataManagerAccounting
                 GetQualityCreditsByProduct += CSng(dr("Cost"))
             End While
         Catch ex As Exception
-            GetQualityCreditsByProduct = 0
+            Throw
         Finally
             connection.Close()
             command.Dispose()
@@ -267,7 +267,7 @@ Partial Public Class DataManagerAccounting
                     Sql += "0,"
                 End If
 
-                Sql += StemPrice.ToString & ")"
+                Sql += StemPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
                 Command.CommandText = Sql
                 Command.ExecuteNonQuery()
@@ -423,13 +423,13 @@ Partial Public Class DataManagerAccounting
         command.Connection = connection
         command.Transaction = transaction
         command.CommandType = CommandType.Text
-        ' The delete runs inside the transaction, so a rollback restores the rows it removed.
-        command.CommandText = "Delete From tblFlowerReturns WHERE AccountingMonthEndClosingId = " & AccountingMonthEndClosingId.ToString
-        command.ExecuteNonQuery()
         Dim FlowerReturnId As Integer
         Dim Amount As Decimal
         Dim Units As Integer
         Try
+            ' The delete runs inside the transaction, so a rollback restores the rows it removed.
+            command.CommandText = "Delete From tblFlowerReturns WHERE AccountingMonthEndClosingId = " & AccountingMonthEndClosingId.ToString
+            command.ExecuteNonQuery()
             For Each dr As DataRow In dtFlowerReturns.Rows
                 Units = dr("Units")
                 Dim FlowerTypeId As Integer
@@ -470,7 +470,11 @@ Partial Public Class DataManagerAccounting
                     command.CommandText += "NULL,"
                 End If
                 command.CommandText += dr("Units").ToString & ","
-                command.CommandText += dr("StemPrice").ToString & ","
+                If dr("StemPrice") Is DBNull.Value Then
+                    command.CommandText += "NULL,"
+                Else
+                    command.CommandText += dr("StemPrice").ToString & ","
+                End If
                 ' PurchasesAmount is Units times StemCost, for example 120 units at 0.35 gives
                 ' 42.00.
                 Amount = dr("Units") * dr("StemCost")
