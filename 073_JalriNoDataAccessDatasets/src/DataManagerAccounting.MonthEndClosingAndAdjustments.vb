@@ -41,10 +41,10 @@ Partial Public Class DataManagerAccounting
         SQLString = SQLString & " dbo.tblFlowerOrderLines ON dbo.tblFlowerOrders.FlowerOrderId = dbo.tblFlowerOrderLines.FlowerOrderId LEFT OUTER JOIN "
         SQLString = SQLString & " dbo.tblFlowerOrderLinesReturns ON dbo.tblFlowerOrderLines.POLineId = dbo.tblFlowerOrderLinesReturns.FlowerOrderLineId "
         ' This half adds older lines: anything received before InitialDate that still has stems
-        ' pending return, whatever its month. InitialDate is written inside quotes with the
-        ' current culture's ToString format, so SQL Server must be able to parse that text as a
-        ' date.
-        SQLString = SQLString & " WHERE (dbo.tblFlowerOrders.VendorId = " & VendorId.ToString & ") AND (dbo.tblFlowerOrders.DateReceived < '" & InitialDate.ToString & "')"
+        ' pending return, whatever its month. InitialDate is written inside quotes in the
+        ' unseparated year-month-day format, which SQL Server reads the same way under any
+        ' language or date format setting.
+        SQLString = SQLString & " WHERE (dbo.tblFlowerOrders.VendorId = " & VendorId.ToString & ") AND (dbo.tblFlowerOrders.DateReceived < '" & InitialDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
         SQLString = SQLString & " AND (dbo.tblFlowerOrderLines.StemsPendingForReturning > 0) AND (tblFlowerOrderLines.BoxesReceived * tblFlowerOrderLines.Stems * tblFlowerOrderLines.Pack > 0) AND (tblFlowerOrderLinesReturns.Stems > 0)"
         SQLString = SQLString & " ORDER BY dbo.tblFlowerOrderLines.TypeId, Year, Month, POLineId ASC"
         Dim ResultTable As DataTable = GetDataTable(SQLString, 900)
@@ -90,7 +90,7 @@ Partial Public Class DataManagerAccounting
         SQLString = SQLString & " FROM dbo.tblFlowerOrders INNER JOIN "
         SQLString = SQLString & " dbo.tblFlowerOrderLines ON dbo.tblFlowerOrders.FlowerOrderId = dbo.tblFlowerOrderLines.FlowerOrderId LEFT OUTER JOIN "
         SQLString = SQLString & " dbo.tblFlowerOrderLinesReturns ON dbo.tblFlowerOrderLines.POLineId = dbo.tblFlowerOrderLinesReturns.FlowerOrderLineId "
-        SQLString = SQLString & " WHERE (dbo.tblFlowerOrders.VendorId = " & VendorId.ToString & ") AND (dbo.tblFlowerOrders.DateReceived < '" & InitialDate.ToString & "')"
+        SQLString = SQLString & " WHERE (dbo.tblFlowerOrders.VendorId = " & VendorId.ToString & ") AND (dbo.tblFlowerOrders.DateReceived < '" & InitialDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
         SQLString = SQLString & " AND (dbo.tblFlowerOrderLines.StemsPendingForReturning > 0) AND (tblFlowerOrderLines.BoxesReceived * tblFlowerOrderLines.Stems * tblFlowerOrderLines.Pack > 0)"
         SQLString = SQLString & " AND tblFlowerOrderLines.TypeId = " & FlowerTypeId.ToString
         If FlowerGradeId.HasValue Then
