@@ -49,9 +49,10 @@ Partial Public Class DataManagerAccounting
         Comm.CommandText = strSQL
 
         Try
-            TotalPaid = Comm.ExecuteScalar
+            Dim Result As Object = Comm.ExecuteScalar
+            If Result IsNot Nothing AndAlso Result IsNot DBNull.Value Then TotalPaid = CSng(Result)
         Catch ex As Exception
-            TotalPaid = 0
+            Throw
         Finally
             Connection.Close()
             Comm.Dispose()
@@ -310,7 +311,7 @@ Partial Public Class DataManagerAccounting
                     End If
 
                     AmountPaid = Math.Round(AmountPaid, 2)
-                    SaveAccountsPayablePayment(AccountPayablePayments(RowCounter).AccountPayable, _
+                    If Not SaveAccountsPayablePayment(AccountPayablePayments(RowCounter).AccountPayable, _
                                                RefNumber, _
                                                AmountPaid, _
                                                RecordedBy, _
@@ -318,7 +319,10 @@ Partial Public Class DataManagerAccounting
                                                AccountPayablePayments(RowCounter).POType, _
                                                PaymentMethod, _
                                                -1, _
-                                               Comments)
+                                               Comments) Then
+                        Retorno = False
+                        Exit Function
+                    End If
 
                     Payment = Payment - AmountPaid
                     RowCounter += 1
@@ -539,7 +543,7 @@ Partial Public Class DataManagerAccounting
         Dim strSQL As String = ""
 
         strSQL = " SELECT " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, "
-        strSQL &= " SUM(AmountToPay) AS AmountToPay, SUM(TotalPaid) AS TotalPaid, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, " & DateTo & ") AS Age "
+        strSQL &= " SUM(AmountToPay) AS AmountToPay, SUM(TotalPaid) AS TotalPaid, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, '" & DateTo.ToShortDateString & " 23:59') AS Age "
         strSQL &= " FROM qryAccountPayables "
 
         strSQL &= " WHERE DateReceived <= '" & DateTo.ToShortDateString & " 23:59' "
@@ -559,7 +563,7 @@ Partial Public Class DataManagerAccounting
             strSQL &= " AND POType = " & FormatSQLString(POType)
         End If
 
-        strSQL &= " GROUP BY " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, DATEDIFF(Day, DateReceived, " & DateTo & ") "
+        strSQL &= " GROUP BY " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, DATEDIFF(Day, DateReceived, '" & DateTo.ToShortDateString & " 23:59') "
 
         If Not String.IsNullOrEmpty(SortBy) Then strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
@@ -629,9 +633,9 @@ Partial Public Class DataManagerAccounting
                     Title = "No Comments"
                 End If
 
-                HTML &= "<tr title='" & Title & "' style='height:18px;background-color:rgb(235,235,235);font-size:10px;color:" & Color & "' id='trPayment" & CStr(Row("PaymentId")) & "' onmouseover='overRow(this);' onmouseleave='outRow(this);'>"
+                HTML &= "<tr title='" & System.Net.WebUtility.HtmlEncode(Title) & "' style='height:18px;background-color:rgb(235,235,235);font-size:10px;color:" & Color & "' id='trPayment" & CStr(Row("PaymentId")) & "' onmouseover='overRow(this);' onmouseleave='outRow(this);'>"
                 HTML &= "<td align='left' width='200px'>" & CDate(Row("PaymentDate")).ToLongDateString & "</td>"
-                HTML &= "<td width='140px'>" & CStr(Row("ReferenceNumber")).Trim & "</td>"
+                HTML &= "<td width='140px'>" & System.Net.WebUtility.HtmlEncode(CStr(Row("ReferenceNumber")).Trim) & "</td>"
                 HTML &= "<td align='left' width='90px'>" & SubType & "</td>"
                 HTML &= "<td align='left' width='90px'>" & PaymentType & "</td>"
                 Amount = Math.Abs(Row("Amount"))
