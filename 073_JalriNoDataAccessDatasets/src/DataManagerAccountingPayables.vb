@@ -271,7 +271,7 @@ Partial Public Class DataManagerAccounting
                     Cmd.CommandText = "INSERT INTO tblFlowerOrdersAndChanges (FlowerOrderId, ChangedBy, FieldName, OldValue, NewValue, Product, LogDate) " &
                                     "VALUES (" & dr("FlowerOrderId").ToString & "," &
                                     FormatSQLString(CreatedBy) & "," &
-                                    "'CostPerUnit'," & OldCost.ToString & "," & FormatSQLString(row("Cost").ToString) & "," &
+                                    "'CostPerUnit'," & FormatSQLString(OldCost.ToString) & "," & FormatSQLString(row("Cost").ToString) & "," &
                                     FormatSQLString(dr("Name").ToString.Trim) & ",GETDATE())"
 
                     Cmd.ExecuteNonQuery()
@@ -348,7 +348,7 @@ Partial Public Class DataManagerAccounting
                                   "POType = " & FormatSQLString(row("POType")) & "," &
                                   "ExchangeRate = " & FormatSQLString(row("ExchangeRate")) & "," &
                                   "ReturnedUnits = " & FormatSQLString(row("ReturnedUnits")) & "," &
-                                  "CurrencyId = " & FormatSQLString(row("CurrencyId")) & "," &
+                                  "CurrencyCode = " & FormatSQLString(row("CurrencyCode")) & "," &
                                   "ReferenceCost = " & FormatSQLString(row("ReferenceCost")) & " " &
                                   "WHERE AccountPayableLineId = " & row("AccountPayableLineId").ToString
                 Cmd.ExecuteNonQuery()
@@ -372,7 +372,7 @@ Partial Public Class DataManagerAccounting
                     Cmd.CommandText = "INSERT INTO tblFlowerOrdersAndChanges (FlowerOrderId, ChangedBy, FieldName, OldValue, NewValue, Product, LogDate) " &
                                     "VALUES (" & dr("FlowerOrderId").ToString & "," &
                                     FormatSQLString(CreatedBy) & "," &
-                                    "'CostPerUnit'," & OldCost.ToString & "," & FormatSQLString(row("Cost").ToString) & "," &
+                                    "'CostPerUnit'," & FormatSQLString(OldCost.ToString) & "," & FormatSQLString(row("Cost").ToString) & "," &
                                     FormatSQLString(dr("Name").ToString.Trim) & ",GETDATE())"
 
                     Cmd.ExecuteNonQuery()
