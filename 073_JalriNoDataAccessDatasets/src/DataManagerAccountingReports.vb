@@ -183,13 +183,13 @@ Public Class DataManagerAccountingReports
         Query &= " FROM qryOrdersAndCSFIInvoicesPaymentsStatus"
         Query &= " WHERE "
         If PONumber = "-1" Then
-            Query &= " DueDate >=" & DateFrom.ToString
-            Query &= " AND DueDate <= " & DateTo.ToString
+            Query &= " DueDate >= '" & DateFrom.ToString.Replace("'", "''") & "'"
+            Query &= " AND DueDate <= '" & DateTo.ToString.Replace("'", "''") & "'"
             If Customers <> "-1" Then
                 Query &= " AND CustomerId IN (" & Customers & ")"
             End If
         Else
-            Query &= " PONumber = " & PONumber
+            Query &= " PONumber = '" & PONumber.Replace("'", "''") & "'"
         End If
         Query &= " ORDER BY AccountNumber"
 
