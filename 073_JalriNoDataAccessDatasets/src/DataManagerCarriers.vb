@@ -346,19 +346,19 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             'Save Carrier Codes
             SaveCarrierCodes(Id, dtCarrierCodes, cmn)
 
-            ' SaveCarrierCodes catches its own exceptions, so a failure while saving codes
-            ' still reaches this Commit, and the carrier row and its transport links are kept.
+            ' SaveCarrierCodes rethrows its exceptions, so a failure while saving codes
+            ' skips this Commit and the whole insert is rolled back.
             Tra.Commit()
             Save = True
         Catch ex As Exception
             ' The pre-allocated key is discarded, so callers do not use an id with no row
             ' behind it.
             Id = -1
-            Tra.Rollback()
+            If Tra IsNot Nothing Then Tra.Rollback()
             Save = False
         Finally
             cnn.Close()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -540,9 +540,9 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         Else
             URLEndpoint = "'" & URLEndpoint.Replace("'", "''") & "'"
         End If
-        ' Only "" maps to NULL here; "-1" is written as the literal '-1', unlike in
+        ' Both "" and "-1" mean no integration strategy and are stored as NULL, as in
         ' InsertCarrier.
-        If String.IsNullOrEmpty(IntegrationStrategyId.ToString) Then
+        If String.IsNullOrEmpty(IntegrationStrategyId.ToString) Or IntegrationStrategyId.ToString = "-1" Then
             IntegrationStrategyId = "NULL"
         Else
             IntegrationStrategyId = "'" & IntegrationStrategyId.ToString.Replace("'", "''") & "'"
@@ -729,6 +729,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         Dim sr As New System.IO.StreamReader(Path)
         Dim Code As String = ""
         Dim Box As String = ""
+        Try
         Dt = DM.GetBox(CompanyId, BoxCode)
         ' CInt rounds fractional dimensions to the nearest integer, halves to even, before
         ' they are compared with the file.
@@ -757,7 +758,9 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             End If
         End While
 
-        sr.Close() 'Close the StreamReader
+        Finally
+            sr.Close() 'Close the StreamReader
+        End Try
         Return Code
     End Function
     ''' <summary>
@@ -1148,13 +1151,13 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             SaveSchedule(Id, Times, Days, Tra)
             Tra.Commit()
         Catch ex As Exception
-            Tra.Rollback()
+            If Tra IsNot Nothing Then Tra.Rollback()
             Throw ex
         Finally
             cnn.Close()
             cnn.Dispose()
             cmn.Dispose()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
         End Try
 
         Return Id
@@ -1513,8 +1516,8 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     Public Function SaveCarrierCodes(ByVal CarrierId As Int32, ByVal dtCarrierCodes As DataTable, ByRef Command As SqlCommand) As Object
         ' Replaces every code of the carrier: it deletes them all, then inserts one row per
         ' entry whose Code is not DBNull. It runs on the caller's command, so it is inside the
-        ' caller's transaction and never commits. Exceptions are caught and not rethrown, and
-        ' the function always returns Nothing.
+        ' caller's transaction and never commits. Exceptions are rethrown so the caller can
+        ' roll back, and the function always returns Nothing.
         Dim SQL As String
 
         Try
@@ -1523,7 +1526,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             Command.ExecuteNonQuery()
 
             ' A Nothing dtCarrierCodes fails here after the delete has already run. The
-            ' exception is swallowed, so the carrier is left with no codes.
+            ' exception is rethrown, so the caller's transaction undoes the delete.
             For Each dr As DataRow In dtCarrierCodes.Rows
                 If Not dr("Code") Is DBNull.Value Then
                     SQL = "INSERT INTO tblCarrierCodes (CarrierId,CodeTypeId, Code) VALUES (" & CarrierId.ToString & "," & Convert.ToInt32(dr("CodeTypeId")).ToString() & "," & FormatSQLString(dr("Code")) & ")"
@@ -1532,7 +1535,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
                 End If
             Next
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -1558,13 +1561,13 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
 
             'Search for the code in the CarrierBoxCodes table by Width, Height and Length
             SQL = "SELECT * FROM tblCarrierBoxCodes " & _
-                  " WHERE Length = " & Length.ToString & " AND " & _
-                  "Width = " & Width.ToString & " AND" & vbTab & _
-                   "Height= " & Height.ToString
+                  " WHERE Length = " & Length.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & _
+                  "Width = " & Width.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND" & vbTab & _
+                   "Height= " & Height.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
 
-            ' The dimensions were written into the SQL with Double.ToString, which follows the
-            ' current culture's decimal separator.
+            ' The dimensions were written into the SQL with the invariant culture, so the
+            ' decimal separator is always a point.
             Dt = GetDataTable(SQL)
             If Not Dt Is Nothing AndAlso Dt.Rows.Count > 0 Then
                 Return Dt.Rows(0)("Code").ToString.Trim
