@@ -879,7 +879,7 @@ Public Class DataManagerCommon
                              New PdfPCell(New Phrase(TotalBox.ToString, New Font(Font12Bold))),
                              New PdfPCell(New Phrase(TotalQty.ToString, New Font(Font12Bold))),
                              New PdfPCell(New Phrase("", New Font(Font12Bold))),
-                             New PdfPCell(New Phrase("$ " + total.ToString("#0,00.00"), New Font(Font12Bold)))
+                             New PdfPCell(New Phrase("$ " + total.ToString("#,##0.00"), New Font(Font12Bold)))
                          }
         Criteria2(0).HorizontalAlignment = Element.ALIGN_LEFT
         Criteria2(1).HorizontalAlignment = Element.ALIGN_CENTER
