@@ -375,7 +375,7 @@ Public Class DataManagerCompanies
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -417,7 +417,7 @@ Public Class DataManagerCompanies
             sqlComTalreVikERP.Transaction.Commit()
 
         Catch ex As Exception
-            sqlComTalreVikERP.Transaction.Rollback()
+            If sqlComTalreVikERP.Transaction IsNot Nothing Then sqlComTalreVikERP.Transaction.Rollback()
             Res = False
         Finally
             sqlConTalreVikERP.Close()
@@ -911,7 +911,7 @@ ByVal PrinterModelId As Integer, ByVal PrintingMode As PrintingMode, ZoneId As I
 
             SqlCom = New SqlCommand(SqlQuery, SqlCon)
 
-            PrinterName = PrinterName.Trim
+            If PrinterName IsNot Nothing Then PrinterName = PrinterName.Trim
             If ZoneId >= 0 Then
                 SqlQuery = "SELECT * FROM tblPrintingTaskAndStorageZones "
                 SqlQuery = SqlQuery & " WHERE PrintingTaskId = " & FormatSQLString(PrintingTaskId)
@@ -1537,7 +1537,8 @@ ByVal LastName As String) As Boolean
             sqlQuery = "SELECT PrintingTaskId FROM tblPrintingTasks WHERE NAME = " & FormatSQLString(TaskName)
             SqlCmdGlobalEDIERP = New SqlCommand(sqlQuery, ConGlobalEDIERP)
 
-            result = CType(SqlCmdGlobalEDIERP.ExecuteScalar(), Integer)
+            Dim scalar = SqlCmdGlobalEDIERP.ExecuteScalar()
+            If scalar IsNot Nothing AndAlso scalar IsNot DBNull.Value Then result = CType(scalar, Integer)
         Catch ex As Exception
             result = Nothing
         Finally
@@ -1912,7 +1913,7 @@ ByVal LastName As String) As Boolean
             sqlcon.Close()
             sqlcmd.Dispose()
             sqlcon.Dispose()
-            data.Close()
+            If data IsNot Nothing Then data.Close()
         End Try
 
         Return response
