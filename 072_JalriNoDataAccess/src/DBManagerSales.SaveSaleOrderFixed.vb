@@ -393,6 +393,7 @@ Partial Public Class DBManagerSales
         Dim companyCode As String = Nothing
         Dim iteration As Integer = 0
         Dim queued As Boolean = False
+        Dim sent As Boolean = False
         Try
             ' The queue is created on first use if it does not exist.
             qm = New Infra.ServiceBus.QueueManager("CylaFen")
@@ -419,6 +420,7 @@ Partial Public Class DBManagerSales
             msg.MessageId = Guid.NewGuid.ToString
 
             qm.QueueMessage(msg)
+            sent = True
             ' On success, earlier queueing faults recorded for each line are cleared.
             Me.UpdateLastUtcDateQueued(SaleOrder)
             For Each line In SaleOrder.Lines
@@ -443,7 +445,10 @@ Partial Public Class DBManagerSales
                     msg.MessageId = Guid.NewGuid.ToString
 
                     Try
-                        qm.QueueMessage(msg)
+                        If Not sent Then
+                            qm.QueueMessage(msg)
+                            sent = True
+                        End If
                         Me.UpdateLastUtcDateQueued(SaleOrder)
                         For Each line In SaleOrder.Lines
                             Me.UnregisterEntityQueueingFault("SaleOrderLine", line.Id.ToString)
