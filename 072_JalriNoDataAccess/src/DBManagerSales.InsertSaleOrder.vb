@@ -295,8 +295,8 @@ Partial Public Class DBManagerSales
                     SqlNewOrder &= IdSoLine.ToString & ", "
                     SqlNewOrder &= SOLineStoreOrder.StoreId & ", "
                     SqlNewOrder &= SOLineStoreOrder.Boxes & ", "
-                    SqlNewOrder &= SOLineStoreOrder.Price & ", "
-                    SqlNewOrder &= CStr(IIf(SOLineStoreOrder.CustomerPrice = -1, "NULL", SOLineStoreOrder.CustomerPrice)) & ", "
+                    SqlNewOrder &= SOLineStoreOrder.Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    SqlNewOrder &= CStr(IIf(SOLineStoreOrder.CustomerPrice = -1, "NULL", SOLineStoreOrder.CustomerPrice.ToString(System.Globalization.CultureInfo.InvariantCulture))) & ", "
                     SqlNewOrder &= " GETDATE() , "
                     SqlNewOrder &= SOLineStoreOrder.Boxes & ", "
                     SqlNewOrder &= CStr(IIf(SOLineStoreOrder.ExternalSequenceNumber = -1, "NULL", SOLineStoreOrder.ExternalSequenceNumber)) & ", "
@@ -360,7 +360,7 @@ Partial Public Class DBManagerSales
                     End If
 
                     SqlNewOrder = " UPDATE tblOrderLines SET "
-                    SqlNewOrder &= " Price = " & LineAverage.ToString
+                    SqlNewOrder &= " Price = " & LineAverage.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     SqlNewOrder &= " WHERE LineId = " & IdSoLine.ToString
 
                     SqlCmd.CommandText = SqlNewOrder
@@ -382,7 +382,7 @@ Partial Public Class DBManagerSales
                     End If
 
                     SqlNewOrder = "UPDATE tblOrderLines SET "
-                    SqlNewOrder &= " CustomerPrice = " & LineAverage.ToString
+                    SqlNewOrder &= " CustomerPrice = " & LineAverage.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     SqlNewOrder &= " WHERE LineId = " & IdSoLine.ToString
 
                     SqlCmd.CommandText = SqlNewOrder
