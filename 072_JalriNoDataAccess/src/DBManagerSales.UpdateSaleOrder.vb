@@ -114,7 +114,7 @@ Partial Public Class DBManagerSales
                     SqlString &= "Boxes = " & tmpSaleOrderLine.Boxes.ToString & ","
                     SqlString &= "Pack = " & tmpSaleOrderLine.Pack.ToString & ","
                     SqlString &= "PackUnit = " & tmpSaleOrderLine.PackUnit & ","
-                    SqlString &= "Price = " & tmpSaleOrderLine.Price.ToString & ","
+                    SqlString &= "Price = " & tmpSaleOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                     SqlString &= "Stems = " & Me.GetStems(tmpSaleOrderLine.Product, cm).ToString & ","
                     SqlString &= "Roses = " & Me.GetRoseStems(tmpSaleOrderLine.Product, cm).ToString & ","
                     If tmpSaleOrderLine.ParentKitId <> -1 Then
@@ -190,8 +190,8 @@ Partial Public Class DBManagerSales
                             SqlString &= tmpSaleOrderLine.Id.ToString & ", "
                             SqlString &= tmpStoreOrderLine.StoreId.ToString & ", "
                             SqlString &= tmpStoreOrderLine.Boxes.ToString & ", "
-                            SqlString &= tmpStoreOrderLine.Price.ToString & ", "
-                            SqlString &= IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice) & ", "
+                            SqlString &= tmpStoreOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                            SqlString &= IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)) & ", "
                             SqlString &= " GETDATE() , "
                             SqlString &= tmpStoreOrderLine.Boxes.ToString & ","
                             SqlString &= IIf(tmpStoreOrderLine.ExternalSequenceNumber = -1, "NULL", tmpStoreOrderLine.ExternalSequenceNumber) & ", "
@@ -205,8 +205,8 @@ Partial Public Class DBManagerSales
                             SqlString = " UPDATE tblOrderLinesAndCustomers SET "
                             SqlString &= " CustomerId = " & tmpStoreOrderLine.StoreId.ToString & ", "
                             SqlString &= " Boxes = " & tmpStoreOrderLine.Boxes.ToString & ", "
-                            SqlString &= " Price = " & tmpStoreOrderLine.Price.ToString & ", "
-                            SqlString &= " CustomerPrice = " & IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice) & ", "
+                            SqlString &= " Price = " & tmpStoreOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                            SqlString &= " CustomerPrice = " & IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)) & ", "
                             SqlString &= " ExternalSequenceNumber = " & IIf(tmpStoreOrderLine.ExternalSequenceNumber = -1, "NULL", tmpStoreOrderLine.ExternalSequenceNumber) & ", "
                             SqlString &= " DateModified = dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE()), "
                             SqlString &= " ModifiedBy = " & modifiedBy
@@ -241,7 +241,7 @@ Partial Public Class DBManagerSales
 
                         If totalcustomerboxes > 0 Then totalcustomerprice = totalcustomerprice / totalcustomerboxes Else totalcustomerprice = 0.0
                         SqlString = "UPDATE tblOrderLines SET "
-                        SqlString &= "Price = " & totalcustomerprice.ToString
+                        SqlString &= "Price = " & totalcustomerprice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         SqlString &= " WHERE LineId = " & tmpSaleOrderLine.Id.ToString
                         cm.CommandText = SqlString
                         cm.ExecuteNonQuery()
@@ -256,7 +256,7 @@ Partial Public Class DBManagerSales
                         End Try
                         If totalcustomerboxes > 0 Then totalcustomerprice = totalcustomerprice / totalcustomerboxes Else totalcustomerprice = 0.0
                         SqlString = "UPDATE tblOrderLines SET "
-                        SqlString &= "CustomerPrice = " & totalcustomerprice.ToString
+                        SqlString &= "CustomerPrice = " & totalcustomerprice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         SqlString &= " WHERE LineId = " & tmpSaleOrderLine.Id.ToString
                         cm.CommandText = SqlString
                         cm.ExecuteNonQuery()
@@ -282,7 +282,7 @@ Partial Public Class DBManagerSales
                     SqlString = SqlString & "," & tmpSaleOrderLine.Boxes.ToString
                     SqlString = SqlString & "," & tmpSaleOrderLine.Pack.ToString
                     SqlString = SqlString & "," & CInt(tmpSaleOrderLine.PackUnit)
-                    SqlString = SqlString & "," & tmpSaleOrderLine.Price.ToString
+                    SqlString = SqlString & "," & tmpSaleOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     SqlString = SqlString & "," & If(tmpSaleOrderLine.Product.IsCombo, 1, 0).ToString
                     SqlString = SqlString & "," & Me.GetStems(tmpSaleOrderLine.Product, cm).ToString
                     SqlString = SqlString & "," & Me.GetRoseStems(tmpSaleOrderLine.Product, cm).ToString
@@ -390,8 +390,8 @@ Partial Public Class DBManagerSales
                         SqlString &= newOrderLineID.ToString & ", "
                         SqlString &= tmpStoreOrderLine.StoreId.ToString & ", "
                         SqlString &= tmpStoreOrderLine.Boxes.ToString & ", "
-                        SqlString &= tmpStoreOrderLine.Price.ToString & ", "
-                        SqlString &= IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice) & ", "
+                        SqlString &= tmpStoreOrderLine.Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                        SqlString &= IIf(tmpStoreOrderLine.CustomerPrice = -1, "NULL", tmpStoreOrderLine.CustomerPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)) & ", "
                         SqlString &= " GETDATE() , "
                         SqlString &= tmpStoreOrderLine.Boxes.ToString & ", "
                         SqlString &= IIf(tmpStoreOrderLine.ExternalSequenceNumber <> -1, tmpStoreOrderLine.ExternalSequenceNumber.ToString, "NULL") & ", "
@@ -442,7 +442,7 @@ Partial Public Class DBManagerSales
 
                         If totalcustomerboxes > 0 Then totalcustomerprice = totalcustomerprice / totalcustomerboxes Else totalcustomerprice = 0.0
                         SqlString = "UPDATE tblOrderLines SET "
-                        SqlString &= "Price = " & totalcustomerprice.ToString
+                        SqlString &= "Price = " & totalcustomerprice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         SqlString &= " WHERE LineId = " & tmpSaleOrderLine.Id.ToString
                         cm.CommandText = SqlString
                         cm.ExecuteNonQuery()
@@ -457,7 +457,7 @@ Partial Public Class DBManagerSales
                         End Try
                         If totalcustomerboxes > 0 Then totalcustomerprice = totalcustomerprice / totalcustomerboxes Else totalcustomerprice = 0.0
                         SqlString = "UPDATE tblOrderLines SET "
-                        SqlString &= "CustomerPrice = " & totalcustomerprice.ToString
+                        SqlString &= "CustomerPrice = " & totalcustomerprice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         SqlString &= " WHERE LineId = " & tmpSaleOrderLine.Id.ToString
                         cm.CommandText = SqlString
                         cm.ExecuteNonQuery()
