@@ -53,7 +53,9 @@ Partial Public Class DBManagerSales
                               " tblCustomers.CustomerId = tblDistrictsAndStores.CustomerId LEFT OUTER JOIN" & _
                               " tblDistricts ON " & _
                               " tblDistrictsAndStores.DistrictId = tblDistricts.DistrictId " & _
-                              " WHERE tblSpecialOrders.DeliveryDate BETWEEN '" & CStr(SearchParam.DateFrom) & "' AND '" & CStr(SearchParam.DateTo) & "' "
+                              " WHERE tblSpecialOrders.DeliveryDate BETWEEN @DateFrom AND @DateTo "
+        Command.Parameters.AddWithValue("@DateFrom", SearchParam.DateFrom)
+        Command.Parameters.AddWithValue("@DateTo", SearchParam.DateTo)
 
         If Not String.IsNullOrEmpty(SearchParam.SearchText) Then
             Dim valueOut As Object = Nothing
