@@ -202,7 +202,7 @@ Partial Public Class DBManagerSales
             Command.CommandText = "UPDATE tblStoreOrders SET Units = " & UnitsTotal.ToString & ", Amount = " & AmountTotal.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", Boxes = " & BoxesTotal.ToString & " WHERE StoreOrderId = " & StoreOrder.Id.ToString
             Command.ExecuteNonQuery()
 
-            StoreOrder.EstimatedDelivery = Format(StoreOrder.EstimatedDelivery, "MM/dd/yyyy")
+            StoreOrder.EstimatedDelivery = StoreOrder.EstimatedDelivery.Value.Date
             StoreOrder.TotalUnits = UnitsTotal
             StoreOrder.TotalBoxes = BoxesTotal
             StoreOrder.TotalAmount = CDec(AmountTotal)
