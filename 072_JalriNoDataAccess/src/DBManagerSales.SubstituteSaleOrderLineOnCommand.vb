@@ -80,7 +80,7 @@ Partial Public Class DBManagerSales
                 If LineId >= 0 Then
                     Lines.Add(LineId)
                     If OrderLine Is Nothing Then
-                        OrderLine = GetSaleOrderLines(Lines)(0)
+                        OrderLine = GetSaleOrderLines(Lines).FirstOrDefault()
                     End If
                 Else
                     OrderLine = Nothing
