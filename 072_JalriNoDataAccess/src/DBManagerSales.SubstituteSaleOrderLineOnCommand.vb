@@ -459,10 +459,8 @@ Partial Public Class DBManagerSales
                             End If
                             ModificationReportItem.LineId = OrderLine.Id
                             ModificationReportItems.Add(ModificationReportItem)
-                            ' Comments must not be Nothing here, because Trim is called on it. The
-                            ' check at the UPDATE above treats Nothing as empty, but this one does
-                            ' not.
-                            If Comments.Trim() <> OrderLine.Comments.Trim() Then
+                            ' Nothing counts as empty on both sides, as in the check at the UPDATE above.
+                            If If(Comments, "").Trim() <> If(OrderLine.Comments, "").Trim() Then
                                 ' Entries are keyed to the replaced product: its category code,
                                 ' then its id padded to five digits. For example, id 42 gives
                                 ' "-00042".
@@ -472,8 +470,8 @@ Partial Public Class DBManagerSales
                                 ModificationReportItem.LineId = OrderLine.Id
                                 ModificationReportItem.Product = NuevoCodigoIntegracion
                                 ModificationReportItem.FieldName = "Comments"
-                                ModificationReportItem.OldValue = OrderLine.Comments.Trim()
-                                ModificationReportItem.NewValue = Comments.Trim()
+                                ModificationReportItem.OldValue = If(OrderLine.Comments, "").Trim()
+                                ModificationReportItem.NewValue = If(Comments, "").Trim()
                                 ModificationReportItem.CreatedBy = ModifiedBy
                                 ModificationReportItems.Add(ModificationReportItem)
                             End If
