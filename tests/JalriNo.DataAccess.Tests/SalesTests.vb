@@ -64,6 +64,15 @@ Public Class SalesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FindProductNameInObjectCountsPastAnEntryWithoutAName()
+        ' A substitution adds label entries that carry no product name; an earlier match still counts.
+        Dim Named As New JalriNo.Products.BusinessEntities.ProductSpecification
+        Named.Product.Name = "ROSE "
+        Dim Specifications As New List(Of JalriNo.Products.BusinessEntities.ProductSpecification) From {Named, New JalriNo.Products.BusinessEntities.ProductSpecification}
+        Assert.Equal(1, FindProductNameInObject("ROSE", Specifications))
+    End Sub
+
     Private Shared Function Line(ByVal Sequence As Integer, ByVal Boxes As Integer, ByVal CostUnit As Integer) As SaleOrderLine
         Return New SaleOrderLine With {.Id = 100 + Sequence, .OrderId = 7, .ExternalSequenceNumber = Sequence, .Boxes = Boxes, .CostUnit = CostUnit, .SKU = "S" & Sequence, .Price = Boxes}
     End Function
