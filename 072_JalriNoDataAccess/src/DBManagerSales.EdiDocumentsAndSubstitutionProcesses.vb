@@ -94,7 +94,7 @@ Partial Public Class DBManagerSales
     Public Function GetSaleOrderId(DueDate As Date, CustomerId As Integer, CarrierId As Integer, SalesProgram As SalesProgram, PONumber As String) As Integer
         Dim Id As Integer = -1
         Dim Sql As String = "SELECT ISNULL(OrderId,-1) AS OrderId FROM tblOrders "
-        Sql += " WHERE DueDate >='" + DueDate.ToString("MM/dd/yyyy") + " 00:00' AND DueDate <= '" + DueDate.ToString("MM/dd/yyyy") + " 23:59'"
+        Sql += " WHERE DueDate >='" + DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' AND DueDate <= '" + DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
         Sql += "  AND SalesProgram = " + CInt(SalesProgram).ToString()
         Sql += "  AND CustomerId = " + CustomerId.ToString()
         Sql += "  AND CarrierId = " + CarrierId.ToString()
