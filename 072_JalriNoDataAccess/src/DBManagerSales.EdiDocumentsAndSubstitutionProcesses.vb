@@ -295,6 +295,8 @@ Partial Public Class DBManagerSales
             Command.Dispose()
             Connection.Dispose()
         End Try
+
+        Return ResultOk
     End Function
 
     Public Function GetProductExplosion(ProductBoxId As Integer) As DataTable
