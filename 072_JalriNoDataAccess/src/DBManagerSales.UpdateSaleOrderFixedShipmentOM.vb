@@ -57,10 +57,9 @@ Partial Public Class DBManagerSales
         End Try
 
 
-        ' Round-tripping through a date string drops the time of day, leaving the date at
-        ' midnight.
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") + " 00:00"
-        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.ToString("MM/dd/yyyy") + " 00:00"
+        ' Drops the time of day, leaving the date at midnight.
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
+        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.Date
 
 
         'Bill To needs to be the same as customer always,
