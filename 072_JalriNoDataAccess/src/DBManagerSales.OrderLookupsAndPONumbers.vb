@@ -30,25 +30,25 @@ Partial Public Class DBManagerSales
         Dim Index As Integer = 0
 
         Command.Connection.Open()
-        ' Read once before the loop, so every line in the batch gets the same DateModified.
-        Dim CurrentServerDate As DateTime = GetServerDate(Command)
-
-        For Each OrderLineChangeDateAttr As OrderLineChangeDateAttribute In OrderLineChangeDateAttrs
-            Dim SIndex As String = Index.ToString
-            CommandString.Append("UPDATE tblFarmLines SET RequestDate = @RequestDate" & SIndex & ", DateModified = @DateModified" & SIndex & ", ModifiedBy = @ModifiedBy" & SIndex & " WHERE LineId = @SubLineId" & SIndex & "; ")
-
-            ' Rebuilding the date from year, month and day drops the time of day, so the stored
-            ' request date is always at midnight.
-            Command.Parameters.AddWithValue("@RequestDate" & SIndex, New Date(OrderLineChangeDateAttr.NewRequestDate.Year, OrderLineChangeDateAttr.NewRequestDate.Month, OrderLineChangeDateAttr.NewRequestDate.Day))
-            Command.Parameters.AddWithValue("@DateModified" & SIndex, CurrentServerDate)
-            Command.Parameters.AddWithValue("@ModifiedBy" & SIndex, OrderLineChangeDateAttr.ModifiedBy)
-            Command.Parameters.AddWithValue("@SubLineId" & SIndex, OrderLineChangeDateAttr.OrderLineId)
-            Index += 1
-        Next
-
-        Command.CommandText = CommandString.ToString()
-
         Try
+            ' Read once before the loop, so every line in the batch gets the same DateModified.
+            Dim CurrentServerDate As DateTime = GetServerDate(Command)
+
+            For Each OrderLineChangeDateAttr As OrderLineChangeDateAttribute In OrderLineChangeDateAttrs
+                Dim SIndex As String = Index.ToString
+                CommandString.Append("UPDATE tblFarmLines SET RequestDate = @RequestDate" & SIndex & ", DateModified = @DateModified" & SIndex & ", ModifiedBy = @ModifiedBy" & SIndex & " WHERE LineId = @SubLineId" & SIndex & "; ")
+
+                ' Rebuilding the date from year, month and day drops the time of day, so the stored
+                ' request date is always at midnight.
+                Command.Parameters.AddWithValue("@RequestDate" & SIndex, New Date(OrderLineChangeDateAttr.NewRequestDate.Year, OrderLineChangeDateAttr.NewRequestDate.Month, OrderLineChangeDateAttr.NewRequestDate.Day))
+                Command.Parameters.AddWithValue("@DateModified" & SIndex, CurrentServerDate)
+                Command.Parameters.AddWithValue("@ModifiedBy" & SIndex, OrderLineChangeDateAttr.ModifiedBy)
+                Command.Parameters.AddWithValue("@SubLineId" & SIndex, OrderLineChangeDateAttr.OrderLineId)
+                Index += 1
+            Next
+
+            Command.CommandText = CommandString.ToString()
+
             ' An empty list leaves CommandText empty, and ExecuteNonQuery throws for an empty
             ' command text.
             Command.ExecuteNonQuery()
@@ -262,11 +262,11 @@ Partial Public Class DBManagerSales
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             cnx.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             cnx.Dispose()
         End Try
