@@ -556,23 +556,22 @@ Partial Public Class DBManagerSales
         Dim Index As Integer = 0
 
         Command.Connection.Open()
-
-        Dim ServerDateTime As DateTime = GetServerDate(Command)
-
-        For Each OrderLineChangeAttr As OrderLineChangeDateAttribute In OrderLineChangeDateAttrs
-            Dim DynamicIndex As String = Index.ToString
-            StringBuilder.Append("UPDATE tblFarmLines SET RequestDate = @RequestDate" + DynamicIndex + ", DateModified = @DateModified" + DynamicIndex + ", ModifiedBy = @ModifiedBy" + DynamicIndex + " WHERE SubLineId = @SubLineId" + DynamicIndex + "; ")
-            ' Only the day is stored as the request date.
-            Command.Parameters.AddWithValue("@RequestDate" + DynamicIndex, New Date(OrderLineChangeAttr.NewRequestDate.Year, OrderLineChangeAttr.NewRequestDate.Month, OrderLineChangeAttr.NewRequestDate.Day))
-            Command.Parameters.AddWithValue("@DateModified" + DynamicIndex, ServerDateTime)
-            Command.Parameters.AddWithValue("@ModifiedBy" + DynamicIndex, OrderLineChangeAttr.ModifiedBy)
-            Command.Parameters.AddWithValue("@SubLineId" + DynamicIndex, OrderLineChangeAttr.OrderLineId)
-            Index += 1
-        Next
-
-        Command.CommandText = StringBuilder.ToString()
-
         Try
+            Dim ServerDateTime As DateTime = GetServerDate(Command)
+
+            For Each OrderLineChangeAttr As OrderLineChangeDateAttribute In OrderLineChangeDateAttrs
+                Dim DynamicIndex As String = Index.ToString
+                StringBuilder.Append("UPDATE tblFarmLines SET RequestDate = @RequestDate" + DynamicIndex + ", DateModified = @DateModified" + DynamicIndex + ", ModifiedBy = @ModifiedBy" + DynamicIndex + " WHERE SubLineId = @SubLineId" + DynamicIndex + "; ")
+                ' Only the day is stored as the request date.
+                Command.Parameters.AddWithValue("@RequestDate" + DynamicIndex, New Date(OrderLineChangeAttr.NewRequestDate.Year, OrderLineChangeAttr.NewRequestDate.Month, OrderLineChangeAttr.NewRequestDate.Day))
+                Command.Parameters.AddWithValue("@DateModified" + DynamicIndex, ServerDateTime)
+                Command.Parameters.AddWithValue("@ModifiedBy" + DynamicIndex, OrderLineChangeAttr.ModifiedBy)
+                Command.Parameters.AddWithValue("@SubLineId" + DynamicIndex, OrderLineChangeAttr.OrderLineId)
+                Index += 1
+            Next
+
+            Command.CommandText = StringBuilder.ToString()
+
             Command.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
