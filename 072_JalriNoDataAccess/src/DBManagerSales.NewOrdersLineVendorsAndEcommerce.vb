@@ -109,10 +109,12 @@ Partial Public Class DBManagerSales
                     line.Id = -1
 
                     ' setting product
-                    line.Product = products(0)
-                    line.Product.LifeCycle = ProductLifeCycle.Proposed
-                    line.Pack = products(0).Pack
-                    line.Bunches = products(0).Pack
+                    If products IsNot Nothing AndAlso products.Count > 0 Then
+                        line.Product = products(0)
+                        line.Product.LifeCycle = ProductLifeCycle.Proposed
+                        line.Pack = products(0).Pack
+                        line.Bunches = products(0).Pack
+                    End If
                 Next
                 ' set new ID
                 order.Id = -1
