@@ -219,8 +219,9 @@ Partial Public Class DBManagerSales
                         ' original line with no store list skips the store comparison entirely.
                         For Each SaleOrderLineStore As ThinSaleOrderLineStore In SaleOrderLine.SaleOrderLineStores
                             ' Store entries are paired by position, not by StoreId. The new line's
-                            ' SaleOrderLineStores must be in the same order and have at least as
-                            ' many entries as the original, or the index lookup throws.
+                            ' SaleOrderLineStores must be in the same order. Original entries
+                            ' beyond the new list's end are not compared.
+                            If storeIndex >= NewSaleOrderLine.SaleOrderLineStores.Count Then Exit For
                             If SaleOrderLineStore.Boxes <> NewSaleOrderLine.SaleOrderLineStores(storeIndex).Boxes Then
                                 ModificationReportItem = New ModificationReportItem
                                 ModificationReportItem.Product = ProductName
