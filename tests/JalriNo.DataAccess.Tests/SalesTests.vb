@@ -100,4 +100,21 @@ Public Class SalesTests
         Assert.Equal(2, Saved.Lines.Count)
     End Sub
 
+    <Fact>
+    Public Sub GetModificationReportItemsReportsAnAddedCommentWhenAStoreIsRemoved()
+        ' The original line had no comment and two stores; the edit adds a comment and drops the second store.
+        Dim Original As New SaleOrderLine With {.ProductName = "Rose", .BoxCode = "QB", .SKU = "", .Comments = Nothing,
+            .UPCBox = New JalriNo.Products.BusinessEntities.UPCLabel With {.Name = "", .Number = "", .PullDate = "", .RetailPrice = ""},
+            .SaleOrderLineStores = New List(Of ThinSaleOrderLineStore) From {New ThinSaleOrderLineStore With {.StoreId = 1, .Boxes = 2}, New ThinSaleOrderLineStore With {.StoreId = 2, .Boxes = 3}}}
+        Dim Edited As New SaleOrderLine With {.ProductName = "Rose", .BoxCode = "QB", .SKU = "", .Comments = "cut short",
+            .SaleOrderLineStores = New List(Of ThinSaleOrderLineStore) From {New ThinSaleOrderLineStore With {.StoreId = 1, .Boxes = 2}}}
+
+        Dim Items As List(Of ModificationReportItem) = GetModificationReportItems(41, New List(Of SaleOrderLine) From {Original}, New List(Of SaleOrderLine) From {Edited}, "ana")
+
+        Dim Comment As ModificationReportItem = Assert.Single(Items)
+        Assert.Equal("Comments", Comment.FieldName)
+        Assert.Equal("", Comment.OldValue)
+        Assert.Equal("cut short", Comment.NewValue)
+    End Sub
+
 End Class
