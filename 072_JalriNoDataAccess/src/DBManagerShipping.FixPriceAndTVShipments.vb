@@ -152,7 +152,7 @@ Partial Public Class DBManagerShipping
             Next
             _trans.Commit()
         Catch ex As Exception
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             ive = False
         Finally
             _connection.Close()
