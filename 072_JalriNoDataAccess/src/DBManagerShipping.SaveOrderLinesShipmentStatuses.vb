@@ -58,7 +58,7 @@ Partial Public Class DBManagerShipping
 
                 Try
                     OrderLineId = Integer.Parse(SQLComm.ExecuteScalar())
-                Catch ex As Exception
+                Catch ex As Exception When Not TypeOf ex Is SqlException
                     OrderLineId = Nothing
                 End Try
             End If
