@@ -15,6 +15,12 @@ Public Class ManagersTests
     End Sub
 
     <Fact>
+    Public Sub ToNumBaseKeepsEveryDigitOfLargeNumbers()
+        Assert.Equal("9007199254740993", DBManagerShipping.ToNumBase("9007199254740993", 10, False, False))
+        Assert.Equal("FFFFFFFFFFFFFFFF", DBManagerShipping.ToNumBase("18446744073709551615", 16, False, False))
+    End Sub
+
+    <Fact>
     Public Sub GetCSFIDueDateWritesTheMonthAsALetter()
         Dim Procurement As New DBManagerProcurement(ConnectionString)
         Assert.Equal("A24", Procurement.GetCSFIDueDate("1/24"))
