@@ -1045,7 +1045,7 @@ Public Class DBManagerVendors
                 oObjects.Add(LoadFlowerFarmPersonContact(oSqlDataReader))
             End While
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not oSqlDataReader Is Nothing AndAlso Not oSqlDataReader.IsClosed Then oSqlDataReader.Close()
             oSqlConnection.Close()
