@@ -317,7 +317,7 @@ Public Class DataManagerGeneral
             strSQL = "UPDATE tblAdjustmentTypes SET "
             strSQL &= " AdjustmentApplicationModeId = " & ApplicationMode.ToString
             strSQL &= " ,Name = " & Name
-            strSQL &= ", DefaultValue = " & DefaultValue.ToString
+            strSQL &= ", DefaultValue = " & DefaultValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= ", Comments = " & Comments
             strSQL &= " WHERE AdjustmentTypeId = " & AdjustmentTypeId.ToString
 
