@@ -417,7 +417,7 @@ Public Class DataManagerGeneral
         For Each RecipeId In RecipeIds
             strIds &= RecipeId.ToString & ","
         Next
-        If strIds.Length > 0 Then strIds = strIds.Substring(0, strIds.Length - 1)
+        If strIds.Length > 0 Then strIds = strIds.Substring(0, strIds.Length - 1) Else strIds = "NULL"
         strSql = " SELECT RecipeId, StemsPerBunch = ( "
         strSql &= " SELECT  SUM(tblFlowerRecipes.Stems) AS Stems "
         strSql &= " FROM tblRecipes AS tblRecipes2 INNER JOIN tblFlowerRecipes ON tblRecipes2.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
