@@ -592,11 +592,9 @@ Partial Public Class DataManagerProcurement
         Dim VarReturn As New DataTable
         Dim SQLText As String
 
-        ' ToShortDateString follows the current thread culture. The SQL Server session must
-        ' read that format the same way; otherwise 3/4 can mean 3 April instead of March 4.
-        SQLText = " SELECT * FROM qryFlowerOrderLines WHERE DueDate >= '" & StartDate.ToShortDateString & "'"
-        SQLText &= " AND DueDate <= '" & EndDate.ToShortDateString & "' AND StemsReturned > 0 "
-        SQLText &= " AND DateReturned >= '" & DateFrom.ToShortDateString & "' AND DateReturned <= '" & DateTo.ToShortDateString & "'"
+        SQLText = " SELECT * FROM qryFlowerOrderLines WHERE DueDate >= '" & StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
+        SQLText &= " AND DueDate <= '" & EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND StemsReturned > 0 "
+        SQLText &= " AND DateReturned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND DateReturned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         VarReturn = GetDataTable(SQLText)
 
         Return VarReturn
