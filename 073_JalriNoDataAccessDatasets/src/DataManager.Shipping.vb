@@ -259,7 +259,7 @@ Partial Public Class DataManagerShipping
                 ' gives "004521".
                 PONumber = StoreOrderId.ToString("#000000")
             End If
-            dateOrder = Date.Parse(CStr(row("DueDate"))).ToString("MM/dd/yyyy")
+            dateOrder = Date.Parse(CStr(row("DueDate"))).Date
         End If
         Dim UPC As String
         Dim Boxes As Integer
