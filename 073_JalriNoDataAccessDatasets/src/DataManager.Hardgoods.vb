@@ -620,7 +620,9 @@ Public Class DataManagerHardgoods
                 where = Mid(where, 5, Len(where))
             End If
         End If
-        If seasonsWhere <> "" And where <> "" Then
+        If seasons <> "" And seasonsWhere = "" Then
+            sql = "SELECT * FROM qryContainers WHERE 1 = 0"
+        ElseIf seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryContainers WHERE " & where
             sql &= " AND ContainerId IN (" & seasonsWhere & ")"
             sql &= " AND CompanyId = " & CompanyId.ToString()
@@ -1198,7 +1200,9 @@ Public Class DataManagerHardgoods
                 where = Mid(where, 5, Len(where))
             End If
         End If
-        If seasonsWhere <> "" And where <> "" Then
+        If seasons <> "" And seasonsWhere = "" Then
+            sql = "SELECT * FROM qryPicks WHERE 1 = 0"
+        ElseIf seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryPicks WHERE " & where
             sql &= " AND PickId IN (" & seasonsWhere & ")"
             sql &= " AND CompanyId = " & CompanyId.ToString()
@@ -1422,7 +1426,9 @@ Public Class DataManagerHardgoods
                 where = Mid(where, 5, Len(where))
             End If
         End If
-        If seasonsWhere <> "" And where <> "" Then
+        If seasons <> "" And seasonsWhere = "" Then
+            sql = "SELECT * FROM qryCandles WHERE 1 = 0"
+        ElseIf seasonsWhere <> "" And where <> "" Then
             sql = "SELECT * FROM qryCandles WHERE " & where
             sql &= " AND CandleId IN (" & seasonsWhere & ")"
             sql &= " AND CompanyId = " & CompanyId.ToString()
