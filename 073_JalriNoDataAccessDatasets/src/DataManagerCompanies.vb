@@ -457,7 +457,7 @@ Public Class DataManagerCompanies
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -483,7 +483,7 @@ Public Class DataManagerCompanies
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
     End Function
@@ -607,7 +607,7 @@ Public Class DataManagerCompanies
         Finally
             sqlConTalreVikERP.Close()
             sqlConTalreVikERP.Dispose()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
         End Try
 
     End Function
@@ -634,7 +634,7 @@ Public Class DataManagerCompanies
         Finally
             sqlConTalreVikERP.Close()
             sqlConTalreVikERP.Dispose()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
         End Try
 
     End Function
@@ -692,7 +692,7 @@ ByVal Name As String
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -717,7 +717,7 @@ ByVal Name As String
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -741,7 +741,7 @@ ByVal Name As String
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -979,7 +979,7 @@ ByVal PrinterModelId As Integer, ByVal PrintingMode As PrintingMode, ZoneId As I
             If SqlCon.State = ConnectionState.Open Then
                 SqlCon.Close()
             End If
-            SqlCom.Dispose()
+            If SqlCom IsNot Nothing Then SqlCom.Dispose()
             SqlCon.Dispose()
         End Try
 
@@ -1037,7 +1037,7 @@ ByVal PrinterModelId As Integer, ByVal PrintingMode As PrintingMode, ZoneId As I
                 If SqlCon.State = ConnectionState.Open Then
                     SqlCon.Close()
                 End If
-                sqlCmd.Dispose()
+                If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
                 SqlCon.Dispose()
             End Try
         Else
@@ -1093,7 +1093,7 @@ ByVal PrinterModelId As Integer, ByVal PrintingMode As PrintingMode, ZoneId As I
                 If SqlCon.State = ConnectionState.Open Then
                     SqlCon.Close()
                 End If
-                sqlCmd.Dispose()
+                If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
                 SqlCon.Dispose()
             End Try
         End If
@@ -1170,7 +1170,7 @@ ByVal PrinterModelId As Integer, ByVal PrintingMode As PrintingMode, ZoneId As I
             result = False
         Finally
             sqlConGlobalEDI.Close()
-            sqlCmd.Dispose()
+            If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlConGlobalEDI.Dispose()
         End Try
 
@@ -1320,7 +1320,7 @@ ByVal CompConnString As String) As Boolean
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
@@ -1418,7 +1418,7 @@ ByVal LastName As String) As Boolean
             Return False
         Finally
             sqlConTalreVikERP.Close()
-            sqlComTalreVikERP.Dispose()
+            If sqlComTalreVikERP IsNot Nothing Then sqlComTalreVikERP.Dispose()
             sqlConTalreVikERP.Dispose()
         End Try
 
