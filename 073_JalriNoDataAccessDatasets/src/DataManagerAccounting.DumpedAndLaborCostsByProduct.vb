@@ -57,7 +57,7 @@ Partial Public Class DataManagerAccounting
 
         SQLQuery = "SELECT DISTINCT tblFlowerOrderLines.POLineId FROM tblFlowerOrderLines  " & _
                    " INNER JOIN dbo.tblFlowersInventory ON dbo.tblFlowersInventory.POLineId = dbo.tblFlowerOrderLines.POLineId" & _
-                   " WHERE tblFlowersInventory.DateOut BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59'"
+                   " WHERE tblFlowersInventory.DateOut >= '" & DateFrom & " 00:00' AND tblFlowersInventory.DateOut < DATEADD(day, 1, '" & DateTo & " 00:00')"
 
         Dim tblPOLineIds2 As DataTable = GetDataTable(SQLQuery)
 
@@ -387,7 +387,7 @@ Partial Public Class DataManagerAccounting
 
         SQLQuery = "SELECT DISTINCT tblFlowerOrderLines.POLineId FROM tblFlowerOrderLines  " & _
                   " INNER JOIN dbo.tblFlowersInventory ON dbo.tblFlowersInventory.POLineId = dbo.tblFlowerOrderLines.POLineId" & _
-                  " WHERE tblFlowersInventory.DateOut BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59'"
+                  " WHERE tblFlowersInventory.DateOut >= '" & DateFrom & " 00:00' AND tblFlowersInventory.DateOut < DATEADD(day, 1, '" & DateTo & " 00:00')"
 
         Dim tblPOLineIds As DataTable = GetDataTable(SQLQuery)
 
