@@ -102,18 +102,17 @@ Partial Public Class DataManagerAccounting
         End If
 
         ' Every id list must have at least one entry, because each one is pasted into an IN (...)
-        ' and an empty list would stop the batch from parsing. An empty bulk quality credit list
+        ' and an empty list would stop the batch from parsing. An empty quality credit list
         ' is written as NULL and matches nothing. If any other single list is empty, the whole
         ' report comes back empty even when the other parts have data.
-        If tblProductQualityCreditIds.Rows.Count > 0 _
-            AndAlso tblPOLineIds2.Rows.Count > 0 _
+        If tblPOLineIds2.Rows.Count > 0 _
             AndAlso tblPOLineIds.Rows.Count > 0 _
             AndAlso tblOrderIds.Rows.Count > 0 _
             AndAlso tblOrderLines IsNot Nothing _
             AndAlso tblOrderLines.Rows.Count > 0 Then
 
 
-            ' The same build-and-trim pattern repeats for each list, and every list except the bulk
+            ' The same build-and-trim pattern repeats for each list, and every list except the
             ' quality credits is known to be non-empty from the check above.
             For Each RowtblPOLineIds As DataRow In tblPOLineIds.Rows
                 POLineIdsCond = POLineIdsCond + RowtblPOLineIds("POLineId").ToString + ","
@@ -140,7 +139,7 @@ Partial Public Class DataManagerAccounting
                 QualityCreditIdsCond = QualityCreditIdsCond + RowtblProductQualityCreditIds("QualityCreditId").ToString + ","
             Next
 
-            QualityCreditIdsCond = Left(QualityCreditIdsCond, QualityCreditIdsCond.Length - 1)
+            QualityCreditIdsCond = If(QualityCreditIdsCond.Length > 0, Left(QualityCreditIdsCond, QualityCreditIdsCond.Length - 1), "NULL")
 
 
             For Each RowtblBulkQualityCreditIds As DataRow In tblBulkQualityCreditIds.Rows
