@@ -320,7 +320,8 @@ Partial Public Class DataManagerAccounting
             SQLQuery += " ON FlowerCostsBulk.TypeId = SalesAmounts.TypeID "
             SQLQuery += " AND FlowerCostsBulk.GradeId = SalesAmounts.GradeId "
             SQLQuery += " AND FlowerCostsBulk.ColorId = SalesAmounts.ColorId "
-            SQLQuery += " AND FlowerCostsBulk.VarietyId = SalesAmounts.VarietyId" & vbCrLf & vbCrLf
+            SQLQuery += " AND FlowerCostsBulk.VarietyId = SalesAmounts.VarietyId"
+            SQLQuery += " AND (SalesAmounts.GroupId = FlowerCostsBulk.GroupId OR (SalesAmounts.GroupId IS NULL AND FlowerCostsBulk.GroupId IS NULL))" & vbCrLf & vbCrLf
 
             SQLQuery += "SELECT * FROM #tempTotalsRowsProducts"
             ' Any occurrence of "-1" in the text turns the group filter off. CustomerGroupIds must
@@ -476,11 +477,13 @@ Partial Public Class DataManagerAccounting
             SQLQuery += " AND t1.GradeId = t2.GradeId "
             SQLQuery += " AND t1.ColorId = t2.ColorId "
             SQLQuery += " AND t1.VarietyId = t2.VarietyId"
+            SQLQuery += " AND (t1.GroupId = t2.GroupId OR (t1.GroupId IS NULL AND t2.GroupId IS NULL))"
             SQLQuery += " LEFT OUTER JOIN #tempSalesAmounts AS t3"
             SQLQuery += " ON t2.TypeId = t3.TypeID "
             SQLQuery += " AND t2.GradeId = t3.GradeId "
             SQLQuery += " AND t2.ColorId = t3.ColorId "
             SQLQuery += " AND t2.VarietyId = t3.VarietyId"
+            SQLQuery += " AND (t3.GroupId = t2.GroupId OR (t3.GroupId IS NULL AND t2.GroupId IS NULL))"
 
             If (CustomerGroupIds.IndexOf("-1") < 0) Then
                 SQLQuery += " WHERE t2.GroupId IN (" + CustomerGroupIds + ")"
