@@ -214,7 +214,7 @@ Partial Public Class DataManagerAccounting
                 Else
                     Command.CommandText += " Units = 0,"
                 End If
-                Command.CommandText += " StemPrice = " & StemPrice.ToString
+                Command.CommandText += " StemPrice = " & StemPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Command.CommandText += " WHERE FlowerTypeId = " & TypeId.ToString & " AND "
                 If GradeId.HasValue Then
                     Command.CommandText += " FlowerGradeId = " & GradeId.ToString & " AND "
@@ -473,13 +473,13 @@ Partial Public Class DataManagerAccounting
                 If dr("StemPrice") Is DBNull.Value Then
                     command.CommandText += "NULL,"
                 Else
-                    command.CommandText += dr("StemPrice").ToString & ","
+                    command.CommandText += System.Convert.ToString(dr("StemPrice"), System.Globalization.CultureInfo.InvariantCulture) & ","
                 End If
                 ' PurchasesAmount is Units times StemCost, for example 120 units at 0.35 gives
                 ' 42.00.
                 Amount = dr("Units") * dr("StemCost")
-                command.CommandText += Amount.ToString & ","
-                command.CommandText += dr("StemCost").ToString & ")"
+                command.CommandText += Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                command.CommandText += System.Convert.ToString(dr("StemCost"), System.Globalization.CultureInfo.InvariantCulture) & ")"
 
 
                 command.ExecuteNonQuery()
