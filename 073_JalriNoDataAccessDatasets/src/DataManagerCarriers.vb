@@ -617,11 +617,11 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             Tra.Commit()
             Save = True
         Catch ex As Exception
-            Tra.Rollback()
+            If Tra IsNot Nothing Then Tra.Rollback()
             Save = False
         Finally
             cnn.Close()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -704,7 +704,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             Throw ex
         Finally
             cnn.Close()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -922,11 +922,11 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             Next
             Trans.Commit()
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            Trans.Dispose()
+            If Trans IsNot Nothing Then Trans.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -960,11 +960,11 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             Next
             Trans.Commit()
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            Trans.Dispose()
+            If Trans IsNot Nothing Then Trans.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -1002,11 +1002,11 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             End If
             Tra.Commit()
         Catch ex As Exception
-            Tra.Rollback()
+            If Tra IsNot Nothing Then Tra.Rollback()
             Throw ex
         Finally
             cnn.Close()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
@@ -1274,12 +1274,12 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
 
             Tra.Commit()
         Catch ex As Exception
-            Tra.Rollback()
+            If Tra IsNot Nothing Then Tra.Rollback()
 
             Throw ex
         Finally
             cnn.Close()
-            Tra.Dispose()
+            If Tra IsNot Nothing Then Tra.Dispose()
             cmn.Dispose()
             cnn.Dispose()
         End Try
