@@ -96,7 +96,7 @@ Partial Public Class DataManagerAccounting
     Public Function GetOrderAndZALRINOInvoicesPaymentsByInvoiceZALRINO(ByVal PONumber As String, ByVal DateFrom As String, ByVal DateTo As String, ByVal Customers As String) As DataTable
         Dim Query As String
 
-        Query = " SELECT InvoiceId,SUM(TotalInvAmount), "
+        Query = " SELECT InvoiceId,SUM(TotalInvAmount) "
         Query &= " FROM tbl"
         Query &= " WHERE "
         If PONumber = "-1" Then
@@ -165,9 +165,9 @@ Partial Public Class DataManagerAccounting
     End Function
 
     Public Function GetZALRINOAndWebFlowerReport(ByVal ZALRINOInvoiceId As Integer) As DataTable
-        Dim Query As String = "  SUM(FullBoxes) AS FullBoxes " &
+        Dim Query As String = " SELECT CustomerAccount, InvoiceId, InvDate, SUM(FullBoxes) AS FullBoxes " &
                               " FROM qryShippingPickOrderLinesBoxesPickedAndZALRINOInvoiceLinesAndZALRINOInvoiceLines " &
-                              " WHERE ZALRINOInvoiceId " = ZALRINOInvoiceId.ToString
+                              " WHERE ZALRINOInvoiceId = " & ZALRINOInvoiceId.ToString
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
                  " ORDER BY CustomerAccount, InvoiceId, InvDate ASC"
 
@@ -398,11 +398,11 @@ Partial Public Class DataManagerAccounting
             Transaction.Commit()
             Return Result
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Return False
         Finally
             Conection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Conection.Dispose()
         End Try
