@@ -106,7 +106,7 @@ Partial Public Class DataManagerAccounting
                 Query &= " AND CustomerId IN (" & Customers & ")"
             End If
         Else
-            Query &= " PONumber = " & PONumber
+            Query &= " PONumber = '" & PONumber.Replace("'", "''") & "'"
         End If
         Query &= " ORDER BY AccountNumber"
         Dim DT As DataTable = GetDataTable(Query)
