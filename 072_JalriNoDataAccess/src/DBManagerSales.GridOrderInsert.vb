@@ -66,8 +66,8 @@ Partial Public Class DBManagerSales
         orderId = Me.GetNextID("tblOrders", "OrderId", Command)
         invoiceId = Me.GetNextID("tblOrders", "InvoiceId", Command)
         ' The time is cut to midnight, so a due time of 15:30 is stored as 00:00.
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") + " 00:00"
-        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.ToString("MM/dd/yyyy") + " 00:00"
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
+        SaleOrder.DeliveryDate = SaleOrder.DeliveryDate.Date
 
         Dim customerBillingMode As Integer
         customerBillingMode = dbManagerCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
@@ -128,7 +128,7 @@ Partial Public Class DBManagerSales
         cmdText += DBManagerCommon.FormatSQLString(SaleOrder.DueDate.AddDays(GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, Command))) + ","
         cmdText += IIf(SaleOrder.StandingOrderDayOfWeek <> -1, SaleOrder.StandingOrderDayOfWeek.ToString(), "NULL") + ","
         If SaleOrder.FulFillmentDate.HasValue Then
-            SaleOrder.FulFillmentDate = Date.Parse(SaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy") + " 00:00")
+            SaleOrder.FulFillmentDate = SaleOrder.FulFillmentDate.Value.Date
             cmdText += DBManagerCommon.FormatSQLString(SaleOrder.FulFillmentDate) + ","
         Else
             ' With no fulfillment date, it is DueDate minus the DaysBeforeFulfillmentDate setting.
@@ -263,7 +263,7 @@ Partial Public Class DBManagerSales
             If isEDITradingPartner = True Then
                 isUnitOfMeasureEDIEnable = dbManagerGeneral.IsUnitOfMeasureEDIEnable(saleOrderLine.CustomerUnitOfMeasure, Command)
                 If isUnitOfMeasureEDIEnable = False Then
-                    Throw New Exception("Customer unit of measure '" & saleOrderLine.CustomerUnitOfMeasure.ToString & "' is not valid for EDI standard.")
+                    Throw New Exception("Customer unit of measure '" & saleOrderLine.CustomerUnitOfMeasure & "' is not valid for EDI standard.")
                 End If
             End If
 
