@@ -46,7 +46,7 @@ Partial Public Class DBManagerSales
 
         Dim nextOrderId As Integer = GetNextID("tblOrders", "OrderId")
         Dim nextInvoiceId As Integer = GetNextID("tblOrders", "InvoiceId")
-        SaleOrder.DueDate = CDate(SaleOrder.DueDate.ToString("MM/dd/yyyy") & " 00:00")
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
 
         userId = CStr(FormatSQLString(SaleOrder.CreatedBy))
 
@@ -181,7 +181,7 @@ Partial Public Class DBManagerSales
                 If customerIsEDITrandingPartner Then
                     unitOfMeasureEDIFlag = dbGeneral.IsUnitOfMeasureEDIEnable(saleOrderLine.CustomerUnitOfMeasure, cmd)
                     If unitOfMeasureEDIFlag = False Then
-                        Throw New Exception("Customer unit of measure '" + saleOrderLine.CustomerUnitOfMeasure.ToString() + "' is not valid for EDI standard.")
+                        Throw New Exception("Customer unit of measure '" + saleOrderLine.CustomerUnitOfMeasure + "' is not valid for EDI standard.")
                     End If
                 End If
 
@@ -306,7 +306,7 @@ Partial Public Class DBManagerSales
                     If customerIsEDITrandingPartner Then
                         unitOfMeasureEDIFlag = dbGeneral.IsUnitOfMeasureEDIEnable(saleOrderLine.CustomerUnitOfMeasure, cmd)
                         If unitOfMeasureEDIFlag = False Then
-                            Throw New Exception("Customer unit of measure '" + saleOrderLine.CustomerUnitOfMeasure.ToString() + "' is not valid for EDI standard.")
+                            Throw New Exception("Customer unit of measure '" + saleOrderLine.CustomerUnitOfMeasure + "' is not valid for EDI standard.")
                         End If
                     End If
 
