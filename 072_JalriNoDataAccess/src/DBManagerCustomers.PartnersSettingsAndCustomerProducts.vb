@@ -241,9 +241,8 @@ Partial Public Class DBManagerCustomers
                     _facility.Id = Integer.Parse(facilityRow("FacilityId"))
                     _facility.Code = facilityRow("Code").ToString
                     _facility.Name = facilityRow("Name").ToString
-                    ' Unlike GetBusinessUnitStructure, a NULL _ParentId is not mapped to -1 here,
-                    ' so the parse throws for a root unit.
-                    _facility.ParentId = Integer.Parse(facilityRow("_ParentId"))
+                    ' -1 stands for no parent, as in GetBusinessUnitStructure.
+                    _facility.ParentId = If(IsDBNull(facilityRow("_ParentId")), -1, Integer.Parse(facilityRow("_ParentId")))
                 Next
             End If
 
