@@ -269,7 +269,7 @@ Partial Public Class DBManagerSales
             End If
 
             If SaleOrderLine.ProductName.Length > 50 Then
-                _ProductName = SaleOrderLine.ProductName.ToUpper().Substring(0, 49)
+                _ProductName = SaleOrderLine.ProductName.ToUpper().Substring(0, 50)
             Else
                 _ProductName = SaleOrderLine.ProductName.ToUpper()
             End If
@@ -319,7 +319,7 @@ Partial Public Class DBManagerSales
             End If
 
             If SaleOrderLine.ProductName.Length > 50 Then
-                _ProductName = SaleOrderLine.ProductName.ToUpper().Substring(0, 49)
+                _ProductName = SaleOrderLine.ProductName.ToUpper().Substring(0, 50)
             Else
                 _ProductName = SaleOrderLine.ProductName.ToUpper()
             End If
