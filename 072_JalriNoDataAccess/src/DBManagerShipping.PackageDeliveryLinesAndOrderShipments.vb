@@ -343,18 +343,20 @@ Partial Public Class DBManagerShipping
             Command.Parameters.AddWithValue("@SearchText", SearchParam.SearchText)
         Else
 
-            ' Covers whole days. DateFrom 1 and DateTo 3 span midnight of the 1st through
-            ' 11:59 PM of the 3rd.
-            Command.CommandText &= " (ShipmentDate BETWEEN '" & SearchParam.DateFrom.ToShortDateString & " 00:00:00 AM' " & _
-                                    " AND '" & SearchParam.DateTo.ToShortDateString & " 11:59:00 PM')"
+            ' Covers whole days. DateFrom 1 and DateTo 3 span midnight of the 1st up to, not
+            ' including, midnight of the 4th.
+            Command.CommandText &= " (ShipmentDate >= '" & SearchParam.DateFrom.ToShortDateString & " 00:00:00 AM' " & _
+                                    " AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToShortDateString & " 00:00:00 AM')"
             ' -1 means any carrier.
             If SearchParam.CarrierId <> -1 Then
                 Command.CommandText &= " AND tblOrderShipments.CarrierId = " & Int32.Parse(SearchParam.CarrierId).ToString
             End If
         End If
 
-        ' An ORDER BY is always appended, built from SortBy and SortMode.
-        Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        ' An ORDER BY, built from SortBy and SortMode, is appended when a sort column is given.
+        If Not String.IsNullOrWhiteSpace(SearchParam.SortBy) Then
+            Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        End If
 
         Try
             DataReader = Command.ExecuteReader()
@@ -432,7 +434,9 @@ Partial Public Class DBManagerShipping
             Command.CommandText &= " AND tblOrderShipments.ShipmentType = NULL"
         End If
 
-        Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        If Not String.IsNullOrWhiteSpace(SearchParam.SortBy) Then
+            Command.CommandText &= " ORDER BY " & BuildOrderByClause(SearchParam.SortBy, SearchParam.SortMode)
+        End If
 
         Try
             DataReader = Command.ExecuteReader()
