@@ -118,7 +118,7 @@ Public Class DataManagerGeneral
                     strReturn = "'" & DirectCast(Value, Date).ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
             Else
-                strReturn = Value.ToString
+                strReturn = System.Convert.ToString(Value, System.Globalization.CultureInfo.InvariantCulture)
             End If
         End If
 
