@@ -870,6 +870,7 @@ Public Class DBManagerVendors
 
     Private Sub ShyncSavedFlowerFarmPersonContacts(ByVal FlowerFarm As FlowerFarm, ByVal ContextCommand As SqlClient.SqlCommand)
         Dim ExcludedItemsString As String = ""
+        If FlowerFarm.Contacts Is Nothing Then Exit Sub
         For Each FarmPerson As FlowerFarmPersonContact In FlowerFarm.Contacts
             If Not FarmPerson.Id = -1 Then
                 ExcludedItemsString &= FarmPerson.Id.ToString & ","
