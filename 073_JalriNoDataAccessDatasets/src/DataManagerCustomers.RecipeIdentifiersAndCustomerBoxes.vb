@@ -50,7 +50,7 @@ Partial Public Class DataManagerCustomers
 
         ' A null TransitTime counts as zero in the test. While Day plus transit stays at 6 or
         ' below that sum is the delivery day: Day 2 with TransitTime 3 gives 5.
-        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE (TransitTime -1) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
+        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE ((ISNULL(TransitTime, 0) + [Day]) % 7) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
         ' -1 means every customer group, with no WHERE clause.
         If CustomerGroupId <> -1 Then
             SQL = SQL + " WHERE tblCustomers.CustomerGroupId = " + CustomerGroupId.ToString
@@ -66,7 +66,7 @@ Partial Public Class DataManagerCustomers
     Public Function GetAllCustomersAndShippingDays() As DataTable
         Dim SQL As String
 
-        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE (TransitTime -1) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
+        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE ((ISNULL(TransitTime, 0) + [Day]) % 7) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
 
         Return GetDataTable(SQL)
     End Function
@@ -74,7 +74,7 @@ Partial Public Class DataManagerCustomers
     Public Function GetCustomersAndShippingDaysByCustomer(ByVal CustomerId As Integer) As DataTable
         Dim SQL As String
 
-        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE (TransitTime -1) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
+        SQL = "SELECT *, CASE WHEN (ISNULL(TransitTime, 0) + [Day]) <= 6 THEN (ISNULL(TransitTime, 0) + [Day]) ELSE ((ISNULL(TransitTime, 0) + [Day]) % 7) END AS DeliveryDay FROM tblCustomersAndShippingDays INNER JOIN tblCustomers ON tblCustomersAndShippingDays.CustomerId = tblCustomers.CustomerId "
         SQL = SQL + " WHERE tblCustomers.CustomerId = " + CustomerId.ToString
 
         Return GetDataTable(SQL)
@@ -141,10 +141,10 @@ Partial Public Class DataManagerCustomers
         ' RecipeId, one query per such row. When no order line exists the value stays DBNull.
         For Each drProduct As DataRow In dtProducts.Rows
             If drProduct.Item("DefaultPack") Is DBNull.Value Then
-                SQL = " SELECT MAX(LineId) AS LineId, Pack "
+                SQL = " SELECT TOP 1 LineId, Pack "
                 SQL = SQL + " FROM tblOrderLines "
                 SQL = SQL + " WHERE RecipeId = " + drProduct.Item("RecipeId").ToString
-                SQL = SQL + " GROUP BY Pack"
+                SQL = SQL + " ORDER BY LineId DESC"
                 dtDefaultPacks = GetDataTable(SQL)
 
                 If dtDefaultPacks.Rows.Count > 0 Then
@@ -180,10 +180,10 @@ Partial Public Class DataManagerCustomers
 
         For Each drProduct As DataRow In dtProducts.Rows
             If drProduct.Item("DefaultPack") Is DBNull.Value Then
-                SQL = " SELECT MAX(LineId) AS LineId, Pack "
+                SQL = " SELECT TOP 1 LineId, Pack "
                 SQL = SQL + " FROM tblOrderLines "
                 SQL = SQL + " WHERE RecipeId = " + drProduct.Item("RecipeId").ToString
-                SQL = SQL + " GROUP BY Pack"
+                SQL = SQL + " ORDER BY LineId DESC"
                 dtDefaultPacks = GetDataTable(SQL)
 
                 If dtDefaultPacks.Rows.Count > 0 Then
@@ -230,10 +230,10 @@ Partial Public Class DataManagerCustomers
 
         For Each drProduct As DataRow In dtProducts.Rows
             If drProduct.Item("DefaultPack") Is DBNull.Value Then
-                SQL = " SELECT MAX(LineId) AS LineId, Pack "
+                SQL = " SELECT TOP 1 LineId, Pack "
                 SQL = SQL + " FROM tblOrderLines "
                 SQL = SQL + " WHERE RecipeId = " + drProduct.Item("RecipeId").ToString
-                SQL = SQL + " GROUP BY Pack"
+                SQL = SQL + " ORDER BY LineId DESC"
                 dtDefaultPacks = GetDataTable(SQL)
 
                 If dtDefaultPacks.Rows.Count > 0 Then
@@ -556,7 +556,7 @@ Partial Public Class DataManagerCustomers
                 End Try
             Next
         Catch ex As Exception
-            Throw (New Exception)
+            Throw
         End Try
 
 
