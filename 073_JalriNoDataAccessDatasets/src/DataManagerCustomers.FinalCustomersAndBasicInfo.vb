@@ -837,7 +837,7 @@ Partial Public Class DataManagerCustomers
             ' first row of each is compared.
             If dtLine.Rows.Count > 0 Then
                 If dtCustomer.Rows.Count > 0 Then
-                    If dtLine.Rows(0)("CustomerGroupId") = dtCustomer.Rows(0)("CustomerGroupId") Then
+                    If Not IsDBNull(dtLine.Rows(0)("CustomerGroupId")) AndAlso Not IsDBNull(dtCustomer.Rows(0)("CustomerGroupId")) AndAlso dtLine.Rows(0)("CustomerGroupId") = dtCustomer.Rows(0)("CustomerGroupId") Then
                         belongs = True
                     End If
                 End If
