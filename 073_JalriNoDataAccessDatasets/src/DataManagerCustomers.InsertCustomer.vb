@@ -241,7 +241,7 @@ Partial Public Class DataManagerCustomers
             sql += CStr(IIf(ContactStateId <> -1, ContactStateId.ToString(), "NULL")) + ","
             sql += ContactZipCode
             sql += "," & Comments & "," & ContactComments & "," & SalespersonId.ToString() & "," & PaymentConditionsId.ToString()
-            sql += "," & CreditLimit.ToString() & "," & SaleTypeId.ToString() & "," & StatusId.ToString() & "," & BillToId
+            sql += "," & CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & SaleTypeId.ToString() & "," & StatusId.ToString() & "," & BillToId
             sql += "," & BillAddress & "," & BillCity & ","
             sql += CStr(IIf(BillStateId <> -1, BillStateId.ToString(), "NULL")) + ","
             sql += BillZipCode & "," & BillName
@@ -254,7 +254,7 @@ Partial Public Class DataManagerCustomers
             sql += "," & Math.Abs(CInt(IsApprovalRequired)) & ", " & Math.Abs(CInt(IsStandingOrderApprovalRequired)) & ", " & Math.Abs(CInt(IsBonded)) & ", " & Math.Abs(CInt(ApplyGST)) & ", " & Math.Abs(CInt(IsSpecificConfiguration)) & ", " & FacilityDefaultIdStr
             sql += "," & DefaultCarrierId.ToString() + ", " & DueDateCalculationDays.ToString() + ", " & Math.Abs(CInt(DestinationIdPackingList))
             sql += "," & PullDateTitle.ToString() & ", " & JulianDateTitle.ToString() & ", " & PullDateCalculationDays.ToString() & ", " & JulianDateCalculationDays.ToString() & ", " & DefaultStorageZoneStr & ", " & FormatSQLString(IsPropagation) & ", " & FormatSQLString(AllowPrintBatchShippingLabel) & ", " & FormatSQLString(ProductsRestricted) & ", " & UPCCharLength.ToString() & ", " & FormatSQLString(IgnoreDateRestrictions) & ", " & FormatSQLString(Mails)
-            sql += "," & TransferMethodInvoices.ToString() + ", " & TransferMethodStatements.ToString() + ", " & PrintStatements.ToString() + ", " & HoldAutomatica.ToString() & ", " & CreditApplication.ToString() + ", " & PersonalGuarantee.ToString() + ", " & SalesTax.ToString() & ", " & Insured.ToString() & ", " & FinancialCharges.ToString() & ", " & EarlyPaymentDiscount.ToString() + ", " & FormatSQLString(SalesTaxExemptNumber) & ", " & FormatSQLString(SalesTaxExemptYear)
+            sql += "," & TransferMethodInvoices.ToString() + ", " & TransferMethodStatements.ToString() + ", " & PrintStatements.ToString() + ", " & HoldAutomatica.ToString() & ", " & CreditApplication.ToString() + ", " & PersonalGuarantee.ToString() + ", " & SalesTax.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & Insured.ToString() & ", " & FinancialCharges.ToString() & ", " & EarlyPaymentDiscount.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " & FormatSQLString(SalesTaxExemptNumber) & ", " & FormatSQLString(SalesTaxExemptYear)
             sql += "," & CreditCards.ToString() + ", " & ConveniousFee.ToString() & ", " & HaveCreditReferences.ToString() + ", " & FormatSQLString(CreditReferences) & ", " & PercentageFinancialCharges.ToString() + ", " & EarlyPayment.ToString() + ", " & FormatSQLString(MailsStatements) + ", " & FormatSQLString(DataInvoicesVia) + ", " & FormatSQLString(DataStatementsVia) + ", " & FormatSQLString(AllowUPCEdition) & ", " & FormatSQLString(DistributionRoute)
             sql += "," & FormatSQLString(FillLineUPC) + ", " & FormatSQLString(BoxHardgoodsCost) + ", " & FormatSQLString(CostingUnitId.ToString()) + ", " + IIf(EDITradingPartner = -1, "NULL", FormatSQLString(EDITradingPartner)) + ")"
 
@@ -293,6 +293,7 @@ Partial Public Class DataManagerCustomers
             tr.Commit()
             Return True
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError(ex.ToString())
             If tr IsNot Nothing Then tr.Rollback()
             CustomerId = -1
             Return False
