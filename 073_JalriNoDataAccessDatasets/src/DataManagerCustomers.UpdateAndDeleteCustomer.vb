@@ -227,7 +227,7 @@ Partial Public Class DataManagerCustomers
             Statement &= ", Fax = " & Fax
             Statement &= ", SalesPersonId = " & SalespersonId.ToString()
             Statement &= ", PaymentConditionId = " & PaymentConditionsId.ToString()
-            Statement &= ", CreditLimit = " & CreditLimit.ToString()
+            Statement &= ", CreditLimit = " & CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Statement &= ", SaleTypeId = " & SaleTypeId.ToString()
             Statement &= ", StatusId = " & StatusId.ToString()
             Statement &= ", Comments = " & Comments
@@ -304,7 +304,7 @@ Partial Public Class DataManagerCustomers
             Statement &= ", HoldAutomatica = " & HoldAutomatica.ToString()
             Statement &= ", CreditApplication = " & CreditApplication.ToString()
             Statement &= ", PersonalGuarantee = " & PersonalGuarantee.ToString()
-            Statement &= ", SalesTax = " & SalesTax.ToString()
+            Statement &= ", SalesTax = " & SalesTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Statement &= ", Insured = " & Insured.ToString()
             Statement &= ", FinancialCharges = " & FinancialCharges.ToString()
             Statement &= ", EarlyPaymentDiscount = " & EarlyPaymentDiscount.ToString()
@@ -385,7 +385,7 @@ Partial Public Class DataManagerCustomers
                     End If
                 Next
             Catch ex As Exception
-                Throw New Exception
+                Throw
             End Try
         End If
     End Function
@@ -404,7 +404,7 @@ Partial Public Class DataManagerCustomers
             Throw New ArgumentException("Invalid sort expression.", "OrderBy")
         End If
         Statement = "SELECT * FROM qryCustomersAndCarriers WHERE CustomerId = " & Id.ToString()
-        Statement += " ORDER BY " & OrderBy
+        If Not String.IsNullOrEmpty(OrderBy) Then Statement += " ORDER BY " & OrderBy
         GetCustomerCarriers = Me.GetDataTable(Statement)
 
     End Function
@@ -472,7 +472,7 @@ Partial Public Class DataManagerCustomers
                 Return False
             End If
         Catch ex As Exception
-            Return False
+            Throw
         Finally
             Connection.Close()
             Command.Dispose()
