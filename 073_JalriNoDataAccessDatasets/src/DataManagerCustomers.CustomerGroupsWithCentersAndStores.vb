@@ -34,9 +34,8 @@ Partial Public Class DataManagerCustomers
 
         Dim drStore As DataRow
         Dim SQL As String
-        ' Today's date is sent as text in the current culture's short-date format, and the
-        ' server converts it from that format on insert.
-        Dim DateCreated As String = System.DateTime.Today.ToShortDateString()
+        ' Today's date is sent as a typed date parameter, so no text format is involved.
+        Dim DateCreated As Date = System.DateTime.Today
         Dim HeadquarterIdStr As String
         Dim FacilitySalesPersonIdStr As String
         Dim AccountManagerIdStr As String
@@ -88,7 +87,7 @@ Partial Public Class DataManagerCustomers
 
             'Customer Group
             SQL = "INSERT INTO tblCustomerGroups " & _
-            "(CompanyId, GroupId, Name, HeadquarterId, AccountManagerId, FacilitySalesPersonId, CreatedBy, DateCreated, Comments, MinDaysBeforeOrdering, ApplyOrderRestrictions, DataTransferSystemId,OrganizationId,ConsolidateDocuments) VALUES "
+            "(CompanyId, GroupId, Name, HeadquarterId, AccountManagerId, FacilitySalesPersonId, CreatedBy, DateCreated, Comments, MinDaysBeforeOrdering, ApplyOrderRestrictions, DataTransferSystemId,OrganizationId) VALUES "
             ' Ids and numbers are concatenated as text, and only the free-text fields go
             ' through parameters. VB converts True to -1, so Math.Abs stores 1 for a set flag:
             ' True gives -1 and then 1, while False gives 0.
@@ -171,10 +170,10 @@ Partial Public Class DataManagerCustomers
             If Not VarianceTimes Is Nothing Then
                 VarianceInstance = 0
                 ' The array position is written as ProductTypeId and the element as
-                ' VarianceDays. For example, {3, 7} inserts (GroupId, 0, 3) and (GroupId, 1,
+                ' VarianceTime. For example, {3, 7} inserts (GroupId, 0, 3) and (GroupId, 1,
                 ' 7).
                 For Each ProductTypeId In VarianceTimes
-                    SQL = "INSERT INTO tblCustomerGroupsAndProductTypes (GroupId, ProductTypeId, VarianceDays) VALUES "
+                    SQL = "INSERT INTO tblCustomerGroupsAndProductTypes (GroupId, ProductTypeId, VarianceTime) VALUES "
                     SQL += "(" + _
                         GroupId.ToString + "," + _
                         CStr(VarianceInstance) + "," + _
@@ -194,11 +193,11 @@ Partial Public Class DataManagerCustomers
         Catch ex As Exception
             ' Undoes the group row and every child row written so far. The exception is not
             ' rethrown, so callers see only False.
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             SQLConnection.Close()
-            sqlTransaction.Dispose()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Dispose()
             Command.Dispose()
             SQLConnection.Dispose()
         End Try
@@ -353,8 +352,8 @@ Partial Public Class DataManagerCustomers
             'Product Types
             VarianceInstance = 0
             ' Unlike the insert, there is no Nothing check. A Nothing array fails the loop and
-            ' rolls back the whole update. Positions become ProductTypeId values, as in the
-            ' insert, but the values go to the VarianceTime column.
+            ' rolls back the whole update. Positions become ProductTypeId values and the
+            ' values go to the VarianceTime column, as in the insert.
             For Each ProductTypeId In VarianceTimes
                 SQL = "INSERT INTO tblCustomerGroupsAndProductTypes (GroupId, ProductTypeId, VarianceTime) VALUES "
                 SQL += "(" + _
@@ -373,11 +372,11 @@ Partial Public Class DataManagerCustomers
 
         Catch ex As Exception
             ' Undoes the group update and every child change. The caller sees only False.
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             SQLConnection.Close()
-            sqlTransaction.Dispose()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Dispose()
             Command.Dispose()
             SQLConnection.Dispose()
         End Try
