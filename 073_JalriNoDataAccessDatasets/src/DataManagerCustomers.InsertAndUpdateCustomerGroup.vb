@@ -58,7 +58,7 @@ Partial Public Class DataManagerCustomers
         Dim command As New System.Data.SqlClient.SqlCommand
         Dim transaction As System.Data.SqlClient.SqlTransaction
 
-        Dim CreatedDate As String = DateTime.Today.ToShortDateString
+        Dim CreatedDate As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         FormatToSQL(CreatedDate) 'Formats the CreatedDate argument according the database syntax
         FormatToSQL(Name) 'Formats the Name argument according the database syntax
         FormatToSQL(Comments) 'Formats the Comments argument according the database syntax
@@ -290,11 +290,11 @@ Partial Public Class DataManagerCustomers
             transaction.Commit()
             returnedValue = True
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             returnedValue = False
         Finally
             conn.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             conn.Dispose()
         End Try
@@ -522,7 +522,7 @@ Partial Public Class DataManagerCustomers
                                  ByVal RequiresPalletLabel As Boolean, ByVal MandatorySlot As Boolean, ByVal ThirdPartyServicesType As Integer, ByVal DSDBehavior As Boolean, _
                                  ByVal RequieredPalletLabel As Boolean, ByVal CompanyPrefix As String, ByVal SupplierVendorCode As String, ByVal DefaultOrderType As Integer, _
                                  ByVal ConsolidateDocuments As Boolean, ByVal GroupMethod As String) As Boolean
-        UpdateCustomerGroup(CompanyId, GroupId, Name, HeadquarterId, AccountManagerId, FacilitySalesPersonId, CreatedBy, _
+        Return UpdateCustomerGroup(CompanyId, GroupId, Name, HeadquarterId, AccountManagerId, FacilitySalesPersonId, CreatedBy, _
                                  Comments, VarianceTime, MinDaysBeforeOrdering, ApplyOrderRestrictions, DataTransferSystemId, PullDateTitle, _
                                  PullDateFormat, CarrierGroupIds, CustomerGroupCarrierGroupIds, StoreAllocationEnabled, EDITradingPartnerId, AccountNumber, _
                                  PullDateType, ProductGettingMode, OrganizationId,
