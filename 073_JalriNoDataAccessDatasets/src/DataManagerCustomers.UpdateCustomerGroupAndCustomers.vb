@@ -470,11 +470,11 @@ Partial Public Class DataManagerCustomers
         Catch ex As Exception
             ' Any failure in the steps above rolls back the whole transaction and is reported only
             ' as False; the exception itself is not passed on.
-            oTransaction.Rollback()
+            If oTransaction IsNot Nothing Then oTransaction.Rollback()
             Return False
         Finally
             oConnection.Close()
-            oTransaction.Dispose()
+            If oTransaction IsNot Nothing Then oTransaction.Dispose()
             oCommand.Dispose()
             oConnection.Dispose()
         End Try
