@@ -508,12 +508,7 @@ Partial Public Class DataManagerCustomers
                     Next
                 End If
             Catch InnerExc As Exception
-                For i = 0 To 4
-                    ProductType = New DataManagerProducts.ProductType
-                    ProductType.Id = i
-                    ProductType.VarianceTime = -1
-                    ProductTypes.Add(ProductType)
-                Next
+                Throw
             End Try
 
         Finally
@@ -568,7 +563,7 @@ Partial Public Class DataManagerCustomers
         End If
         ' A Julian-day pull date replaces the titled text built above. PullDateFormat is then
         ' used as the format for the Julian value instead of as a date pattern.
-        If PullDateType = PullDateTypeEnum.JulianDay Then
+        If PullDateType = PullDateTypeEnum.JulianDay AndAlso VarianceDays <> -1 Then
             MyDate = PullDate.ToString()
             MyDate = Format(DBManager.GetJulianDay(MyDate), PullDateFormat.ToString())
         End If
