@@ -486,11 +486,11 @@ Partial Public Class DataManagerCustomers
 			sqltransaction.Commit()
 			Return True
 		Catch ex As Exception
-			sqltransaction.Rollback()
+			If sqltransaction IsNot Nothing Then sqltransaction.Rollback()
 			Return False
 		Finally
 			sqlconnect.Close()
-			sqltransaction.Dispose()
+			If sqltransaction IsNot Nothing Then sqltransaction.Dispose()
 			sqlcommand.Dispose()
 			sqlconnect.Dispose()
 		End Try
