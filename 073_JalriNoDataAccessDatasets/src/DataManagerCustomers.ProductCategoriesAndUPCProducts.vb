@@ -468,7 +468,8 @@ Partial Public Class DataManagerCustomers
              & " CASE ProductId WHEN 0 THEN 'BQ' WHEN 1 THEN 'BR' WHEN 2 THEN 'AR' WHEN 3 THEN 'CB' WHEN 4 THEN 'BK' END AS ProductType " _
              & " FROM tblCustomerGroupProductCategories " _
              & " WHERE tblCustomerGroupProductCategories.CustomerGroupProductCategoryId = ( " _
-             & " SELECT TOP 1 tblCustomerGroupUPCProducts.CustomerGroupCategoryProductId FROM tblCustomerGroupUPCProducts WHERE " _
+             & " SELECT TOP 1 tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId FROM tblCustomerGroupUPCProducts " _
+             & " INNER JOIN tblCustomerGroupProductCategoryItems ON tblCustomerGroupUPCProducts.CustomerGroupProductCategoryItemId = tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryItemId WHERE " _
              & " RTRIM(tblCustomerGroupUPCProducts.UPC) = " & FormatSQLString(CustomerGroupUPCProductUPCNumber.Trim) & ") "
         Dim dt As DataTable = GetDataTable(strSQL)
         If dt.Rows.Count > 0 Then
@@ -544,10 +545,10 @@ Partial Public Class DataManagerCustomers
                 sqlCmmd.Parameters.AddWithValue("@YearWeek", RCG.Item("YearWeek"))
                 sqlCmmd.Parameters.AddWithValue("@PeriodWeek", RCG.Item("PeriodWeek"))
                 sqlCmmd.Parameters.AddWithValue("@Period", RCG.Item("Period"))
-                ' Dates are sent as month-first text, so March 7 becomes "03/07" followed by
-                ' the four-digit year, and the server converts that text to the column type.
-                sqlCmmd.Parameters.AddWithValue("@DateFrom", Format(RCG.Item("DateFrom"), "MM/dd/yyyy"))
-                sqlCmmd.Parameters.AddWithValue("@DateTo", Format(RCG.Item("DateTo"), "MM/dd/yyyy"))
+                ' Dates are sent as date values with the time part removed, so the server's
+                ' date format setting does not change how they are read.
+                sqlCmmd.Parameters.AddWithValue("@DateFrom", If(TypeOf RCG.Item("DateFrom") Is Date, CType(RCG.Item("DateFrom"), Date).Date, RCG.Item("DateFrom")))
+                sqlCmmd.Parameters.AddWithValue("@DateTo", If(TypeOf RCG.Item("DateTo") Is Date, CType(RCG.Item("DateTo"), Date).Date, RCG.Item("DateTo")))
                 sqlCmmd.ExecuteNonQuery()
             Next
 
