@@ -184,7 +184,7 @@ Partial Public Class DataManagerCustomers
         If MerchandiserId <> -1 Then
             ' Matches customers where the id is either the Merchandiser or the
             ' SuplentMerchandiser.
-            strSQL &= " AND CustomerId IN((SELECT CustomerId FROM tblDistrictsAndStores WHERE Merchandiser = " & MerchandiserId.ToString & " OR SuplentMerchandiser = " & MerchandiserId.ToString & ")) "
+            strSQL &= " AND CustomerId IN(SELECT CustomerId FROM tblDistrictsAndStores WHERE Merchandiser = " & MerchandiserId.ToString & " OR SuplentMerchandiser = " & MerchandiserId.ToString & ") "
         End If
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
@@ -557,7 +557,7 @@ Partial Public Class DataManagerCustomers
 
         ' Compares numerically, so a stored account number such as "0042" matches 42. ISNUMERIC
         ' restricts the match to numeric account numbers.
-        strSQL = "SELECT * FROM qryCustomers WHERE ISNUMERIC(AccountNumber) = 1 AND CAST(AccountNumber AS float) = " & FormatSQLString(AccountNumber)
+        strSQL = "SELECT * FROM qryCustomers WHERE ISNUMERIC(AccountNumber) = 1 AND TRY_CAST(AccountNumber AS float) = " & FormatSQLString(AccountNumber)
 
         Dim resp As DataTable = GetDataTable(strSQL)
 
@@ -773,7 +773,7 @@ Partial Public Class DataManagerCustomers
 
         Dim cnn As New SqlClient.SqlConnection(mstrConnectionString)
         Dim cmd As New SqlClient.SqlCommand
-        Dim tra As SqlClient.SqlTransaction
+        Dim tra As SqlClient.SqlTransaction = Nothing
         Dim strSQL As String
         Dim i, Count As Integer
 
@@ -833,13 +833,13 @@ Partial Public Class DataManagerCustomers
 
         Catch ex As Exception
 
-            tra.Rollback()
+            If tra IsNot Nothing Then tra.Rollback()
 
             Return False
 
         Finally
             cnn.Close()
-            tra.Dispose()
+            If tra IsNot Nothing Then tra.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
