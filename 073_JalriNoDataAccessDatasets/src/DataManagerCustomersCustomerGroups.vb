@@ -226,9 +226,12 @@ Partial Public Class DataManagerCustomers
         Dim cn As New SqlConnection(Me._connectionString)
         Dim cm As New SqlCommand
         Dim Result As Boolean
+        Dim tr As SqlTransaction = Nothing
         Try
             cn.Open()
             cm.Connection = cn
+            tr = cn.BeginTransaction()
+            cm.Transaction = tr
             ' This parameter is added once and never cleared, so the delete and every insert
             ' in the loop share it.
             cm.Parameters.AddWithValue("@BuyerItemCode", BuyerItemCode.ToString)
@@ -253,12 +256,19 @@ Partial Public Class DataManagerCustomers
                 cm.CommandText = sqlComm
                 cm.ExecuteNonQuery()
             Next
+            tr.Commit()
             Result = True
         Catch ex As Exception
+            If tr IsNot Nothing Then
+                Try
+                    tr.Rollback()
+                Catch
+                End Try
+            End If
             Result = False
         Finally
             cn.Close()
-            cm.Clone()
+            cm.Dispose()
             cn.Dispose()
         End Try
         Return Result
@@ -643,7 +653,7 @@ Partial Public Class DataManagerCustomers
         Finally
 
             cn.Close()
-            cm.Clone()
+            cm.Dispose()
             cn.Dispose()
         End Try
         Return Result
