@@ -271,7 +271,7 @@ Public Class DataManagerFlowers
             blStatus = False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
         Return blStatus
@@ -324,11 +324,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -382,11 +382,14 @@ Public Class DataManagerFlowers
         FlowersDataAdapter.Fill(ds, "tblFlowerTypes")
 
         fs = New FileStream(fileName, FileMode.Create, FileAccess.Write)
-        ' FlowersTable.xml is rebuilt before FlowerTypes.xml is written. If that rebuild throws,
-        ' FlowerTypes.xml is left created but empty.
-        WriteXMLFlowersTable(Path)
-        ds.WriteXml(fs)
-        fs.Close()
+        Try
+            ' FlowersTable.xml is rebuilt before FlowerTypes.xml is written. If that rebuild throws,
+            ' FlowerTypes.xml is left created but empty.
+            WriteXMLFlowersTable(Path)
+            ds.WriteXml(fs)
+        Finally
+            fs.Close()
+        End Try
         ds.Dispose()
 
     End Sub
@@ -839,7 +842,7 @@ Public Class DataManagerFlowers
                 strSQL = "INSERT INTO tblFlowerCost (CompanyId, SeasonId, TypeId, GradeId, ColorId, Cost) VALUES "
                 strSQL = strSQL & "(" & CompanyId.ToString
                 strSQL = strSQL & "," & SeasonId.ToString & "," & FlowerId.ToString
-                strSQL = strSQL & "," & GradeId.ToString & "," & ColorId.ToString & "," & Cost.ToString & ")"
+                strSQL = strSQL & "," & GradeId.ToString & "," & ColorId.ToString & "," & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 cmd.CommandText = strSQL
                 cmd.ExecuteNonQuery()
             End If
@@ -1265,7 +1268,7 @@ Public Class DataManagerFlowers
         End If
 
         If OpeningPercentage >= -1 Then
-            strSQL = strSQL & "OpeningPercentage = " & OpeningPercentage.ToString & ","
+            strSQL = strSQL & "OpeningPercentage = " & OpeningPercentage.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If FlowersPerStem >= -1 Then
@@ -1513,9 +1516,12 @@ Public Class DataManagerFlowers
         Dim dt As New DataTable
         Dim strSQL As String
 
-        ' A statement is built only when TypeId is not -1.
+        ' TypeId -1 lists the varieties of every type.
         If TypeId <> -1 Then
             strSQL = "SELECT * FROM qryFlowerVarietiesJALRIREN WHERE TypeId = " & TypeId.ToString
+            strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
+        Else
+            strSQL = "SELECT * FROM qryFlowerVarietiesJALRIREN"
             strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
         End If
 
@@ -1942,7 +1948,7 @@ Public Class DataManagerFlowers
 
     ''' <summary>
     ''' Rebuilds FlowersTable.xml as a tree of flower, grades, colours and varieties for every type
-    ''' in tblFlowerTypes. Names go into single-quoted attributes as stored. Because the inserts in
+    ''' in tblFlowerTypes. Names go into single-quoted attributes XML-escaped. Because the inserts in
     ''' this class swap apostrophes for backticks, names written through this class do not end an
     ''' attribute early. The whole file is written again on every call, and the other XML writers
     ''' call this method too.
@@ -1960,6 +1966,7 @@ Public Class DataManagerFlowers
         Dim dtFlowers As DataTable = GetFlowers()
         Dim tw As StreamWriter
 
+        Try
         cn.Open()
         cmd.Connection = cn
         cmd.CommandType = CommandType.Text
@@ -1967,7 +1974,7 @@ Public Class DataManagerFlowers
         strXML = "<?xml version='1.0'?>" & vbCrLf
         strXML = strXML & "<flowers>" & vbCrLf
         For Each dr In dtFlowers.Rows
-            strXML = strXML + "<flower id='" & CStr(dr("TypeId")) & "' name='" & CStr(dr("Name")).Trim & "'>" & vbCrLf
+            strXML = strXML + "<flower id='" & CStr(dr("TypeId")) & "' name='" & System.Security.SecurityElement.Escape(CStr(dr("Name")).Trim) & "'>" & vbCrLf
             strSQL = "SELECT GradeId, Grade FROM qryFlowerTypesAndGrades"
             strSQL = strSQL + " WHERE TypeId=" & CStr(dr("TypeId"))
             strSQL = strSQL + " ORDER BY Grade ASC"
@@ -1975,7 +1982,7 @@ Public Class DataManagerFlowers
             reader = cmd.ExecuteReader()
             strXML = strXML + "<grades>" & vbCrLf
             Do While reader.Read
-                strXML = strXML & "<grade id='" & CStr(reader("GradeId")) & "' name='" & CStr(reader("Grade")).Trim & "'/>" & vbCrLf
+                strXML = strXML & "<grade id='" & CStr(reader("GradeId")) & "' name='" & System.Security.SecurityElement.Escape(CStr(reader("Grade")).Trim) & "'/>" & vbCrLf
             Loop
             strXML = strXML & "</grades>" & vbCrLf
             ' The reader must be closed before cmd runs the colours query on the same connection.
@@ -1988,7 +1995,7 @@ Public Class DataManagerFlowers
             reader = cmd.ExecuteReader()
             strXML = strXML + "<colors>" & vbCrLf
             Do While reader.Read
-                strXML = strXML + "<color id='" & CStr(reader("ColorId")) & "' name='" & CStr(reader("Color")).Trim & "'>" & vbCrLf
+                strXML = strXML + "<color id='" & CStr(reader("ColorId")) & "' name='" & System.Security.SecurityElement.Escape(CStr(reader("Color")).Trim) & "'>" & vbCrLf
                 ' GetVarieties opens its own connection through GetDataTable. It therefore runs
                 ' while the colour reader below is still open on cn, which cannot serve a second
                 ' command until that reader closes. ColorId never equals -100 here, so
@@ -1996,7 +2003,7 @@ Public Class DataManagerFlowers
                 dt1 = GetVarieties(dr("TypeId"), reader("ColorId"), "Variety", "ASC")
                 strXML = strXML + "<varieties>" & vbCrLf
                 For Each drVariety In dt1.Rows
-                    strXML = strXML & "<variety id='" & CStr(drVariety("FlowerId")) & "' name='" & CStr(drVariety("Variety")).Trim & "'/>" & vbCrLf
+                    strXML = strXML & "<variety id='" & CStr(drVariety("FlowerId")) & "' name='" & System.Security.SecurityElement.Escape(CStr(drVariety("Variety")).Trim) & "'/>" & vbCrLf
                 Next
                 strXML = strXML + "</varieties>" & vbCrLf
                 strXML = strXML + "</color>" & vbCrLf
@@ -2015,10 +2022,13 @@ Public Class DataManagerFlowers
         tw = New StreamWriter(strFileName, False)
         tw.Write(strXML)
         tw.Flush()
-        tw.Close()
-        cn.Close()
-        cmd.Dispose()
-        cn.Dispose()
+        Finally
+            If tw IsNot Nothing Then tw.Close()
+            If reader IsNot Nothing Then reader.Close()
+            cn.Close()
+            cmd.Dispose()
+            cn.Dispose()
+        End Try
 
     End Sub
 
@@ -2215,8 +2225,8 @@ Public Class DataManagerFlowers
     ''' <summary>
     ''' Returns the names of the colours that could not be uncoupled because a variety of the type
     ''' still uses them as primary colour. Each delete runs on its own, with no transaction. If an
-    ''' id does not parse, the loop stops, the exception is swallowed, and deletes already done stay
-    ''' in place. The list then holds only the names gathered before the failure.
+    ''' id does not parse or a query fails, the loop stops and the exception is rethrown, and
+    ''' deletes already done stay in place.
     ''' </summary>
     Public Function DeleteFlowerColors(ByVal FlowerTypeId As Integer, ByVal ColorIds As String) As List(Of String)
 
@@ -2264,7 +2274,7 @@ Public Class DataManagerFlowers
             End If
 
         Catch ex As Exception
-
+            Throw
         Finally
             cn.Close()
             cmd.Dispose()
@@ -2484,6 +2494,9 @@ Public Class DataManagerFlowers
             cmd.Dispose()
             cn.Close()
             cn.Dispose()
+            cnAux.Close()
+            cnAux.Dispose()
+            cmdAux.Dispose()
         End Try
 
         Return Type
