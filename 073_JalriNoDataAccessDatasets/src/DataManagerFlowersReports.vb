@@ -44,9 +44,17 @@ Public Class DataManagerFlowersReports
             End If
             whereQuery = whereQuery & " VarietyId = " & Integer.Parse(VarietyId).ToString
         End If
+        Dim orderQuery As String = ""
+        If Not String.IsNullOrEmpty(SortBy) Then
+            Dim sortColumns() As String = {"FlowerName", "ColorName", "VarietyName", "GradeName", "TypeId", "ColorId", "VarietyId", "GradeId"}
+            Dim sortColumn As String = Array.Find(sortColumns, Function(c) c.Equals(SortBy.Trim(), StringComparison.OrdinalIgnoreCase))
+            If sortColumn IsNot Nothing Then
+                orderQuery = " ORDER BY " & sortColumn & If(SortMode IsNot Nothing AndAlso SortMode.Trim().StartsWith("DESC", StringComparison.OrdinalIgnoreCase), " DESC", " ASC")
+            End If
+        End If
         query = " SELECT FlowerName, ColorName, VarietyName, GradeName, VarietyId, " & _
                 "        TypeId, ColorId, VarietyId, GradeId " & _
-                " FROM qryFlowersCombination " & whereQuery
+                " FROM qryFlowersCombination " & whereQuery & orderQuery
         Return GetDataTable(query)
     End Function
 
