@@ -202,11 +202,9 @@ Public Class DataManagerGuesstimate
             intOldCustomerId = dtCustomerGuesstimate.Rows(0)("CustomerId")
             strOldCustomer = CType(dtCustomerGuesstimate.Rows(0)("Customer"), String).Trim
         End If
-        If Not dtCustomerGuesstimate.Rows(0)("Reference") Is DBNull.Value Then
-            strOldReference = CType(dtCustomerGuesstimate.Rows(0)("Reference"), String).Trim
-            If strOldReference <> Reference Then
-                AddGuesstimateChange("Reference", strOldReference, Reference, "", arrGuesstimateChanges)
-            End If
+        strOldReference = FormatValue(dtCustomerGuesstimate.Rows(0)("Reference"))
+        If strOldReference <> Reference Then
+            AddGuesstimateChange("Reference", strOldReference, Reference, "", arrGuesstimateChanges)
         End If
         ' Going through ToShortDateString drops the time, so only the calendar day is compared.
         ' DueDate must parse with CDate under the current culture or this throws.
@@ -391,7 +389,7 @@ Public Class DataManagerGuesstimate
                 Sql = Sql + "," & Row("Boxes")
                 Sql = Sql + "," & Row("Pack")
                 Sql = Sql + "," & Row("PackUnit")
-                Sql = Sql + "," & Row("Price")
+                Sql = Sql + "," & Convert.ToString(Row("Price"), System.Globalization.CultureInfo.InvariantCulture)
                 Sql = Sql + "," & Row("IsCombo")
                 Sql = Sql + "," & Row("Stems")
                 Sql = Sql + "," & Row("Roses")
@@ -407,11 +405,11 @@ Public Class DataManagerGuesstimate
         Catch ex As Exception
             ' Any failure undoes the header, the creation entry and all lines together. The
             ' exception is not rethrown; only False is returned.
-            SqlTransaction.Rollback()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Rollback()
             blnSuccess = False
         Finally
             SqlConnection.Close()
-            SqlTransaction.Dispose()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Dispose()
             SqlCommand.Dispose()
             SqlConnection.Dispose()
         End Try
@@ -607,11 +605,11 @@ Public Class DataManagerGuesstimate
             dtProducts = GetGuesstimateLines(GuesstimateId)
             blnSuccess = True
         Catch ex As Exception
-            SqlTransaction.Rollback()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Rollback()
             blnSuccess = False
         Finally
             SqlConnection.Close()
-            SqlTransaction.Dispose()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Dispose()
             SqlCommand.Dispose()
             SqlConnection.Dispose()
         End Try
@@ -751,7 +749,7 @@ Public Class DataManagerGuesstimate
         Sql = Sql + "  tblGuesstimateLines ON tblGuesstimates.GuesstimateId = tblGuesstimateLines.GuesstimateId LEFT OUTER JOIN"
         Sql = Sql + " qryCustomers ON tblGuesstimates.CustomerId = qryCustomers.CustomerId"
         Sql = Sql + " WHERE  tblGuesstimates.DueDate >= '" + Replace(DueDateFrom, "'", "''") + "'"
-        Sql = Sql + " AND DueDate <= '" + Replace(DueDateTo.ToString, "'", "''") + "' "
+        If DueDateTo <> "" Then Sql = Sql + " AND DueDate <= '" + Replace(DueDateTo.ToString, "'", "''") + "' "
         ' CustomerIds is either "-1" for all customers or a comma-separated list of integer ids.
         If CustomerIds <> "-1" Then
             Sql = Sql + " AND tblGuesstimates.CustomerId IN (" + FormatIdList(CustomerIds.ToString) + ")"
@@ -903,7 +901,7 @@ Public Class DataManagerGuesstimate
         ' guesstimate, 9 in orders and 1 available. A line with no linked orders still yields one
         ' row, and BoxesInOrders is then 0.
         Sql = "SELECT ISNULL(SUM(tblOrderLines.Boxes),0) as BoxesInOrders, "
-        Sql = Sql + " ISNULL(((SUM(tblGuesstimateLines.Boxes)/count(*)) - (SUM(tblOrderLines.Boxes))),0) as AvailableBoxes,"
+        Sql = Sql + " ISNULL(((SUM(tblGuesstimateLines.Boxes)/count(*)) - ISNULL(SUM(tblOrderLines.Boxes),0)),0) as AvailableBoxes,"
         Sql = Sql + "  ISNULL(SUM(tblGuesstimateLines.Boxes)/count(*),0) as BoxesInGuestimate,"
         Sql = Sql + "  ISNULL(SUM(tblGuesstimateLines.Bunches)/count(*),0) as Bunches,"
         ' BunchesInGuestimate is the line's Bunches times its Boxes, e.g. 12 bunches over 10 boxes
