@@ -16,7 +16,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetGuesstimatesFlowerNeedsReport(ByVal Customers As String, FinalCustomers As String, Flowers As String, ProductTypes As String, FlowerColors As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryGuesstimatesFlowerNeedsReport " & _
-            " WHERE " & DateColumn & " BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' " & _
+            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
             IIf(FinalCustomers <> "-1", " AND FinalCustomerId IN (" & FinalCustomers & ") ", "") & _
             IIf(Flowers <> "-1", " AND TypeId IN (" & Flowers & ") ", "") & _
@@ -33,7 +33,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetqryFlowerOrderLinesBoxes(Vendors As String, Flowers As String, Colors As String, BoxCodes As String, DateFrom As Date, DateTo As Date,
                         ByVal QueryColumns As String, ByVal DateColumn As String, ByVal SortBy As String, ByVal sortmode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryFlowerOrderLinesBoxes " & _
-                " WHERE DueDate BETWEEN  cast('" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' as DateTime) AND cast('" & Format(DateTo, "MM/dd/yyyy") & " 23:59' as DateTime) " & _
+                " WHERE " & DateColumn & " >= cast('" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' as DateTime) AND " & DateColumn & " < cast('" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' as DateTime) " & _
                 IIf(Vendors <> "-1", " AND VendorId IN (" & Vendors & ") ", "") & _
                  IIf(Flowers <> "-1", " AND TyPeId IN (" & Flowers & ") ", "") & _
                  IIf(Colors <> "-1", " AND ColorId IN (" & Colors & ") ", "") & _
@@ -44,7 +44,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetSaleEstimatesFlowerNeedsReport(ByVal CustomerGroupId As Integer, ByVal Customers As String, ByVal FinalCustomerSubGroupId As Integer, FinalCustomers As String, Flowers As String, ProductTypes As String, FlowerColors As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qrySaleEstimatesFlowerNeeds " & _
-            " WHERE " & DateColumn & " BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' " & _
+            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
               IIf(CustomerGroupId <> -1, " AND CustomerGroupId IN (" & CustomerGroupId.ToString & ") ", "") & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
                   IIf(FinalCustomerSubGroupId <> -1, " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupId.ToString & ") ", "") & _
@@ -62,7 +62,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetSaleEstimatesBoxesNeedsReport(ByVal CustomerGroupId As Integer, ByVal Customers As String, ByVal FinalCustomerSubGroupId As Integer, FinalCustomers As String, ProductTypes As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qrySaleEstimatesBoxesNeeds " & _
-            " WHERE " & DateColumn & " BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' " & _
+            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
             IIf(CustomerGroupId <> -1, " AND CustomerGroupId IN (" & CustomerGroupId.ToString & ") ", "") & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
             IIf(FinalCustomerSubGroupId <> -1, " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupId.ToString & ") ", "") & _
@@ -79,7 +79,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetProductionPlanningOrderLinesReport(ByVal CustomerGroupId As Integer, ByVal Customers As String, ByVal FinalCustomerSubGroupId As Integer, FinalCustomers As String, ProductTypes As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryProductionPlanningOrderLines " & _
-            " WHERE " & DateColumn & " BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' " & _
+            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
              " AND (Origin = 'BOM' OR Origin IS NULL) " & _
             IIf(CustomerGroupId <> -1, " AND CustomerGroupId IN (" & CustomerGroupId.ToString & ") ", "") & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
