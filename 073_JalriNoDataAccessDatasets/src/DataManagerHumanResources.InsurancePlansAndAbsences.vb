@@ -213,11 +213,11 @@ Partial Public Class DataManagerHumanResources
             ts.Commit()
             UpdateEmployee = True
         Catch ex As Exception
-            ts.Rollback()
+            If ts IsNot Nothing Then ts.Rollback()
             UpdateEmployee = False
         Finally
             Conn.Close()
-            ts.Dispose()
+            If ts IsNot Nothing Then ts.Dispose()
             Cmd.Dispose()
             Conn.Dispose()
         End Try
@@ -252,11 +252,11 @@ Partial Public Class DataManagerHumanResources
             ts.Commit()
             DeleteEmployee = True
         Catch ex As Exception
-            ts.Rollback()
+            If ts IsNot Nothing Then ts.Rollback()
             DeleteEmployee = False
         Finally
             Conn.Close()
-            ts.Dispose()
+            If ts IsNot Nothing Then ts.Dispose()
             Cmd.Dispose()
             Conn.Dispose()
         End Try
@@ -480,7 +480,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
@@ -500,7 +500,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
@@ -519,7 +519,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
@@ -557,7 +557,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
@@ -585,7 +585,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
@@ -604,7 +604,7 @@ Partial Public Class DataManagerHumanResources
             Return False
         Finally
             Conn.Close()
-            Cmd.Dispose()
+            If Cmd IsNot Nothing Then Cmd.Dispose()
             Conn.Dispose()
         End Try
     End Function
