@@ -230,13 +230,13 @@ Partial Public Class DataManagerHumanResources
             If Not Payrolls Is Nothing Then
                 For Each Payroll As PayrollsHourly In Payrolls
                     strSQL = "UPDATE tblPayrollsHourly SET "
-                    strSQL &= " Salary = " & Payroll.Salary.ToString
-                    strSQL &= ", HoursWorked = " & Payroll.HoursWorked.ToString
-                    strSQL &= ", VacationHours = " & Payroll.VacationHours.ToString
-                    strSQL &= ", Bonus = " & Payroll.Bonus.ToString
+                    strSQL &= " Salary = " & Payroll.Salary.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", HoursWorked = " & Payroll.HoursWorked.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", VacationHours = " & Payroll.VacationHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", Bonus = " & Payroll.Bonus.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= ", ProductionPayment = ProductionPayment"
-                    strSQL &= ", OverTime = " & Payroll.Overtime.ToString
-                    strSQL &= ", OverTimeFactor = " & Payroll.OvertimeFactor.ToString
+                    strSQL &= ", OverTime = " & Payroll.Overtime.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", OverTimeFactor = " & Payroll.OvertimeFactor.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= ", PaymentType = " & CInt(Payroll.PaymentType).ToString
                     strSQL &= " WHERE PayrollId = " & PayrollId.ToString
                     strSQL &= " AND EmployeeId = " & Payroll.EmployeeId.ToString
@@ -265,11 +265,11 @@ Partial Public Class DataManagerHumanResources
             transc.Commit()
             Return True
         Catch ex As Exception
-            transc.Rollback()
+            If Not transc Is Nothing Then transc.Rollback()
             Return False
         Finally
             cn.Close()
-            transc.Dispose()
+            If Not transc Is Nothing Then transc.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -473,7 +473,7 @@ Partial Public Class DataManagerHumanResources
         Dim drProduction() As DataRow
         Dim dtDateTo As Date = DateFrom.AddDays(6)
         Dim EmployeeId As Integer
-        Dim Indexes As String
+        Dim Indexes As String = ""
         Dim HoursWorked As Single
         Dim PaymentPiececomplete As Single
         Dim Salary As Single
@@ -495,8 +495,8 @@ Partial Public Class DataManagerHumanResources
         Next
         If Indexes.Length > 0 Then
             Indexes = Indexes.Substring(0, Indexes.Length - 1)
+            dtbTemp = dm.GetEmployeeWork(Indexes, DateFrom, dtDateTo)
         End If
-        dtbTemp = dm.GetEmployeeWork(Indexes, DateFrom, dtDateTo)
 
         Try
             cn.Open()
@@ -543,11 +543,11 @@ Partial Public Class DataManagerHumanResources
 
             Return True
         Catch ex As Exception
-            transc.Rollback()
+            If Not transc Is Nothing Then transc.Rollback()
             Return False
         Finally
             cn.Close()
-            transc.Dispose()
+            If Not transc Is Nothing Then transc.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -621,16 +621,16 @@ Partial Public Class DataManagerHumanResources
             strSQL &= "</tr>"
 
             strSQL &= "<tr valign='top'>"
-            strSQL &= "<td>Department:</td><td>" & CStr(drEmployee.Item("Department")).Trim & "</td>"
+            strSQL &= "<td>Department:</td><td>" & System.Net.WebUtility.HtmlEncode(CStr(drEmployee.Item("Department")).Trim) & "</td>"
             strSQL &= "<td rowspan='4'><img src='../Images/Logos/" & CStr(drCompany.Item("Logo")).Trim & "' style='width:88px;height:110px;'></td>"
             strSQL &= "</tr>"
 
             strSQL &= "<tr valign='top'>"
-            strSQL &= "<td width='90'>First Name:</td><td width='100'>" & CStr(drEmployee.Item("FirstName")).Trim & "</td>"
+            strSQL &= "<td width='90'>First Name:</td><td width='100'>" & System.Net.WebUtility.HtmlEncode(CStr(drEmployee.Item("FirstName")).Trim) & "</td>"
             strSQL &= "</tr>"
 
             strSQL &= "<tr valign='top'>"
-            strSQL &= "<td>Last Name:</td><td>" & CStr(drEmployee.Item("LastName")).Trim & "</td>"
+            strSQL &= "<td>Last Name:</td><td>" & System.Net.WebUtility.HtmlEncode(CStr(drEmployee.Item("LastName")).Trim) & "</td>"
             strSQL &= "</tr>"
 
             strSQL &= "<tr valign='top'>"
