@@ -200,9 +200,9 @@ Partial Public Class DataManagerHumanResources
         'Buscamos el Template de las Cajas
         templatestr = GetPostHarvestPrinterScriptTemplate(3)
         ' Each pass of template 3 fills three label slots, so the requested count is turned into a
-        ' number of passes. VB "/" gives a Double that is rounded when stored back in the Integer:
-        ' 600 gives 200 passes, 7 gives 2 (6 labels) and 8 gives 3 (9 labels).
-        CantidadLabels = CantidadLabels / 3
+        ' number of passes, rounded up so no requested label is missing:
+        ' 600 gives 200 passes, 1 gives 1 (3 labels) and 7 gives 3 (9 labels).
+        CantidadLabels = (CantidadLabels + 2) \ 3
         For i = 1 To CantidadLabels
 
             commandFinal = templatestr
@@ -420,8 +420,8 @@ Partial Public Class DataManagerHumanResources
         query = ""
         query = query & "SELECT * FROM qryEmployees WHERE CompanyId = " + CompanyId.ToString()
         query = query & " AND SalaryTypeId = 0 "
-        query = query & " AND WorkEndDate IS NULL"
-        query = query & " OR WorkEndDate < = " & WorkDate.ToString("MM/dd/yyyy")
+        query = query & " AND (WorkEndDate IS NULL"
+        query = query & " OR WorkEndDate > = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "')"
         query = query & " ORDER BY " + SafeSortColumn(SortBy) + " " + SafeSortMode(SortMode)
         dt = GetDataTable(query)
 
@@ -433,17 +433,17 @@ Partial Public Class DataManagerHumanResources
         ' DISTINCT is needed because the outer join to production groups repeats an employee once
         ' per group.
         query = " Select DISTINCT "
-        ' WorkDate is inserted as text in the current culture's date format, so SQL Server must
-        ' read that format as the same date.
+        ' WorkDate is returned as text in the current culture's date format. The filters below
+        ' pass it as yyyyMMdd, which SQL Server reads the same way under any setting.
         query = query & " TOP (100) PERCENT dbo.tblEmployees.EmployeeId, dbo.tblEmployees.FirstName AS Name, dbo.tblEmployees.LastName, '" & WorkDate & "' As WorkDate, '0' AS Type, "
         query = query & " (SELECT MIN(Start) AS Start "
         query = query & " FROM dbo.tblEmployeesDailyTimeAttendances AS tblEmployeesDailyTimeAttendances_1 "
         ' Start is the earliest and Finish the latest Type 0 entry of the day. Both are NULL for
         ' an employee with no entry on WorkDate, so the employee is still listed.
-        query = query & " WHERE(EmployeeId = dbo.tblEmployees.EmployeeId) AND (WorkDate = '" & WorkDate & "' ) AND (Type = 0)) AS Start, "
+        query = query & " WHERE(EmployeeId = dbo.tblEmployees.EmployeeId) AND (WorkDate = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' ) AND (Type = 0)) AS Start, "
         query = query & " (SELECT MAX(Finish) AS Finish "
         query = query & " FROM dbo.tblEmployeesDailyTimeAttendances AS tblEmployeesDailyTimeAttendances_2 "
-        query = query & " WHERE(EmployeeId = dbo.tblEmployees.EmployeeId) AND (WorkDate = '" & WorkDate & "') AND (Type = 0)) AS Finish"
+        query = query & " WHERE(EmployeeId = dbo.tblEmployees.EmployeeId) AND (WorkDate = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "') AND (Type = 0)) AS Finish"
         query = query & " FROM dbo.qryProductionGroupsAndEmployees RIGHT OUTER JOIN "
         query = query & " dbo.tblEmployees ON dbo.qryProductionGroupsAndEmployees.EmployeeId = dbo.tblEmployees.EmployeeId"
         query = query & " WHERE(dbo.tblEmployees.SalaryTypeId = 0) AND (dbo.tblEmployees.WorkEndDate IS NULL) "
@@ -499,23 +499,32 @@ Partial Public Class DataManagerHumanResources
         sql = sql & " VALUES ( "
         sql = sql & EmployeeDailyTime.EmployeeId.ToString() + ", "
         sql = sql & " @EmployeeName, "
-        sql = sql & " '" & EmployeeDailyTime.DateIn & "', "
-        sql = sql & " '" & EmployeeDailyTime.DateOut & "', "
-        sql = sql & EmployeeDailyTime.HoursWorked.ToString() + ", "
-        sql = sql & EmployeeDailyTime.Salary.ToString() + ", "
-        sql = sql & " '" & EmployeeDailyTime.WorkDate & "', "
-        sql = sql & EmployeeDailyTime.DeductionTime.ToString() + ", "
-        sql = sql & EmployeeDailyTime.OvertimePolicy.ToString() + ", "
-        sql = sql & EmployeeDailyTime.DailyRegularTime.ToString() + ", "
-        sql = sql & EmployeeDailyTime.OverTimeFactor.ToString()
+        sql = sql & " @DateIn, "
+        sql = sql & " @DateOut, "
+        sql = sql & " @HoursWorked, "
+        sql = sql & " @Salary, "
+        sql = sql & " @WorkDate, "
+        sql = sql & " @DeductionTime, "
+        sql = sql & " @OverTimePolicy, "
+        sql = sql & " @DailyRegularTime, "
+        sql = sql & " @OverTimeFactor"
         sql = sql & " ) "
 
         With SqlCmd
             .CommandType = CommandType.Text
             .CommandText = sql
-            ' Only the name is sent as a parameter. The numbers and dates are written into the SQL
-            ' text through ToString, so they depend on the current culture's format.
+            ' The name, numbers and dates are sent as parameters, so they do not depend on the
+            ' current culture's format.
             .Parameters.AddWithValue("@EmployeeName", EmployeeDailyTime.EmployeeFirstName.ToString().Trim() + " " + EmployeeDailyTime.EmployeeLastName.ToString().Trim())
+            .Parameters.AddWithValue("@DateIn", EmployeeDailyTime.DateIn)
+            .Parameters.AddWithValue("@DateOut", EmployeeDailyTime.DateOut)
+            .Parameters.AddWithValue("@HoursWorked", EmployeeDailyTime.HoursWorked)
+            .Parameters.AddWithValue("@Salary", EmployeeDailyTime.Salary)
+            .Parameters.AddWithValue("@WorkDate", EmployeeDailyTime.WorkDate)
+            .Parameters.AddWithValue("@DeductionTime", EmployeeDailyTime.DeductionTime)
+            .Parameters.AddWithValue("@OverTimePolicy", EmployeeDailyTime.OvertimePolicy)
+            .Parameters.AddWithValue("@DailyRegularTime", EmployeeDailyTime.DailyRegularTime)
+            .Parameters.AddWithValue("@OverTimeFactor", EmployeeDailyTime.OverTimeFactor)
         End With
 
         ' Open is outside the Try, so a connection failure propagates to the caller instead of
