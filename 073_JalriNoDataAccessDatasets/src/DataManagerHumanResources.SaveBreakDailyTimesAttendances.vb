@@ -39,17 +39,26 @@ Partial Public Class DataManagerHumanResources
             Type = 0
             TypeBreak = 1
 
+            Name = CType(Name.Clone(), String())
+            LastName = CType(LastName.Clone(), String())
+            EmployeeIds = CType(EmployeeIds.Clone(), String())
+            Comments = If(Comments, "").Replace("'", "''")
+
             For i = 0 To EmployeeIds.GetUpperBound(0) - 1
+                EmployeeIds(i) = CLng(EmployeeIds(i)).ToString()
+                Name(i) = If(Name(i), "").Replace("'", "''")
+                LastName(i) = If(LastName(i), "").Replace("'", "''")
                 Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
                 numero = Command.ExecuteScalar
+                If numero = 0 Then Continue For
 
                 Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
                 InitialP = Command.ExecuteScalar
-                InitialP = Format(InitialP, "MM/dd/yyyy HH:mm")
+                InitialP = TruncateToMinute(InitialP)
 
                 Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
                 FinishF1 = Command.ExecuteScalar
-                FinishF1 = Format(FinishF1, "MM/dd/yyyy HH:mm")
+                FinishF1 = TruncateToMinute(FinishF1)
 
                 If numero = 1 Then
                     If InTime > InitialP And OutTime < FinishF1 Then
@@ -108,15 +117,15 @@ Partial Public Class DataManagerHumanResources
                 ElseIf numero = 3 Then
                     Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 0"
                     StartTF = Command.ExecuteScalar()
-                    StartTF = Format(StartTF, "MM/dd/yyyy HH:mm")
+                    StartTF = TruncateToMinute(StartTF)
 
                     Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
                     StartTF1 = Command.ExecuteScalar()
-                    StartTF1 = Format(StartTF1, "MM/dd/yyyy HH:mm")
+                    StartTF1 = TruncateToMinute(StartTF1)
 
                     Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
                     FinishE = Command.ExecuteScalar()
-                    FinishE = Format(FinishE, "MM/dd/yyyy HH:mm")
+                    FinishE = TruncateToMinute(FinishE)
 
                     If InTime <= StartTF1 And OutTime <= StartTF1 And InTime > InitialP Then
                         Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
@@ -223,14 +232,14 @@ Partial Public Class DataManagerHumanResources
                     Try
                         Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start <= '" & OutTime & "' AND Type= 1"
                         StartIP = Command.ExecuteScalar()
-                        StartIP = Format(StartIP, "MM/dd/yyyy HH:mm")
+                        StartIP = TruncateToMinute(StartIP.Value)
                     Catch ex As Exception
                         StartIP = Nothing
                     End Try
                     Try
                         Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start >= '" & OutTime & "' AND Type= 1"
                         Permisson = Command.ExecuteScalar()
-                        Permisson = Format(Permisson, "MM/dd/yyyy HH:mm")
+                        Permisson = TruncateToMinute(Permisson.Value)
                     Catch ex As Exception
                         Permisson = Nothing
                     End Try
@@ -238,10 +247,10 @@ Partial Public Class DataManagerHumanResources
                     If StartIP.HasValue And Permisson.HasValue Then
                         Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & StartIP.Value & "' AND Type= 1"
                         FinishIP = Command.ExecuteScalar()
-                        FinishIP = Format(FinishIP, "MM/dd/yyyy HH:mm")
+                        FinishIP = TruncateToMinute(FinishIP.Value)
                         Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & Permisson.Value & "' AND Type= 1"
                         FinishF1 = Command.ExecuteScalar()
-                        FinishF1 = Format(FinishF1, "MM/dd/yyyy HH:mm")
+                        FinishF1 = TruncateToMinute(FinishF1)
                         If OutTime >= FinishIP AndAlso OutTime <= FinishF1 Then
                             Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
                             Command.CommandText &= " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments,BreakSequenceNumber) "
@@ -297,7 +306,7 @@ Partial Public Class DataManagerHumanResources
                         Try
                             Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish >= '" & InTime & "' AND Type= 1"
                             FinishP = Command.ExecuteScalar()
-                            FinishP = Format(FinishP, "MM/dd/yyyy HH:mm")
+                            FinishP = TruncateToMinute(FinishP.Value)
                         Catch ex As Exception
                             FinishP = Nothing
                         End Try
@@ -305,7 +314,7 @@ Partial Public Class DataManagerHumanResources
                         Try
                             Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish <= '" & InTime & "' AND Type= 1"
                             FinishIP = Command.ExecuteScalar()
-                            FinishIP = Format(FinishIP, "MM/dd/yyyy HH:mm")
+                            FinishIP = TruncateToMinute(FinishIP.Value)
                         Catch ex As Exception
                             FinishIP = Nothing
                         End Try
@@ -315,11 +324,14 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText _
                             = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishP.Value & "' AND Type= 1"
                             StartIP = Command.ExecuteScalar()
-                            StartIP = Format(StartIP, "MM/dd/yyyy HH:mm")
+                            StartIP = TruncateToMinute(StartIP.Value)
 
                             Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishIP.Value & "' AND Type= 1"
                             Permisson = Command.ExecuteScalar()
-                            Permisson = Format(Permisson, "MM/dd/yyyy HH:mm")
+                            Permisson = TruncateToMinute(Permisson.Value)
+
+                            BreakInitial = FinishIP.Value
+                            BreakFinal = StartIP.Value
 
                             If InTime <= StartIP AndAlso InTime >= Permisson Then
                                 Command.CommandText = " INSERT INTO tblEmployeesDailyTimeAttendances "
@@ -480,15 +492,19 @@ Partial Public Class DataManagerHumanResources
             Transaction.Commit()
             Success = True
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Success = False
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
         Return Success
+    End Function
+
+    Private Function TruncateToMinute(ByVal Value As Date) As Date
+        Return New Date(Value.Ticks - Value.Ticks Mod TimeSpan.TicksPerMinute, Value.Kind)
     End Function
 
 End Class
