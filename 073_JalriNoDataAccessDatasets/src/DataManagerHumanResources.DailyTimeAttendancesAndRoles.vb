@@ -230,14 +230,13 @@ Partial Public Class DataManagerHumanResources
                                                               ByVal Punched As String, _
                                                               ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sSQL As String
-        ' ToShortDateString follows the current culture's date format, unlike the fixed
-        ' MM/dd/yyyy used elsewhere in this class.
+        ' The date uses the fixed MM/dd/yyyy format used elsewhere in this class.
         Dim sTimeAttendances As String = "(SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = qryEmployees.EmployeeId AND " & _
-                                         " WorkDate = '" & WorkDate.ToShortDateString & "')"
+                                         " WorkDate = '" & Format(WorkDate, "MM/dd/yyyy") & "')"
 
         sSQL = " SELECT qryEmployees.*, " & _
                " TimeAttendances = ISNULL((SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = qryEmployees.EmployeeId AND " & _
-               " WorkDate = '" & WorkDate.ToShortDateString & "'),0) FROM qryEmployees " & _
+               " WorkDate = '" & Format(WorkDate, "MM/dd/yyyy") & "'),0) FROM qryEmployees " & _
                " WHERE WorkEndDate Is NULL " & _
                IIf(DepartmentIds.IndexOf("-1") = -1, " AND DepartmentId IN(" & FormatIdList(DepartmentIds) & ") ", "") & _
                IIf(EmploymentStatusIds.IndexOf("-1") = -1, " AND EmploymentStatusId IN(" & FormatIdList(EmploymentStatusIds) & ") ", "") & _
@@ -319,7 +318,7 @@ Partial Public Class DataManagerHumanResources
         sSQL &= "tblWorkOrders.Boxes * tblOrderLines.Bunches * tblOrderLines.Price AS Sales "
         sSQL &= "FROM tblWorkOrders INNER JOIN "
         sSQL &= "tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId "
-        sSQL &= "WHERE (tblWorkOrders.DateAssigned >= '" & DateFrom.ToShortDateString & " 00:00') AND (tblWorkOrders.DateAssigned <= '" & DateTo.ToShortDateString & " 23:59')"
+        sSQL &= "WHERE (tblWorkOrders.DateAssigned >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00') AND (tblWorkOrders.DateAssigned <= '" & Format(DateTo, "MM/dd/yyyy") & " 23:59')"
         ' The work-group list is always applied and has no "-1" escape, unlike the task and
         ' product lists below. Orders with no DateFinished are left out.
         sSQL &= "AND (tblWorkOrders.DateFinished IS NOT NULL) AND tblWorkOrders.WorkGroupId In ( " & FormatIdList(WorkGroupIds) & ")"
@@ -509,7 +508,7 @@ Partial Public Class DataManagerHumanResources
                 isUpdate = False
             Finally
                 cnWFF.Close()
-                cmWFF.Dispose()
+                If cmWFF IsNot Nothing Then cmWFF.Dispose()
                 cnWFF.Dispose()
             End Try
 
