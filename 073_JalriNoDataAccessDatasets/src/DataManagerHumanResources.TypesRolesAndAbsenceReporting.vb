@@ -428,8 +428,9 @@ Partial Public Class DataManagerHumanResources
             ''Agregando
 
             SQL = " Select EmployeeAbsenceReportId FROM TblEmployeeAbsenceReport "
-            SQL += " WHERE employeeId = " & EmployeeId.ToString & " And AbsenceDate = '" & AbsenceDate.ToString() & "'"
+            SQL += " WHERE employeeId = " & EmployeeId.ToString & " And AbsenceDate = @AbsenceDate"
             cmd.CommandText = SQL
+            cmd.Parameters.AddWithValue("@AbsenceDate", AbsenceDate)
             EmployeeAbsenceReporId = cmd.ExecuteScalar
 
         Catch ex As Exception
@@ -654,11 +655,11 @@ Partial Public Class DataManagerHumanResources
 
         Catch ex As Exception
             ' Errors are not rethrown here; they show up only as a False return.
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Resp = False
         Finally
             conn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             conn.Dispose()
         End Try
@@ -692,11 +693,11 @@ Partial Public Class DataManagerHumanResources
 
         Catch ex As Exception
             ' Any error rolls back and returns False instead of throwing.
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Resp = False
         Finally
             conn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             conn.Dispose()
         End Try
