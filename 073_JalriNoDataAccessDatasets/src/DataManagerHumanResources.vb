@@ -74,9 +74,9 @@ Partial Public Class DataManagerHumanResources
                 strSQL += " AND EmployeeCode LIKE '%" & SearchText.ToString.Trim.Replace("'", "''") & "%'"
             End If
 
-            If Department <> "-1" Then
-                strSQL += " AND Department ='" & Department.ToString.Trim.Replace("'", "''") & "'"
-            End If
+        End If
+        If Department <> "-1" Then
+            strSQL += " AND Department ='" & Department.ToString.Trim.Replace("'", "''") & "'"
         End If
         strSQL += " AND WorkEndDate IS NULL"
 
@@ -503,7 +503,7 @@ Partial Public Class DataManagerHumanResources
                     + "," + LicenseNumber + "," + BirthDate
             strSQL += "," & EmploymentDate & "," & WorkEndDate & "," & DepartmentId.ToString & "," & JobTitle
 
-            strSQL += "," & EmploymentStatusId.ToString & "," & SalaryTypeId.ToString & "," & Salary.ToString & ","
+            strSQL += "," & EmploymentStatusId.ToString & "," & SalaryTypeId.ToString & "," & Salary.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             If CountryOfOrigin.ToString = "-1" Then
                 strSQL += "NULL,"
             Else
@@ -656,13 +656,13 @@ Partial Public Class DataManagerHumanResources
 
         Catch ex As Exception
 
-            dtr.Rollback()
+            If dtr IsNot Nothing Then dtr.Rollback()
             blnResult = False
 
         Finally
 
             dtb.Close()
-            dtr.Dispose()
+            If dtr IsNot Nothing Then dtr.Dispose()
             dcm.Dispose()
             dtb.Dispose()
 
