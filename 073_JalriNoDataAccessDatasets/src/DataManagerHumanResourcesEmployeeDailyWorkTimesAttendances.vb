@@ -18,7 +18,7 @@ Partial Public Class DataManagerHumanResources
 
         Dim SqlConn As New SqlConnection(Me.Constr)
         Dim SqlCmd As New SqlCommand
-        Dim SqlTran As SqlTransaction
+        Dim SqlTran As SqlTransaction = Nothing
         Dim SQLStr As String
         Dim MyRow As DataRow
         Dim StartItem As DateTime
@@ -51,11 +51,12 @@ Partial Public Class DataManagerHumanResources
                 SqlCmd.Parameters.AddWithValue("@WorkDate", Format(MyRow("WorkDate"), "MM/dd/yyyy"))
                 SqlCmd.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= @EmployeeId AND  WorkDate = @WorkDate"
 
-                ' With no rows for this employee and date the row is inserted, with one that row
-                ' is updated, and with more the break-aware path runs. The ElseIf tests run the
+                ' With no rows for this employee and date, or with one row of another Type, the
+                ' row is inserted; with one row of the same Type that row is updated, and with
+                ' more the break-aware path runs. The ElseIf tests run the
                 ' COUNT again, so CommandText must still hold the COUNT query when they are
                 ' reached.
-                If SqlCmd.ExecuteScalar = 0 Then
+                If CInt(SqlCmd.ExecuteScalar) = 0 OrElse (CInt(SqlCmd.ExecuteScalar) = 1 AndAlso CountSameType(SqlCmd, MyRow("Type")) = 0) Then
                     '   INSERT 
                     SQLStr = "INSERT INTO tblEmployeesDailyTimeAttendances "
                     SQLStr += " ( EmployeeId, Name, LastName, WorkDate, Start, Finish, Type, Comments) "
@@ -145,17 +146,19 @@ Partial Public Class DataManagerHumanResources
                         ' decide which rows get widened to the new span.
                         SqlCmd.CommandText = " SELECT  MIN(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= @EmployeeId AND  WorkDate = @WorkDate AND Type= 0"
                         MinStart = SqlCmd.ExecuteScalar
-                        MinStart = Format(MinStart, "MM/dd/yyyy HH:mm")
+                        MinStart = New DateTime(MinStart.Year, MinStart.Month, MinStart.Day, MinStart.Hour, MinStart.Minute, 0)
 
                         SqlCmd.CommandText = " SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= @EmployeeId AND  WorkDate = @WorkDate AND Type= 0"
                         MaxFinish = SqlCmd.ExecuteScalar
-                        MaxFinish = Format(MaxFinish, "MM/dd/yyyy HH:mm")
+                        MaxFinish = New DateTime(MaxFinish.Year, MaxFinish.Month, MaxFinish.Day, MaxFinish.Hour, MaxFinish.Minute, 0)
 
 
                         ' @EmployeeId and @WorkDate are still in the collection from the top of
                         ' the loop. These two complete the parameter set for both UPDATEs.
                         SqlCmd.Parameters.AddWithValue("@Start", MyRow("Start"))
                         SqlCmd.Parameters.AddWithValue("@Finish", MyRow("Finish"))
+                        SqlCmd.Parameters.AddWithValue("@MinStart", MinStart)
+                        SqlCmd.Parameters.AddWithValue("@MaxFinish", MaxFinish)
 
                         SQLStr = " UPDATE tblEmployeesDailyTimeAttendances "
                         SQLStr += " SET "
@@ -163,8 +166,8 @@ Partial Public Class DataManagerHumanResources
                         SQLStr += " WHERE EmployeeId = @EmployeeId"
                         SQLStr += " AND WorkDate = @WorkDate"
                         ' Only rows whose Start equals that earliest Start are moved. The value is
-                        ' embedded as text from the DateTime's current-culture string conversion.
-                        SQLStr += " AND Start = '" & MinStart & "'"
+                        ' passed as a DateTime parameter.
+                        SQLStr += " AND Start = @MinStart"
                         SqlCmd.CommandText = SQLStr
                         SqlCmd.ExecuteNonQuery()
 
@@ -173,7 +176,7 @@ Partial Public Class DataManagerHumanResources
                         SQLStr += " Finish = @Finish"
                         SQLStr += " WHERE EmployeeId = @EmployeeId"
                         SQLStr += " AND WorkDate = @WorkDate"
-                        SQLStr += " AND Finish = '" & MaxFinish & "'"
+                        SQLStr += " AND Finish = @MaxFinish"
                         SqlCmd.CommandText = SQLStr
                         SqlCmd.ExecuteNonQuery()
 
@@ -189,17 +192,26 @@ Partial Public Class DataManagerHumanResources
             ' all.
             SqlTran.Commit()
         Catch ex As Exception
-            SqlTran.Rollback()
+            If SqlTran IsNot Nothing Then SqlTran.Rollback()
             Throw ex
         Finally
             SqlConn.Close()
-            SqlTran.Dispose()
+            If SqlTran IsNot Nothing Then SqlTran.Dispose()
             SqlCmd.Dispose()
             SqlConn.Dispose()
 
         End Try
 
     End Sub
+
+    Private Shared Function CountSameType(ByVal SqlCmd As SqlCommand, ByVal RowType As Object) As Integer
+        Dim CountText As String = SqlCmd.CommandText
+        SqlCmd.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= @EmployeeId AND  WorkDate = @WorkDate AND Type = @RowType"
+        SqlCmd.Parameters.AddWithValue("@RowType", RowType)
+        CountSameType = CInt(SqlCmd.ExecuteScalar)
+        SqlCmd.Parameters.RemoveAt("@RowType")
+        SqlCmd.CommandText = CountText
+    End Function
 
 
     ''' <summary>
