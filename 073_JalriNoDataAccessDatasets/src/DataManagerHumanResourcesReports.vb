@@ -19,6 +19,26 @@ Public Class DataManagerHumanResourcesReports
     End Sub
 #End Region
 
+    Private Shared Function SafeValueList(ByVal Value As String) As String
+        If Not Regex.IsMatch(Value, "^\s*('\w*'|-?\d+)(\s*,\s*('\w*'|-?\d+))*\s*$") Then Throw New ArgumentException("Invalid value list.")
+        Return Value
+    End Function
+
+    Private Shared Function SafeColumnList(ByVal Value As String) As String
+        If Not Regex.IsMatch(Value, "^\s*[\w\.\[\]]+(\s+(ASC|DESC))?(\s*,\s*[\w\.\[\]]+(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Invalid column list.")
+        Return Value
+    End Function
+
+    Private Shared Function SafeSortMode(ByVal Value As String) As String
+        If Value IsNot Nothing AndAlso Not Regex.IsMatch(Value, "^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Invalid sort mode.")
+        Return Value
+    End Function
+
+    Private Shared Function SafeExpressionList(ByVal Value As String) As String
+        If Regex.IsMatch(Regex.Replace(Value, "'[^']*'|""[^""]*""|\[[^\]]*\]", ""), "['"";]|--|/\*|\b(SELECT|FROM|INTO|INSERT|UPDATE|DELETE|MERGE|EXEC|EXECUTE|DROP|ALTER|CREATE|TRUNCATE|DECLARE|SET|WAITFOR|UNION|GRANT|REVOKE|DENY|SHUTDOWN|KILL|BACKUP|RESTORE|DBCC|BEGIN|COMMIT|ROLLBACK|USE|ENABLE|DISABLE|UPDATETEXT|WRITETEXT|BULK)\b", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Invalid column list.")
+        Return Value
+    End Function
+
 #Region "Absences"
     ''' <summary>
     ''' Return the absence types registered in a company from the tblAbsenceTypes table
@@ -54,7 +74,7 @@ Public Class DataManagerHumanResourcesReports
     Public Function GetAbsences(ByVal CompanyId As Integer, ByVal Columns As String, ByVal Departments As String, ByVal Absences As String, ByVal EmploymentStatus As String, ByVal EmployeeStatus As DataManagerHumanResources.EmployeeStatus, ByVal AbsenceStatus As DataManagerHumanResources.AbsenceStatus, ByVal DateFrom As String, ByVal DateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQLString As String
         Dim ds As DataTable
-        Dim SelectedColumns As String = Columns
+        Dim SelectedColumns As String = SafeColumnList(Columns)
         Dim GroupedColumns As String = Columns
         'Generate query
         SQLString = "SELECT " & SelectedColumns
@@ -63,9 +83,9 @@ Public Class DataManagerHumanResourcesReports
         'Add view
         SQLString &= " FROM qryAbsences WHERE CompanyId = " & CompanyId.ToString
         'Add filters
-        If Departments <> "-1" Then SQLString &= " AND DepartmentId IN (" & Departments & ")"
-        If Absences <> "-1" Then SQLString &= " AND AbsenceTypeId IN (" & Absences & ")"
-        If EmploymentStatus <> "-1" Then SQLString &= " AND EmploymentStatusId IN (" & EmploymentStatus & ")"
+        If Departments <> "-1" Then SQLString &= " AND DepartmentId IN (" & SafeValueList(Departments) & ")"
+        If Absences <> "-1" Then SQLString &= " AND AbsenceTypeId IN (" & SafeValueList(Absences) & ")"
+        If EmploymentStatus <> "-1" Then SQLString &= " AND EmploymentStatusId IN (" & SafeValueList(EmploymentStatus) & ")"
         'Add employee status
         Select Case EmployeeStatus
             Case DataManagerHumanResources.EmployeeStatus.Active
@@ -90,7 +110,7 @@ Public Class DataManagerHumanResourcesReports
         'Add aggregate clauses
         SQLString &= " GROUP BY " & GroupedColumns
         'Add order
-        SQLString &= " ORDER BY " & SortBy & " " & SortMode
+        SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         'Return data
         ds = Me.GetDataTable(SQLString)
         Return ds
@@ -121,11 +141,11 @@ Public Class DataManagerHumanResourcesReports
         SQLString &= " WHERE CompanyId = " & CompanyId.ToString
         SQLString &= " AND DateFrom BETWEEN '" & Replace(WeekFrom, "'", "''") & "' AND '" & Replace(WeekTo, "'", "''") & "'"
         'Add filters
-        If Departments <> "-1" Then SQLString &= " AND DepartmentId IN (" & Departments & ")"
-        If EmploymentStatus <> "-1" Then SQLString &= " AND EmploymentStatusId IN (" & EmploymentStatus & ")"
-        If Sex <> "-1" Then SQLString &= " AND Sex = " & Sex
+        If Departments <> "-1" Then SQLString &= " AND DepartmentId IN (" & SafeValueList(Departments) & ")"
+        If EmploymentStatus <> "-1" Then SQLString &= " AND EmploymentStatusId IN (" & SafeValueList(EmploymentStatus) & ")"
+        If Sex <> "-1" Then SQLString &= " AND Sex = " & SafeValueList(Sex)
         SQLString &= " GROUP BY Department, JobTitle, EmployeeId, FirstName, LastName, Sex"
-        SQLString &= " ORDER BY " & SortBy & " " & SortMode
+        SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         'Return data
         ds = Me.GetDataTable(SQLString)
         Return ds
@@ -192,7 +212,7 @@ Public Class DataManagerHumanResourcesReports
                 'Generate query
                 SQLString = "SELECT HoursWorked, RegularTime, OverTime, VacationHours FROM qryPayrollsHourly"
                 SQLString &= " WHERE EmployeeId = " & EmployeeId.ToString
-                SQLString &= " AND DateFrom = '" & CurrentDate.ToShortDateString & "'"
+                SQLString &= " AND DateFrom = '" & CurrentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 'Execute query
                 adapter = New SqlDataAdapter(SQLString, conn)
                 dtTemp = New System.Data.DataTable
@@ -240,28 +260,28 @@ Public Class DataManagerHumanResourcesReports
     Public Function GetPayrollsReport(ByVal Departments As String, ByVal EmploymentStatus As String, ByVal Sex As String, ByVal DateFrom As String, ByVal DateTo As String, ByVal QueryColumns As String, ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQLString As String
         'Generate query
-        SQLString = "SELECT " + QueryColumns
+        SQLString = "SELECT " + SafeExpressionList(QueryColumns)
         'Add view
         SQLString += " FROM qryPayrollsHourly "
         'Add required filter
         SQLString += " WHERE DateFrom BETWEEN '" & Replace(DateFrom, "'", "''") & " 00:00' AND '" & Replace(DateTo, "'", "''") & " 23:59' "
         'Add optionals filters
         If Departments <> "-1" Then
-            SQLString &= " AND DepartmentId IN (" & Departments & ")"
+            SQLString &= " AND DepartmentId IN (" & SafeValueList(Departments) & ")"
         End If
         If EmploymentStatus <> "-1" Then
-            SQLString &= " AND EmploymentStatusId IN (" & EmploymentStatus & ") "
+            SQLString &= " AND EmploymentStatusId IN (" & SafeValueList(EmploymentStatus) & ") "
         End If
         If Sex <> "-1" Then
-            SQLString &= " AND Sex IN(" & Sex & ")"
+            SQLString &= " AND Sex IN(" & SafeValueList(Sex) & ")"
         End If
         'Add groups
         If GroupByColumns <> "" Then
-            SQLString &= " GROUP BY " & GroupByColumns
+            SQLString &= " GROUP BY " & SafeColumnList(GroupByColumns)
         End If
         'Add order
         If SortBy <> "" Then
-            SQLString &= " ORDER BY " & SortBy & " " & SortMode
+            SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         End If
         'Return data
         Dim ds As DataTable = Me.GetDataTable(SQLString)
@@ -288,8 +308,9 @@ Public Class DataManagerHumanResourcesReports
     Public Function GetEmployeesDailyTimeAttendanceReports(ByVal EmployeeIds As String, ByVal DepartmentIds As String, ByVal DepartmentAreaIds As String, ByVal Type As Nullable(Of Integer), ByVal DateFrom As String, ByVal DateTo As String, ByVal ColumnsSelected As String, ByVal EmployeeStatusId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SqlString As String
 
+        If EmployeeIds <> "-1" Then SafeValueList(EmployeeIds)
         'add the select clause for the query
-        SqlString = "SELECT " + ColumnsSelected + ", SUM(WorkDuration) AS WorkDuration, SUM(BreakDuration) AS BreakDuration, SUM(Duration) AS Duration,  SUM(AmountEarned) AS AmountEarned "
+        SqlString = "SELECT " + SafeColumnList(ColumnsSelected) + ", SUM(WorkDuration) AS WorkDuration, SUM(BreakDuration) AS BreakDuration, SUM(Duration) AS Duration,  SUM(AmountEarned) AS AmountEarned "
 
         'add the view or table (from clause) for the query
         SqlString += " FROM qryEmployeeDailyTimeAttendances "
@@ -328,11 +349,11 @@ Public Class DataManagerHumanResourcesReports
         End If
         'add filter by Departments
         If DepartmentIds <> "-1" Then
-            SqlString += " AND DepartmentId IN (" + DepartmentIds + ")"
+            SqlString += " AND DepartmentId IN (" + SafeValueList(DepartmentIds) + ")"
         End If
         'add filter by Department Area
         If DepartmentAreaIds <> "-1" Then
-            SqlString += " AND DepartmentAreaId IN (" + DepartmentAreaIds + ")"
+            SqlString += " AND DepartmentAreaId IN (" + SafeValueList(DepartmentAreaIds) + ")"
         End If
 
         'add aggregate clauses
@@ -354,6 +375,8 @@ Public Class DataManagerHumanResourcesReports
 
         'add order
         If SortBy <> "" Then
+            SafeColumnList(SortBy)
+            SafeSortMode(SortMode)
             If SortBy = "Start" Then
                 SqlString = SqlString + " ORDER BY " & SortBy & " " & SortMode + ", Finish ASC "
             ElseIf SortBy = "Finish" Then
@@ -414,7 +437,7 @@ Public Class DataManagerHumanResourcesReports
             comm.CommandText = ""
 
         Catch ex As Exception
-            dt = Nothing
+            Throw
         Finally
             conn.Close()
             conn.Dispose()
@@ -447,7 +470,7 @@ Public Class DataManagerHumanResourcesReports
             comm.Parameters.Clear()
             comm.CommandText = ""
         Catch ex As Exception
-            dt = Nothing
+            Throw
         Finally
             conn.Close()
             conn.Dispose()
