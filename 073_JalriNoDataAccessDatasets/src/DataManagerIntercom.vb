@@ -199,17 +199,17 @@ Public MustInherit Class DataManagerIntercom
                 Query += CustomerId.ToString + ","
                 Query += CarrierId.ToString + ","
 
-                Query += FormatSqlString(DueDate) + ","
+                Query += FormatSqlString(DueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += WeekId.ToString + ","
                 Query += FormatSqlString(PONumber) + ","
                 Query += FormatSqlString(CutoffTime) + ","
                 Query += FormatSqlString(Comments) + ","
-                Query += FormatSqlString(DateCreated) + ","
+                Query += FormatSqlString(DateCreated.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += FormatSqlString(CreatedBy) + ","
                 Query += FormatSqlString(SalesPerson) + ","
                 Query += "0,"
                 Query += "0,"
-                Query += FormatSqlString(DateTransferred) + ","
+                Query += FormatSqlString(DateTransferred.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += FormatSqlString(_sourceCompany.Name) + ","
                 Query += FormatSqlString(_sourceCompany.Id) + ","
                 Query += OrderId.ToString + ","
@@ -349,22 +349,22 @@ Public MustInherit Class DataManagerIntercom
                 End With
             End If
 
+            Trans.Commit()
+
             'Source DB:
             ConSource.Open()
             CommSource.Connection = ConSource
             CommSource.CommandType = Data.CommandType.Text
 
-            Query = "UPDATE tblOrders SET DateTransferred = '" & DateTransferred.ToString & "'"
+            Query = "UPDATE tblOrders SET DateTransferred = '" & DateTransferred.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Query += ", SentTo = " + FormatSqlString(_destinationCompany.Name)
             Query += ", RelatedOrderId = " + OrderIdDest.ToString
             Query += " WHERE OrderId = " + OrderId.ToString
 
             CommSource.CommandText = Query
             CommSource.ExecuteNonQuery()
-
-            Trans.Commit()
         Catch ex As Exception
-            If Trans IsNot Nothing Then Trans.Rollback()
+            If Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
 
             With ExRes
                 .Done = False
@@ -426,8 +426,8 @@ Public MustInherit Class DataManagerIntercom
                 CType(DataRow("CarrierId"), Integer),
                 CType(DataRow("DueDate"), Date),
                 CType(DataRow("WeekId"), Integer),
-                CType(DataRow("PONumber"), String),
-                CType(DataRow("CutoffTime"), String),
+                If(DataRow("PONumber") Is System.DBNull.Value, "", CType(DataRow("PONumber"), String)),
+                If(DataRow("CutoffTime") Is System.DBNull.Value, "", CType(DataRow("CutoffTime"), String)),
                 0,
                 Comments,
                 CreatedBy,
