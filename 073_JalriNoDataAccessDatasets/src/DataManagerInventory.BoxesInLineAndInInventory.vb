@@ -116,7 +116,7 @@ Partial Public Class DataManagerInventory
             Throw ex
         Finally
             objConn.Close()
-            objTran.Dispose()
+            If objTran IsNot Nothing Then objTran.Dispose()
             objCmd.Dispose()
             objConn.Dispose()
         End Try
