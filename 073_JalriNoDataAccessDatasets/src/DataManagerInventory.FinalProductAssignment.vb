@@ -98,8 +98,8 @@ Partial Public Class DataManagerInventory
             Case "DueDate", "DateCreated"
                 Dim SafeParam As String = Replace(SearchParam, "'", "''")
                 ' SearchParam is taken as a bare day and the range spans it, e.g. "X" gives >=
-                ' 'X 00:00' AND <= 'X 23:59'.
-                sSQL &= " AND " & SearchField & " >= '" & SafeParam & " 00:00' AND " & SearchField & " <='" & SafeParam & " 23:59'"
+                ' 'X 00:00' AND < one day after 'X 00:00'.
+                sSQL &= " AND " & SearchField & " >= '" & SafeParam & " 00:00' AND " & SearchField & " < DATEADD(day, 1, '" & SafeParam & " 00:00')"
             Case Else
                 ' The column name is bracket-quoted and the value is sent as a parameter.
                 sSQL &= " AND " & QuoteColumnName(SearchField) & " = @SearchParam"
