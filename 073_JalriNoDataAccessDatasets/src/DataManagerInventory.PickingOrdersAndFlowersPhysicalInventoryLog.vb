@@ -92,6 +92,8 @@ Partial Public Class DataManagerInventory
             If CarrierIDs <> "-1" Then SQL = SQL & " AND CarrierId IN (" & ToIdList(CarrierIDs) & ") "
         End If
 
+        If Not String.IsNullOrEmpty(SortBy) Then SQL = SQL & " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortDirection(SortMode)
+
         Return GetDataTable(SQL)
     End Function
 
@@ -143,7 +145,7 @@ Partial Public Class DataManagerInventory
             End If
         End If
 
-        SQL = SQL & " ORDER BY " & SortBy & " " & SortMode
+        SQL = SQL & " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortMode
 
         Return GetDataTable(SQL)
     End Function
@@ -258,13 +260,19 @@ Partial Public Class DataManagerInventory
         Dim PhysicalInventoryId As Integer = CInt(GetNextID("tblFlowersPhysicalInventories", "PhysicalInventoryId"))
         Dim OK As Boolean = False
         SQLConn.Open()
-        SQLCmd.Connection = SQLConn
-        SQLCmd.CommandText = "SELECT PhysicalInventoryId FROM tblFlowersPhysicalInventories WHERE ZoneId = " & ZoneId.ToString & " AND FinishedDate IS NULL "
-        Dim obj As Object = SQLCmd.ExecuteScalar
+        Try
+            SQLCmd.Connection = SQLConn
+            SQLCmd.CommandText = "SELECT PhysicalInventoryId FROM tblFlowersPhysicalInventories WHERE ZoneId = " & ZoneId.ToString & " AND FinishedDate IS NULL "
+            Dim obj As Object = SQLCmd.ExecuteScalar
 
-        If ( Not obj Is Nothing) Then
-            Throw New Exception("The zone '" + GetFlowerStorageZone(ZoneId).Rows(0).Item("Name") + "' has already a active physical inventory")
-        End If
+            If ( Not obj Is Nothing) Then
+                Throw New Exception("The zone '" + GetFlowerStorageZone(ZoneId).Rows(0).Item("Name") + "' has already a active physical inventory")
+            End If
+        Catch ex As Exception
+            SQLConn.Close()
+            SQLCmd.Dispose()
+            Throw
+        End Try
 
         SQLCmd.CommandText = " INSERT INTO tblFlowersPhysicalInventories (PhysicalInventoryId, ZoneId, StartDate, StartedBy, BoxesOver, BoxesLost) " & _
             " VALUES( " & _
