@@ -362,8 +362,7 @@ Partial Public Class DataManagerInventory
         If boxesToExclude.Length > 0 Then
             boxesToExclude = boxesToExclude.Remove(boxesToExclude.Length - 1, 1)
         End If
-        ' The resolved id only decides whether to search at all; the query itself filters on
-        ' the BoxID text passed in.
+        ' The resolved id decides whether to search at all, and the query filters on it.
         iBoxId = oDBManagerSupplyChain.GetBoxIdFromIdentifier(BoxID.ToString())
 
 
@@ -372,7 +371,7 @@ Partial Public Class DataManagerInventory
             If iBoxId.HasValue Then
                 sSQL = "SELECT TOP 1 *  FROM qryProductsInventory " + _
                            " WHERE InPhysicalInventory = 1" +
-                           IIf(BoxIdsToExclude.Count > 0, " AND  BoxID NOT IN(" + boxesToExclude + ")", "") +
+                           IIf(boxesToExclude.Length > 0, " AND  BoxID NOT IN(" + boxesToExclude + ")", "") +
                            " AND  DateCreated  < (SELECT DATEADD(HOUR,-16,DateCreated) FROM qryProductsInventory WHERE BoxID = @BoxID) " +
                            " AND  RecipeId =  " +
                            " (SELECT  RecipeId FROM qryProductsInventory WHERE BoxID = @BoxID)" +
@@ -381,7 +380,7 @@ Partial Public Class DataManagerInventory
                 Return Nothing
             End If
             Dim cmdOlder As New SqlCommand(sSQL)
-            cmdOlder.Parameters.AddWithValue("@BoxID", BoxID)
+            cmdOlder.Parameters.AddWithValue("@BoxID", iBoxId.Value)
             oDt = GetDataTableFromCommand(cmdOlder)
 
             If oDt.Rows.Count > 0 Then
@@ -479,9 +478,9 @@ Partial Public Class DataManagerInventory
             End If
 
         Catch ex As Exception
-            ' Any error is reported as False, so False means either no inventory box uses the
-            ' batch or the count failed.
-            ret = False
+            ' Any error is passed on to the caller, so False means no inventory box uses the
+            ' batch.
+            Throw
         Finally
             con.Close()
             con.Dispose()
@@ -528,7 +527,7 @@ Partial Public Class DataManagerInventory
                         ' Cleared before and after because AddIdListParameters numbers from
                         ' zero, and the same command is reused for every box in the loop.
                         cmd.Parameters.Clear()
-                        sSQL += " AND BoxId IN (" + AddIdListParameters(cmd, BoxIds, "BoxId") + ")"
+                        sSQL += " AND BoxId IN (" + AddIdListParameters(cmd, inventoryitemId.Value.ToString(), "BoxId") + ")"
                         cmd.CommandText = sSQL
                         cmd.ExecuteNonQuery()
                         cmd.Parameters.Clear()
