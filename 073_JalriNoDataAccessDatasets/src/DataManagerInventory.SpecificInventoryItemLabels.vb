@@ -53,7 +53,7 @@ Partial Public Class DataManagerInventory
 
               ' The date is sent as literal text, which the database parses. Seconds are
               ' dropped.
-              sql &= " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+              sql &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
               ' Both counters grow relative to their stored values, so repeated prints add up
               ' instead of overwriting each other. Boxes = 0 still runs this update and stamps
               ' the date, but creates no boxes.
@@ -255,11 +255,11 @@ Partial Public Class DataManagerInventory
 
               tr.Commit()
           Catch ex As Exception
-              tr.Rollback()
+              If tr IsNot Nothing Then tr.Rollback()
               Throw ex
           Finally
               cn.Close()
-              tr.Dispose()
+              If tr IsNot Nothing Then tr.Dispose()
               cm.Dispose()
               cn.Dispose()
           End Try
