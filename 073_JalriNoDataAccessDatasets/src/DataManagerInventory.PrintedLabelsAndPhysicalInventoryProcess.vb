@@ -51,7 +51,7 @@ Partial Public Class DataManagerInventory
                     trn.Commit()
 
                 Catch ex As Exception
-                    trn.Rollback()
+                    If trn IsNot Nothing Then trn.Rollback()
                     Throw
                 End Try
             End Using
@@ -109,11 +109,11 @@ Partial Public Class DataManagerInventory
 
                 Trn.Commit()
             Catch ex As Exception
-                Trn.Rollback()
+                If Trn IsNot Nothing Then Trn.Rollback()
                 Throw ex
             Finally
                 Conn.Close()
-                Trn.Dispose()
+                If Trn IsNot Nothing Then Trn.Dispose()
                 Cmd.Dispose()
                 Conn.Dispose()
             End Try
