@@ -291,16 +291,8 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
     If sScript <> "" Then
       sbPrintScript.Clear()
 
-      sProduct = CStr(drBox("Flower")).Trim.ToUpper & " " & CStr(drBox("Color")).Trim.ToUpper
-      sProduct &= " " & CStr(drBox("Grade")).Trim.ToUpper & " " & CStr(drBox("Variety")).Trim.ToUpper
-      sProduct = sProduct.Replace("  ", " ").Trim
-
       sScript = sScript.Replace("<PONumber>", Format("", "#000000"))
       sScript = sScript.Replace("<DatePrinted>", Format(DateTime.Today, "MM/dd/yy"))
-      sScript = sScript.Replace("<Product>", sProduct)
-      sScript = sScript.Replace("<BoxCode>", CStr(drBox("BoxCode")).Trim)
-      sScript = sScript.Replace("<Pack>", CStr(drBox("Pack")))
-      sScript = sScript.Replace("<Quantity>", CStr(drBox("Stems")))
       sScript = sScript.Replace("<UoM>", "Stems")
       sScript = sScript.Replace("<VendorCode>", "")
       ' This replaces only the exact text "<Order> <Customer>". The two placeholders are not
@@ -309,8 +301,16 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
       sScript = sScript.Replace("<Line>", "")
 
       For Each drBox In dtBoxes.Rows
+        sProduct = CStr(drBox("Flower")).Trim.ToUpper & " " & CStr(drBox("Color")).Trim.ToUpper
+        sProduct &= " " & CStr(drBox("Grade")).Trim.ToUpper & " " & CStr(drBox("Variety")).Trim.ToUpper
+        sProduct = sProduct.Replace("  ", " ").Trim
+
+        Dim sBoxScript As String = sScript.Replace("<Product>", sProduct)
+        sBoxScript = sBoxScript.Replace("<BoxCode>", CStr(drBox("BoxCode")).Trim)
+        sBoxScript = sBoxScript.Replace("<Pack>", CStr(drBox("Pack")))
+        sBoxScript = sBoxScript.Replace("<Quantity>", CStr(drBox("Stems")))
         ' Box ids are padded to ten digits. Example: 1234 becomes "0000001234".
-        sbPrintScript.Append(sScript.Replace("<BoxId>", Format(drBox("BoxId"), "#0000000000")))
+        sbPrintScript.Append(sBoxScript.Replace("<BoxId>", Format(drBox("BoxId"), "#0000000000")))
       Next
 
     End If
@@ -364,7 +364,7 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
       ' The counter is raised to the highest numeric identifier created within 3 days of the
       ' newest item. Because both updates only ever raise a setting, a stored value that is
       ' already ahead is kept.
-      sb.Append(" DECLARE @BoxIdentifierCounter BIGINT = (SELECT ISNULL(MAX(CASE WHEN ISNUMERIC(Identifier) = 1 THEN CONVERT(INT, Identifier) ELSE NULL END), 1) from tblInventoryItems WHERE DateCreated >= @MaxDateCreated)")
+      sb.Append(" DECLARE @BoxIdentifierCounter BIGINT = (SELECT ISNULL(MAX(CASE WHEN ISNUMERIC(Identifier) = 1 THEN CONVERT(BIGINT, Identifier) ELSE NULL END), 1) from tblInventoryItems WHERE DateCreated >= @MaxDateCreated)")
       sb.Append(" DECLARE @FlowersInventoryBoxId INT = (SELECT ISNULL(MAX(BoxId), 1) from tblFlowersInventory)")
       sb.Append(" UPDATE [Settings.Inventory] SET BoxIdentifierCounter = @BoxIdentifierCounter ")
       sb.Append(" WHERE Id = 0 AND (BoxIdentifierCounter < @BoxIdentifierCounter); ")
