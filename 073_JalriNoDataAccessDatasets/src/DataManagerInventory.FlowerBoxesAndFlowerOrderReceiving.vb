@@ -136,6 +136,9 @@ Partial Public Class DataManagerInventory
             ' more commands. A SqlConnection allows only one open reader unless multiple
             ' active result sets are enabled.
             adoReader.Close()
+            If BoxId = "" Then
+                adoConnMaintenance.Dispose()
+            End If
 
         Else
             BoxId = ""
@@ -479,7 +482,7 @@ Partial Public Class DataManagerInventory
         Dim intPOLineIdOld As Integer
         ' All queries embed this one value, so every age is measured against the same instant
         ' on the application server's clock.
-        Dim CurrentDate As String = DateTime.Now.ToString
+        Dim CurrentDate As String = DateTime.Now.ToString("yyyy-MM-dd'T'HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         Dim ValueReturn As New ArrayList
 
         ' DATEDIFF(day) counts midnight boundaries, not elapsed hours. A box created at 23:00
@@ -688,11 +691,11 @@ Partial Public Class DataManagerInventory
             adoTransaction.Commit()
             Return True
         Catch
-            adoTransaction.Rollback()
+            If adoTransaction IsNot Nothing Then adoTransaction.Rollback()
             Return False
         Finally
             adoConnection.Close()
-            adoTransaction.Dispose()
+            If adoTransaction IsNot Nothing Then adoTransaction.Dispose()
             adoCommand.Dispose()
             adoConnection.Dispose()
         End Try
