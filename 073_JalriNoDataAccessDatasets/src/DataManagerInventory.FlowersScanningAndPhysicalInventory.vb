@@ -421,7 +421,9 @@ Partial Public Class DataManagerInventory
                 transaction.Commit()
             End If
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then
+                transaction.Rollback()
+            End If
             Throw ex
         Finally
             If cn.State = ConnectionState.Open Then
@@ -516,7 +518,7 @@ Partial Public Class DataManagerInventory
             sbCommand.Append("WHERE FinishedDate IS NULL AND ZoneId = ").Append(ZoneId.ToString).Append(" ")
             sbCommand.Append("ORDER BY PhysicalInventoryId DESC")
             cmd.CommandText = sbCommand.ToString
-            PhysicalInventoryId = CInt(cmd.ExecuteScalar())
+            PhysicalInventoryId = CInt(If(cmd.ExecuteScalar(), -1))
             ' With no open count nothing is written, yet the transaction commits and True is
             ' returned.
             If Not PhysicalInventoryId = -1 Then
@@ -546,7 +548,9 @@ Partial Public Class DataManagerInventory
             transaction.Commit()
         Catch ex As Exception
             Result = False
-            transaction.Rollback()
+            If transaction IsNot Nothing Then
+                transaction.Rollback()
+            End If
             Throw ex
         Finally
             If cn.State = ConnectionState.Open Then
@@ -695,7 +699,7 @@ Partial Public Class DataManagerInventory
             End If
 
             cmd.CommandText = " INSERT INTO tblFlowersPhysicalInventories (PhysicalInventoryId, ZoneId, StartDate, StartedBy, BoxesOver, BoxesLost,FlowerTypeId) " & _
-                " VALUES( " & physicalInventoryId.ToString & "," & ZoneId.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & DataManagerCommon.FormatSQLString(StartedBy) & "," & boxesMissed.ToString & "," & boxesOver.ToString & ","
+                " VALUES( " & physicalInventoryId.ToString & "," & ZoneId.ToString & ",dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())," & DataManagerCommon.FormatSQLString(StartedBy) & "," & boxesOver.ToString & "," & boxesMissed.ToString & ","
             If flowerTypeId = -1 Then
                 ' A NULL FlowerTypeId makes this a count for the whole zone.
                 cmd.CommandText &= "NULL)"
