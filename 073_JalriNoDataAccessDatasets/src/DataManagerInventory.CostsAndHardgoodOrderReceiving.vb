@@ -264,9 +264,9 @@ Partial Public Class DataManagerInventory
                             reader = command.ExecuteReader()
                             While reader.Read()
                                 fProductCost += row("Quantity") * reader("Stems") * GetFlowerAverageCost(CompanyId, reader("TypeId"), reader("GradeId"), reader("ColorId"), DateOutFrom, DateOutTo)
-                                fTotalQuantity += row("Quantity")
                             End While
                             reader.Close()
+                            fTotalQuantity += row("Quantity")
                         Next
                         If fTotalQuantity > 0 Then
                             fProductCost /= fTotalQuantity
@@ -442,11 +442,11 @@ Partial Public Class DataManagerInventory
             bResult = True
         Catch
             ' The exception is discarded here, and the caller only sees False.
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             bResult = False
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
@@ -573,12 +573,12 @@ Partial Public Class DataManagerInventory
             transaction.Commit()
             bResult = True
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             bResult = False
             Throw ex
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
