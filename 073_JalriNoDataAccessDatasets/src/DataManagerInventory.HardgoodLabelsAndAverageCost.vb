@@ -160,9 +160,9 @@ Partial Public Class DataManagerInventory
                         sContent = sContent.Replace("<Order>", "")
                         sContent = sContent.Replace("<Customer>", CStr(drProduct("Customer")).Trim.ToUpper)
                     Else
-                        ' This matches only when the template has <Order> and <Customer> separated
-                        ' by exactly one space.
                         sContent = sContent.Replace("<Order> <Customer>", "OPEN INVENTORY")
+                        sContent = sContent.Replace("<Order>", "")
+                        sContent = sContent.Replace("<Customer>", "OPEN INVENTORY")
                     End If
                 End If
                 sContent = sContent.Replace("<Line>", Format(CInt(Right(CStr(drProduct("POLineId")), 4)), "#0000"))
@@ -388,11 +388,15 @@ Partial Public Class DataManagerInventory
 
             Success = True
         Catch ex As Exception
-            objTran.Rollback()
+            If (objTran IsNot Nothing) Then
+                objTran.Rollback()
+            End If
             Success = False
         Finally
             objConn.Close()
-            objTran.Dispose()
+            If (objTran IsNot Nothing) Then
+                objTran.Dispose()
+            End If
             objCmd.Dispose()
             objConn.Dispose()
         End Try
@@ -420,17 +424,20 @@ Partial Public Class DataManagerInventory
         Try
             objConn.Open()
             objTran = objConn.BeginTransaction()
+            objCmd.Connection = objConn
+            objCmd.CommandType = CommandType.Text
+            objCmd.Transaction = objTran
+
             drHardgoodsSettings = DataManagerSettings.GetInventorySettings
             Dim BoxId As Integer
-            BoxId = CInt(drHardgoodsSettings("HardgoodsInventoryBoxId"))
+            ' The counter is read inside the transaction with an update lock, so a concurrent
+            ' registration waits until this one commits or rolls back.
+            objCmd.CommandText = "SELECT HardgoodsInventoryBoxId FROM [Settings.Inventory] WITH (UPDLOCK) WHERE Id = 0"
+            BoxId = CInt(objCmd.ExecuteScalar())
 
             ' The counter holds the last used id, so new ids start one above it. With a counter of
             ' 1000 and 3 boxes, the ids are 1001, 1002 and 1003.
             BoxId = BoxId + 1
-
-            objCmd.Connection = objConn
-            objCmd.CommandType = CommandType.Text
-            objCmd.Transaction = objTran
 
             For i = 1 To Boxes
                 sqlCmd = "INSERT INTO tblHardgoodsInventory "
@@ -482,7 +489,9 @@ Partial Public Class DataManagerInventory
             Throw ex
         Finally
             objConn.Close()
-            objTran.Dispose()
+            If (objTran IsNot Nothing) Then
+                objTran.Dispose()
+            End If
             objCmd.Dispose()
             objConn.Dispose()
         End Try
@@ -523,22 +532,22 @@ Partial Public Class DataManagerInventory
         End If
 
         If HardgoodType = "Sleeve" Then
-            Sql = " UPDATE tblSleeves SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblSleeves SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE SleeveId = " & HardgoodId.ToString
         ElseIf HardgoodType = "Container" Then
-            Sql = " UPDATE tblContainers SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblContainers SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE ContainerId = " & HardgoodId.ToString
         ElseIf HardgoodType = "Pick" Then
-            Sql = " UPDATE tblPicks SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblPicks SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE PickId = " & HardgoodId.ToString
         ElseIf HardgoodType = "Candle" Then
-            Sql = " UPDATE tblCandles SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblCandles SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE CandleId = " & HardgoodId.ToString
         ElseIf HardgoodType = "Cardboard" Then
-            Sql = " UPDATE tblCardboards SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblCardboards SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE CardboardId = " & HardgoodId.ToString
         ElseIf HardgoodType = "Other" Then
-            Sql = " UPDATE tblHardgoods SET AverageCost = " & NewAverageCost.ToString
+            Sql = " UPDATE tblHardgoods SET AverageCost = " & NewAverageCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql = Sql & " WHERE HardgoodId = " & HardgoodId.ToString
         End If
         Command.CommandText = Sql
