@@ -32,7 +32,7 @@ Partial Public Class DataManagerInventory
         SQL = SQL & " WHERE CompanyId = " & CompanyId.ToString
         SQL = SQL & " AND DumpingReasonId = 0"
         If Type <> "-1" Then
-            SQL = SQL & " AND RTRIM(Type) = " & Type
+            SQL = SQL & " AND RTRIM(Type) = '" & Type.Replace("'", "''") & "'"
         End If
         SQL = SQL & " GROUP BY CompanyId, BoxId, InvoiceId, Customer, Name, Type"
         SQL = SQL & " HAVING SUM(Units)>0"
@@ -91,11 +91,11 @@ Partial Public Class DataManagerInventory
             Transaction.Commit()
             Result = True
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Result = False
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
@@ -211,10 +211,11 @@ Partial Public Class DataManagerInventory
             Next
 
         Catch
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
+            Throw
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
@@ -272,7 +273,7 @@ Partial Public Class DataManagerInventory
 
             'Delete associate box relations
             SQL = "DELETE FROM tblHardgoodUnitsTracking"
-            SQL = SQL & " WHERE BoxId IN (SELECT BoxId FROM tblHardgoodsInventory WHERE CompanyId = 0 AND POLineId IN (" & POLineIdList & "))"
+            SQL = SQL & " WHERE BoxId IN (SELECT BoxId FROM tblHardgoodsInventory WHERE CompanyId = " & CompanyId.ToString & " AND POLineId IN (" & POLineIdList & "))"
             SQL = SQL & " And CompanyId = " & CompanyId.ToString
 
             Command.CommandText = SQL
