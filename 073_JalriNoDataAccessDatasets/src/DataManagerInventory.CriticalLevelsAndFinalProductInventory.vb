@@ -112,12 +112,16 @@ Partial Public Class DataManagerInventory
 
         Catch ex As Exception
             ' Any failure is rolled back and reported as False. The caller gets no exception.
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then
+                oTrans.Rollback()
+            End If
 
             bResult = False
         Finally
             oConn.Close()
-            oTrans.Dispose()
+            If oTrans IsNot Nothing Then
+                oTrans.Dispose()
+            End If
             oCmd.Dispose()
             oConn.Dispose()
         End Try
@@ -413,7 +417,7 @@ Partial Public Class DataManagerInventory
             oCommand = New SqlCommand(sSQL, oConn)
 
             SingleDate = oCommand.ExecuteScalar
-            If SingleDate Is DBNull.Value Then
+            If SingleDate Is Nothing OrElse SingleDate Is DBNull.Value Then
                 bResult = False
             Else
 
