@@ -61,11 +61,11 @@ Partial Public Class DataManagerInventory
 
 		Catch ex As Exception
 			Throw ex
+		Finally
+			myConnection.Close()
+			myCommand.Dispose()
+			myConnection.Dispose()
 		End Try
-
-		myConnection.Close()
-		myCommand.Dispose()
-		myConnection.Dispose()
 
 	End Sub
 
@@ -163,26 +163,28 @@ Partial Public Class DataManagerInventory
             strSQL &= Boxes.ToString & ","
             strSQL &= Stems.ToString & ","
             strSQL &= Bunches.ToString & ","
-            strSQL &= Amount.ToString & ","
+            strSQL &= Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             strSQL &= "@StartedBy"
             myCommand.Parameters.AddWithValue("@StartedBy", If(User, ""))
             strSQL &= ")"
 
-            myConnection.Open()
+            Try
+                myConnection.Open()
 
-            myCommand.CommandText = strSQL
-            myCommand.Connection = myConnection
+                myCommand.CommandText = strSQL
+                myCommand.Connection = myConnection
 
-            ' Any result other than exactly one inserted row is reported as -1.
-            If myCommand.ExecuteNonQuery = 1 Then
-            Else
-                PhysicalInventoryId = -1
-            End If
+                ' Any result other than exactly one inserted row is reported as -1.
+                If myCommand.ExecuteNonQuery = 1 Then
+                Else
+                    PhysicalInventoryId = -1
+                End If
+            Finally
+                myConnection.Close()
 
-            myConnection.Close()
-
-            myCommand.Dispose()
-            myConnection.Dispose()
+                myCommand.Dispose()
+                myConnection.Dispose()
+            End Try
         End If
 
         Return PhysicalInventoryId
@@ -228,17 +230,25 @@ Partial Public Class DataManagerInventory
 
             ' Triggers on tblFinalProductInventory are switched off only around this one UPDATE
             ' and back on in the same batch, so resetting InPhysicalInventory does not fire them.
+            ' The batch runs in one transaction, so other sessions wait for it and a batch that
+            ' does not complete rolls back with the triggers enabled.
             ' Keep any new statement for this table between the two ALTERs only if it should skip
             ' the triggers too.
-            strSQL = " ALTER TABLE tblFinalProductInventory DISABLE TRIGGER ALL "
+            strSQL = " SET XACT_ABORT ON; BEGIN TRANSACTION; "
+            strSQL &= " ALTER TABLE tblFinalProductInventory DISABLE TRIGGER ALL "
             strSQL &= " UPDATE tblFinalProductInventory SET InPhysicalInventory = NULL "
             strSQL &= " WHERE CompanyId = " & CompanyId.ToString
             strSQL &= " AND InPhysicalInventory = 1"
             strSQL &= " AND Status = " & Status.ToString
-            ' When CustomerId is -1, or no work orders match the customer, no WorkOrderId filter
-            ' is added and every counted box of the company and zone is reset.
-            If WorkOrderIdsString <> "" Then strSQL &= " AND WorkOrderId IN (" & WorkOrderIdsString & ")"
+            ' When CustomerId is -1, no WorkOrderId filter is added and every counted box of the
+            ' company and zone is reset. When no work orders match the customer, no box is reset.
+            If WorkOrderIdsString <> "" Then
+                strSQL &= " AND WorkOrderId IN (" & WorkOrderIdsString & ")"
+            ElseIf CustomerId <> -1 Then
+                strSQL &= " AND 1 = 0"
+            End If
             strSQL &= " ALTER TABLE tblFinalProductInventory ENABLE TRIGGER ALL "
+            strSQL &= " COMMIT TRANSACTION; "
 
             myCommand.CommandText = strSQL
 
@@ -246,12 +256,12 @@ Partial Public Class DataManagerInventory
 
         Catch ex As Exception
             Throw ex
+        Finally
+            myConnection.Close()
+
+            myCommand.Dispose()
+            myConnection.Dispose()
         End Try
-
-        myConnection.Close()
-
-        myCommand.Dispose()
-        myConnection.Dispose()
 
     End Sub
 
@@ -285,7 +295,7 @@ Partial Public Class DataManagerInventory
         strSQL &= " FinalBoxes = " & Boxes.ToString & ","
         strSQL &= " FinalStems = " & Stems.ToString & ","
         strSQL &= " FinalBunches = " & Bunches.ToString & ","
-        strSQL &= " FinalAmount = " & Amount.ToString & ","
+        strSQL &= " FinalAmount = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         strSQL &= " FinishedBy = @FinishedBy"
         myCommand.Parameters.AddWithValue("@FinishedBy", If(User, ""))
         ' The FinishedDate IS NULL guard keeps an already closed inventory from being overwritten.
@@ -294,20 +304,22 @@ Partial Public Class DataManagerInventory
         strSQL &= " FinishedDate IS NULL "
 
 
-        myConnection.Open()
-        myCommand.CommandText = strSQL
-        myCommand.Connection = myConnection
+        Try
+            myConnection.Open()
+            myCommand.CommandText = strSQL
+            myCommand.Connection = myConnection
 
-        If myCommand.ExecuteNonQuery = 1 Then
-            ok = True
-        Else
-            ok = False
-        End If
+            If myCommand.ExecuteNonQuery = 1 Then
+                ok = True
+            Else
+                ok = False
+            End If
+        Finally
+            myConnection.Close()
 
-        myConnection.Close()
-
-        myCommand.Dispose()
-        myConnection.Dispose()
+            myCommand.Dispose()
+            myConnection.Dispose()
+        End Try
 
 
         Return ok
@@ -694,11 +706,11 @@ Partial Public Class DataManagerInventory
             myTransaction.Commit()
 
         Catch ex As Exception
-            myTransaction.Rollback()
+            If myTransaction IsNot Nothing Then myTransaction.Rollback()
             Throw
         Finally
             myConnection.Close()
-            myTransaction.Dispose()
+            If myTransaction IsNot Nothing Then myTransaction.Dispose()
             myCommand.Dispose()
             myConnection.Dispose()
         End Try
@@ -732,7 +744,8 @@ Partial Public Class DataManagerInventory
 			' An unset Date (New Date) means no date was given, and the server time is used
 			' instead.
 			If DateOut <> New Date Then
-				sSQL += " DateOut = '" & DateOut.ToString & "',"
+				sSQL += " DateOut = @DateOut,"
+				cmd.Parameters.AddWithValue("@DateOut", DateOut)
 			Else
 				sSQL += " DateOut = GETDATE(),"
 			End If
