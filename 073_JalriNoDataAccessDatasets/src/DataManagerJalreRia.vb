@@ -35,9 +35,10 @@ Public Class DataManagerJalreRia
             ' gives Nothing, which is returned as it is.
             strColorCode = Command.ExecuteScalar()
 
-        Catch
-            ' Every exception, from Open to the query, ends here. A caller gets the same empty
-            ' string for a failure as for an empty stored code.
+        Catch ex As InvalidCastException
+            ' Only a stored NULL code, which cannot become a String, ends here, so a caller gets
+            ' the same empty string for it as for an empty stored code. Any other failure, from
+            ' Open to the query, reaches the caller.
             strColorCode = ""
 
         Finally
@@ -72,7 +73,7 @@ Public Class DataManagerJalreRia
 
             strFlowerCode = Command.ExecuteScalar()
 
-        Catch
+        Catch ex As InvalidCastException
             strFlowerCode = ""
 
         Finally
@@ -105,7 +106,7 @@ Public Class DataManagerJalreRia
 
             strCode = Command.ExecuteScalar()
 
-        Catch
+        Catch ex As InvalidCastException
             strCode = ""
 
         Finally
