@@ -168,15 +168,19 @@ Public Class DataManagerPostHarvestReports
         Dim StoredProcedureName As String = "[dbo].[GetPackingReport]"
 
         ' Optional filters default to an empty string, which is sent as is rather than as NULL.
-        Return GetDataTableInStoredProcedure(StoredProcedureName,
-                                         New SqlClient.SqlParameter("@FechaIni", DateFrom),
+        ' The scanning employees go to the procedure only when the caller gives some.
+        Dim Parameters As SqlClient.SqlParameter() = {New SqlClient.SqlParameter("@FechaIni", DateFrom),
                                          New SqlClient.SqlParameter("@FechaFin", DateTo),
                                          New SqlClient.SqlParameter("@ReportType", ReportType),
                                          New SqlClient.SqlParameter("@StandarCode", StandarCode),
                                          New SqlClient.SqlParameter("@CodeType", CodeType),
                                          New SqlClient.SqlParameter("@EmployeeId", EmployeeId),
                                          New SqlClient.SqlParameter("@BoxCode", BoxCode),
-                                         New SqlClient.SqlParameter("@FlowerType", FlowerType))
+                                         New SqlClient.SqlParameter("@FlowerType", FlowerType)}
+        If ScanningEmployeeIds <> "" Then
+            Parameters = Parameters.Concat({New SqlClient.SqlParameter("@ScanningEmployeeIds", ScanningEmployeeIds)}).ToArray()
+        End If
+        Return GetDataTableInStoredProcedure(StoredProcedureName, Parameters)
     End Function
 
     Public Function GetFlowersInventoryLineReturnsReportByProcedure(ByVal DateFrom As String, ByRef DateTo As String, ReportType As Integer, Optional StandarCode As String = "", Optional CodeType As String = "", Optional EmployeeId As String = "", Optional FlowerType As String = "", Optional BoxCode As String = "", Optional ScanningEmployeeIds As String = "") As DataTable
@@ -342,7 +346,7 @@ Public Class DataManagerPostHarvestReports
         SQLText += " ) SELECT Flower, Block, HourCreated, GroupTime, MinuteMin, SUM(Boxes) AS Boxes, BoxType FROM qryData "
         SQLText += " WHERE BoxType = 2 "
         SQLText += " GROUP BY Flower, Block, HourCreated, GroupTime, MinuteMin, BoxType "
-        SQLText += " UNION ALL SELECT Flower, 'Total' AS Block, HourCreated, GroupTime, MinuteMin, SUM(Boxes) AS Boxes, BoxType  FROM qryData WHERE BoxType = 2 GROUP BY Flower, Block, HourCreated, GroupTime, MinuteMin, BoxType  "
+        SQLText += " UNION ALL SELECT Flower, 'Total' AS Block, HourCreated, GroupTime, MinuteMin, SUM(Boxes) AS Boxes, BoxType  FROM qryData WHERE BoxType = 2 GROUP BY Flower, HourCreated, GroupTime, MinuteMin, BoxType  "
         ' ORDER BY applies to the whole UNION ALL. Rows labelled 'Total' therefore sort by string
         ' value among the block codes.
         SQLText += " ORDER BY Flower, Block, HourCreated, GroupTime"
@@ -616,7 +620,7 @@ Public Class DataManagerPostHarvestReports
         ' VarietyId and ColorId, which are all grouped.
         groupByColumns = groupByColumns.Replace("DaysInInventory", "tblFinalProductInventory.DateCreated")
         groupByColumns = groupByColumns.Replace("DateCreatedInventory", "tblFinalProductInventory.DateCreated")
-        groupByColumns = groupByColumns.Replace("FlowerExpirationDate", "TypeId,VarietyId,ColorId")
+        groupByColumns = groupByColumns.Replace("FlowerExpirationDate", "TypeId,VarietyId,ColorId,tblFinalProductInventory.DateCreated")
         groupByColumns = groupByColumns.Replace("BoxId", "tblFinalProductInventory.BoxId")
         groupByColumns = groupByColumns.Replace("StemsPerBunch", "tblOrderLines.StemsPerBunch")
         groupByColumns = groupByColumns.Replace("BunchesPerBox", "tblOrderLines.Pack")
@@ -669,7 +673,7 @@ Public Class DataManagerPostHarvestReports
         columns = columns.Replace("Variety", "qryProductBoxesExplosion.FlowerVariety AS Variety")
         columns = columns.Replace("Grade", "qryProductBoxesExplosion.FlowerGrade AS Grade")
 
-        columns = columns.Replace("DaysInInventory", "DATEDIFF(day, tblFinalProductInventory.DateCreated, dbo.GetDateApplyingOffsetTimeZone(GETUTCDATE())) AS DaysInInventory")
+        columns = columns.Replace("DaysInInventory", "DATEDIFF(day, tblFinalProductInventory.DateCreated, dbo.GetDateApplyingOffsetTimeZone(DATEADD(minute, 1439, '" & SafeDateText(dateTo) & "'))) AS DaysInInventory")
         columns = columns.Replace("DateCreatedInventory", "CONVERT(VARCHAR,CONVERT(date,tblFinalProductInventory.DateCreated)) AS DateCreated")
         columns = columns.Replace("FlowerExpirationDate", "CONVERT(VARCHAR,CONVERT(date,dbo.GetFlowerExpirationDate(TypeId,VarietyId,ColorId,'Guarde',tblFinalProductInventory.DateCreated))) AS FlowerExpirationDate")
 
@@ -689,7 +693,7 @@ Public Class DataManagerPostHarvestReports
         groupByColumns = groupByColumns.Replace("Grade", "qryProductBoxesExplosion.FlowerGrade")
         groupByColumns = groupByColumns.Replace("DaysInInventory", "tblFinalProductInventory.DateCreated")
         groupByColumns = groupByColumns.Replace("DateCreatedInventory", "tblFinalProductInventory.DateCreated")
-        groupByColumns = groupByColumns.Replace("FlowerExpirationDate", "TypeId,VarietyId,ColorId")
+        groupByColumns = groupByColumns.Replace("FlowerExpirationDate", "TypeId,VarietyId,ColorId,tblFinalProductInventory.DateCreated")
         groupByColumns = groupByColumns.Replace("BoxId", "tblFinalProductInventory.BoxId")
         groupByColumns = groupByColumns.Replace("StemsPerBunch", "tblOrderLines.StemsPerBunch")
         groupByColumns = groupByColumns.Replace("BunchesPerBox", "tblOrderLines.Pack")
