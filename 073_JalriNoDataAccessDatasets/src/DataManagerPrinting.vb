@@ -95,27 +95,29 @@ Public Class DataManagerPrinting
     End Function
     Public Function ConvertStringToHex(ByVal hexString As String) As Byte()
 
-        Dim bytes As UInt32
-
-        ' AllowHexSpecifier takes bare hex digits with no "0x" prefix. More than 8 significant
-        ' digits overflows UInt32 and throws OverflowException. GetBytes returns 4 bytes in
-        ' machine order, so "0A1B" becomes 1B 0A 00 00 on little-endian hardware.
-        bytes = UInt32.Parse(hexString, System.Globalization.NumberStyles.AllowHexSpecifier)
-        Dim byteArray() As Byte = BitConverter.GetBytes(bytes)
+        ' Each pair of bare hex digits, with no "0x" prefix, becomes one byte in the same order,
+        ' so "0A1B" becomes 0A 1B.
+        Dim byteArray(hexString.Length \ 2 - 1) As Byte
+        For i As Integer = 0 To byteArray.Length - 1
+            byteArray(i) = Convert.ToByte(hexString.Substring(i * 2, 2), 16)
+        Next
 
         Return byteArray
     End Function
 
     Public Function Print(ByVal Ip As String, ByVal Port As Integer, ByVal Base As Integer, ByVal CommandScript As String)
-        ' The socket receives exactly the 4 bytes from ConvertStringToHex. The TcpClient
+        ' The socket receives the bytes from ConvertStringToHex. The TcpClient
         ' constructor connects immediately, and connection errors reach the caller.
         If Base = 16 Then
             'NETWORK PRINTER, Binary data converted to hex
             Dim objTcpClient = New TcpClient(Ip, Port)
-            Dim HexValue = ConvertStringToHex(CommandScript)
-            Dim objNetworkStream As NetworkStream = objTcpClient.GetStream()
-            objNetworkStream.Write(HexValue, 0, HexValue.Length)
-            objTcpClient.Close()
+            Try
+                Dim HexValue = ConvertStringToHex(CommandScript)
+                Dim objNetworkStream As NetworkStream = objTcpClient.GetStream()
+                objNetworkStream.Write(HexValue, 0, HexValue.Length)
+            Finally
+                objTcpClient.Close()
+            End Try
         Else
             'LOCAL PRINTER
 
@@ -733,7 +735,8 @@ Public Class DataManagerPrinting
         Dim strSelect As String
 
         Dim dtBoxes2 As New DataTable
-        dbConnection.Open()
+        ' The connection is left closed, so each Fill below opens and closes it, also when it
+        ' throws or the method returns early.
 
         strSelect = "SELECT SUM(Boxes) AS Boxes FROM tblOrderLines WHERE OrderId = " & drWorkOrder.Item("OrderId")
         dtAdapter = New SqlDataAdapter(strSelect, dbConnection)
@@ -1127,8 +1130,9 @@ Public Class DataManagerPrinting
 
 
             If NumberOfLabels > 1 Then
+                Dim SingleLabel As String = Text1
                 For i = 2 To NumberOfLabels
-                    Text1 = Text1 + Text1
+                    Text1 = Text1 + SingleLabel
                 Next
             End If
 
@@ -1334,8 +1338,9 @@ Public Class DataManagerPrinting
                 End If
 
             If NumberOfLabels > 1 Then
+                Dim SingleLabel As String = Text1
                 For i = 2 To NumberOfLabels
-                    Text1 = Text1 + Text1
+                    Text1 = Text1 + SingleLabel
                 Next
             End If
 
@@ -1465,8 +1470,9 @@ Public Class DataManagerPrinting
 
 
                     If LabelsQuantity > 1 Then
+                        Dim SingleLabel As String = Text
                         For ll = 2 To LabelsQuantity
-                            Text = Text + Text
+                            Text = Text + SingleLabel
                         Next
                     End If
 
@@ -1500,8 +1506,9 @@ Public Class DataManagerPrinting
                     Text = Text.Replace("¦", "")
 
                     If LabelsQuantity > 1 Then
+                        Dim SingleLabel As String = Text
                         For ll = 2 To LabelsQuantity
-                            Text = Text + Text
+                            Text = Text + SingleLabel
                         Next
                     End If
 
