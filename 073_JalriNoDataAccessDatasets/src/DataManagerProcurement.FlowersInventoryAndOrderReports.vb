@@ -76,11 +76,13 @@ Partial Public Class DataManagerProcurement
                 Case POCustomerGroupAnalysisMethod.IncludeByCustomerMembers.ToString()
                     If CustomerGroupIds <> "-1" Then
                         If CustomerGroupIds.IndexOf("NULL") <> -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
                         FilterPredicate &= " AND ("
-                        FilterPredicate &= "CustomerGroupId IN(" & CustomerGroupIds & ") "
-                        FilterPredicate &= " OR CustomerGroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            FilterPredicate &= "CustomerGroupId IN(" & CustomerGroupIds & ") OR "
+                        End If
+                        FilterPredicate &= " CustomerGroupId IS NULL )"
                     End If
             End Select
         End If
@@ -154,11 +156,13 @@ Partial Public Class DataManagerProcurement
                 Case POCustomerGroupAnalysisMethod.IncludeByCustomerMembers.ToString()
                     If CustomerGroupIds <> "-1" Then
                         If CustomerGroupIds.IndexOf("NULL") <> -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
                         FilterPredicate &= " AND ("
-                        FilterPredicate &= "CustomerGroupId IN(" & CustomerGroupIds & ") "
-                        FilterPredicate &= " OR CustomerGroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            FilterPredicate &= "CustomerGroupId IN(" & CustomerGroupIds & ") OR "
+                        End If
+                        FilterPredicate &= " CustomerGroupId IS NULL )"
                     End If
             End Select
         End If
@@ -173,7 +177,11 @@ Partial Public Class DataManagerProcurement
             flowerFilter &= ") OR"
         Next
 
-        flowerFilter = flowerFilter.Substring(0, flowerFilter.Length - 3)
+        If flowerFilter.Length > 0 Then
+            flowerFilter = flowerFilter.Substring(0, flowerFilter.Length - 3)
+        Else
+            flowerFilter = "1 = 0"
+        End If
 
         Sentence = " SELECT " & SelectFields & GroupFields
         Sentence &= " ,DATEDIFF(Day, DateCreated, GETDATE()) AS Age, SUM(Pack * Stems) AS Stems "
@@ -241,11 +249,13 @@ Partial Public Class DataManagerProcurement
                 Case POCustomerGroupAnalysisMethod.IncludeByCustomerMembers.ToString()
                     If CustomerGroupIds <> "-1" Then
                         If CustomerGroupIds.IndexOf("NULL") <> -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
                         FilterPredicate &= " AND ("
-                        FilterPredicate &= "GroupId IN(" & CustomerGroupIds & ") "
-                        FilterPredicate &= " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            FilterPredicate &= "GroupId IN(" & CustomerGroupIds & ") OR "
+                        End If
+                        FilterPredicate &= " GroupId IS NULL )"
                     End If
             End Select
         End If
@@ -303,7 +313,7 @@ Partial Public Class DataManagerProcurement
         If ProductTypeIds <> "-1" Then
             Sql &= " AND tblOrderLines.ProductId IN(" & ProductTypeIds & ") "
         End If
-        Sql &= " AND tblOrderLines.IsCombo = 0 AND (tblOrderLines.Boxes - tblOrderLines.BoxesAssigned ) > 0 "
+        Sql &= " AND tblOrderLines.IsCombo = 0 AND (tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) ) > 0 "
         Sql &= " GROUP BY tblOrderLines.ProductId, tblRecipes.Name, tblOrderLines.RecipeId, CASE WHEN CAST(tblOrders.CutoffTime AS smalldatetime)  > CAST('" & CutoffTime & "' AS smalldatetime) THEN DATEADD(Day, 1,tblOrders.DueDate) ELSE tblOrders.DueDate END, tblOrders.OrderId, tblOrders.CustomerId "
 
         Sql &= " UNION "
@@ -321,7 +331,7 @@ Partial Public Class DataManagerProcurement
         If ProductTypeIds <> "-1" Then
             Sql &= " AND tblOrderLines.ProductId IN(" & ProductTypeIds & ") "
         End If
-        Sql &= " AND tblOrderLines.IsCombo = 1 AND (tblOrderLines.Boxes - tblOrderLines.BoxesAssigned ) > 0 "
+        Sql &= " AND tblOrderLines.IsCombo = 1 AND (tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) ) > 0 "
         Sql &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblOrderLines.RecipeId, tblComboRecipes.RecipeId,CASE WHEN CAST(tblOrders.CutoffTime AS smalldatetime)  > CAST('" & CutoffTime & "' AS smalldatetime) THEN DATEADD(Day, 1,tblOrders.DueDate) ELSE tblOrders.DueDate END, tblOrders.OrderId, tblOrders.CustomerId "
 
         Sql &= " SELECT " & ExpectedDataTableColumns & " FROM #tempCombos "
