@@ -34,7 +34,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         If OrderIds <> "" Then
-            strSQL = strSQL & " AND dbo.tblFlowerOrders.POId IN (" & OrderIds.ToString & ")"
+            strSQL = strSQL & " AND dbo.tblFlowerOrders.POId IN (" & IdList(OrderIds) & ")"
         End If
 
         If DueDateTo <> "" Then
@@ -75,17 +75,17 @@ Partial Public Class DataManagerProcurement
         strSQL &= "  TotalFarmBoxes = (SELECT IsNull(SUM(Boxes),0) FROM tblFarmLines WHERE LineId IN (SELECT LineId FROM tblOrderLines WHERE OrderId = tblOrders.OrderId))"
         strSQL &= " FROM tblOrders INNER JOIN tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId"
 
-        strSQL &= " WHERE (DueDate >= '" & DateFrom.ToShortDateString & " 00:00') "
-        strSQL &= "  AND (DueDate <= '" & DateTo.ToShortDateString & " 23:59') "
+        strSQL &= " WHERE (DueDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00') "
+        strSQL &= "  AND (DueDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
 
         If CustomerIds <> "-1" Then
-            strSQL &= " AND tblOrders.CustomerId IN (" & CustomerIds & ") "
+            strSQL &= " AND tblOrders.CustomerId IN (" & IdList(CustomerIds) & ") "
         End If
 
         If SalesProgram <> -1 Then
             strSQL &= " AND tblOrders.SalesProgram = " & SalesProgram.ToString
         End If
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -198,13 +198,13 @@ Partial Public Class DataManagerProcurement
         strSQL &= "              AND LineId IN (SELECT LineId FROM tblOrderLines WHERE OrderId = qryFarmOrdersLight.OrderId) ),0) "
         strSQL &= " FROM qryFarmOrdersLight "
 
-        strSQL &= " WHERE (DueDate BETWEEN '" & DueDateFrom.ToShortDateString & " 00:00'"
-        strSQL &= " AND '" & DueDateTo.ToShortDateString & " 23:59')"
+        strSQL &= " WHERE (DueDate BETWEEN '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+        strSQL &= " AND '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         If CustomerIds <> "-1" Then
-            strSQL &= " AND CustomerId IN (" & CustomerIds & ") "
+            strSQL &= " AND CustomerId IN (" & IdList(CustomerIds) & ") "
         End If
         If VendorIds <> "-1" Then
-            strSQL &= " AND VendorId IN (" & VendorIds & ") "
+            strSQL &= " AND VendorId IN (" & IdList(VendorIds) & ") "
         End If
 
         If SalesProgram <> -1 Then
@@ -213,7 +213,7 @@ Partial Public Class DataManagerProcurement
         If OnlyPendingToExport = True Then
             strSQL &= " AND DateExported IS NULL "
         End If
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -561,6 +561,9 @@ Partial Public Class DataManagerProcurement
         Dim strSQL As String
         Dim dtInvoicedPOLines As DataTable
 
+        If Not System.Text.RegularExpressions.Regex.IsMatch(Filter, "^[\w\[\]]+$") Then
+            Throw New ArgumentException("Invalid filter column.", "Filter")
+        End If
         strSQL = "SELECT DISTINCT ISNULL(" & Filter.ToString & ", '-') AS " & Filter
         strSQL &= " FROM tblInvoicedPOLines"
         strSQL &= " ORDER BY " & Filter.ToString
