@@ -183,8 +183,8 @@ Partial Public Class DataManagerProcurement
 
         obDataReader.Close()
 
-        sSql = "SELECT totalAmountTopay = sum(Pack * GrossCost * BoxesReceived),"
-        sSql &= " totalUnitsReceived = sum(Pack * BoxesReceived) FROM tblHardgoodOrderLines "
+        sSql = "SELECT totalAmountTopay = ISNULL(sum(Pack * GrossCost * BoxesReceived),0),"
+        sSql &= " totalUnitsReceived = ISNULL(sum(Pack * BoxesReceived),0) FROM tblHardgoodOrderLines "
         sSql &= " WHERE HardgoodOrderId = " & HardgoodOrderId.ToString
         objCommand.CommandText = sSql
         obDataReader = objCommand.ExecuteReader
@@ -206,7 +206,7 @@ Partial Public Class DataManagerProcurement
         obDataReader.Close()
 
         sSql = "UPDATE tblHardgoodOrderLines SET "
-        sSql &= " AdjustmentCostToPay = " & costToPay.ToString
+        sSql &= " AdjustmentCostToPay = " & costToPay.ToString(System.Globalization.CultureInfo.InvariantCulture)
         sSql &= " WHERE HardgoodOrderId = " & HardgoodOrderId.ToString
         objCommand.CommandText = sSql
 
@@ -329,7 +329,7 @@ Partial Public Class DataManagerProcurement
             sSql &= "  ON tblFlowerOrders.FlowerOrderId = tblFlowerOrderLines.FlowerOrderId "
             sSql &= "  INNER JOIN tblVendors "
             sSql &= "  ON tblFlowerOrders.VendorId = tblVendors.VendorId "
-            sSql &= " WHERE tblFlowerOrders.DateReceived BETWEEN '" & InitialDateReceived.ToString() & "' AND '" & FinalDateReceived.ToString() & "'"
+            sSql &= " WHERE tblFlowerOrders.DateReceived BETWEEN '" & InitialDateReceived.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & FinalDateReceived.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSql &= " AND tblVendors.IsPartner = 0 "
 
             oCmd.CommandText = sSql
@@ -426,7 +426,7 @@ Partial Public Class DataManagerProcurement
         sSql &= " WHERE dateout>='" & Replace(DateFrom.ToString(), "'", "''") & " 00:00' AND dateout<='" & Replace(DateTo.ToString(), "'", "''") & " 23:59' AND (dbo.tblHardgoodUnitsTracking.DumpingReasonId = 0 OR dbo.tblHardgoodUnitsTracking.DumpingReasonId = -2) AND dbo.tblExternalApplicationTransaction.EntityType IS NULL"
 
         If Customers <> -1 Then
-            sSql &= " AND CustomerId IN (" & Customers & ")"
+            sSql &= " AND dbo.qryHardgoodOrderLines.CustomerId IN (" & Customers & ")"
         End If
 
 
@@ -542,11 +542,11 @@ Partial Public Class DataManagerProcurement
             obTran.Commit()
 
         Catch
-            obTran.Rollback()
+            If obTran IsNot Nothing Then obTran.Rollback()
         Finally
 
             obConn.Close()
-            obTran.Dispose()
+            If obTran IsNot Nothing Then obTran.Dispose()
             obCmd.Dispose()
             obConn.Dispose()
         End Try
