@@ -90,8 +90,10 @@ Partial Public Class DataManagerProcurement
             Dim SqlPOLine As String = "SELECT CostPerUnit From qryProductOrderLines WHERE Recipeid = " & RecipeId.ToString() & " AND VendorId = " & VendorId.ToString() & " AND POID = " & POId.ToString()
             Command.CommandText = SqlPOLine
             Return CType(Command.ExecuteScalar(), Decimal)
+        Catch ex As InvalidCastException
+            Return Nothing
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
     End Function
 
@@ -110,7 +112,9 @@ Partial Public Class DataManagerProcurement
             SQL = "  SELECT POLineId FROM tblProductOrderLines WHERE FarmSubLineId = " & SubLineId.ToString()
 
             Command.CommandText = SQL
-            Return CType(Command.ExecuteScalar(), Integer)
+            Dim Result As Object = Command.ExecuteScalar()
+            If Result Is Nothing OrElse IsDBNull(Result) Then Return Nothing
+            Return CType(Result, Integer)
 
         Catch ex As Exception
             Return Nothing
@@ -144,7 +148,7 @@ Partial Public Class DataManagerProcurement
               "LEFT JOIN tblCustomers  ON tblFlowerOrderLines.CustomerId = tblCustomers.CustomerId " & _
               "LEFT JOIN tblFlowerGrades ON tblFlowerOrderLines.GradeId = tblFlowerGrades.GradeId " & _
               "WHERE tblFlowerOrders.FlowerOrderId IN " & _
-              " (" & orderIds & ") " & _
+              " (" & CheckIdList(orderIds) & ") " & _
               "ORDER BY tblFlowerOrders.FlowerOrderid ASC"
 
         Return GetDataTable(sql)
@@ -191,7 +195,7 @@ Partial Public Class DataManagerProcurement
                 "CASE WHEN ISNULL(datevoided, 0) = 0 THEN 'N' ELSE 'S' END AS Voided, " & _
                 "tblVendors.ApplyTax,   " & _
                 "((OrderLines.Stems * OrderLines.Pack * OrderLines.Boxes) - " & _
-                "((select isnull(qryAccountPayableLines.StemsReturned,0) from  " & _
+                "((select isnull(SUM(Q.StemsReturned),0) from  " & _
                 "qryAccountPayableLines Q  WHERE Q.PoLIneId=OrderLines.POlineId)))    AS TotalStems, " & _
                 "OrderLines.Pack * OrderLines.Boxes AS TotalBunches, " & _
                 "tblVendors.IsPartner, qryStates.CountryCode, OrderLines.TypeId,   " & _
@@ -220,7 +224,7 @@ Partial Public Class DataManagerProcurement
                 "WHERE qryAccountPayableLines.InvoiceDate BETWEEN '" & Replace(DateFrom, "'", "''") & " 00:00' AND '" & Replace(DateTo, "'", "''") & " 23:59'"
 
         If OrderIds <> "" Then
-            sql = sql & " AND tblFlowerOrders.POId IN(" & OrderIds & ")"
+            sql = sql & " AND tblFlowerOrders.POId IN(" & CheckIdList(OrderIds) & ")"
         End If
         sql = sql & " ORDER BY tblFlowerOrders.FlowerOrderId "
         Return GetDataTable(sql)
@@ -248,6 +252,7 @@ Partial Public Class DataManagerProcurement
     Function GetEmployeeSocialSecurity(ByVal UserId As String) As Object
         Dim sql As String
         sql = ""
+        UserId = Long.Parse(UserId).ToString()
 
         sql = "SELECT tblEmployees.SocialSecurity FROM tblUsers " & _
                 "INNER JOIN tblEmployees ON tblUsers.EmployeeId = tblEmployees.EmployeeId " & _
@@ -350,10 +355,11 @@ Partial Public Class DataManagerProcurement
 
             Transaction.Commit()
         Catch
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
+            Throw
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
@@ -502,7 +508,8 @@ Partial Public Class DataManagerProcurement
               " FROM tblJalreRiaFlowersDictionary INNER JOIN tblCodeTypes ON " & _
               " tblCodeTypes.CodeTypeId = tblJalreRiaFlowersDictionary.CodeTypeId INNER JOIN " & _
               " tblStandards ON tblStandards.StandardId = tblCodeTypes.StandardId WHERE tblStandards.Code='" & Replace(standardCode, "'", "''") & "' AND tblCodeTypes.Code='" & Replace(codeType, "'", "''") & "' AND tblJalreRiaFlowersDictionary.VarietyId=" & varietyId
-        Return GetScalar(sql).ToString()
+        Dim Code As Object = GetScalar(sql)
+        Return If(Code Is Nothing, String.Empty, Code.ToString())
 
     End Function
 
@@ -579,10 +586,26 @@ Partial Public Class DataManagerProcurement
 
         sql = sql & " AND CompanyId = " & CompanyId.ToString()
 
-        sql = sql & " ORDER BY " & SortBy & " " & SortMode
+        sql = sql & " ORDER BY " & CheckSortClause(SortBy, SortMode)
 
         dt = GetDataTable(sql)
         Return dt
+    End Function
+
+    Private Shared Function CheckIdList(ByVal Ids As String) As String
+        If Not System.Text.RegularExpressions.Regex.IsMatch(Ids, "^\s*'?-?\d+'?(\s*,\s*'?-?\d+'?)*\s*$") Then
+            Throw New ArgumentException("Invalid id list.", "Ids")
+        End If
+        Return Ids
+    End Function
+
+    Private Shared Function CheckSortClause(ByVal SortBy As String, ByVal SortMode As String) As String
+        Dim Item As String = "\s*[A-Za-z_][\w\.]*(\s+(ASC|DESC))?\s*"
+        If Not System.Text.RegularExpressions.Regex.IsMatch(SortBy, "^" & Item & "(," & Item & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) OrElse
+           Not System.Text.RegularExpressions.Regex.IsMatch(If(SortMode, ""), "^\s*(ASC|DESC)?\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+            Throw New ArgumentException("Invalid sort order.")
+        End If
+        Return SortBy & " " & SortMode
     End Function
 
 #End Region
