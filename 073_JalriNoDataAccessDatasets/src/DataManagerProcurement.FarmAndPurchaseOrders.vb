@@ -258,18 +258,18 @@ Partial Public Class DataManagerProcurement
 
 			If Not farmOrderExists Then
 				sql = " INSERT INTO tblFarmOrders (OrderId, VendorId, SequenceNumber, Reference, DueDate, ImporterCode, OrderReference) VALUES ("
-				sql &= OrderId.ToString & "," & VendorId.ToString & "," & iSequenceNumber.ToString & "," & Reference.Trim & ",'" & FarmOrderDueDate.ToShortDateString & "','" & ImporterCode.Trim.Replace("'", "''") & "','" & OrderReference.Trim.Replace("'", "''") & "')"
+				sql &= OrderId.ToString & "," & VendorId.ToString & "," & iSequenceNumber.ToString & "," & Reference.Trim & ",'" & FarmOrderDueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & ImporterCode.Trim.Replace("'", "''") & "','" & OrderReference.Trim.Replace("'", "''") & "')"
 				cm.CommandText = sql
 				cm.ExecuteNonQuery()
 				sql = "SELECT  @@IDENTITY "
 				cm.CommandText = sql
 				iFarmOrderId = cm.ExecuteScalar
 			Else
-				sql = "  UPDATE tblFarmOrders SET Reference = " & Reference.Trim
-				sql &= " , DueDate = '" & FarmOrderDueDate.ToShortDateString & "', ImporterCode = '" & Replace(ImporterCode, "'", "''") & "', OrderReference= '" & Replace(OrderReference, "'", "''") & "' "
+				sql = "  UPDATE tblFarmOrders SET Reference = " & Reference.Trim & ", SequenceNumber = " & iSequenceNumber.ToString
+				sql &= " , DueDate = '" & FarmOrderDueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "', ImporterCode = '" & Replace(ImporterCode, "'", "''") & "', OrderReference= '" & Replace(OrderReference, "'", "''") & "' "
 				sql &= " WHERE OrderId = " & OrderId.ToString
 				sql &= " AND VendorId = " & VendorId.ToString
-				sql &= " AND SequenceNumber = " & iSequenceNumber.ToString
+				sql &= If(SequenceNumber.HasValue, " AND SequenceNumber = " & iSequenceNumber.ToString, " AND SequenceNumber Is NULL ")
 				cm.CommandText = sql
 				cm.ExecuteNonQuery()
 
@@ -314,7 +314,7 @@ Partial Public Class DataManagerProcurement
 
 				'PreBook Farm line
 				sql = "UPDATE tblFarmLines SET"
-				sql &= " DatePreBooked = '" & Date.Now.ToString & "'"
+				sql &= " DatePreBooked = '" & Date.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 				sql &= ", PreBookedBy = '" & ChangedBy.ToString.Replace("'", "''") & "'"
 				sql &= " WHERE SubLineId = @SubLineId"
 				sql &= " AND DatePreBooked IS NULL "
@@ -401,11 +401,11 @@ Partial Public Class DataManagerProcurement
 			tr.Commit()
 			UpdateFarmOrderDatePreBooking = True
 		Catch
-			tr.Rollback()
+			If tr IsNot Nothing Then tr.Rollback()
 			UpdateFarmOrderDatePreBooking = False
 		Finally
 			cn.Close()
-			tr.Dispose()
+			If tr IsNot Nothing Then tr.Dispose()
 			cm.Dispose()
 			cn.Dispose()
 
@@ -540,8 +540,8 @@ Partial Public Class DataManagerProcurement
 
 	Public Overloads Function GetFlowerOrderLines(ByVal VendorId As Integer, ByVal CustomerId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-		Dim sql As String = "SELECT * FROM qryFlowerOrderLines WHERE DueDate >= '" & DateFrom.ToString & "' "
-		sql &= " AND DueDate <= '" & DateTo.ToString & "' "
+		Dim sql As String = "SELECT * FROM qryFlowerOrderLines WHERE DueDate >= '" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' "
+		sql &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' "
 		If VendorId <> -1 Then
 			sql &= " AND VendorId = " & VendorId.ToString
 		End If
