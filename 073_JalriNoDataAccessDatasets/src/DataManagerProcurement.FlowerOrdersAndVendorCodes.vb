@@ -192,6 +192,37 @@ Partial Public Class DataManagerProcurement
     Return ""
   End Function
 
+  Private Function SqlText(ByVal Value As String) As String
+    If Value Is Nothing Then Return Value
+    Return Value.Replace("'", "''")
+  End Function
+
+  Private Function SqlOrderPart(ByVal Value As String) As String
+    If Value Is Nothing Then Return Value
+    If Not System.Text.RegularExpressions.Regex.IsMatch(Value, "^[A-Za-z0-9_\.\[\], ]*$") Then
+      Throw New ArgumentException("Invalid sort expression.")
+    End If
+    Return Value
+  End Function
+
+  Private Function SqlIdentifier(ByVal Value As String) As String
+    If Value Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(Value, "^[A-Za-z0-9_\.\[\]]+$") Then
+      Throw New ArgumentException("Invalid column name.")
+    End If
+    Return Value
+  End Function
+
+  Private Function SqlIdList(ByVal Value As String) As String
+    If Value Is Nothing Then Return Value
+    For Each Id As String In Value.Split(","c)
+      Dim n As Long
+      If Not Long.TryParse(Id, n) Then
+        Throw New ArgumentException("Invalid id list.")
+      End If
+    Next
+    Return Value
+  End Function
+
   Private Sub AddOrderChange(ByVal FieldName As String, ByVal OldValue As String, ByVal NewValue As String, ByVal Product As String, ByRef arrOrderChanges As OrderChanges())
     'Register order changes
     Dim i As Integer = 0
@@ -209,6 +240,8 @@ Partial Public Class DataManagerProcurement
 
   'Get Orders by a PO Number (Flower Orders and Farm Orders)
     Public Function GetFlowerOrders(ByVal PONumber As Integer, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal ExcludeRequests As Boolean = False) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
         Dim strSQL As String = "  SELECT * FROM qryFlowerOrders "
         'Add where clause
         strSQL &= " WHERE POId = " & PONumber.ToString()
@@ -228,6 +261,10 @@ Partial Public Class DataManagerProcurement
 
     'Get All Flower Orders
     Public Function GetFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal StatusId As Integer, POType As Enums.POTypes, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal ExcludeRequests As Boolean = False) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
+        DueDateFrom = SqlText(DueDateFrom)
+        DueDateTo = SqlText(DueDateTo)
         Dim strSQL As String = "SELECT * FROM qryFlowerOrders"
 
         'Add where clause
@@ -281,6 +318,8 @@ Partial Public Class DataManagerProcurement
     End Function
 
     Public Function GetApproveFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, POType As Enums.POTypes, ApproveFlowerOrder As Boolean, CityId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
         Dim strSQL As String = "SELECT * FROM qryFlowerOrders"
 
         'Add where clause
@@ -326,6 +365,10 @@ Partial Public Class DataManagerProcurement
     End Function
 
     Public Function GetApproveFlowerOrders(SearchText As String, ApproveFlowerOrder As Boolean, DueDateFrom As String, DueDateTo As String, CityId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
+        DueDateFrom = SqlText(DueDateFrom)
+        DueDateTo = SqlText(DueDateTo)
         Dim strSQL As String = "  SELECT * FROM qryFlowerOrders WHERE"
 
         If SearchText IsNot Nothing Then SearchText = SearchText.Replace("'", "''")
@@ -363,6 +406,8 @@ Partial Public Class DataManagerProcurement
         Return dt
     End Function
     Public Function GetFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, POType As Enums.POTypes, ByVal SortBy As String, ByVal SortMode As String) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
         Dim strSQL As String = "SELECT * FROM qryFlowerOrders"
 
         'Add where clause
@@ -400,6 +445,12 @@ Partial Public Class DataManagerProcurement
     ' '' Get FLOWER orders SpecifyingDateColumn 
     ' by @DateLoadedVendor
     Public Function GetFlowerOrdersSpecifyingDateColumn(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, DateColumn As String, ByVal DateFrom As String, ByVal DateTo As String, POType As Enums.POTypes, ByVal VendorStatusIds As String, ByVal SortBy As String, ByVal SortMode As String, Optional UserId As String = Nothing, Optional ByVal IsRequest As Integer = -1, Optional ByVal cityId As Integer = -1) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
+        DateColumn = SqlIdentifier(DateColumn)
+        DateFrom = SqlText(DateFrom)
+        DateTo = SqlText(DateTo)
+        VendorStatusIds = SqlIdList(VendorStatusIds)
 
 
         Dim strSQL As String
@@ -463,6 +514,8 @@ Partial Public Class DataManagerProcurement
 
     ' '' Get All  FLOWER orders
     Public Function GetFlowerOrders(ByVal SearchText As String, POType As Enums.POTypes, ByVal SortBy As String, ByVal SortMode As String, Optional UserID As String = Nothing) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
         Dim strSQL As String = "SELECT * FROM qryFlowerOrders WHERE "
 
         If SearchText IsNot Nothing Then SearchText = SearchText.Replace("'", "''")
@@ -499,6 +552,8 @@ Partial Public Class DataManagerProcurement
 
 
     Public Function GetFlowerOrdersBySearchText(ByVal SearchText As String, POType As Enums.POTypes, ByVal DateColumn As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, VendorStatusIds As String, ByVal SortBy As String, ByVal SortMode As String, Optional UserID As String = Nothing) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
         Dim strSQL As String
 
         If POType = Enums.POTypes.Request Then
@@ -691,7 +746,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= vbTab & vbTab & ")) AS PODocumentFormat FROM"
         strSQL &= " qryProductPurchaseOrders INNER JOIN tblVendors ON qryProductPurchaseOrders.VendorId = tblVendors.VendorId"
         strSQL &= " LEFT JOIN tblDocumentFormats ON tblVendors.PODocumentFormatId = tblDocumentFormats.DocumentFormatId"
-        strSQL &= " WHERE FlowerOrderId IN (" & POIds & ")"
+        strSQL &= " WHERE FlowerOrderId IN (" & SqlIdList(POIds) & ")"
 
         dt = GetDataTable(strSQL)
         Return dt
@@ -725,6 +780,11 @@ Partial Public Class DataManagerProcurement
     ' ''Get Flower Needs
 
     Public Function GetFlowerNeeds(ByVal CompanyId As Integer, ByVal Flowers As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
+        SortBy = SqlOrderPart(SortBy)
+        SortMode = SqlOrderPart(SortMode)
+        Flowers = SqlIdList(Flowers)
+        DueDateFrom = SqlText(DueDateFrom)
+        DueDateTo = SqlText(DueDateTo)
         Dim strSQL As String
 
         'Get required flower info
