@@ -17,7 +17,7 @@ Partial Public Class DataManagerProcurement
         SQL = "SELECT ISNULL(SUM(StemsNeeded), 0) AS Stems"
         SQL += " FROM qryFlowerNeeds WHERE CompanyId = " + CompanyId.ToString
         SQL += " AND DueDate = '" + Replace(DueDate, "'", "''") + "'"
-        SQL += " AND TypeId = " + FlowerId.ToString
+        SQL += " AND TypeId = '" + Replace(FlowerId, "'", "''") + "'"
         SQL += " AND GradeId = " + GradeId.ToString
         SQL += " AND ColorId = " + ColorId.ToString
         SQL += " AND VarietyId = " + VarietyId.ToString
@@ -34,7 +34,7 @@ Partial Public Class DataManagerProcurement
         SQL = "SELECT ISNULL(SUM(StemsNeeded), 0) AS Stems"
         SQL += " FROM qryComboFlowerNeeds WHERE CompanyId = " + CompanyId.ToString
         SQL += " AND DueDate = '" + Replace(DueDate, "'", "''") + "'"
-        SQL += " AND TypeId = " + FlowerId.ToString
+        SQL += " AND TypeId = '" + Replace(FlowerId, "'", "''") + "'"
         SQL += " AND GradeId = " + GradeId.ToString
         SQL += " AND ColorId = " + ColorId.ToString
         SQL += " AND VarietyId = " + VarietyId.ToString
@@ -122,14 +122,14 @@ Partial Public Class DataManagerProcurement
 
         Catch
 
-            Tr.Rollback()
+            If Not Tr Is Nothing Then Tr.Rollback()
             OrderOpened = False
 
         Finally
 
             Cn.Close()
 
-            Tr.Dispose()
+            If Not Tr Is Nothing Then Tr.Dispose()
             Cm.Dispose()
             Cn.Dispose()
 
@@ -251,14 +251,14 @@ Partial Public Class DataManagerProcurement
 
         Catch
 
-            Tr.Rollback()
+            If Not Tr Is Nothing Then Tr.Rollback()
             OrderOpened = False
 
         Finally
 
             Cn.Close()
 
-            Tr.Dispose()
+            If Not Tr Is Nothing Then Tr.Dispose()
             Cm.Dispose()
             Cn.Dispose()
 
