@@ -183,11 +183,11 @@ Partial Public Class DataManagerProcurement
             '4) ERROR
             ' The SQL Server functions were unsuccessful
             ' Rollback changes
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Res = False
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
@@ -316,7 +316,7 @@ Partial Public Class DataManagerProcurement
                     sql += " WHERE ComboId = tblProductOrderLines.RecipeId) AS Float) / "
                     sql += " CAST((SELECT SUM(tblComboRecipes.Quantity) AS Pack "
                     sql += " FROM tblComboRecipes WHERE ComboId = tblProductOrderLines.RecipeId) AS Float) "
-                    sql += " WHERE POLineId = @@IDENTITY"
+                    sql += " WHERE POLineId = " & If(dr("POLineId") IsNot DBNull.Value, CStr(dr("POLineId")), "@@IDENTITY")
                     command.CommandText = sql
                     command.ExecuteNonQuery()
                 Else
@@ -332,7 +332,7 @@ Partial Public Class DataManagerProcurement
                     sql += " SELECT SUM(tblFlowerRecipes.Stems) AS Stems "
                     sql += " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
                     sql += " WHERE RecipeId = tblProductOrderLines.RecipeId) "
-                    sql += " WHERE POLineId = @@IDENTITY"
+                    sql += " WHERE POLineId = " & If(dr("POLineId") IsNot DBNull.Value, CStr(dr("POLineId")), "@@IDENTITY")
                     command.CommandText = sql
                     command.ExecuteNonQuery()
                 End If
@@ -384,11 +384,11 @@ Partial Public Class DataManagerProcurement
         Catch ex As Exception
             ' The SQL Server functions were unsuccessful
             ' Rollback changes
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Res = False
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
@@ -506,11 +506,11 @@ Partial Public Class DataManagerProcurement
             '4) ERROR
             ' The SQL Server functions were unsuccessful
             ' Rollback changes
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Res = False
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
@@ -660,11 +660,11 @@ Partial Public Class DataManagerProcurement
         Catch
             ' The SQL Server functions were unsuccessful
             ' Rollback changes
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Res = False
         Finally
             connection.Close()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Dispose()
         End Try
