@@ -147,11 +147,11 @@ Partial Public Class DataManagerProcurement
             success = True
         Catch ex As Exception
             ' Si llego aca hay que hacer rollback
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing AndAlso sqlTran.Connection IsNot Nothing Then sqlTran.Rollback()
             success = False
         Finally
             cnWF.Close()
-            sqlTran.Dispose()
+            If sqlTran IsNot Nothing Then sqlTran.Dispose()
             sqlCom.Dispose()
             cnWF.Dispose()
         End Try
@@ -224,8 +224,8 @@ Partial Public Class DataManagerProcurement
             sqlExpression &= Comments & ","
             sqlExpression &= CurrentDateI & ","
             sqlExpression &= CreatedBy & ","
-            sqlExpression &= fixedCharges.ToString() & ","
-            sqlExpression &= VariableCharges.ToString()
+            sqlExpression &= fixedCharges.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            sqlExpression &= VariableCharges.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sqlExpression &= ")"
             sqlCom.CommandText = sqlExpression
             sqlCom.ExecuteNonQuery()
@@ -238,7 +238,7 @@ Partial Public Class DataManagerProcurement
                 sqlExpression &= ", Boxes, Pack, OrderId, CustomerId, VendorCode, GrossCost, AdjustmentCost) VALUES "
                 sqlExpression &= "(" & HardgoodOrderId.ToString
                 sqlExpression &= ", @Type, @HardgoodId, @Name, @Boxes, @Pack, @OrderId, @CustomerId, @VendorCode, @GrossCost"
-                sqlExpression &= "," & AdjustmentCost.ToString
+                sqlExpression &= "," & AdjustmentCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sqlExpression &= ")"
                 sqlCom.Parameters.Clear()
                 sqlCom.Parameters.AddWithValue("@Type", CType(row("Type"), String).Trim)
@@ -476,11 +476,11 @@ Partial Public Class DataManagerProcurement
             success = True
         Catch ex As Exception
             ' Si llego aca hay que hacer rollback
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing AndAlso sqlTran.Connection IsNot Nothing Then sqlTran.Rollback()
             success = False
         Finally
             cnWF.Close()
-            sqlTran.Dispose()
+            If sqlTran IsNot Nothing Then sqlTran.Dispose()
             sqlCom.Dispose()
             cnWF.Dispose()
         End Try
