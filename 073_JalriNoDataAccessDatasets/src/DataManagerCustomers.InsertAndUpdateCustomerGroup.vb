@@ -342,7 +342,7 @@ Partial Public Class DataManagerCustomers
         Dim strSQLString As String
 
         Dim createdDate As String = DateTime.Today.ToShortDateString
-        createdDate = DateTime.Today.ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
+        createdDate = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         FormatToSQL(createdDate) 'Formats the CreatedDate argument according the database syntax
         FormatToSQL(Name) 'Formats the Name argument according the database syntax
         FormatToSQL(Comments) 'Formats the Comments argument according the database syntax
