@@ -249,10 +249,9 @@ Partial Public Class DataManagerCustomers
             cm.ExecuteNonQuery()
 
             For x As Integer = 0 To CustomerGroupCalendarIds.Count - 1
-                ' The price is written with the current culture's ToString, so that culture's
-                ' decimal separator must be a period. Under a comma culture 12.5 becomes 12,5
-                ' and the VALUES list gains a column.
-                sqlComm = "INSERT INTO tblCustomerGroupProductCategoryCalendarData (CustomerGroupId, CustomerGroupProductCategoryId, CustomerGroupCalendarId, RetailPrice, CustomerGroupProductCategoryItemId, BuyerItemCode) VALUES (" & CustomerGroupId.ToString & "," & CustomerGroupProductCategoryId.ToString & "," & CustomerGroupCalendarIds(x).ToString & ", " & RetailPrices(x).ToString & ", " & CustomerGroupProductCategoryItemId.ToString & ", @BuyerItemCode)"
+                ' The price is written with the invariant culture, so 12.5 stays 12.5 under a
+                ' comma culture.
+                sqlComm = "INSERT INTO tblCustomerGroupProductCategoryCalendarData (CustomerGroupId, CustomerGroupProductCategoryId, CustomerGroupCalendarId, RetailPrice, CustomerGroupProductCategoryItemId, BuyerItemCode) VALUES (" & CustomerGroupId.ToString & "," & CustomerGroupProductCategoryId.ToString & "," & CustomerGroupCalendarIds(x).ToString & ", " & RetailPrices(x).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & CustomerGroupProductCategoryItemId.ToString & ", @BuyerItemCode)"
                 cm.CommandText = sqlComm
                 cm.ExecuteNonQuery()
             Next
