@@ -21,14 +21,13 @@ Partial Public Class DataManagerCustomers
             Throw New Exception("Error: There is not defined a customer group.")
         End If
         ' Only DateFrom is tested, so a week is returned when it starts within the range. The
-        ' date is written in the current culture's short date format, which the server must
-        ' read the same way.
-        sqlComm &= " AND DateFrom >= '" & DateFrom.ToShortDateString & " 00:00'"
-        sqlComm &= " AND DateFrom <= '" & DateTo.ToShortDateString & " 23:59'"
+        ' dates go as typed parameters, so the server's date format does not matter.
+        sqlComm &= " AND DateFrom >= @DateFrom"
+        sqlComm &= " AND DateFrom <= @DateTo"
         sqlComm &= " ORDER BY " & ToCalendarSortColumn(SortBy) & " " & ToSortDirection(SortMode)
 
         Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
+        dt = FillDataTable(sqlComm, New SqlParameter("@DateFrom", DateFrom.Date), New SqlParameter("@DateTo", DateTo.Date.AddMinutes(23 * 60 + 59)))
         Return dt
     End Function
 
@@ -99,11 +98,11 @@ Partial Public Class DataManagerCustomers
         Else
             Throw New Exception("Error: There is not defined a customer group.")
         End If
-        sqlComm &= " AND DateTo < '" & Format(DateTo, "MM/dd/yyyy") & "' "
+        sqlComm &= " AND DateTo < @DateTo "
         sqlComm &= " ORDER BY PeriodId DESC "
 
         Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
+        dt = FillDataTable(sqlComm, New SqlParameter("@DateTo", DateTo.Date))
         Return dt
     End Function
 
@@ -350,8 +349,7 @@ Partial Public Class DataManagerCustomers
 
     ''' <summary>
     ''' Returns Nothing on no matching row, a NULL PeriodId or any error, since each of these
-    ''' throws inside the Try. CurrentDate is written with its time portion, in the current
-    ''' culture's format.
+    ''' throws inside the Try. CurrentDate is compared with its time portion.
     ''' </summary>
     Public Function GetCustomerGroupsCalendarCurrentPeriodId(ByVal CustomerGroupId As Integer, ByVal CurrentDate As Date) As Integer?
         Dim cn As New SqlConnection(Me._connectionString)
@@ -362,7 +360,8 @@ Partial Public Class DataManagerCustomers
             cn.Open()
             cm.Connection = cn
             cm.CommandText = " SELECT PeriodId FROM tblCustomerGroupsCalendar " & _
-            " WHERE DateFrom <='" & CurrentDate.ToString & "' And DateTo >='" & CurrentDate.ToString & "' AND CustomerGroupId = " & CustomerGroupId.ToString
+            " WHERE DateFrom <= @CurrentDate And DateTo >= @CurrentDate AND CustomerGroupId = " & CustomerGroupId.ToString
+            cm.Parameters.AddWithValue("@CurrentDate", CurrentDate)
             Result = Integer.Parse(cm.ExecuteScalar())
         Catch
             Result = Nothing
@@ -380,9 +379,9 @@ Partial Public Class DataManagerCustomers
     ''' </summary>
     Public Function GetCustomerGroupsCalendarWeekByDate(ByVal DefaultDate As Date, ByVal CustomerGroupId As Integer) As DataRow
         Dim sqlComm As String = "SELECT * FROM tblCustomerGroupsCalendar " & _
-        " WHERE DateFrom <='" & DefaultDate.ToShortDateString & " 00:00' And DateTo >='" & DefaultDate.ToShortDateString & " 00:00' AND CustomerGroupId = " & CustomerGroupId.ToString
+        " WHERE DateFrom <= @DefaultDate And DateTo >= @DefaultDate AND CustomerGroupId = " & CustomerGroupId.ToString
         Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
+        dt = FillDataTable(sqlComm, New SqlParameter("@DefaultDate", DefaultDate.Date))
         If dt.Rows.Count > 0 Then
             Return dt.Rows.Item(0)
         Else
@@ -417,7 +416,8 @@ Partial Public Class DataManagerCustomers
             cn.Open()
             cm.Connection = cn
             cm.CommandText = "SELECT PeriodId FROM tblCustomerGroupsCalendar " & _
-            " WHERE DateFrom <='" & DefaultDate.ToShortDateString & " 00:00' And DateTo >='" & DefaultDate.ToShortDateString & " 00:00' "
+            " WHERE DateFrom <= @DefaultDate And DateTo >= @DefaultDate "
+            cm.Parameters.AddWithValue("@DefaultDate", DefaultDate.Date)
             Result = Integer.Parse(cm.ExecuteScalar)
         Catch ex As Exception
             Result = Nothing
@@ -440,7 +440,8 @@ Partial Public Class DataManagerCustomers
             cn.Open()
             cm.Connection = cn
             cm.CommandText = "SELECT Year FROM tblCustomerGroupsCalendar "
-            cm.CommandText &= " WHERE DateFrom <='" & DefaultDate.ToShortDateString & " 00:00' And DateTo >='" & DefaultDate.ToShortDateString & " 00:00' "
+            cm.CommandText &= " WHERE DateFrom <= @DefaultDate And DateTo >= @DefaultDate "
+            cm.Parameters.AddWithValue("@DefaultDate", DefaultDate.Date)
             Result = Integer.Parse(cm.ExecuteScalar)
         Catch ex As Exception
             Result = Nothing
