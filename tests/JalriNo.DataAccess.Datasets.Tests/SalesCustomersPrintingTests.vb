@@ -1,6 +1,6 @@
 ' The pure parts of the sales, customers and printing managers: producibility, the ALDI/COSTCO
-' text files, the CSFI prebook record, the id lists and sort clauses put into SQL, and raw TCP
-' printing. No database is opened.
+' text files, the CSFI prebook record, the id lists and sort clauses put into SQL, raw TCP
+' printing, and a delete with no server to reach. No database is opened.
 Public Class SalesCustomersPrintingTests
 
     <Fact>
@@ -81,6 +81,13 @@ Public Class SalesCustomersPrintingTests
         Dim customers As New DataManagerCustomers(ConnectionString)
         Assert.Equal(" ORDER BY Name DESC", CallPrivate(customers, GetType(DataManagerCustomers), "FormatOrderBy", "Name", "DESC"))
         Assert.Throws(Of ArgumentException)(Function() CallPrivate(customers, GetType(DataManagerCustomers), "FormatOrderBy", "Name' --", "DESC"))
+    End Sub
+
+    ' A server that cannot be reached makes the delete report False, as documented, rather than
+    ' fail on the transaction it never began.
+    <Fact>
+    Public Sub DeleteOrganizationReturnsFalseWhenTheServerCannotBeReached()
+        Assert.False(New DataManagerCustomers(ConnectionString & ";Connect Timeout=1").DeleteOrganization(1))
     End Sub
 
     <Fact>
