@@ -249,12 +249,12 @@ Partial Public Class DataManagerHumanResources
                         strSQL &= " VALUES "
                         strSQL &= "(" & PayrollId.ToString
                         strSQL &= "," & Payroll.EmployeeId.ToString
-                        strSQL &= "," & Payroll.Salary.ToString
-                        strSQL &= "," & Payroll.HoursWorked.ToString
-                        strSQL &= "," & Payroll.VacationHours.ToString
-                        strSQL &= "," & Payroll.Bonus.ToString
-                        strSQL &= "," & Payroll.Overtime.ToString
-                        strSQL &= "," & Payroll.OvertimeFactor.ToString
+                        strSQL &= "," & Payroll.Salary.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                        strSQL &= "," & Payroll.HoursWorked.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                        strSQL &= "," & Payroll.VacationHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                        strSQL &= "," & Payroll.Bonus.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                        strSQL &= "," & Payroll.Overtime.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                        strSQL &= "," & Payroll.OvertimeFactor.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         strSQL &= "," & CInt(Payroll.PaymentType).ToString
                         strSQL &= ")"
                         cmd.CommandText = strSQL
@@ -517,7 +517,7 @@ Partial Public Class DataManagerHumanResources
                 End If
                 Salary = GetEmployeeSalary(EmployeeId, True)
 
-                strSQL = "UPDATE tblPayrollsHourly SET ProductionPayment = " & PaymentPiececomplete.ToString
+                strSQL = "UPDATE tblPayrollsHourly SET ProductionPayment = " & PaymentPiececomplete.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE EmployeeId = " & EmployeeId.ToString
                 strSQL &= " AND PayrollId = " & PayrollId.ToString
                 cmd.CommandTimeout = 300
@@ -526,7 +526,7 @@ Partial Public Class DataManagerHumanResources
                 Updated = cmd.ExecuteNonQuery
                 If Updated = 0 Then
                     strSQL = "INSERT INTO tblPayrollsHourly (PayrollId, EmployeeId, Salary, ProductionPayment) VALUES "
-                    strSQL &= "(" & PayrollId.ToString & "," & EmployeeId.ToString & "," & Salary.ToString & "," & PaymentPiececomplete.ToString & ")"
+                    strSQL &= "(" & PayrollId.ToString & "," & EmployeeId.ToString & "," & Salary.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & PaymentPiececomplete.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                     cmd.CommandTimeout = 300
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
@@ -570,14 +570,14 @@ Partial Public Class DataManagerHumanResources
             If Not Payrolls Is Nothing Then
                 For i = 0 To Payrolls.Length - 1
                     strSQL = "UPDATE tblPayrollsHourly SET "
-                    strSQL &= " Salary = " & Payrolls(i).Salary.ToString
-                    strSQL &= ", HoursWorked = " & Payrolls(i).HoursWorked.ToString
-                    strSQL &= ", VacationHours = " & Payrolls(i).VacationHours.ToString
-                    strSQL &= ", Bonus = " & Payrolls(i).Bonus.ToString
-                    strSQL &= ", Overtime = " & Payrolls(i).Overtime.ToString
-                    strSQL &= ", OvertimeFactor = " & Payrolls(i).OvertimeFactor.ToString
-                    strSQL &= ", DoubleTime = " & Payrolls(i).DoubleTime.ToString
-                    strSQL &= ", DoubleTimeFactor = " & IIf(Payrolls(i).DoubleTimeFactor = -1, 0, Payrolls(i).DoubleTimeFactor).ToString
+                    strSQL &= " Salary = " & Payrolls(i).Salary.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", HoursWorked = " & Payrolls(i).HoursWorked.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", VacationHours = " & Payrolls(i).VacationHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", Bonus = " & Payrolls(i).Bonus.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", Overtime = " & Payrolls(i).Overtime.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", OvertimeFactor = " & Payrolls(i).OvertimeFactor.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", DoubleTime = " & Payrolls(i).DoubleTime.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                    strSQL &= ", DoubleTimeFactor = " & CSng(IIf(Payrolls(i).DoubleTimeFactor = -1, 0, Payrolls(i).DoubleTimeFactor)).ToString(System.Globalization.CultureInfo.InvariantCulture)
                     strSQL &= ", PaymentType = " & CInt(Payrolls(i).PaymentType).ToString
 
                     strSQL &= " WHERE EmployeeId = " & Payrolls(i).EmployeeId.ToString
