@@ -589,11 +589,11 @@ Partial Public Class DataManagerHumanResources
             transc.Commit()
             Return True
         Catch ex As Exception
-            transc.Rollback()
+            If Not transc Is Nothing Then transc.Rollback()
             Return False
         Finally
             cn.Close()
-            transc.Dispose()
+            If Not transc Is Nothing Then transc.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
