@@ -68,7 +68,7 @@ Partial Public Class DataManagerHumanResources
             cmd.Connection = cn
             cmd.CommandType = CommandType.Text
 
-            strSQL = "UPDATE tblPayrolls SET Closed = '" & Today.ToShortDateString & "'"
+            strSQL = "UPDATE tblPayrolls SET Closed = '" & Format(Today, "MM/dd/yyyy") & "'"
             strSQL &= " WHERE PayrollId = " & PayrollId.ToString
             cmd.CommandText = strSQL
             cmd.ExecuteNonQuery()
@@ -300,7 +300,7 @@ Partial Public Class DataManagerHumanResources
         Dim dtbUnsorted As DataTable
 
         dtDateTo = dtDateTo.AddDays(6)
-        strDateTo = dtDateTo.ToShortDateString
+        strDateTo = Format(dtDateTo, "MM/dd/yyyy")
         If Departments <> "-1" Then strDepartments = ToIdList(Departments)
 
         strSQL = "SELECT EmployeeId, FirstName, LastName FROM qryPayrollsHourly "
@@ -381,7 +381,7 @@ Partial Public Class DataManagerHumanResources
         For Each drWeek In dtbWeeks.Rows
             strSQL = "SELECT * FROM tblPayrolls"
             strSQL &= " WHERE CompanyId = " & CompanyId.ToString
-            strSQL &= " AND DateFrom = '" & CDate(drWeek.Item("DateFrom")).ToShortDateString & "'"
+            strSQL &= " AND DateFrom = '" & Format(CDate(drWeek.Item("DateFrom")), "MM/dd/yyyy") & "'"
             dtbPayrolls = GetDataTable(strSQL)
             If dtbPayrolls.Rows.Count = 0 Then
                 drWeek.Item("PayrollId") = -1
@@ -487,7 +487,7 @@ Partial Public Class DataManagerHumanResources
         strSQL &= " WHERE CompanyId = " & CompanyId.ToString
         strSQL &= " AND SalaryTypeId = 0"
         strSQL &= " AND WorkEndDate IS NULL"
-        strSQL &= " AND (EmploymentDate <='" & dtDateTo.ToShortDateString & "' OR EmploymentDate IS NULL)"
+        strSQL &= " AND (EmploymentDate <='" & Format(dtDateTo, "MM/dd/yyyy") & "' OR EmploymentDate IS NULL)"
         dtb = GetDataTable(strSQL, 300)
 
         For Each drEmployee In dtb.Rows
@@ -495,7 +495,7 @@ Partial Public Class DataManagerHumanResources
         Next
         If Indexes.Length > 0 Then
             Indexes = Indexes.Substring(0, Indexes.Length - 1)
-            dtbTemp = dm.GetEmployeeWork(Indexes, DateFrom, dtDateTo)
+            dtbTemp = dm.GetEmployeeWork(Indexes, Format(DateFrom, "MM/dd/yyyy"), Format(dtDateTo, "MM/dd/yyyy"))
         End If
 
         Try
@@ -534,7 +534,7 @@ Partial Public Class DataManagerHumanResources
 
             Next
 
-            strSQL = "UPDATE tblPayrolls SET ProductionProcessed = '" & Today.ToShortDateString & "'"
+            strSQL = "UPDATE tblPayrolls SET ProductionProcessed = '" & Format(Today, "MM/dd/yyyy") & "'"
             strSQL &= " WHERE PayrollId = " & PayrollId.ToString
             cmd.CommandTimeout = 300
             cmd.CommandText = strSQL
