@@ -68,7 +68,7 @@ Partial Public Class DataManagerHumanResources
             sSQL += ", JobTitle = " & JobTitle
             sSQL += ", EmploymentStatusId = " & EmploymentStatusId.ToString
             sSQL += ", SalaryTypeId = " & SalaryTypeId.ToString
-            sSQL += ", Salary = " & Salary.ToString
+            sSQL += ", Salary = " & Salary.ToString(System.Globalization.CultureInfo.InvariantCulture)
             If ImmigrationStatusId.ToString() = "-1" Then 'Must set it to null, and not get the number
                 sSQL += ", ImmigrationStatusId = NULL "
             Else
@@ -205,7 +205,7 @@ Partial Public Class DataManagerHumanResources
             If arrRetirementId IsNot Nothing Then
                 For i = 0 To arrRetirementId.Length - 1
                     sSQL = "INSERT INTO tblEmployeesAndRetirements (EmployeeId, RetirementId, EmployeeContribution, EmployeeContType) VALUES "
-                    sSQL += "(" & EmployeeId.ToString & "," & arrRetirementId(i).ToString & "," & arrEmployeeCont(i).ToString & "," & arrEmployeeContType(i).ToString & ")"
+                    sSQL += "(" & EmployeeId.ToString & "," & arrRetirementId(i).ToString & "," & arrEmployeeCont(i).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & arrEmployeeContType(i).ToString & ")"
                     Cmd.CommandText = sSQL
                     Cmd.ExecuteNonQuery()
                 Next
@@ -295,8 +295,8 @@ Partial Public Class DataManagerHumanResources
             InsuranceId = Me.GetNextID("tblInsurances", "InsuranceId")
             sSQL = "INSERT INTO tblInsurances (InsuranceId, CompanyId, Name, VendorId, Premium, EmployerContribution"
             sSQL += ", EmployerContributionType, DateEligible, Comments ) VALUES "
-            sSQL += "(" & InsuranceId.ToString & "," & CompanyId.ToString & "," & Name & "," & VendorId.ToString & "," & Premium.ToString
-            sSQL += "," & EmployerContribution.ToString & "," & PayType.ToString & "," & DateEligible.ToString & "," & Comments & ")"
+            sSQL += "(" & InsuranceId.ToString & "," & CompanyId.ToString & "," & Name & "," & VendorId.ToString & "," & Premium.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += "," & EmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & PayType.ToString & "," & DateEligible.ToString & "," & Comments & ")"
             Cmd.CommandText = sSQL
             Cmd.ExecuteNonQuery()
             Return True
@@ -324,8 +324,8 @@ Partial Public Class DataManagerHumanResources
             sSQL += "InsuranceId = " & InsuranceId.ToString
             sSQL += ", Name = " & Name
             sSQL += ", VendorId = " & VendorId.ToString
-            sSQL += ", Premium = " & Premium.ToString
-            sSQL += ", EmployerContribution = " & EmployerContribution.ToString
+            sSQL += ", Premium = " & Premium.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += ", EmployerContribution = " & EmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSQL += ", EmployerContributionType = " & PayType.ToString
             sSQL += ", DateEligible = " & DateEligible.ToString
             sSQL += ", Comments = " & Comments
@@ -386,9 +386,9 @@ Partial Public Class DataManagerHumanResources
             RetirementId = Me.GetNextID("tblRetirements", "RetirementId")
             sSQL = "INSERT INTO tblRetirements (RetirementId, CompanyId, Name, EmployeeContribution, EmployerContribution"
             sSQL += ", MaxEmployeeContribution, MaxEmployerContribution, DateEligible, Comments ) VALUES "
-            sSQL += "(" & RetirementId.ToString & "," & CompanyId.ToString & "," & Name & "," & EmployeeContribution.ToString
-            sSQL += "," & EmployerContribution.ToString & "," & MaxEmployeeContribution.ToString
-            sSQL += "," & MaxEmployerContribution.ToString & "," & DateEligible.ToString & "," & Comments & ")"
+            sSQL += "(" & RetirementId.ToString & "," & CompanyId.ToString & "," & Name & "," & EmployeeContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += "," & EmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & MaxEmployeeContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += "," & MaxEmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & DateEligible.ToString & "," & Comments & ")"
             Cmd.CommandText = sSQL
             Cmd.ExecuteNonQuery()
             Return True
@@ -415,10 +415,10 @@ Partial Public Class DataManagerHumanResources
             sSQL = "UPDATE tblRetirements SET "
             sSQL += "RetirementId = " & RetirementId.ToString
             sSQL += ", Name = " & Name
-            sSQL += ", EmployeeContribution = " & EmployeeContribution.ToString
-            sSQL += ", EmployerContribution = " & EmployerContribution.ToString
-            sSQL += ", MaxEmployeeContribution = " & MaxEmployeeContribution.ToString
-            sSQL += ", MaxEmployerContribution = " & MaxEmployerContribution.ToString
+            sSQL += ", EmployeeContribution = " & EmployeeContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += ", EmployerContribution = " & EmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += ", MaxEmployeeContribution = " & MaxEmployeeContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sSQL += ", MaxEmployerContribution = " & MaxEmployerContribution.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSQL += ", DateEligible = " & DateEligible.ToString
             sSQL += ", Comments = " & Comments
             sSQL += " WHERE RetirementId = " & RetirementId.ToString
