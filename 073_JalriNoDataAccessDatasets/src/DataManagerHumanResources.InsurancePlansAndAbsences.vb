@@ -537,7 +537,7 @@ Partial Public Class DataManagerHumanResources
         Dim sSQL As String
         Dim Conn As SqlConnection = New SqlConnection(Me.ConnString)
         Dim Cmd As SqlCommand
-        Dim DateCreated As String = Date.Now.ToString
+        Dim DateCreated As String = Date.Now.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         Id = Me.GetNextID("tblAbsences", "Id", "EmployeeId", EmployeeId.ToString)
         Call FormatToSQL(StartDate)
         Call FormatToSQL(FinishDate)
