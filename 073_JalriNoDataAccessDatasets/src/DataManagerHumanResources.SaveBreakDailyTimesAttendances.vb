@@ -48,15 +48,15 @@ Partial Public Class DataManagerHumanResources
                 EmployeeIds(i) = CLng(EmployeeIds(i)).ToString()
                 Name(i) = If(Name(i), "").Replace("'", "''")
                 LastName(i) = If(LastName(i), "").Replace("'", "''")
-                Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                 numero = Command.ExecuteScalar
                 If numero = 0 Then Continue For
 
-                Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                 InitialP = Command.ExecuteScalar
                 InitialP = TruncateToMinute(InitialP)
 
-                Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                 FinishF1 = Command.ExecuteScalar
                 FinishF1 = TruncateToMinute(FinishF1)
 
@@ -69,9 +69,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & InitialP & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -85,9 +85,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -99,15 +99,15 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
-                        Command.CommandText &= "'" & FinishF1 & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = "SELECT  MIN(EmployeeDailyTimeAttendanceId) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "'"
+                        Command.CommandText = "SELECT  MIN(EmployeeDailyTimeAttendanceId) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                         DAId = Command.ExecuteScalar()
                         Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE EmployeeDailyTimeAttendanceId = " & DAId.ToString & ""
                         Command.ExecuteNonQuery()
@@ -115,15 +115,15 @@ Partial Public Class DataManagerHumanResources
                         Throw New Exception("Error saving breaks")
                     End If
                 ElseIf numero = 3 Then
-                    Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 0"
+                    Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 0"
                     StartTF = Command.ExecuteScalar()
                     StartTF = TruncateToMinute(StartTF)
 
-                    Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
+                    Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                     StartTF1 = Command.ExecuteScalar()
                     StartTF1 = TruncateToMinute(StartTF1)
 
-                    Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Type= 1"
+                    Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                     FinishE = Command.ExecuteScalar()
                     FinishE = TruncateToMinute(FinishE)
 
@@ -134,9 +134,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & InitialP & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -150,9 +150,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -164,15 +164,15 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
-                        Command.CommandText &= "'" & StartTF1 & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP & "' And Finish = '" & StartTF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                         Command.ExecuteNonQuery()
 
                     ElseIf InTime >= FinishE And OutTime >= FinishE And OutTime < FinishF1 Then
@@ -184,9 +184,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & FinishE & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -200,9 +200,9 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & InTime & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -215,29 +215,29 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & WorkDate & " ',"
-                        Command.CommandText &= "'" & OutTime & " ',"
-                        Command.CommandText &= "'" & FinishF1 & " ',"
+                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishE & "' And Finish = '" & FinishF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                         Command.ExecuteNonQuery()
                     Else
                         Throw New Exception("Error saving breaks")
                     End If
                 ElseIf numero = 2 Or numero >= 4 Then
                     Try
-                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start <= '" & OutTime & "' AND Type= 1"
+                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start <= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         StartIP = Command.ExecuteScalar()
                         StartIP = TruncateToMinute(StartIP.Value)
                     Catch ex As Exception
                         StartIP = Nothing
                     End Try
                     Try
-                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start >= '" & OutTime & "' AND Type= 1"
+                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start >= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         Permisson = Command.ExecuteScalar()
                         Permisson = TruncateToMinute(Permisson.Value)
                     Catch ex As Exception
@@ -245,10 +245,10 @@ Partial Public Class DataManagerHumanResources
                     End Try
 
                     If StartIP.HasValue And Permisson.HasValue Then
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & StartIP.Value & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start = '" & Format(StartIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         FinishIP = Command.ExecuteScalar()
                         FinishIP = TruncateToMinute(FinishIP.Value)
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Start = '" & Permisson.Value & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         FinishF1 = Command.ExecuteScalar()
                         FinishF1 = TruncateToMinute(FinishF1)
                         If OutTime >= FinishIP AndAlso OutTime <= FinishF1 Then
@@ -258,9 +258,9 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & WorkDate & " ',"
-                            Command.CommandText &= "'" & FinishIP.Value & " ',"
-                            Command.CommandText &= "'" & InTime & " ',"
+                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= Type.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= "NULL)"
@@ -274,9 +274,9 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & WorkDate & " ',"
-                            Command.CommandText &= "'" & InTime & " ',"
-                            Command.CommandText &= "'" & OutTime & " ',"
+                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= TypeBreak.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= BreakNumber.ToString & ")"
@@ -288,15 +288,15 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & WorkDate & " ',"
-                            Command.CommandText &= "'" & OutTime & " ',"
-                            Command.CommandText &= "'" & Permisson.Value & " ',"
+                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= Type.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= "NULL)"
                             Command.ExecuteNonQuery()
 
-                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value & "' And Finish = '" & Permisson.Value & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                             Command.ExecuteNonQuery()
                         Else
                             Throw New Exception("Error saving breaks")
@@ -304,7 +304,7 @@ Partial Public Class DataManagerHumanResources
                     Else
 
                         Try
-                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish >= '" & InTime & "' AND Type= 1"
+                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish >= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             FinishP = Command.ExecuteScalar()
                             FinishP = TruncateToMinute(FinishP.Value)
                         Catch ex As Exception
@@ -312,7 +312,7 @@ Partial Public Class DataManagerHumanResources
                         End Try
 
                         Try
-                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish <= '" & InTime & "' AND Type= 1"
+                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish <= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             FinishIP = Command.ExecuteScalar()
                             FinishIP = TruncateToMinute(FinishIP.Value)
                         Catch ex As Exception
@@ -322,11 +322,11 @@ Partial Public Class DataManagerHumanResources
                         If FinishP.HasValue And FinishIP.HasValue Then
 
                             Command.CommandText _
-                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishP.Value & "' AND Type= 1"
+                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish = '" & Format(FinishP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             StartIP = Command.ExecuteScalar()
                             StartIP = TruncateToMinute(StartIP.Value)
 
-                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDate & "' AND Finish = '" & FinishIP.Value & "' AND Type= 1"
+                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             Permisson = Command.ExecuteScalar()
                             Permisson = TruncateToMinute(Permisson.Value)
 
@@ -340,9 +340,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & BreakInitial & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -357,9 +357,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -371,15 +371,15 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
-                                Command.CommandText &= "'" & BreakFinal & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & BreakInitial & "' And Finish = '" & BreakFinal & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                                 Command.ExecuteNonQuery()
                             Else
                                 Throw New Exception("Error saving breaks")
@@ -392,9 +392,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & InitialP & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -408,9 +408,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -422,15 +422,15 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
-                                Command.CommandText &= "'" & Permisson.Value & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP & "' And Finish = '" & Permisson.Value & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                                 Command.ExecuteNonQuery()
 
                             ElseIf InTime > InitialP AndAlso OutTime < FinishF1 AndAlso StartIP.HasValue And FinishIP.HasValue Then
@@ -440,9 +440,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & FinishIP.Value & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -456,9 +456,9 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & InTime & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -470,15 +470,15 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & WorkDate & " ',"
-                                Command.CommandText &= "'" & OutTime & " ',"
-                                Command.CommandText &= "'" & FinishF1 & " ',"
+                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value & "' And Finish = '" & FinishF1 & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDate & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
                                 Command.ExecuteNonQuery()
 
                             Else
