@@ -641,7 +641,7 @@ Partial Public Class DataManagerHumanResources
                 For i = 0 To arrRetirementId.Length - 1
 
                     strSQL = "INSERT INTO tblEmployeesAndRetirements (EmployeeId, RetirementId, EmployeeContribution, EmployeeContType) VALUES "
-                    strSQL += "(" & EmployeeId.ToString & "," & arrRetirementId(i).ToString & "," & arrEmployeeCont(i).ToString _
+                    strSQL += "(" & EmployeeId.ToString & "," & arrRetirementId(i).ToString & "," & arrEmployeeCont(i).ToString(System.Globalization.CultureInfo.InvariantCulture) _
                                 & "," & arrEmployeeContType(i).ToString & ")"
                     dcm.CommandText = strSQL
                     dcm.ExecuteNonQuery()
