@@ -125,15 +125,13 @@ Partial Public Class DataManagerHumanResources
                     ' With no break rows MIN returns NULL. The DateTime assignment then throws and
                     ' the whole save rolls back.
                     StartItem = SqlCmd.ExecuteScalar
-                    ' Formatting to "MM/dd/yyyy HH:mm" and assigning back drops the seconds, so
-                    ' 08:15:42 compares as 08:15.
-                    StartItem = Format(StartItem, "MM/dd/yyyy HH:mm")
-                    StartItem = Format(StartItem, "MM/dd/yyyy HH:mm")
+                    ' The seconds are dropped, so 08:15:42 compares as 08:15.
+                    StartItem = New DateTime(StartItem.Year, StartItem.Month, StartItem.Day, StartItem.Hour, StartItem.Minute, 0)
 
 
                     SqlCmd.CommandText = " SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= @EmployeeId AND  WorkDate = @WorkDate AND Type= 1"
                     FinishItem = SqlCmd.ExecuteScalar
-                    FinishItem = Format(FinishItem, "MM/dd/yyyy HH:mm")
+                    FinishItem = New DateTime(FinishItem.Year, FinishItem.Month, FinishItem.Day, FinishItem.Hour, FinishItem.Minute, 0)
 
                     ' The new row must strictly enclose every break: Start before the earliest
                     ' break start and Finish after the latest break finish. With breaks
