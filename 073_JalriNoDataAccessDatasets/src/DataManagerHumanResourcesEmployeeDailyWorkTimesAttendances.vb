@@ -300,9 +300,8 @@ Partial Public Class DataManagerHumanResources
     Public Function GetEmployeeBreak(ByVal EmployeeId As Integer, ByVal WorkDate As DateTime) As DataTable
         Dim dt As DataTable
         Dim SQLQuery As String
-        ' Type 1 rows are the breaks, ordered by Start. The date is embedded as text from its
-        ' current-culture string conversion, so the server must be able to parse that format.
-        SQLQuery = " SELECT * FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate & "' AND Type = 1 ORDER BY Start"
+        ' Type 1 rows are the breaks, ordered by Start.
+        SQLQuery = " SELECT * FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type = 1 ORDER BY Start"
         dt = GetDataTable(SQLQuery)
         Return dt
     End Function
@@ -319,7 +318,7 @@ Partial Public Class DataManagerHumanResources
         Dim dt As DataTable
         Dim SQLQuery As String
 
-        SQLQuery = " SELECT COUNT(Type)AS Breaks FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate & "' AND Type = 1"
+        SQLQuery = " SELECT COUNT(Type)AS Breaks FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type = 1"
         dt = GetDataTable(SQLQuery)
         ' COUNT without GROUP BY always returns exactly one row, holding 0 when the day has no
         ' breaks.
@@ -338,7 +337,7 @@ Partial Public Class DataManagerHumanResources
         Dim dt As DataTable
         Dim SQLQuery As String
 
-        SQLQuery = " SELECT MIN(Start)AS Start, MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate & "'"
+        SQLQuery = " SELECT MIN(Start)AS Start, MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         dt = GetDataTable(SQLQuery)
         ' The aggregates return one row even for an empty day, with Start and Finish as DBNull.
         Return dt.Rows(0)
@@ -357,7 +356,7 @@ Partial Public Class DataManagerHumanResources
         Dim dt As DataTable
         Dim SQLQuery As String
 
-        SQLQuery = " SELECT  MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate & "' AND Type= 1"
+        SQLQuery = " SELECT  MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
         dt = GetDataTable(SQLQuery)
         Return dt.Rows(0)
 
@@ -375,7 +374,7 @@ Partial Public Class DataManagerHumanResources
         Dim dt As DataTable
         Dim SQLQuery As String
 
-        SQLQuery = " SELECT  MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate & "' AND Type= 1"
+        SQLQuery = " SELECT  MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
         dt = GetDataTable(SQLQuery)
         Return dt.Rows(0)
 
