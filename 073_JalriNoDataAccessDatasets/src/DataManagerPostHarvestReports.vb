@@ -186,15 +186,18 @@ Public Class DataManagerPostHarvestReports
     Public Function GetFlowersInventoryLineReturnsReportByProcedure(ByVal DateFrom As String, ByRef DateTo As String, ReportType As Integer, Optional StandarCode As String = "", Optional CodeType As String = "", Optional EmployeeId As String = "", Optional FlowerType As String = "", Optional BoxCode As String = "", Optional ScanningEmployeeIds As String = "") As DataTable
         Dim StoredProcedureName As String = "[dbo].[GetFlowersInventoryLineReturnsReport]"
 
-        Return GetDataTableInStoredProcedure(StoredProcedureName,
-                                         New SqlClient.SqlParameter("@FechaIni", DateFrom),
+        Dim Parameters As SqlClient.SqlParameter() = {New SqlClient.SqlParameter("@FechaIni", DateFrom),
                                          New SqlClient.SqlParameter("@FechaFin", DateTo),
                                          New SqlClient.SqlParameter("@ReportType", ReportType),
                                          New SqlClient.SqlParameter("@StandarCode", StandarCode),
                                          New SqlClient.SqlParameter("@CodeType", CodeType),
                                          New SqlClient.SqlParameter("@EmployeeId", EmployeeId),
                                          New SqlClient.SqlParameter("@BoxCode", BoxCode),
-                                         New SqlClient.SqlParameter("@FlowerType", FlowerType))
+                                         New SqlClient.SqlParameter("@FlowerType", FlowerType)}
+        If ScanningEmployeeIds <> "" Then
+            Parameters = Parameters.Concat({New SqlClient.SqlParameter("@ScanningEmployeeIds", ScanningEmployeeIds)}).ToArray()
+        End If
+        Return GetDataTableInStoredProcedure(StoredProcedureName, Parameters)
     End Function
 
 
