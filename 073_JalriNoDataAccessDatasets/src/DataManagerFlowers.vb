@@ -353,7 +353,7 @@ Public Class DataManagerFlowers
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -659,7 +659,7 @@ Public Class DataManagerFlowers
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -1815,7 +1815,7 @@ Public Class DataManagerFlowers
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -1880,7 +1880,7 @@ Public Class DataManagerFlowers
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -2058,7 +2058,7 @@ Public Class DataManagerFlowers
             blStatus = False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
         Return blStatus
@@ -2118,7 +2118,7 @@ Public Class DataManagerFlowers
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
