@@ -581,11 +581,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -625,11 +625,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -851,11 +851,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -1035,11 +1035,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -1850,11 +1850,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -2430,11 +2430,11 @@ Public Class DataManagerFlowers
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
