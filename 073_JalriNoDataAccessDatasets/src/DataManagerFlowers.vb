@@ -1026,7 +1026,7 @@ Public Class DataManagerFlowers
             If cost > 0 Then
                 strSQL = "INSERT INTO tblFlowerLabor (CompanyId, TypeId, Labor) VALUES "
                 strSQL = strSQL & "(" & CompanyId.ToString
-                strSQL = strSQL & "," & flowerId.ToString & "," & cost.ToString & ")"
+                strSQL = strSQL & "," & flowerId.ToString & "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 cmd.CommandText = strSQL
                 cmd.ExecuteNonQuery()
             End If
@@ -1276,11 +1276,11 @@ Public Class DataManagerFlowers
         End If
 
         If BudSize >= -1 Then
-            strSQL = strSQL & "BudSize = " & BudSize.ToString & ","
+            strSQL = strSQL & "BudSize = " & BudSize.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If FlowerSize >= -1 Then
-            strSQL = strSQL & "FlowerSize = " & FlowerSize.ToString & ","
+            strSQL = strSQL & "FlowerSize = " & FlowerSize.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         ' An empty RHS string leaves the column unchanged, so this method cannot clear it.
@@ -1300,27 +1300,27 @@ Public Class DataManagerFlowers
         End If
 
         If StemLength30 >= -1 Then
-            strSQL = strSQL & "StemLength30 = " & StemLength30.ToString & ","
+            strSQL = strSQL & "StemLength30 = " & StemLength30.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If StemLength40 >= -1 Then
-            strSQL = strSQL & "StemLength40 = " & StemLength40.ToString & ","
+            strSQL = strSQL & "StemLength40 = " & StemLength40.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If StemLength50 >= -1 Then
-            strSQL = strSQL & "StemLength50 = " & StemLength50.ToString & ","
+            strSQL = strSQL & "StemLength50 = " & StemLength50.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If StemLength60 >= -1 Then
-            strSQL = strSQL & "StemLength60 = " & StemLength60.ToString & ","
+            strSQL = strSQL & "StemLength60 = " & StemLength60.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If StemLength70 >= -1 Then
-            strSQL = strSQL & "StemLength70 = " & StemLength70.ToString & ","
+            strSQL = strSQL & "StemLength70 = " & StemLength70.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If StemLength80 >= -1 Then
-            strSQL = strSQL & "StemLength80 = " & StemLength80.ToString & ","
+            strSQL = strSQL & "StemLength80 = " & StemLength80.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
 
@@ -1345,19 +1345,19 @@ Public Class DataManagerFlowers
         End If
 
         If Productivity1 >= -1 Then
-            strSQL = strSQL & "Productivity1 = " & Productivity1.ToString & ","
+            strSQL = strSQL & "Productivity1 = " & Productivity1.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If Productivity2 >= -1 Then
-            strSQL = strSQL & "Productivity2 = " & Productivity2.ToString & ","
+            strSQL = strSQL & "Productivity2 = " & Productivity2.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If Productivity3 >= -1 Then
-            strSQL = strSQL & "Productivity3 = " & Productivity3.ToString & ","
+            strSQL = strSQL & "Productivity3 = " & Productivity3.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If Productivity4 >= -1 Then
-            strSQL = strSQL & "Productivity4 = " & Productivity4.ToString & ","
+            strSQL = strSQL & "Productivity4 = " & Productivity4.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         End If
 
         If Productivity5 >= -1 Then
@@ -2413,7 +2413,7 @@ Public Class DataManagerFlowers
             strSQL = "INSERT INTO tblFlowerCost (CompanyId,SeasonId,TypeId,GradeId,ColorId,Cost,VarietyId,VendorId) VALUES "
             strSQL = strSQL & "(" & CompanyId.ToString
             strSQL = strSQL & "," & SeasonId.ToString & "," & FlowerId.ToString
-            strSQL = strSQL & "," & GradeId.ToString & "," & ColorId.ToString & "," & Cost.ToString
+            strSQL = strSQL & "," & GradeId.ToString & "," & ColorId.ToString & "," & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             ' -1 stores NULL here, matching the IS NULL condition used by the delete above and by
             ' the seven-argument GetFlowerCost.
