@@ -524,7 +524,7 @@ Public Class DataManagerGuesstimate
                     Sql = Sql + "Boxes = " & Row("Boxes") & ","
                     Sql = Sql + "Pack = " & Row("Pack") & ","
                     Sql = Sql + "PackUnit = " & Row("PackUnit") & ","
-                    Sql = Sql + "Price = " & Row("Price") & ","
+                    Sql = Sql + "Price = " & Convert.ToString(Row("Price"), System.Globalization.CultureInfo.InvariantCulture) & ","
                     Sql = Sql + "Stems = " & Row("Stems") & ","
                     Sql = Sql + "Roses = " & Row("Roses") & ","
                     Sql = Sql + "IntegrationCode = " + FormatSQLString(Row("IntegrationCode"))
@@ -545,7 +545,7 @@ Public Class DataManagerGuesstimate
                     Sql = Sql + "," & Row("Boxes")
                     Sql = Sql + "," & Row("Pack")
                     Sql = Sql + "," & Row("PackUnit")
-                    Sql = Sql + "," & Row("Price")
+                    Sql = Sql + "," & Convert.ToString(Row("Price"), System.Globalization.CultureInfo.InvariantCulture)
                     Sql = Sql + "," & Row("IsCombo")
                     Sql = Sql + "," & Row("Stems")
                     Sql = Sql + "," & Row("Roses")
