@@ -536,8 +536,8 @@ Public Class DataManagerFlowers
 
     ''' <summary>
     ''' Each call creates a new grade row, with its id from GetNextId, and couples it to the type.
-    ''' All three statements share one transaction. CreationDate goes into the SQL text through VB's
-    ''' default Date-to-String conversion, so the server must be able to read that format.
+    ''' All three statements share one transaction. CreationDate goes into the SQL text as
+    ''' yyyyMMdd HH:mm:ss, which the server reads the same under any language.
     ''' </summary>
     Public Function InsertFlowerGrade(ByVal FlowerId As Integer, ByVal GradeId As Integer, ByVal Grade As String, ByVal CreatedBy As String, ByVal CreationDate As Date) As Boolean
 
@@ -568,7 +568,7 @@ Public Class DataManagerFlowers
             strSQL = "INSERT INTO tblFlowerGrades (GradeId, Name, CreatedBy, CreationDate) VALUES "
             ' The grade name gets backticks for apostrophes, while CreatedBy has apostrophes
             ' doubled and keeps them.
-            strSQL = strSQL & "(" & idNumber.ToString & ",'" & Grade.Replace("'", "`") & "','" & Replace(CreatedBy, "'", "''") & "','" & CreationDate & "')"
+            strSQL = strSQL & "(" & idNumber.ToString & ",'" & Grade.Replace("'", "`") & "','" & Replace(CreatedBy, "'", "''") & "','" & CreationDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
             cmd.CommandText = strSQL
             cmd.ExecuteNonQuery()
 
@@ -648,7 +648,7 @@ Public Class DataManagerFlowers
         Dim strSQL As String
 
         strSQL = "UPDATE tblFlowerGrades SET "
-        strSQL = strSQL & "Name = '" & Grade.Replace("'", "`") & "', ModifiedBy = '" & Replace(ModifiedBy, "'", "''") & "', ModificationDate = '" & ModificationDate & "' WHERE GradeId = " & GradeId.ToString
+        strSQL = strSQL & "Name = '" & Grade.Replace("'", "`") & "', ModifiedBy = '" & Replace(ModifiedBy, "'", "''") & "', ModificationDate = '" & ModificationDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' WHERE GradeId = " & GradeId.ToString
 
         Try
             cn.Open()
