@@ -91,8 +91,8 @@ Public Class SalesCustomersPrintingTests
     End Sub
 
     <Fact>
-    Public Sub ConvertStringToHexGivesTheFourBytesOfTheNumber()
-        Assert.Equal(New Byte() {&H1B, &HA, 0, 0}, New DataManagerPrinting(ConnectionString).ConvertStringToHex("0A1B"))
+    Public Sub ConvertStringToHexGivesEachPairOfDigitsAsOneByteInOrder()
+        Assert.Equal(New Byte() {&HA, &H1B}, New DataManagerPrinting(ConnectionString).ConvertStringToHex("0A1B"))
     End Sub
 
     <Fact>
@@ -111,7 +111,7 @@ Public Class SalesCustomersPrintingTests
 
             Call New DataManagerPrinting(ConnectionString).Print("127.0.0.1", port, 16, "00C0FFEE")
 
-            Assert.Equal(New Byte() {&HEE, &HFF, &HC0, 0}, received.Result)
+            Assert.Equal(New Byte() {0, &HC0, &HFF, &HEE}, received.Result)
         Finally
             listener.Stop()
         End Try
