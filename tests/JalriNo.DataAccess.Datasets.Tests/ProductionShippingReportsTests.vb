@@ -74,6 +74,13 @@ Public Class ProductionShippingReportsTests
     End Sub
 
     <Fact>
+    Public Sub GetShippingLabelPrinterScriptPrintsTheLabelsQuantityPerBox()
+        Dim info As New DataManagerProduction.BoxLabeInfo With {.Employee = ""}
+        Dim script As String = New DataManagerPrinting(ConnectionString).GetShippingLabelPrinterScript(9, info, {7}, vbCr, 3)
+        Assert.Equal(3, script.Split({Chr(2) & "L"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
     Public Sub TransformServiceResultReadsTheFirstTableWhenDataHoldsSeveral()
         Dim general As New DataManagerGeneral(ConnectionString)
         Dim result As New ServiceResult With {
