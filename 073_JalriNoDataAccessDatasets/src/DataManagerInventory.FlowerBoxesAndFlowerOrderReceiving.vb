@@ -864,12 +864,12 @@ Partial Public Class DataManagerInventory
             adoTransaction.Commit()
             Return True
         Catch ex As Exception
-            adoTransaction.Rollback()
+            If adoTransaction IsNot Nothing Then adoTransaction.Rollback()
             ReceiveFlowerOrder = False
             Throw ex
         Finally
             adoConnection.Close()
-            adoTransaction.Dispose()
+            If adoTransaction IsNot Nothing Then adoTransaction.Dispose()
             adoCommand.Dispose()
             adoConnection.Dispose()
         End Try
