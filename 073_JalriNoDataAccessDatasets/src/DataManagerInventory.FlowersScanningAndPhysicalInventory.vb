@@ -710,7 +710,9 @@ Partial Public Class DataManagerInventory
 
             transaction.Commit()
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then
+                transaction.Rollback()
+            End If
             Throw (ex)
         Finally
             If cn.State = ConnectionState.Open Then
