@@ -399,7 +399,7 @@ Partial Public Class DataManagerInventory
                 End If
 
                 cmd.CommandText = strSql
-                PhysicalInventoryId = CInt(cmd.ExecuteScalar())
+                PhysicalInventoryId = CInt(If(cmd.ExecuteScalar(), -1))
                 If Not PhysicalInventoryId = -1 Then
 
                     strSql = ""
