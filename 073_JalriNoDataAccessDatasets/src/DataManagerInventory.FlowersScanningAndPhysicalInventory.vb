@@ -578,7 +578,7 @@ Partial Public Class DataManagerInventory
             sbCommand.Append("WHERE FinishedDate IS NULL AND ZoneId = ").Append(ZoneId.ToString).Append(" ")
             sbCommand.Append("ORDER BY PhysicalInventoryId DESC")
             command.CommandText = sbCommand.ToString
-            PhysicalInventoryId = CInt(command.ExecuteScalar())
+            PhysicalInventoryId = CInt(If(command.ExecuteScalar(), -1))
             If Not PhysicalInventoryId = -1 Then
                 sbCommand.Clear()
                 sbCommand.Append("UPDATE tblFlowersPhysicalInventories SET BoxesNoReturn = BoxesNoReturn + ")
