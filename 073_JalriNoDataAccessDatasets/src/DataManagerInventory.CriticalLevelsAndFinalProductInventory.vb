@@ -451,9 +451,11 @@ Partial Public Class DataManagerInventory
             oCommand.Connection = oConn
             oCommand.CommandType = CommandType.Text
             oCommand.CommandTimeout = 1800
-            ' ALTER TABLE disables the triggers for the whole table, not just this connection,
-            ' and it runs outside the transaction. A rollback therefore leaves them off, and
-            ' only the Finally block turns them back on.
+            ' ALTER TABLE disables the triggers for the whole table, not just this connection.
+            ' It runs inside the transaction, so other sessions wait for it and a rollback
+            ' turns the triggers back on.
+            oTrans = oConn.BeginTransaction()
+            oCommand.Transaction = oTrans
             oCommand.CommandText = " ALTER TABLE tblFinalProductInventory DISABLE TRIGGER ALL "
             oCommand.ExecuteNonQuery()
 
@@ -475,10 +477,8 @@ Partial Public Class DataManagerInventory
             ' only one open reader is allowed per connection here.
             oReader.Close()
 
-            ' The status, line and customer are read before the transaction starts. The
-            ' counter updates below rely on these pre-scan values.
-            oTrans = oConn.BeginTransaction()
-            oCommand.Transaction = oTrans
+            ' The status, line and customer are read before the update. The counter updates
+            ' below rely on these pre-scan values.
 
 
             sSQL = "UPDATE tblFinalProductInventory SET InPhysicalInventory = 1 , Status = " & Status.ToString
@@ -521,7 +521,8 @@ Partial Public Class DataManagerInventory
                 End If
             End If
 
-
+            oCommand.CommandText = " ALTER TABLE tblFinalProductInventory ENABLE TRIGGER ALL "
+            oCommand.ExecuteNonQuery()
             oTrans.Commit()
             bResult = True
 
