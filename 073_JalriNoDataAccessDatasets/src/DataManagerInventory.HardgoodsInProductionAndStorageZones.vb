@@ -314,11 +314,11 @@ Partial Public Class DataManagerInventory
             Transaction.Commit()
             Result = True
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Result = False
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
