@@ -295,9 +295,9 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
       sScript = sScript.Replace("<DatePrinted>", Format(DateTime.Today, "MM/dd/yy"))
       sScript = sScript.Replace("<UoM>", "Stems")
       sScript = sScript.Replace("<VendorCode>", "")
-      ' This replaces only the exact text "<Order> <Customer>". The two placeholders are not
-      ' filled one at a time here.
       sScript = sScript.Replace("<Order> <Customer>", "INVENTORY LEFTOVER")
+      sScript = sScript.Replace("<Order>", "")
+      sScript = sScript.Replace("<Customer>", "INVENTORY LEFTOVER")
       sScript = sScript.Replace("<Line>", "")
 
       For Each drBox In dtBoxes.Rows
