@@ -245,7 +245,7 @@ Partial Public Class DataManagerInventory
                   dtBoxes = GetPurchaseOrderInventoryItems(drOrderLine("POLineId"), drOrderLine("BoxesInTransit"), FlowerBoxTypes.Products)
                   sql = "UPDATE tblProductOrderLines SET"
               End If
-              sql &= " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+              sql &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
               ' Only the number of requested identifiers is added. An empty list adds 0 but
               ' still updates the date.
               sql &= ", LabelsPrinted = LabelsPrinted + " & identifiers.Count.ToString
