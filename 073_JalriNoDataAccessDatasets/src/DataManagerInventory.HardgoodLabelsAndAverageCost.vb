@@ -377,7 +377,7 @@ Partial Public Class DataManagerInventory
             sqlCmd = "UPDATE tblHardgoodOrderLines SET "
             ' The IS NULL filter keeps the first print date, so reprints and later receipts never
             ' overwrite it. The value is local time, sent as text with minute precision.
-            sqlCmd = sqlCmd & " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+            sqlCmd = sqlCmd & " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sqlCmd = sqlCmd & " WHERE POLineId = " & POLineId.ToString
             sqlCmd = sqlCmd & " AND DateLabelsPrinted IS NULL "
             objCmd.CommandText = sqlCmd
