@@ -456,7 +456,7 @@ Partial Public Class DataManagerInventory
             objCmd.ExecuteNonQuery()
 
             sqlCmd = "UPDATE tblHardgoodOrderLines SET "
-            sqlCmd = sqlCmd & " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+            sqlCmd = sqlCmd & " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sqlCmd = sqlCmd & " WHERE POLineId = " & POLineId.ToString
             sqlCmd = sqlCmd & " AND DateLabelsPrinted IS NULL "
             objCmd.CommandText = sqlCmd
