@@ -400,7 +400,7 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
       ElseIf BoxType = FlowerBoxTypes.Products Then
         sSQL = "UPDATE tblProductOrderLines Set"
       End If
-      sSQL &= " DateLabelsPrinted = '" & (Format(Date.Now, "MM/dd/yyyy HH:mm")) & "'"
+      sSQL &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
       sSQL &= ", LabelsPrinted = LabelsPrinted + 1"
       sSQL &= ", BoxesReceived = BoxesReceived + " & Boxes.ToString
       sSQL &= " WHERE POLineId = " & POLineId.ToString
