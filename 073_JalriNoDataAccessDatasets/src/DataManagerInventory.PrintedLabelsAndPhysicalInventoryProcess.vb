@@ -43,7 +43,7 @@ Partial Public Class DataManagerInventory
                     cmd.CommandTimeout = 60
                     ' The timestamp is stored as text with minute precision, so seconds are
                     ' dropped.
-                    cmd.Parameters.AddWithValue("@DateLabelsPrinted", DateTime.Now.ToString("MM/dd/yyyy HH:mm"))
+                    cmd.Parameters.AddWithValue("@DateLabelsPrinted", DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture))
                     cmd.Parameters.AddWithValue("@BoxesToReceive", BoxesToReceive)
                     cmd.Parameters.AddWithValue("@POLineId", drOrderLine("POLineId"))
 
