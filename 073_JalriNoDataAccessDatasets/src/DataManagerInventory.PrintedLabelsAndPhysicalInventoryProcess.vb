@@ -102,7 +102,7 @@ Partial Public Class DataManagerInventory
                 ExtraBoxCommandText += ", LabelsPrinted = LabelsPrinted + @BoxesToReceive"
                 ExtraBoxCommandText += " WHERE POLineId = @POLineId"
                 Cmd.CommandText = ExtraBoxCommandText
-                Cmd.Parameters.AddWithValue("@DateLabelsPrinted", Format(DateTime.Now, "MM/dd/yyyy HH:mm"))
+                Cmd.Parameters.AddWithValue("@DateLabelsPrinted", DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture))
                 Cmd.Parameters.AddWithValue("@BoxesToReceive", BoxesToReceive)
                 Cmd.Parameters.AddWithValue("@POLineId", drOrderLine("POLineId"))
                 Cmd.ExecuteNonQuery()
