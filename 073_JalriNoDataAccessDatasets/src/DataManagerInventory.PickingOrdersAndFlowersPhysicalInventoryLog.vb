@@ -86,8 +86,8 @@ Partial Public Class DataManagerInventory
         If OrderNumber <> -1 Then
             SQL = SQL & " AND InvoiceId = " & OrderNumber.ToString
         Else
-            If DueDateFrom <> Nothing Then SQL = SQL & " AND DueDate >= '" & DueDateFrom.ToShortDateString & " 00:00' "
-            If DueDateTo <> Nothing Then SQL = SQL & " AND DueDate <= '" & DueDateTo.ToShortDateString & " 23:59' "
+            If DueDateFrom <> Nothing Then SQL = SQL & " AND DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+            If DueDateTo <> Nothing Then SQL = SQL & " AND DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             If CustomerIDs <> "-1" Then SQL = SQL & " AND CustomerId IN (" & ToIdList(CustomerIDs) & ") "
             If CarrierIDs <> "-1" Then SQL = SQL & " AND CarrierId IN (" & ToIdList(CarrierIDs) & ") "
         End If
