@@ -42,6 +42,10 @@ Partial Public Class DataManagerInventory
           cm.CommandTimeout = 900
 
           Try
+              ' The counter is read again inside the transaction with an update lock, so a
+              ' concurrent receipt waits until this one commits or rolls back.
+              cm.CommandText = "SELECT BoxIdentifierCounter FROM [Settings.Inventory] WITH (UPDLOCK) WHERE Id = 0"
+              identifierCounter = CLng(cm.ExecuteScalar())
 
               ' Only Flowers and Products start a valid UPDATE. Any other type leaves sql
               ' without its first part, so the statement fails and the transaction rolls back.
