@@ -410,6 +410,8 @@ Partial Public Class DataManagerProcurement
     Public Function GetFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, POType As Enums.POTypes, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         SortBy = SqlOrderPart(SortBy)
         SortMode = SqlOrderPart(SortMode)
+        DueDateFrom = SqlText(DueDateFrom)
+        DueDateTo = SqlText(DueDateTo)
         Dim strSQL As String = "SELECT * FROM qryFlowerOrders"
 
         'Add where clause
