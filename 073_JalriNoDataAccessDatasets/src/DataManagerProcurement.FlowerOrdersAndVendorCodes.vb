@@ -558,6 +558,9 @@ Partial Public Class DataManagerProcurement
     Public Function GetFlowerOrdersBySearchText(ByVal SearchText As String, POType As Enums.POTypes, ByVal DateColumn As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, VendorStatusIds As String, ByVal SortBy As String, ByVal SortMode As String, Optional UserID As String = Nothing) As DataTable
         SortBy = SqlOrderPart(SortBy)
         SortMode = SqlOrderPart(SortMode)
+        DateColumn = SqlIdentifier(DateColumn)
+        DueDateFrom = SqlText(DueDateFrom)
+        DueDateTo = SqlText(DueDateTo)
         Dim strSQL As String
 
         If POType = Enums.POTypes.Request Then
