@@ -561,6 +561,7 @@ Partial Public Class DataManagerProcurement
         DateColumn = SqlIdentifier(DateColumn)
         DueDateFrom = SqlText(DueDateFrom)
         DueDateTo = SqlText(DueDateTo)
+        VendorStatusIds = SqlIdList(VendorStatusIds)
         Dim strSQL As String
 
         If POType = Enums.POTypes.Request Then
