@@ -390,7 +390,7 @@ Partial Public Class DataManagerProcurement
 
 			'PreBook Farm line
 			sql = "UPDATE tblFarmLines SET"
-			sql &= " DatePreBooked = '" & Date.Now.ToString & "'"
+			sql &= " DatePreBooked = '" & Date.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 			sql &= ", PreBookedBy = '" & PreBookedBy.ToString.Replace("'", "''") & "'"
 			sql &= " WHERE SubLineId IN (" & SubLineIds & ")"
 			sql &= " AND DatePreBooked IS NULL "
