@@ -582,8 +582,8 @@ Partial Public Class DataManagerProcurement
 
 	Public Function GetProductOrderLines(ByVal VendorId As Integer, ByVal CustomerId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-		Dim sql As String = "SELECT * FROM qryProductOrderLines WHERE DueDate >= '" & DateFrom.ToString & "' "
-		sql &= " AND DueDate <= '" & DateTo.ToString & "' "
+		Dim sql As String = "SELECT * FROM qryProductOrderLines WHERE DueDate >= '" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' "
+		sql &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' "
 		If VendorId <> -1 Then
 			sql &= " AND VendorId = " & VendorId.ToString
 		End If
