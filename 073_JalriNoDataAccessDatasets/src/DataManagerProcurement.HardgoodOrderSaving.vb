@@ -284,11 +284,11 @@ Partial Public Class DataManagerProcurement
             success = True
         Catch ex As Exception
             ' Si llego aca hay que hacer rollback
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             success = False
         Finally
             cnWF.Close()
-            sqlTran.Dispose()
+            If sqlTran IsNot Nothing Then sqlTran.Dispose()
             sqlCom.Dispose()
             cnWF.Dispose()
         End Try
