@@ -284,7 +284,7 @@ Partial Public Class DataManagerProcurement
             success = True
         Catch ex As Exception
             ' Si llego aca hay que hacer rollback
-            If sqlTran IsNot Nothing Then sqlTran.Rollback()
+            If sqlTran IsNot Nothing AndAlso sqlTran.Connection IsNot Nothing Then sqlTran.Rollback()
             success = False
         Finally
             cnWF.Close()
