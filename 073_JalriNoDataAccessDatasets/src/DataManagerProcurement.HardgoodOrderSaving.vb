@@ -508,13 +508,13 @@ Partial Public Class DataManagerProcurement
             Next
             sqlTran.Commit()
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Throw ex
         Finally
             cnWF.Close()
             cnWF.Dispose()
             sqlCom.Dispose()
-            sqlTran.Dispose()
+            If sqlTran IsNot Nothing Then sqlTran.Dispose()
         End Try
 
         Return True
