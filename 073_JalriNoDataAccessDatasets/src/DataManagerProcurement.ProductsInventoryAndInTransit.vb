@@ -83,12 +83,14 @@ Partial Public Class DataManagerProcurement
                     If Not CustomerGroupIds = "-1" Then
 
                         If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
 
                         WhereClause = WhereClause + " AND ("
-                        WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") "
-                        WhereClause = WhereClause + " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") OR "
+                        End If
+                        WhereClause = WhereClause + " GroupId IS NULL )"
                     End If
 
             End Select
@@ -183,12 +185,14 @@ Partial Public Class DataManagerProcurement
                     If Not CustomerGroupIds = "-1" Then
 
                         If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
 
                         WhereClause = WhereClause + " AND ("
-                        WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") "
-                        WhereClause = WhereClause + " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") OR "
+                        End If
+                        WhereClause = WhereClause + " GroupId IS NULL )"
                     End If
 
             End Select
@@ -274,12 +278,14 @@ Partial Public Class DataManagerProcurement
                     If Not CustomerGroupIds = "-1" Then
 
                         If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
 
                         WhereClause = WhereClause + " AND ("
-                        WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") "
-                        WhereClause = WhereClause + " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") OR "
+                        End If
+                        WhereClause = WhereClause + " GroupId IS NULL )"
                     End If
 
             End Select
@@ -388,12 +394,14 @@ Partial Public Class DataManagerProcurement
                     If Not CustomerGroupIds = "-1" Then
 
                         If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
 
                         WhereClause = WhereClause + " AND ("
-                        WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") "
-                        WhereClause = WhereClause + " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") OR "
+                        End If
+                        WhereClause = WhereClause + " GroupId IS NULL )"
                     End If
 
             End Select
@@ -502,12 +510,14 @@ Partial Public Class DataManagerProcurement
                     If Not CustomerGroupIds = "-1" Then
 
                         If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
-                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace("NULL", "")
+                            CustomerGroupIds = CustomerGroupIds.Replace("NULL,", "").Replace(",NULL", "").Replace("NULL", "")
                         End If
 
                         WhereClause = WhereClause + " AND ("
-                        WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") "
-                        WhereClause = WhereClause + " OR GroupId IS NULL )"
+                        If CustomerGroupIds <> "" Then
+                            WhereClause = WhereClause + "GroupId IN(" + CustomerGroupIds + ") OR "
+                        End If
+                        WhereClause = WhereClause + " GroupId IS NULL )"
                     End If
 
             End Select
