@@ -104,7 +104,7 @@ Partial Public Class DataManagerProcurement
 
         strSQL &= " WHERE PONumber LIKE '%" & Replace(PONumber, "'", "''") & "%' "
 
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -122,7 +122,7 @@ Partial Public Class DataManagerProcurement
 
         strSQL &= " WHERE InvoiceId = " & InvoiceId.ToString
 
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -138,7 +138,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " FROM tblOrderLines "
 
         strSQL &= " WHERE OrderId = " & OrderId.ToString
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -179,7 +179,7 @@ Partial Public Class DataManagerProcurement
         strSQL = "  SELECT * "
         strSQL &= " FROM qryFarmOrdersLight "
         strSQL &= " WHERE InvoiceId = " & InvoiceId.ToString
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -228,7 +228,7 @@ Partial Public Class DataManagerProcurement
         strSQL = "  SELECT * FROM tblFarmOrders "
 
         strSQL &= " WHERE OrderId = " & OrderId.ToString
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -245,7 +245,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " AND SequenceNumber = " & SequenceNumber.ToString
 
         strSQL &= " AND OrderId = " & OrderId.ToString
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
@@ -260,7 +260,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " WHERE VendorId = " & VendorId.ToString
         strSQL &= " AND SequenceNumber = " & SequenceNumber.ToString
         strSQL &= " AND LineId IN ( SELECT LineId FROM tblOrderLines WHERE OrderId = " & OrderId.ToString & ")"
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= BuildOrderByClause(SortBy, SortMode)
         dtResults = GetDataTable(strSQL)
 
         Return dtResults
