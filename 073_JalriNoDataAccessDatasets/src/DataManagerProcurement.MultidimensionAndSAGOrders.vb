@@ -178,7 +178,7 @@ Partial Public Class DataManagerProcurement
               "INNER JOIN tblFlowerOrderLines ON tblFlowerOrders.FlowerOrderid = tblFlowerOrderLines.FlowerOrderid  " & _
               "INNER JOIN tblVendors  ON tblFlowerOrders.VendorId = tblVendors.VendorId " & _
               "LEFT JOIN qryStates  ON tblVendors.StateId = qryStates.StateId " & _
-              "WHERE tblFlowerOrders.FlowerOrderId IN (" & orderIds & ") " & _
+              "WHERE tblFlowerOrders.FlowerOrderId IN (" & CheckIdList(orderIds) & ") " & _
               "ORDER BY tblFlowerOrders.FlowerOrderid ASC"
 
         Return GetDataTable(sql)
@@ -462,7 +462,7 @@ Partial Public Class DataManagerProcurement
                 "WHERE qryAccountPayableLines.InvoiceDate BETWEEN '" & Replace(DateFrom, "'", "''") & " 00:00' AND '" & Replace(DateTo, "'", "''") & " 23:59'"
 
         If OrderIds <> "" Then
-            sql = sql & " AND tblFlowerOrders.POId IN(" & OrderIds & ")"
+            sql = sql & " AND tblFlowerOrders.POId IN(" & CheckIdList(OrderIds) & ")"
         End If
         sql = sql & " ORDER BY tblFlowerOrders.FlowerOrderId "
         Return GetDataTable(sql)
@@ -491,7 +491,7 @@ Partial Public Class DataManagerProcurement
               "INNER JOIN tblFlowerOrderLines ON tblFlowerOrders.FlowerOrderid = tblFlowerOrderLines.FlowerOrderid  " & _
               "INNER JOIN tblVendors  ON tblFlowerOrders.VendorId = tblVendors.VendorId " & _
               "LEFT JOIN qryStates  ON tblVendors.StateId = qryStates.StateId " & _
-              "WHERE tblFlowerOrders.FlowerOrderId IN (" & orderIds & ") " & _
+              "WHERE tblFlowerOrders.FlowerOrderId IN (" & CheckIdList(orderIds) & ") " & _
               "AND tblFlowerOrderLines.StemsReturned > 0 " & _
               "ORDER BY tblFlowerOrders.FlowerOrderid ASC"
 
