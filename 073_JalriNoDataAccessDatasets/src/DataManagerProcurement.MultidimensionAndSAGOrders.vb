@@ -389,10 +389,11 @@ Partial Public Class DataManagerProcurement
 
             Transaction.Commit()
         Catch
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
+            Throw
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
