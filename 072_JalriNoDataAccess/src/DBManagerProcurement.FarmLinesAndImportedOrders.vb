@@ -269,11 +269,13 @@ Partial Public Class DBManagerProcurement
             Command.CommandType = CommandType.Text
             SQLcmd = "SELECT CostPerUnit From qryProductOrderLines WHERE Recipeid = " & RecipeId.ToString & " AND VendorId = " & VendorId.ToString & " AND POID = " & POId.ToString
             Command.CommandText = SQLcmd
-            ' With no row ExecuteScalar gives Nothing and CDec makes it 0; with a NULL cost or an
-            ' error the catch also leaves 0.
+            ' With no row ExecuteScalar gives Nothing and CDec makes it 0; a NULL cost also leaves 0,
+            ' and a query error is passed on.
             result = CDec(Command.ExecuteScalar())
-        Catch ex As Exception
+        Catch ex As InvalidCastException
             result = Nothing
+        Catch ex As Exception
+            Throw
         End Try
         Return result
     End Function
