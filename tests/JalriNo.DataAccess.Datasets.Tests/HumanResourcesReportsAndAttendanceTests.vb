@@ -2,11 +2,15 @@
 ' begins, and the failure must come back as the method promises.
 Public Class HumanResourcesReportsAndAttendanceTests
 
-    Private Const NoServer As String = "Data Source=127.0.0.1,1;Initial Catalog=None;Connect Timeout=1"
+    Private Const NoServer As String = ConnectionString & ";Connect Timeout=1"
 
     <Fact>
-    Public Sub UpdateEmployeeDependenceReturnsFalseWhenTheConnectionFails()
-        Assert.Equal(False, New DataManagerHumanResources(NoServer).UpdateEmployeeDependence(7, 3))
+    Public Sub HumanResourcesSavesGiveFalseWhenTheDatabaseCannotBeOpened()
+        Dim hr As New DataManagerHumanResources(NoServer)
+        Assert.False(hr.SaveBreakEmployeesDailyTimesAttendances(New Date(2024, 3, 5), {"7", ""}, New Date(2024, 3, 5, 10, 0, 0), New Date(2024, 3, 5, 10, 15, 0), {"Ana", ""}, {"Ruiz", ""}, ""))
+        Assert.False(hr.InsertPayrollHourly(1, Nothing))
+        Assert.False(hr.DeleteAbsence(7))
+        Assert.False(hr.UpdateEmployeeDependence(7, 3))
     End Sub
 
     <Fact>

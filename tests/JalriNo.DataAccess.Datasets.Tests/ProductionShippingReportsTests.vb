@@ -22,15 +22,6 @@ Public Class ProductionShippingReportsTests
         Assert.Equal(New Date(2025, 1, 4), weeks.Rows(51)("DateTo"))
     End Sub
 
-    ' The test connection string reaches no server, so Open fails inside each Try.
-    <Fact>
-    Public Sub HumanResourcesSavesGiveFalseWhenTheDatabaseCannotBeOpened()
-        Dim hr As New DataManagerHumanResources(ConnectionString & ";Connect Timeout=1")
-        Assert.False(hr.SaveBreakEmployeesDailyTimesAttendances(New Date(2024, 3, 5), {"7", ""}, New Date(2024, 3, 5, 10, 0, 0), New Date(2024, 3, 5, 10, 15, 0), {"Ana", ""}, {"Ruiz", ""}, ""))
-        Assert.False(hr.InsertPayrollHourly(1, Nothing))
-        Assert.False(hr.DeleteAbsence(7))
-    End Sub
-
     <Fact>
     Public Sub GetStrHTMLForItemsEncodesTheItemsAndAddsUpTheBoxes()
         Dim items As New DataTable

@@ -1,4 +1,4 @@
-' Shared by the 073 tests: a connection string that is never opened, and calls into private helpers.
+' Shared by the 073 tests: a connection string that reaches no server, and calls into private helpers.
 Friend Module TestSupport
     Friend Const ConnectionString As String = "Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=False"
 
