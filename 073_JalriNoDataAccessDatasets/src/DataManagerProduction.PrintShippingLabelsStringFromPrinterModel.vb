@@ -408,8 +408,9 @@ Partial Public Class DataManagerProduction
             End If
 
             If LabelQuantity > 1 Then
+                Dim SingleLabel As String = c1T
                 For c = 2 To LabelQuantity
-                    c1T = c1T & c1T
+                    c1T = c1T & SingleLabel
                 Next
             End If
             str1 = str1 & c1T
@@ -778,8 +779,9 @@ Partial Public Class DataManagerProduction
                         End If
 
                         If LabelQuantity > 1 Then
+                            Dim SingleLabel As String = c1T
                             For j = 2 To LabelQuantity
-                                c1T = c1T & c1T
+                                c1T = c1T & SingleLabel
                             Next
                         End If
 
