@@ -392,8 +392,9 @@ Partial Public Class DataManagerProduction
                 End If
             End If
             If LabelQuantity > 1 Then
+                Dim SingleLabel As String = PrepowerLabel
                 For LabelIndex = 2 To LabelQuantity
-                    PrepowerLabel += PrepowerLabel
+                    PrepowerLabel += SingleLabel
                 Next
             End If
 
@@ -819,8 +820,9 @@ Partial Public Class DataManagerProduction
                 End If
 
                 If LabelQuantity > 1 Then
+                    Dim SingleLabel As String = PrepowerLabel
                     For LabelIndex = 2 To LabelQuantity
-                        PrepowerLabel += PrepowerLabel
+                        PrepowerLabel += SingleLabel
                     Next
                 End If
 
