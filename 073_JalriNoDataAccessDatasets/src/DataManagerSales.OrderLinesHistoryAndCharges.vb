@@ -109,7 +109,7 @@ Partial Public Class DataManagerSales
             sSql = sSql & " AND tblOrders.DueDate <= '" & DueDateTo & "'"
         End If
         If OnlyPendingProducts Then
-            sSql = sSql & " AND tblOrderLines.Boxes - tblOrderLines.BoxesAssigned > 0"
+            sSql = sSql & " AND tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) > 0"
         End If
 
         sSql = sSql & " ORDER BY " & SortBy & " " & SortMode
@@ -141,7 +141,7 @@ Partial Public Class DataManagerSales
             sSql = sSql & " AND tblOrders.DueDate <= '" & DueDateTo & "'"
         End If
         If OnlyPendingProducts Then
-            sSql = sSql & " AND tblOrderLines.Boxes - tblOrderLines.BoxesAssigned > 0"
+            sSql = sSql & " AND tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) > 0"
         End If
 
         If WithBoxes = 0 Then
