@@ -266,7 +266,7 @@ Partial Public Class DataManagerProduction
             cmd.Parameters.AddWithValue("@DueDateTo", DueDateTo)
         End If
         If OnlyPendingProducts Then
-            Sql &= " AND Boxes - BoxesAssigned > 0"
+            Sql &= " AND Boxes - ISNULL(BoxesAssigned, 0) > 0"
         End If
         If WithBoxes = 0 Then   'Que la cantidad de cajas sea 0
             Sql &= " AND Boxes = 0"
