@@ -57,7 +57,7 @@ Partial Public Class DBManagerAccounting
         Dim faxNumber, phoneNumber, tollFreeNumber, companyAddress, companyCity, companyState, companyZip, companyLogo, printedDate, sql As String
 
         ' This is a 24-hour timestamp that is also stored as LogDate text in the change log.
-        printedDate = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        printedDate = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         ' The next number is read once, before the transaction opens. Each order updated below
         ' takes the current value, and the value then goes up by one, so a batch gets consecutive
