@@ -49,7 +49,7 @@ Partial Public Class DBManagerAccounting
         InvoiceId = 0
         Transaction = Nothing
 
-        InvoiceDate = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        InvoiceDate = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         DataRowAccountingSettings = DataManagerAccountingSettings.GetAccountingSettings()
 
