@@ -788,7 +788,7 @@ Public Class DBManagerInventories
 
                 'Update the flower
                 strSQLString = "UPDATE tblProductOrderLines SET"
-                strSQLString &= " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+                strSQLString &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQLString &= ", LabelsPrinted = LabelsPrinted + 1"
                 strSQLString &= ", BoxesReceived = BoxesReceived + " & drProductOrderLines("Boxes").ToString
                 strSQLString &= " WHERE POLineId = " & drProductOrderLines("POLineId").ToString()
@@ -891,7 +891,7 @@ Public Class DBManagerInventories
 
             'Update the flower
             strSQLString = "UPDATE tblFlowerOrderLines SET"
-            strSQLString &= " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+            strSQLString &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQLString &= ", LabelsPrinted = LabelsPrinted + 1"
             strSQLString &= ", BoxesReceived = BoxesReceived + " & FlowerPurchaseOrderLine.Boxes.ToString
             strSQLString &= " WHERE POLineId = " & FlowerPurchaseOrderLine.Id.ToString
@@ -1019,7 +1019,7 @@ Public Class DBManagerInventories
             Command.ExecuteNonQuery()
 
             strSQLString = "UPDATE tblHardgoodOrderLines SET "
-            strSQLString &= " DateLabelsPrinted = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+            strSQLString &= " DateLabelsPrinted = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQLString &= " WHERE POLineId = " & HardgoodPurchaseOrderLine.Id.ToString
             strSQLString &= " AND DateLabelsPrinted IS NULL "
             Command.CommandText = strSQLString
@@ -1559,7 +1559,7 @@ Public Class DBManagerInventories
                 strSQLString &= " InPhysicalInventory = NULL"
                 strSQLString &= ", DumpingReasonId = " & ReasonId.ToString
                 strSQLString &= ", CustomerGroupId = NULL"
-                strSQLString &= ", DateOut = '" & Format(DateTime.Now, "MM/dd/yyyy HH:mm") & "'"
+                strSQLString &= ", DateOut = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQLString &= ", ProductionPlanningOrderBatchId = " & IIf(Not ScanOrder.HasValue, "Null", ScanOrder.ToString()) & ""
 
                 Dim EmployeeFullName As String = GetEmployeeByTableCode(TableCode.ToString())
@@ -1715,7 +1715,7 @@ Public Class DBManagerInventories
                         objStrBuilder.Append("UPDATE tblProductOrderLines SET")
                     End If
 
-                    objStrBuilder.AppendFormat(" DateLabelsPrinted = '{0}'", Format(DateTime.Now, "MM/dd/yyyy HH:mm"))
+                    objStrBuilder.AppendFormat(" DateLabelsPrinted = '{0}'", DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture))
                     objStrBuilder.Append(", LabelsPrinted = LabelsPrinted + 1")
                     objStrBuilder.AppendFormat(", BoxesReceived = BoxesReceived + {0}", intBoxCounter.ToString)
                     objStrBuilder.AppendFormat(", BoxesInTransit = BoxesInTransit - {0}", intBoxCounter.ToString)
