@@ -18,7 +18,7 @@ Partial Public Class DBManagerSales
         Dim sqlTransaction As SqlTransaction = Nothing
         Dim SqlString As String
         Dim tmpBoolean As Boolean = False
-        Dim strfecha_actual As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim strfecha_actual As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim weekId As Integer = GetWeekOfYear(DayOfWeek.Sunday, SaleOrder.DueDate)
         Dim returnValue As SaleOrder = Nothing
         Dim newOrderLineID, ToUpdate_i As Integer
