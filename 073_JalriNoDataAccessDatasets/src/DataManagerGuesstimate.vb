@@ -456,7 +456,7 @@ Public Class DataManagerGuesstimate
         ' One timestamp, to the minute, is shared by every log entry of this update so they sort
         ' together in the history. It comes from this machine's clock, while the creation entry
         ' uses GETDATE() on the database server.
-        Dim strModifiedDate As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim strModifiedDate As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim strProductName As String
         Dim strBoxCode As String
         Dim arrGuesstimateChanges() As GuesstimateChanges
