@@ -57,7 +57,7 @@ Partial Public Class DataManagerSales
         Dim strPullDateBox As String
         Dim alOrderChanges() As DataManagerProcurement.OrderChanges
         Dim OrderChanges As DataManagerProcurement.OrderChanges
-        Dim dtString As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim dtString As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim LineId As Integer
         Dim strSaleType As String = GetSaleTypeName(SaleTypeId)
         Dim strEstimatedDelivery As String
