@@ -35,7 +35,7 @@ Partial Public Class DataManagerProcurement
         Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
-        Dim DateOrdered As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim DateOrdered As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         FlowerOrderId = GetNextID("tblFlowerOrders", "FlowerOrderId")
 
@@ -209,7 +209,7 @@ Partial Public Class DataManagerProcurement
         Dim dr As DataRow
         Dim changes As OrderChanges()
         Dim oc As OrderChanges
-        Dim DateChanged As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim DateChanged As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         'Get the list of changes
         FillProductOrderChanges(FlowerOrderId, VendorId, DueDate, Reference,
@@ -410,7 +410,7 @@ Partial Public Class DataManagerProcurement
         Dim transaction As System.Data.SqlClient.SqlTransaction
 
         Dim sql As String
-        Dim DateOrdered As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim DateOrdered As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         FlowerOrderId = GetNextID("tblFlowerOrders", "FlowerOrderId")
 
