@@ -491,7 +491,7 @@ Partial Public Class DataManagerShipping
         Dim Sql As String
         Dim BoxesVolume As Double
         Dim Freight As Double
-        Dim LogDate As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim LogDate As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         Try
             myConnection.Open()
