@@ -56,7 +56,7 @@ Partial Public Class DataManagerProduction
         ' One timestamp is used for closing the earlier tasks, for the new work order and for
         ' every group pay row, so an earlier task's DateFinished equals the new DateAssigned to
         ' the minute.
-        Dim DateAssigned As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim DateAssigned As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim cn As New SqlConnection(Me.ConnString)
         Dim cm As New SqlCommand
         Dim trans As SqlTransaction
