@@ -285,7 +285,7 @@ Partial Public Class DataManagerProduction
         Dim Sql As String
         ' Minute precision, and one value for the whole call, so every row closed here gets the
         ' same stamp, which the group-order step later reads back with MAX.
-        Dim Today As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim Today As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim myConnection As New SqlClient.SqlConnection(ConnectionString)
         Dim myCommand As New SqlClient.SqlCommand()
         Dim myTrans As SqlClient.SqlTransaction = Nothing
@@ -348,7 +348,7 @@ Partial Public Class DataManagerProduction
 
     Public Function PWODeleteProductionWork(ByVal CompanyId As Integer, ByVal EmployeeIds As String) As Boolean
         Dim Sql As String
-        Dim Today As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim Today As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim myConnection As New SqlClient.SqlConnection(ConnectionString)
         Dim myCommand As New SqlClient.SqlCommand()
         Dim myTrans As SqlClient.SqlTransaction = Nothing
