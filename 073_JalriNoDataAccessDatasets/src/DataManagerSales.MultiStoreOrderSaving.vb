@@ -195,7 +195,7 @@ Partial Public Class DataManagerSales
         Dim Name, BoxCode, Slot, UPCName, UPC, PullDate, RetailPrice As String
         Dim alChanges() As DataManagerProcurement.OrderChanges
         Dim oc As DataManagerProcurement.OrderChanges
-        Dim DateChange As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim DateChange As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim OrderLineId As Integer
         Dim sSaleType As String = GetSaleTypeName(SaleTypeId)
         FillOrderChanges(OrderId, CustomerId, -1, sSaleType, DueDate, PONumber, CutoffTime, Customer, "Delivery", Released, dtProducts, dtOrderLinesAndCustomers, alChanges)
