@@ -33,7 +33,7 @@ Partial Public Class DataManagerShipping
         Dim cn As New SqlConnection(Me.ConnectionString)
         Dim cmd As New SqlCommand
         Dim trx As SqlTransaction
-        Dim LogDate As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim LogDate As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         Dim dr As DataRow
 
