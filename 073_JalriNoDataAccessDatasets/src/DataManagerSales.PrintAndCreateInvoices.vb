@@ -46,7 +46,7 @@ Partial Public Class DataManagerSales
         Dim nOrderId As Integer
         Dim nCustomerId As Integer
         Dim nNewInvoice As Integer
-        Dim sLogTime As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim sLogTime As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim nInvoicesCount As Integer
         Dim nInvoiceCounter As Integer
         Dim TotalAmount As Single
@@ -549,7 +549,7 @@ Partial Public Class DataManagerSales
         Dim nOrderId As Integer
         Dim nStoreOrderId As Integer
         Dim nNewInvoice As Integer
-        Dim sLogTime As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim sLogTime As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
         Dim oAccountingSettings As DataRow
         Dim bUseInvoiceNumberUniqueKey As Boolean
         Dim nMultiStoreBillingMode As MultiStoreBillingMode
