@@ -34,7 +34,7 @@ Partial Public Class DataManagerProcurement
         Dim cnWF As New SqlClient.SqlConnection(_connstring)
         Dim sqlCom As New SqlClient.SqlCommand
         Dim sqlTran As SqlClient.SqlTransaction
-        Dim CurrentDateI As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim CurrentDateI As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         ' Get the next HardgoodOrderId
         HardgoodOrderId = GetNextID("tblHardgoodOrders", "HardgoodOrderId")
@@ -177,7 +177,7 @@ Partial Public Class DataManagerProcurement
         Dim cnWF As New SqlClient.SqlConnection(_connstring)
         Dim sqlCom As New SqlClient.SqlCommand
         Dim sqlTran As SqlClient.SqlTransaction
-        Dim CurrentDateI As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim CurrentDateI As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         ' Get the next HardgoodOrderId
         HardgoodOrderId = GetNextID("tblHardgoodOrders", "HardgoodOrderId")
