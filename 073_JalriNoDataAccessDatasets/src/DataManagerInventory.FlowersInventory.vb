@@ -432,7 +432,7 @@ Partial Public Class DataManagerInventory
                 If CustomerGroupId <> "-1" Then sQuery = sQuery & ", CustomerGroupId = " & CustomerGroupId.ToString
                 ' DateOut comes from the application server's clock at minute precision, while
                 ' DateReturned in the -2 branch uses the database's GetDate().
-                sQuery = sQuery & ", DateOut = '" & Format(Date.Now, "MM/dd/yyyy HH:mm") & "'"
+                sQuery = sQuery & ", DateOut = '" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 ' With no ScanOrder the box is detached from any batch. With one, it is tied
                 ' to that batch before the batch totals are recalculated.
                 sQuery += ", ProductionPlanningOrderBatchId = " + IIf(Not ScanOrder.HasValue, "Null", ScanOrder.ToString) + ""
