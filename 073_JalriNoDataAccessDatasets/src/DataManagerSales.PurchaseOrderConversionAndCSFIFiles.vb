@@ -31,7 +31,7 @@ Partial Public Class DataManagerSales
         Dim DueDate As Date
         Dim CustomerId As Integer
         Dim dread As SqlDataReader
-        Dim CreatedDATE As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim CreatedDATE As String = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
         cn.Open()
         dtFarmLines = GetFarmLines(OrderId)
