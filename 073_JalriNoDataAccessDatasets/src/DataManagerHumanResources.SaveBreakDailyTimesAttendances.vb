@@ -29,6 +29,7 @@ Partial Public Class DataManagerHumanResources
         Dim BreakFinal As Date
         Dim numero, numero2 As Integer
         Dim StartIP, FinishIP, FinishP As Nullable(Of Date)
+        Dim WorkDateText As String = Format(WorkDate, "MM/dd/yyyy HH:mm:ss")
         Try
             Connection.Open()
             Transaction = Connection.BeginTransaction()
@@ -48,15 +49,15 @@ Partial Public Class DataManagerHumanResources
                 EmployeeIds(i) = CLng(EmployeeIds(i)).ToString()
                 Name(i) = If(Name(i), "").Replace("'", "''")
                 LastName(i) = If(LastName(i), "").Replace("'", "''")
-                Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                Command.CommandText = "SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "'"
                 numero = Command.ExecuteScalar
                 If numero = 0 Then Continue For
 
-                Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                Command.CommandText = "SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "'"
                 InitialP = Command.ExecuteScalar
                 InitialP = TruncateToMinute(InitialP)
 
-                Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                Command.CommandText = "SELECT  MAX(Finish) AS Finish  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "'"
                 FinishF1 = Command.ExecuteScalar
                 FinishF1 = TruncateToMinute(FinishF1)
 
@@ -69,7 +70,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -85,7 +86,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
@@ -99,7 +100,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -107,7 +108,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = "SELECT  MIN(EmployeeDailyTimeAttendanceId) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                        Command.CommandText = "SELECT  MIN(EmployeeDailyTimeAttendanceId) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "'"
                         DAId = Command.ExecuteScalar()
                         Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE EmployeeDailyTimeAttendanceId = " & DAId.ToString & ""
                         Command.ExecuteNonQuery()
@@ -115,15 +116,15 @@ Partial Public Class DataManagerHumanResources
                         Throw New Exception("Error saving breaks")
                     End If
                 ElseIf numero = 3 Then
-                    Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 0"
+                    Command.CommandText = " SELECT  MAX(Start) AS Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Type= 0"
                     StartTF = Command.ExecuteScalar()
                     StartTF = TruncateToMinute(StartTF)
 
-                    Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                    Command.CommandText = " SELECT Start  FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Type= 1"
                     StartTF1 = Command.ExecuteScalar()
                     StartTF1 = TruncateToMinute(StartTF1)
 
-                    Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                    Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Type= 1"
                     FinishE = Command.ExecuteScalar()
                     FinishE = TruncateToMinute(FinishE)
 
@@ -134,7 +135,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -150,7 +151,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
@@ -164,7 +165,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -172,7 +173,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                         Command.ExecuteNonQuery()
 
                     ElseIf InTime >= FinishE And OutTime >= FinishE And OutTime < FinishF1 Then
@@ -184,7 +185,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -200,7 +201,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
@@ -215,7 +216,7 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= EmployeeIds(i).ToString & ", "
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
-                        Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & WorkDateText & " ',"
                         Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                         Command.CommandText &= Type.ToString & " ,"
@@ -223,21 +224,21 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                         Command.ExecuteNonQuery()
                     Else
                         Throw New Exception("Error saving breaks")
                     End If
                 ElseIf numero = 2 Or numero >= 4 Then
                     Try
-                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start <= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start <= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         StartIP = Command.ExecuteScalar()
                         StartIP = TruncateToMinute(StartIP.Value)
                     Catch ex As Exception
                         StartIP = Nothing
                     End Try
                     Try
-                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start >= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start >= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         Permisson = Command.ExecuteScalar()
                         Permisson = TruncateToMinute(Permisson.Value)
                     Catch ex As Exception
@@ -245,10 +246,10 @@ Partial Public Class DataManagerHumanResources
                     End Try
 
                     If StartIP.HasValue And Permisson.HasValue Then
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start = '" & Format(StartIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & Format(StartIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         FinishIP = Command.ExecuteScalar()
                         FinishIP = TruncateToMinute(FinishIP.Value)
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Start = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                         FinishF1 = Command.ExecuteScalar()
                         FinishF1 = TruncateToMinute(FinishF1)
                         If OutTime >= FinishIP AndAlso OutTime <= FinishF1 Then
@@ -258,7 +259,7 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & WorkDateText & " ',"
                             Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= Type.ToString & " ,"
@@ -274,7 +275,7 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & WorkDateText & " ',"
                             Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= TypeBreak.ToString & " ,"
@@ -288,7 +289,7 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= EmployeeIds(i).ToString & ", "
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
-                            Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & WorkDateText & " ',"
                             Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                             Command.CommandText &= Type.ToString & " ,"
@@ -296,7 +297,7 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= "NULL)"
                             Command.ExecuteNonQuery()
 
-                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                             Command.ExecuteNonQuery()
                         Else
                             Throw New Exception("Error saving breaks")
@@ -304,7 +305,7 @@ Partial Public Class DataManagerHumanResources
                     Else
 
                         Try
-                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish >= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish >= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             FinishP = Command.ExecuteScalar()
                             FinishP = TruncateToMinute(FinishP.Value)
                         Catch ex As Exception
@@ -312,7 +313,7 @@ Partial Public Class DataManagerHumanResources
                         End Try
 
                         Try
-                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish <= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish <= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             FinishIP = Command.ExecuteScalar()
                             FinishIP = TruncateToMinute(FinishIP.Value)
                         Catch ex As Exception
@@ -322,11 +323,11 @@ Partial Public Class DataManagerHumanResources
                         If FinishP.HasValue And FinishIP.HasValue Then
 
                             Command.CommandText _
-                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish = '" & Format(FinishP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & Format(FinishP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             StartIP = Command.ExecuteScalar()
                             StartIP = TruncateToMinute(StartIP.Value)
 
-                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "' AND Finish = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
                             Permisson = Command.ExecuteScalar()
                             Permisson = TruncateToMinute(Permisson.Value)
 
@@ -340,7 +341,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -357,7 +358,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
@@ -371,7 +372,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -379,7 +380,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
                             Else
                                 Throw New Exception("Error saving breaks")
@@ -392,7 +393,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -408,7 +409,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
@@ -422,7 +423,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -430,7 +431,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
 
                             ElseIf InTime > InitialP AndAlso OutTime < FinishF1 AndAlso StartIP.HasValue And FinishIP.HasValue Then
@@ -440,7 +441,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -456,7 +457,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
@@ -470,7 +471,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= EmployeeIds(i).ToString & ", "
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
-                                Command.CommandText &= "'" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & WorkDateText & " ',"
                                 Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
@@ -478,7 +479,7 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & Format(WorkDate, "MM/dd/yyyy HH:mm:ss") & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
 
                             Else
