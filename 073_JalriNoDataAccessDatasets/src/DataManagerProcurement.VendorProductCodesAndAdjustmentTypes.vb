@@ -29,7 +29,7 @@ Partial Public Class DataManagerProcurement
         Dim OK As Boolean = False
         Dim dbConnection As New SqlConnection(ConnectionStr)
         Dim dbCommand As New SqlCommand
-        Dim dbTransaction As SqlTransaction
+        Dim dbTransaction As SqlTransaction = Nothing
         Dim SQLStr As String
         Dim req As DataRow
         Dim arChanges() As OrderChanges
@@ -56,8 +56,8 @@ Partial Public Class DataManagerProcurement
             SQLStr = SQLStr & "Reference = " & Reference & ","
             SQLStr = SQLStr & "TimeRequired = " & Time & ","
             SQLStr = SQLStr & "Comments = " & Comments & ","
-            SQLStr = SQLStr & "FixedCharges = " & fixedCharges.ToString & ","
-            SQLStr = SQLStr & "VariableCharges = " & VariableCharges.ToString
+            SQLStr = SQLStr & "FixedCharges = " & fixedCharges.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            SQLStr = SQLStr & "VariableCharges = " & VariableCharges.ToString(System.Globalization.CultureInfo.InvariantCulture)
             SQLStr = SQLStr & " WHERE HardgoodOrderId = " & HardgoodOrderId.ToString
             dbCommand.CommandText = SQLStr
             dbCommand.ExecuteNonQuery()
@@ -189,14 +189,16 @@ Partial Public Class DataManagerProcurement
             SaveCostToPay(HardgoodOrderId, dbCommand)
             '*************************************************
             dbTransaction.Commit()
-            dtProducts = GetHardgoodOrderLines(HardgoodOrderId)
             OK = True
+            dtProducts = GetHardgoodOrderLines(HardgoodOrderId)
         Catch
-            dbTransaction.Rollback()
-            OK = False
+            If Not OK AndAlso dbTransaction IsNot Nothing Then
+                dbTransaction.Rollback()
+                OK = False
+            End If
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            If dbTransaction IsNot Nothing Then dbTransaction.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -269,7 +271,7 @@ Partial Public Class DataManagerProcurement
             RecipeDifferent = CType(dt.Rows(0)("RecipeDifferent"), Boolean)
             Comments = CType(dt.Rows(0)("Comments"), String).Trim
         Else
-            RecipeDifferent = False
+            RecipeDifferent = dt.Rows(0)("RecipeDifferent") IsNot DBNull.Value AndAlso CType(dt.Rows(0)("RecipeDifferent"), Boolean)
             Comments = ""
         End If
         Return Comments
@@ -347,7 +349,7 @@ Partial Public Class DataManagerProcurement
         Dim OK As Boolean = False
         Dim dbConnection As New SqlConnection(ConnectionStr)
         Dim dbCommand As New SqlCommand
-        Dim dbTransaction As SqlTransaction
+        Dim dbTransaction As SqlTransaction = Nothing
         Dim SQLStr As String
         Dim n As Integer
         Dim Now As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
@@ -381,11 +383,11 @@ Partial Public Class DataManagerProcurement
             dbTransaction.Commit()
             OK = True
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             OK = False
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            If dbTransaction IsNot Nothing Then dbTransaction.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
@@ -625,7 +627,7 @@ Partial Public Class DataManagerProcurement
             SqlStr = SqlStr & ",'" & Name.Replace("'", "`") & "'"
             SqlStr = SqlStr & "," & Type.ToString
             SqlStr = SqlStr & "," & ApplicationMode.ToString
-            SqlStr = SqlStr & "," & Amount.ToString
+            SqlStr = SqlStr & "," & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             If Comments = "" Then
                 SqlStr = SqlStr & ",NULL)"
             Else
@@ -683,7 +685,7 @@ Partial Public Class DataManagerProcurement
         Dim SqlStr As String
         Dim dbConnection As New SqlConnection(ConnectionStr)
         Dim dbCommand As New SqlCommand
-        Dim dbTransaction As SqlTransaction
+        Dim dbTransaction As SqlTransaction = Nothing
         Try
             dbConnection.Open()
             dbTransaction = dbConnection.BeginTransaction
@@ -696,11 +698,11 @@ Partial Public Class DataManagerProcurement
             dbTransaction.Commit()
             Return True
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             Return False
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            If dbTransaction IsNot Nothing Then dbTransaction.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
