@@ -47,9 +47,12 @@ Partial Public Class DataManagerProcurement
         Dim sSQL As String
         Dim oConn As New SqlConnection(ConnectionString)
         Dim oCmd As New SqlCommand()
+        Dim oTrans As SqlTransaction = Nothing
         Try
             oConn.Open()
+            oTrans = oConn.BeginTransaction()
             oCmd.Connection = oConn
+            oCmd.Transaction = oTrans
             oCmd.CommandType = CommandType.Text
 
             For Each drRow As DataRow In dtProducts.Rows
@@ -64,9 +67,11 @@ Partial Public Class DataManagerProcurement
                 oCmd.Parameters.AddWithValue("@POLineId", drRow.Item("POLineId"))
                 oCmd.ExecuteNonQuery()
             Next
+            oTrans.Commit()
             Return True
 
         Catch ex As Exception
+            If oTrans IsNot Nothing AndAlso oTrans.Connection IsNot Nothing Then oTrans.Rollback()
             Return False
         Finally
             oConn.Close()
@@ -146,7 +151,7 @@ Partial Public Class DataManagerProcurement
         Dim connection As New SqlConnection(ConnectionString)
         Dim cmd As SqlCommand = New SqlCommand()
         connection.Open()
-        Dim sdr As SqlDataReader
+        Dim sdr As SqlDataReader = Nothing
         Try
             cmd.Connection = connection
             cmd.CommandType = CommandType.Text
@@ -166,7 +171,7 @@ Partial Public Class DataManagerProcurement
         Catch ex As Exception
             Throw ex
         Finally
-            sdr.Close()
+            If sdr IsNot Nothing Then sdr.Close()
             connection.Close()
             connection.Dispose()
             cmd.Dispose()
@@ -204,9 +209,9 @@ Partial Public Class DataManagerProcurement
         sSQL += " AVGStemPerPack = SUM(stems)/COUNT(*) , AVGCostP = (SUM(Amount)/SUM((CASE WHEN Stems = 0 THEN 1 ELSE Stems END) * (CASE WHEN Boxes = 0 THEN 1 ELSE Boxes END) * (CASE WHEN Pack = 0 THEN 1 ELSE Pack END))),"
         sSQL &= " AVGCostStems = SUM((Cost/(CASE WHEN Stems = 0 THEN 1 ELSE Stems END)))/COUNT(*), "
         sSQL &= " MAX(Pack) AS maxPack, MIN(pack) AS minPack"
-        sSQL += " FROM qryFlowerOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
-        sSQL += " AND TypeId = " + FlowerId.ToString()
+        sSQL += " FROM qryFlowerOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND TypeId = " + CInt(FlowerId).ToString()
 
         If Not VendorIds = -1 Then
             sSQL += " AND VendorId IN  (" + VendorIds.ToString() + ")"
@@ -563,14 +568,14 @@ Partial Public Class DataManagerProcurement
             Dim aRows() As DataRow = dtPlan.Select("RecipeId = " & Need("RecipeId").ToString())
 
             For Each Row As DataRow In aRows
-                Dim Date2 As Date = CType(Microsoft.VisualBasic.Format(Row("DueDate"), "MM/dd/yyyy HH:mm"), Date)
+                Dim Date2 As Date = CDate(Row("DueDate"))
 
                 If Need("TaskId") = 0 Then
                     Date2 = Date2.Subtract(New System.TimeSpan(HMDaysInAdvance, 0, 0, 0))
                 Else
                     Date2 = Date2.Subtract(New System.TimeSpan(FMDaysInAdvance, 0, 0, 0))
                 End If
-                Row("DueDate") = Microsoft.VisualBasic.Format(Date2, "MM/dd/yyyy HH:mm")
+                Row("DueDate") = Date2
                 Row("TaskId") = Need("TaskId")
                 Row.AcceptChanges()
             Next
