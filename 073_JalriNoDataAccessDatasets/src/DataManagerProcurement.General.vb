@@ -45,7 +45,7 @@ Partial Public Class DataManagerProcurement
     ''' </summary>
     Public Function GetSpecificFlowerOrderShipmentLinesDataTable(ByVal FlowerOrderShipmentId As Integer) As DataTable
 
-        Dim Connection As New SqlClient.SqlConnection(ConnectionString)
+        Using Connection As New SqlClient.SqlConnection(ConnectionString)
         Dim Command As New SqlClient.SqlCommand
         Dim ErrorMessage As String
         Connection.Open()
@@ -59,6 +59,7 @@ Partial Public Class DataManagerProcurement
         Adapter.SelectCommand = Command
         Adapter.Fill(dtbGetFlowerOrderShipmentLines)
         Return dtbGetFlowerOrderShipmentLines
+        End Using
 
     End Function
     ''' <summary>
@@ -66,7 +67,7 @@ Partial Public Class DataManagerProcurement
     ''' </summary>
     Public Function GetFlowerOrderShipmentLinesDataTable(ByVal FlowerOrderShipmentIds As String) As DataTable
 
-        Dim Connection As New SqlClient.SqlConnection(ConnectionString)
+        Using Connection As New SqlClient.SqlConnection(ConnectionString)
         Dim Command As New SqlClient.SqlCommand
         Dim ErrorMessage As String
         Connection.Open()
@@ -80,6 +81,7 @@ Partial Public Class DataManagerProcurement
         Adapter.SelectCommand = Command
         Adapter.Fill(dtbGetFlowerOrderShipmentLines)
         Return dtbGetFlowerOrderShipmentLines
+        End Using
 
     End Function
 
@@ -132,7 +134,7 @@ Partial Public Class DataManagerProcurement
     Public Function ExecuteMRP(ByVal parameters As String, tableIndex As Integer) As DataTable
         ' The procedure may return several result sets, and only the one at tableIndex is
         ' returned. An index past the last set throws IndexOutOfRangeException.
-        Dim Connection As New SqlClient.SqlConnection(ConnectionString)
+        Using Connection As New SqlClient.SqlConnection(ConnectionString)
         Dim Command As New SqlClient.SqlCommand
         Dim ErrorMessage As String
 
@@ -152,6 +154,7 @@ Partial Public Class DataManagerProcurement
         Adapter.Fill(ds)
 
         Return ds.Tables(tableIndex)
+        End Using
 
     End Function
 
