@@ -16,7 +16,7 @@ Partial Public Class DataManagerProduction
     Public Function PrintDefaultWorkOrder(ByVal CompanyId As Integer, ByVal drWorkOrder As DataRow) As String
         Dim sql As String
         Dim cn As New SqlClient.SqlConnection(DataSourceClean)
-        Dim dr As SqlClient.SqlDataReader
+        Dim dr As SqlClient.SqlDataReader = Nothing
         Dim cm As New SqlClient.SqlCommand
         Dim da As SqlClient.SqlDataAdapter
         Dim objDataManagerProducts As New DataManagerProducts(DataSourceClean)
@@ -278,7 +278,7 @@ Partial Public Class DataManagerProduction
         strHTMLReportWO += "<tr height='30px'>"
         strHTMLReportWO += "<td colspan='7' valign='top'>"
 
-        For intSpecifications = 0 To lstSpecifications.Count - 2
+        For intSpecifications = 0 To lstSpecifications.Count - 1
             ' Blank entries are skipped, but numbering follows list position. Entries 1 and 3 with
             ' a blank between them print as 01 and 03.
             If lstSpecifications(intSpecifications).Trim().Length > 0 Then
@@ -291,6 +291,7 @@ Partial Public Class DataManagerProduction
         strHTMLReportWO += "</table>"
         strHTMLReportWO += "<br>"
 
+        Try
         cn.Open()
         cm.Connection = cn
         cm.CommandType = CommandType.Text
@@ -721,9 +722,12 @@ Partial Public Class DataManagerProduction
             End If
             strHTMLReportWO += "</table>"
         End If
+        Finally
         ' The connection is closed here. Everything after this point only formats the totals
         ' gathered in memory.
+        If dr IsNot Nothing Then dr.Close()
         cn.Close()
+        End Try
         ' Summaries appear only for combos. A plain recipe's two tables already show its full
         ' totals.
         If blnIsCombo Then
