@@ -7,11 +7,11 @@ Partial Public Class DataManagerProduction
     ''' or a value that cannot become a Single, gives 0.
     ''' </summary>
     Public Function GetLastWorkPayment(ByVal EmployeeId As Integer) As Single
-        Dim Sql As String = "SELECT TOP 1 MAX(DateAssigned) AS DateAssigned, Payment FROM tblProductionWork"
+        Dim Sql As String = "SELECT MAX(DateAssigned) AS DateAssigned, Payment FROM tblProductionWork"
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
         Sql &= " GROUP BY Payment"
         Sql &= " UNION ALL "
-        Sql &= " SELECT TOP 1 MAX(DateAssigned) AS DateAssigned, Payment FROM tblWorkOrders"
+        Sql &= " SELECT MAX(DateAssigned) AS DateAssigned, Payment FROM tblWorkOrders"
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
         Sql &= " AND PaymentTypeId = 1"
         Sql &= " AND WorkGroupId IS NULL"
@@ -29,11 +29,11 @@ Partial Public Class DataManagerProduction
     ''' Runs the same query as GetLastWorkPayment.
     ''' </summary>
     Public Function PWOGetLastWorkPayment(ByVal EmployeeId As Integer) As Single
-        Dim Sql As String = "SELECT TOP 1 MAX(DateAssigned) AS DateAssigned, Payment FROM tblProductionWork"
+        Dim Sql As String = "SELECT MAX(DateAssigned) AS DateAssigned, Payment FROM tblProductionWork"
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
         Sql &= " GROUP BY Payment"
         Sql &= " UNION ALL "
-        Sql &= " SELECT TOP 1 MAX(DateAssigned) AS DateAssigned, Payment FROM tblWorkOrders"
+        Sql &= " SELECT MAX(DateAssigned) AS DateAssigned, Payment FROM tblWorkOrders"
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
         Sql &= " AND PaymentTypeId = 1"
         Sql &= " AND WorkGroupId IS NULL"
@@ -162,7 +162,7 @@ Partial Public Class DataManagerProduction
         Try
             Sql = "INSERT INTO tblProductionWork (CompanyId, EmployeeId, Employee, DateAssigned, Payment, WorkGroupId, WorkGroup, WorkOrderId) VALUES "
             Sql &= "(" & CompanyId.ToString & "," & EmployeeId.ToString
-            Sql &= ",@Employee,@DateAssigned," & Payment.ToString
+            Sql &= ",@Employee,@DateAssigned," & Payment.ToString(Globalization.CultureInfo.InvariantCulture)
             myCommand.Parameters.AddWithValue("@Employee", If(Employee, ""))
             myCommand.Parameters.AddWithValue("@DateAssigned", If(DateAssigned, ""))
             If WorkGroupId <> -1 Then
@@ -239,7 +239,7 @@ Partial Public Class DataManagerProduction
         Try
             Sql = "INSERT INTO tblProductionWork (CompanyId, EmployeeId, Employee, DateAssigned, Payment, WorkGroupId, WorkGroup, WorkOrderId) VALUES "
             Sql &= "(" & CompanyId.ToString & "," & EmployeeId.ToString
-            Sql &= ",@Employee,@DateAssigned," & Payment.ToString
+            Sql &= ",@Employee,@DateAssigned," & Payment.ToString(Globalization.CultureInfo.InvariantCulture)
             myCommand.Parameters.AddWithValue("@Employee", If(Employee, ""))
             myCommand.Parameters.AddWithValue("@DateAssigned", If(DateAssigned, ""))
             If WorkGroupId <> -1 Then
@@ -336,11 +336,11 @@ Partial Public Class DataManagerProduction
             myTrans.Commit()
             Return True
         Catch e As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
         Finally
             myConnection.Close()
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
             myCommand.Dispose()
             myConnection.Dispose()
         End Try
@@ -393,11 +393,11 @@ Partial Public Class DataManagerProduction
             myTrans.Commit()
             Return True
         Catch e As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
         Finally
             myConnection.Close()
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
             myCommand.Dispose()
             myConnection.Dispose()
         End Try
