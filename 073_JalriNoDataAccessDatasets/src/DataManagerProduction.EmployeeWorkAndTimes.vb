@@ -201,7 +201,7 @@ Partial Public Class DataManagerProduction
         sqlSelect = " SELECT EmployeeId,  CAST(CAST(MONTH(DateAssigned) AS varchar) + '/' + CAST(DAY(DateAssigned) AS varchar) + '/' + CAST(YEAR(DateAssigned) AS varchar) AS smalldatetime) AS DateAssigned,"
         sqlSelect &= "  CAST(CAST(MONTH(DateFinished) AS varchar) + '/' + CAST(DAY(DateFinished) AS varchar) + '/' + CAST(YEAR(DateFinished) AS varchar) AS smalldatetime) AS DateFinished, DateAssigned AS DateAssignedFormated, DateFinished AS DateFinishedFormated, BaseHourlyRate , HoursWorked , PaymentAmount "
         sqlSelect &= " FROM tblProductionWorkOrderEmployees "
-        sqlSelect &= " WHERE (tblProductionWorkOrderEmployees.DateAssigned >= @DateFrom + ' 00:00' AND tblProductionWorkOrderEmployees.DateAssigned <= @DateTo + ' 00:00') AND  (tblProductionWorkOrderEmployees.DateFinished IS NOT NULL)  AND tblProductionWorkOrderEmployees.EmployeeId IN (" & EmployeeIdList & ")"
+        sqlSelect &= " WHERE (tblProductionWorkOrderEmployees.DateAssigned >= @DateFrom + ' 00:00' AND tblProductionWorkOrderEmployees.DateAssigned <= @DateTo + ' 23:59') AND  (tblProductionWorkOrderEmployees.DateFinished IS NOT NULL)  AND tblProductionWorkOrderEmployees.EmployeeId IN (" & EmployeeIdList & ")"
         Dim dta As DataTable
         dta = GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
         Return dta
@@ -401,11 +401,11 @@ Partial Public Class DataManagerProduction
             tran.Commit()
             Return True
         Catch
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Return False
         Finally
             cnn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
@@ -477,11 +477,11 @@ Partial Public Class DataManagerProduction
             tran.Commit()
             Return True
         Catch
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Return False
         Finally
             cnn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
