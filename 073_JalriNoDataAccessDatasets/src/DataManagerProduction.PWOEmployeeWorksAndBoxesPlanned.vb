@@ -77,11 +77,11 @@ Partial Public Class DataManagerProduction
             TRX.Commit()
             isOK = True
         Catch ex As Exception
-            TRX.Rollback()
+            If TRX IsNot Nothing Then TRX.Rollback()
             isOK = False
         Finally
             SQLConnection.Close()
-            TRX.Dispose()
+            If TRX IsNot Nothing Then TRX.Dispose()
             cmd.Dispose()
             SQLConnection.Dispose()
         End Try
@@ -215,11 +215,11 @@ Partial Public Class DataManagerProduction
             TRX.Commit()
             Return True
         Catch ex As Exception
-            TRX.Rollback()
+            If TRX IsNot Nothing Then TRX.Rollback()
             Return False
         Finally
             SQLConnection.Close()
-            TRX.Dispose()
+            If TRX IsNot Nothing Then TRX.Dispose()
             cmd.Dispose()
             SQLConnection.Dispose()
         End Try
@@ -532,11 +532,11 @@ Partial Public Class DataManagerProduction
             TRX.Commit()
             Return True
         Catch ex As Exception
-            TRX.Rollback()
+            If TRX IsNot Nothing Then TRX.Rollback()
             Return False
         Finally
             SQLConnection.Close()
-            TRX.Dispose()
+            If TRX IsNot Nothing Then TRX.Dispose()
             cmd.Dispose()
             SQLConnection.Dispose()
         End Try
