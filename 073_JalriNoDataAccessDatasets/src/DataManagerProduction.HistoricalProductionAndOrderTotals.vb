@@ -68,6 +68,8 @@ Partial Public Class DataManagerProduction
 
         sqlTxt = "SELECT DISTINCT ProductionGroupId, ProductionGroup  FROM tblProductionWorkOrders "
 
+        If DatesFrom.Count = 0 Then DatesTxt = " 1 = 0 "
+
         sqlTxt += " WHERE (" + DatesTxt + ") AND (ProductionGroupId IS NOT NULL) AND (DateFinished IS NOT NULL)"
 
         If WorkGroupIds <> "-1" Then
