@@ -507,15 +507,15 @@ Partial Public Class DataManagerProduction
         Dim i As Integer
         Dim strSQL As String
 
-        ' strSQL starts as Nothing, which & treats as an empty string. Only Customer, PONumber and
-        ' Carrier are searched here, not InvoiceId as in GetOrders(SearchText), so these totals
-        ' can cover a different set of orders. SUM over no matching rows still returns one row,
-        ' holding NULLs.
+        ' strSQL starts as Nothing, which & treats as an empty string. InvoiceId, Customer, PONumber
+        ' and Carrier are searched as in GetOrders(SearchText), so these totals cover the same
+        ' orders. SUM over no matching rows still returns one row, holding NULLs.
         strSQL &= " SELECT SUM(TotalBoxes) AS TotalBoxes ,"
         strSQL &= " SUM(BoxesAssigned) AS BoxesAssigned FROM qryProductionOrders "
 
         strSQL &= " WHERE LocalProduction = 1 AND Released = 1 AND ("
 
+        strSQL &= " Convert(varchar(20), InvoiceId) LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " Customer LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " PONumber LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " Carrier LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' ) AND "
@@ -530,7 +530,7 @@ Partial Public Class DataManagerProduction
         Dim i As Integer
         Dim strSQL As String
 
-        ' Same search as GetOrdersTotals but over qryOrders. As there, InvoiceId is not searched.
+        ' Similar search to GetOrdersTotals but over qryOrders. Here InvoiceId is not searched.
         strSQL &= " SELECT SUM(TotalBoxes) AS TotalBoxes ,"
         strSQL &= " SUM(BoxesAssigned) AS BoxesAssigned FROM qryOrders "
 
