@@ -302,11 +302,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cnn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
@@ -381,11 +381,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cnn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
@@ -425,11 +425,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cnn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmm.Dispose()
             cnn.Dispose()
         End Try
