@@ -360,6 +360,10 @@ Partial Public Class DataManagerProduction
         If FinalCustomerId <> "-1" Then
             SQL &= " AND FinalCustomerId IN (" & FinalCustomerId & ")"
         End If
+        If SalesPersonId <> -1 Then
+            SQL &= " AND (SalesPersonId = " & SalesPersonId.ToString
+            SQL &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & ") OR FinalCustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
+        End If
 
         SQL &= " AND LocalProduction = 1 AND Released = 1"
 
