@@ -60,15 +60,15 @@ Partial Public Class DataManagerProduction
 
         ' A DateType of 0 filters on DueDate; any other value filters on FulfillmenteDate.
         If (DateType = 0) Then
-            strSQL &= " WHERE DueDate >= '" & DateFrom.ToShortDateString() & " 00:00' "
+            strSQL &= " WHERE DueDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
             ' A default DateTo (New DateTime()) leaves the range open at the top.
             If (DateTo <> New DateTime()) Then
-                strSQL &= " AND DueDate <= '" & DateTo.ToShortDateString() & " 23:59' "
+                strSQL &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         Else
-            strSQL &= " WHERE FulfillmenteDate >= '" & DateFrom.ToShortDateString() & " 00:00' "
+            strSQL &= " WHERE FulfillmenteDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
             If (DateTo <> New DateTime()) Then
-                strSQL &= " AND FulfillmenteDate <= '" & DateTo.ToShortDateString() & " 23:59' "
+                strSQL &= " AND FulfillmenteDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
@@ -235,11 +235,12 @@ Partial Public Class DataManagerProduction
         " UPDATE #PlanningOrders SET TotalItems = (SELECT COUNT(*) FROM #PlanningOrders) " &
             " SELECT * FROM #PlanningOrders "
 
-        ' IndexId comes from the IDENTITY column in insert order, and the window picks rows by
-        ' that number. Without ItemsPerPage, all rows are returned.
+        ' Rows are numbered in the requested sort order, and the window picks rows by that
+        ' number. Without ItemsPerPage, all rows are returned.
         If ItemsPerPage.HasValue Then
-            strSQL = strSQL & " WHERE IndexId >= " & ((PageNumber - 1) * ItemsPerPage + 1).ToString() &
-               " AND IndexId <= " & ((PageNumber - 1) * ItemsPerPage + ItemsPerPage).ToString()
+            strSQL = strSQL & " WHERE IndexId IN (SELECT IndexId FROM (SELECT IndexId, ROW_NUMBER() OVER(" & OrderByClause(SortBy, SortMode) & ") AS RowNumber FROM #PlanningOrders) AS PagedOrders" &
+               " WHERE RowNumber >= " & ((PageNumber - 1) * ItemsPerPage + 1).ToString() &
+               " AND RowNumber <= " & ((PageNumber - 1) * ItemsPerPage + ItemsPerPage).ToString() & ") "
         End If
 
         strSQL = strSQL & OrderByClause(SortBy, SortMode)
@@ -359,7 +360,7 @@ Partial Public Class DataManagerProduction
 
         Dim dw As DataRow, dt As DataTable, strResponse As String, sBoxesIds As String, ProdutionWorkOrderLineId As Integer? = Nothing
         Dim dncPrinterName As String
-        If PrinterName <> "" Then
+        If PrinterName = "" Then
             dncPrinterName = dm.GetPrinterName(0)
         Else
             dncPrinterName = PrinterName
@@ -371,6 +372,7 @@ Partial Public Class DataManagerProduction
         Try
             For Each itemBox As ProductionPlanningOrderLineBox In ProductionPlanningOrderLineBoxes
                 sBoxesIds = ""
+                ProdutionWorkOrderLineId = Nothing
                 cmd.Parameters.Clear()
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.CommandText = "CreateProductionPlanningOrderLinesBoxesLabels"
@@ -404,7 +406,7 @@ Partial Public Class DataManagerProduction
 
                     If PrintingMode.HasValue Then
                         If PrintingMode = 0 Then
-                            strResponse = PrintShippingLabelsStringFromPrinterModel(0, "", PrinterName, dw, dt, PrinterModel.Value, LabelType, 0, -1, isCopy)
+                            strResponse &= PrintShippingLabelsStringFromPrinterModel(0, "", PrinterName, dw, dt, PrinterModel.Value, LabelType, 0, -1, isCopy)
                         Else
                             PrintShippingLabelsFromPrinterModel(0, "", dncPrinterName, dw, dt, PrinterModel.Value, LabelType, 0, -1, isCopy)
                         End If
@@ -531,7 +533,7 @@ Partial Public Class DataManagerProduction
 
         Dim dw As DataRow, dt As DataTable, dtGlobal As DataTable, strResponse As String, sBoxesIds As String, ProdutionWorkOrderLineId As Integer? = Nothing
         Dim dncPrinterName As String
-        If PrinterName <> "" Then
+        If PrinterName = "" Then
             dncPrinterName = dm.GetPrinterName(0)
         Else
             dncPrinterName = PrinterName
@@ -619,9 +621,9 @@ Partial Public Class DataManagerProduction
 
             If PrintingMode.HasValue Then
                 If PrintingMode = 0 Then
-                    strResponse &= PrintShippingLabelsStringFromPrinterModel(0, "", PrinterName, dw, dtGlobal, PrinterModel.Value, LabelType, 0, -1, ReprintText)
+                    strResponse &= PrintShippingLabelsStringFromPrinterModel(0, "", PrinterName, dw, dtGlobal, PrinterModel.Value, LabelType, 0, -1, isCopy)
                 Else
-                    PrintShippingLabelsFromPrinterModel(0, "", dncPrinterName, dw, dtGlobal, PrinterModel.Value, LabelType, 0, -1, False)
+                    PrintShippingLabelsFromPrinterModel(0, "", dncPrinterName, dw, dtGlobal, PrinterModel.Value, LabelType, 0, -1, isCopy)
 
                 End If
             End If
