@@ -356,8 +356,8 @@ Partial Public Class DataManagerProduction
             If (UPCNumber <> "-" And UPCNumber <> "") Then
 
                 ' Cutting the UPC number to the maximum number of int digits in order to remove the checksum digit for the chain tag
-                UPCNumber = Microsoft.VisualBasic.Left(UPCNumber, 11)
-                StrScript = StrScript & "1B2203501200019" & Microsoft.VisualBasic.Left(UPCNumber, 11) & vbCr
+                Dim ChainTagUPC As String = Microsoft.VisualBasic.Left(UPCNumber, 11)
+                StrScript = StrScript & "1B2203501200019" & ChainTagUPC & vbCr
 
 
                 StrScript = StrScript & "1911S000167000500370020" & Microsoft.VisualBasic.Left(CStr(drWorkOrder("Name")), 28) & vbCr
@@ -584,7 +584,7 @@ Partial Public Class DataManagerProduction
 
             ' drBox still holds the last box row from the loop above, so <LineBoxes> takes that
             ' row's LabelId when it has one.
-            If drBox.IsNull("LabelId") Then
+            If drBox Is Nothing OrElse drBox.IsNull("LabelId") Then
                 LabelTemplate = LabelTemplate.Replace("<LineBoxes>", Format(boxInfo.LineBoxes, "#0000"))
             Else
                 LabelTemplate = LabelTemplate.Replace("<LineBoxes>", Format(CInt(drBox("LabelId").ToString()), "#0000"))
@@ -622,7 +622,7 @@ Partial Public Class DataManagerProduction
             LabelTemplate = LabelTemplate.Replace("<IntegrationCodeContainer>", boxInfo.IntegrationCodeContainer)
 
             ' The sub-lines are taken from the LineId of that last box row.
-            dtSubLines = GetOrderLineSubLines(CInt(drBox("LineId")))
+            If drBox IsNot Nothing Then dtSubLines = GetOrderLineSubLines(CInt(drBox("LineId")))
 
             Dim drSubLines As DataRow()
             Dim CurrentLineId As Integer = -1
@@ -630,13 +630,14 @@ Partial Public Class DataManagerProduction
             Dim LabelPart As String
             Dim LabelParts As String()
             Dim LabelIndex As Integer = 0
+            Dim CustomerLabelTypeId As Integer = ShippingLabelTypeId
 
             For Each drBox In dtBoxes.Rows
+                ShippingLabelTypeId = CustomerLabelTypeId
                 If Not IsDBNull(drBox("InventoryTypeId")) Then
                     If drBox("InventoryTypeId") = 1 Then
                         ' RotationLabelType is an Integer, so this check is always true. Inventory
-                        ' type 1 therefore switches the label type for this box and for every
-                        ' later box.
+                        ' type 1 therefore switches the label type for this box.
                         If Not IsDBNull(RotationLabelType) Then
                             ShippingLabelTypeId = RotationLabelType
                         End If
@@ -693,6 +694,7 @@ Partial Public Class DataManagerProduction
                     End If
 
                     StrScriptAll = StrScriptAll & AddComplementaryText(drBox, drWorkOrder, LabelPart, StrScript, LabelsQuantity, strArmelliniBarCode, boxInfo, orderLabelPrintingMode, IsCopy)
+                    LabelIndex += 1
                 Else
                     StrScript = LabelTemplate.Replace("<BoxId>", Format(BoxId, "#0000000000"))
 
