@@ -81,6 +81,7 @@ Partial Public Class DataManagerProduction
         dr1 = DataManagerSettings.GetProductionSettings()
         SL.GetOrderModesByLineId(LineId, ShipMode, InvoiceMode, PrintMode)
 
+        Try
         cn.Open()
 
         ' Group members are read before the transaction starts, on the same connection. Members
@@ -101,8 +102,6 @@ Partial Public Class DataManagerProduction
         FormatToSQL(AdditionalTasks)
         FormatToSQL(Length)
         FormatToSQL(Employee)
-
-        Try
 
             trans = cn.BeginTransaction
             cm.Connection = cn
@@ -165,7 +164,7 @@ Partial Public Class DataManagerProduction
             Query = Query & "(" & WorkOrderId.ToString & "," & CompanyId.ToString & ","
             Query = Query & EmployeeId.ToString & "," & Employee & "," & DateAssigned & "," & LineId.ToString & ","
             Query = Query & CType(PaymentType, Integer).ToString & ","
-            Query = Query & Payment.ToString & "," & CType(TaskId, Integer).ToString & ","
+            Query = Query & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & CType(TaskId, Integer).ToString & ","
             Query = Query & AdditionalTasks & "," & Length & ","
             If IsWorkGroup = False Then
                 Query = Query & "NULL, NULL, NULL"
@@ -190,13 +189,13 @@ Partial Public Class DataManagerProduction
                 ElseIf obj Is DBNull.Value Then
                     Leader = "NULL"
                 Else
-                    Leader = CType(obj, String).Trim
+                    Leader = "'" & CType(obj, String).Trim.Replace("'", "''") & "'"
                 End If
 
 
                 Query = Query & EmployeeId.ToString
                 Query = Query & "," & LeaderId
-                Query = Query & ",'" & Leader.Replace("'", "''") & "'"
+                Query = Query & "," & Leader
             End If
             ' The Boxes column is always stored as 0 here. GetWorkOrders counts boxes from
             ' tblFinalProductInventory, not from this column.
@@ -261,11 +260,11 @@ Partial Public Class DataManagerProduction
 
                     Query = Query & " ORDER BY CustomerId ASC"
                     cm.CommandText = Query
-                    ' When no customer still needs boxes, ExecuteScalar returns Nothing and CType
-                    ' turns it into 0, which passes the Key >= 0 test and is written as
-                    ' CustomerId. A DBNull result would throw instead and roll back the whole work
-                    ' order.
-                    Key = CType(cm.ExecuteScalar, Integer)
+                    ' When no customer still needs boxes, ExecuteScalar returns Nothing and Key
+                    ' becomes -1, so the box is written with a NULL CustomerId. A DBNull result
+                    ' is treated the same way.
+                    obj = cm.ExecuteScalar
+                    Key = If(obj Is Nothing OrElse obj Is DBNull.Value, -1, CType(obj, Integer))
 
                     Query = "INSERT INTO tblFinalProductInventory (BoxId, CompanyId, WorkOrderId, LineId, CustomerId, Status) VALUES "
                     Query = Query & "(" & BoxId.ToString & "," & CompanyId.ToString & ","
@@ -313,11 +312,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             UPCMode = True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Throw ex
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
@@ -405,11 +404,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             UpdateProductionWork = True
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             UpdateProductionWork = False
         End Try
         cnn.Close()
-        trans.Dispose()
+        If trans IsNot Nothing Then trans.Dispose()
         cmm.Dispose()
         cnn.Dispose()
     End Function
@@ -557,11 +556,11 @@ Partial Public Class DataManagerProduction
             trans.Commit()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
