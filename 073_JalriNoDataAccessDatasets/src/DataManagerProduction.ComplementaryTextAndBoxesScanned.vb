@@ -224,7 +224,7 @@ Partial Public Class DataManagerProduction
                 ' Only four characters of the vendor code are printed. For example, "ABCDE"
                 ' prints as "ABCD".
                 If BoxLabelInfo.VendorCode.Trim.Length > 4 Then
-                    tempVendorCode = BoxLabelInfo.VendorCode.Substring(0, 4)
+                    tempVendorCode = BoxLabelInfo.VendorCode.Trim.Substring(0, 4)
                 Else
                     tempVendorCode = BoxLabelInfo.VendorCode.Trim
                 End If
@@ -326,7 +326,7 @@ Partial Public Class DataManagerProduction
                 ' Moving to the next template and wrapping to 0 means the second pass never
                 ' reads past the end of ScriptList.
                 nLabel = nLabel + 1
-                If nLabel > ScriptList.Count - 1 Then nLabel = 0
+                If nLabel > ScriptList.Count - 1 OrElse (nLabel = ScriptList.Count - 1 AndAlso ScriptList.Item(nLabel).Trim = "") Then nLabel = 0
                 LabelsCount = LabelsCount + 1
             Loop
             LabelList &= LabelStore
@@ -469,7 +469,7 @@ Partial Public Class DataManagerProduction
 
             Dim tempVendorCode As String
             If BoxLabelInfo.VendorCode.Trim.Length > 4 Then
-                tempVendorCode = BoxLabelInfo.VendorCode.Substring(0, 4)
+                tempVendorCode = BoxLabelInfo.VendorCode.Trim.Substring(0, 4)
             Else
                 tempVendorCode = BoxLabelInfo.VendorCode.Trim
             End If
