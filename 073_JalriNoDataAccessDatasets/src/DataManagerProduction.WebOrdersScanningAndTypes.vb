@@ -90,11 +90,11 @@ Partial Public Class DataManagerProduction
             sqTran.Commit()
             Return New KeyValuePair(Of Boolean, String)(True, String.Empty)
         Catch ex As Exception
-            sqTran.Rollback()
+            If sqTran IsNot Nothing Then sqTran.Rollback()
             Return New KeyValuePair(Of Boolean, String)(False, ex.Message)
         Finally
             sqlConn.Close()
-            sqTran.Dispose()
+            If sqTran IsNot Nothing Then sqTran.Dispose()
             sqlComm.Dispose()
             sqlConn.Dispose()
         End Try
@@ -171,7 +171,7 @@ Partial Public Class DataManagerProduction
             Throw New Exception(ex.Message)
         Finally
             If (SQLComm.Connection.State = ConnectionState.Open) Then SQLComm.Connection.Close()
-            SqlDa.Dispose()
+            If SqlDa IsNot Nothing Then SqlDa.Dispose()
         End Try
 
         Return DSResult
@@ -201,7 +201,7 @@ Partial Public Class DataManagerProduction
             Throw New Exception(ex.Message)
         Finally
             If (SQLComm.Connection.State = ConnectionState.Open) Then SQLComm.Connection.Close()
-            SqlDa.Dispose()
+            If SqlDa IsNot Nothing Then SqlDa.Dispose()
         End Try
 
         Return DSResult.Tables(0)
