@@ -69,6 +69,7 @@ Partial Public Class DataManagerProduction
         da = New SqlDataAdapter(SqlText, con)
         da.SelectCommand.Parameters.AddWithValue("@OrderId", drWorkOrder("OrderId"))
         da.Fill(dtCompany)
+        con.Close()
         Dim OrderBoxes As Integer
         ' SUM over no rows yields DBNull, and converting that to Integer throws, so the method
         ' returns False before printing anything.
@@ -424,7 +425,7 @@ Partial Public Class DataManagerProduction
             orderLineScript += "1X1100002550208l00020024" & vbCr
             orderLineScript += "1X1100001830005l03930072" & vbCr
 
-            If UPC <> "-" OrElse UPC <> "" Then
+            If UPC <> "-" AndAlso UPC <> "" Then
 
                 ' Type 21 prints "10", then the first 11 UPC characters, then a check digit
                 ' computed over those 13 digits. A UPC shorter than 11 characters prints no
@@ -609,10 +610,9 @@ Partial Public Class DataManagerProduction
             .WOEmployeeId = EmployeeId
             WOGroup = WOInitial
             ' Initials take the first letter of each space-separated word, so a two-word name
-            ' gives two letters. Two spaces in a row produce an empty word, and Substring then
-            ' throws.
+            ' gives two letters. Empty words from repeated or trailing spaces are skipped.
             If WOInitial <> "" Then
-                Dim WOArray As String() = WOInitial.Split(" "c)
+                Dim WOArray As String() = WOInitial.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each WOName As String In WOArray
                     WOEmployeeInitial &= WOName.Substring(0, 1)
                 Next
@@ -804,7 +804,7 @@ Partial Public Class DataManagerProduction
                 End If
             End If
 
-            If ShippingLabelTemplate.Contains("<CodeBar>") Then
+            If ShippingLabelTemplate.Contains("<CodeBar>") AndAlso Label.UPC.UPCNumber <> "-" AndAlso Label.UPC.UPCNumber <> "" Then
                 Dim CodeBar As String
                 CodeBar = ""
                 Dim UCCPrefix As String = ""
@@ -849,6 +849,8 @@ Partial Public Class DataManagerProduction
                 End If
 
                 ShippingLabelTemplate = ShippingLabelTemplate.Replace("<CodeBar>", CodeBar)
+            Else
+                ShippingLabelTemplate = ShippingLabelTemplate.Replace("<CodeBar>", "")
             End If
 
             If ShippingLabelTemplate.Contains("<SimpleCodeBar>") Then
@@ -897,8 +899,8 @@ Partial Public Class DataManagerProduction
 
             ' drInventoryBox is still the last row from the first box loop, so this sub-line
             ' table belongs to that box's LineId and is used for every box. With no inventory
-            ' boxes the variable is Nothing and this line throws.
-            Dim dtSubline As DataTable = GetOrderLineSubLines(drInventoryBox("LineId"))
+            ' boxes the variable is Nothing and an empty table is used.
+            Dim dtSubline As DataTable = If(drInventoryBox Is Nothing, New DataTable, GetOrderLineSubLines(drInventoryBox("LineId")))
             Dim drSubLine As DataRow()
             For Each drInventoryBox In dtInventoryBoxes.Rows
                 BoxId = drInventoryBox("BoxId")
