@@ -158,8 +158,11 @@ Partial Public Class DataManagerProduction
                         Next
                     End If
 
-                    ' Each printed box is logged with the sequence number it was given.
-                    SaveLogPrintShippingLabel(LineId, CStr(drWorkOrder("ShipDate")), BoxId, LastSequenceLabel)
+                    ' Each printed box is logged with the sequence number it was given, when the
+                    ' row has a ShipDate column.
+                    If drWorkOrder.Table.Columns.Contains("ShipDate") Then
+                        SaveLogPrintShippingLabel(LineId, CStr(drWorkOrder("ShipDate")), BoxId, LastSequenceLabel)
+                    End If
                     ScriptResult &= ScriptSequence
                     LastSequenceLabel += 1
 
