@@ -387,7 +387,7 @@ Partial Public Class DataManagerProduction
             LabelTemplate += "1X1100002550208l00020024" & vbCr
             LabelTemplate += "1X1100001830005l03930072" & vbCr
 
-            If upcBox <> "-" Or upcBox <> "" Then
+            If upcBox <> "-" And upcBox <> "" Then
                 ' Type 21 needs at least 11 characters. The check digit is computed over "10"
                 ' plus the first 11 characters and is reused later for the GS1-128 text.
                 If ShippingLabelTypeId = 21 Then
@@ -601,7 +601,9 @@ Partial Public Class DataManagerProduction
                 pullDateComment = UPCCommentsArray(1)
             End If
         End If
-        oBoxLabels.UPC.UPCNumber = upcBox.Trim
+        If ShippingLabelTypeId <> 21 Then
+            oBoxLabels.UPC.UPCNumber = upcBox.Trim
+        End If
         oBoxLabels.UPC.PullDate = pullDateBox.Trim
         oBoxLabels.UPC.RetailPrice = retailPriceBox.Trim
         oBoxLabels.UPC.UPCComments = UPCComments
@@ -747,12 +749,13 @@ Partial Public Class DataManagerProduction
 
 
             ' CheckSum is recomputed with the box-code prefix only when the UPC has at least
-            ' 11 characters. Otherwise it keeps the value from the type-21 step, or its
-            ' default of 0.
+            ' 11 characters. Otherwise it is -1, so the whole UPC is padded instead.
             Dim gtinPrefix As String = GetGTINExtensionDigit(oBoxLabels.BoxCode)
             If oBoxLabels.UPC.UPCNumber <> "-" Or oBoxLabels.UPC.UPCNumber <> "" Then
                 If oBoxLabels.UPC.UPCNumber.Length >= 11 Then
                     CheckSum = CalculateChecksumDigitGTIN13(gtinPrefix & Left(oBoxLabels.UPC.UPCNumber.Trim, 11))
+                Else
+                    CheckSum = -1
                 End If
             End If
 
