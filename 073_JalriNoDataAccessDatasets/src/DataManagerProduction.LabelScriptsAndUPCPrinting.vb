@@ -334,7 +334,7 @@ Partial Public Class DataManagerProduction
                     SetUsePullDateCoded(PullDate, PullDate2)
                 End If
             End If
-            UpcText = GetUPCText(PrinterModel, UPCType, ShipDate, UPC, RetailPrice, PullDate, Slot, strComments, BoxQuantity, PullDate2, String.Empty, String.Empty, "", "")
+            UpcText = GetUPCText(PrinterModel, UPCType, ProductName, UPC, RetailPrice, PullDate, Slot, strComments, BoxQuantity, PullDate2, String.Empty, String.Empty, "", "")
             ValidReturn = False
             If Not UpcText = "" Then
                 ValidReturn = PrintLabels(PrinterName, UpcText)
@@ -378,7 +378,7 @@ Partial Public Class DataManagerProduction
                     End If
                 End If
 
-                UpcText = GetUPCText(PrinterModel, UPCType, ShipDate, UPC, RetailPrice, PullDate, Slot, strComments, BoxQuantity, PullDate2, String.Empty, String.Empty, "", "")
+                UpcText = GetUPCText(PrinterModel, UPCType, ProductName, UPC, RetailPrice, PullDate, Slot, strComments, BoxQuantity, PullDate2, String.Empty, String.Empty, "", "")
                 ValidReturn = False
                 If Not UpcText = "" Then
                     ValidReturn = PrintLabels(PrinterName, UpcText)
