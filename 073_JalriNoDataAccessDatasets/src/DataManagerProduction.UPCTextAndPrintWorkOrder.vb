@@ -152,6 +152,10 @@ Partial Public Class DataManagerProduction
                 Barcode = Barcode & "E"
             ElseIf UPCTypeId = EnumUPCType.Name_Slot_Price_Comment_Pulldate Then
 
+                UPCComments = Replace(UPCComments, "-", ChrW(1))
+                PullDate = Replace(PullDate, "-", ChrW(1))
+                RetailPrice = Replace(RetailPrice, "-", ChrW(1))
+                Name = Replace(Name, "-", ChrW(1))
                 Barcode = Chr(2) & "Kf0040"
                 Barcode = Barcode & Chr(2) & "L"
                 Barcode = Barcode & "D11" & vbCr
@@ -177,9 +181,10 @@ Partial Public Class DataManagerProduction
                 End If
 
                 Barcode = Barcode & "E"
-                ' Dashes only separate the field-position digits for readability. This replace
-                ' also removes every hyphen inside the name, comment, price and pull date.
+                ' Dashes only separate the field-position digits for readability. Hyphens
+                ' inside the name, comment, price and pull date are held aside and restored.
                 Barcode = Barcode.Replace("-", "")
+                Barcode = Barcode.Replace(ChrW(1), "-"c)
             ElseIf UPCTypeId = EnumUPCType.Name_Slot_Price_Comment_CodeCompanyCode Then
 
                 Barcode = Chr(2) & "Kf0040"
@@ -235,6 +240,10 @@ Partial Public Class DataManagerProduction
                 Barcode = Barcode & "<[Fs'0675:0310''10''00''B:B''0020:0028']>" & vbCr
 
                 'Left Data
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 Barcode = Barcode & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 Barcode = Barcode & "<[Ds'01''" & Name & "']>" & vbCr
                 Barcode = Barcode & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -258,8 +267,9 @@ Partial Public Class DataManagerProduction
                 End If
 
                 ' These commands are written with apostrophes as delimiters and are converted
-                ' here. Any apostrophe in the name, price or comment is converted as well.
+                ' here. Apostrophes in the name, price or comment are held aside and restored.
                 Barcode = Barcode.Replace("'", "ʺ")
+                Barcode = Barcode.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = EnumUPCType.Name_Price_Comment_Pulldate_6LeadingUPC Then
 
                 Barcode = "<[Cl'0396:1020:0364']>" & vbCr
@@ -451,11 +461,11 @@ Partial Public Class DataManagerProduction
                     ' the next word stays under 14 characters. The first word that does not
                     ' fit, and every word after it, goes to the second line, which is cut to
                     ' 14. For example, "Red Rose Bouquet Mix" becomes "Red Rose" and "Bouquet
-                    ' Mix". If the first word alone is 14 or more characters, the first line
-                    ' prints empty.
+                    ' Mix". If the first word alone is 14 or more characters, it is cut to 14
+                    ' on the first line.
                     For i = 0 To NameArray.Length - 1
                         If Not EnoughSize Then
-                            If (CombinedString + NameArray(i).Trim).Length < 14 Then
+                            If (CombinedString + NameArray(i).Trim).Length < 14 OrElse CombinedString.Trim = "" Then
                                 CombinedString += NameArray(i).Trim & " "
                             Else
                                 EnoughSize = True
@@ -468,7 +478,7 @@ Partial Public Class DataManagerProduction
                         End If
                     Next
 
-                    Barcode = Barcode & "1911S000-1540-1700-0290-026" & CombinedString.Trim & vbCr
+                    Barcode = Barcode & "1911S000-1540-1700-0290-026" & Left(CombinedString.Trim, 14) & vbCr
                     Barcode = Barcode & "1911S000-1400-1700-0290-026" & Left(RemainderString, 14).Trim & vbCr
                 End If
 
