@@ -272,7 +272,7 @@ Partial Public Class DataManagerProduction
             cmd.ExecuteNonQuery()
 
             sSQL = "INSERT INTO tblChopAndDropLabor (CompanyId, ProductId, Stems, Labor) VALUES "
-            sSQL &= "(" & CompanyId.ToString & "," & CInt(ProductId).ToString & "," & Stems.ToString & "," & Labor.ToString & ")"
+            sSQL &= "(" & CompanyId.ToString & "," & CInt(ProductId).ToString & "," & Stems.ToString & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
@@ -282,11 +282,11 @@ Partial Public Class DataManagerProduction
             Return True
 
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
         Finally
             cn.Close()
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -319,7 +319,7 @@ Partial Public Class DataManagerProduction
             cmd.ExecuteNonQuery()
 
             sSQL = "INSERT INTO tblRepackLabor (CompanyId, ProductId, Stems, Labor) VALUES "
-            sSQL &= "(" & CompanyId.ToString & "," & CInt(ProductId).ToString & "," & Stems.ToString & "," & Labor.ToString & ")"
+            sSQL &= "(" & CompanyId.ToString & "," & CInt(ProductId).ToString & "," & Stems.ToString & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
@@ -329,11 +329,11 @@ Partial Public Class DataManagerProduction
             Return True
 
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
         Finally
             cn.Close()
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -417,7 +417,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -466,7 +466,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -491,7 +491,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -545,11 +545,11 @@ Partial Public Class DataManagerProduction
             myTrans.Commit()
 
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             InsertEmployeesInWorkGroup = False
         Finally
             cn.Close()
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
             cmd.Dispose()
             cn.Dispose()
 
@@ -611,7 +611,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -661,7 +661,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -688,7 +688,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -793,7 +793,7 @@ Partial Public Class DataManagerProduction
             cmd.CommandType = CommandType.Text
 
             sSQL = "INSERT INTO tblProductionTasks (CompanyId, Name, Labor) VALUES "
-            sSQL &= "(" & CompanyId.ToString & "," & Name & "," & Labor.ToString & ")"
+            sSQL &= "(" & CompanyId.ToString & "," & Name & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
             Return True
@@ -824,7 +824,7 @@ Partial Public Class DataManagerProduction
 
             sSQL = "UPDATE tblProductionTasks SET "
             sSQL &= "Name = " & Name
-            sSQL &= ", Labor = " & Labor.ToString
+            sSQL &= ", Labor = " & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSQL &= " WHERE TaskId = " & TaskId.ToString
             cmd.CommandText = sSQL
             cmd.ExecuteNonQuery()
@@ -855,7 +855,7 @@ Partial Public Class DataManagerProduction
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
     End Function
