@@ -188,6 +188,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
             Next
         End If
 
+        Return dtBoxesPacked
     End Function
 
     Public Function GetFinalProductInventoryBoxesPacked(ByRef BoxesPacked As Integer, ByRef UnitsPacked As Integer, ByRef StemsPacked As Integer, ByRef AmountPacked As Single, ByRef FullBoxesToProducePacked As Decimal, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
@@ -268,9 +269,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " qryFlowersAndComboProduced.GradeId,   qryFlowersAndComboProduced.Grade, qryFlowersAndComboProduced.VarietyId, qryFlowersAndComboProduced.Variety, qryFlowersAndComboProduced.YearAssigned,  "
         Query &= " qryFlowersAndComboProduced.MonthAssigned, qryFlowersAndComboProduced.DayAssigned "
 
-        Query &= " HAVING (qryFlowersAndComboProduced.YearAssigned >= " & DateFrom.Year.ToString & " AND qryFlowersAndComboProduced.YearAssigned <= " & DateTo.Year.ToString & ") "
-        Query &= " AND (qryFlowersAndComboProduced.MonthAssigned >= " & DateFrom.Month.ToString & " AND qryFlowersAndComboProduced.MonthAssigned <= " & DateTo.Month.ToString & ") "
-        Query &= " AND (qryFlowersAndComboProduced.DayAssigned >= " & DateFrom.Day.ToString & " AND qryFlowersAndComboProduced.DayAssigned <= " & DateTo.Day.ToString & ")"
+        Query &= " HAVING ((qryFlowersAndComboProduced.YearAssigned * 10000 + qryFlowersAndComboProduced.MonthAssigned * 100 + qryFlowersAndComboProduced.DayAssigned) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ")"
 
         If FlowerTypeId <> -1 Then
             Query &= " AND (qryFlowersAndComboProduced.TypeId = " & FlowerTypeId.ToString & ") "
@@ -301,9 +300,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " SUM(qryFlowersAndComboProduced.Pack) AS Pack, SUM(qryFlowersAndComboProduced.Stems) AS Stems, SUM(qryFlowersAndComboProduced.TotalStems) AS TotalStems  "
         Query &= " FROM qryFlowersAndComboProduced "
 
-        Query &= " WHERE(qryFlowersAndComboProduced.YearAssigned >= " & DateFrom.Year.ToString & " AND qryFlowersAndComboProduced.YearAssigned <= " & DateTo.Year.ToString & ") "
-        Query &= " AND (qryFlowersAndComboProduced.MonthAssigned >= " & DateFrom.Month.ToString & " AND qryFlowersAndComboProduced.MonthAssigned <= " & DateTo.Month.ToString & ") "
-        Query &= " AND (qryFlowersAndComboProduced.DayAssigned >= " & DateFrom.Day.ToString & " AND qryFlowersAndComboProduced.DayAssigned <= " & DateTo.Day.ToString & ")"
+        Query &= " WHERE((qryFlowersAndComboProduced.YearAssigned * 10000 + qryFlowersAndComboProduced.MonthAssigned * 100 + qryFlowersAndComboProduced.DayAssigned) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ")"
 
         If FlowerTypeId <> -1 Then
             Query &= " AND (qryFlowersAndComboProduced.TypeId = " & FlowerTypeId.ToString & ") "
@@ -336,9 +333,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " SUM(qryDetailedFlowersDumped.Stems) AS Stems, SUM(qryDetailedFlowersDumped.TotalStems) AS TotalStems "
         Query &= " FROM qryDetailedFlowersDumped "
         Query &= " WHERE "
-        Query &= " ( qryDetailedFlowersDumped.DayOut >= " & DateFrom.Day.ToString & " AND qryDetailedFlowersDumped.Dayout  <= " & DateTo.Day.ToString & ") "
-        Query &= " AND ( qryDetailedFlowersDumped.MonthOut >= " & DateFrom.Month.ToString & " AND qryDetailedFlowersDumped.MonthOut  <= " & DateTo.Month.ToString & ") "
-        Query &= " AND ( qryDetailedFlowersDumped.YearOut >= " & DateFrom.Year.ToString & " AND qryDetailedFlowersDumped.YearOut  <= " & DateTo.Year.ToString & ") "
+        Query &= " ( (qryDetailedFlowersDumped.YearOut * 10000 + qryDetailedFlowersDumped.MonthOut * 100 + qryDetailedFlowersDumped.DayOut) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ") "
         Query &= " AND ( qryDetailedFlowersDumped.DumpingReasonId IN ( " & DumpingReasonIds.ToString & ") )"
 
         If FlowerTypeId <> -1 Then
@@ -489,9 +484,9 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
             For ColumnsSelected As Integer = 0 To ColumnsArray.Length - 1
                 ColumnsList.Add(ColumnsArray(ColumnsSelected))
             Next
-            For Each ColumnTemp As DataColumn In DT.Columns
+            For Each ColumnTemp As DataColumn In DT.Columns.Cast(Of DataColumn)().ToArray()
                 If ColumnsList.Contains(ColumnTemp.ColumnName.ToString) = False Then
-                    ColumnsList.Remove(ColumnTemp.ColumnName.ToString)
+                    DT.Columns.Remove(ColumnTemp)
                 End If
 
             Next
@@ -511,7 +506,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
                         ByVal SortBy As String, ByVal SortMode As String, ByVal DateId As Integer, ByVal CompanyCode As String,
                         ByVal HasAddiotalTasks As Integer) As DataTable
 
-        Dim ColumnsIntoSP As String = Columns.Remove(Columns.Length - 1)
+        Dim ColumnsIntoSP As String = If(Columns.Length > 0, Columns.Remove(Columns.Length - 1), Columns)
 
         Dim StroredProcedureName As String = "[GetProductionWorkOrdersReport]"
 
@@ -566,7 +561,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Return GetDataTable(Query)
     End Function
     Public Function GetProductionOrderLinesReport(ByVal CustomerIds As String, ByVal FinalCustomerIds As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim Query As String = ("SELECT * FROM qryProductionOrderLines WHERE " & DateColumn & " BETWEEN '" & DateFrom.ToShortDateString & " 00:00' AND '" & DateTo.ToShortDateString & " 23:59' ") +
+        Dim Query As String = ("SELECT * FROM qryProductionOrderLines WHERE " & DateColumn & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' ") +
             IIf(CustomerIds.IndexOf("-1") = -1, " AND CustomerId IN(" & CustomerIds & ")", "") +
         IIf(FinalCustomerIds.IndexOf("-1") = -1, " AND FinalCustomerId IN(" & FinalCustomerIds & ")", "")
         Return GetDataTable(Query, 60 * 60)
