@@ -252,7 +252,7 @@ Partial Public Class DataManagerProducts
         ' The ORDER BY fixes the order in which the IDENTITY IndexId values are assigned, so
         ' IndexId is the 1-based rank used for paging. RecipeId exists only in the temp table, so
         ' it is mapped back to tblCombos.ComboId.
-        sql = sql & " ORDER BY " & sortBy.Replace("RecipeId", "ComboId") & " " & sortMode
+        sql = sql & " ORDER BY " & sortBy.Replace("RecipeId", "tblCombos.ComboId") & " " & sortMode
 
         ' Update total items
         sql += " UPDATE #tempComboProducts SET "
