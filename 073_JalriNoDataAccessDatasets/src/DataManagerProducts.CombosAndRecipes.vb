@@ -26,10 +26,10 @@ Partial Public Class DataManagerProducts
         Dim InsertCN As New SqlConnection(gBDConnectionString)
         Dim InsertCM As New SqlCommand
 
-        InsertCN.Open()
-
         'First, find if any combination of products exists using the dtProducts
         ComboId = FindCombo(dtProducts)
+
+        InsertCN.Open()
 
         ' Any value other than -1 means an existing combo is reused, and nothing is written.
         If ComboId = -1 Then
@@ -77,15 +77,15 @@ Partial Public Class DataManagerProducts
 
                 'Insert into the master table
                 Q = "INSERT INTO tblCombos (CompanyId, ComboId, ProductId, Name, BoxCode, DateModified, SeasonId, ModifiedBy, CollectionId, Specifications)"
-                ' Only the day is stored, as a short date string in the current culture's
-                ' format.
-                Q = Q & " VALUES (" & CompanyId.ToString & "," & ComboId.ToString & "," & ProductId.ToString & ",@Name,@BoxCode,'" & Date.Now.ToShortDateString & "'," & SeasonId.ToString & ",@ModifiedBy,"
+                ' Only the day is stored, passed as a date parameter.
+                Q = Q & " VALUES (" & CompanyId.ToString & "," & ComboId.ToString & "," & ProductId.ToString & ",@Name,@BoxCode,@DateModified," & SeasonId.ToString & ",@ModifiedBy,"
                 Q = Q & CollectionId.ToString & ",@Specifications"
                 Q = Q & ")"
 
                 ' Apostrophes in the name are stored as backticks even though the value is
                 ' passed as a parameter.
                 InsertCM.Parameters.AddWithValue("@Name", Name.Replace("'", "`"))
+                InsertCM.Parameters.AddWithValue("@DateModified", Date.Today)
                 ' A Nothing box code, modifier or specification is stored as an empty string,
                 ' not NULL.
                 InsertCM.Parameters.AddWithValue("@BoxCode", If(BoxCode, ""))
@@ -309,7 +309,7 @@ Partial Public Class DataManagerProducts
             Q = Q & " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId"
             Q = Q & " WHERE ComboId = " & ComboId.ToString
             Q = Q & " AND tblFlowerRecipes.TypeId = 15"
-            Q = Q & " GROUP BY tblRecipes.recipeId) "
+            Q = Q & " GROUP BY tblComboRecipes.ComboId) "
             Q = Q & "WHERE tblOrderLines.RecipeId = " & ComboId.ToString
             UpdateCM.CommandText = Q
             UpdateCM.ExecuteNonQuery()
@@ -679,7 +679,7 @@ Partial Public Class DataManagerProducts
         End If
 
         'Seasons must be a list of ids
-        If Not Regex.IsMatch(If(Seasons, ""), "^[\d,\s-]*$") Then Seasons = "-1"
+        If Not Regex.IsMatch(If(Seasons, ""), "^[\d,\s-]+$") Then Seasons = "-1"
 
         ' With CollectionId -2 and a season list, only collections linked to those seasons are
         ' allowed. When none are linked, the list becomes -2 so the IN clause stays valid.
