@@ -69,6 +69,9 @@ Partial Public Class DataManagerProducts
             ' example "1, 3;x" becomes "1, 3". The result is used as the body of an IN list.
             Seasons = Regex.Replace(Seasons, "[^0-9,\- ]", "")
         End If
+        If String.IsNullOrWhiteSpace(Seasons) Then
+            Seasons = "-1"
+        End If
         '' GET ALL CONFORMING FLOWER RECIPES
         If dtFlowers IsNot Nothing AndAlso dtFlowers.Rows.Count > 0 Then
             ' An empty string means no flower filter was asked for. "-1" means a filter was
@@ -353,7 +356,7 @@ Partial Public Class DataManagerProducts
         strSQLstatement &= " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
         strSQLstatement &= " qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season,"
         strSQLstatement &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight,"
-        strSQLstatement &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateSold, qryCombos.IsActive"
+        strSQLstatement &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive"
         strSQLstatement &= " FROM qryCombos "
         strSQLstatement = strSQLstatement & " WHERE qryCombos.RecipeId = " & RecipeId.ToString
         strSQLstatement = strSQLstatement & " AND qryCombos.CompanyId = " & CompanyId.ToString
@@ -419,7 +422,7 @@ Partial Public Class DataManagerProducts
         strSQLstatement &= " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
         strSQLstatement &= " qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season,"
         strSQLstatement &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight,"
-        strSQLstatement &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateSold, qryCombos.IsActive, qryCombos.PackUnit, qryCombos.DefaultManufacture,qryCombos.IsRainbow "
+        strSQLstatement &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive, qryCombos.PackUnit, qryCombos.DefaultManufacture,qryCombos.IsRainbow "
         strSQLstatement &= " FROM qryCombos "
         strSQLstatement = strSQLstatement & " WHERE qryCombos.RecipeId = " & RecipeId.ToString
         strSQLstatement = strSQLstatement & " AND qryCombos.CompanyId = " & CompanyId.ToString
@@ -509,7 +512,7 @@ Partial Public Class DataManagerProducts
         strSelect &= " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
         strSelect &= " qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season,"
         strSelect &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight,"
-        strSelect &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateSold, qryCombos.IsActive, qryCombos.PackUnit, qryCombos.DefaultManufacture, qryCombos.ParentRecipeId"
+        strSelect &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive, qryCombos.PackUnit, qryCombos.DefaultManufacture, qryCombos.ParentRecipeId"
         strSelect &= " FROM qryCombos "
         strSQLstatement &= strSelect
         strSQLstatement = strSQLstatement & " WHERE qryCombos.RecipeId = " & RecipeId.ToString
