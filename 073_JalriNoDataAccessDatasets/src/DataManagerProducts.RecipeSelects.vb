@@ -78,6 +78,9 @@ Partial Public Class DataManagerProducts
         ' This returns a comma-separated id list ready to drop inside IN (...), or an empty
         ' string when nothing matched.
         RecipesIds = GetRecipeIdsByVendorCode(VendorCode)
+        If RecipesIds = "" Then
+            RecipesIds = "NULL"
+        End If
 
         s = "SELECT 0 AS IsCombo, qryRecipes.DateModified AS DateModified, qryRecipes.ProductId AS ProductId, qryRecipes.RecipeId AS RecipeId,"
         s += " qryRecipes.Name AS Name, ISNULL(qryRecipes.Pack, 0) AS Pack, qryRecipes.Stems AS Stems, qryRecipes.Collection AS Collection,"
@@ -173,7 +176,7 @@ Partial Public Class DataManagerProducts
         End Try
 
         ' The trim runs only when at least one id was read. An empty string is returned as is,
-        ' and the caller treats it as "no IN filter".
+        ' and the caller then matches no rows.
         If RecipeIds <> "" Then
             RecipeIds = RecipeIds.Substring(0, RecipeIds.Length - 1)
         End If
@@ -579,13 +582,12 @@ Partial Public Class DataManagerProducts
         _Dt = GetDataTable(_Sql)
         Try
 
-            ' Only the first row is read. No rows gives 0, and a NULL or unconvertible value
+            ' All rows are added. No rows gives 0, and a NULL or unconvertible value
             ' throws inside the Try and also gives 0.
-            If _Dt.Rows.Count > 0 Then
-                _Stems = CInt(_Dt.Rows(0)("Stems"))
-            Else
-                _Stems = 0
-            End If
+            _Stems = 0
+            For Each r In _Dt.Rows
+                _Stems += CInt(r("Stems"))
+            Next
         Catch ex As Exception
             _Stems = 0
         End Try
