@@ -550,7 +550,7 @@ Partial Public Class DataManagerProducts
         sql &= CType(ProductId, Integer).ToString & ","
         sql &= HardgoodId.ToString & ","
         sql &= "@Type,"
-        sql &= Quantity.ToString & ")"
+        sql &= Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
         Try
             cn.Open()
@@ -619,6 +619,8 @@ Partial Public Class DataManagerProducts
                     sql = "SELECT Name FROM tblCandles WHERE CandleId = " & _
                         CType(dr("HardgoodId"), String)
                     code = "CD"
+                Case Else
+                    Continue For
             End Select
             dtName = GetDataTable(sql)
             dr("Item") = code & "-" & CType(dr("HardgoodId"), String)
