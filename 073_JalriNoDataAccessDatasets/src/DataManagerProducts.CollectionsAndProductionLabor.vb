@@ -21,6 +21,7 @@ Partial Public Class DataManagerProducts
         ' A mode other than ASC, DESC or empty is dropped, so the column list keeps its own
         ' order.
         If Not Regex.IsMatch(mode, "^(ASC|DESC)?$", RegexOptions.IgnoreCase) Then mode = ""
+        If Regex.IsMatch(column, "\s(ASC|DESC)$", RegexOptions.IgnoreCase) Then mode = ""
         Return column & " " & mode
     End Function
 
@@ -59,10 +60,10 @@ Partial Public Class DataManagerProducts
             DeleteCollection = True
 
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             DeleteCollection = False
         Finally
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cn.Close()
             cm.Dispose()
             cn.Dispose()
@@ -169,11 +170,11 @@ Partial Public Class DataManagerProducts
             InsertCollection = True
 
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             InsertCollection = False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
@@ -226,13 +227,13 @@ Partial Public Class DataManagerProducts
 
         Catch
 
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             UpdateCollection = False
 
         Finally
 
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
 
@@ -432,7 +433,7 @@ Partial Public Class DataManagerProducts
                 strSQL = "INSERT INTO tblProductTypesAndLaborTasks (TaskId, ProductTypeId, Stems, Labor) VALUES "
                 strSQL = strSQL & "(" & TaskId.ToString
                 strSQL = strSQL & "," & ProductTypeId.ToString & "," & Stems.ToString
-                strSQL = strSQL & "," & Labor.ToString & ")"
+                strSQL = strSQL & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
             End If
             cm.CommandText = strSQL
             cm.ExecuteNonQuery()
@@ -556,7 +557,7 @@ Partial Public Class DataManagerProducts
             DeleteProductionLaborExtra = False
         Finally
             cn.Close()
-            cm.Dispose()
+            If cm IsNot Nothing Then cm.Dispose()
             cn.Dispose()
         End Try
 
@@ -803,7 +804,7 @@ Partial Public Class DataManagerProducts
             dtbBoxes = Me.GetDataTable(strSQL)
             For Each drpb In dtbBoxes.Rows
                 'Get all flowers that are in the box
-                strSQL = "SELECT Stems*Units AS TotalStems"
+                strSQL = "SELECT FlowerId, GradeId, ColorId, Stems*Units AS TotalStems"
                 strSQL += " FROM qryProductRecipeFlowerItems"
                 ' BoxCode is trimmed and its single quotes are doubled so it fits inside the
                 ' quoted literal.
@@ -816,10 +817,14 @@ Partial Public Class DataManagerProducts
                     prodFlowerCost += drf("TotalStems") * matchinFlower
                 Next
                 'Update table
-                strSQL = "UPDATE tblProductFlowerCosts SET FlowerCost = " & prodFlowerCost
+                strSQL = "UPDATE tblProductFlowerCosts SET FlowerCost = " & prodFlowerCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL += " WHERE BoxCode = '" & CStr(drpb("BoxCode")).Trim.Replace("'", "''") & "'"
                 strSQL += " AND ProductId = " & drpd("ProductId")
                 strSQL += " AND SeasonId = " & SeasonId
+                Using cn As New SqlConnection(Me.DBConnectionString), cm As New SqlCommand(strSQL, cn)
+                    cn.Open()
+                    cm.ExecuteNonQuery()
+                End Using
             Next
         Next
 
@@ -827,6 +832,7 @@ Partial Public Class DataManagerProducts
         If dtbBoxes IsNot Nothing Then dtbBoxes.Dispose()
         If dtbFlowerItems IsNot Nothing Then dtbFlowerItems.Dispose()
 
+        retVal = True
         Return retVal
 
     End Function
