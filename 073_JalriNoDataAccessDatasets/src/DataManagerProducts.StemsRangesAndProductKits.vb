@@ -122,11 +122,11 @@ Partial Public Class DataManagerProducts
 
             Return True
         Catch
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             sqlConnection.Close()
-            sqlTransaction.Dispose()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Dispose()
             sqlCommand.Dispose()
             sqlConnection.Dispose()
         End Try
@@ -165,11 +165,11 @@ Partial Public Class DataManagerProducts
 
             Return True
         Catch
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             sqlConnection.Close()
-            sqlTransaction.Dispose()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Dispose()
             sqlCommand.Dispose()
             sqlConnection.Dispose()
         End Try
@@ -468,6 +468,7 @@ Partial Public Class DataManagerProducts
         sql &= " NULL AS TotalItems "
         sql &= " FROM qryKits  "
         For Each filter In elements
+            If filter.Trim = "" Then Continue For
             If Not flagfilter Then
                 sql &= " WHERE RecipeId = " & filter.ToString
                 flagfilter = True
@@ -475,6 +476,7 @@ Partial Public Class DataManagerProducts
                 sql &= " OR RecipeId = " & filter.ToString
             End If
         Next
+        If Not flagfilter Then sql &= " WHERE 1 = 0"
 
         'group by para quitar duplicados
         sql &= " GROUP BY RecipeId, ProductId, Name, SeasonId, Season, DateModified, ModifiedBy, CollectionId, Collection, Pack, Stems, "
@@ -564,7 +566,7 @@ Partial Public Class DataManagerProducts
                 For Each filter In elements
                     If filter <> "" Then
                         If Not flagseason Then
-                            sql &= " WHERE SeasonId = " & filter.ToString
+                            sql &= " WHERE (SeasonId = " & filter.ToString
                             flagfilter = True
                             flagseason = True
                         Else
@@ -576,7 +578,7 @@ Partial Public Class DataManagerProducts
                 For Each filter In elements
                     If filter <> "" AndAlso CDbl(filter) <> -1 Then
                         If Not flagseason Then
-                            sql &= " AND SeasonId = " & filter.ToString
+                            sql &= " AND (SeasonId = " & filter.ToString
                             flagseason = True
                         Else
                             sql &= " OR  SeasonId = " & filter.ToString
@@ -584,6 +586,7 @@ Partial Public Class DataManagerProducts
                     End If
                 Next
             End If
+            If flagseason Then sql &= ")"
         End If
         ' Boxes filters on TotalQuantity, and -1 means no filter.
         If Boxes <> -1 Then
@@ -674,7 +677,11 @@ Partial Public Class DataManagerProducts
             filterIds &= recipeId.ToString & ","
         Next
         'removes last comma
-        filterIds = filterIds.Substring(0, filterIds.Length - 1)
+        If filterIds.Length > 0 Then
+            filterIds = filterIds.Substring(0, filterIds.Length - 1)
+        Else
+            filterIds = "NULL"
+        End If
         ' fields already ends with a comma, which separates it from groupingFields.
         sql = " SELECT DISTINCT " & fields
         sql &= groupingFields
