@@ -227,7 +227,7 @@ Partial Public Class DataManagerProducts
         sSQL += " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
         sSQL += " qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season,"
         sSQL += " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight,"
-        sSQL += " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateSold, qryCombos.IntegrationCode, qryCombos.IsActive, qryCombos.DefaultManufacture,qryCombos.IsRainbow"
+        sSQL += " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IntegrationCode, qryCombos.IsActive, qryCombos.DefaultManufacture,qryCombos.IsRainbow"
         sSQL += " FROM qryCombos "
         sSQL += " WHERE(qryCombos.CompanyId = " + CompanyId.ToString + ") and qryCombos.LifeCycle = 0 "
         sSQL += " AND qryCombos.IntegrationCode LIKE '%" + Replace(IntegrationCode, "'", "''") + "%'"
@@ -264,10 +264,10 @@ Partial Public Class DataManagerProducts
         If ActiveProductModel = JalriNo.Enums.ActiveProductModel.OldModel Then
             sSQL += " SELECT 0 AS IsCombo, qryRecipes.DateModified AS DateModified, qryRecipes.ProductId AS ProductId, qryRecipes.RecipeId AS RecipeId,"
             sSQL += " qryRecipes.Name AS Name, ISNULL(qryRecipes.Pack, 0) AS Pack, qryRecipes.Stems AS Stems, qryRecipes.Collection AS Collection,"
-            sSQL += " qryRecipes.FlowerRecipeId AS FlowerRecipeId, qryRecipes.HardgoodRecipeId AS HardgoodRecipeId, qryRecipes.ModifiedBy, qryRecipes.CreatedBy,"
+            sSQL += " qryRecipes.FlowerRecipeId AS FlowerRecipeId, qryRecipes.HardgoodRecipeId AS HardgoodRecipeId, qryRecipes.ModifiedBy,"
             sSQL += " qryRecipes.CollectionId, qryRecipes.SeasonId, qryRecipes.Season,"
             sSQL += " qryRecipes.BoxCode, qryRecipes.BoxLength, qryRecipes.BoxWidth, qryRecipes.BoxHeight,"
-            sSQL += " qryRecipes.Specifications, qryRecipes.LastDateSold, qryRecipes.LastDateBought, qryRecipes.IntegrationCode, qryRecipes.IsActive, qryRecipes.DefaultManufacture, qryRecipes.IsRainbow, qryRecipes.LifeCycle, qryCombos.Identifier, @CompanyCode AS CompanyCode"
+            sSQL += " qryRecipes.Specifications, qryRecipes.LastDateSold, qryRecipes.IntegrationCode, qryRecipes.IsActive, qryRecipes.DefaultManufacture, qryRecipes.IsRainbow, qryRecipes.CreatedBy, NULL AS UserId, qryRecipes.LifeCycle, NULL AS Identifier, @CompanyCode AS CompanyCode"
             sSQL += " FROM tblComboRecipes RIGHT OUTER JOIN "
             sSQL += " qryRecipes ON tblComboRecipes.RecipeId = qryRecipes.RecipeId"
             sSQL += " WHERE(qryRecipes.CompanyId =" + CompanyId.ToString + ") AND qryRecipes.LifeCycle = 0 "
@@ -285,7 +285,7 @@ Partial Public Class DataManagerProducts
 
             sSQL += " GROUP BY qryRecipes.DateModified, qryRecipes.ProductId, qryRecipes.RecipeId, qryRecipes.Name, qryRecipes.Pack, qryRecipes.Stems, qryRecipes.Collection, "
             sSQL += " qryRecipes.FlowerRecipeId, qryRecipes.HardgoodRecipeId, qryRecipes.ModifiedBy, qryRecipes.CreatedBy, qryRecipes.CollectionId, qryRecipes.SeasonId, qryRecipes.Season, "
-            sSQL += " qryRecipes.BoxCode, qryRecipes.BoxLength, qryRecipes.BoxWidth, qryRecipes.BoxHeight, qryRecipes.Specifications, qryRecipes.LastDateSold, qryRecipes.LastDateBought,qryRecipes.IntegrationCode, qryRecipes.IsActive, qryRecipes.DefaultManufacture, qryRecipes.IsRainbow,qryRecipes.LifeCycle, qryCombos.Identifier "
+            sSQL += " qryRecipes.BoxCode, qryRecipes.BoxLength, qryRecipes.BoxWidth, qryRecipes.BoxHeight, qryRecipes.Specifications, qryRecipes.LastDateSold, qryRecipes.LastDateBought,qryRecipes.IntegrationCode, qryRecipes.IsActive, qryRecipes.DefaultManufacture, qryRecipes.IsRainbow,qryRecipes.LifeCycle "
             sSQL += " UNION ALL "
         End If
 
