@@ -128,7 +128,7 @@ Partial Public Class DataManagerProducts
         sqlQuery &= " Collection, LastDateSold, IsActive, DefaultManufacture, TotalItems,IsRainbow"
         sqlQuery &= " FROM #tempComboProducts "
         sqlQuery = sqlQuery + " ORDER BY " & SortColumn(sortBy) + " " + SortOrder(sortMode)
-        If sortBy <> "Name" Then
+        If SortColumn(sortBy) <> "Name" Then
             sqlQuery &= ", Name"
         ElseIf sortBy <> "BoxesSold" Then
             sqlQuery = sqlQuery + ", DateModified"
@@ -235,7 +235,7 @@ Partial Public Class DataManagerProducts
         sqlQuery &= " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
         sqlQuery &= " qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season,"
         sqlQuery &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight,"
-        sqlQuery &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateSold"
+        sqlQuery &= " qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought"
         sqlQuery &= " FROM qryCombos "
         sqlQuery = sqlQuery & " WHERE(qryCombos.CompanyId = " & CompanyId.ToString() & ") "
         sqlQuery = sqlQuery & " AND qryCombos.RecipeId = " & RecipeId.ToString()
@@ -365,7 +365,7 @@ Partial Public Class DataManagerProducts
         For Each strRecipeId As Integer In RecipeIds
             strRecipeIds = strRecipeIds + strRecipeId.ToString + ","
         Next
-        If strRecipeIds.Length > 0 Then strRecipeIds = strRecipeIds.Substring(0, strRecipeIds.Length - 1)
+        If strRecipeIds.Length > 0 Then strRecipeIds = strRecipeIds.Substring(0, strRecipeIds.Length - 1) Else strRecipeIds = "-1"
         sqlQuery = " SELECT ProductBoxId,ProductId,TypeId,ColorId,"
         sqlQuery += " GradeId,VarietyId,FlowerType AS Flower,FlowerGrade AS Grade,FlowerVariety AS Variety,"
         sqlQuery += " FlowerColor AS Color, SUM(Stems) AS Stems FROM qryProductBoxesExplosion"
@@ -400,10 +400,11 @@ Partial Public Class DataManagerProducts
 
             tran.Commit()
         Catch
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
+            Throw
         Finally
             conn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             conn.Dispose()
         End Try
