@@ -151,15 +151,15 @@ Partial Public Class DataManagerProducts
         ' gets the value.
         Select Case ProductId
           Case ProductTypes.Arrangement
-            strSql = "UPDATE tblBoxes SET ArrangementOverhead = " & Cost.ToString
+            strSql = "UPDATE tblBoxes SET ArrangementOverhead = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
           Case ProductTypes.Bouquet
-            strSql = "UPDATE tblBoxes SET BouquetOverhead = " & Cost.ToString
+            strSql = "UPDATE tblBoxes SET BouquetOverhead = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
           Case ProductTypes.Bulk
-            strSql = "UPDATE tblBoxes SET BulkOverhead = " & Cost.ToString
+            strSql = "UPDATE tblBoxes SET BulkOverhead = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
           Case ProductTypes.Consumer
-            strSql = "UPDATE tblBoxes SET ConsumerOverhead = " & Cost.ToString
+            strSql = "UPDATE tblBoxes SET ConsumerOverhead = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
           Case ProductTypes.RoseBouquet
-            strSql = "UPDATE tblBoxes SET RoseBouquetOverhead = " & Cost.ToString
+            strSql = "UPDATE tblBoxes SET RoseBouquetOverhead = " & Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End Select
 
         strSql = strSql & " WHERE BoxCode = '" & Replace(BoxCode, "'", "''") & "' AND CompanyId = " & CompanyId.ToString
@@ -389,7 +389,9 @@ Partial Public Class DataManagerProducts
 
       Return bolResult
     Else        ' recipe already exits
-
+      conSql.Close()
+      cmdSql.Dispose()
+      conSql.Dispose()
     End If
 
   End Function
@@ -556,6 +558,10 @@ Partial Public Class DataManagerProducts
         cmdSql.Dispose()
         conSql.Dispose()
       End Try
+    Else
+      conSql.Close()
+      cmdSql.Dispose()
+      conSql.Dispose()
     End If
     Return ok
 
@@ -677,8 +683,8 @@ Partial Public Class DataManagerProducts
       strSqlWhere &= ") OR "
     Next
 
-    ' Cuts the trailing "OR" the same way. dtHardgoods needs at least one row, or Left gets a
-    ' negative length and throws.
+    ' Cuts the trailing "OR" the same way. An empty dtHardgoods matches no stored recipe.
+    If dtHardgoods.Rows.Count = 0 Then Return -1
     strSqlWhere = Microsoft.VisualBasic.Left(strSqlWhere, Len(strSqlWhere) - 3)
     strSql &= strSqlWhere
     strSql &= " GROUP BY HardgoodRecipeId"
@@ -728,7 +734,7 @@ Partial Public Class DataManagerProducts
     If bolFound = False Then intHardgoodRecipeId = -1
 
     dtCombos.Dispose()
-    dtHardgoods.Dispose()
+    dtSearchRecipe.Dispose()
 
     Return intHardgoodRecipeId
   End Function
