@@ -101,11 +101,12 @@ Public Class DataManagerQuality
             sql += "("
             sql = sql + "CONVERT(nvarchar(20), POId) LIKE '%" + Replace(SearchText, "'", "''") + "%'"
             sql += ")"
-            sql = sql + " AND DueDate >= '" + DueDateFrom.ToShortDateString + " 00:00'"
-            sql = sql + " AND DueDate <= '" + DueDateTo.ToShortDateString + " 23:59'"
+            sql = sql + " AND DueDate >= '" + DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+            sql = sql + " AND DueDate <= '" + DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
+            sql = sql + " AND CompanyId = " + CompanyId.ToString
         Else
-            sql = sql + " DueDate >= '" + DueDateFrom.ToShortDateString + " 00:00'"
-            sql = sql + " AND DueDate <= '" + DueDateTo.ToShortDateString + " 23:59'"
+            sql = sql + " DueDate >= '" + DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+            sql = sql + " AND DueDate <= '" + DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
             If POType = POTypes.Flowers Then
                 sql += " AND POType = 0"
             ElseIf POType = POTypes.Products Then
@@ -357,12 +358,12 @@ Public Class DataManagerQuality
             tx.Commit()
             Return True
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             QualityCreditId = -1
             Return False
         Finally
             cn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -411,7 +412,10 @@ Public Class DataManagerQuality
             sql = sql + " AND DateReported IS NULL "
 
             cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
+            If cmd.ExecuteNonQuery() = 0 Then
+                tx.Rollback()
+                Return False
+            End If
 
             If Not IssueId Is Nothing Then
                 Dim i As Integer
@@ -811,7 +815,7 @@ Public Class DataManagerQuality
             cmd.Parameters.Add(New SqlParameter("@POLineId", SqlDbType.Int)).Value = POLineId
             cmd.Parameters.Add(New SqlParameter("@BoxesInspected", SqlDbType.Int)).Value = BoxesInspected
             cmd.Parameters.Add(New SqlParameter("@BoxesToInspect", SqlDbType.Int)).Value = BoxesToInspect
-            cmd.Parameters.Add(New SqlParameter("@BoxesTemperature", SqlDbType.Int)).Value = BoxesTemperature
+            cmd.Parameters.Add(New SqlParameter("@BoxesTemperature", SqlDbType.Real)).Value = BoxesTemperature
             cmd.Parameters.Add(New SqlParameter("@InspectedBy", SqlDbType.NVarChar, 100)).Value = InspectedBy
 
             cmd.ExecuteNonQuery()
@@ -1126,9 +1130,9 @@ Public Class DataManagerQuality
             cmd.Transaction = tx
             cmd.CommandType = CommandType.Text
             sql = "UPDATE tblFlowerQualityCredits "
-            sql = sql + " SET FlowerCost = " + FlowerCost.ToString
-            sql = sql + ", HardgoodCost = " + HardgoodCost.ToString
-            sql = sql + ", LaborCost = " + LaborCost.ToString
+            sql = sql + " SET FlowerCost = " + FlowerCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sql = sql + ", HardgoodCost = " + HardgoodCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            sql = sql + ", LaborCost = " + LaborCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sql = sql + ", ValuedBy = " + ValuedBy.ToString
             sql = sql + ", DateValued = '" + Date.Now.ToString + "' "
             sql += ", StatusId = 1"
@@ -1745,13 +1749,13 @@ Public Class DataManagerQuality
         Code = Code + "</tr>"
         Code = Code + "<tr>"
         Code = Code + "<td style='background-color:lightgrey;'>Farm/Source:</td>"
-        Code = Code + "<td>" + QCFarmSource + "</td>"
+        Code = Code + "<td>" + System.Net.WebUtility.HtmlEncode(QCFarmSource) + "</td>"
         Code = Code + "<td style='background-color:lightgrey;'>AWB:</td>"
-        Code = Code + "<td>" + QCAWB + "</td>"
+        Code = Code + "<td>" + System.Net.WebUtility.HtmlEncode(QCAWB) + "</td>"
         Code = Code + "</tr>"
         Code = Code + "<tr>"
         Code = Code + "<td style='background-color:lightgrey;'>Inspector:</td>"
-        Code = Code + "<td>" + QCInspectedBy + "</td>"
+        Code = Code + "<td>" + System.Net.WebUtility.HtmlEncode(QCInspectedBy) + "</td>"
         Code = Code + "<td style='background-color:lightgrey;'>Date Inspected:</td>"
         Code = Code + "<td>" + Format(QCCreditDateCreated, "MM/dd/yyyy HH:mm") + "</td>"
         Code = Code + "</tr>"
@@ -1767,7 +1771,7 @@ Public Class DataManagerQuality
         Code = Code + "<tr align='left'><td style='background-color:lightgrey;'>Quality Issue Comments:</td></tr>"
         Code = Code + "<tr valign='top'>"
         Try
-            Code = Code + "<td style='height:1.2in;'>" + QCQualityIssueComments.Trim + "</td>"
+            Code = Code + "<td style='height:1.2in;'>" + System.Net.WebUtility.HtmlEncode(QCQualityIssueComments.Trim) + "</td>"
         Catch
             Code = Code + "<td style='height:1.2in;'>&nbsp;</td>"
         End Try
@@ -1780,7 +1784,7 @@ Public Class DataManagerQuality
         Code = Code + "<tr align='left'><td style='background-color:lightgrey;'>Reprocess Comments:</td></tr>"
         Code = Code + "<tr valign='top'>"
         Try
-            Code = Code + "<td style='height:1.2in;'>" + QCReprocessComments.Trim + "</td>"
+            Code = Code + "<td style='height:1.2in;'>" + System.Net.WebUtility.HtmlEncode(QCReprocessComments.Trim) + "</td>"
         Catch
             Code = Code + "<td style='height:1.2in;'>&nbsp;</td>"
         End Try
@@ -2508,7 +2512,7 @@ Public Class DataManagerQuality
     Public Function GetReturnedBunches(ByVal POType As POTypes, ByVal POLineId As Integer) As Integer
         Dim sql As String
         Dim result As Object
-        sql = "  SELECT Bunches FROM tblFlowerQualityCredits "
+        sql = "  SELECT SUM(Bunches) FROM tblFlowerQualityCredits "
         sql = sql + " WHERE POType = " + FormatSQLString(POType)
         sql = sql + " AND POLineId = " + FormatSQLString(POLineId)
         sql = sql + " AND Rejected = 1 "
@@ -2637,7 +2641,7 @@ Public Class DataManagerQuality
             Dim SqlDataAdapter As New SqlClient.SqlDataAdapter(cmd)
             SqlDataAdapter.Fill(result)
         Catch ex As Exception
-
+            Throw
         Finally
             If cmd.Connection.State = ConnectionState.Open Then
                 cmd.Connection.Close()
