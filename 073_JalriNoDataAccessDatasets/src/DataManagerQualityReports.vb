@@ -16,8 +16,8 @@ Public Class DataManagerQualityReports
         query.AppendLine("  SUM(Bunches * HardgoodCost) AS AmountHardgoods, SUM(Bunches * LaborCost) AS AmountLabor, ")
         query.AppendLine("  SUM(Bunches * UnitCost) as TotalAmount ")
         query.AppendLine(" FROM qryBulkQualityCredits ")
-        query.AppendLine(" WHERE DateCreated >= '" & DateCreatedFrom.ToShortDateString & " 00:00'")
-        query.AppendLine(" AND DateCreated <= '" & DateCreatedTo.ToShortDateString & " 23:59'")
+        query.AppendLine(" WHERE DateCreated >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
+        query.AppendLine(" AND DateCreated < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
         If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
 
@@ -46,13 +46,13 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" GROUP BY " & Columns)
 
-        query.AppendLine(" UNION ")
+        query.AppendLine(" UNION ALL ")
         query.AppendLine(" SELECT " & Columns)
         query.AppendLine(", SUM(AccreditedStems) AS AccreditedStems, SUM(Bunches) AS TotalUnits, SUM(Bunches * FlowerCost) AS AmountFlowers, ")
         query.AppendLine("  SUM(Bunches * HardgoodCost) AS AmountHardgoods, SUM(Bunches * LaborCost) AS AmountLabor, ")
         query.AppendLine("  SUM(Bunches * UnitCost) as TotalAmount FROM qryProductQualityCredits ")
-        query.AppendLine(" WHERE DateCreated >= '" & DateCreatedFrom.ToShortDateString & " 00:00'")
-        query.AppendLine(" AND DateCreated <= '" & DateCreatedTo.ToShortDateString & " 23:59'")
+        query.AppendLine(" WHERE DateCreated >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
+        query.AppendLine(" AND DateCreated < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
         If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
 
@@ -97,8 +97,8 @@ Public Class DataManagerQualityReports
         query.AppendLine("  SUM(Bunches * HardgoodCost) AS AmountHardgoods, SUM(Bunches * LaborCost) AS AmountLabor, ")
         query.AppendLine("  SUM(Bunches * UnitCost) as TotalAmount ")
         query.AppendLine(" FROM qryBulkQualityCredits ")
-        query.AppendLine(" WHERE PODueDate >= '" & DateCreatedFrom.ToShortDateString & " 00:00'")
-        query.AppendLine(" AND PODueDate <= '" & DateCreatedTo.ToShortDateString & " 23:59'")
+        query.AppendLine(" WHERE PODueDate >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
+        query.AppendLine(" AND PODueDate < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
         If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
 
@@ -127,13 +127,13 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" GROUP BY " & Columns)
 
-        query.AppendLine(" UNION ")
+        query.AppendLine(" UNION ALL ")
         query.AppendLine(" SELECT " & Columns)
         query.AppendLine(", SUM(AccreditedStems) AS AccreditedStems, SUM(Bunches) AS TotalUnits, SUM(Bunches * FlowerCost) AS AmountFlowers, ")
         query.AppendLine("  SUM(Bunches * HardgoodCost) AS AmountHardgoods, SUM(Bunches * LaborCost) AS AmountLabor, ")
         query.AppendLine("  SUM(Bunches * UnitCost) as TotalAmount FROM qryProductQualityCredits ")
-        query.AppendLine(" WHERE PODueDate >= '" & DateCreatedFrom.ToShortDateString & " 00:00'")
-        query.AppendLine(" AND PODueDate <= '" & DateCreatedTo.ToShortDateString & " 23:59'")
+        query.AppendLine(" WHERE PODueDate >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
+        query.AppendLine(" AND PODueDate < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
         If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
 
