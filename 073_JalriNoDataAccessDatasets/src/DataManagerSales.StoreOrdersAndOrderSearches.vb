@@ -73,8 +73,8 @@ Partial Public Class DataManagerSales
         Sql &= " FROM qryStoreOrders WHERE StoreAccountNumber LIKE '%" & StoreNumber & "%'"
 
         If Not DueDateFrom = Nothing And Not DueDateTo = Nothing Then
-            Sql &= " AND DueDate >= '" & DueDateFrom.ToShortDateString & " 00:00'"
-            Sql &= " AND DueDate <= '" & DueDateTo.ToShortDateString & " 23:59'"
+            Sql &= " AND DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            Sql &= " AND DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         End If
 
         Sql &= BuildOrderBy(SortBy, SortMode)
@@ -117,8 +117,8 @@ Partial Public Class DataManagerSales
         Sql &= "  Customer, InvoiceId, NULL AS TotalItems "
         Sql &= " FROM qryStoreOrders "
 
-        Sql &= " WHERE DueDate >= '" & DueDateFrom.ToShortDateString & " 00:00'"
-        Sql &= " AND DueDate <= '" & DueDateTo.ToShortDateString & " 23:59'"
+        Sql &= " WHERE DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+        Sql &= " AND DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         If Not CarrierGroupId = -1 Then Sql &= " AND CarrierGroupId = " & CarrierGroupId.ToString
         If CarrierId = -4 Then
             Sql &= " AND CarrierId IS NULL "
