@@ -250,6 +250,7 @@ Partial Public Class DataManagerSales
 
         SQL = "SELECT OrderId, InvoiceId, CustomerId FROM tblOrders"
         SQL += " WHERE DueDate >= '" & Today & "'"
+        SQL += " AND CompanyId = " & CompanyId.ToString
         SQL += " ORDER BY InvoiceId"
         dt = GetDataTable(SQL)
         Return dt
