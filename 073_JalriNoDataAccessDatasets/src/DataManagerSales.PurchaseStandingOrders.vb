@@ -13,20 +13,30 @@ Partial Public Class DataManagerSales
             sqlCmd.Connection = sqlConn
             sqlCmd.CommandType = CommandType.Text
             sSQL = "UPDATE tblOrderLines SET "
-            sSQL += "UPCName = " + dt.Rows(0)("UPCName") + ","
-            sSQL += "UPC = " + dt.Rows(0)("UPC") + ","
-            sSQL += "PullDate = " + dt.Rows(0)("PullDate") + ","
-            sSQL += "RetailPrice = " + dt.Rows(0)("RetailPrice") + ","
-            sSQL += "Pack = " + dt.Rows(0)("Pack") + ","
-            sSQL += "UPCBox = " + dt.Rows(0)("UPCBox") + ","
+            sSQL += "UPCName = @UPCName,"
+            sSQL += "UPC = @UPC,"
+            sSQL += "PullDate = @PullDate,"
+            sSQL += "RetailPrice = @RetailPrice,"
+            sSQL += "Pack = @Pack,"
+            sSQL += "UPCBox = @UPCBox,"
 
-            sSQL += "RetailPriceBox = " + dt.Rows(0)("RetailPriceBox") + ","
-            sSQL += "PullDateBox = " + dt.Rows(0)("PullDateBox")
+            sSQL += "RetailPriceBox = @RetailPriceBox,"
+            sSQL += "PullDateBox = @PullDateBox"
 
-            sSQL += " WHERE OrderId = " + dt.Rows(0)("OrderId")
-            sSQL += " AND LineId = " + dt.Rows(0)("LineId")
+            sSQL += " WHERE OrderId = @OrderId"
+            sSQL += " AND LineId = @LineId"
 
             sqlCmd.CommandText = sSQL
+            sqlCmd.Parameters.AddWithValue("@UPCName", dt.Rows(0)("UPCName"))
+            sqlCmd.Parameters.AddWithValue("@UPC", dt.Rows(0)("UPC"))
+            sqlCmd.Parameters.AddWithValue("@PullDate", dt.Rows(0)("PullDate"))
+            sqlCmd.Parameters.AddWithValue("@RetailPrice", dt.Rows(0)("RetailPrice"))
+            sqlCmd.Parameters.AddWithValue("@Pack", dt.Rows(0)("Pack"))
+            sqlCmd.Parameters.AddWithValue("@UPCBox", dt.Rows(0)("UPCBox"))
+            sqlCmd.Parameters.AddWithValue("@RetailPriceBox", dt.Rows(0)("RetailPriceBox"))
+            sqlCmd.Parameters.AddWithValue("@PullDateBox", dt.Rows(0)("PullDateBox"))
+            sqlCmd.Parameters.AddWithValue("@OrderId", dt.Rows(0)("OrderId"))
+            sqlCmd.Parameters.AddWithValue("@LineId", dt.Rows(0)("LineId"))
 
             sqlCmd.ExecuteNonQuery()
         Catch ex As Exception
@@ -116,7 +126,7 @@ Partial Public Class DataManagerSales
                 rs.Dispose()
             End If
             sqlConn.Close()
-            sqlCmd.Dispose()
+            If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlConn.Dispose()
         End Try
         Return UPC
@@ -226,8 +236,8 @@ Partial Public Class DataManagerSales
                 Else
                     DateFilter += ") "
                 End If
-            ElseIf FilterDate = "Active" Then
-                DateFilter = " ('" + DateFrom + " 00:00' <= EndDate AND '" + DateTo + " 23:59' >= startDate) "
+            ElseIf FilterDate = "Active" OrElse (FilterDate = "Both" AndAlso DateTo = "") Then
+                DateFilter = " ('" + DateFrom + " 00:00' <= EndDate" + If(DateTo <> "", " AND '" + DateTo + " 23:59' >= startDate", "") + ") "
             ElseIf FilterDate = "Both" Then
                 DateFilter = " ((StartDate >='" + DateFrom + " 00:00'  AND EndDate >= '" + DateTo + " 23:59' AND StartDate <= '" + DateTo + " 23:59' AND EndDate >= '" + DateFrom + " 00:00' ) OR "
                 DateFilter += " (StartDate <= '" + DateFrom + " 00:00' AND EndDate >= '" + DateTo + " 23:59' AND StartDate <= '" + DateTo + " 23:59' AND EndDate >= '" + DateFrom + " 00:00') OR "
@@ -398,12 +408,14 @@ Partial Public Class DataManagerSales
 
     Public Function GetStoreOrderLines(ByVal StoreOrders As List(Of Integer)) As DataTable
         Dim SQL As String
-        Dim StoreOrderIds As String
+        Dim StoreOrderIds As String = ""
         For Each StoreOrderId As Integer In StoreOrders
             StoreOrderIds += StoreOrderId.ToString + ","
         Next
         If StoreOrderIds.Length > 0 Then
             StoreOrderIds = StoreOrderIds.Substring(0, StoreOrderIds.Length - 1)
+        Else
+            StoreOrderIds = "NULL"
         End If
 
         SQL = "SELECT * FROM qryStoreOrderLines WHERE Boxes > 0 AND StoreOrderId IN(" + StoreOrderIds + ")"
