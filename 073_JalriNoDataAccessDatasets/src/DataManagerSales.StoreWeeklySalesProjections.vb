@@ -42,10 +42,10 @@ Partial Public Class DataManagerSales
         ' Getting the 1st sub-group at Daily Sales Table to verify if this combination (CustomerGroupId | StoreId | BuyerItemCode | DateSold) is unique to make the sums
         strSQL = " SELECT tblVendorManagementGroupStoreDailySales.CustomerGroupId, tblVendorManagementGroupStoreDailySales.StoreId, " & _
             " tblVendorManagementGroupStoreDailySales.ProductId, tblVendorManagementGroupStoreDailySales.CategoryId, " & _
-            " (SELECT Code FROM tblCustomerGroupProductCategoryItems WHERE BuyerItemCode = tblVendorManagementGroupStoreDailySales.BuyerItemCode) AS CategoryCode, " & _
+            " (SELECT Code FROM tblCustomerGroupProductCategoryItems WHERE BuyerItemCode = tblVendorManagementGroupStoreDailySales.BuyerItemCode AND CustomerGroupId = tblVendorManagementGroupStoreDailySales.CustomerGroupId) AS CategoryCode, " & _
             " tblVendorManagementGroupStoreDailySales.StoreNumber, tblVendorManagementGroupStoreDailySales.BuyerItemCode, " & _
             " tblCustomerGroupsCalendar.Year AS YearSold, tblCustomerGroupsCalendar.YearWeek AS WeekSold, " & _
-            " SUM(tblVendorManagementGroupStoreDailySales.QuantitySold) AS QuantitySold, tblVendorManagementGroupStoreDailySales.Price, NULL AS RetailPrice, " & _
+            " SUM(SUM(tblVendorManagementGroupStoreDailySales.QuantitySold)) OVER (PARTITION BY tblVendorManagementGroupStoreDailySales.StoreId, tblCustomerGroupsCalendar.PeriodId, tblVendorManagementGroupStoreDailySales.BuyerItemCode) AS QuantitySold, tblVendorManagementGroupStoreDailySales.Price, NULL AS RetailPrice, " & _
             " tblCustomerGroupsCalendar.Period, tblCustomerGroupsCalendar.PeriodWeek, tblCustomerGroupsCalendar.PeriodId " & _
             " FROM tblVendorManagementGroupStoreDailySales INNER JOIN " & _
             " tblCustomerGroupsCalendar ON tblCustomerGroupsCalendar.DateFrom <= tblVendorManagementGroupStoreDailySales.DateSold AND " & _
@@ -61,8 +61,8 @@ Partial Public Class DataManagerSales
             " tblCustomerGroupsCalendar.Year, tblCustomerGroupsCalendar.YearWeek, tblVendorManagementGroupStoreDailySales.Price, " & _
             " tblCustomerGroupsCalendar.Period, tblCustomerGroupsCalendar.PeriodWeek, tblCustomerGroupsCalendar.PeriodId "
 
-        ' Each row is one week's QuantitySold sum per store, product, category, slot and
-        ' price. The weekly record is looked up by StoreId, PeriodId and BuyerItemCode only.
+        ' Each row is one week per store, product, category, slot and price, carrying the
+        ' week's QuantitySold total for the store and slot. The weekly record is looked up by StoreId, PeriodId and BuyerItemCode only.
         ' Result rows that differ only by ProductId, CategoryId or Price therefore write to
         ' the same record one after another.
         Dim dtbPeriodVendorManagementDailySales As DataTable = GetDataTable(strSQL, Command)
@@ -168,7 +168,7 @@ Partial Public Class DataManagerSales
         Dim strPeriodsCondition As String = GetPeriodsCondition(Period, Year)
         Dim dtbPeriodStoreWeeklySalesConsensus As DataTable = GetDataTable(strSQL.Replace("<PeriodsCondition>", strPeriodsCondition), 900)
         ' The calendar table names the year column Year, whereas the view uses YearSold.
-        Dim dtbCustomerGroupsCalendar As DataTable = GetDataTable("SELECT * FROM tblCustomerGroupsCalendar WHERE " & strPeriodsCondition.Replace("YearSold", "Year"))
+        Dim dtbCustomerGroupsCalendar As DataTable = GetDataTable("SELECT * FROM tblCustomerGroupsCalendar WHERE (" & strPeriodsCondition.Replace("YearSold", "Year") & ") AND CustomerGroupId = " & CustomerGroupId.ToString())
 
 
         ' Getting the results for the "Last Year" Information
@@ -527,6 +527,7 @@ Partial Public Class DataManagerSales
                 ' returns -1 when no consensus exists for the store, product, slot and period.
                 intCustomerGroupStoreWeeklySalesConsensusId = GetCustomerGroupStoreWeeklySalesConsensusId(drwConsensus("StoreId"), drwConsensus("ProductId"), drwConsensus("BuyerItemCode").ToString(), drwConsensus("PeriodId"), objCommand)
                 If intCustomerGroupStoreWeeklySalesConsensusId = -1 Then
+                    intSequenceNumber = GetNextCustomerGroupStoreWeeklySalesHistoricalConsensusSequenceNumber(intCustomerGroupStoreWeeklySalesConsensusId, objCommand)
                     ' Save the StoreWeeklySalesConsensus
                     objCommand.CommandText = "INSERT INTO tblCustomerGroupStoreWeeklySalesConsensus(CustomerGroupId, StoreId, ProductId, CategoryCode, BuyerItemCode, Year, Period, PeriodWeek, Units, Price, SequenceNumber, CreatedBy)" & _
                         " VALUES(" & drwConsensus("CustomerGroupId").ToString() & "," & _
