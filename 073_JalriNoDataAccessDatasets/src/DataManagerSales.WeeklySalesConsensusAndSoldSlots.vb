@@ -229,8 +229,9 @@ Partial Public Class DataManagerSales
             & " FROM tblCustomerGroupProductCategories INNER JOIN " _
             & " tblCustomerGroupProductCategoryItems ON " _
             & " tblCustomerGroupProductCategories.CustomerGroupProductCategoryId = tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId " _
-            & " WHERE qryStoreGoalsReport.StoreStatusId = 1 AND tblCustomerGroupProductCategories.CustomerGroupId = qryStoreGoalsReport.CustomerGroupId AND " _
+            & " WHERE tblCustomerGroupProductCategories.CustomerGroupId = qryStoreGoalsReport.CustomerGroupId AND " _
            & " tblCustomerGroupProductCategoryItems.BuyerItemCode = qryStoreGoalsReport.BuyerItemCode) IS NULL " _
+            & " AND qryStoreGoalsReport.StoreStatusId = 1 " _
             & " AND qryStoreGoalsReport.CustomerGroupId = " & CustomerGroupId.ToString _
             & " AND qryStoreGoalsReport.CustomerGroupId IS NOT NULL " _
             & " AND qryStoreGoalsReport.Year = " & Year.ToString _
@@ -572,7 +573,7 @@ Partial Public Class DataManagerSales
             For Each DR In DT.Rows
 
                 Dim pc As String = "NULL"
-                Command.CommandText = "  UPDATE tblInvoices SET InvoiceIntegrationNumber = '" & pc & "' "
+                Command.CommandText = "  UPDATE tblInvoices SET InvoiceIntegrationNumber = " & pc & " "
 
                 ' Only invoices with InvoiceTypeId 0 are touched. An order's invoice of
                 ' another type keeps its number.
