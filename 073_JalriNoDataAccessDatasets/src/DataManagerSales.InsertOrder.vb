@@ -109,7 +109,8 @@ Partial Public Class DataManagerSales
             _SqlCommand.ExecuteNonQuery()
 
             'Add OrderLines
-            OrderLineId = GetNextID("tblOrderLines", "LineId")
+            _SqlCommand.CommandText = "SELECT ISNULL(MAX(LineId), 0) + 1 FROM tblOrderLines WITH (UPDLOCK, HOLDLOCK)"
+            OrderLineId = CInt(_SqlCommand.ExecuteScalar())
             For Each dr In dtProducts.Rows
                 Name = dr("Name")
                 FormatToSQL(Name)
@@ -215,10 +216,10 @@ Partial Public Class DataManagerSales
 
                 'Add combo products or simple products
                 If CType(dr("IsCombo"), Boolean) Then
-                    AryUPCName = UPCName.Split("¦")
-                    AryUPC = UPC.Split("¦")
-                    AryPullDate = PullDate.Split("¦")
-                    ARyRetailPrice = RetailPrice.Split("¦")
+                    AryUPCName = CStr(dr("UPCName")).Split("¦")
+                    AryUPC = CStr(dr("UPC")).Split("¦")
+                    AryPullDate = CStr(dr("PullDate")).Split("¦")
+                    ARyRetailPrice = CStr(dr("RetailPrice")).Split("¦")
 
                     dtComboRecipe = _DataManagerProducts.GetComboRecipe(CType(dr("RecipeId"), String), _SqlCommand)
                     For Each ComboRow As DataRow In dtComboRecipe.Rows
@@ -226,12 +227,6 @@ Partial Public Class DataManagerSales
                         PullDate = AryPullDate(CountComboLine).ToString.Trim
                         UPC = AryUPC(CountComboLine).ToString.Trim
                         RetailPrice = ARyRetailPrice(CountComboLine).ToString.Trim
-                        If CountComboLine = 0 Then
-                            UPCName = UPCName.Replace("'", "")
-                            PullDate = PullDate.Replace("'", "")
-                            UPC = UPC.Replace("'", "")
-                            RetailPrice = RetailPrice.Replace("'", "")
-                        End If
                         FormatToSQL(UPCName)
                         FormatToSQL(UPC)
                         FormatToSQL(PullDate)
