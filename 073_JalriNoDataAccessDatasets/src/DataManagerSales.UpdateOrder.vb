@@ -208,7 +208,7 @@ Partial Public Class DataManagerSales
                             strPullDate = valuesThree(i).ToString.Trim
                             strRetailPrice = valuesFour(i).ToString.Trim
 
-                            If i = 0 Then
+                            If i = 0 OrElse i = values.Length - 1 Then
                                 strUPCName = strUPCName.Replace("'", "")
                                 strPullDate = strPullDate.Replace("'", "")
                                 strUPC = strUPC.Replace("'", "")
@@ -341,7 +341,7 @@ Partial Public Class DataManagerSales
                             strPullDate = valuesThree(i).ToString.Trim
                             strRetailPrice = valuesFour(i).ToString.Trim
 
-                            If i = 0 Then
+                            If i = 0 OrElse i = values.Length - 1 Then
                                 strUPCName = strUPCName.Replace("'", "")
                                 strPullDate = strPullDate.Replace("'", "")
                                 strUPC = strUPC.Replace("'", "")
