@@ -328,7 +328,9 @@ Partial Public Class DataManagerSales
             If sentenciaStatuses.Contains(" AND ( OR") Then
                 sentenciaStatuses = sentenciaStatuses.Replace(" AND ( OR", " AND (")
             End If
-            clausulaSQL &= sentenciaStatuses
+            If sentenciaStatuses <> " AND ( )" Then
+                clausulaSQL &= sentenciaStatuses
+            End If
         End If
 
         If Not String.IsNullOrEmpty(Tags.Trim) Then
