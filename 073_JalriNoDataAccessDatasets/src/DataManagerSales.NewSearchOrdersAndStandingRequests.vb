@@ -18,7 +18,7 @@ Partial Public Class DataManagerSales
         Dim strCommand = ";WITH cte_AssortmentFlex AS ( SELECT DISTINCT tblOrders.OrderId, tblCombos.WithAssortmentFlex "
         strCommand = strCommand + " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN "
         strCommand = strCommand + "tblCombos ON  tblOrderLines.RecipeId = tblCombos.ComboId WHERE "
-        strCommand = strCommand + " tblOrders.DueDate BETWEEN @DateFrom AND @DateTo AND tblCombos.WithAssortmentFlex = 1) "
+        strCommand = strCommand + " tblOrders.CompanyId = " & CompanyId.ToString & " AND tblCombos.WithAssortmentFlex = 1) "
 
         strCommand += " SELECT tblOrders.AllowLastTimeChanges, tblOrders.PrebookType, tblOrders.OrderId, tblOrders.Consecutive, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, "
         strCommand += " tblOrders.PONumber, tblOrders.DueDate, tblOrders.FulfillmentDate, tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.StartDate, tblOrders.EndDate, "
