@@ -256,7 +256,7 @@ Partial Public Class DataManagerSales
                     Sql = "INSERT INTO tblOrdersAndChanges (OrderId, ChangedBy, FieldName, OldValue, NewValue, Product," & _
                           "LineId, LogDate) " & _
                           "VALUES (" + OrderId.ToString & ",'" & CreatedBy & "'" & ",'Boxes','" & Dr("Boxes").ToString() & "','0','" +
-                                         Dr("ProductCode").ToString() & "'," + Dr("LineId").ToString + ",GETDATE())"
+                                         Replace(Dr("ProductCode").ToString(), "'", "''") & "'," + Dr("LineId").ToString + ",GETDATE())"
                     cmd.CommandText = Sql
                     cmd.ExecuteNonQuery()
                 Next
