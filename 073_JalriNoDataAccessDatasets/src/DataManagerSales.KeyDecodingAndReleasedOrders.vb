@@ -451,7 +451,11 @@ Partial Public Class DataManagerSales
                 ' forecast of 400 units then gives 100 bunches. With Pack 10 that becomes 10
                 ' boxes. Assigning to Integer rounds to the nearest whole number, with halves
                 ' going to the even one.
-                Dim fSlotPercentage As Single = rowLine("Bunches") * 100 / rowLine("TotalSlotUnits")
+                ' A slot with no units gives a share of 0 rather than dividing by zero.
+                Dim fSlotPercentage As Single = 0
+                If rowLine("TotalSlotUnits") <> 0 Then
+                    fSlotPercentage = rowLine("Bunches") * 100 / rowLine("TotalSlotUnits")
+                End If
                 Dim iWeekForecastedBunches As Integer = iSlotUnits * (fSlotPercentage / 100)
                 If rowLine("Pack") > 0 Then
                     iWeekForecastedBunches = iWeekForecastedBunches / rowLine("Pack")
