@@ -23,7 +23,7 @@ Partial Public Class DataManagerSales
         str &= " AND DueDate BETWEEN '" & Replace(DueDateFrom, "'", "''") & "' AND '" & Replace(DueDateTo, "'", "''") & "'"
         str &= " AND (Slot LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR UPC LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR Name LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR IntegrationCode LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%')"
         str &= " GROUP BY ProductId, ISNULL(OriginalRecipeId, RecipeId) , Name, BoxCode, Slot, UPCName, UPC, RetailPrice,VendorCode, IntegrationCode, Pack, Price, Stems, ISNULL(OriginalRecipeIsCombo, IsCombo), FinalCustomer, PackUnit, CostUnit, UPCBox, RetailPriceBox "
-        str &= " ORDER BY " & SortBy & " " & SortMode
+        str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
         dt = GetDataTable(str, 360)
         Return dt
     End Function
@@ -52,7 +52,7 @@ Partial Public Class DataManagerSales
             End If
 
         Catch ex As Exception
-            Return False
+            Throw
 
         Finally
             conn.Close()
@@ -254,7 +254,7 @@ Partial Public Class DataManagerSales
             End If
         End If
 
-        str &= ", SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned "
+        str &= IIf(Columns = "" And fullCount = True, "", ", ") & "SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned "
         str &= ", ISNULL(SUM(FullBoxes),0) AS FullBoxes, ISNULL(SUM(FullBoxesAssigned),0) AS FullBoxesAssigned "
         str &= ", SUM(CAST((Boxes * Freight) AS DECIMAL(28,2))) AS Freight, "
         str &= " SUM(CAST(((TotalStems) * StemPrice) AS DECIMAL(28,2))) AS Amount "
@@ -262,31 +262,31 @@ Partial Public Class DataManagerSales
 
         str &= " FROM qrySOImporterSalesReport WHERE CompanyId = " & CompanyId.ToString
         If Not Customers = "-1" Then
-            str &= " AND CustomerId IN (" & Customers & ")"
+            str &= " AND CustomerId IN (" & SalesSqlValueList(Customers) & ")"
         End If
         If Not GroupId = "-1" Then
-            str &= " AND GroupId IN (" & GroupId & ")"
+            str &= " AND GroupId IN (" & SalesSqlValueList(GroupId) & ")"
         End If
         If Not SalesPeople = "-1" Then
-            str &= " AND CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesPeople & "))"
+            str &= " AND CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesSqlValueList(SalesPeople) & "))"
         End If
 
         If Not String.IsNullOrEmpty(AccountManager) Then
-            str &= " AND AccountManager IN (" & AccountManager & ")"
+            str &= " AND AccountManager IN (" & SalesSqlValueList(AccountManager) & ")"
         End If
 
         If Not ProductTypes = "-1" Then
-            str &= " AND ProductId IN (" & ProductTypes & ")"
+            str &= " AND ProductId IN (" & SalesSqlValueList(ProductTypes) & ")"
         End If
 
         If Not FilterDay = "" Then
             If FilterDay = "Ship" Then
                 If Not SelectedDays = "" Then
-                    str &= " AND ShippingDay IN (" & SelectedDays & ")"
+                    str &= " AND ShippingDay IN (" & SalesSqlValueList(SelectedDays) & ")"
                 End If
             ElseIf FilterDay = "Due" Then
                 If Not SelectedDays = "" Then
-                    str &= " AND WeekDay IN (" & SelectedDays & ")"
+                    str &= " AND WeekDay IN (" & SalesSqlValueList(SelectedDays) & ")"
                 End If
             End If
         End If
@@ -297,10 +297,10 @@ Partial Public Class DataManagerSales
         End If
 
         If Columns <> "" Then
-            str &= " GROUP BY " & GroupColumns
+            str &= " GROUP BY " & SalesSqlIdentifiers(GroupColumns)
         End If
 
-        str &= " ORDER BY " & SortBy & " " & SortMode
+        str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
 
         dt = GetDataTable(str, 360)
 
@@ -444,6 +444,7 @@ Partial Public Class DataManagerSales
         If adjusmentType IsNot Nothing Then
             atdeaTypeId = adjusmentType.Id
         End If
+        Columns = SalesSqlIdentifiers(Columns)
         str = "SELECT " & Columns
         str &= ", SUM (GoalUnits) AS GoalUnits " & _
                ", SUM (Boxes) AS Boxes " & _
@@ -455,32 +456,55 @@ Partial Public Class DataManagerSales
         str &= " tblOrdersAdjustments ON qrySalesTableWithAptdeaReport.Orderid = tblOrdersAdjustments.OrderId   "
         str &= " WHERE CompanyId = " & CompanyId.ToString
         If Not Customers = "-1" Then
-            str &= " AND CustomerId IN (" & Customers & ")"
+            str &= " AND CustomerId IN (" & SalesSqlValueList(Customers) & ")"
         End If
         If Not FinalCustomer = "-1" Then
-            str &= " AND FinalCustomerId IN (" & FinalCustomer & ")"
+            str &= " AND FinalCustomerId IN (" & SalesSqlValueList(FinalCustomer) & ")"
         End If
         If Not SalesPeople = "-1" Then
-            str &= " AND (SalesPersonId IN (" & SalesPeople & ")"
-            str &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesPeople & ")))"
+            str &= " AND (SalesPersonId IN (" & SalesSqlValueList(SalesPeople) & ")"
+            str &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesSqlValueList(SalesPeople) & ")))"
         End If
-        str &= " AND " & DateColumn & " >= '" & Replace(DueDateFrom, "'", "''") & "'"
-        str &= " AND " & DateColumn & "  <= '" & Replace(DueDateTo, "'", "''") & "'"
+        str &= " AND " & SalesSqlIdentifiers(DateColumn) & " >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        str &= " AND " & SalesSqlIdentifiers(DateColumn) & "  <= '" & Replace(DueDateTo, "'", "''") & "'"
 
         If Not SaleTypeId < 0 Then
             str &= " AND SaleTypeId = " & SaleTypeId.ToString
         End If
         If Not ProductTypes = "-1" Then
-            str &= " AND ProductId IN (" & ProductTypes & ")"
+            str &= " AND ProductId IN (" & SalesSqlValueList(ProductTypes) & ")"
         End If
         str &= " GROUP BY  " & Columns
 
-        str &= " ORDER BY " & SortBy & " " & SortMode
+        str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
 
         dt = GetDataTable(str)
 
         Return dt
     End Function
 
+
+    Private Shared Function SalesSqlIdentifiers(ByVal value As String) As String
+        If value Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(value, "^\s*[\w\.\[\]]+(\s+(?i:ASC|DESC))?(\s*,\s*[\w\.\[\]]+(\s+(?i:ASC|DESC))?)*\s*$") Then
+            Throw New ArgumentException("Invalid column list.")
+        End If
+        Return value
+    End Function
+
+    Private Shared Function SalesSqlSortMode(ByVal value As String) As String
+        If String.IsNullOrWhiteSpace(value) Then Return ""
+        Select Case value.Trim().ToUpperInvariant()
+            Case "ASC", "DESC"
+                Return value.Trim()
+        End Select
+        Throw New ArgumentException("Invalid sort mode.")
+    End Function
+
+    Private Shared Function SalesSqlValueList(ByVal value As String) As String
+        If value Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(value, "^\s*(-?\d+|'([^']|'')*')(\s*,\s*(-?\d+|'([^']|'')*'))*\s*$") Then
+            Throw New ArgumentException("Invalid value list.")
+        End If
+        Return value
+    End Function
 
 End Class
