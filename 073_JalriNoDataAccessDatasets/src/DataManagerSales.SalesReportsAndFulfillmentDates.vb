@@ -154,8 +154,8 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         Dim ColumnsGroup As String = Columns
         ColumnsGroup = Columns.Replace("ISNULL ((SELECT name FROM qryCustomers WHERE CustomerId=qryMultiStoreSalesLines.BillToId),'-') AS BillName", "BillToId")
         SortBy = SortBy.Replace("BillToId", "BillName")
-        If Columns.IndexOf("InvoiceintegrationNumber") > 0 Then Columns = Columns.Replace("InvoiceintegrationNumber", "dbo.GetInvoiceIntengrationNumber(CASE WHEN qryMultiStoreSalesLines.InvoicingMode = 0 THEN qryMultiStoreSalesLines.Invoice ELSE StoreInvoice END) AS InvoiceintegrationNumber")
-        If ColumnsGroup.IndexOf("InvoiceintegrationNumber") > 0 Then ColumnsGroup = ColumnsGroup.Replace("InvoiceintegrationNumber", "dbo.GetInvoiceIntengrationNumber(CASE WHEN qryMultiStoreSalesLines.InvoicingMode = 0 THEN qryMultiStoreSalesLines.Invoice ELSE StoreInvoice END)")
+        If Columns.IndexOf("InvoiceintegrationNumber") >= 0 Then Columns = Columns.Replace("InvoiceintegrationNumber", "dbo.GetInvoiceIntengrationNumber(CASE WHEN qryMultiStoreSalesLines.InvoicingMode = 0 THEN qryMultiStoreSalesLines.Invoice ELSE StoreInvoice END) AS InvoiceintegrationNumber")
+        If ColumnsGroup.IndexOf("InvoiceintegrationNumber") >= 0 Then ColumnsGroup = ColumnsGroup.Replace("InvoiceintegrationNumber", "dbo.GetInvoiceIntengrationNumber(CASE WHEN qryMultiStoreSalesLines.InvoicingMode = 0 THEN qryMultiStoreSalesLines.Invoice ELSE StoreInvoice END)")
         Query = "SELECT " & Columns
         Query &= ",SUM(GoalUnits) AS GoalUnits, SUM(Pack * StoreBoxes) AS Bunches, SUM(StoreBoxes) AS StoreBoxes, SUM(CAST(StoreBoxes AS MONEY) * CAST(Pack AS MONEY) * Price) AS Amount"
         Query &= "  FROM qryMultiStoreSalesLines    WHERE CompanyId = " & CompanyId.ToString
