@@ -248,7 +248,7 @@ Partial Public Class DataManagerSales
                 .Parameters.AddWithValue("@TradeNegotiationStageId", TradeNegotiationStageId)
                 .Parameters.AddWithValue("@StartWeek", StartWeek)
                 .Parameters.AddWithValue("@EndWeek", EndWeek)
-                .Parameters.AddWithValue("@QueryType", 1)
+                .Parameters.AddWithValue("@QueryType", QueryType)
                 .Parameters.AddWithValue("@CustomerId", CustomerId)
                 .Parameters.AddWithValue("@Sustitucion", "False")
             End With
@@ -288,7 +288,7 @@ Partial Public Class DataManagerSales
                 ' same batch.
                 query = "SELECT FlowerId, TypeId, ColorId, CustomerId, max(DateCreated) As DateCreated " +
                           "INTO #TempDate " +
-                          "From TblCycleTimeForCustomers " + sWhere + "Group By FlowerId, TypeId, ColorId, CustomerId Select  t.* INTO #tempData2 From TblCycleTimeForCustomers T INNER Join #TempDate on t.FlowerId = #TempDate.FlowerId And t.TypeId =#TempDate.TypeId And t.ColorId = #TempDate.ColorId And t.DateCreated =#TempDate.DateCreated   " +
+                          "From TblCycleTimeForCustomers " + sWhere + "Group By FlowerId, TypeId, ColorId, CustomerId Select  t.* INTO #tempData2 From TblCycleTimeForCustomers T INNER Join #TempDate on t.FlowerId = #TempDate.FlowerId And t.TypeId =#TempDate.TypeId And t.ColorId = #TempDate.ColorId And t.CustomerId = #TempDate.CustomerId And t.DateCreated =#TempDate.DateCreated   " +
                           "SELECT LTRIM(RTRIM(tblFlowerTypes.Name)) AS Flor,LTRIM(RTRIM(tblFlowerColors.Name)) AS Color, LTRIM(RTRIM(tblFlowers.Variety)) AS Variedad," +
                                  "CASE " +
                                       "WHEN  tblFlowersBusinessUnits.Active = 1 THEN 'Activa' " +
@@ -333,7 +333,7 @@ Partial Public Class DataManagerSales
                 End If
 
 
-                If Customers <> "" And Customers <> 0 Then
+                If Customers <> "" AndAlso Customers <> 0 Then
                     query = query + "AND #tempData2.CustomerId ='" + Customers.Replace("'", "''") + "' "
                 End If
 
@@ -357,7 +357,7 @@ Partial Public Class DataManagerSales
         Dim OrderId As Integer = -1
         Dim oSQL As String = "SELECT OrderId FROM tblOrders "
         ' Matches any order due on the same calendar day.
-        oSQL += " WHERE DueDate >='" + DueDate.ToString("MM/dd/yyyy") + " 00:00' AND DueDate <='" + DueDate.ToString("MM/dd/yyyy") + " 23:59'"
+        oSQL += " WHERE DueDate >='" + DueDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture) + "' AND DueDate <'" + DueDate.Date.AddDays(1).ToString("yyyyMMdd", CultureInfo.InvariantCulture) + "'"
         oSQL += " AND SalesProgram=" + CInt(SalesProgram).ToString()
         oSQL += " AND CustomerId=" + CustomerId.ToString()
 
@@ -417,17 +417,19 @@ Partial Public Class DataManagerSales
         End If
 
         Dim whereDate As String = ""
+        Dim lowerWeek As String = If(DateFrom = "", Long.MinValue.ToString(CultureInfo.InvariantCulture), DateFrom)
+        Dim upperWeek As String = If(DateTo = "", Long.MaxValue.ToString(CultureInfo.InvariantCulture), DateTo)
         ' Each filter accepts two names for the same column. Any other FilterDate leaves the
         ' weeks unfiltered.
         If FilterDate = "WeekFrom" Or FilterDate = "StartDate" Then
-            whereDate = " (WeekFrom >=" & DateFrom & ""
+            whereDate = " (WeekFrom >=" & lowerWeek & ""
             If DateTo <> "" Then
                 whereDate &= " AND WeekFrom <=" & DateTo & ")"
             Else
                 whereDate &= ") "
             End If
         ElseIf FilterDate = "WeekTo" Or FilterDate = "EndDate" Then
-            whereDate = " (WeekTo >=" & DateFrom & ""
+            whereDate = " (WeekTo >=" & lowerWeek & ""
             If DateTo <> "" Then
                 whereDate &= " AND WeekTo <=" & DateTo & ")"
             Else
@@ -438,16 +440,16 @@ Partial Public Class DataManagerSales
             ' wholly inside them, unlike the overlap test of BothWeek.
             whereDate = IIf(DateFrom = "" And DateTo = "",
                             " tblSaleStandingOrders.IsActive=1 ",
-                            " tblSaleStandingOrders.IsActive=1 AND (WeekFrom >= " & DateFrom & " AND WeekTo <= " & DateTo & ") ")
+                            " tblSaleStandingOrders.IsActive=1 AND (WeekFrom >= " & lowerWeek & " AND WeekTo <= " & upperWeek & ") ")
         ElseIf FilterDate = "BothWeek" Or FilterDate = "Both" Then
             ' Each of the four cases requires WeekFrom <= DateTo and WeekTo >= DateFrom, so
             ' together they keep every order whose week range overlaps DateFrom..DateTo. With
             ' DateFrom 15 and DateTo 30, an order for weeks 10 to 20 matches and one for weeks
             ' 31 to 40 does not.
-            whereDate = " ((WeekFrom >=" & DateFrom & " AND WeekTo >= " & DateTo & " AND WeekFrom <= " & DateTo & " AND WeekTo >= " & DateFrom & " ) OR "
-            whereDate &= " (WeekFrom <=" & DateFrom & " AND WeekTo >= " & DateTo & " AND WeekFrom <= " & DateTo & " AND WeekTo >= " & DateFrom & ") OR "
-            whereDate &= " (WeekFrom <=" & DateFrom & " AND WeekTo <= " & DateTo & " AND WeekFrom <= " & DateTo & " AND WeekTo >= " & DateFrom & ") OR "
-            whereDate &= " (WeekFrom >=" & DateFrom & " AND WeekTo <= " & DateTo & " AND WeekFrom <= " & DateTo & " AND WeekTo >= " & DateFrom & "))"
+            whereDate = " ((WeekFrom >=" & lowerWeek & " AND WeekTo >= " & upperWeek & " AND WeekFrom <= " & upperWeek & " AND WeekTo >= " & lowerWeek & " ) OR "
+            whereDate &= " (WeekFrom <=" & lowerWeek & " AND WeekTo >= " & upperWeek & " AND WeekFrom <= " & upperWeek & " AND WeekTo >= " & lowerWeek & ") OR "
+            whereDate &= " (WeekFrom <=" & lowerWeek & " AND WeekTo <= " & upperWeek & " AND WeekFrom <= " & upperWeek & " AND WeekTo >= " & lowerWeek & ") OR "
+            whereDate &= " (WeekFrom >=" & lowerWeek & " AND WeekTo <= " & upperWeek & " AND WeekFrom <= " & upperWeek & " AND WeekTo >= " & lowerWeek & "))"
         End If
 
         oSql = " SELECT  " _
