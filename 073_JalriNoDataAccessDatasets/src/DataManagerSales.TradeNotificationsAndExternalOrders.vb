@@ -353,10 +353,10 @@ Partial Public Class DataManagerSales
                     End Try
                     sql += " ) "
             End Select
+        End If
 
-            If filters.Customers <> "-1" Then
-                sql += " AND tblOrders.CustomerId IN (" & ToIdList(filters.Customers) & ")"
-            End If
+        If filters.Customers <> "-1" Then
+            sql += " AND tblOrders.CustomerId IN (" & ToIdList(filters.Customers) & ")"
         End If
 
         If filters.FinalCustomer <> "-1" Then
@@ -551,10 +551,11 @@ Partial Public Class DataManagerSales
         Dim bFormat As New System.Runtime.Serialization.Formatters.Soap.SoapFormatter
 
 
-        Dim reader As New System.IO.StreamReader(pathConfiguration)
-        ' The layout file is XML for TextFile. Its sections describe how rows from the tables
-        ' are written out.
-        tFile = serTextFile.Deserialize(reader.BaseStream)
+        Using reader As New System.IO.StreamReader(pathConfiguration)
+            ' The layout file is XML for TextFile. Its sections describe how rows from the tables
+            ' are written out.
+            tFile = serTextFile.Deserialize(reader.BaseStream)
+        End Using
 
         ' The sections read from these tables when the text is built, so they must be set
         ' before BuldTextFile.
