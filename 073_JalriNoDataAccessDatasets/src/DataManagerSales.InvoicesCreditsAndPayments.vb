@@ -225,7 +225,7 @@ Partial Public Class DataManagerSales
                 End If
             End If
             CnWFDB.Close()
-            cmWFDB.Dispose()
+            If cmWFDB IsNot Nothing Then cmWFDB.Dispose()
             CnWFDB.Dispose()
         End Try
 
@@ -271,7 +271,7 @@ Partial Public Class DataManagerSales
 
                     sQuery = "INSERT INTO tblSalesBudget (CustomerId, Year, Month, Budget)"
                     sQuery += " VALUES (" & CustomerId.ToString
-                    sQuery += "," & Year.ToString & "," & (i + 1).ToString & "," & Budget.ToString
+                    sQuery += "," & Year.ToString & "," & (i + 1).ToString & "," & Budget.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     sQuery += ")"
                     cmWFDB.CommandText = sQuery
                     cmWFDB.ExecuteNonQuery()
@@ -286,11 +286,11 @@ Partial Public Class DataManagerSales
         Catch
             ' A failure in any month rolls back every month and returns False instead of
             ' throwing.
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Return False
         Finally
             cnWFDB.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmWFDB.Dispose()
             cnWFDB.Dispose()
         End Try
@@ -568,7 +568,7 @@ Partial Public Class DataManagerSales
         FormatToSQL(DateTo)
 
         sQuery = "SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate BETWEEN " & DateFrom & " And " & DateTo
+        sQuery += " WHERE PaymentDate >= " & DateFrom & " And PaymentDate < DATEADD(day, 1, " & DateTo & ")"
         sQuery += " And CustomerId=" & CustomerId.ToString
         sQuery += " And AccountType=1"
 
@@ -581,7 +581,7 @@ Partial Public Class DataManagerSales
         End Try
 
         sQuery = " SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate BETWEEN " & DateFrom & " And " & DateTo
+        sQuery += " WHERE PaymentDate >= " & DateFrom & " And PaymentDate < DATEADD(day, 1, " & DateTo & ")"
         sQuery += " And CustomerId=" & CustomerId.ToString
         sQuery += " And PaymentType=1"
 
@@ -611,7 +611,7 @@ Partial Public Class DataManagerSales
 
 
         sQuery = "SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate <= '" & DateTo.ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
         sQuery += " AND CustomerId=" & CustomerId.ToString
         sQuery += " AND AccountType = 1 "
 
@@ -624,7 +624,7 @@ Partial Public Class DataManagerSales
         End Try
 
         sQuery = " SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate <= '" & DateTo.ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
         sQuery += " AND CustomerId=" & CustomerId.ToString
         sQuery += " AND PaymentType = 1 "
 
@@ -780,11 +780,11 @@ Partial Public Class DataManagerSales
             tran.Commit()
             ApplyDiscount = True
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             ApplyDiscount = False
         Finally
             cnWFDB.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmWFDB.Dispose()
             cnWFDB.Dispose()
         End Try
