@@ -140,7 +140,7 @@ Partial Public Class DataManagerSales
                 Select Case CInt(PaymentEntity("AccountType"))
                     Case 1
                         'Open Credit
-                        SqlStr = "UPDATE tblCustomers SET OpenCredit=OpenCredit-" & CStr(PaymentEntity("Amount"))
+                        SqlStr = String.Format("UPDATE tblCustomers SET OpenCredit=OpenCredit- CAST({0} As Decimal(18,3))", PaymentEntity("Amount").ToString.Replace(",", "."))
                         SqlStr &= " WHERE CustomerId=" & CStr(PaymentEntity("CustomerId"))
 
                         SQLCmd.CommandText = SqlStr
@@ -178,6 +178,7 @@ Partial Public Class DataManagerSales
                     reportItem.NewValue = FormatCurrency(PaymentEntity("Amount"), 2)
                     ModificationReportItems.Add(reportItem)
                     DBM.SaveModificationReportItems(ModificationReportItems, SQLCmd)
+                    ModificationReportItems.Clear()
                 End If
 
                 SqlDbTran.Commit()
@@ -187,11 +188,11 @@ Partial Public Class DataManagerSales
             Return True
 
         Catch ex As Exception
-            SqlDbTran.Rollback()
+            If SqlDbTran IsNot Nothing AndAlso SqlDbTran.Connection IsNot Nothing Then SqlDbTran.Rollback()
             Return False
         Finally
             SQLConn.Close()
-            SqlDbTran.Dispose()
+            If SqlDbTran IsNot Nothing Then SqlDbTran.Dispose()
             SQLCmd.Dispose()
             SQLConn.Dispose()
 
@@ -318,7 +319,8 @@ Partial Public Class DataManagerSales
 
                 Catch ex As Exception
                     Throw ex
-
+                Finally
+                    dbCommand.Connection.Close()
                 End Try
 
             Case DML.INSERT
@@ -331,10 +333,11 @@ Partial Public Class DataManagerSales
 
                     dbCommand.Connection.Open()
                     dbCommand.ExecuteNonQuery()
-                    dbCommand.Connection.Close()
 
                 Catch ex As Exception
                     Throw ex
+                Finally
+                    dbCommand.Connection.Close()
                 End Try
         End Select
 
@@ -403,8 +406,8 @@ Partial Public Class DataManagerSales
         If GetPending Then
             SqlStr &= " AND Balance > 0 "
         Else
-            SqlStr &= " AND (DueDate BETWEEN '" & DateFrom.ToShortDateString & " 00:00'"
-            SqlStr &= " AND '" & DateTo.ToShortDateString & " 23:59')"
+            SqlStr &= " AND (DueDate BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            SqlStr &= " AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         End If
 
         If CustomerId <> -1 Then SqlStr &= " AND CustomerId = " & CustomerId.ToString
