@@ -229,14 +229,17 @@ Partial Public Class DataManagerSales
                 'Recuperar el receta de la cotizacion
                 strSQL = "SELECT RecipeId FROM tblQuoteLines WHERE LineId = " & QuoteLineId.ToString
                 dt = GetDataTable(strSQL)
-                ' When the quote line does not exist, strSQL is never set. The execute below
-                ' then throws and the call returns False.
+                ' When the quote line does not exist, nothing is changed and the call returns
+                ' False.
                 If dt.Rows.Count > 0 Then
                     oldRecipeId = dt.Rows(0)("RecipeId")
                     strSQL = "UPDATE tblOrderLines SET QuoteLineId = " & QuoteLineId.ToString
                     ' Only lines whose recipe equals the quote's recipe get the quote. Other
                     ' lines in the list are left as they were, and no error is raised.
                     strSQL &= " WHERE LineId IN (" & IdList(OrderLines, "OrderLines") & ") AND RecipeId = " & oldRecipeId.ToString
+                Else
+                    dt.Dispose()
+                    Return False
                 End If
                 dt.Dispose()
             End If
@@ -490,12 +493,16 @@ Partial Public Class DataManagerSales
 
         CurrentCustomerId = dt.Rows(0)("CustomerId")
         CurrentCustomer = CType(dt.Rows(0)("Customer"), String).Trim
-        CurrentCarrierId = dt.Rows(0)("CarrierId")
-        CurrentCarrier = CType(dt.Rows(0)("Carrier"), String).Trim
+        If IsDBNull(dt.Rows(0)("CarrierId")) Then
+            CurrentCarrierId = -1
+        Else
+            CurrentCarrierId = dt.Rows(0)("CarrierId")
+        End If
+        CurrentCarrier = dt.Rows(0)("Carrier").ToString.Trim
         CurrentPONumber = CType(dt.Rows(0)("PONumber"), String).Trim
         CurrentDueDate = CType(CType(dt.Rows(0)("DueDate"), DateTime).ToShortDateString, Date)
         CurrentCutoffTime = CType(dt.Rows(0)("CutoffTime"), String).Trim
-        CurrentSaleType = CType(dt.Rows(0)("SaleType"), String).Trim
+        CurrentSaleType = dt.Rows(0)("SaleType").ToString.Trim
         CurrentReleased = CType(dt.Rows(0)("Released"), Boolean)
 
         ' Both due dates are cut to the date part, so a change of time alone is not logged.
