@@ -121,9 +121,12 @@ Partial Public Class DataManagerProcurement
         Dim sSQL As String
         Dim oConn As New SqlConnection(ConnectionString)
         Dim oCmd As New SqlCommand()
+        Dim oTrans As SqlTransaction = Nothing
         Try
             oConn.Open()
+            oTrans = oConn.BeginTransaction()
             oCmd.Connection = oConn
+            oCmd.Transaction = oTrans
             oCmd.CommandType = CommandType.Text
 
             For Each drRow As DataRow In dtProducts.Rows
@@ -138,9 +141,11 @@ Partial Public Class DataManagerProcurement
                 oCmd.Parameters.AddWithValue("@POLineId", drRow.Item("POLineId"))
                 oCmd.ExecuteNonQuery()
             Next
+            oTrans.Commit()
             Return True
 
         Catch ex As Exception
+            If oTrans IsNot Nothing AndAlso oTrans.Connection IsNot Nothing Then oTrans.Rollback()
             Return False
         Finally
             oConn.Close()
