@@ -258,8 +258,8 @@ Partial Public Class DataManagerProcurement
         sSQL += " AVGStemPerPack = SUM(stems)/COUNT(*) , AVGCostP = (SUM(Amount)/SUM((CASE WHEN Stems = 0 THEN 1 ELSE Stems END) * (CASE WHEN Boxes = 0 THEN 1 ELSE Boxes END) * (CASE WHEN Pack = 0 THEN 1 ELSE Pack END))),"
         sSQL &= " AVGCostStems = SUM((Cost/(CASE WHEN Stems = 0 THEN 1 ELSE Stems END)))/COUNT(*), "
         sSQL &= " MAX(Pack) AS  maxPack, MIN(pack) AS minPack"
-        sSQL += " FROM qryFlowerOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
+        sSQL += " FROM qryFlowerOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND TypeId = " + FlowerId.ToString()
 
         If Not VendorIds = -1 Then
