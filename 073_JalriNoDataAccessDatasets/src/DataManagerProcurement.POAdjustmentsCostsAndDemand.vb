@@ -359,8 +359,8 @@ Partial Public Class DataManagerProcurement
         sSQL = "SELECT SUM(Boxes)as Boxes, SUM(cost)as Cost, SUM(Pack) AS Packs,  "
         sSQL += " COUNT(*) AS Lines, MAX(Pack) AS  maxPack, MIN(pack) AS minPack, "
         sSQL += " avgCostHardgood = SUM(cost)/ (CASE WHEN COUNT(*) = 0 THEN 1 ELSE COUNT(*) END) , AVGCostP = (SUM(Pack * Boxes * cost)/(CASE WHEN SUM(Pack * Boxes) = 0 THEN 1 ELSE SUM(Pack * Boxes) END))"
-        sSQL += " FROM qryHardgoodOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
+        sSQL += " FROM qryHardgoodOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND Type = '" + Type.ToString().Replace("'", "''") + "'"
         sSQL += " AND HardgoodId = '" + HardgoodId.ToString() + "'"
 
