@@ -381,8 +381,8 @@ Partial Public Class DataManagerProcurement
         Dim sSQL As String
 
         sSQL = " SELECT TOP " + NumberOfOrders.ToString() + "* "
-        sSQL += " FROM qryHardgoodOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
+        sSQL += " FROM qryHardgoodOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND Type = '" + Type.ToString().Replace("'", "''") + "'"
         sSQL += " AND HardgoodId = '" + HardgoodId.ToString() + "'"
 
