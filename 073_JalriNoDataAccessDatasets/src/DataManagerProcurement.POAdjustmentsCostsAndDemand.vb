@@ -435,8 +435,8 @@ Partial Public Class DataManagerProcurement
         sSQL &= " AVGCostP =(SUM(Amount)/SUM((CASE WHEN Boxes = 0 THEN 1 ELSE Boxes END)*(CASE WHEN Pack = 0 THEN 1 ELSE Pack END)))"
 
 
-        sSQL += " FROM qryProductOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
+        sSQL += " FROM qryProductOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND OriginalRecipeId in ( SELECT ParentRecipeId FROM tblcombos WHERE comboid = " + RecipeId.ToString() + " )"
 
         If Not VendorIds = -1 Then
