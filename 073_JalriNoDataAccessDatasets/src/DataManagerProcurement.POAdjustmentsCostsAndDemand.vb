@@ -457,8 +457,8 @@ Partial Public Class DataManagerProcurement
         Dim sSQL As String
 
         sSQL = " SELECT TOP " + NumberOfOrders.ToString() + "* "
-        sSQL += " FROM qryProductOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString() + "'"
-        sSQL += " AND DueDate <= '" + DateTo.ToString() + "'"
+        sSQL += " FROM qryProductOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
+        sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND OriginalRecipeId in ( SELECT ParentRecipeId FROM tblcombos WHERE comboid = " + RecipeId.ToString() + " )"
 
         If Not VendorIds = -1 Then
