@@ -497,7 +497,7 @@ Partial Public Class DataManagerProcurement
                " dbo.tblOrderLines INNER JOIN  " & _
                " dbo.tblOrders ON dbo.tblOrderLines.OrderId = dbo.tblOrders.OrderId ON" & _
                " dbo.tblComboRecipes.ComboId = dbo.tblOrderLines.RecipeId" & _
-               " WHERE dbo.tblOrders.DueDate >= '" & DueDateFrom.ToShortDateString() & " 00:00' AND dbo.tblOrders.DueDate <= '" & DueDateTo.ToShortDateString() & " 23:59' AND dbo.tblOrderLines.Boxes > 0" & _
+               " WHERE dbo.tblOrders.DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND dbo.tblOrders.DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' AND dbo.tblOrderLines.Boxes > 0" & _
                " GROUP BY " & p_groups & _
                " ORDER BY ComponentProductId, ComponentRecipeId ASC "
 
