@@ -298,7 +298,7 @@ Partial Public Class DataManagerProcurement
         sSQL = " SELECT TOP " + NumberOfOrders.ToString() + " * "
         sSQL += " FROM qryFlowerOrderLines WHERE cost <> 0.0 AND DueDate >= '" + DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
         sSQL += " AND DueDate <= '" + DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'"
-        sSQL += " AND TypeId = " + FlowerId.ToString()
+        sSQL += " AND TypeId = " + CInt(FlowerId).ToString()
 
         If Not VendorIds = -1 Then
             sSQL += " AND VendorId IN  (" + VendorIds.ToString() + ")"
