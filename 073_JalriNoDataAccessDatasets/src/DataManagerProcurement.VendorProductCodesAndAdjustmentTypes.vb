@@ -77,8 +77,8 @@ Partial Public Class DataManagerProcurement
                     dbCommand.Parameters.AddWithValue("@Name", CStr(req("Name")).Trim)
                     SQLStr = SQLStr & ", Boxes = " & CStr(req("Boxes"))
                     SQLStr = SQLStr & ", Pack = " & CStr(req("Pack"))
-                    SQLStr = SQLStr & ", GrossCost = " & CStr(req("GrossCost"))
-                    SQLStr = SQLStr & ", AdjustmentCost = " & AdjustmentCost.ToString
+                    SQLStr = SQLStr & ", GrossCost = " & Convert.ToString(req("GrossCost"), System.Globalization.CultureInfo.InvariantCulture)
+                    SQLStr = SQLStr & ", AdjustmentCost = " & AdjustmentCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     If req("VendorCode") IsNot DBNull.Value Then
                         SQLStr = SQLStr & ", VendorCode = @VendorCode"
                         dbCommand.Parameters.AddWithValue("@VendorCode", CStr(req("VendorCode")).Trim)
@@ -116,8 +116,8 @@ Partial Public Class DataManagerProcurement
                         SQLStr = SQLStr & ",NULL"
                     End If
 
-                    SQLStr = SQLStr & "," & CStr(req("GrossCost"))
-                    SQLStr = SQLStr & "," & AdjustmentCost.ToString
+                    SQLStr = SQLStr & "," & Convert.ToString(req("GrossCost"), System.Globalization.CultureInfo.InvariantCulture)
+                    SQLStr = SQLStr & "," & AdjustmentCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     SQLStr = SQLStr & ")"
                 End If
                 dbCommand.CommandText = SQLStr
@@ -164,7 +164,7 @@ Partial Public Class DataManagerProcurement
                     SQLStr = SQLStr & ", Name = @Name"
                     dbCommand.Parameters.AddWithValue("@Name", CStr(req("Name")).Trim)
                     SQLStr = SQLStr & ", AdjustmentApplicationModeId = " & CStr(req("AdjustmentApplicationModeId"))
-                    SQLStr = SQLStr & ", Value = " & CStr(req("Value"))
+                    SQLStr = SQLStr & ", Value = " & Convert.ToString(req("Value"), System.Globalization.CultureInfo.InvariantCulture)
                     SQLStr = SQLStr & " WHERE PurchaseOrderAdjustmentId = " & CStr(req("PurchaseOrderAdjustmentId"))
                     SQLStr = SQLStr & " AND POType = " & POType.ToString
                 Else
@@ -175,7 +175,7 @@ Partial Public Class DataManagerProcurement
                     SQLStr = SQLStr & ",@Name"
                     dbCommand.Parameters.AddWithValue("@Name", CStr(req("Name")).Trim)
                     SQLStr = SQLStr & "," & CStr(req("AdjustmentApplicationModeId"))
-                    SQLStr = SQLStr & "," & CStr(req("Value"))
+                    SQLStr = SQLStr & "," & Convert.ToString(req("Value"), System.Globalization.CultureInfo.InvariantCulture)
                     SQLStr = SQLStr & ")"
                     NextId = NextId + 1
                 End If
