@@ -660,7 +660,7 @@ Partial Public Class DataManagerProcurement
             SqlStr = SqlStr & " Name = '" & Name.Replace("'", "`") & "'"
             SqlStr = SqlStr & ", AdjustmentType = " & Type.ToString
             SqlStr = SqlStr & ", ApplicationMode = " & ApplicationMode.ToString
-            SqlStr = SqlStr & ", DefaultAmount = " & Amount.ToString
+            SqlStr = SqlStr & ", DefaultAmount = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             If Comments = "" Then
                 SqlStr = SqlStr & ", Comments = NULL"
             Else
