@@ -406,7 +406,7 @@ Partial Public Class DataManagerProcurement
         Dim OK As Boolean = False
         Dim dbConnection As New SqlConnection(ConnectionStr)
         Dim dbCommand As New SqlCommand
-        Dim dbTransaction As SqlTransaction
+        Dim dbTransaction As SqlTransaction = Nothing
         Dim SQLStr As String
         Dim n As Integer
         Dim Now As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
@@ -444,11 +444,11 @@ Partial Public Class DataManagerProcurement
             dbTransaction.Commit()
             OK = True
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             OK = False
         Finally
             dbConnection.Close()
-            dbTransaction.Dispose()
+            If dbTransaction IsNot Nothing Then dbTransaction.Dispose()
             dbCommand.Dispose()
             dbConnection.Dispose()
         End Try
