@@ -530,12 +530,14 @@ Partial Public Class DataManagerProduction
         Dim i As Integer
         Dim strSQL As String
 
-        ' Similar search to GetOrdersTotals but over qryOrders. Here InvoiceId is not searched.
+        ' Same search as GetOrdersTotals but over qryOrders, so these totals cover the orders
+        ' listed by GetOrdersAllocation(SearchText).
         strSQL &= " SELECT SUM(TotalBoxes) AS TotalBoxes ,"
         strSQL &= " SUM(BoxesAssigned) AS BoxesAssigned FROM qryOrders "
 
         strSQL &= " WHERE LocalProduction = 1 AND Released = 1 AND ("
 
+        strSQL &= " Convert(varchar(20), InvoiceId) LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " Customer LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " PONumber LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' OR"
         strSQL &= " Carrier LIKE '%" & SearchText.Trim().Replace("'", "''") & "%' ) AND "
