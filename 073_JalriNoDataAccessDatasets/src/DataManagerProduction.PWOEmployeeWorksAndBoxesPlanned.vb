@@ -564,6 +564,7 @@ Partial Public Class DataManagerProduction
                 End If
             Next
             Sql = "SELECT DISTINCT WorkGroupId, Employee AS WorkGroup  FROM tblWorkOrders "
+            If DatesFrom.Count = 0 Then sql_dates = " 1 = 0 "
             Sql &= " WHERE (" & sql_dates & ") AND (WorkGroupId IS NOT NULL) AND (DateFinished IS NOT NULL)"
             If WorkGroupIds <> "-1" Then
                 Sql &= " AND WorkGroupId IN (" & ToIdList(WorkGroupIds) & ")"
