@@ -19,10 +19,8 @@ Partial Public Class DataManagerProduction
         sqlSelect &= " FROM tblProductionWork"
         sqlSelect &= " WHERE CompanyId = " & CompanyId.ToString
         sqlSelect &= " AND EmployeeId = " & EmployeeId.ToString
-        ' Dates are sent as text in the current culture's short date format plus a 12-hour
-        ' time, so SQL Server's date format setting must read them in the same order.
-        sqlSelect &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        sqlSelect &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        sqlSelect &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        sqlSelect &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         sqlSelect &= " AND DateFinished IS NOT NULL"
         sqlSelect &= " AND WorkGroupId IS NULL"
 
@@ -35,8 +33,8 @@ Partial Public Class DataManagerProduction
         sqlSelect &= " FROM qryWorkOrderEarnings"
         sqlSelect &= " WHERE CompanyId = " & CompanyId.ToString
         sqlSelect &= " AND EmployeeId = " & EmployeeId.ToString
-        sqlSelect &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        sqlSelect &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        sqlSelect &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        sqlSelect &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         sqlSelect &= " AND DateFinished IS NOT NULL"
         sqlSelect &= " AND WorkGroupId IS NULL"
 
@@ -55,8 +53,8 @@ Partial Public Class DataManagerProduction
         sqlSelect &= " tblOrderLines ON qryWorkGroupsProduction.LineId = tblOrderLines.LineId"
         sqlSelect &= " WHERE tblProductionWork.CompanyId = " & CompanyId.ToString
         sqlSelect &= " AND tblProductionWork.EmployeeId = " & EmployeeId.ToString
-        sqlSelect &= " AND tblProductionWork.DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        sqlSelect &= " AND tblProductionWork.DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        sqlSelect &= " AND tblProductionWork.DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        sqlSelect &= " AND tblProductionWork.DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         sqlSelect &= " AND tblProductionWork.DateFinished IS NOT NULL"
         ' The loop depends on this order: the first row gives StartDate and the last row gives
         ' FinishDate.
