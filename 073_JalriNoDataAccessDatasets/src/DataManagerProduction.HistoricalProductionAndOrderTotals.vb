@@ -96,10 +96,8 @@ Partial Public Class DataManagerProduction
 
         sqlTxt = "SELECT DISTINCT ProductionGroupId, ProductionGroup  FROM tblProductionWorkOrders "
 
-        ' ToShortDateString follows the current thread culture, so it has to match the date
-        ' format the SQL Server session parses.
-        sqlTxt += " WHERE (DateAssigned >= '" + DateFrom.ToShortDateString + " 00:00'"
-        sqlTxt += " AND DateAssigned <= '" + DateTo.ToShortDateString + " 23:59') AND (ProductionGroupId IS NOT NULL) "
+        sqlTxt += " WHERE (DateAssigned >= '" + DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+        sqlTxt += " AND DateAssigned <= '" + DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59') AND (ProductionGroupId IS NOT NULL) "
         sqlTxt += " AND (DateFinished IS NOT NULL)"
 
         If WorkGroupIds <> "-1" Then
