@@ -140,7 +140,7 @@ Partial Public Class DataManagerProduction
         sqlTxt += "tblWorkOrders.Boxes * tblOrderLines.Bunches * tblOrderLines.Price AS Sales "
         sqlTxt += "FROM tblWorkOrders INNER JOIN "
         sqlTxt += "tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId "
-        sqlTxt += "WHERE (tblWorkOrders.DateAssigned >= '" + DateFrom.ToShortDateString + " 00:00') AND (tblWorkOrders.DateAssigned <= '" + DateTo.ToShortDateString + " 23:59')"
+        sqlTxt += "WHERE (tblWorkOrders.DateAssigned >= '" + DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00') AND (tblWorkOrders.DateAssigned <= '" + DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59')"
         sqlTxt += "AND (tblWorkOrders.DateFinished IS NOT NULL) AND (tblWorkOrders.WorkGroupId = " + WorkGroupId.ToString + ")"
 
         If TaskIds <> "-1" Then
