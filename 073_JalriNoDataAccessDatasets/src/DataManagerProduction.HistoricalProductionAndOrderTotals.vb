@@ -223,7 +223,7 @@ Partial Public Class DataManagerProduction
         Dim dt As DataTable
 
         sqlTxt = " SELECT * FROM qryProductionWorkOrderLines "
-        sqlTxt += " WHERE (qryProductionWorkOrderLines.DateAssigned >= '" + DateFrom.ToShortDateString + " 00:00') AND (qryProductionWorkOrderLines.DateAssigned <= '" + DateTo.ToShortDateString + " 23:59')"
+        sqlTxt += " WHERE (qryProductionWorkOrderLines.DateAssigned >= '" + DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00') AND (qryProductionWorkOrderLines.DateAssigned <= '" + DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59')"
         ' WorkGroupIds has no "-1" shortcut here, so the ids are always applied as a list.
         ' Tasks are matched on MainTaskId, whereas the single-group overload matches TaskId.
         sqlTxt += " AND (qryProductionWorkOrderLines.DateFinished IS NOT NULL) AND qryProductionWorkOrderLines.ProductionGroupId in ( " + SqlIdList(WorkGroupIds) + " )"
