@@ -261,7 +261,7 @@ Partial Public Class DataManagerProduction
         Dim htEmployees As New ArrayList
 
         sqlTxt = " SELECT * FROM qryProductionWorkOrderLines "
-        sqlTxt += " WHERE (qryProductionWorkOrderLines.DateAssigned >= '" + DateFrom.ToShortDateString + " 00:00') AND (qryProductionWorkOrderLines.DateAssigned <= '" + DateTo.ToShortDateString + " 23:59')"
+        sqlTxt += " WHERE (qryProductionWorkOrderLines.DateAssigned >= '" + DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00') AND (qryProductionWorkOrderLines.DateAssigned <= '" + DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59')"
         sqlTxt += " AND (qryProductionWorkOrderLines.DateFinished IS NOT NULL) AND (qryProductionWorkOrderLines.ProductionGroupId = " + WorkGroupId.ToString + ")"
 
         If TaskIds <> "-1" Then
