@@ -133,14 +133,14 @@ Partial Public Class DataManagerProduction
 
         Dim Sql As String = "SELECT EmployeeId, Employee, WorkId, 'SupportWork' AS WorkType, DateAssigned, DateFinished, '-' AS Name, '-' AS BoxCode, 0 AS Boxes, 0 AS Pack, Payment, 1 AS PaymentTypeId, CAST(DATEDIFF([Minute], DateAssigned, DateFinished) AS FLOAT) / 60 AS HoursWorked, 0 AS TotalHoursWorked FROM tblProductionWork"
         Sql &= " WHERE CompanyId = " & CompanyId.ToString
-        Sql &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " AND WorkGroupId IS NULL"
         Sql &= " UNION ALL "
         Sql &= "SELECT EmployeeId, Employee, WorkOrderId AS WorkId, 'IndividualOrder' AS WorkType, DateAssigned, DateFinished, Name, BoxCode, Boxes, Pack, Payment, PaymentTypeId, CAST(DATEDIFF([Minute], DateAssigned, DateFinished) AS FLOAT) / 60 AS HoursWorked, 0 AS TotalHoursWorked FROM qryWorkOrderEarnings"
         Sql &= " WHERE CompanyId = " & CompanyId.ToString
-        Sql &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " AND WorkGroupId IS NULL"
         Sql &= " UNION ALL "
         Sql &= "SELECT tblProductionWork.EmployeeId, tblProductionWork.Employee, tblProductionWork.WorkId, 'WorkGroupOrder' AS WorkType, tblProductionWork.DateAssigned, tblProductionWork.DateFinished, tblOrderLines.Name,"
@@ -153,8 +153,8 @@ Partial Public Class DataManagerProduction
         Sql &= " tblProductionWork.WorkOrderId = qryWorkGroupsProduction.WorkOrderId INNER JOIN"
         Sql &= " tblOrderLines ON qryWorkGroupsProduction.LineId = tblOrderLines.LineId"
         Sql &= " WHERE tblProductionWork.CompanyId = " & CompanyId.ToString
-        Sql &= " AND tblProductionWork.DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND tblProductionWork.DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND tblProductionWork.DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND tblProductionWork.DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " ORDER BY Employee, DateAssigned ASC"
 
         dtWorks = GetDataTable(Sql)
