@@ -448,14 +448,14 @@ Partial Public Class DataManagerProduction
         If WorkType = "SupportWork" Or WorkType = "WorkGroupOrder" Then
             sql = "SELECT TOP 1 WorkId, Employee, DateAssigned, DateFinished FROM tblProductionWork"
             sql &= " WHERE EmployeeId = " & EmployeeId
-            sql &= " AND DateAssigned >= '" & WorkDate.ToShortDateString & " 00:00'"
-            sql &= " AND DateAssigned <= '" & WorkDate.ToShortDateString & " 23:59'"
+            sql &= " AND DateAssigned >= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            sql &= " AND DateAssigned <= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
             sql &= " ORDER BY DateAssigned DESC"
         ElseIf WorkType = "IndividualOrder" Then
             sql = "SELECT TOP 1 WorkOrderID AS WorkId, Employee, DateAssigned, DateFinished FROM tblWorkOrders"
             sql &= " WHERE EmployeeId = " & EmployeeId
-            sql &= " AND DateAssigned >= '" & WorkDate.ToShortDateString & " 00:00'"
-            sql &= " AND DateAssigned <= '" & WorkDate.ToShortDateString & " 23:59'"
+            sql &= " AND DateAssigned >= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            sql &= " AND DateAssigned <= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
             sql &= " ORDER BY DateAssigned DESC"
         End If
         'Tomamos la ultima actividad rellizada en el dia
