@@ -472,15 +472,15 @@ Partial Public Class DataManagerProduction
         If WorkType = "SupportWork" Or WorkType = "WorkGroupOrder" Then
             sql = "SELECT TOP 1 WorkId, Employee, DateAssigned, DateFinished FROM tblProductionWork"
             sql &= " WHERE EmployeeId = " & EmployeeId
-            sql &= " AND DateAssigned >= '" & WorkDate.ToShortDateString & " 00:00'"
-            sql &= " AND DateAssigned <= '" & WorkDate.ToShortDateString & " 23:59'"
+            sql &= " AND DateAssigned >= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            sql &= " AND DateAssigned <= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
             sql &= " ORDER BY DateAssigned DESC"
         ElseIf WorkType = "IndividualOrder" Then
             sql = "SELECT TOP 1 ProductionWorkOrderId, Employee, DateAssigned, DateFinished "
             sql &= " FROM tblProductionWorkOrders "
             sql &= " WHERE EmployeeId = " & EmployeeId
-            sql &= " AND DateAssigned >= '" & WorkDate.ToShortDateString & " 00:00'"
-            sql &= " AND DateAssigned <= '" & WorkDate.ToShortDateString & " 23:59'"
+            sql &= " AND DateAssigned >= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            sql &= " AND DateAssigned <= '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
             sql &= " ORDER BY DateFinished DESC"
         End If
         'Tomamos la ultima actividad rellizada en el dia
