@@ -579,8 +579,8 @@ Partial Public Class DataManagerProduction
         Dim Sql As String
         Dim dt As New DataTable
         Sql = "SELECT DISTINCT WorkGroupId, Employee AS WorkGroup  FROM tblWorkOrders "
-        Sql &= " WHERE (DateAssigned >= '" & DateFrom.ToShortDateString & " 00:00'"
-        Sql &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 23:59') AND (WorkGroupId IS NOT NULL) "
+        Sql &= " WHERE (DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+        Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AND (WorkGroupId IS NOT NULL) "
         Sql &= " AND (DateFinished IS NOT NULL)"
         If WorkGroupIds <> "-1" Then
             Sql &= " AND WorkGroupId IN (" & ToIdList(WorkGroupIds) & ")"
