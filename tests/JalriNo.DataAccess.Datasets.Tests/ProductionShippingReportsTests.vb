@@ -1,6 +1,6 @@
 ' The pure parts of the production, HR, shipping and printing managers: the GTIN-14 check
 ' digit, the weeks of a year, the pick-list HTML, the built-in UPC label scripts, and a service
-' result whose Data holds several tables. No database is opened.
+' result whose Data holds several tables. No database is reached.
 Public Class ProductionShippingReportsTests
 
     <Fact>
@@ -69,6 +69,15 @@ Public Class ProductionShippingReportsTests
         Dim info As New DataManagerProduction.BoxLabeInfo With {.Employee = ""}
         Dim script As String = New DataManagerPrinting(ConnectionString).GetShippingLabelPrinterScript(9, info, {7}, vbCr, 3)
         Assert.Equal(3, script.Split({Chr(2) & "L"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub WorkTimeSavesReturnFalseWhenTheConnectionCannotOpen()
+        Dim production As New DataManagerProduction(ConnectionString & ";Connect Timeout=1")
+        Assert.False(production.UpdateEmployeesStartTime(1, {7}, {"SupportWork"}, {"2024-03-05 08:00"}))
+        Assert.False(production.PWOUpdateEmployeesFinishTime(1, {7}, {"SupportWork"}, {"2024-03-05 17:00"}))
+        Assert.False(production.DeleteEmployeesFromWorkGroup(3))
+        Assert.False(production.UpdateProductionWorkGroup(New DataTable))
     End Sub
 
     <Fact>
