@@ -363,9 +363,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryDetailedProductsDumped "
 
         Query &= " WHERE "
-        Query &= " ( qryDetailedProductsDumped.Dayout >= " & DateFrom.Day.ToString & " AND qryDetailedProductsDumped.Dayout  <= " & DateTo.Day.ToString & ") "
-        Query &= " AND ( qryDetailedProductsDumped.MonthOut >= " & DateFrom.Month.ToString & " AND qryDetailedProductsDumped.MonthOut  <= " & DateTo.Month.ToString & ") "
-        Query &= " AND ( qryDetailedProductsDumped.YearOut >= " & DateFrom.Year.ToString & " AND qryDetailedProductsDumped.YearOut  <= " & DateTo.Year.ToString & ") "
+        Query &= " ( (qryDetailedProductsDumped.YearOut * 10000 + qryDetailedProductsDumped.MonthOut * 100 + qryDetailedProductsDumped.DayOut) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ") "
         Query &= " AND ( qryDetailedProductsDumped.DumpingReasonId IN ( " & DumpingReasonIds.ToString & ") ) "
 
         If FlowerTypeId <> -1 Then
@@ -397,9 +395,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryDetailedProductsNoComboDumped "
 
         Query &= " WHERE "
-        Query &= " ( qryDetailedProductsNoComboDumped.Dayout >= " & DateFrom.Day.ToString & " AND qryDetailedProductsNoComboDumped.Dayout  <= " & DateTo.Day.ToString & ") "
-        Query &= " AND ( qryDetailedProductsNoComboDumped.MonthOut >= " & DateFrom.Month.ToString & " AND qryDetailedProductsNoComboDumped.MonthOut  <= " & DateTo.Month.ToString & ") "
-        Query &= " AND ( qryDetailedProductsNoComboDumped.YearOut >= " & DateFrom.Year.ToString & " AND qryDetailedProductsNoComboDumped.YearOut  <= " & DateTo.Year.ToString & ") "
+        Query &= " ( (qryDetailedProductsNoComboDumped.YearOut * 10000 + qryDetailedProductsNoComboDumped.MonthOut * 100 + qryDetailedProductsNoComboDumped.DayOut) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ") "
         Query &= " AND ( qryDetailedProductsNoComboDumped.DumpingReasonId IN ( " & DumpingReasonIds.ToString & ") ) "
 
         If FlowerTypeId <> -1 Then
