@@ -206,6 +206,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
             Next
         End If
 
+        Return DT
     End Function
     Public Sub GetStemsOut(ByVal CompanyId As Integer, ByVal DateFrom As String, ByVal DateTo As String, ByVal OutReasons As String, ByRef Stems As Integer, ByRef Cost As Single, ByRef Boxes As Integer)
         Dim Query As String = ""
