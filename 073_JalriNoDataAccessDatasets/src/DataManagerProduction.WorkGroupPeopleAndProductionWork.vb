@@ -428,8 +428,8 @@ Partial Public Class DataManagerProduction
         Sql &= " 0 AS Boxes, 0 AS Pack, Payment, 1 AS PaymentTypeId, CAST(DATEDIFF([Minute], DateAssigned, DateFinished) AS FLOAT) / 60 AS HoursWorked, 0 AS TotalHoursWorked, 1 AS Employees"
         Sql &= " FROM tblProductionWork"
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
-        Sql &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " AND DateFinished IS NOT NULL"
         Sql &= " AND WorkGroupId IS NULL"
         Sql &= " UNION ALL "
@@ -437,8 +437,8 @@ Partial Public Class DataManagerProduction
         Sql &= " Name, BoxCode, BoxesToProduce as Boxes, Pack, Payment, PaymentTypeId,  HoursWorked, 0 AS TotalHoursWorked, 1 AS Employees "
         Sql &= " FROM qryProductionWorkOrderLines  "
         Sql &= " WHERE EmployeeId = " & EmployeeId.ToString
-        Sql &= " AND DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " AND DateFinished IS NOT NULL"
         Sql &= " AND ProductionGroupId IS NULL"
 
@@ -451,8 +451,8 @@ Partial Public Class DataManagerProduction
         Sql &= vbTab & "qryWorkGroupsProduction2 ON  tblProductionWorkOrderEmployees.ProductionWorkOrderId = qryWorkGroupsProduction2.ProductionWorkOrderId INNER JOIN  tblOrderLines "
         Sql &= " ON qryWorkGroupsProduction2.OrderLineId = tblOrderLines.LineId  "
         Sql &= " WHERE tblProductionWorkOrderEmployees.EmployeeId = " & EmployeeId.ToString
-        Sql &= " AND tblProductionWorkOrderEmployees.DateAssigned >= '" & DateFrom.ToShortDateString & " 12:00 AM'"
-        Sql &= " AND tblProductionWorkOrderEmployees.DateAssigned <= '" & DateTo.ToShortDateString & " 11:59 PM'"
+        Sql &= " AND tblProductionWorkOrderEmployees.DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 12:00 AM'"
+        Sql &= " AND tblProductionWorkOrderEmployees.DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " AND tblProductionWorkOrderEmployees.DateFinished IS NOT NULL"
         ' The ORDER BY names come from the first branch and sort the whole union.
         Sql &= " ORDER BY DateAssigned, DateFinished"
