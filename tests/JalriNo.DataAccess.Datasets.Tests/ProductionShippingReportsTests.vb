@@ -95,4 +95,14 @@ Public Class ProductionShippingReportsTests
         Assert.Null(CallPrivate(general, GetType(DataManagerGeneral), "TransformServiceResult", New ServiceResult With {.Value = "{}"}, "GetBoxes"))
     End Sub
 
+    ' A server that cannot be reached makes the production saves give False, as their summaries
+    ' promise, rather than a NullReferenceException from the cleanup of an unset transaction or command.
+    <Fact>
+    Public Sub ProductionSavesGiveFalseWhenTheDatabaseCannotBeOpened()
+        Dim production As New DataManagerProduction(ConnectionString & ";Connect Timeout=1")
+        Assert.False(production.InsertChopAndDropLabor(1, DataManagerProducts.ProductTypes.Bouquet, 12, 1.5F))
+        Assert.False(production.InsertWorkGroup(1, "Packing"))
+        Assert.False(production.DeleteProductionWork(1, "7"))
+    End Sub
+
 End Class
