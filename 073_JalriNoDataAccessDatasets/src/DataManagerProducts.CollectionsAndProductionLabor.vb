@@ -487,7 +487,7 @@ Partial Public Class DataManagerProducts
             cm.CommandType = CommandType.Text
 
             strSQL = "INSERT INTO tblProductionLaborExtras (Name, Labor) VALUES "
-            strSQL = strSQL & "(" & Name & "," & Labor.ToString & ")"
+            strSQL = strSQL & "(" & Name & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
             cm.CommandText = strSQL
             cm.ExecuteNonQuery()
