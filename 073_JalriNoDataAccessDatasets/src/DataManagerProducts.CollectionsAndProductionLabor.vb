@@ -596,7 +596,7 @@ Partial Public Class DataManagerProducts
             cm.CommandType = CommandType.Text
 
             strSQL = "INSERT INTO tblProductionLaborRepairs (Name, Labor) VALUES "
-            strSQL = strSQL & "(" & Name & "," & Labor.ToString & ")"
+            strSQL = strSQL & "(" & Name & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
 
             cm.CommandText = strSQL
             cm.ExecuteNonQuery()
