@@ -631,7 +631,7 @@ Partial Public Class DataManagerProducts
 
             strSQL = "UPDATE tblProductionLaborRepairs SET "
             strSQL = strSQL & "Name = " & Name
-            strSQL = strSQL & ", Labor = " & Labor.ToString
+            strSQL = strSQL & ", Labor = " & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL = strSQL & " WHERE TaskId = " & TaskId.ToString
 
             cm.CommandText = strSQL
