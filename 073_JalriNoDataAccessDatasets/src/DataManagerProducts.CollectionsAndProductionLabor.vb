@@ -441,11 +441,11 @@ Partial Public Class DataManagerProducts
             InsertProductLabor = True
 
         Catch
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             InsertProductLabor = False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
