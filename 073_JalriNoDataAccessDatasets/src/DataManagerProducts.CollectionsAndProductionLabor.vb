@@ -666,7 +666,7 @@ Partial Public Class DataManagerProducts
             DeleteProductionLaborRepair = False
         Finally
             cn.Close()
-            cm.Dispose()
+            If cm IsNot Nothing Then cm.Dispose()
             cn.Dispose()
         End Try
 
