@@ -133,9 +133,8 @@ Partial Public Class DataManagerProducts
         Dim cm As New SqlCommand
         Dim trans As SqlTransaction
         Dim i As Int32
-        ' ToShortDateString follows the current culture, so the stored date text depends on
-        ' the thread's culture.
-        Dim CreatedDate As String = Date.Today.ToShortDateString
+        ' yyyyMMdd is read the same by SQL Server under any culture or date format.
+        Dim CreatedDate As String = Date.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         CollectionId = Me.GetNextID("tblProductCollections", "CollectionId")
         ' Name, CreatedDate, CreatedBy and Comments are joined into the SQL without quotes, so
