@@ -219,7 +219,7 @@ Partial Public Class DataManagerProducts
             Q = "UPDATE tblCombos SET"
             Q = Q & " Name = @Name"
             Q = Q & ", BoxCode = @BoxCode"
-            Q = Q & ", DateModified = '" & Date.Now.ToShortDateString & "'"
+            Q = Q & ", DateModified = '" & Date.Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Q = Q & ", SeasonId = " & SeasonId.ToString
             Q = Q & ", ModifiedBy = @ModifiedBy"
             Q = Q & ", CollectionId = " & CollectionId.ToString
