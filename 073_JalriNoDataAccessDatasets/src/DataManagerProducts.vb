@@ -364,7 +364,7 @@ Partial Public Class DataManagerProducts
         strSql = strSql & " VALUES (" & CompanyId.ToString & "," & RecipeId.ToString & "," & intFlowerRecipeId.ToString & "," &
                  intHardgoodRecipeId.ToString & ",'" & Name.Replace("'", "`") & "','"
         strSql = strSql & Replace(BoxCode, "'", "''") & "'," & Pack.ToString & "," & ProductId.ToString & ", '" &
-                 DateTime.Now.ToShortDateString & "'," & SeasonId.ToString & ",'" & Replace(ModifiedBy, "'", "''") & "',"
+                 DateTime.Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'," & SeasonId.ToString & ",'" & Replace(ModifiedBy, "'", "''") & "',"
         strSql = strSql & CollectionId.ToString & ",'" & Replace(Specifications, "'", "''") & "'"
         strSql = strSql & "," & flowerRecipeStems.ToString
         strSql = strSql & ")"
