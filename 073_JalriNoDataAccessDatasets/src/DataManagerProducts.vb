@@ -508,7 +508,7 @@ Partial Public Class DataManagerProducts
         strSql = strSql & ", Name = '" & Name.Replace("'", "`") & "'"
         strSql = strSql & ", BoxCode = '" & Replace(BoxCode, "'", "''") & "'"
         strSql = strSql & ", Pack = " & Pack.ToString
-        strSql = strSql & ", DateModified = '" & DateTime.Now.ToShortDateString & "'"
+        strSql = strSql & ", DateModified = '" & DateTime.Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         strSql = strSql & ", SeasonId = " & SeasonId.ToString
         strSql = strSql & ", ModifiedBy = '" & Replace(ModifiedBy, "'", "''") & "'"
         strSql = strSql & ", CollectionId = " & CollectionId.ToString
