@@ -594,9 +594,9 @@ Partial Public Class DataManagerProducts
       strSqlWhere &= ") OR "
     Next
 
-    ' Cuts the trailing "OR" the loop leaves, so "(...) OR " becomes "(...) ". With no input
-    ' rows the string is empty, Left gets a negative length and throws, so dtFlowers needs at
-    ' least one row.
+    ' Cuts the trailing "OR" the loop leaves, so "(...) OR " becomes "(...) ". An empty
+    ' dtFlowers matches no stored recipe.
+    If dtFlowers.Rows.Count = 0 Then Return -1
     strSqlWhere = Microsoft.VisualBasic.Left(strSqlWhere, Len(strSqlWhere) - 3)
     strSql &= strSqlWhere
     strSql &= " GROUP BY FlowerRecipeId"
