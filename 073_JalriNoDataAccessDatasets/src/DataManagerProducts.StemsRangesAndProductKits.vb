@@ -184,6 +184,7 @@ Partial Public Class DataManagerProducts
         Dim dataTable As DataTable
 
         ValidateIdList(RecipeIds)
+        RecipeIds = ToIntegerList(RecipeIds)
         ValidateColumnList(SortBy)
         ValidateSortMode(SortMode)
 
