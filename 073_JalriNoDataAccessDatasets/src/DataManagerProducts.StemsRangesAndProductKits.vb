@@ -358,6 +358,7 @@ Partial Public Class DataManagerProducts
         Dim sql As String
 
         ValidateIdList(ProductIds)
+        ProductIds = ToIntegerList(ProductIds)
         ValidateColumnList(SortBy)
         ValidateSortMode(SortMode)
 
