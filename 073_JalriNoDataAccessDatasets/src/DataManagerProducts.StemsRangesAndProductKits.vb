@@ -218,11 +218,11 @@ Partial Public Class DataManagerProducts
 
         sql = "SELECT RecipeId, ProductId, Name, SeasonId, Season, DateModified, ModifiedBy, CollectionId, Collection, Pack, Stems, BoxCode"
         sql &= " FROM qryRecipes"
-        ' The date literal uses the current culture's short date format, so SQL Server must
-        ' read it in that format. Both ends are inclusive, from 00:00 of the first day to
-        ' 23:59 of the last.
-        sql &= " WHERE DateModified >= '" & DateCreatedFrom.ToShortDateString & " 00:00'"
-        sql &= " AND DateModified <= '" & DateCreatedTo.ToShortDateString & " 23:59'"
+        ' The date literal is yyyyMMdd, which SQL Server reads the same under any culture or
+        ' date format. Both ends are inclusive, from 00:00 of the first day to 23:59 of the
+        ' last.
+        sql &= " WHERE DateModified >= '" & DateCreatedFrom.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 00:00'"
+        sql &= " AND DateModified <= '" & DateCreatedTo.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 23:59'"
         If Not ProductName = "" Then
             ' Quotes are doubled for the literal, but % and _ typed in the name still act as
             ' LIKE wildcards.
@@ -248,8 +248,8 @@ Partial Public Class DataManagerProducts
         'Add Combo Products
         sql &= " SELECT RecipeId, ProductId, Name, SeasonId, Season, DateModified, ModifiedBy, CollectionId, Collection, Pack, Stems, BoxCode"
         sql &= " FROM qryCombos"
-        sql &= " WHERE DateModified >= '" & DateCreatedFrom.ToShortDateString & " 00:00'"
-        sql &= " AND DateModified <= '" & DateCreatedTo.ToShortDateString & " 23:59'"
+        sql &= " WHERE DateModified >= '" & DateCreatedFrom.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 00:00'"
+        sql &= " AND DateModified <= '" & DateCreatedTo.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 23:59'"
         If Not ProductName = "" Then
             sql &= " AND Name LIKE '%" & ProductName.Trim.Replace("'", "''") & "%'"
         End If
