@@ -397,8 +397,8 @@ Partial Public Class DataManagerProducts
         fields = " RecipeId, ProductId, Name, SeasonId, Season, DateCreated, CreatedBy, DateModified, ModifiedBy, CollectionId, Collection, Pack, Stems, BoxCode "
         ' The same filter text is reused for each source below, so it may only reference
         ' columns in the fields list.
-        filters &= " " & FieldDate & " >= '" & DateFrom.ToShortDateString & " 00:00'"
-        filters &= " AND " & FieldDate & " <= '" & DateTo.ToShortDateString & " 23:59'"
+        filters &= " " & FieldDate & " >= '" & DateFrom.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 00:00'"
+        filters &= " AND " & FieldDate & " <= '" & DateTo.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & " 23:59'"
         If Not ProductName = "" Then
             filters &= " AND Name LIKE '%" & ProductName.Trim.Replace("'", "''") & "%'"
         End If
