@@ -425,6 +425,7 @@ Partial Public Class DataManagerProducts
         End If
 
         Dim sListCollectionIds As String
+        If String.IsNullOrWhiteSpace(Seasons) Then Seasons = "-1"
         ' A CollectionId of -2 means no single collection was chosen. A Seasons value other than
         ' "-1" then limits recipes to the collections linked to those seasons.
         If CollectionId = -2 And Seasons <> "-1" Then
