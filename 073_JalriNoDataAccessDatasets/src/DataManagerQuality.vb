@@ -875,13 +875,13 @@ Public Class DataManagerQuality
             result = True
 
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             result = False
         Finally
 
             'Cerrar conexion y desechar transaccion y comando:
             cn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
 
             cn.Dispose()
