@@ -1076,11 +1076,11 @@ Public Class DataManagerQuality
             tx.Commit()
             Return True
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             Return False
         Finally
             cn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
