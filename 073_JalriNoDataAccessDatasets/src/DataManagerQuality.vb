@@ -1356,11 +1356,11 @@ Public Class DataManagerQuality
                 Return False
             End If
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             Return False
         Finally
             cn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
