@@ -826,7 +826,7 @@ Public Class DataManagerQuality
 
         Catch
             If opeInternaModal Then
-                cmd.Transaction.Rollback()
+                If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
                 result = False
             End If
             Throw
