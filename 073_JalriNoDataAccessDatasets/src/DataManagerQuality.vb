@@ -776,7 +776,7 @@ Public Class DataManagerQuality
             Return False
         Finally
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
     End Function
