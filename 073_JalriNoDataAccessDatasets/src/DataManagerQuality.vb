@@ -150,11 +150,11 @@ Public Class DataManagerQuality
             sql += "("
             sql = sql + "CONVERT(nvarchar(20), POId) LIKE '%" + Replace(SearchText, "'", "''") + "%'"
             sql += ")"
-            sql = sql + " AND DueDate >= '" + DueDateFrom.ToShortDateString + " 00:00'"
-            sql = sql + " AND DueDate <= '" + DueDateTo.ToShortDateString + " 23:59'"
+            sql = sql + " AND DueDate >= '" + DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+            sql = sql + " AND DueDate <= '" + DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
         Else
-            sql = sql + " DueDate >= '" + DueDateFrom.ToShortDateString + " 00:00'"
-            sql = sql + " AND DueDate <= '" + DueDateTo.ToShortDateString + " 23:59'"
+            sql = sql + " DueDate >= '" + DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+            sql = sql + " AND DueDate <= '" + DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
             If POType = POTypes.Flowers Then
                 sql += " AND POTypeId = 0"
             ElseIf POType = POTypes.Products Then
