@@ -237,8 +237,8 @@ Public Class DataManagerQuality
     Function GetFlowerQualityCredits(ByVal POType As POTypes, ByVal VendorId As Integer, ByVal DateCreatedFrom As Date, ByVal DateCreatedTo As Date, ByVal QualityCreditTypeId As Integer, ByVal OnlyRejected As Boolean, ByVal StatusId As Integer, ByVal sortBy As String, ByVal sortMode As String) As DataTable
         Dim sql As String
         sql = "SELECT * FROM qryBulkQualityCredits "
-        sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToShortDateString + " 00:00'"
-        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToShortDateString + " 23:59'"
+        sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
         If OnlyRejected Then
             sql = sql + " AND Rejected = 1"
         End If
@@ -258,8 +258,8 @@ Public Class DataManagerQuality
         sql = sql + " UNION "
 
         sql = sql + " SELECT * FROM qryProductQualityCredits "
-        sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToShortDateString + " 00:00'"
-        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToShortDateString + " 23:59'"
+        sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
+        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
         If OnlyRejected Then
             sql = sql + " AND Rejected = 1"
         End If
