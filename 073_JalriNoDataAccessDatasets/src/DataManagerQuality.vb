@@ -238,7 +238,7 @@ Public Class DataManagerQuality
         Dim sql As String
         sql = "SELECT * FROM qryBulkQualityCredits "
         sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
-        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
+        sql = sql + " AND DateCreated < '" + DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'"
         If OnlyRejected Then
             sql = sql + " AND Rejected = 1"
         End If
@@ -259,7 +259,7 @@ Public Class DataManagerQuality
 
         sql = sql + " SELECT * FROM qryProductQualityCredits "
         sql = sql + " WHERE DateCreated >= '" + DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00'"
-        sql = sql + " AND DateCreated <= '" + DateCreatedTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
+        sql = sql + " AND DateCreated < '" + DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + "'"
         If OnlyRejected Then
             sql = sql + " AND Rejected = 1"
         End If
