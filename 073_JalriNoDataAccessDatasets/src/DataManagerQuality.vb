@@ -340,7 +340,7 @@ Public Class DataManagerQuality
             sql = "INSERT INTO tblFlowerQualityCredits (QualityCreditId, QualityCreditTypeId, Rejected, POLineId, POType, Source, AWB, Bunches, CreatedBy, DateCreated, QualityIssueComments, ReprocessComments, GlobalCompanyId) VALUES "
             sql = sql + "(" + QualityCreditId.ToString + "," + QualityCreditTypeId.ToString + "," + Math.Abs(CInt(Rejected)).ToString
             sql = sql + "," + POLineId.ToString + "," + CInt(POType).ToString + "," + Source.ToUpper + "," + AWB
-            sql = sql + "," + Bunches.ToString + "," + CreatedBy + ",'" + dtNow.ToString
+            sql = sql + "," + Bunches.ToString + "," + CreatedBy + ",'" + dtNow.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             sql = sql + "'," + QualityIssueComments.Trim + "," + ReprocessComments.Trim + "," + IIf(GlobalCompanyId <> -1, GlobalCompanyId, "NULL").ToString + ")"
 
             cmd.CommandText = sql
