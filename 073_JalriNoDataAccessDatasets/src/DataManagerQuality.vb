@@ -402,7 +402,7 @@ Public Class DataManagerQuality
             sql = sql + ", AWB = " + AWB
             sql = sql + ", Bunches = " + Bunches.ToString
             sql = sql + ", CreatedBy = " + CreatedBy
-            sql = sql + ", DateCreated = '" + dtNow.ToString + "' "
+            sql = sql + ", DateCreated = '" + dtNow.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "' "
             sql = sql + ", QualityIssueComments = " + QualityIssueComments
             sql = sql + ", ReprocessComments = " + ReprocessComments
             sql = sql + ", GlobalCompanyId = " + IIf(GlobalCompanyId <> -1, GlobalCompanyId, "NULL").ToString
