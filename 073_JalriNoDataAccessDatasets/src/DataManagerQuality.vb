@@ -1134,7 +1134,7 @@ Public Class DataManagerQuality
             sql = sql + ", HardgoodCost = " + HardgoodCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sql = sql + ", LaborCost = " + LaborCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sql = sql + ", ValuedBy = " + ValuedBy.ToString
-            sql = sql + ", DateValued = '" + Date.Now.ToString + "' "
+            sql = sql + ", DateValued = '" + Date.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "' "
             sql += ", StatusId = 1"
             sql = sql + " WHERE QualityCreditId = " + QualityCreditId.ToString
             cmd.CommandText = sql
