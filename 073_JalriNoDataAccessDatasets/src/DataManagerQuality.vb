@@ -1174,7 +1174,7 @@ Public Class DataManagerQuality
             cmd.CommandType = CommandType.Text
             sql = "UPDATE tblFlowerQualityCredits "
             sql = sql + " SET ReportedBy = " + ReportedBy.ToString
-            sql = sql + ", DateReported = '" + Date.Now.ToString + "' "
+            sql = sql + ", DateReported = '" + Date.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "' "
             sql += ", StatusId = 2"
             sql = sql + " WHERE QualityCreditId = " + QualityCreditId.ToString
             sql += " AND StatusId = 1"
