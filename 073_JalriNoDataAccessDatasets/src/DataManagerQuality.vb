@@ -1216,7 +1216,7 @@ Public Class DataManagerQuality
             cmd.CommandType = CommandType.Text
             sql = "UPDATE tblFlowerQualityCredits "
             sql = sql + " SET ProcessedBy = " + ProcessedBy.ToString
-            sql = sql + ", DateProcessed = '" + Date.Now.ToString + "' "
+            sql = sql + ", DateProcessed = '" + Date.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "' "
             sql = sql + ", ControlNumber = " + ControlNumber
             sql = sql + ", SourceAccepted = " + Math.Abs(CInt(IsSourceAccepted)).ToString
             sql += ", StatusId = 3"
