@@ -174,7 +174,7 @@ Public Class DataManagerQualityReports
         Dim sql As String
         sql = "SELECT * FROM qryFlowerQualityCreditIssues " &
             IIf(DateType = "DueDate", " WHERE PODueDate ", " WHERE DateReported ") &
-            " BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' as DateTime) " &
+            " BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59.997' as DateTime) " &
             IIf(Vendors <> "-1", " AND VendorId IN (" & Vendors & ") ", "") &
             IIf(Flowers <> "-1", " AND FlowerTyPeId IN (" & Flowers & ") ", "") &
             " ORDER BY " & SortBy & " " & sortmode
