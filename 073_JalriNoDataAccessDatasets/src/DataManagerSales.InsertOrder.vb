@@ -35,8 +35,6 @@ Partial Public Class DataManagerSales
 
 
         'Order Header data
-        OrderId = GetNextID("tblOrders", "OrderId")
-        OrderNumber = GetNextID("tblOrders", "InvoiceId", "CompanyId", CompanyId.ToString)
         FormatToSQL(DueDate)
         FormatToSQL(PONumber)
         FormatToSQL(CutoffTime)
@@ -63,6 +61,10 @@ Partial Public Class DataManagerSales
             _SqlCommand.Connection = _SqlConnection
             _SqlCommand.CommandType = CommandType.Text
             _SqlCommand.Transaction = _SqlTransaction
+            _SqlCommand.CommandText = "SELECT ISNULL(MAX(OrderId) + 1, 0) FROM tblOrders WITH (UPDLOCK, HOLDLOCK)"
+            OrderId = CInt(_SqlCommand.ExecuteScalar())
+            _SqlCommand.CommandText = "SELECT ISNULL(MAX(InvoiceId) + 1, 0) FROM tblOrders WITH (UPDLOCK, HOLDLOCK) WHERE CompanyId = " & CompanyId.ToString
+            OrderNumber = CInt(_SqlCommand.ExecuteScalar())
 
             'Sql is the sales order 
             Sql = "INSERT INTO tblOrders (OrderId, InvoiceId, CompanyId, CustomerId, CarrierId "
