@@ -182,7 +182,7 @@ Partial Public Class DataManagerSales
                 Sql &= "," & CStr(dr("Boxes"))
                 Sql &= "," & CStr(dr("Pack"))
                 Sql &= "," & CStr(dr("PackUnit"))
-                Sql &= "," & CStr(dr("Price"))
+                Sql &= "," & Convert.ToString(dr("Price"), System.Globalization.CultureInfo.InvariantCulture)
                 Sql &= "," & CStr(dr("IsCombo"))
                 Sql &= "," & CStr(dr("Stems"))
                 Sql &= "," & CStr(dr("Roses"))
