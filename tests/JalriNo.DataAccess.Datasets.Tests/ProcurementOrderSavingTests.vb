@@ -1,5 +1,5 @@
-' DataManagerProcurement when no database can be reached: the reopen of an order gives False
-' instead of a null reference from the transaction it never began.
+' DataManagerProcurement and DataManagerQuality when no database can be reached: saves give False
+' instead of a null reference from the transaction they never began.
 Public Class ProcurementOrderSavingTests
 
     <Fact>
@@ -13,5 +13,12 @@ Public Class ProcurementOrderSavingTests
         Assert.False(manager.DeleteAdjustmentType(1))
         Assert.False(manager.InsertDefaultVendorProductCode(1, 2, "P1", "S1", "S2", "buyer"))
         Assert.False(manager.InsertDefaultVendorProductCode(1, 2, "P1", "S1", "S2", "buyer", "L", "F"))
+    End Sub
+
+    <Fact>
+    Public Sub QualityCreditChangesGiveFalseWhenTheConnectionCannotOpen()
+        Dim manager As New DataManagerQuality(ConnectionString & ";Connect Timeout=1")
+        Assert.False(manager.DeleteFlowerQualityCredit(1))
+        Assert.False(manager.ValueQualityCredit(1, 1.5, 0, 0, "inspector"))
     End Sub
 End Class
