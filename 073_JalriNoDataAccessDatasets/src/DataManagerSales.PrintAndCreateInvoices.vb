@@ -139,7 +139,7 @@ Partial Public Class DataManagerSales
 
 
         Try
-            Dim sCompanyCode As String = oCompanies.GetCompanies().AsEnumerable().ElementAtOrDefault(CInt("Code")).ToString()
+            Dim sCompanyCode As String = oCompanies.GetCompanyInfo(CompanyId).Rows(0)("Code").ToString()
 
             sTextInvoice = GetInvoiceText(sCompanyCode)
 
