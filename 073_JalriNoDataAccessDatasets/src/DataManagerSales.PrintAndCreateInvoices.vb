@@ -665,7 +665,7 @@ Partial Public Class DataManagerSales
                     End If
 
                     sSQL &= " PONumber, DueDate, ROUND(TotalAmount, 2), 0 AS TotalPaid, NULL AS Comments, "
-                    sSQL &= " (SELECT CreatedBy FROM tblStoreOrders WHERE StoreOrderId = qryStoreOrdersToInvoice.OrderId) AS CreatedBy, 0 AS EDIStatus, StoreOrderId, "
+                    sSQL &= " (SELECT CreatedBy FROM tblStoreOrders WHERE StoreOrderId = qryStoreOrdersToInvoice.StoreOrderId) AS CreatedBy, 0 AS EDIStatus, StoreOrderId, "
                     sSQL &= " StoreId AS ShipToId, GetDate(), " & FormatSQLString(InvoicedBy)
                     sSQL &= " FROM qryStoreOrdersToInvoice "
                     sSQL &= " WHERE StoreOrderId = " & nStoreOrderId.ToString
