@@ -69,7 +69,7 @@ Partial Public Class DataManagerSales
 
     Public Function GetOrderLines(ByVal LineIds As String) As DataTable
 
-        Dim sSql As String = "SELECT * FROM qryOrderLines WHERE LineId IN (" & LineIds & ")"
+        Dim sSql As String = "SELECT * FROM qryOrderLines WHERE LineId IN (" & IdList(LineIds) & ")"
         sSql = sSql & " ORDER BY InvoiceId, Name"
 
         Dim dt As DataTable = GetDataTable(sSql)
