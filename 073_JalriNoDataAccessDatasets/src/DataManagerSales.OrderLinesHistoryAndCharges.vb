@@ -136,9 +136,9 @@ Partial Public Class DataManagerSales
         If CustomerIds <> "-1" AndAlso CustomerIds <> "" Then
             sSql = sSql & " AND tblOrders.CustomerId IN (" & CustomerIds & ")"
         End If
-        sSql = sSql & " AND tblOrders.DueDate >= '" & DueDateFrom & "'"
+        sSql = sSql & " AND tblOrders.DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
         If DueDateTo <> "" Then
-            sSql = sSql & " AND tblOrders.DueDate <= '" & DueDateTo & "'"
+            sSql = sSql & " AND tblOrders.DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
         End If
         If OnlyPendingProducts Then
             sSql = sSql & " AND tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) > 0"
