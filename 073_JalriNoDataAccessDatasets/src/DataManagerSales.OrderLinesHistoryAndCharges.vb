@@ -134,7 +134,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " qryCustomers ON tblOrders.CustomerId = qryCustomers.CustomerId"
         sSql = sSql & " WHERE tblOrders.CompanyId = " & CompanyId.ToString
         If CustomerIds <> "-1" AndAlso CustomerIds <> "" Then
-            sSql = sSql & " AND tblOrders.CustomerId IN (" & CustomerIds & ")"
+            sSql = sSql & " AND tblOrders.CustomerId IN (" & IdList(CustomerIds) & ")"
         End If
         sSql = sSql & " AND tblOrders.DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
         If DueDateTo <> "" Then
