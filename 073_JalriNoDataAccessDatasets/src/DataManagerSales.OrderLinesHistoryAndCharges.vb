@@ -176,7 +176,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " AND RecipeId = " & RecipeId.ToString
         sSql = sSql & " AND BoxCode = '" & BoxCode.Trim.Replace("'", "''") & "'"
         sSql = sSql & " AND Pack = " & Pack.ToString
-        sSql = sSql & " AND Price = " & Price.ToString
+        sSql = sSql & " AND Price = " & Price.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         If QuoteLineId <> -1 Then
             sSql = sSql & " AND QuoteLineId = " & QuoteLineId.ToString
