@@ -290,7 +290,7 @@ Partial Public Class DataManagerSales
     Public Function GetOrderHistory(ByVal OrderId As Integer, _
     ByVal FieldsChanged As String, ByVal ChangedFromDate As Date) As DataTable
         Dim sSql As String = "SELECT * FROM tblOrdersAndChanges WHERE OrderId = " & OrderId.ToString
-        sSql = sSql & " AND LogDate >= '" & ChangedFromDate.ToString & "'"
+        sSql = sSql & " AND LogDate >= '" & ChangedFromDate.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         sSql = sSql & " AND ("
         sSql = sSql & "("
         sSql = sSql & " FieldName IN (" & FieldsChanged & ") AND (Product = 'N/A' OR Product IS NULL) "
