@@ -330,7 +330,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " CompanyId = " & CompanyId.ToString
         sSql += IIf(FinalCustomerId <> -1, " AND FinalCustomerId = " & FinalCustomerId.ToString, "") '[Req: Jira-1017]
         sSql = sSql & " AND Boxes > 0"
-        sSql = sSql & " AND DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
+        sSql = sSql & " AND DueDate BETWEEN '" & Replace(DueDateFrom, "'", "''") & "' AND '" & Replace(DueDateTo, "'", "''") & "'"
 
         If CustomerId <> -1 Then
             sSql = sSql & " AND CustomerId = " & CustomerId.ToString
