@@ -460,7 +460,7 @@ Partial Public Class DataManagerSales
 
                             sSql = "INSERT INTO tblOrdersAndCharges (OrderId, ChargeId, ChargeAmount, AmountType) VALUES "
                             sSql = sSql & "(" & Charges(nCharge).OrderId.ToString & "," & Charges(nCharge).ChargeId.ToString
-                            sSql = sSql & "," & Charges(nCharge).ChargeAmount.ToString & "," & Charges(nCharge).AmounType.ToString & ")"
+                            sSql = sSql & "," & Charges(nCharge).ChargeAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Charges(nCharge).AmounType.ToString & ")"
                             .CommandText = sSql
                             .ExecuteNonQuery()
                         Next
