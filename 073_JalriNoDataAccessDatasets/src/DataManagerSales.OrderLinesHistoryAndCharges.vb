@@ -475,14 +475,14 @@ Partial Public Class DataManagerSales
 
         Catch ex As Exception
             ' Rollback the transaction.
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
 
             bResult = False
 
         Finally
             ' Close the connection.
             cn.Close()
-            tr.Dispose()
+            If tr IsNot Nothing Then tr.Dispose()
             cmd.Dispose()
             cn.Dispose()
 
