@@ -79,7 +79,7 @@ Partial Public Class DataManagerSales
 
     Public Function GetSaleOrderLinesSingleProducts(ByVal LineIds As String) As DataTable
 
-        Dim sSql As String = "SELECT * FROM qrySingleProducts WHERE RecipeId IN (SELECT RecipeId FROM tblOrderLines WHERE LineId IN(" & LineIds & "))"
+        Dim sSql As String = "SELECT * FROM qrySingleProducts WHERE RecipeId IN (SELECT RecipeId FROM tblOrderLines WHERE LineId IN(" & IdList(LineIds) & "))"
         sSql = sSql & " ORDER BY RecipeId, Name"
 
         Dim dt As DataTable = GetDataTable(sSql)
