@@ -60,7 +60,7 @@ Partial Public Class DataManagerSales
     Public Function GetOrderLines(ByVal OrderId As Integer, ByVal SortString As String) As DataTable
 
         Dim sSql As String = "SELECT * FROM qryOrderLines WHERE OrderId = " & OrderId.ToString
-        sSql = sSql & " ORDER BY " & SortString
+        sSql = sSql & " ORDER BY " & SortColumns(SortString)
 
         Dim dt As DataTable = GetDataTable(sSql)
         Return dt
