@@ -112,7 +112,7 @@ Partial Public Class DataManagerSales
             sSql = sSql & " AND tblOrderLines.Boxes - ISNULL(tblOrderLines.BoxesAssigned, 0) > 0"
         End If
 
-        sSql = sSql & " ORDER BY " & SortBy & " " & SortMode
+        sSql = sSql & OrderByClause(SortBy, SortMode)
 
         Dim dt As DataTable = GetDataTable(sSql)
         Return dt
