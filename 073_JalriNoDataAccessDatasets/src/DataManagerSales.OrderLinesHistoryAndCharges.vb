@@ -341,7 +341,7 @@ Partial Public Class DataManagerSales
         End If
 
         sSql &= " GROUP BY ProductId, ISNULL(OriginalRecipeId, RecipeId) , Name, BoxCode, Slot, UPCName, UPC, RetailPrice, VendorCode, IntegrationCode, Pack, Price, Stems, ISNULL(OriginalRecipeIsCombo, IsCombo), FinalCustomer, PackUnit, CostUnit, UPCBox, RetailPriceBox "
-        sSql = sSql & " ORDER BY " & SortBy & " " & SortMode
+        sSql = sSql & OrderByClause(SortBy, SortMode)
 
         Dim dt As DataTable = GetDataTable(sSql, 360)
         Return dt
