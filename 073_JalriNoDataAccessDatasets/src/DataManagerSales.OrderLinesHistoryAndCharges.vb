@@ -392,7 +392,7 @@ Partial Public Class DataManagerSales
 
         Dim sSql As String = "SELECT * FROM tblCharges"
         sSql = sSql & " WHERE CompanyId=" & CompanyId.ToString
-        sSql = sSql & " ORDER BY " & SortBy & " " & SortMode
+        sSql = sSql & OrderByClause(SortBy, SortMode)
         Dim dt As DataTable = GetDataTable(sSql)
         Return dt
 
