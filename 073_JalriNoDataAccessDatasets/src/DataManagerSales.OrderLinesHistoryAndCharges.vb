@@ -169,9 +169,9 @@ Partial Public Class DataManagerSales
         If CustomerId <> -1 Then
             sSql = sSql & " AND CustomerId = " & CustomerId.ToString
         End If
-        sSql = sSql & " AND DueDate >= '" & DueDateFrom & "'"
+        sSql = sSql & " AND DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
         If DueDateTo <> "" Then
-            sSql = sSql & " AND DueDate <= '" & DueDateTo & "'"
+            sSql = sSql & " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
         End If
         sSql = sSql & " AND RecipeId = " & RecipeId.ToString
         sSql = sSql & " AND BoxCode = '" & BoxCode.Trim.Replace("'", "''") & "'"
