@@ -269,7 +269,7 @@ Partial Public Class DataManagerSales
         If WeekDays <> "-1" Then
             sSQL &= " AND EXISTS(SELECT * FROM tblFlowerPurchaseStandingOrdersAndWeekDays " & _
 " WHERE  tblFlowerPurchaseStandingOrdersAndWeekDays.FlowerPurchaseStandingOrderId = tblFlowerPurchaseStandingOrders.FlowerPurchaseStandingOrderId AND " & _
-" tblFlowerPurchaseStandingOrdersAndWeekDays.WeekDay IN (" + WeekDays + "))"
+" tblFlowerPurchaseStandingOrdersAndWeekDays.WeekDay IN (" + IdList(WeekDays) + "))"
         End If
 
         sSQL += " ORDER BY " + SortBy + " " + SortMode
