@@ -272,7 +272,7 @@ Partial Public Class DataManagerSales
 " tblFlowerPurchaseStandingOrdersAndWeekDays.WeekDay IN (" + IdList(WeekDays) + "))"
         End If
 
-        sSQL += " ORDER BY " + SortBy + " " + SortMode
+        sSQL += OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(sSQL)
     End Function
