@@ -212,7 +212,7 @@ Partial Public Class DataManagerSales
             " tblFlowerPurchaseStandingOrders.CreatedBy LIKE '%" + SearchText + "%' OR " & _
             " tblCountries.Name LIKE '%" + SearchText + "%' OR " & _
             " tblCountries.Code LIKE '%" + SearchText + "%')" & _
-          " ORDER BY " + SortBy + " " + SortMode
+          OrderByClause(SortBy, SortMode)
         Return GetDataTable(sSQL)
     End Function
 
