@@ -201,7 +201,7 @@ Partial Public Class DataManagerSales
                                         fNewPrice = (fPriceOrderLine * iPackOrderLine) / iDefaultPackRecipeIdentifier
                                     End If
                                     oCommand.CommandText = "UPDATE tblOrderLines SET " & _
-                                    " Price = " & fNewPrice.ToString & " " & _
+                                    " Price = " & fNewPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & _
                                     "WHERE LineId = " & row("LineId").ToString()
                                     oCommand.ExecuteNonQuery()
                                 Else
@@ -236,7 +236,7 @@ Partial Public Class DataManagerSales
                                         fOverallAmount = 0
                                     End If
                                     oCommand.CommandText = "UPDATE tblOrderLines SET " & _
-                                    " Price = " & fOverallAmount.ToString & " " & _
+                                    " Price = " & fOverallAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & _
                                     "WHERE LineId = " & row("LineId").ToString()
                                     oCommand.ExecuteNonQuery()
                                 End If
