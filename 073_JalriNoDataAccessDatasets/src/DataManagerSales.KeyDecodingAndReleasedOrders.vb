@@ -382,13 +382,14 @@ Partial Public Class DataManagerSales
 
 
     ''' <summary>
-    ''' PeriodIds must hold at least one id, or strPeriodIds stays Nothing. All work uses the
+    ''' An empty PeriodIds updates no order. All work uses the
     ''' caller's command and transaction.
     ''' </summary>
     Public Sub UpdateWeeklySaleOrders(ByVal CustomerGroupId As Integer, ByVal PeriodIds As List(Of Integer), ByVal Source As Integer, ByRef Command As SqlCommand)
         Dim oDMVendorManagement As New DataManagerVendorManagement(Me.DBConnectionString)
         Dim strSQL As String
         Dim strPeriodIds As String = Nothing
+        If PeriodIds.Count = 0 Then Return
         For Each PeriodId As Integer In PeriodIds
             strPeriodIds &= PeriodId.ToString & ","
         Next
