@@ -561,8 +561,8 @@ Partial Public Class DataManagerSales
         Dim DateFrom As String, DateTo As String
 
 
-        DateFrom = New DateTime(Year, Month, 1).ToShortDateString
-        DateTo = New DateTime(Year, Month, DateTime.DaysInMonth(Year, Month)).ToShortDateString
+        DateFrom = New DateTime(Year, Month, 1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+        DateTo = New DateTime(Year, Month, DateTime.DaysInMonth(Year, Month)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         FormatToSQL(DateFrom)
         FormatToSQL(DateTo)
