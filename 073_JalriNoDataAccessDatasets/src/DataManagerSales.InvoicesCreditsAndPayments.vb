@@ -611,7 +611,7 @@ Partial Public Class DataManagerSales
 
 
         sQuery = "SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         sQuery += " AND CustomerId=" & CustomerId.ToString
         sQuery += " AND AccountType = 1 "
 
@@ -624,7 +624,7 @@ Partial Public Class DataManagerSales
         End Try
 
         sQuery = " SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         sQuery += " AND CustomerId=" & CustomerId.ToString
         sQuery += " AND PaymentType = 1 "
 
