@@ -653,7 +653,7 @@ Partial Public Class DataManagerSales
 
 
         sQuery = "SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         sQuery += " AND ISNULL(BillToId, CustomerId) = " & CustomerId.ToString
         sQuery += " AND AccountType = 1 "
 
@@ -666,7 +666,7 @@ Partial Public Class DataManagerSales
         End Try
 
         sQuery = " SELECT ISNULL(SUM(Amount),0) AS Amount FROM qryInvoicesAndPayments"
-        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToShortDateString & "'"
+        sQuery += " WHERE PaymentDate < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         sQuery += " AND ISNULL(BillToId, CustomerId) =" & CustomerId.ToString
         sQuery += " AND PaymentType = 1 "
 
