@@ -752,13 +752,13 @@ Partial Public Class DataManagerSales
                 sQuery += "(" & InvoiceTypeId.ToString & "," & Invoice.ToString & ",GetDate()," & sReferenceDate & "," & RefNumber
                 ' The default UserTransaction "NULL" is stored as a database NULL. A negative
                 ' DiscountTypeId leaves SubTypeId as SQL NULL.
-                sQuery += ",5,3," & DiscountAmount.ToString & "," & Comments & "," & sDiscountTypeId & ", " & If(UserTransaction = "NULL", "NULL", "'" & Replace(UserTransaction, "'", "''") & "'") & ")"
+                sQuery += ",5,3," & DiscountAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Comments & "," & sDiscountTypeId & ", " & If(UserTransaction = "NULL", "NULL", "'" & Replace(UserTransaction, "'", "''") & "'") & ")"
 
                 cmWFDB.CommandText = sQuery
                 cmWFDB.ExecuteNonQuery()
 
                 sQuery = "UPDATE tblInvoices SET "
-                sQuery += " TotalPaid=TotalPaid+" & DiscountAmount.ToString
+                sQuery += " TotalPaid=TotalPaid+" & DiscountAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sQuery += " WHERE InvoiceTypeId=" & InvoiceTypeId.ToString
                 sQuery += " AND Invoice=" & Invoice.ToString
                 cmWFDB.CommandText = sQuery
