@@ -705,7 +705,7 @@ Partial Public Class DataManagerSales
         Dim cmWFDB As New SqlCommand
         Dim tran As SqlTransaction
         Dim sDiscountTypeId As String = "NULL"
-        Dim sReferenceDate As String = ReferenceDate.ToString
+        Dim sReferenceDate As String = ReferenceDate.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         FormatToSQL(sReferenceDate)
         FormatToSQL(RefNumber)
         FormatToSQL(Comments)
