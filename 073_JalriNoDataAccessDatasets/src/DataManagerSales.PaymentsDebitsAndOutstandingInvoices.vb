@@ -426,8 +426,8 @@ Partial Public Class DataManagerSales
         If GetPending Then
             SqlStr &= " AND Balance > 0 "
         Else
-            SqlStr &= " AND (DueDate BETWEEN '" & DateFrom.ToShortDateString & " 00:00'"
-            SqlStr &= " AND '" & DateTo.ToShortDateString & " 23:59')"
+            SqlStr &= " AND (DueDate BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+            SqlStr &= " AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         End If
 
         SqlStr &= " ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
