@@ -71,7 +71,7 @@ Partial Public Class DataManagerSales
     Public Function GetTodayPayments(ByVal CompanyId As Integer) As DataTable
         Dim ReturnDataTable As System.Data.DataTable
         Dim SqlStr As String = ""
-        Dim DateFrom As String = DateTime.Today.ToShortDateString
+        Dim DateFrom As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         FormatToSQL(DateFrom)
         SqlStr = "SELECT OrderId, AccountNumber, PONumber, PaymentId, ReferenceNumber, Amount, PaymentType, AccountType, Invoice, Customer, Comments"
