@@ -486,7 +486,7 @@ Partial Public Class DataManagerSales
             End If
 
             SqlStr = "INSERT INTO tblInvoices (Invoice, InvoiceTypeId, PONumber, CustomerId, ShipToId, TotalAmount, DueDate, CreatedBy, Comments) VALUES "
-            SqlStr &= "(" & DebitId.ToString & ",1," & Reference & "," & CustomerId.ToString & "," & CustomerId.ToString & "," & Amount.ToString
+            SqlStr &= "(" & DebitId.ToString & ",1," & Reference & "," & CustomerId.ToString & "," & CustomerId.ToString & "," & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             SqlStr &= "," & DateCreated & "," & CreatedBy & "," & Comments & ")"
             SQLCmd.CommandText = SqlStr
             SQLCmd.ExecuteNonQuery()
