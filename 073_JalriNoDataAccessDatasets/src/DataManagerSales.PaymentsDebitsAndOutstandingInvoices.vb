@@ -509,7 +509,7 @@ Partial Public Class DataManagerSales
         Dim SQLConn As New SqlConnection(ConnectionString)
         Dim SQLCmd As New SqlCommand
         Dim SqlStr As String
-        Dim DateCreated As String = DateTime.Today.ToShortDateString
+        Dim DateCreated As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         If Reference.Trim.Length > 20 Then Reference = Reference.Substring(0, 20)
         FormatToSQL(Reference)
