@@ -527,7 +527,7 @@ Partial Public Class DataManagerSales
             SqlStr &= "CustomerId = " & CustomerId.ToString
             SqlStr &= ", ShipToId = " & CustomerId.ToString
             SqlStr &= ", PONumber = " & Reference
-            SqlStr &= ", TotalAmount = " & Amount.ToString
+            SqlStr &= ", TotalAmount = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             SqlStr &= ", DueDate = " & DateCreated
             SqlStr &= ", CreatedBy = " & CreatedBy
             SqlStr &= ", Comments = " & Comments
