@@ -76,7 +76,7 @@ Partial Public Class DataManagerSales
         FormatToSQL(DateFrom)
         SqlStr = "SELECT OrderId, AccountNumber, PONumber, PaymentId, ReferenceNumber, Amount, PaymentType, AccountType, Invoice, Customer, Comments"
         SqlStr &= " FROM qryInvoicesAndPayments"
-        SqlStr &= " WHERE CompanyId=" & CompanyId.ToString & " AND PaymentDate=" & DateFrom
+        SqlStr &= " WHERE CompanyId=" & CompanyId.ToString & " AND PaymentDate >= " & DateFrom & " AND PaymentDate < DATEADD(day, 1, " & DateFrom & ")"
         SqlStr &= " ORDER BY ReferenceNumber,Customer,PaymentId,Invoice ASC"
         ReturnDataTable = GetDataTable(SqlStr)
         Return ReturnDataTable
