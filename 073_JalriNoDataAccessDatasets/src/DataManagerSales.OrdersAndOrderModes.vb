@@ -244,9 +244,7 @@ Partial Public Class DataManagerSales
     Public Function GetOrdersList(ByVal CompanyId As Integer) As DataTable
         Dim SQL As String
         Dim dt As DataTable
-        ' The date is formatted with the current culture's short date pattern, and SQL Server
-        ' parses that string under its own language settings.
-        Dim Today As String = DateTime.Today.ToShortDateString
+        Dim Today As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         SQL = "SELECT OrderId, InvoiceId, CustomerId FROM tblOrders"
         SQL += " WHERE DueDate >= '" & Today & "'"
