@@ -23,7 +23,7 @@ Partial Public Class DataManagerSales
 
     ''' <summary>
     ''' The first SELECT handles orders by OrderId, and the second handles store orders by
-    ''' StoreOrderId. Both lists go through ToIdList, so each must hold at least one number.
+    ''' StoreOrderId. Both lists go through ToIdList, and an empty list matches no row.
     ''' </summary>
     Public Function GetInvoiceHeader(OrderIds As String, StoreOrderIds As String) As DataTable
 
@@ -40,7 +40,7 @@ Partial Public Class DataManagerSales
         sQuery += " tblOrders INNER JOIN "
         sQuery += " tblCarriers ON tblOrders.CarrierId = tblCarriers.CarrierId ON tblCustomers.CustomerId = tblOrders.CustomerId INNER JOIN "
         sQuery += " tblUsers ON tblCustomers.SalespersonId = tblUsers.UserId "
-        sQuery += " WHERE OrderId IN (" & ToIdList(OrderIds) & ")"
+        sQuery += " WHERE OrderId IN (" & If(ToIdList(OrderIds) = "", "NULL", ToIdList(OrderIds)) & ")"
         sQuery += " AND Invoice IS NOT NULL"
         ' Both listed values pass, so this only drops rows whose IsMultiStoreOrder is NULL or
         ' any other value.
@@ -60,7 +60,7 @@ Partial Public Class DataManagerSales
         sQuery += " (SELECT AccountNumber FROM tblCustomers WHERE CustomerId = StoreOrders.CustomerId) AS AccountNumber, "
         sQuery += " PONumber, CarrierId, Carrier, DueDate, SaleTypeId, TotalBoxes, TotalAmount "
         sQuery += " FROM qryStoreOrdersToInvoice AS StoreOrders "
-        sQuery += " WHERE StoreOrderId IN (" & ToIdList(StoreOrderIds) & ")"
+        sQuery += " WHERE StoreOrderId IN (" & If(ToIdList(StoreOrderIds) = "", "NULL", ToIdList(StoreOrderIds)) & ")"
         sQuery += " AND Invoice IS NOT NULL"
         ' This ORDER BY sorts the whole union, not only the second SELECT.
         sQuery += " ORDER BY OrderId"
