@@ -91,6 +91,11 @@ Public Class SalesCustomersPrintingTests
     End Sub
 
     <Fact>
+    Public Sub UpdateWeeklySaleOrdersWithNoPeriodsUpdatesNothing()
+        Call New DataManagerSales(ConnectionString).UpdateWeeklySaleOrders(1, New List(Of Integer), 0, New SqlClient.SqlCommand())
+    End Sub
+
+    <Fact>
     Public Sub ConvertStringToHexGivesEachPairOfDigitsAsOneByteInOrder()
         Assert.Equal(New Byte() {&HA, &H1B}, New DataManagerPrinting(ConnectionString).ConvertStringToHex("0A1B"))
     End Sub
