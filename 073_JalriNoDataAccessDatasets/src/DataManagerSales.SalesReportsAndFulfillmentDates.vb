@@ -365,9 +365,9 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                 Command.CommandText = "SELECT FulfillmentDate FROM tblOrders WHERE OrderId = " & OrderId.ToString
                 LastFulfillmentDate = DataManagerCommon.TryParse(Command.ExecuteScalar, TypeCode.DateTime, True)
 
-                Command.CommandText = " UPDATE tblOrders SET FulfillmentDate = " & FormatSQLString(FulfillmentDate.ToShortDateString() & " 00:00") _
+                Command.CommandText = " UPDATE tblOrders SET FulfillmentDate = " & FormatSQLString(FulfillmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") _
                     & " WHERE OrderId = " & OrderId.ToString() _
-                    & " AND  DueDate >= " & FormatSQLString(FulfillmentDate.ToShortDateString() & " 00:00")
+                    & " AND  DueDate >= " & FormatSQLString(FulfillmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00")
 
                 If Command.ExecuteNonQuery = 1 Then
                     Result += 1
