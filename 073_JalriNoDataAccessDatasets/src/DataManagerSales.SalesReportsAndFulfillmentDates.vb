@@ -434,8 +434,8 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
     Public Function GetTheLastNProductOrders(ByVal NumberOfOrders As Integer, ByVal RecipeId As Integer, ByVal CustomerIds As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
         Dim Result As DataTable
         Dim Query As String = " SELECT TOP " & NumberOfOrders.ToString() & "* "
-        Query &= " FROM qryOrderLines WHERE Price <> 0.0 AND DueDate >= '" & DateFrom.ToString() & "'"
-        Query &= " AND DueDate <= '" & DateTo.ToString() & "'"
+        Query &= " FROM qryOrderLines WHERE Price <> 0.0 AND DueDate >= '" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+        Query &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         Query &= " AND RecipeId = " & RecipeId.ToString
         If CustomerIds <> -1 Then
             Query &= " AND CustomerId IN  (" & CustomerIds.ToString() & ")"
