@@ -452,8 +452,8 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                                 " SUM(Pack) AS Packs, COUNT(*) AS Lines, MAX(Pack) AS maxPack, " &
                                 " MIN(pack) AS minPack, avgCostProduct = SUM(Price)/COUNT(*), " &
                                 " AVGCostP =(SUM(Amount)/SUM((CASE WHEN Boxes = 0 THEN 1 ELSE Boxes END)*(CASE WHEN Pack = 0 THEN 1 ELSE Pack END)))"
-        Query &= " FROM qryOrderLines WHERE Price <> 0.0 AND DueDate >= '" & DateFrom.ToString() & "'"
-        Query &= " AND DueDate <= '" & DateTo.ToString() & "'"
+        Query &= " FROM qryOrderLines WHERE Price <> 0.0 AND DueDate >= '" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+        Query &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         Query &= " AND RecipeId = " & RecipeId.ToString
         If CustomerIds <> -1 Then
             Query &= " AND CustomerId IN  (" & CustomerIds.ToString() & ")"
