@@ -165,7 +165,7 @@ Partial Public Class DataManagerSales
             " (<PeriodsCondition>) "
 
 
-        Dim strPeriodsCondition As String = GetPeriodsCondition(Period, Year)
+        Dim strPeriodsCondition As String = GetPeriodsCondition(Period, Year, CustomerGroupId)
         Dim dtbPeriodStoreWeeklySalesConsensus As DataTable = GetDataTable(strSQL.Replace("<PeriodsCondition>", strPeriodsCondition), 900)
         ' The calendar table names the year column Year, whereas the view uses YearSold.
         Dim dtbCustomerGroupsCalendar As DataTable = GetDataTable("SELECT * FROM tblCustomerGroupsCalendar WHERE (" & strPeriodsCondition.Replace("YearSold", "Year") & ") AND CustomerGroupId = " & CustomerGroupId.ToString())
@@ -427,7 +427,7 @@ Partial Public Class DataManagerSales
     ''' 2024 gives period 2 of 2024, period 1 of 2024, and the two highest PeriodWeek values of
     ''' period 13 in 2023.
     ''' </summary>
-    Private Function GetPeriodsCondition(ByVal InitialPeriod As Integer, ByVal Year As Integer) As String
+    Private Function GetPeriodsCondition(ByVal InitialPeriod As Integer, ByVal Year As Integer, ByVal CustomerGroupId As Integer) As String
         Dim sbrPeriodsCondition As String
         sbrPeriodsCondition = ""
 
@@ -448,8 +448,8 @@ Partial Public Class DataManagerSales
         ' The third condition is left open, and the PeriodWeek clause closes it. The two
         ' subqueries pick the last and second-to-last week of that period.
         sbrPeriodsCondition &= "(Period = " & InitialPeriod.ToString() & " AND YearSold = " & Year.ToString()
-        sbrPeriodsCondition &= " AND PeriodWeek IN((SELECT MAX(PeriodWeek) From tblCustomerGroupsCalendar WHERE (Period = " & InitialPeriod.ToString() & " AND Year = " & Year.ToString() & "))"
-        sbrPeriodsCondition &= ",(SELECT MAX(PeriodWeek)-1 From tblCustomerGroupsCalendar WHERE (Period = " & InitialPeriod.ToString() & " AND Year = " & Year.ToString() & ")))) "
+        sbrPeriodsCondition &= " AND PeriodWeek IN((SELECT MAX(PeriodWeek) From tblCustomerGroupsCalendar WHERE (Period = " & InitialPeriod.ToString() & " AND Year = " & Year.ToString() & " AND CustomerGroupId = " & CustomerGroupId.ToString() & "))"
+        sbrPeriodsCondition &= ",(SELECT MAX(PeriodWeek)-1 From tblCustomerGroupsCalendar WHERE (Period = " & InitialPeriod.ToString() & " AND Year = " & Year.ToString() & " AND CustomerGroupId = " & CustomerGroupId.ToString() & ")))) "
 
         Return sbrPeriodsCondition
     End Function
