@@ -42,6 +42,21 @@ Public Class SalesCustomersPrintingTests
     End Sub
 
     <Fact>
+    Public Sub GenerateTxtFileLeavesTheLayoutFileClosed()
+        Dim layout As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(layout, "<TextFile Type=""FixedWidth"" Delimiter="""" FileExtension=""txt""><Sections /></TextFile>")
+        Try
+            Dim manager As New DataManagerSales(ConnectionString)
+            manager.GenerateTxtFile("invoices", layout, New DataSet, 0)
+            Using exclusive As New FileStream(layout, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                Assert.True(exclusive.Length > 0)
+            End Using
+        Finally
+            File.Delete(layout)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GetCSFIPrebookOrderScriptLaysTheFieldsOutAtFixedWidths()
         Dim prebook As New DataManagerSales.CSFIPrebookOrder With {
             .CompanyCode = "JN  ", .FileType = DataManagerSales.FileType.P, .DateFile = New DateTime(2024, 1, 5, 9, 30, 0),
