@@ -56,7 +56,7 @@ Partial Public Class DataManagerProduction
         If DataSetLabel.Tables(0).Rows.Count > 0 And DataSetLabel.Tables(0).Columns.Contains("Boxes") Then
             Boxes = Integer.Parse(CStr(DataSetLabel.Tables(0).Rows(0)("Boxes")))
         Else
-            Return False
+            Return String.Empty
         End If
 
         Dim LabelQuantity As Integer
