@@ -414,6 +414,7 @@ Partial Public Class DataManagerProduction
         If drBox("WOEmployee") IsNot DBNull.Value Then
             ProductionGroup = CStr(drBox("WOEmployee"))
             ProductionEmployee = CStr(drBox("WOEmployee"))
+            boxLabeInfoWorkLine.WOEmployee = CStr(drBox("WOEmployee"))
 
         Else
             ProductionEmployee = CStr(drBox("ProductionGroup"))
