@@ -424,7 +424,7 @@ Partial Public Class DataManagerProduction
         ' The initials are the first letter of each space-separated word, so "Work Group Two"
         ' gives "WGT".
         If ProductionEmployee <> "" Then
-            Dim strArrayEmployee As String() = ProductionEmployee.Split(" "c)
+            Dim strArrayEmployee As String() = ProductionEmployee.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Dim StrWorkLine As String = Nothing
             For Each element As String In strArrayEmployee
                 StrWorkLine = StrWorkLine + element.Substring(0, 1)
