@@ -62,7 +62,7 @@ Partial Public Class DataManagerProduction
         Try
             LabelsQuantity = dtCompany.Rows(0)("Boxes")
         Catch
-            Return False
+            Return String.Empty
         End Try
 
         strSQL = "SELECT * FROM tblCompanies WHERE CompanyId = @CompanyId"
