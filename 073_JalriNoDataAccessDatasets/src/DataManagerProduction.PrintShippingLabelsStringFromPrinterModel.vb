@@ -618,7 +618,7 @@ Partial Public Class DataManagerProduction
                         StemsPerBunch = drWorkOrder("StemsPerBunch").ToString.Trim
                     End If
 
-                    Template = Template.Replace("<OrderBoxes>", Format(b.LineBoxes, "#0000"))
+                    Template = Template.Replace("<OrderBoxes>", Format(b.OrderBoxes, "#0000"))
                     Template = Template.Replace("<BoxCode>", b.BoxCode)
                     Template = Template.Replace("<Pack>", b.Pack.ToString)
                     Template = Template.Replace("<unitsPerBox>", drWorkOrder("unitsPerBox").ToString())
