@@ -692,14 +692,19 @@ Partial Public Class DataManagerProduction
                     b.IntegrationCodeContainer = dmHardGood.GetHardgoodIntegrationCode(CInt(drWorkOrder("RecipeId").ToString), DataManagerHardgoods.HardgoodTypes.Container)
                     Template = Template.Replace("<IntegrationCodeContainer>", b.IntegrationCodeContainer)
 
-                    ' drBox is still the last row left by the first loop, so the sub-lines
-                    ' belong to that box's LineId.
-                    Dim dtOrderSubLine = GetOrderLineSubLines(drBox("LineId"))
+                    ' Each box takes the sub-lines of its own LineId. They are read again only
+                    ' when the LineId changes from the box before.
+                    Dim dtOrderSubLine As DataTable = Nothing
+                    Dim subLinesLineId As Integer = -1
 
                     Dim counterSubLines = 1
                     For Each drBox In dtBoxes.Rows
                         BoxId = drBox("BoxId")
                         c1T = Template.Replace("<BoxId>", Format(BoxId, "#0000000000"))
+                        If CInt(drBox("LineId")) <> subLinesLineId Then
+                            subLinesLineId = CInt(drBox("LineId"))
+                            dtOrderSubLine = GetOrderLineSubLines(subLinesLineId)
+                        End If
 
                         If (dtOrderSubLine.Rows.Count > 0) Then
                             ' Boxes are matched to sub-lines by OrderSubLIneId. With no match,
