@@ -706,7 +706,7 @@ Partial Public Class DataManagerProduction
                             dtOrderSubLine = GetOrderLineSubLines(subLinesLineId)
                         End If
 
-                        If (dtOrderSubLine.Rows.Count > 0) Then
+                        If (dtOrderSubLine.Rows.Count > 0) AndAlso drBox("OrderSubLIneId") IsNot DBNull.Value Then
                             ' Boxes are matched to sub-lines by OrderSubLIneId. With no match,
                             ' or no sub-lines at all, the ship method and sub-line PO are
                             ' blank.
