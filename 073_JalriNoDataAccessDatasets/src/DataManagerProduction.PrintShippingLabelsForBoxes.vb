@@ -529,9 +529,9 @@ Partial Public Class DataManagerProduction
         WorkLine = WOEmployeeText
         If WOEmployeeText <> "" Then
             Dim arrWorkLine() As String
-            ' Builds initials from the words, so "GROUP NORTH" gives "GN". Two consecutive
-            ' spaces produce an empty word, and Substring throws.
-            arrWorkLine = WOEmployeeText.Split(" ")
+            ' Builds initials from the words, so "GROUP NORTH" gives "GN". Empty words from
+            ' repeated or trailing spaces are skipped.
+            arrWorkLine = WOEmployeeText.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             For Each strWorkLine As String In arrWorkLine
                 WOEmployeeInitial &= strWorkLine.Substring(0, 1)
             Next
