@@ -759,7 +759,7 @@ Partial Public Class DataManagerProduction
                 End If
             End If
 
-            If LabelName.Contains("<CodeBar>") Then
+            If LabelName.Contains("<CodeBar>") AndAlso oBoxLabels.UPC.UPCNumber <> "-" AndAlso oBoxLabels.UPC.UPCNumber <> "" Then
                 Dim CodeBarUpdated As String = ""
                 Dim CodeBarUPCAI As String = ""
                 If LabelId = 1 Then
@@ -799,6 +799,8 @@ Partial Public Class DataManagerProduction
                     CodeBarUpdated = GetNumberExtemsSC(gtinPrefix, oBoxLabels.UPC.UPCNumber, CheckSum, pullDateCodeBar, tmpOrderId)
                 End If
                 LabelName = LabelName.Replace("<CodeBar>", CodeBarUpdated)
+            Else
+                LabelName = LabelName.Replace("<CodeBar>", "")
             End If
 
 
