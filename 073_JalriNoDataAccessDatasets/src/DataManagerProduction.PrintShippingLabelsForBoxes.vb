@@ -861,9 +861,9 @@ Partial Public Class DataManagerProduction
                 ' LabelName itself is never changed inside this loop, so every box starts from
                 ' the same filled template. Box id 1234 becomes "0000001234".
                 LabelTemplate = LabelName.Replace("<BoxId>", Format(boxId, "#0000000000"))
-                If dtOrderSubLines.Rows.Count > 0 Then
-                    ' The filter is built from the box's sub-line id. A DBNull id produces an
-                    ' incomplete expression, and Select throws.
+                If dtOrderSubLines.Rows.Count > 0 AndAlso dr("OrderSubLIneId") IsNot DBNull.Value Then
+                    ' The filter is built from the box's sub-line id. A box without one gets
+                    ' blank values below.
                     shipMethodCodeRows = dtOrderSubLines.Select("OrderSubLIneId =" + dr("OrderSubLIneId").ToString)
                     If shipMethodCodeRows.Length <> 0 Then
                         oBoxLabels.ShipMethodCode = shipMethodCodeRows(0)("ShipMethodCode")
