@@ -517,9 +517,10 @@ Partial Public Class DataManagerProduction
         Dim WOEmployeeInitial As String
 
         ' After the For Each, dr still holds the last row of dtBoxes, so the work-order
-        ' employee comes from the last box only. An empty dtBoxes leaves dr as Nothing and
-        ' this line throws. When WOEmployee is DBNull, ProductionGroup must not be DBNull, or
+        ' employee comes from the last box only. An empty dtBoxes leaves dr as Nothing, and
+        ' nothing is printed. When WOEmployee is DBNull, ProductionGroup must not be DBNull, or
         ' the cast throws.
+        If dr Is Nothing Then Return False
         If dr("WOEmployee") IsNot DBNull.Value Then
             WOEmployee = CType(dr("WOEmployee"), String)
             WOEmployeeText = CType(dr("WOEmployee"), String)
