@@ -793,14 +793,16 @@ Partial Public Class DataManagerProduction
             End If
 
             ' CheckSumDigit is computed again here with the box code's GTIN extension digit
-            ' instead of "10". When the UPC is shorter than 11 characters it keeps the value
-            ' from the box loop, which is 0 if that loop never set it.
+            ' instead of "10". When the UPC is shorter than 11 characters it is -1, so the
+            ' whole UPC is padded instead.
             Dim GTINNumber As String = GetGTINExtensionDigit(Label.BoxCode)
 
             ' Prefix to Codebar with 7 chars(extension digit + GS1 Code )
             If Not Label.UPC.UPCNumber = "-" Or Not Label.UPC.UPCNumber = "" Then
                 If Not Label.UPC.UPCNumber.Length() < 11 Then
                     CheckSumDigit = CalculateChecksumDigitGTIN13(GTINNumber & Left(Label.UPC.UPCNumber.Trim, 11))
+                Else
+                    CheckSumDigit = -1
                 End If
             End If
 
