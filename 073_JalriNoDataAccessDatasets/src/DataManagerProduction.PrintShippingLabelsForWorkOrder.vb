@@ -916,7 +916,7 @@ Partial Public Class DataManagerProduction
                 orderLineScript = ShippingLabelTemplate.Replace("<BoxId>", Format(BoxId, "#0000000000"))
 
                 'load pipe from shippingLabels
-                If dtSubline.Rows.Count > 0 Then
+                If dtSubline.Rows.Count > 0 AndAlso drInventoryBox("OrderSubLIneId") IsNot DBNull.Value Then
                     ' A box with no matching sub-line gets a blank ship method and sub-line PO
                     ' number.
                     drSubLine = dtSubline.Select("OrderSubLIneId =" & drInventoryBox("OrderSubLIneId").ToString)
