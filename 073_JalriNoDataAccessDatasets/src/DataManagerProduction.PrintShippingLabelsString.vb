@@ -657,11 +657,13 @@ Partial Public Class DataManagerProduction
 
             ' The extension digit depends on the box code. The check digit is recomputed over
             ' the extension plus the first 11 UPC characters when the UPC has at least 11
-            ' characters; otherwise CheckSum keeps its earlier value.
+            ' characters; otherwise CheckSum is -1, so the whole UPC is padded instead.
             Dim GTINExtensionDigit As String = GetGTINExtensionDigit(boxLabeInfoWorkLine.BoxCode)
             If boxLabeInfoWorkLine.UPC.UPCNumber <> "-" Or boxLabeInfoWorkLine.UPC.UPCNumber <> "" Then
                 If Not (boxLabeInfoWorkLine.UPC.UPCNumber.Length < 11) Then 'If the UPC length is less than 11 the Gs1Barcode is not generated.
                     CheckSum = CalculateChecksumDigitGTIN13(GTINExtensionDigit & Left(boxLabeInfoWorkLine.UPC.UPCNumber.Trim, 11))
+                Else
+                    CheckSum = -1
                 End If
             End If
 
