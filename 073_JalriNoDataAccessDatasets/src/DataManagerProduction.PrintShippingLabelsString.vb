@@ -667,7 +667,7 @@ Partial Public Class DataManagerProduction
                 End If
             End If
 
-            If bartenderTemplate.Contains("<CodeBar>") Then
+            If bartenderTemplate.Contains("<CodeBar>") AndAlso boxLabeInfoWorkLine.UPC.UPCNumber <> "-" AndAlso boxLabeInfoWorkLine.UPC.UPCNumber <> "" Then
                 Dim strCodeBar As String = ""
                 Dim strTextPonumber As String = ""
                 Select Case PrinterModelId
@@ -705,6 +705,8 @@ Partial Public Class DataManagerProduction
                         strCodeBar = Me.GetNumberExtemsSC(GTINExtensionDigit, boxLabeInfoWorkLine.UPC.UPCNumber, CheckSum, dateFormated, strOrderId)
                 End Select
                 bartenderTemplate = bartenderTemplate.Replace("<CodeBar>", strCodeBar)
+            Else
+                bartenderTemplate = bartenderTemplate.Replace("<CodeBar>", "")
             End If
 
             If bartenderTemplate.Contains("<SimpleCodeBar>") Then
