@@ -779,7 +779,7 @@ Partial Public Class DataManagerProduction
                     Quantity = drBox("Sequence").ToString
                 End If
                 PrepowerLabel = PrepowerLabel.Replace("<Quantity>", Quantity)
-                If dtorderLineSubLines.Rows.Count > 0 Then
+                If dtorderLineSubLines.Rows.Count > 0 AndAlso drBox("OrderSubLIneId") IsNot DBNull.Value Then
                     ' The box's sub-line is matched by OrderSubLIneId. With no match, the ship
                     ' method and sub-line PO are empty.
                     drsubline = dtorderLineSubLines.Select("OrderSubLIneId =" & drBox("OrderSubLIneId").ToString())
