@@ -409,8 +409,9 @@ Partial Public Class DataManagerProduction
         Dim WorkLine As String
         Dim boxLabeInfoWorkLine As BoxLabeInfo
         ' drBox still refers to the last row of the loop above, so these values come from the
-        ' last box, and dtBoxes must have at least one row. When WOEmployee is null,
+        ' last box. An empty dtBoxes gives no labels. When WOEmployee is null,
         ' ProductionGroup is used instead.
+        If drBox Is Nothing Then Return String.Empty
         If drBox("WOEmployee") IsNot DBNull.Value Then
             ProductionGroup = CStr(drBox("WOEmployee"))
             ProductionEmployee = CStr(drBox("WOEmployee"))
