@@ -621,9 +621,6 @@ Partial Public Class DataManagerProduction
             boxInfo.IntegrationCodeContainer = dmHardgoods.GetHardgoodIntegrationCode(CInt(drWorkOrder("RecipeId").ToString()), DataManagerHardgoods.HardgoodTypes.Container)
             LabelTemplate = LabelTemplate.Replace("<IntegrationCodeContainer>", boxInfo.IntegrationCodeContainer)
 
-            ' The sub-lines are taken from the LineId of that last box row.
-            If drBox IsNot Nothing Then dtSubLines = GetOrderLineSubLines(CInt(drBox("LineId")))
-
             Dim drSubLines As DataRow()
             Dim CurrentLineId As Integer = -1
             Dim MaxDiffLabelPerRow As Integer
@@ -697,6 +694,8 @@ Partial Public Class DataManagerProduction
                     LabelIndex += 1
                 Else
                     StrScript = LabelTemplate.Replace("<BoxId>", Format(BoxId, "#0000000000"))
+                    ' The sub-lines are taken from this box's own LineId.
+                    dtSubLines = GetOrderLineSubLines(CInt(drBox("LineId")))
 
                     If dtSubLines.Rows.Count > 0 Then
                         ' A box without a matching sub-line prints blank ship method and sub-line
