@@ -697,7 +697,7 @@ Partial Public Class DataManagerProduction
                     ' The sub-lines are taken from this box's own LineId.
                     dtSubLines = GetOrderLineSubLines(CInt(drBox("LineId")))
 
-                    If dtSubLines.Rows.Count > 0 Then
+                    If dtSubLines.Rows.Count > 0 AndAlso Not IsDBNull(drBox("OrderSubLIneId")) Then
                         ' A box without a matching sub-line prints blank ship method and sub-line
                         ' PO values.
                         drSubLines = dtSubLines.Select("OrderSubLIneId =" & drBox("OrderSubLIneId").ToString())
