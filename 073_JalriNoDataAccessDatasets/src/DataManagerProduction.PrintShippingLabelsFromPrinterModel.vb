@@ -554,6 +554,8 @@ Partial Public Class DataManagerProduction
         Else
             boxInfo.OrderLineComments = ""
         End If
+        ' The work-order employee is taken from the last box row.
+        If drBox IsNot Nothing Then boxInfo.WOEmployee = drBox("WOEmployee").ToString()
 
         Dim resp As Boolean = False
 
