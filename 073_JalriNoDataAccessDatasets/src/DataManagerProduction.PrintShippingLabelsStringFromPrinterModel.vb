@@ -551,6 +551,7 @@ Partial Public Class DataManagerProduction
             Else
                 b.OrderLineComments = ""
             End If
+            b.WOEmployee = drLabelBox("WOEmployee").ToString
             Dim base64 As String
             ' When the template holds more than one label per row, its parts are separated by
             ' "<endoflabel>". Even values of c take the first part and odd values take the
