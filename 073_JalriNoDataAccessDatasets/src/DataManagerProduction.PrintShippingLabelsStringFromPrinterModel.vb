@@ -330,10 +330,9 @@ Partial Public Class DataManagerProduction
             c1T = c1T & "1X1100002550208l00020024" & vbCr
             c1T = c1T & "1X1100001830005l03930072" & vbCr
 
-            ' pull is cut to 11 characters in place. That shortened value stays for all later
-            ' boxes and is also what the template's <UPC> receives.
+            ' Only the barcode is cut to 11 characters; pull itself keeps the full UPC for the
+            ' template's <UPC>.
             If pull <> "-" And pull <> "" Then
-                pull = Left(pull, 11)
                 c1T = c1T & "1B2203501200019" & Left(pull, 11) & vbCr
                 c1T = c1T & "1911S000167000500370020" & Left(drWorkOrder("Name"), 28) & vbCr
             End If
