@@ -420,9 +420,11 @@ Partial Public Class DataManagerProduction
         c = 0
         Dim IsTemplateAdded As Boolean = False
         Dim lastDetailId = -1
+        Dim CustomerLabelTypeId As Integer = ShippingLabelTypeId
         For Each drLabelBox As DataRow In dtBoxes.Rows
-            ' A box of inventory type 1 switches the label type to the rotation type. The
-            ' change carries over to later boxes unless the comment check below sets it to -1.
+            ' A box of inventory type 1 switches the label type to the rotation type for that
+            ' box only. Every box starts again from the customer's type.
+            ShippingLabelTypeId = CustomerLabelTypeId
             If (Not drLabelBox("InventoryTypeId") Is DBNull.Value) Then
                 If (drLabelBox("InventoryTypeId") = 1) Then
                     If Not IsDBNull(RotationTypeId) Then
