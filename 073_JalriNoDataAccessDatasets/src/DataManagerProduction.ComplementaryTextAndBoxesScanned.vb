@@ -144,7 +144,7 @@ Partial Public Class DataManagerProduction
                     ' at once instead of building a label list.
                     Boxes = dtBox.Rows(0)("Boxes")
                 Catch
-                    Return False
+                    Return String.Empty
                 End Try
 
 
@@ -398,7 +398,7 @@ Partial Public Class DataManagerProduction
             Try
                 Boxes = dtBox.Rows(0)("Boxes")
             Catch
-                Return False
+                Return String.Empty
             End Try
 
 
