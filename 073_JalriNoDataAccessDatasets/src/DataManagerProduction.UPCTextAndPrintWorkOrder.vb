@@ -114,6 +114,13 @@ Partial Public Class DataManagerProduction
             Return Barcode
         Else
 
+            ' Hyphens inside the name, comment, price and pull date are held aside, so that
+            ' the layouts that remove their separator dashes keep them. They are restored at
+            ' the end.
+            UPCComments = UPCComments?.Replace("-"c, ChrW(3))
+            PullDate = PullDate?.Replace("-"c, ChrW(3))
+            RetailPrice = RetailPrice?.Replace("-"c, ChrW(3))
+            Name = Name?.Replace("-"c, ChrW(3))
             ' A UPCTypeId that matches none of the layouts leaves Barcode empty, and an empty
             ' string is returned.
             If UPCTypeId = EnumUPCType.Name_Price_Customer_Pulldate Then
@@ -152,10 +159,6 @@ Partial Public Class DataManagerProduction
                 Barcode = Barcode & "E"
             ElseIf UPCTypeId = EnumUPCType.Name_Slot_Price_Comment_Pulldate Then
 
-                UPCComments = Replace(UPCComments, "-", ChrW(1))
-                PullDate = Replace(PullDate, "-", ChrW(1))
-                RetailPrice = Replace(RetailPrice, "-", ChrW(1))
-                Name = Replace(Name, "-", ChrW(1))
                 Barcode = Chr(2) & "Kf0040"
                 Barcode = Barcode & Chr(2) & "L"
                 Barcode = Barcode & "D11" & vbCr
@@ -184,7 +187,6 @@ Partial Public Class DataManagerProduction
                 ' Dashes only separate the field-position digits for readability. Hyphens
                 ' inside the name, comment, price and pull date are held aside and restored.
                 Barcode = Barcode.Replace("-", "")
-                Barcode = Barcode.Replace(ChrW(1), "-"c)
             ElseIf UPCTypeId = EnumUPCType.Name_Slot_Price_Comment_CodeCompanyCode Then
 
                 Barcode = Chr(2) & "Kf0040"
@@ -489,6 +491,7 @@ Partial Public Class DataManagerProduction
                 Barcode = Barcode & "E"
                 Barcode = Barcode.Replace("-", "")
             End If
+            Barcode = Barcode?.Replace(ChrW(3), "-"c)
             Return Barcode
         End If
     End Function
