@@ -296,6 +296,10 @@ Partial Public Class DataManagerProduction
                 Barcode = Barcode & "<[Fs'0710:0330''10''00''B:B''0020:0028']>" & vbCr
 
                 'Left Data
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 Barcode = Barcode & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 Barcode = Barcode & "<[Ds'01''" & Name & "']>" & vbCr
                 Barcode = Barcode & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -315,7 +319,10 @@ Partial Public Class DataManagerProduction
                     Barcode = Barcode & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
 
+                ' Apostrophes in the name, price, comment and pull date are held aside and
+                ' restored after the delimiters are converted.
                 Barcode = Barcode.Replace("'", "ʺ")
+                Barcode = Barcode.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = EnumUPCType.Name_Grower_Comment_Pulldate_QuantityCases Then
 
                 Barcode = Chr(2) & "Kf0040"
