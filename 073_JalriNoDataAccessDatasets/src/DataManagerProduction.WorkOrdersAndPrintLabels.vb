@@ -355,7 +355,7 @@ Partial Public Class DataManagerProduction
                 ' Server parses them using its own date settings.
                 Query = Query & " DateAssigned = '" & Replace(StartDate, "'", "''") & "'"
                 Query = Query & " , DateFinished = '" & Replace(FinishDate, "'", "''") & "'"
-                Query = Query & " , Payment = " & Payment.ToString
+                Query = Query & " , Payment = " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Query = Query & " WHERE CompanyId = " & CompanyId.ToString
                 Query = Query & " AND WorkId = " & WorkId.ToString
 
@@ -367,7 +367,7 @@ Partial Public Class DataManagerProduction
                 Query = "UPDATE tblWorkOrders SET"
                 Query = Query & " DateAssigned = '" & Replace(StartDate, "'", "''") & "'"
                 Query = Query & " , DateFinished = '" & Replace(FinishDate, "'", "''") & "'"
-                Query = Query & " , Payment = " & Payment.ToString
+                Query = Query & " , Payment = " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Query = Query & " WHERE CompanyId = " & CompanyId.ToString
                 Query = Query & " AND WorkOrderId = " & WorkId.ToString
 
@@ -379,7 +379,7 @@ Partial Public Class DataManagerProduction
                 Query = "UPDATE tblProductionWork SET"
                 Query = Query & " DateAssigned = '" & Replace(StartDate, "'", "''") & "'"
                 Query = Query & " , DateFinished = '" & Replace(FinishDate, "'", "''") & "'"
-                Query = Query & " , Payment = " & Payment.ToString
+                Query = Query & " , Payment = " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Query = Query & " WHERE CompanyId = " & CompanyId.ToString
                 Query = Query & " AND WorkId = " & WorkId.ToString
 
@@ -390,7 +390,7 @@ Partial Public Class DataManagerProduction
                 Query = "UPDATE tblWorkOrders SET"
                 Query = Query & " DateAssigned = '" & Replace(StartDate, "'", "''") & "'"
                 Query = Query & " , DateFinished = '" & Replace(FinishDate, "'", "''") & "'"
-                Query = Query & " , Payment = " & Payment.ToString
+                Query = Query & " , Payment = " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Query = Query & " WHERE CompanyId = " & CompanyId.ToString
                 ' The work order is found through the pay row updated just above, so it receives
                 ' the same dates and payment as that one member row.
