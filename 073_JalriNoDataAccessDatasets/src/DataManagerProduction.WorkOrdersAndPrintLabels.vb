@@ -297,7 +297,7 @@ Partial Public Class DataManagerProduction
                     End If
                     Query = "INSERT INTO tblProductionWork (CompanyId, EmployeeId, Employee, DateAssigned, Payment, WorkGroupId, WorkGroup, WorkOrderId) VALUES "
                     Query = Query & "(" & CompanyId.ToString & "," & CStr(drGroup("EmployeeId"))
-                    Query = Query & ",'" & drGroup("Employee").ToString.Replace("'", "''") & "'," & DateAssigned & "," & CStr(drGroup("Salary"))
+                    Query = Query & ",'" & drGroup("Employee").ToString.Replace("'", "''") & "'," & DateAssigned & "," & System.Convert.ToString(drGroup("Salary"), System.Globalization.CultureInfo.InvariantCulture)
                     Query = Query & "," & EmployeeId.ToString & ",'" & CType(drGroup("Group"), String).Trim.Replace("'", "''") & "'"
                     Query = Query & "," & WorkOrderId.ToString
                     Query = Query & ")"
