@@ -72,15 +72,6 @@ Public Class ProductionShippingReportsTests
     End Sub
 
     <Fact>
-    Public Sub WorkTimeSavesReturnFalseWhenTheConnectionCannotOpen()
-        Dim production As New DataManagerProduction(ConnectionString & ";Connect Timeout=1")
-        Assert.False(production.UpdateEmployeesStartTime(1, {7}, {"SupportWork"}, {"2024-03-05 08:00"}))
-        Assert.False(production.PWOUpdateEmployeesFinishTime(1, {7}, {"SupportWork"}, {"2024-03-05 17:00"}))
-        Assert.False(production.DeleteEmployeesFromWorkGroup(3))
-        Assert.False(production.UpdateProductionWorkGroup(New DataTable))
-    End Sub
-
-    <Fact>
     Public Sub TransformServiceResultReadsTheFirstTableWhenDataHoldsSeveral()
         Dim general As New DataManagerGeneral(ConnectionString)
         Dim result As New ServiceResult With {
@@ -103,6 +94,12 @@ Public Class ProductionShippingReportsTests
         Assert.False(production.InsertChopAndDropLabor(1, DataManagerProducts.ProductTypes.Bouquet, 12, 1.5F))
         Assert.False(production.InsertWorkGroup(1, "Packing"))
         Assert.False(production.DeleteProductionWork(1, "7"))
+        Assert.False(production.UpdateEmployeesStartTime(1, {7}, {"SupportWork"}, {"2024-03-05 08:00"}))
+        Assert.False(production.PWOUpdateEmployeesFinishTime(1, {7}, {"SupportWork"}, {"2024-03-05 17:00"}))
+        Assert.False(production.DeleteEmployeesFromWorkGroup(3))
+        Assert.False(production.UpdateProductionWorkGroup(New DataTable))
+        Assert.False(production.UpdateProductionWork(1, 1, "01/05/2024 08:00", "01/05/2024 09:00", 1.5F, "SupportWork"))
+        Assert.False(production.DeleteWorkOrderBoxes(1, 1, 1, "1,2"))
     End Sub
 
 End Class
