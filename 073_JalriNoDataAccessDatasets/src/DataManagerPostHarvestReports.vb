@@ -42,10 +42,9 @@ Public Class DataManagerPostHarvestReports
         Dim SQLText As String = ""
 
         SQLText = "SELECT * FROM JalreRia.qryPoscosechaFlorSalidaDeInventarioRecepcion_Es "
-        ' CDate parses with the current culture and ToShortDateString formats again with it. SQL
-        ' Server then reads the literal under its own language and DATEFORMAT, so both must agree
-        ' on day/month order. The range is inclusive from DateFrom 00:00 to DateTo 23:59:00.
-        SQLText += "WHERE FechaHoraSalida BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        ' CDate parses with the current culture. The range is inclusive from DateFrom 00:00 to
+        ' DateTo 23:59:00.
+        SQLText += "WHERE FechaHoraSalida BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         Return (GetDataTable(SQLText))
     End Function
 
