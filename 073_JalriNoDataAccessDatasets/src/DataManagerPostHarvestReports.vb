@@ -60,7 +60,7 @@ Public Class DataManagerPostHarvestReports
         Dim SQLText As String = ""
 
         SQLText = " SELECT Variedad, Flor, Color, Bloque, FechaRecepcion, TotalTallos, SemanaRecepcion, TotalCajas,TipoEmpaque, Bodega FROM JalreRia.qryPoscosechaRecepcionFlores_Es "
-        SQLText += " WHERE FechaHoraRecepcion BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += " WHERE FechaHoraRecepcion BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         SQLText += " AND BoxType = 2 "
         Return (GetDataTable(SQLText, 300))
     End Function
