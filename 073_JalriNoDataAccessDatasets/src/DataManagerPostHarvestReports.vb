@@ -69,7 +69,7 @@ Public Class DataManagerPostHarvestReports
         Dim SQLText As String = ""
 
         SQLText = "SELECT * FROM JalreRia.QryPoscosechaClasificacionRendimiento "
-        SQLText += "WHERE Fecha BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += "WHERE Fecha BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         Return (GetDataTable(SQLText, 120))
     End Function
 
