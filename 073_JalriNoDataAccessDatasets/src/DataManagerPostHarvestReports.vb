@@ -85,7 +85,7 @@ Public Class DataManagerPostHarvestReports
         Dim SQLText As String = ""
 
         SQLText = "SELECT * FROM JalreRia.qryPoscosechaFlorNacional_Es "
-        SQLText += "WHERE Fecha BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += "WHERE Fecha BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         SQLText += "ORDER BY Fecha, Bloque, Variedad "
         Return (GetDataTable(SQLText))
     End Function
