@@ -116,7 +116,7 @@ Public Class DataManagerPostHarvestReports
         SQLText += "FROM qryPostHarvestReceptions "
         ' This is the stock on hand at the end of DateFrom: received by 23:59 that day and not out
         ' before 00:00 of the next day. AddDays(1) moves the second bound past midnight.
-        SQLText += "WHERE ReceptionDate <= '" & CDate(DateFrom).ToShortDateString & " 23:59' AND (DateOut is null or dateout >= '" & CDate(DateFrom).AddDays(1).ToShortDateString & " 00:00')"
+        SQLText += "WHERE ReceptionDate <= '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' AND (DateOut is null or dateout >= '" & CDate(DateFrom).AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00')"
         Return (GetDataTable(SQLText))
     End Function
 
