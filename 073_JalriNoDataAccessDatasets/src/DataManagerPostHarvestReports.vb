@@ -124,7 +124,7 @@ Public Class DataManagerPostHarvestReports
         Dim SQLText As String = ""
         ' Anulada is 'Si' whenever CanceladoPor holds a value.
         SQLText = "SELECT *, CASE WHEN CanceladoPor IS NULL THEN 'No' ELSE 'Si' END AS Anulada FROM [JalreRia].[qryPoscosechaOtrasSalidas] "
-        SQLText += "WHERE FechaHora BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += "WHERE FechaHora BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
 
         Return (GetDataTable(SQLText))
     End Function
