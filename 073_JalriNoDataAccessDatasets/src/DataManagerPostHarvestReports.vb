@@ -140,10 +140,10 @@ Public Class DataManagerPostHarvestReports
     Public Function GetConsolidatedBoncheo(ByVal DateFrom As String, ByRef DateTo As String) As DataTable
         Dim SQLText As String = ""
         SQLText = "SELECT * FROM [JalreRia].[qryPoscosechaBoncheo_Gen] "
-        SQLText += "WHERE FechaBonchado BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += "WHERE FechaBonchado BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         ' SELECT * under UNION ALL requires both views to expose the same number of columns in the
         ' same order with compatible types. A column added to only one view breaks this query.
-        SQLText += "UNION ALL SELECT * FROM qryPoscosechaBoncheo_CEP WHERE FechaBonchado BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' AND '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        SQLText += "UNION ALL SELECT * FROM qryPoscosechaBoncheo_CEP WHERE FechaBonchado BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         Return (GetDataTable(SQLText, 120))
     End Function
 
