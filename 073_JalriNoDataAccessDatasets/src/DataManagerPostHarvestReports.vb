@@ -221,13 +221,13 @@ Public Class DataManagerPostHarvestReports
         SQLText = "SELECT DISTINCT RTRIM(Grade) AS Grade FROM (SELECT DISTINCT ISNULL(tblClassificationFlowerGrades.Name, '-') AS Grade FROM tblProductionUnitsTrackingFlowers LEFT OUTER JOIN tblFlowerGrades AS tblClassificationFlowerGrades ON tblProductionUnitsTrackingFlowers.ClassificationFlowerGradeId = tblClassificationFlowerGrades.GradeId "
         ' FlowerTypeId must be a single integer here because it is compared with =.
         SQLText += "WHERE(tblProductionUnitsTrackingFlowers.IsPrimary = 1) AND (tblProductionUnitsTrackingFlowers.FlowerTypeId = " & SafeIdList(FlowerTypeId) & ") " _
-                & "AND tblProductionUnitsTrackingFlowers.DateCreated BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' " _
-                & "AND '" & CDate(DateTo).ToShortDateString & " 23:59'"
+                & "AND tblProductionUnitsTrackingFlowers.DateCreated BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " _
+                & "AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         SQLText += "GROUP BY tblClassificationFlowerGrades.Name UNION ALL "
 
         SQLText += "SELECT DISTINCT tblFlowerGrades.Name AS Grade FROM tblProductionUnitsTracking LEFT OUTER JOIN tblFlowerGrades ON tblProductionUnitsTracking.PrimaryFlowerGradeId = tblFlowerGrades.GradeId LEFT OUTER JOIN tblFlowerTypes ON tblProductionUnitsTracking.PrimaryFlowerTypeId = tblFlowerTypes.TypeId "
-        SQLText += "WHERE (tblProductionUnitsTracking.PrimaryFlowerColorId IS NULL) AND (tblProductionUnitsTracking.DateCreated BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' " _
-                & "AND '" & CDate(DateTo).ToShortDateString & " 23:59') AND (tblFlowerTypes.TypeId = " & SafeIdList(FlowerTypeId) & ")) AS qryGrades"
+        SQLText += "WHERE (tblProductionUnitsTracking.PrimaryFlowerColorId IS NULL) AND (tblProductionUnitsTracking.DateCreated BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " _
+                & "AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AND (tblFlowerTypes.TypeId = " & SafeIdList(FlowerTypeId) & ")) AS qryGrades"
 
         Return (GetDataTable(SQLText))
 
