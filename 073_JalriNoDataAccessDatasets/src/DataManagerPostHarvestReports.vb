@@ -288,8 +288,8 @@ Public Class DataManagerPostHarvestReports
                 & "dbo.tblFarmHarvestBlocks ON dbo.tblFarmHarvestReceptions.FarmHarvestBlockId = dbo.tblFarmHarvestBlocks.FarmHarvestBlockId " _
                 & " LEFT OUTER JOIN dbo.tblflowersInventory ON tblflowersInventory.POLineId =  tblFarmHarvestReceptions.FarmHarvestReceptionId " _
                 & " LEFT OUTER JOIN dbo.tblFlowerStorageZones ON tblFlowerStorageZones.ZoneId = tblflowersInventory.ZoneId " _
-                & "WHERE (tblFarmHarvestReceptions.ReceptionDate BETWEEN '" & CDate(DateFrom).ToShortDateString & " 00:00' " _
-                & "AND '" & CDate(DateTo).ToShortDateString & " 23:59') "
+                & "WHERE (tblFarmHarvestReceptions.ReceptionDate BETWEEN '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " _
+                & "AND '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
 
         'Filtros de Bodega
         If StorageZone <> "-1" Then
