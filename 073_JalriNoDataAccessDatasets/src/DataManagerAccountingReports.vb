@@ -26,8 +26,8 @@ Public Class DataManagerAccountingReports
         Dim Query As String = "  SELECT " & Columns
 
         Query &= " FROM qryAccountsPayablesAndPayments "
-        Query &= " WHERE PaymentDate >= '" & CDate(DateFrom).ToShortDateString & " 00:00' "
-        Query &= " AND PaymentDate <= '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        Query &= " WHERE PaymentDate >= '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+        Query &= " AND PaymentDate <= '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
 
         If Vendors <> "-1" Then
             Query &= "AND VendorId IN (" & Vendors & ") "
