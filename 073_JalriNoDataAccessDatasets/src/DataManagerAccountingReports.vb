@@ -57,8 +57,8 @@ Public Class DataManagerAccountingReports
         Dim Query As String = ""
         Query = "  SELECT " & Columns
         Query &= " FROM qryCSFIInvoiceAndPayments "
-        Query &= " WHERE " & DateType & " >= '" & CDate(DateFrom).ToShortDateString & " 00:00' "
-        Query &= " AND " & DateType & " <= '" & CDate(DateTo).ToShortDateString & " 23:59' "
+        Query &= " WHERE " & DateType & " >= '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+        Query &= " AND " & DateType & " <= '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
 
         If Customers <> "-1" Then
             Query &= " AND CustomerId IN (" & Customers & ") "
