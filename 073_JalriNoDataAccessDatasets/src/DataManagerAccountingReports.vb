@@ -216,8 +216,8 @@ Public Class DataManagerAccountingReports
             Query &= " AND VendorId IN (" & Vendors & ") "
         End If
 
-        Query &= " AND ( InvoiceDate BETWEEN '" & InvDateFrom.ToShortDateString & " 00:00' "
-        Query &= " AND '" & InvDateTo.ToShortDateString & " 23:59' )"
+        Query &= " AND ( InvoiceDate BETWEEN '" & InvDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+        Query &= " AND '" & InvDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' )"
 
         Query &= " ORDER BY BusinessType DESC, VendorId ASC, Invoice ASC "
 
