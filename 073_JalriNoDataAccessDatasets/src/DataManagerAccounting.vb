@@ -78,8 +78,8 @@ Partial Public Class DataManagerAccounting
         Query &= " ISNULL(SUM(OrderFullBoxesAmount),0) AS OrderFullBoxesAmount"
         Query &= " FROM qryShippingPickOrderLinesBoxesPickedAndZALRINOInvoiceLines WHERE "
         If InvoiceIds = "" Then
-            Query &= " InvDate >= '" & DateFrom.ToShortDateString & " 00:00' "
-            Query &= " AND InvDate <= '" & DateTo.ToShortDateString & " 23:59'"
+            Query &= " InvDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+            Query &= " AND InvDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
             If Customers <> "-1" Then
                 Query &= " AND CustomerAccount IN (" & Customers & ")"
             End If
