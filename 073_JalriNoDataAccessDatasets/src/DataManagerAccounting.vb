@@ -128,8 +128,8 @@ Partial Public Class DataManagerAccounting
     Public Function GetZALRINOInvoicesByCustomerAccount(ByVal CustomerAccount As String, DateFrom As Date, DateTo As Date) As DataTable
         Dim Query As String = " SELECT CustomerAccount, InvoiceId, InvDate, SUM(TotalInvAmount) AS Amount, " &
                               " SUM(FullBoxes) AS FullBoxes " &
-                              " FROM tblInvoicedPOLines WHERE InvDate >= '" & DateFrom.ToShortDateString & " 00:00' " &
-                              " AND InvDate <= '" & DateTo.ToShortDateString & " 23:59'"
+                              " FROM tblInvoicedPOLines WHERE InvDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " &
+                              " AND InvDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         If Not String.IsNullOrEmpty(CustomerAccount) Then Query &= " AND CustomerAccount LIKE '" & Replace(CustomerAccount, "'", "''") & "' "
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
                  " ORDER BY CustomerAccount, InvoiceId, InvDate ASC"
