@@ -141,8 +141,8 @@ Partial Public Class DataManagerAccounting
     Public Function GetZALRINOInvoices(ByVal CustomerAccounts As String, ByVal InvoiceId As Integer, DateFrom As Date, DateTo As Date) As DataTable
         Dim Query As String = " SELECT CustomerAccount, InvoiceId, InvDate, SUM(TotalInvAmount) AS Amount, " &
                               " SUM(FullBoxes) AS FullBoxes " &
-                              " FROM tblInvoicedPOLines WHERE InvDate >= '" & DateFrom.ToShortDateString & " 00:00' " &
-                              " AND InvDate <= '" & DateTo.ToShortDateString & " 23:59'"
+                              " FROM tblInvoicedPOLines WHERE InvDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " &
+                              " AND InvDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         If InvoiceId <> -1 Then Query &= " AND InvoiceId = " & InvoiceId.ToString
         If Not String.IsNullOrEmpty(CustomerAccounts) Then Query &= " AND CustomerAccount IN (" & CustomerAccounts & ") "
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
