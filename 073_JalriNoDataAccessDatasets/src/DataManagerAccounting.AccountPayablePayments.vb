@@ -504,10 +504,10 @@ Partial Public Class DataManagerAccounting
         Dim Retorno As DataTable
         Dim strSQL As String = ""
 
-        strSQL = " SELECT BusinessType, VendorId, Vendor, DateReceived, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, '" & DateTo & " 23:59') AS Age "
+        strSQL = " SELECT BusinessType, VendorId, Vendor, DateReceived, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AS Age "
         strSQL &= " FROM qryAccountPayables "
 
-        strSQL &= " WHERE DateReceived <= '" & DateTo.ToShortDateString & " 23:59' "
+        strSQL &= " WHERE DateReceived <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         strSQL &= " AND Balance > 0 "
 
         If Not VendorIds Is Nothing AndAlso VendorIds.Count > 0 Then
