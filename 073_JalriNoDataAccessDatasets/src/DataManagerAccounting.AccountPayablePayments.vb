@@ -543,10 +543,10 @@ Partial Public Class DataManagerAccounting
         Dim strSQL As String = ""
 
         strSQL = " SELECT " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, "
-        strSQL &= " SUM(AmountToPay) AS AmountToPay, SUM(TotalPaid) AS TotalPaid, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, '" & DateTo.ToShortDateString & " 23:59') AS Age "
+        strSQL &= " SUM(AmountToPay) AS AmountToPay, SUM(TotalPaid) AS TotalPaid, SUM(Balance) AS Balance, DATEDIFF(Day, DateReceived, '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AS Age "
         strSQL &= " FROM qryAccountPayables "
 
-        strSQL &= " WHERE DateReceived <= '" & DateTo.ToShortDateString & " 23:59' "
+        strSQL &= " WHERE DateReceived <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         strSQL &= " AND Balance > 0 "
 
         If Not VendorIds Is Nothing AndAlso VendorIds.Count > 0 Then
@@ -563,7 +563,7 @@ Partial Public Class DataManagerAccounting
             strSQL &= " AND POType = " & FormatSQLString(POType)
         End If
 
-        strSQL &= " GROUP BY " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, DATEDIFF(Day, DateReceived, '" & DateTo.ToShortDateString & " 23:59') "
+        strSQL &= " GROUP BY " & Columns & ", DateReceived, VendorId, Vendor, BusinessType, DATEDIFF(Day, DateReceived, '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
 
         If Not String.IsNullOrEmpty(SortBy) Then strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
