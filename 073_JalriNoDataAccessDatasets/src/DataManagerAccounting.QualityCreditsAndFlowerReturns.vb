@@ -11,7 +11,7 @@ Partial Public Class DataManagerAccounting
         command.Connection = connection
         command.CommandText = _
         "SELECT ISNULL(SUM(qryBulkQualityCredits.Bunches*qryBulkQualityCredits.FlowerCost),0) AS Cost FROM qryBulkQualityCredits RIGHT OUTER JOIN qryFlowersDumped ON qryFlowersDumped.POLineId = qryBulkQualityCredits.POLineId " & _
-        "LEFT OUTER JOIN qryGroupsAndCustomers ON qryBulkQualityCredits.CustomerId = qryGroupsAndCustomers.CustomerId WHERE qryBulkQualityCredits.DateCreated BETWEEN @DateFrom + ' 00:00' AND @DateTo + ' 23:59' AND qryGroupsAndCustomers.GroupId" & _
+        "LEFT OUTER JOIN qryGroupsAndCustomers ON qryBulkQualityCredits.CustomerId = qryGroupsAndCustomers.CustomerId WHERE qryBulkQualityCredits.DateCreated BETWEEN @DateFrom + ' 00:00' AND @DateTo + ' 23:59:59.997' AND qryGroupsAndCustomers.GroupId" & _
         IIf(CustomerGroupId = -2, " IS NULL", " = " & CustomerGroupId.ToString) & _
         " AND qryFlowersDumped.Name = @Name" & _
         " GROUP BY qryGroupsAndCustomers.GroupId, qryFlowersDumped.Name "
