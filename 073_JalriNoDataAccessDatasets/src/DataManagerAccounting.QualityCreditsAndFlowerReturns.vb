@@ -56,7 +56,7 @@ Partial Public Class DataManagerAccounting
         command.Connection = connection
         command.CommandText = _
         " SELECT ISNULL(SUM(Bunches*FlowerCost),0) AS Cost FROM qryProductQualityCredits RIGHT OUTER JOIN tblProductOrderLines " & _
-        " ON qryProductQualityCredits.POLineId = tblProductOrderLines.POLineId LEFT OUTER JOIN qryGroupsAndCustomers ON qryProductQualityCredits.CustomerId = qryGroupsAndCustomers.CustomerId WHERE qryProductQualityCredits.DateCreated BETWEEN @DateFrom + ' 00:00' AND @DateTo + ' 23:59' AND " & _
+        " ON qryProductQualityCredits.POLineId = tblProductOrderLines.POLineId LEFT OUTER JOIN qryGroupsAndCustomers ON qryProductQualityCredits.CustomerId = qryGroupsAndCustomers.CustomerId WHERE qryProductQualityCredits.DateCreated BETWEEN @DateFrom + ' 00:00' AND @DateTo + ' 23:59:59.997' AND " & _
         "tblProductOrderLines.RecipeId = " & RecipeId.ToString & " AND qryGroupsAndCustomers.GroupId" & _
         IIf(CustomerGroupId = -2, " IS NULL", " = " & CustomerGroupId.ToString) & _
         " GROUP BY ProductName,tblProductOrderLines.RecipeId,qryGroupsAndCustomers.GroupId"
