@@ -672,7 +672,7 @@ Partial Public Class DataManagerAccounting
         CreatedBy = DataManagerGeneral.FormatSQLString(CreatedBy)
         Comments = DataManagerGeneral.FormatSQLString(Comments)
 
-        DueDateString = Format(DueDate, "MM/dd/yyyy") & " 00:00"
+        DueDateString = DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00"
         DueDateString = DataManagerGeneral.FormatSQLString(DueDateString)
 
         Amount = Math.Round(Amount, 2)
