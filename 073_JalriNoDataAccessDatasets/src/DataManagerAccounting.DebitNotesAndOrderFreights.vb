@@ -135,7 +135,7 @@ Partial Public Class DataManagerAccounting
 		Reference = DataManagerGeneral.FormatSQLString(Reference)
 		CreatedBy = DataManagerGeneral.FormatSQLString(CreatedBy)
 		Comments = DataManagerGeneral.FormatSQLString(Comments)
-		vDate = Format(DueDate, "MM/dd/yyyy") & " 00:00"
+		vDate = DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00"
 		vDate = DataManagerGeneral.FormatSQLString(vDate)
 		Amount = Math.Round(Amount, 2)
 		Try
