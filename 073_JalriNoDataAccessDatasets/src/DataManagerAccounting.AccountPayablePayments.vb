@@ -174,7 +174,7 @@ Partial Public Class DataManagerAccounting
         strSQL &= " VALUES ( "
         strSQL &= AccountPayableId.ToString & ","
         strSQL &= DataManagerGeneral.FormatSQLString(ReferenceNumber) & ","
-        strSQL &= Amount.ToString & ","
+        strSQL &= Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         strSQL &= PaymentType.ToString & ","
         strSQL &= IIf(SubTypeId <> -1, SubTypeId.ToString, "NULL") & ","
         strSQL &= "GETDATE(),"
@@ -192,7 +192,7 @@ Partial Public Class DataManagerAccounting
             Comm.ExecuteNonQuery()
 
             strSQL = " UPDATE tblAccountsPayables SET "
-            strSQL &= " TotalPaid = " & GetAccountPayableTotalPaid(AccountPayableId).ToString
+            strSQL &= " TotalPaid = " & GetAccountPayableTotalPaid(AccountPayableId).ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= " WHERE AccountPayableId = " & AccountPayableId.ToString
 
             Comm.CommandText = strSQL
