@@ -234,7 +234,7 @@ Partial Public Class DataManagerAccounting
 
             For Each J In lstAccountPayablesId
                 strSQL = " UPDATE tblAccountsPayables SET "
-                strSQL &= " TotalPaid = " & Me.GetAccountPayableTotalPaid(J).ToString
+                strSQL &= " TotalPaid = " & Me.GetAccountPayableTotalPaid(J).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE AccountPayableId = " & J.ToString
                 Comm.CommandText = strSQL
                 Comm.ExecuteNonQuery()
