@@ -683,7 +683,7 @@ Partial Public Class DataManagerAccounting
             Comm.CommandType = CommandType.Text
 
             strSQL = "INSERT INTO tblAccountsPayables (AccountPayableId, POType, VendorId, Reference, DueDate, DateReceived, DateClosed, InvoiceDate, AmountToPay, CreatedBy, DateCreated, Comments) VALUES "
-            strSQL &= "(" & CreditId.ToString & ",3," & VendorId.ToString & "," & Reference & "," & DueDateString & "," & DueDateString & "," & DueDateString & "," & DueDateString & "," & Amount.ToString & "," & CreatedBy & ", GETDATE()," & Comments & ")"
+            strSQL &= "(" & CreditId.ToString & ",3," & VendorId.ToString & "," & Reference & "," & DueDateString & "," & DueDateString & "," & DueDateString & "," & DueDateString & "," & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & CreatedBy & ", GETDATE()," & Comments & ")"
 
             Comm.CommandText = strSQL
             Comm.ExecuteNonQuery()
