@@ -39,7 +39,7 @@ Partial Public Class DataManagerAccounting
 			str_SQL = "UPDATE tblAccountsPayables SET "
 			str_SQL &= " VendorId = " & VendorId.ToString
 			str_SQL &= ", Reference = " & Reference
-			str_SQL &= ", AmountToPay = " & Amount.ToString
+			str_SQL &= ", AmountToPay = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			str_SQL &= ", DueDate = " & vDate
 			str_SQL &= ", DateReceived = " & vDate
 			str_SQL &= ", DateClosed = " & vDate
