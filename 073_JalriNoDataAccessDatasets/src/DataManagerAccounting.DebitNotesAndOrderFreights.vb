@@ -98,7 +98,7 @@ Partial Public Class DataManagerAccounting
 
 			str_SQL = "INSERT INTO tblAccountsPayables (AccountPayableId, POType, POId, VendorId, Invoice, Reference, DueDate, DateReceived, 
 						AmountToPay, CreatedBy, DateCreated, DateClosed, Comments) VALUES "
-			str_SQL &= "(" & intDebitNoteId.ToString & ",4," & OrderId.ToString & "," & VendorId.ToString & "," & Invoice & "," & Reference & "," & vDate & "," & vDate & "," & Amount.ToString & "," & CreatedBy & ", GETDATE(),'" & DateClosed.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Comments & ")"
+			str_SQL &= "(" & intDebitNoteId.ToString & ",4," & OrderId.ToString & "," & VendorId.ToString & "," & Invoice & "," & Reference & "," & vDate & "," & vDate & "," & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & CreatedBy & ", GETDATE(),'" & DateClosed.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Comments & ")"
 
 			dcm_SQL.CommandText = str_SQL
 			dcm_SQL.ExecuteNonQuery()
