@@ -146,7 +146,7 @@ Partial Public Class DataManagerAccounting
 			str_SQL &= " VendorId = " & VendorId.ToString
 			str_SQL &= ", Invoice = " & Invoice
 			str_SQL &= ", Reference = " & Reference
-			str_SQL &= ", AmountToPay = " & Amount.ToString
+			str_SQL &= ", AmountToPay = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			str_SQL &= ", DueDate = " & vDate
 			str_SQL &= ", DateReceived = " & vDate
 			str_SQL &= ", ModifiedBy = " & CreatedBy
