@@ -277,7 +277,7 @@ Partial Public Class DataManagerAccounting
             Command.CommandType = CommandType.Text
 
             Query = "SELECT ISNULL(PaymentId, -1) FROM tblInvoicesAndPayments WHERE Invoice = " & Invoice.ToString
-            Query = Query & " AND InvoiceTypeId = 0 AND ReferenceNumber = " & ReferenceNumber & " AND Amount = " & Amount.ToString
+            Query = Query & " AND InvoiceTypeId = 0 AND ReferenceNumber = " & ReferenceNumber & " AND Amount = " & Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Query = Query & "  AND AccountType = " & AccountType
             Command.CommandText = Query
             Dim Result As Object = Command.ExecuteScalar()
