@@ -356,13 +356,13 @@ Partial Public Class DataManagerAccounting
                 If PaymentAmount > 0 Then
                     Query = "INSERT INTO tblInvoicesAndPayments (InvoiceTypeId, Invoice, PaymentDate, ReferenceDate, ReferenceNumber, PaymentType, AccountType, Amount, Comments, SubTypeId) VALUES "
                     Query = Query & "(" & CStr(CreditType) & " ," & Invoice.ToString & ",GETDATE(), GETDATE()," & RefNumber
-                    Query = Query & "," & CInt(PaymentMethods.Check).ToString & "," & CInt(AccountType.Credit).ToString & "," & PaymentAmount.ToString & "," & Comments & "," & SubTypeId & ")"
+                    Query = Query & "," & CInt(PaymentMethods.Check).ToString & "," & CInt(AccountType.Credit).ToString & "," & PaymentAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Comments & "," & SubTypeId & ")"
                     'Get the Id for the Check
                     Command.CommandText = Query & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
                     PaymentId = Command.ExecuteScalar
 
                     Query = "UPDATE tblInvoices SET "
-                    Query = Query & " TotalPaid = TotalPaid + " & PaymentAmount.ToString
+                    Query = Query & " TotalPaid = TotalPaid + " & PaymentAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Query += " WHERE InvoiceTypeId = 0 "
                     Query = Query & " AND Invoice= " & Invoice.ToString
                     Command.CommandText = Query
