@@ -112,9 +112,9 @@ Partial Public Class DataManagerProducts
                 strSQL &= ",0"
             End If
 
-            strSQL &= "," & Length.ToString
-            strSQL &= "," & Width.ToString
-            strSQL &= "," & Height.ToString
+            strSQL &= "," & Length.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL &= "," & Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL &= "," & Height.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             ' Weight is stored as quoted text, and an empty string becomes NULL.
             If Weight <> "" Then
@@ -127,7 +127,7 @@ Partial Public Class DataManagerProducts
 
             ' Zero or a negative FullEQ is stored as NULL.
             If FullEQ > 0 Then
-                strSQL &= "," & FullEQ.ToString
+                strSQL &= "," & FullEQ.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Else
                 strSQL &= ",NULL"
             End If
@@ -160,7 +160,7 @@ Partial Public Class DataManagerProducts
 
             ' A Handling of 0 is stored as NULL, so zero cannot be kept as a real value.
             If Handling <> 0 Then
-                strSQL &= ",'" + Handling.ToString() + "'"
+                strSQL &= ",'" + Handling.ToString(System.Globalization.CultureInfo.InvariantCulture) + "'"
             Else
                 strSQL &= ",NULL"
             End If
@@ -181,11 +181,11 @@ Partial Public Class DataManagerProducts
 
                 If (Row.Item("Type") = "Cardboard") Then
                     strSQL = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                    strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Cardboard'," & CStr(Row.Item("Id")) & "," & CStr(Row.Item("Quantity")) + ")"
+                    strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Cardboard'," & CStr(Row.Item("Id")) & "," & System.Convert.ToString(Row.Item("Quantity"), System.Globalization.CultureInfo.InvariantCulture) + ")"
 
                 Else
                     strSQL = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                    strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Other'," & CStr(Row.Item("Id")) & "," & CStr(Row.Item("Quantity")) + ")"
+                    strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Other'," & CStr(Row.Item("Id")) & "," & System.Convert.ToString(Row.Item("Quantity"), System.Globalization.CultureInfo.InvariantCulture) + ")"
                 End If
 
                 Command.CommandText = strSQL
