@@ -279,9 +279,9 @@ Partial Public Class DataManagerProducts
                     strSQL &= " [Bulk] = 0,"
                 End If
 
-                strSQL &= " Length = " & Length.ToString & ","
-                strSQL &= " Width = " & Width.ToString & ","
-                strSQL &= " Height = " & Height.ToString & ","
+                strSQL &= " Length = " & Length.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                strSQL &= " Width = " & Width.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+                strSQL &= " Height = " & Height.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
 
                 If Weight <> "" Then
                     strSQL &= " Weight = " & FormatSQLString(Weight) & ","
@@ -299,7 +299,7 @@ Partial Public Class DataManagerProducts
 
 
                 If FullEQ > 0 Then
-                    strSQL &= " FullEquivalent = " & FullEQ.ToString & ","
+                    strSQL &= " FullEquivalent = " & FullEQ.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                 Else
                     strSQL &= " FullEquivalent = NULL, "
                 End If
@@ -345,11 +345,11 @@ Partial Public Class DataManagerProducts
 
                     If (Row.Item("Type") = "Cardboard") Then
                         strSQL = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                        strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Cardboard'," & CStr(Row.Item("Id")) & "," & CStr(Row.Item("Quantity")) + ")"
+                        strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Cardboard'," & CStr(Row.Item("Id")) & "," & System.Convert.ToString(Row.Item("Quantity"), System.Globalization.CultureInfo.InvariantCulture) + ")"
 
                     Else
                         strSQL = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                        strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Other'," & CStr(Row.Item("Id")) & "," & CStr(Row.Item("Quantity")) + ")"
+                        strSQL &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "','Other'," & CStr(Row.Item("Id")) & "," & System.Convert.ToString(Row.Item("Quantity"), System.Globalization.CultureInfo.InvariantCulture) + ")"
                     End If
 
                     Command.CommandText = strSQL
