@@ -620,13 +620,13 @@ Partial Public Class DataManagerProducts
 
         Catch ex As Exception
 
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Return False
 
         Finally
 
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
 
