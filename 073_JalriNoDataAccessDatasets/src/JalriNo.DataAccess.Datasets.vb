@@ -499,7 +499,7 @@ Partial Public Class DataManagerProducts
             If Pack > 0 Then
                 Sql = "INSERT INTO tblBouquetPacks (CompanyId, BoxCode, ProductId, Stems, Pack) VALUES "
                 Sql &= "(" & CompanyId.ToString & ",'" + Replace(BoxCode, "'", "''") + "'," & ProductId.ToString
-                Sql &= "," & Stems.ToString & "," & Pack.ToString & ")"
+                Sql &= "," & Stems.ToString & "," & Pack.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 Command.CommandText = Sql
                 Command.ExecuteNonQuery()
             End If
