@@ -611,7 +611,7 @@ Partial Public Class DataManagerProducts
             If Pack > 0 Then
                 Sql = "INSERT INTO tblBulkAndConsumerPacks (CompanyId, ProductId, BoxCode, TypeId, GradeId, Pack) VALUES "
                 Sql &= "(" & CompanyId.ToString & "," & CInt(ProductId).ToString & ",'" + Replace(BoxCode, "'", "''") + "'," & FlowerId.ToString
-                Sql &= "," & GradeId.ToString & "," & Pack.ToString & ")"
+                Sql &= "," & GradeId.ToString & "," & Pack.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 Command.CommandText = Sql
                 Command.ExecuteNonQuery()
             End If
