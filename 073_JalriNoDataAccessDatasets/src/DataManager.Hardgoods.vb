@@ -159,13 +159,13 @@ Public Class DataManagerHardgoods
         sql = "INSERT INTO tblSleeves (CompanyId, SleeveId, Name, VendorId, Thickness,VendorCode"
         sql &= ", CategoryId, PatternId, ShapeId, Cost, Bottom, Length, [Top], IntegrationCode) VALUES "
         sql &= "(" & CompanyId.ToString() & "," & id.ToString & ",'" & name.ToString().Replace("'", "`") & "'," & vendor.ToString
-        sql &= "," & thickness.ToString
+        sql &= "," & thickness.ToString(System.Globalization.CultureInfo.InvariantCulture)
         If vendorCode = "" Then
             sql &= ",NULL"
         Else
             sql &= ",'" & EscapeSqlText(vendorCode) & "'"
         End If
-        sql &= "," & category.ToString & "," & pattern.ToString & "," & shape.ToString & "," & cost.ToString & "," & bottom.ToString & "," & length.ToString & "," & top.ToString & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
+        sql &= "," & category.ToString & "," & pattern.ToString & "," & shape.ToString & "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & bottom.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & length.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & top.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
 
         Dim dbConnection As New SqlConnection(ConnectionString)
         Dim dbCommand As New SqlCommand
