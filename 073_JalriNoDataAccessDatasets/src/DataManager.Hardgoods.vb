@@ -318,7 +318,7 @@ Public Class DataManagerHardgoods
                 where &= "AND VendorId = " & vendor.ToString()
             End If
             If thickness > -1 Then
-                where &= "AND Thickness = " & thickness.ToString()
+                where &= "AND Thickness = " & thickness.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If category > -1 Then
                 where &= "AND CategoryId = " & category.ToString()
@@ -330,13 +330,13 @@ Public Class DataManagerHardgoods
                 where &= "AND ShapeId = " & shape.ToString()
             End If
             If bottom > -1 Then
-                where &= "AND Bottom = " & bottom.ToString()
+                where &= "AND Bottom = " & bottom.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If length > -1 Then
-                where &= "AND Length = " & length.ToString()
+                where &= "AND Length = " & length.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If top > -1 Then
-                where &= "AND [Top] = " & top.ToString()
+                where &= "AND [Top] = " & top.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If where <> "" Then
                 where = Mid(where, 5, Len(where))
