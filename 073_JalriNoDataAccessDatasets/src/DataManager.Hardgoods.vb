@@ -452,8 +452,8 @@ Public Class DataManagerHardgoods
             sql &= ",'" & description.Replace("'", "`") & "'"
         End If
         sql &= "," & category.ToString & "," & material.ToString
-        sql &= "," & cost.ToString & "," & diameter.ToString
-        sql &= "," & height.ToString & "," & width.ToString & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
+        sql &= "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & diameter.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sql &= "," & height.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & width.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
 
         Dim dbConnection As New SqlConnection(ConnectionString)
         Dim dbCommand As New SqlCommand
