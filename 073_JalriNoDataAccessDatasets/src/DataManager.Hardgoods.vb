@@ -607,13 +607,13 @@ Public Class DataManagerHardgoods
                 where &= "AND MaterialId = " & material.ToString()
             End If
             If diameter > -1 Then
-                where &= "AND Diameter = " & diameter.ToString()
+                where &= "AND Diameter = " & diameter.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If height > -1 Then
-                where &= "AND Height = " & height.ToString()
+                where &= "AND Height = " & height.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If width > -1 Then
-                where &= "AND Width = " & width.ToString()
+                where &= "AND Width = " & width.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
 
             If where <> "" Then
