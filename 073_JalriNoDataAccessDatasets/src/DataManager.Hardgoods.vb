@@ -691,8 +691,8 @@ Public Class DataManagerHardgoods
         sql = "INSERT INTO tblCardboards (CompanyId, CardboardId, Name, VendorId"
         sql &= ", CategoryId, Cost, Width, Length, Height, VendorCode, Description, IntegrationCode) VALUES "
         sql &= "(" & CompanyId.ToString() & "," & id.ToString & ",'" & name.Replace("'", "`") & "'," & vendor.ToString
-        sql &= "," & category.ToString & "," & cost.ToString & ","
-        sql &= width.ToString & "," & length.ToString & "," & height.ToString
+        sql &= "," & category.ToString & "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+        sql &= width.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & length.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & height.ToString(System.Globalization.CultureInfo.InvariantCulture)
         If vendorCode = "" Then
             sql &= ",NULL"
         Else
