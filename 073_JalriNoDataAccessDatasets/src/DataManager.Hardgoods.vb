@@ -793,13 +793,13 @@ Public Class DataManagerHardgoods
             where &= "AND CategoryId = " & category.ToString()
         End If
         If length > -1 Then
-            where &= "AND Length = " & length.ToString()
+            where &= "AND Length = " & length.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
         If width > -1 Then
-            where &= "AND Width = " & width.ToString()
+            where &= "AND Width = " & width.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
         If height > -1 Then
-            where &= "AND Height = " & height.ToString()
+            where &= "AND Height = " & height.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         If where <> "" Then
