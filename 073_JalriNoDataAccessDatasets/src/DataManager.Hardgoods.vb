@@ -868,7 +868,7 @@ Public Class DataManagerHardgoods
         Else
             sql &= ",'" & description.Replace("'", "`") & "'"
         End If
-        sql &= "," & cost.ToString & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
+        sql &= "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
 
         dbConnection = New SqlConnection(ConnectionString)
         dbCommand = New SqlCommand
