@@ -907,7 +907,7 @@ Public Class DataManagerHardgoods
         sql &= " VendorId = " & vendor.ToString() & ","
         sql &= " VendorCode = '" & EscapeSqlText(vendorCode.ToString) & "',"
         sql &= " TypeId = " & type.ToString() & ","
-        sql &= " Cost = " & cost.ToString() & ","
+        sql &= " Cost = " & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sql &= " IntegrationCode = '" & EscapeSqlText(integrationCode.ToString()) & "',"
         sql &= " [DateModified] = GETDATE(),"
         sql &= " Description = "
