@@ -1050,7 +1050,7 @@ Public Class DataManagerHardgoods
         Else
             sql &= ",'" & description.Replace("'", "`") & "'"
         End If
-        sql &= "," & cost.ToString & "," & length.ToString & ",'" & EscapeSqlText(IntegrationCode.ToString()) & "')"
+        sql &= "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & length.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & EscapeSqlText(IntegrationCode.ToString()) & "')"
 
         Dim dbConnection As New SqlConnection(ConnectionString)
         Dim dbCommand As New SqlCommand
