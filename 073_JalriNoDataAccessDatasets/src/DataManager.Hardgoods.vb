@@ -1193,7 +1193,7 @@ Public Class DataManagerHardgoods
                 where &= "AND VendorId = " & vendor.ToString()
             End If
             If length > -1 Then
-                where &= "AND Length = " & length.ToString()
+                where &= "AND Length = " & length.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
 
             If where <> "" Then
