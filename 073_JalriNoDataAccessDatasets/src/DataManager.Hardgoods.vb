@@ -1276,7 +1276,7 @@ Public Class DataManagerHardgoods
         Else
             sql &= ",'" & description.Replace("'", "`") & "'"
         End If
-        sql &= "," & cost.ToString & "," & length.ToString & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
+        sql &= "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & length.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & EscapeSqlText(integrationCode.ToString) & "')"
 
         Dim dbConnection As New SqlConnection(ConnectionString)
         Dim dbCommand As New SqlCommand
