@@ -1419,7 +1419,7 @@ Public Class DataManagerHardgoods
                 where &= "AND VendorId = " & vendor.ToString()
             End If
             If length > -1 Then
-                where &= "AND Length = " & length.ToString()
+                where &= "AND Length = " & length.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
 
             If where <> "" Then
