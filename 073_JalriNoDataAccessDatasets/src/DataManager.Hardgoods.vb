@@ -1841,7 +1841,7 @@ Public Class DataManagerHardgoods
             dbCommand.CommandText = sql
             dbCommand.ExecuteNonQuery()
             sql = "INSERT INTO tblHardgoodLabor (CompanyId, TypeId, Labor) VALUES "
-            sql &= "(" & CompanyId.ToString() & "," & hardgoodId.ToString & "," & cost.ToString & ")"
+            sql &= "(" & CompanyId.ToString() & "," & hardgoodId.ToString & "," & cost.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
             dbCommand.CommandText = sql
             dbCommand.ExecuteNonQuery()
             dbTransaction.Commit()
