@@ -1997,7 +1997,7 @@ Public Class DataManagerHardgoods
             dbCommand.CommandText = sql
             dbCommand.ExecuteNonQuery()
             sql = "INSERT INTO tblArrangementLabor (CompanyId, CategoryId, Stems, Labor) VALUES "
-            sql &= "(" & CompanyId.ToString() & "," & CategoryId.ToString & "," & Stems.ToString & "," & Labor.ToString & ")"
+            sql &= "(" & CompanyId.ToString() & "," & CategoryId.ToString & "," & Stems.ToString & "," & Labor.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
             dbCommand.CommandText = sql
             dbCommand.ExecuteNonQuery()
             dbTransaction.Commit()
