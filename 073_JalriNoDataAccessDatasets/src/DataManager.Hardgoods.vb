@@ -1813,7 +1813,7 @@ Public Class DataManagerHardgoods
             Finally
                 dbConnection.Close()
                 dbCommand.Dispose()
-                dbDataAdapter.Dispose()
+                dbDataAdapter?.Dispose()
                 dbConnection.Dispose()
             End Try
         End If
