@@ -191,7 +191,7 @@ Partial Public Class DataManagerVendorManagement
         Sql &= " SELECT LineId, RecipeId, IsCombo, Pack, UPC, UPCBox " &
                 " INTO #SaleOrderLines " &
                 " FROM tblOrderLines INNER JOIN tblOrders ON tblOrderLines.OrderId = tblOrders.OrderId INNER JOIN tblCustomers ON tblCustomers.CustomerId = tblOrders.CustomerId " &
-                " WHERE tblOrders.DueDate >='" & Format(dr.Item("DateFrom"), "MM/dd/yyyy") & " 00:00' AND tblOrders.DueDate<='" & Format(dr.Item("DateTo"), "MM/dd/yyyy") & " 23:59'" &
+                " WHERE tblOrders.DueDate >='" & CDate(dr.Item("DateFrom")).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND tblOrders.DueDate<='" & CDate(dr.Item("DateTo")).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'" &
                 " AND tblCustomers.CustomerGroupId = " & CustomerGroupId.tostring()
 
         ' Recipe, combo flag and pack are taken from the most recent order line (highest LineId)
