@@ -352,8 +352,8 @@ Partial Public Class DataManagerVendorManagement
                 " tblCustomerGroupProductCategoryItems ON " &
                 " tblVendorManagementGroupStoreDailySales.BuyerItemCode = tblCustomerGroupProductCategoryItems.BuyerItemCode " &
                 " WHERE tblCustomers.CustomerGroupId = " & CustomerGroupId.ToString() &
-                " AND tblVendorManagementGroupStoreDailySales.DateSold >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " &
-                " tblVendorManagementGroupStoreDailySales.DateSold <= '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' " &
+                " AND tblVendorManagementGroupStoreDailySales.DateSold >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND " &
+                " tblVendorManagementGroupStoreDailySales.DateSold <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' " &
                 IIf(DistrictIds <> "-1", " AND tblDistricts.DistrictId IN(" & ToNumericList(DistrictIds) & ")", "") &
                 IIf(CustomerIds <> "-1", " AND tblCustomers.CustomerId IN(" & ToNumericList(CustomerIds) & ")", "") &
                 IIf(ProductCategoryIds <> "-1", " AND tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId IN(" & ToNumericList(ProductCategoryIds) & ")", "") &
