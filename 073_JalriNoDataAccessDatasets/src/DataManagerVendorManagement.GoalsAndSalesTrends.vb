@@ -102,8 +102,8 @@ Partial Public Class DataManagerVendorManagement
                 Command.CommandText = "SELECT SUM(QuantitySold) FROM tblVendorManagementUPCStoreDailySales WHERE " & _
                     " StoreId = " & CustomerId.ToString & _
                     " AND  BuyerItemCode = @Slot AND DateSold >='" & _
-                    Format(CurrentCustomerGroupWeek("DateFrom"), "MM/dd/yyyy") & " 00:00'" & _
-                    " AND  DateSold <='" & Format(CurrentDate, "MM/dd/yyyy") & " 23:59'"
+                    CDate(CurrentCustomerGroupWeek("DateFrom")).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" & _
+                    " AND  DateSold <='" & CurrentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
                 Result = DataManagerCommon.TryParse(Command.ExecuteScalar, TypeCode.Int32, False)
             ElseIf CurrentCustomerGroupWeek("PeriodId") > CustomerGroupLastPeriod("PeriodId") Then
                 ' The requested period is already over, so its full span from DateFrom to
@@ -111,8 +111,8 @@ Partial Public Class DataManagerVendorManagement
                 Command.CommandText = "SELECT SUM(QuantitySold) FROM tblVendorManagementUPCStoreDailySales WHERE " & _
                     " StoreId = " & CustomerId.ToString & _
                     " AND  BuyerItemCode = @Slot AND DateSold >='" & _
-                    Format(CustomerGroupLastPeriod("DateFrom"), "MM/dd/yyyy") & " 00:00'" & _
-                    " AND  DateSold <='" & Format(CustomerGroupLastPeriod("DateTo"), "MM/dd/yyyy") & " 23:59'"
+                    CDate(CustomerGroupLastPeriod("DateFrom")).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" & _
+                    " AND  DateSold <='" & CDate(CustomerGroupLastPeriod("DateTo")).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
                 Result = DataManagerCommon.TryParse(Command.ExecuteScalar, TypeCode.Int32, False)
             Else
                 ' Either the requested period has not been reached yet, or it is current but
