@@ -102,4 +102,13 @@ Public Class ProductionShippingReportsTests
         Assert.False(production.DeleteWorkOrderBoxes(1, 1, 1, "1,2"))
     End Sub
 
+    ' The box pack saves promise False on any failure, also when the server cannot be reached.
+    <Fact>
+    Public Sub BoxPackSavesGiveFalseWhenTheDatabaseCannotBeOpened()
+        Dim products As New DataManagerProducts(ConnectionString & ";Connect Timeout=1")
+        Assert.False(products.SetBouquetPack(1, 1, 12, "QB", 2.5F))
+        Assert.False(products.SetBulkPack(1, 3, 2, "QB", 2.5F))
+        Assert.False(products.SetConsumerPack(1, 3, 2, "QB", 2.5F))
+    End Sub
+
 End Class
