@@ -151,7 +151,9 @@ Partial Public Class DataManagerSales
                 strStatusesQuery = strStatusesQuery.Replace(" AND ( OR", " AND (")
             End If
 
-            strCommand &= strStatusesQuery
+            If strStatusesQuery <> " AND ( )" Then
+                strCommand &= strStatusesQuery
+            End If
         End If
 
         If Not String.IsNullOrEmpty(Tags.Trim) Then
