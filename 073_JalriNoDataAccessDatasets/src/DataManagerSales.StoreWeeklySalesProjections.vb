@@ -539,7 +539,7 @@ Partial Public Class DataManagerSales
                             drwConsensus("Period").ToString() & "," & _
                             drwConsensus("PeriodWeek").ToString() & "," & _
                             IIf(Not IsDBNull(drwConsensus("Units")), drwConsensus("Units").ToString(), "NULL") & "," & _
-                            IIf(Not IsDBNull(drwConsensus("Price")), drwConsensus("Price").ToString(), "NULL") & "," & _
+                            IIf(Not IsDBNull(drwConsensus("Price")), System.Convert.ToString(drwConsensus("Price"), System.Globalization.CultureInfo.InvariantCulture), "NULL") & "," & _
                             intSequenceNumber.ToString() & "," & _
                             DataManagerCommon.FormatSQLString(UserFullName) & ")"
 
@@ -553,7 +553,7 @@ Partial Public Class DataManagerSales
                 Else
                     objCommand.CommandText = "UPDATE tblCustomerGroupStoreWeeklySalesConsensus SET " & _
                                              " Units = " & IIf(Not IsDBNull(drwConsensus("Units")), drwConsensus("Units").ToString(), "NULL") & "," & _
-                                             " Price = " & IIf(Not IsDBNull(drwConsensus("Price")), drwConsensus("Price").ToString(), "NULL") & _
+                                             " Price = " & IIf(Not IsDBNull(drwConsensus("Price")), System.Convert.ToString(drwConsensus("Price"), System.Globalization.CultureInfo.InvariantCulture), "NULL") & _
                                              " WHERE CustomerGroupStoreWeeklySalesConsensusId = " & intCustomerGroupStoreWeeklySalesConsensusId.ToString()
 
                     objCommand.ExecuteNonQuery()
@@ -579,7 +579,7 @@ Partial Public Class DataManagerSales
                                             " SequenceNumber, DateCreated, CreatedBy) " & _
                     " VALUES (" & intCustomerGroupStoreWeeklySalesConsensusId.ToString() & "," & _
                     IIf(Not IsDBNull(drwConsensus("Units")), drwConsensus("Units").ToString(), "NULL") & "," & _
-                    IIf(Not IsDBNull(drwConsensus("Price")), drwConsensus("Price").ToString(), "NULL") & "," & _
+                    IIf(Not IsDBNull(drwConsensus("Price")), System.Convert.ToString(drwConsensus("Price"), System.Globalization.CultureInfo.InvariantCulture), "NULL") & "," & _
                     intSequenceNumber.ToString() & "," & _
                     "GETDATE()," & _
                     DataManagerCommon.FormatSQLString(UserFullName) & ")"
