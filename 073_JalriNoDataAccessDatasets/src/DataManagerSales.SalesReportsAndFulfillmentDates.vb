@@ -86,28 +86,28 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
             Query &= " AND GroupId IN (" & CustomerGroupId.ToString & ")"
         End If
         If Customers <> "-1" Then
-            Query &= " AND CustomerId IN (" & Customers & ")"
+            Query &= " AND CustomerId IN (" & IdList(Customers) & ")"
         End If
         If FinalCustomerSubGroupId <> -1 Then
             Query &= " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupId.ToString() & ")"
         End If
         If FinalCustomer <> "-1" Then
-            Query &= " AND FinalCustomerId IN (" & FinalCustomer & ")"
+            Query &= " AND FinalCustomerId IN (" & IdList(FinalCustomer) & ")"
         End If
         If SalesPeople <> "-1" Then
-            Query &= " AND (SalesPersonId IN (" & SalesPeople & ")"
-            Query &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesPeople & ")))"
+            Query &= " AND (SalesPersonId IN (" & IdList(SalesPeople) & ")"
+            Query &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & IdList(SalesPeople) & ")))"
         End If
-        Query &= " AND " & DateColumn & " >= '" & DueDateFrom & "'"
-        Query &= " AND " & DateColumn & "  <= '" & DueDateTo & "'"
+        Query &= " AND " & SalesSqlIdentifiers(DateColumn) & " >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        Query &= " AND " & SalesSqlIdentifiers(DateColumn) & "  <= '" & Replace(DueDateTo, "'", "''") & "'"
         If SaleTypeId >= 0 Then
             Query &= " AND SaleTypeId = " & SaleTypeId.ToString()
         End If
         If ProductTypes <> "-1" Then
-            Query &= " AND ProductId IN (" & ProductTypes & ")"
+            Query &= " AND ProductId IN (" & IdList(ProductTypes) & ")"
         End If
         Query &= " GROUP BY " & Columns
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(Query)
     End Function
