@@ -126,22 +126,22 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         Query &= ", SUM(CAST((Boxes * Freight) AS DECIMAL(28,2))) AS Freight, SUM(CAST((Boxes * Pack * Price) AS DECIMAL(28,2))) AS Amount"
         Query &= " FROM qrySalesLines WHERE CompanyId = " & CompanyId.ToString
         If Customers <> "-1" Then
-            Query &= " AND CustomerId IN (" & Customers & ")"
+            Query &= " AND CustomerId IN (" & IdList(Customers) & ")"
         End If
         If SalesPeople <> "-1" Then
-            Query &= " AND (SalesPersonId IN (" & SalesPeople & ")"
-            Query &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesPeople & ")))"
+            Query &= " AND (SalesPersonId IN (" & IdList(SalesPeople) & ")"
+            Query &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & IdList(SalesPeople) & ")))"
         End If
-        Query &= " AND DueDate >= '" & DueDateFrom & "'"
-        Query &= " AND DueDate <= '" & DueDateTo & "'"
+        Query &= " AND DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        Query &= " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
         If SaleTypeId >= 0 Then
             Query &= " AND SaleTypeId = " & SaleTypeId.ToString()
         End If
         If ProductTypes <> "-1" Then
-            Query &= " AND ProductId IN (" & ProductTypes & ")"
+            Query &= " AND ProductId IN (" & IdList(ProductTypes) & ")"
         End If
         Query &= " GROUP BY " & Columns
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(Query)
     End Function
