@@ -159,26 +159,26 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         Query = "SELECT " & Columns
         Query &= ",SUM(GoalUnits) AS GoalUnits, SUM(Pack * StoreBoxes) AS Bunches, SUM(StoreBoxes) AS StoreBoxes, SUM(CAST(StoreBoxes AS MONEY) * CAST(Pack AS MONEY) * Price) AS Amount"
         Query &= "  FROM qryMultiStoreSalesLines    WHERE CompanyId = " & CompanyId.ToString
-        Query &= " AND qryMultiStoreSalesLines.DueDate >= '" & DueDateFrom & " 00:00'"
-        Query &= " AND qryMultiStoreSalesLines.DueDate <= '" & DueDateTo & " 23:59'"
+        Query &= " AND qryMultiStoreSalesLines.DueDate >= '" & Replace(DueDateFrom, "'", "''") & " 00:00'"
+        Query &= " AND qryMultiStoreSalesLines.DueDate <= '" & Replace(DueDateTo, "'", "''") & " 23:59'"
 
         If SaleTypeId >= 0 Then
             Query &= " AND SaleTypeId = " & SaleTypeId.ToString()
         End If
         If SalesPeople <> "-1" Then
-            Query &= " AND SalesPersonId IN (" & SalesPeople & ")"
+            Query &= " AND SalesPersonId IN (" & IdList(SalesPeople) & ")"
         End If
         If Stores <> "-1" Then
-            Query &= " AND qryMultiStoreSalesLines.CustomerId IN (" & Stores & ")"
+            Query &= " AND qryMultiStoreSalesLines.CustomerId IN (" & IdList(Stores) & ")"
         End If
         If Customers <> "-1" Then
-            Query &= " AND qryMultiStoreSalesLines.OrderCustomerId IN (" & Customers & ")"
+            Query &= " AND qryMultiStoreSalesLines.OrderCustomerId IN (" & IdList(Customers) & ")"
         End If
         If ProductTypes <> "-1" Then
-            Query &= " AND ProductId IN (" & ProductTypes & ")"
+            Query &= " AND ProductId IN (" & IdList(ProductTypes) & ")"
         End If
         Query &= " GROUP BY " & ColumnsGroup
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= OrderByClause(SortBy, SortMode)
 
         GetMultiStoreOrdersReport = GetDataTable(Query, 360)
     End Function
