@@ -230,14 +230,14 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         End If
 
         If Customers <> "-1" Then
-            Query &= " AND qryStoreOrderReturns.StoreId IN (" & Customers & ") "
+            Query &= " AND qryStoreOrderReturns.StoreId IN (" & IdList(Customers) & ") "
         End If
 
         If Products <> "-1" Then
-            Query &= " AND qryStoreOrderReturns.ProductId IN(" & Products & ")"
+            Query &= " AND qryStoreOrderReturns.ProductId IN(" & IdList(Products) & ")"
         End If
         If Districts <> "-1" Then
-            Query &= " AND tblDistricts.DistrictId IN(" & Districts & ")"
+            Query &= " AND tblDistricts.DistrictId IN(" & IdList(Districts) & ")"
         End If
         If ReturnsStatus <> -1 Then
             If (ReturnsStatus = 0) Then
@@ -252,7 +252,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         End If
 
         If Merchandisers <> "-1" Then
-            Query &= " AND tblMerchandisers.MerchandiserId IN(" & Merchandisers & ")"
+            Query &= " AND tblMerchandisers.MerchandiserId IN(" & IdList(Merchandisers) & ")"
         End If
 
         If GroupByColumns <> "" Then
@@ -265,7 +265,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         End If
 
         If SortBy <> "" Then
-            Query &= " ORDER BY " & SortBy & " " & SortMode
+            Query &= OrderByClause(SortBy, SortMode)
         End If
 
         Return GetDataTable(Query)
