@@ -295,18 +295,18 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
             Query &= " AND CustomerGroupId = " & CustomerGroupId.ToString()
         End If
         If Not DistrictIds.Contains("-1") Then
-            Query &= " AND DistrictId IN( " & DistrictIds & ") "
+            Query &= " AND DistrictId IN( " & IdList(DistrictIds) & ") "
         End If
 
         If Not StoreIds.Contains("-1") Then
-            Query &= " AND CustomerId IN( " & StoreIds & ") "
+            Query &= " AND CustomerId IN( " & IdList(StoreIds) & ") "
         End If
 
         If GroupByColumns.Length > 0 Then
             Query &= "GROUP BY " & GroupByColumns
         End If
 
-        Query &= " ORDER BY " & SortBy & " " & SortMode & " "
+        Query &= OrderByClause(SortBy, SortMode) & " "
 
         Return GetDataTable(Query)
 
