@@ -282,7 +282,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                                            ByVal StoreIds As String,
                                            SearchText As String, ByVal SortBy As String, ByVal SortMode As String)
         Dim Query As String = " SELECT " & Columns & " SUM(Units) AS Units " & " FROM qryFloralRequestReport "
-        Query &= " WHERE DeliveryDate BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' "
+        Query &= " WHERE DeliveryDate BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         Dim RequestNumber As Object
 
         If Not String.IsNullOrEmpty(SearchText) Then
