@@ -65,13 +65,13 @@ Partial Public Class DataManagerAccounting
         ' quality credits
         ' product quality credits
         SQLQuery = "SELECT DISTINCT QualityCreditId FROM qryProductQualityCredits" & _
-                    " WHERE DateCreated BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59'"
+                    " WHERE DateCreated >= '" & DateFrom & " 00:00' AND DateCreated < DATEADD(day, 1, '" & DateTo & " 00:00')"
 
         Dim tblProductQualityCreditIds As DataTable = GetDataTable(SQLQuery)
 
         'bulk quality credits
         SQLQuery = "SELECT DISTINCT QualityCreditId FROM qryBulkQualityCredits" & _
-                     " WHERE DateCreated BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59'"
+                     " WHERE DateCreated >= '" & DateFrom & " 00:00' AND DateCreated < DATEADD(day, 1, '" & DateTo & " 00:00')"
 
         Dim tblBulkQualityCreditIds As DataTable = GetDataTable(SQLQuery)
 
