@@ -298,8 +298,8 @@ Partial Public Class DataManagerSalesReports
            Sql = "SELECT " & Columns.Replace("Balance", "TotalAmount - TotalPaid as Balance")
            Sql &= ", SUM(Amount) AS Amount"
            Sql &= " FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate >= '" & CDate(PaymentDateFrom).ToShortDateString & " 00:00'"
-           Sql &= " AND PaymentDate <= '" & CDate(PaymentDateTo).ToShortDateString & " 23:59'"
+           Sql &= " WHERE PaymentDate >= '" & CDate(PaymentDateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+           Sql &= " AND PaymentDate <= '" & CDate(PaymentDateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & ShipToIds & ")"
            If AccountTypes <> "-1" Then Sql &= " AND AccountType IN (" & AccountTypes & ")"
