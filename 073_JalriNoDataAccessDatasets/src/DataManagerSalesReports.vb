@@ -319,8 +319,8 @@ Partial Public Class DataManagerSalesReports
            Columns = Columns.Replace("Orden", "ISNULL(StoreOrderId,orderId) AS Orden")
            Sql = "SELECT " & Columns
            Sql &= " FROM qryInvoiceLines"
-           Sql &= " WHERE DueDate >= '" & CDate(DateFrom).ToShortDateString & " 00:00'"
-           Sql &= " AND DueDate <= '" & CDate(DateTo).ToShortDateString & " 23:59'"
+           Sql &= " WHERE DueDate >= '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+           Sql &= " AND DueDate <= '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & ShipToIds & ")"
            Columns = Columns.Replace("ISNULL ((SELECT name FROM qryCustomers WHERE CustomerId=qryInvoiceLines.BillToId),'-') AS BillName", "BillToId")
