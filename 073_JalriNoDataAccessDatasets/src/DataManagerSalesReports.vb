@@ -341,8 +341,8 @@ Partial Public Class DataManagerSalesReports
            Sql += " Select " & Columns
            Sql += " FROM qryCreditAndDebitAdjustments "
            Sql += " WHERE 1=1 "
-           Sql &= " AND ClaimDate >= '" & CDate(ClaimDateFrom).ToShortDateString & " 00:00'"
-           Sql &= " AND ClaimDate <= '" & CDate(ClaimDateTo).ToShortDateString & " 23:59'"
+           Sql &= " AND ClaimDate >= '" & CDate(ClaimDateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+           Sql &= " AND ClaimDate <= '" & CDate(ClaimDateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
            Sql &= IIf(CustomerGroup = "-1", "", " AND CustomerGroupId = " & CustomerGroup.ToString & "")
            Sql &= IIf(Customers = "-1", "", " AND CustomerId IN (" & Customers.ToString & ")")
            If String.IsNullOrEmpty(Bill) Then
