@@ -514,8 +514,8 @@ Partial Public Class DataManagerSalesReports
 
            sqlcnx = New SqlConnection(ConnString)
 
-           dFrom = New Date(YearFrom, MonthFrom, 1).ToShortDateString
-           dTo = New Date(YearTo, MonthTo, 1).ToShortDateString
+           dFrom = New Date(YearFrom, MonthFrom, 1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+           dTo = New Date(YearTo, MonthTo, 1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
            Sql = "SELECT ISNULL(SUM(Budget),0) AS Budget FROM qrySalesBudget "
            Sql &= " WHERE CompanyId=" + CompanyId.ToString
