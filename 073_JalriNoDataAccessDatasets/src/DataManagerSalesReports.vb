@@ -1128,8 +1128,8 @@ Partial Public Class DataManagerSalesReports
            Dim DateFrom As String
            Dim DateTo As String
            DaysMonth = Date.DaysInMonth(Year, Month)
-           DateFrom = New Date(Year, Month, 1).ToShortDateString
-           DateTo = New Date(Year, Month, DaysMonth).ToShortDateString
+           DateFrom = New Date(Year, Month, 1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+           DateTo = New Date(Year, Month, DaysMonth).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
            Sql = "SELECT Invoice, InvoiceTypeId, OrderId, TotalAmount, DueDate, "
            Sql &= " MAX(PaymentDate) AS MaxPaymentDate "
