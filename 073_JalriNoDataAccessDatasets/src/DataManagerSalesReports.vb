@@ -1163,8 +1163,8 @@ Partial Public Class DataManagerSalesReports
            Dim DateFrom As String
            Dim DateTo As String
            Dim i As Integer
-           DateFrom = New Date(Year, Month, 1).ToShortDateString
-           DateTo = New Date(Year, Month, Date.DaysInMonth(Year, Month)).ToShortDateString
+           DateFrom = New Date(Year, Month, 1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+           DateTo = New Date(Year, Month, Date.DaysInMonth(Year, Month)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
            'Distinct porque para el pago parcial, se duplican las lineas si hubo cruce con unidades dañadas
            Sql = " SELECT DISTINCT ReferenceNumber "
