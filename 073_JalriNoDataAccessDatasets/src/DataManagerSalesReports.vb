@@ -1287,19 +1287,19 @@ Partial Public Class DataManagerSalesReports
            'o hasta una fecha determinada
            Sql = "SELECT Invoice, InvoiceTypeId, OrderId, TotalAmount, DueDate, "
            Sql &= " MAX(PaymentDate) AS MaxPaymentDate "
-           Sql &= ", SUM(CASE WHEN PaymentDate<= '" & DateTo.ToShortDateString & "' THEN AmountPaid ELSE 0 END) AS TotalPaid "
-           Sql &= ", TotalAmount - SUM(CASE WHEN PaymentDate<='" & DateTo.ToShortDateString & " 23:59' THEN AmountPaid ELSE 0 END) AS Balance "
+           Sql &= ", SUM(CASE WHEN PaymentDate<= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' THEN AmountPaid ELSE 0 END) AS TotalPaid "
+           Sql &= ", TotalAmount - SUM(CASE WHEN PaymentDate<='" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' THEN AmountPaid ELSE 0 END) AS Balance "
            If GroupAReStatementsByEnum = Enums.GroupAReStatementsBy.CustomerId Then
                Sql &= " FROM qryInvoicesAging WHERE CustomerId = " + CustomerId.ToString
            Else
                Sql &= " FROM qryInvoicesAgingBillTo WHERE CustomerId = " + CustomerId.ToString
            End If
-           Sql &= " AND DueDate <='" & DateTo.ToShortDateString & " 23:59'"
+           Sql &= " AND DueDate <='" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
            Sql &= " GROUP BY Invoice, InvoiceTypeId, OrderId, TotalAmount, DueDate"
            'Si la suma de los pagos antes del mes actual que coincidan
            '- igual al valor total de la factura, la factura ya se a cancelado y no aplica
            '- inferior al valor total de la factura, la factura muestra un balance debido
-           Sql &= " HAVING TotalAmount > SUM(CASE WHEN PaymentDate <= '" & DateTo.ToShortDateString & " 23:59' THEN AmountPaid ELSE 0 END)"
+           Sql &= " HAVING TotalAmount > SUM(CASE WHEN PaymentDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' THEN AmountPaid ELSE 0 END)"
 
            dt = GetDataTable(Sql)
 
