@@ -1896,8 +1896,8 @@ Partial Public Class DataManagerSalesReports
            Dim Sql As String
            Sql = "SELECT " & QueryColumns
            Sql += " FROM qryStoreOrders "
-           Sql += " WHERE DueDate >= '" & DueDateFrom.ToShortDateString & " 00:00'"
-           Sql += " AND DueDate <= '" & DueDateTo.ToShortDateString & " 23:59'"
+           Sql += " WHERE DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+           Sql += " AND DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
 
            If SalesProgram <> -1 Then
                Sql += " AND SalesProgram = " & SalesProgram.ToString
