@@ -1971,7 +1971,7 @@ Partial Public Class DataManagerSalesReports
            Dim strSql As String
 
            strSql = "SELECT *  FROM qryVendorManagementGroupStoreDailySales " &
-                    " WHERE DateSold BETWEEN  cast('" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' as DateTime) AND cast('" & Format(DateTo, "MM/dd/yyyy") & " 23:59' as DateTime) " &
+                    " WHERE DateSold BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' as DateTime) " &
            IIf(ProductTypes <> "-1", " AND ProductId IN (" & ProductTypes & ") ", "") &
            IIf(Slots <> "-1", " AND BuyerItemCode IN (" & Slots & ") ", "") &
            IIf(CustomerGroupId <> -1, " AND CustomerGroupId = " & CustomerGroupId.ToString & " ", "") &
