@@ -541,7 +541,7 @@ Partial Public Class DataManagerSalesReports
                End If
 
                sqlcnx.Close()
-               sqlcmd.Dispose()
+               If sqlcmd IsNot Nothing Then sqlcmd.Dispose()
                sqlcnx.Dispose()
            End Try
            Return Budget
