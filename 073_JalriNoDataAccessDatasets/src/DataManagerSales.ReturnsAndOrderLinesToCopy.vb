@@ -184,9 +184,9 @@ Partial Public Class DataManagerSales
         Dim dt As New DataTable
         Dim sql As String
 
-        sql = " Select * FROM qryOrderLines WHERE DueDate >= '" & StartDate.ToShortDateString & "'"
-        sql &= " AND DueDate <= '" & EndDate.ToShortDateString & "' AND stemsReturned > 0 "
-        sql &= " AND DateReturned >= '" & DateFrom.ToShortDateString & "' AND DateReturned <= '" & DateTo.ToShortDateString & "'"
+        sql = " Select * FROM qryOrderLines WHERE DueDate >= '" & StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
+        sql &= " AND DueDate <= '" & EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND stemsReturned > 0 "
+        sql &= " AND DateReturned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND DateReturned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
         dt = Me.GetDataTable(sql)
 
