@@ -203,9 +203,9 @@ Partial Public Class DataManagerSales
         Dim sql As String
 
         sql = "SELECT DISTINCT dbo.tblOrderLines.OrderId FROM dbo.tblOrderLines INNER JOIN tblOrders ON dbo.tblOrderLines.OrderId = dbo.tblOrders.OrderId"
-        sql &= " WHERE tblOrders.DueDate >= '" & StartDate.ToShortDateString & "'"
-        sql &= " AND tblOrders.DueDate <= '" & EndDate.ToShortDateString & "' AND tblOrderLines.stemsReturned > 0 "
-        sql &= " AND tblOrderLines.DateReturned >= '" & DateFrom.ToShortDateString & "' AND tblOrderLines.DateReturned <= '" & DateTo.ToShortDateString & "'"
+        sql &= " WHERE tblOrders.DueDate >= '" & StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
+        sql &= " AND tblOrders.DueDate <= '" & EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblOrderLines.stemsReturned > 0 "
+        sql &= " AND tblOrderLines.DateReturned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblOrderLines.DateReturned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
         dt = Me.GetDataTable(sql, 500)
 
