@@ -33,13 +33,16 @@ Partial Public Class DataManagerSales
         Dim dtOrder As DataTable = GetDataTable(sql)
         Dim dtLinesAndCustomers As DataTable
         ' The order row must exist, or Rows(0) throws IndexOutOfRangeException. CStr throws on
-        ' a null Carrier or SaleType, which the outer joins can yield, and likewise on a null
-        ' PONumber or CutoffTime.
+        ' a null PONumber or CutoffTime.
         Dim oldCustomerId As Integer = CInt(dtOrder.Rows(0)("CustomerId"))
         Dim oldCarrierId As Integer
         Dim oldCustomer As String = CStr(dtOrder.Rows(0)("Customer")).Trim
-        oldCarrierId = CInt(dtOrder.Rows(0)("CarrierId"))
-        Dim oldCarrier As String = CStr(dtOrder.Rows(0)("Carrier")).Trim
+        If IsDBNull(dtOrder.Rows(0)("CarrierId")) Then
+            oldCarrierId = -1
+        Else
+            oldCarrierId = CInt(dtOrder.Rows(0)("CarrierId"))
+        End If
+        Dim oldCarrier As String = dtOrder.Rows(0)("Carrier").ToString.Trim
         Dim oldSaleType As String
         Dim oldPONumber As String = CStr(dtOrder.Rows(0)("PONumber")).Trim
         ' Round-tripping through ToShortDateString drops the time of day, so a due date stored
@@ -48,7 +51,7 @@ Partial Public Class DataManagerSales
         Dim oldDueDate As Date = CDate(CDate(dtOrder.Rows(0)("DueDate")).ToShortDateString)
         Dim newDueDate As Date
         Dim oldCutoffTime As String = CStr(dtOrder.Rows(0)("CutoffTime")).Trim
-        oldSaleType = CStr(dtOrder.Rows(0)("SaleType")).Trim
+        oldSaleType = dtOrder.Rows(0)("SaleType").ToString.Trim
         Dim oldReleased As Boolean = CBool(dtOrder.Rows(0)("Released"))
         ' DueDate is parsed with the current culture; a string it cannot read throws
         ' InvalidCastException.
