@@ -333,7 +333,7 @@ Partial Public Class DataManagerSales
         sql &= " AND (ProductId = " & ProductId.ToString & ")"
         ' Price is matched exactly, so a value rounded to two places finds only stored prices
         ' with no further decimals.
-        sql &= " AND (Price = " & Price.ToString & ")"
+        sql &= " AND (Price = " & Price.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
         sql &= " AND (Pack = " & Pack.ToString & ")"
         sql &= " GROUP BY  ProductId, RecipeId, Name"
         sql &= " ORDER BY " & FormatOrderBy(SortBy, SortMode)
