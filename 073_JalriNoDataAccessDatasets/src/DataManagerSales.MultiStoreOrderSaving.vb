@@ -163,11 +163,11 @@ Partial Public Class DataManagerSales
 
             Inserted = True
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Inserted = False
         Finally
             cn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
