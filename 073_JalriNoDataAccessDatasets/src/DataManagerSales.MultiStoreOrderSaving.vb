@@ -442,11 +442,11 @@ Partial Public Class DataManagerSales
             dtOrderLinesAndCustomers.Columns.Add("Id", GetType(System.Int32))
             Updated = True
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Updated = False
         Finally
             cn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
