@@ -104,7 +104,7 @@ Partial Public Class DataManagerSales
                 StrSql &= "," & dr("Boxes")
                 StrSql &= "," & dr("Pack")
                 StrSql &= "," & dr("PackUnit")
-                StrSql &= "," & dr("Price")
+                StrSql &= "," & Convert.ToString(dr("Price"), System.Globalization.CultureInfo.InvariantCulture)
                 StrSql &= "," & dr("IsCombo")
                 StrSql &= "," & dr("Stems")
                 StrSql &= "," & dr("Roses")
@@ -121,7 +121,7 @@ Partial Public Class DataManagerSales
                     StrSql &= drOrderLinesAndCustomers(i)("CustomerId") & ", "
                     StrSql &= drOrderLinesAndCustomers(i)("Boxes") & ", "
                     If Not drOrderLinesAndCustomers(i)("Price") Is DBNull.Value Then
-                        StrSql &= drOrderLinesAndCustomers(i)("Price") & ", "
+                        StrSql &= Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
                     Else
                         StrSql &= "0, "
                     End If
