@@ -260,7 +260,7 @@ Partial Public Class DataManagerSales
                     StrSql &= "Boxes = " & dr("Boxes") & ","
                     StrSql &= "Pack = " & dr("Pack") & ","
                     StrSql &= "PackUnit = " & dr("PackUnit") & ","
-                    StrSql &= "Price = " & dr("Price") & ","
+                    StrSql &= "Price = " & Convert.ToString(dr("Price"), System.Globalization.CultureInfo.InvariantCulture) & ","
                     StrSql &= "Stems = " & dr("Stems") & ","
                     StrSql &= "Roses = " & dr("Roses")
                     StrSql &= " WHERE OrderId = " & OrderId.ToString
@@ -283,7 +283,7 @@ Partial Public Class DataManagerSales
                                     StrSql &= "0, "
                                 End If
                                 If Not drOrderLinesAndCustomers(i)("Price") Is DBNull.Value Then
-                                    StrSql &= drOrderLinesAndCustomers(i)("Price") & ", "
+                                    StrSql &= Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
                                 Else
                                     StrSql &= "0, "
                                 End If
@@ -297,7 +297,7 @@ Partial Public Class DataManagerSales
                             StrSql = " UPDATE tblOrderLinesAndCustomers SET "
                             StrSql &= " CustomerId = " & drOrderLinesAndCustomers(i)("CustomerId") & ", "
                             StrSql &= " Boxes = " & drOrderLinesAndCustomers(i)("Boxes") & ", "
-                            StrSql &= " Price = " & drOrderLinesAndCustomers(i)("Price") & ", "
+                            StrSql &= " Price = " & Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
                             StrSql &= " DateModified = GETDATE(), "
                             StrSql &= " ModifiedBy = " & CreatedBy.ToString
                             StrSql &= " WHERE LineId = " & dr("LineId") & " AND CustomerId = " & drOrderLinesAndCustomers(i)("CustomerId")
@@ -324,7 +324,7 @@ Partial Public Class DataManagerSales
                     StrSql &= "," & dr("Boxes")
                     StrSql &= "," & dr("Pack")
                     StrSql &= "," & dr("PackUnit")
-                    StrSql &= "," & dr("Price")
+                    StrSql &= "," & Convert.ToString(dr("Price"), System.Globalization.CultureInfo.InvariantCulture)
                     StrSql &= "," & dr("IsCombo")
                     StrSql &= "," & dr("Stems")
                     StrSql &= "," & dr("Roses")
@@ -341,7 +341,7 @@ Partial Public Class DataManagerSales
                         StrSql &= drOrderLinesAndCustomers(i)("CustomerId") & ", "
                         StrSql &= drOrderLinesAndCustomers(i)("Boxes") & ", "
                         If Not drOrderLinesAndCustomers(i)("Price") Is DBNull.Value Then
-                            StrSql &= drOrderLinesAndCustomers(i)("Price") & ", "
+                            StrSql &= Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
                         Else
                             StrSql &= "0, "
                         End If
