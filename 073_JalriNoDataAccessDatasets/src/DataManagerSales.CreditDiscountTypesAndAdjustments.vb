@@ -246,7 +246,7 @@ Partial Public Class DataManagerSales
 
         Finally
             Connection.Close()
-            Command.Dispose()
+            If Command IsNot Nothing Then Command.Dispose()
             Connection.Dispose()
 
         End Try
