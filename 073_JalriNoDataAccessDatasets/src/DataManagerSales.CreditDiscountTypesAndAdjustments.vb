@@ -290,7 +290,7 @@ Partial Public Class DataManagerSales
 
         Finally
             Connection.Close()
-            Command.Dispose()
+            If Command IsNot Nothing Then Command.Dispose()
             Connection.Dispose()
 
         End Try
