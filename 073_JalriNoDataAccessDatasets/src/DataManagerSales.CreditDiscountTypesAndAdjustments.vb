@@ -358,9 +358,8 @@ Partial Public Class DataManagerSales
         Dim Command As New SqlCommand
         Dim TR As SqlTransaction
         Dim UpdateCarrier As Boolean
-        ' One timestamp is used for every order and log row in the batch. It is formatted with the
-        ' current culture.
-        Dim DateNow As String = "'" & DateTime.Now.ToString & "'"
+        ' One timestamp is used for every order and log row in the batch.
+        Dim DateNow As String = "'" & DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
         Try
 
