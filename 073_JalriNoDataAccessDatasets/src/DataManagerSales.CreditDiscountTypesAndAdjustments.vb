@@ -387,8 +387,8 @@ Partial Public Class DataManagerSales
                         Reference = "NULL"
                     End If
 
-                    sSql = "UPDATE tblOrders SET FreightPaid = " & Payment & ", FreightPaymentDate = " & DateNow
-                    sSql &= ", FullChargePaid = " & FullCharge.ToString
+                    sSql = "UPDATE tblOrders SET FreightPaid = " & Payment.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", FreightPaymentDate = " & DateNow
+                    sSql &= ", FullChargePaid = " & FullCharge.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     sSql &= ", FreightReference = " & Reference
 
                     '_________________________________________ 
