@@ -723,7 +723,7 @@ Partial Public Class DataManagerSales
             Return True
 
         Catch ex As System.Exception
-            TR.Rollback()
+            If TR IsNot Nothing Then TR.Rollback()
             Return False
 
         Finally
@@ -731,7 +731,7 @@ Partial Public Class DataManagerSales
             ' the close in the loop.
             If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Reader.Close()
             Connection.Close()
-            TR.Dispose()
+            If TR IsNot Nothing Then TR.Dispose()
             Command.Dispose()
             Connection.Dispose()
 
