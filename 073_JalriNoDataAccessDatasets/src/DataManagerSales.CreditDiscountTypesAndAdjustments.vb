@@ -949,12 +949,12 @@ Partial Public Class DataManagerSales
             Return True
 
         Catch ex As System.Exception
-            TR.Rollback()
+            If TR IsNot Nothing Then TR.Rollback()
             Return False
 
         Finally
             Connection.Close()
-            TR.Dispose()
+            If TR IsNot Nothing Then TR.Dispose()
             Command.Dispose()
             Connection.Dispose()
 
