@@ -518,7 +518,7 @@ Partial Public Class DataManagerSales
                 sSql &= "'" & "False" & "',"
             End If
             sSql &= "NULL,"
-            sSql &= "'" & Now.ToString & "'"
+            sSql &= "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSql &= ")"
 
             Command.CommandText = sSql
