@@ -761,8 +761,8 @@ Partial Public Class DataManagerSales
 
         Dim sSql As String = "SELECT * FROM qryCreditAndDebitAdjustments"
 
-        sSql &= " WHERE ClaimDate >= '" & ClaimDateFrom.ToShortDateString & " 00:00'"
-        sSql &= " AND ClaimDate <= '" & ClaimDateTo.ToShortDateString & " 23:59'"
+        sSql &= " WHERE ClaimDate >= '" & ClaimDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+        sSql &= " AND ClaimDate <= '" & ClaimDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
 
         ' A value of -1 skips the filter, here and for Status below.
         If Not CustomerId = -1 Then
