@@ -784,7 +784,7 @@ Partial Public Class DataManagerSales
         sSQL &= " WHERE CustomerId = " & CustomerId.ToString
         ' Only type 0 invoices whose balance covers the whole amount are listed, lowest invoice
         ' number first.
-        sSQL &= " AND Balance >= " & AmountToAdjust.ToString
+        sSQL &= " AND Balance >= " & AmountToAdjust.ToString(System.Globalization.CultureInfo.InvariantCulture)
         sSQL &= " AND InvoiceTypeId = 0"
         sSQL &= " ORDER BY Invoice ASC"
 
