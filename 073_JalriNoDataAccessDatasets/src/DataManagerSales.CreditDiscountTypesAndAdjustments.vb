@@ -872,7 +872,7 @@ Partial Public Class DataManagerSales
         Dim Command As New SqlCommand
         Dim TR As SqlTransaction
         ' Date.Today has no time part, so the payment date always ends in 00:00.
-        Dim PaymentDate As String = Date.Today.ToString("MM/dd/yyyy HH:mm")
+        Dim PaymentDate As String = Date.Today.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
         Dim strCreditTyepeId As String = "NULL"
         Dim PaymentId As Integer = -1
 
