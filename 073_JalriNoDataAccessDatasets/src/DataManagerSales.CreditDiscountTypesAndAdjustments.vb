@@ -917,7 +917,7 @@ Partial Public Class DataManagerSales
                 sSql &= "(" & InvoiceTypeId.ToString & "," & Invoice.ToString & "," & PaymentDate & "," & RefNumber
                 ' AccountType 0 is the value DeleteCreditType checks, so this row keeps the credit
                 ' type in SubTypeId from being deleted.
-                sSql &= ",0,0," & CreditAmount.ToString & "," & Comments & "," & strCreditTyepeId & ")"
+                sSql &= ",0,0," & CreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Comments & "," & strCreditTyepeId & ")"
 
                 ' The new row's PaymentId is stored on the adjustment, and its status becomes 2.
                 Command.CommandText = sSql & "; SELECT CAST(SCOPE_IDENTITY() AS int)"
@@ -929,7 +929,7 @@ Partial Public Class DataManagerSales
 
                 sSql = "UPDATE tblInvoices SET "
                 ' TotalPaid goes up by the capped amount, not by the amount requested.
-                sSql &= " TotalPaid = TotalPaid + " & CreditAmount.ToString
+                sSql &= " TotalPaid = TotalPaid + " & CreditAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSql &= " WHERE InvoiceTypeId = " & InvoiceTypeId.ToString
                 sSql &= " AND Invoice=" & Invoice.ToString
                 Command.CommandText = sSql
