@@ -386,14 +386,14 @@ Public Class DataManagerSales
         Catch ex As Exception
 
             'Rollback the transaction
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             successful = False
 
         Finally
 
             'Close and dispose of command and connection
             cnn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             cnn.Dispose()
 
