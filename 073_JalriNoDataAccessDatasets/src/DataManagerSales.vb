@@ -414,7 +414,7 @@ Public Class DataManagerSales
         Dim OrderId As String
         Dim OldBox As String
         Dim Product As String
-        Dim ChangeDate As String = Format(Date.Now(), "MM/dd/yyyy HH:mm")
+        Dim ChangeDate As String = Date.Now().ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
 
         Try
 
