@@ -499,7 +499,7 @@ Public Class DataManagerSales
         Dim da As SqlDataAdapter
         Dim oldCarrierId As Integer
         Dim oldCarrier As String
-        Dim ChangeDate As String = Format(Date.Now(), "MM/dd/yyyy HH:mm")
+        Dim ChangeDate As String = Date.Now().ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
 
         Try
 
