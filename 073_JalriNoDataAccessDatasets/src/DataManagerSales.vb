@@ -748,7 +748,7 @@ Public Class DataManagerSales
             'Close the DataReader and the connection
             If Not reader Is Nothing AndAlso Not reader.IsClosed Then reader.Close()
             cnn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cnn.Dispose()
 
         End Try
