@@ -759,7 +759,7 @@ Public Class DataManagerSales
 
     Public Function GetOrdersList(ByVal CompanyId As Integer, ByVal CustomerId As Integer) As DataTable
 
-        Dim today As String = DateTime.Today.ToShortDateString
+        Dim today As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         Dim query As String
         Dim table As DataTable
 
