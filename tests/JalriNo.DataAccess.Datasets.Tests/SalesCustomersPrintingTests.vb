@@ -1,6 +1,6 @@
 ' The pure parts of the sales, customers and printing managers: producibility, the ALDI/COSTCO
 ' text files, the CSFI prebook record, the id lists and sort clauses put into SQL, raw TCP
-' printing, and a delete with no server to reach. No database is opened.
+' printing, and a delete and saves with no server to reach. No database is opened.
 Public Class SalesCustomersPrintingTests
 
     <Fact>
@@ -103,6 +103,13 @@ Public Class SalesCustomersPrintingTests
     <Fact>
     Public Sub DeleteOrganizationReturnsFalseWhenTheServerCannotBeReached()
         Assert.False(New DataManagerCustomers(ConnectionString & ";Connect Timeout=1").DeleteOrganization(1))
+    End Sub
+
+    <Fact>
+    Public Sub CreditTypeAndOrderPermissionSavesReturnFalseWhenTheServerCannotBeReached()
+        Dim manager As New DataManagerSales(ConnectionString & ";Connect Timeout=1")
+        Assert.False(manager.UpdateCreditType(1, "Damaged"))
+        Assert.False(manager.UpdateOrderPermission(1, True, "7"))
     End Sub
 
     <Fact>
