@@ -573,12 +573,12 @@ Partial Public Class DataManagerShipping
             Return True
         Catch
             ' On any failure nothing is kept, and PalletId is set to -1 for the caller.
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             PalletId = -1
             Return False
         Finally
             cnn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
