@@ -631,11 +631,11 @@ Partial Public Class DataManagerShipping
             tx.Commit()
             Return True
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             Return False
         Finally
             cnn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cmd.Dispose()
             cnn.Dispose()
         End Try
