@@ -548,7 +548,7 @@ Partial Public Class DataManagerShipping
             cmd.CommandText = sql
             ' The creation time comes from the database server through its time-zone function.
             ' It is inserted back as a quoted string.
-            Dim dateCreated As String = cmd.ExecuteScalar
+            Dim dateCreated As String = CDate(cmd.ExecuteScalar).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
             ' Creates a Pallet'
             sql = "INSERT INTO tblPallets (PalletId, EmployeeId, Employee, Boxes, InvoiceId, DateCreated) VALUES "
