@@ -169,9 +169,7 @@ Partial Public Class DataManagerShipping
         sql &= "      WHERE OrderId = qryBoxesTracking.OrderId AND StoreId = qryBoxesTracking.StoreId) "
         sql &= " FROM qryBoxesTracking "
         sql &= " WHERE CompanyId = " & CompanyId.ToString
-        ' The date is sent as MM/dd/yyyy text, so the server must read it month first. The '/' in
-        ' the format is the current culture's date separator.
-        sql &= " AND DueDate >= '" + MinBoxDueDate.ToString("MM/dd/yyyy") + " 00:00' "
+        sql &= " AND DueDate >= '" + MinBoxDueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' "
         ' Boxes are chosen by recipe, not by order. A box of the same company and recipe counts
         ' even if it belongs to another order.
         sql &= " AND RecipeId IN ( "
