@@ -192,7 +192,7 @@ Partial Public Class DataManagerShipping
         sql = "SELECT BoxId, InvoiceId , Status, PalletId, AllowMixPallets, RecipeId, OrderLineId "
         sql &= " FROM qryBoxesTracking "
         sql &= " WHERE CompanyId = " & CompanyId.ToString
-        sql &= " AND DueDate >= '" + MinBoxDueDate.ToString("MM/dd/yyyy") + " 00:00' "
+        sql &= " AND DueDate >= '" + MinBoxDueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' "
         ' Only boxes of the company on that invoice, due on or after the given date.
         sql &= " AND InvoiceId = " & InvoiceId.ToString
         GetFinalProductInventoryBoxesByInvoiceId = Me.GetDataTable(sql)
