@@ -409,12 +409,11 @@ Partial Public Class DataManagerShipping
         Dim sql As String = ""
 
         sql = " SELECT *  FROM dbo.qryOrderLinesAndShipments " &
-        " WHERE DueDate >= '" & DateFrom.ToShortDateString & " 00:00' "
+        " WHERE DueDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
 
-        ' An unset DateTo (the default Date) means no upper bound. Both bounds use the current
-        ' culture's short date format.
+        ' An unset DateTo (the default Date) means no upper bound.
         If DateTo <> New Date Then
-            sql &= " AND DueDate <= '" & DateTo.ToShortDateString & " 23:59' "
+            sql &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         End If
 
         ' When both an order number and a PO are given, a row matching either one is kept. When
