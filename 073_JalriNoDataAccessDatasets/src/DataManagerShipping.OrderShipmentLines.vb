@@ -496,7 +496,7 @@ Partial Public Class DataManagerShipping
         ' ShipmentDate is compared to that day at midnight, and each text value is trimmed before
         ' comparing.
         sql = " SELECT *  FROM  qryOrderShipmentLines " _
-            & " WHERE ShipmentDate = '" & ShipmentDate.ToString("MM/dd/yyyy") & "'" _
+            & " WHERE ShipmentDate = '" & ShipmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'" _
             & " AND  ShipmentName = '" & Replace(ShipmentName.Trim(), "'", "''") & "'" _
             & " AND  CustomerCode = '" & Replace(CustomerAccountNumber.Trim(), "'", "''") & "'" _
             & " AND  PONumber = '" & Replace(PONumber.Trim(), "'", "''") & "'" _
