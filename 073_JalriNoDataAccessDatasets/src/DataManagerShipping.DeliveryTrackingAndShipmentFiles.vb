@@ -48,8 +48,8 @@ Partial Public Class DataManagerShipping
         ' The 00:00 and 23:59 times stretch the two dates to whole days.
         Dim SQL As String = " SELECT * FROM qryStoreOrderLines " & _
         " WHERE CustomerId = " & CustomerId.ToString & _
-        " AND DueDate BETWEEN '" & DueDateFrom.ToShortDateString & " 00:00' " & _
-        " AND '" & DueDateTo.ToShortDateString & " 23:59' " & _
+        " AND DueDate BETWEEN '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " & _
+        " AND '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' " & _
         " AND Boxes > 0 "
 
         If String.IsNullOrEmpty(SortBy) Then
