@@ -128,14 +128,14 @@ Partial Public Class DataManagerShipping
             ' rolls back all of them, so no file is left without lines.
             transaction.Commit()
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             ' -1 is the failure value callers get back instead of an exception.
             OrderShipmentFileId = -1
         Finally
             con.Close()
             con.Dispose()
             cmd.Dispose()
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
         End Try
         Return OrderShipmentFileId
     End Function
