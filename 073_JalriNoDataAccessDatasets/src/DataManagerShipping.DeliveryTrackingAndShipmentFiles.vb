@@ -119,7 +119,7 @@ Partial Public Class DataManagerShipping
             ' GetNewOrderShipmentFile produces.
             For Each dr As DataRow In dtOrderShipmentFile.Rows
                 SQL = " INSERT INTO tblOrderShipmentFileLines (OrderShipmentFileId, OrderShipmentLineId, Boxes, FullBoxes) " & _
-                " VALUES(" & OrderShipmentFileId.ToString & "," & dr("OrderShipmentLineId").ToString & "," & dr("BoxesToShip").ToString & "," & dr("FullBoxesToShip").ToString & ")"
+                " VALUES(" & OrderShipmentFileId.ToString & "," & dr("OrderShipmentLineId").ToString & "," & dr("BoxesToShip").ToString & "," & Convert.ToString(dr("FullBoxesToShip"), System.Globalization.CultureInfo.InvariantCulture) & ")"
                 cmd.CommandText = SQL
                 cmd.ExecuteNonQuery()
             Next
