@@ -298,12 +298,12 @@ Partial Public Class DataManagerShipping
             Result = True
         Catch ex As Exception
             Result = False
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
         Finally
             con.Close()
             con.Dispose()
             cmd.Dispose()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
         End Try
 
         Return Result
