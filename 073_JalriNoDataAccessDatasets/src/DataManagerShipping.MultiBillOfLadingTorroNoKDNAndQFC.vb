@@ -61,10 +61,9 @@ Partial Public Class DataManagerShipping
             If Not StoreOrderLine.Item("EdiVendorAccountName") Is DBNull.Value Then
                 VendorAccountName = StoreOrderLine.Item("EdiVendorAccountName").ToString
             End If
-            ' DueDate is formatted as MM/dd/yyyy and converted back to a Date, so endDate
-            ' keeps only the calendar day. It is printed below with ToShortDateString, which
-            ' follows the current culture.
-            endDate = Date.Parse(StoreOrderLine.Item("DueDate")).ToString("MM/dd/yyyy")
+            ' endDate keeps only the calendar day of DueDate. It is printed below with
+            ' ToShortDateString, which follows the current culture.
+            endDate = Date.Parse(StoreOrderLine.Item("DueDate")).Date
             strHTML = strHTML & "<br><br>"
             strHTML = strHTML & "<table style='width:100%;left:30px;' border='0' cellspacing='0'>"
             strHTML = strHTML & "<tr>"
