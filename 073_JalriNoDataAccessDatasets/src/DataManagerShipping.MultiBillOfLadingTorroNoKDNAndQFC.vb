@@ -301,9 +301,9 @@ Partial Public Class DataManagerShipping
 
             End If
 
-            ' The time part of DueDate is dropped by the round trip through MM/dd/yyyy. The
-            ' printed form comes from ToShortDateString in the current culture.
-            endDate = Date.Parse(StoreOrderLine.Item("DueDate")).ToString("MM/dd/yyyy")
+            ' The time part of DueDate is dropped. The printed form comes from
+            ' ToShortDateString in the current culture.
+            endDate = Date.Parse(StoreOrderLine.Item("DueDate")).Date
 
             strHTML = strHTML & "<br><br>"
             strHTML = strHTML & "<table style='width:100%;left:30px;' border='0' cellspacing='0'>"
