@@ -17,9 +17,8 @@ Public Class DataManagerSystemAdministration
     End Sub
 
     ''' <summary>
-    ''' Reads qryOrderLines due from DateFrom 00:00 to DateTo 23:59. Dates are written in the
-    ''' current culture's short date format, which SQL Server must be able to parse. CustomerIds
-    ''' "-1" and RecipeId -1 mean no filter.
+    ''' Reads qryOrderLines due from DateFrom 00:00 to DateTo 23:59. CustomerIds "-1" and
+    ''' RecipeId -1 mean no filter.
     ''' </summary>
     Public Function GetOrderLines(ByVal CustomerIds As String, ByVal RecipeId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date, _
                                   ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -28,11 +27,11 @@ Public Class DataManagerSystemAdministration
 
         strQuery = "  SELECT * "
         strQuery = strQuery & " FROM qryOrderLines "
-        strQuery = strQuery & " WHERE (DueDate >= '" & DateFrom.ToShortDateString & " 00:00') "
+        strQuery = strQuery & " WHERE (DueDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00') "
         ' A Date compared with Nothing is compared with its default value, so an unset DateTo
         ' leaves the range open.
         If DateTo <> Nothing Then
-            strQuery = strQuery & " AND (DueDate <= '" & DateTo.ToShortDateString() & " 23:59') "
+            strQuery = strQuery & " AND (DueDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
         End If
 
         ' ToIdList throws FormatException unless every comma-separated entry parses as an
