@@ -100,9 +100,9 @@ Public Class DataManagerSystemAdministration
 
         strQuery = "  SELECT * "
         strQuery = strQuery & " FROM qryOrderLines "
-        strQuery = strQuery & " WHERE (DueDate >= '" & DateFrom.ToShortDateString() & "') "
+        strQuery = strQuery & " WHERE (DueDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "') "
         If DateTo <> Nothing Then
-            strQuery = strQuery & " AND (DueDate <= '" & DateTo.ToShortDateString() & "') "
+            strQuery = strQuery & " AND (DueDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "') "
         End If
 
         If CustomerIds <> "-1" Then strQuery = strQuery & " AND CustomerId IN (" & ToIdList(CustomerIds) & ") "
