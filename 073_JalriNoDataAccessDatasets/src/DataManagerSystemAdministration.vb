@@ -604,12 +604,12 @@ Public Class DataManagerSystemAdministration
             transac.Commit()
             isValid = True
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             isValid = False
             ItemIndex = -1
         Finally
             ConnectionStringItemSales.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringItemSales.Dispose()
         End Try
