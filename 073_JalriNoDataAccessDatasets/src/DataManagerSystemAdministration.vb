@@ -644,7 +644,7 @@ Public Class DataManagerSystemAdministration
             cmd.CommandText = ""
             transac.Commit()
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             affectedRows = -1
         Finally
             ConnectionStringItemSales.Close()
