@@ -815,11 +815,11 @@ Public Class DataManagerSystemAdministration
 
             transac.Commit()
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             rowsAffected = -1
         Finally
             ConnectionStringItemSales.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringItemSales.Dispose()
         End Try
