@@ -910,11 +910,11 @@ Public Class DataManagerSystemAdministration
             ' transaction just committed.
             FixUPCProperties(ProductId, orderLineSpecification)
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             applied = -1
         Finally
             ConnectionStringSales.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringSales.Dispose()
         End Try
