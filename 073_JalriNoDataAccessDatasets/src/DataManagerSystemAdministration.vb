@@ -1455,11 +1455,11 @@ Public Class DataManagerSystemAdministration
             transac.Commit()
         Catch ex As Exception
             result = False
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             Throw New Exception(ex.Message)
         Finally
             ConnectionStringItemSales.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringItemSales.Dispose()
         End Try
