@@ -1645,12 +1645,12 @@ Public Class DataManagerSystemAdministration
             result = True
 
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             result = False
             AffectedRows = -1
         Finally
             ConnectionStringUpdateProduct.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringUpdateProduct.Dispose()
         End Try
