@@ -2136,11 +2136,11 @@ Public Class DataManagerSystemAdministration
             transac.Commit()
 
         Catch ex As Exception
-            transac.Rollback()
+            If transac IsNot Nothing Then transac.Rollback()
             ActiveInstance = "Error: " & ex.Message
         Finally
             ConnectionStringSales.Close()
-            transac.Dispose()
+            If transac IsNot Nothing Then transac.Dispose()
             cmd.Dispose()
             ConnectionStringSales.Dispose()
         End Try
