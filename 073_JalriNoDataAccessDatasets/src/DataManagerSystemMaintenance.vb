@@ -214,9 +214,8 @@ Public Class DataManagerSystemMaintenance
             ' The log row is written inside the same transaction as the delete. A later failure
             ' rolls the log back too, so tblMaintenanceDates only records runs that committed.
             SQL = "INSERT INTO tblMaintenanceDates (CompanyId, ActionId, DateExecuted, DateFrom, ExecutedBy) VALUES "
-            ' Dates are written as text in the current culture's format, so the server must accept
-            ' that format. DateExecuted is Today, which carries no time of day.
-            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString & "','" & DateFrom.ToString & "'," & ExecutedBy & ")"
+            ' DateExecuted is Today, which carries no time of day.
+            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & ExecutedBy & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
@@ -225,7 +224,7 @@ Public Class DataManagerSystemMaintenance
             SQL &= "( SELECT OrderId FROM tblOrders WHERE CompanyId = " & CompanyId.ToString
             ' The cut-off is inclusive. With DateFrom 31 March, orders due on 31 March are removed
             ' as well.
-            SQL &= " AND DueDate <= '" & DateFrom.ToShortDateString & "' )"
+            SQL &= " AND DueDate <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' )"
             cm.CommandText = SQL
             ' Only this delete is counted. The log insert above is not included in AffectedRows.
             Dim AffectedRows As Integer = cm.ExecuteNonQuery()
