@@ -276,14 +276,14 @@ Public Class DataManagerSystemMaintenance
             FormatToSQL(ExecutedBy)
 
             SQL = "INSERT INTO tblMaintenanceDates (CompanyId, ActionId, DateExecuted, DateFrom, ExecutedBy) VALUES "
-            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString & "','" & DateFrom.ToString & "'," & ExecutedBy & ")"
+            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & ExecutedBy & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
             'Delete orders history and their changes
             SQL = "DELETE FROM tblFlowerOrdersAndChanges WHERE FlowerOrderId IN "
             SQL &= "( SELECT FlowerOrderId FROM tblFlowerOrders WHERE CompanyId = " & CompanyId.ToString
-            SQL &= " AND DueDate <= '" & DateFrom.ToShortDateString & "' )"
+            SQL &= " AND DueDate <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' )"
             cm.CommandText = SQL
             Dim AffectedRows As Integer = cm.ExecuteNonQuery()
 
