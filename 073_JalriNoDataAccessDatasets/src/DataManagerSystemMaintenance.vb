@@ -334,14 +334,14 @@ Public Class DataManagerSystemMaintenance
             FormatToSQL(ExecutedBy)
 
             SQL = "INSERT INTO tblMaintenanceDates (CompanyId, ActionId, DateExecuted, DateFrom, ExecutedBy) VALUES "
-            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString & "','" & DateFrom.ToString & "'," & ExecutedBy & ")"
+            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & ExecutedBy & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
             'Delete farm orders history
             SQL = "DELETE FROM tblFarmOrdersAndChanges WHERE OrderId IN "
             SQL &= "( SELECT OrderId FROM tblOrders WHERE CompanyId = " & CompanyId.ToString
-            SQL &= " AND DueDate <= '" & DateFrom.ToShortDateString & "' )"
+            SQL &= " AND DueDate <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' )"
             cm.CommandText = SQL
             Dim AffectedRows As Integer = cm.ExecuteNonQuery()
 
