@@ -393,7 +393,7 @@ Public Class DataManagerSystemMaintenance
             SQL &= " FROM tblRecipes LEFT OUTER JOIN"
             SQL &= " tblOrderLines ON tblRecipes.RecipeId = tblOrderLines.RecipeId"
             SQL &= " WHERE tblOrderLines.RecipeId IS NULL"
-            SQL &= " AND tblRecipes.DateModified <= '" & DateFrom.ToShortDateString & "'"
+            SQL &= " AND tblRecipes.DateModified <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             da = New SqlDataAdapter(SQL, cn)
             da.Fill(dtRecipes)
@@ -418,7 +418,7 @@ Public Class DataManagerSystemMaintenance
             SQL &= " FROM tblCombos LEFT OUTER JOIN"
             SQL &= " tblOrderLines ON tblCombos.ComboId = tblOrderLines.RecipeId"
             SQL &= " WHERE tblOrderLines.RecipeId IS NULL"
-            SQL &= " AND tblCombos.DateModified <= '" & DateFrom.ToShortDateString & "'"
+            SQL &= " AND tblCombos.DateModified <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             ' dtRecipes is reused, so it must be emptied first or the recipe ids would be appended
             ' to the combo list.
@@ -447,7 +447,7 @@ Public Class DataManagerSystemMaintenance
             FormatToSQL(ExecutedBy)
 
             SQL = "INSERT INTO tblMaintenanceDates (CompanyId, ActionId, DateExecuted, DateFrom, ExecutedBy) VALUES "
-            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString & "','" & DateFrom.ToString & "'," & ExecutedBy & ")"
+            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & ExecutedBy & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
