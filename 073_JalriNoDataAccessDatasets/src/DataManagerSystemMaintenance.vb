@@ -522,14 +522,14 @@ Public Class DataManagerSystemMaintenance
             FormatToSQL(ExecutedBy)
 
             SQL = "INSERT INTO tblMaintenanceDates (CompanyId, ActionId, DateExecuted, DateFrom, ExecutedBy) VALUES "
-            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString & "','" & DateFrom.ToString & "'," & ExecutedBy & ")"
+            SQL &= "(" & CompanyId.ToString & "," & ActionId.ToString & ",'" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & ExecutedBy & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
             'Make ShippingLabelsDeleted = 1 the orders due before the input due date
             SQL = "UPDATE tblOrders SET ShippingLabelsDeleted = 1"
             SQL &= " WHERE CompanyId = " & CompanyId.ToString
-            SQL &= " AND DueDate <= '" & DateFrom.ToShortDateString & "'"
+            SQL &= " AND DueDate <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
@@ -537,7 +537,7 @@ Public Class DataManagerSystemMaintenance
             SQL = "DELETE FROM tblFinalProductInventory WHERE WorkOrderId IN "
             SQL &= "(SELECT WorkOrderId FROM qryWorkOrders WHERE CompanyId = " & CompanyId.ToString
             SQL &= " AND ShippingLabelsDeleted = 1"
-            SQL &= " AND DueDate <= '" & DateFrom.ToShortDateString & "')"
+            SQL &= " AND DueDate <= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "')"
             cm.CommandText = SQL
             ' Only deleted inventory rows are reported. The number of orders flagged above is not.
             Dim AffectedRows As Integer = cm.ExecuteNonQuery()
