@@ -355,10 +355,10 @@ Public Class DataManagerSystemMaintenance
             Result.AffectedRows = 0
             Result.Message = "Error deleting farm orders history"
             Result.Executed = False
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
         Finally
             cn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
