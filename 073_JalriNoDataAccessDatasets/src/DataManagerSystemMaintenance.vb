@@ -553,12 +553,12 @@ Public Class DataManagerSystemMaintenance
             Result.AffectedRows = 0
             Result.Message = "Error deleting shipping labels"
             Result.Executed = False
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
 
         Finally
 
             cn.Close()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cm.Dispose()
             cn.Dispose()
 
