@@ -478,13 +478,13 @@ Public Class DataManagerSystemMaintenance
             Result.AffectedRows = 0
             Result.Message = "Error deleting products"
             Result.Executed = False
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
 
         Finally
 
             cn.Close()
-            tran.Dispose()
-            da.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
+            If da IsNot Nothing Then da.Dispose()
             cm.Dispose()
             cn.Dispose()
 
