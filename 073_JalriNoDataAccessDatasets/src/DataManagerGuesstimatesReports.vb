@@ -16,7 +16,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetGuesstimatesFlowerNeedsReport(ByVal Customers As String, FinalCustomers As String, Flowers As String, ProductTypes As String, FlowerColors As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryGuesstimatesFlowerNeedsReport " & _
-            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
+            " WHERE " & DateColumn & " >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND " & DateColumn & " < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
             IIf(FinalCustomers <> "-1", " AND FinalCustomerId IN (" & FinalCustomers & ") ", "") & _
             IIf(Flowers <> "-1", " AND TypeId IN (" & Flowers & ") ", "") & _
