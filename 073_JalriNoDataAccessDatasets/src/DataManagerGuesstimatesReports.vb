@@ -33,7 +33,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetqryFlowerOrderLinesBoxes(Vendors As String, Flowers As String, Colors As String, BoxCodes As String, DateFrom As Date, DateTo As Date,
                         ByVal QueryColumns As String, ByVal DateColumn As String, ByVal SortBy As String, ByVal sortmode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryFlowerOrderLinesBoxes " & _
-                " WHERE " & DateColumn & " >= cast('" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' as DateTime) AND " & DateColumn & " < cast('" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' as DateTime) " & _
+                " WHERE " & DateColumn & " >= cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND " & DateColumn & " < cast('" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) " & _
                 IIf(Vendors <> "-1", " AND VendorId IN (" & Vendors & ") ", "") & _
                  IIf(Flowers <> "-1", " AND TyPeId IN (" & Flowers & ") ", "") & _
                  IIf(Colors <> "-1", " AND ColorId IN (" & Colors & ") ", "") & _
