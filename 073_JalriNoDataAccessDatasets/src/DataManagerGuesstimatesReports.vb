@@ -79,7 +79,7 @@ Public Class DataManagerGuesstimatesReports
     Public Function GetProductionPlanningOrderLinesReport(ByVal CustomerGroupId As Integer, ByVal Customers As String, ByVal FinalCustomerSubGroupId As Integer, FinalCustomers As String, ProductTypes As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal QueryColumns As String,
                                                      ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim CmdText = "SELECT " & QueryColumns & " FROM qryProductionPlanningOrderLines " & _
-            " WHERE " & DateColumn & " >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND " & DateColumn & " < '" & Format(DateTo.AddDays(1), "MM/dd/yyyy") & " 00:00' " & _
+            " WHERE " & DateColumn & " >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND " & DateColumn & " < '" & DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " & _
              " AND (Origin = 'BOM' OR Origin IS NULL) " & _
             IIf(CustomerGroupId <> -1, " AND CustomerGroupId IN (" & CustomerGroupId.ToString & ") ", "") & _
             IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
