@@ -345,7 +345,7 @@ Public Class DataManagerGuesstimate
             Sql = Sql + CreatedBy + ","
             Sql = Sql + IIf(FinalCustomerId <> -1, FinalCustomerId, "NULL").ToString() + ","
             If ShippingDate.HasValue Then
-                Sql = Sql + FormatSQLString(Format(ShippingDate.Value, "MM/dd/yyyy"))
+                Sql = Sql + FormatSQLString(ShippingDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             Else
                 Sql = Sql + "NULL"
             End If
