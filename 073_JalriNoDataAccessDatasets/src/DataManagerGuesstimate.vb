@@ -498,7 +498,7 @@ Public Class DataManagerGuesstimate
             Sql = Sql + "Comments = " + Comments + ","
             Sql = Sql + "FinalCustomerId = " + IIf(FinalCustomerId <> -1, FinalCustomerId, "NULL").ToString() + ","
             If ShippingDate.HasValue Then
-                Sql = Sql + "ShippingDate = " + FormatSQLString(Format(ShippingDate.Value, "MM/dd/yyyy"))
+                Sql = Sql + "ShippingDate = " + FormatSQLString(ShippingDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             Else
                 Sql = Sql + "ShippingDate = NULL"
             End If
