@@ -111,4 +111,14 @@ Public Class ProductionShippingReportsTests
         Assert.False(products.SetConsumerPack(1, 3, 2, "QB", 2.5F))
     End Sub
 
+    ' The pallet and shipment-file saves give their failure result when the server cannot be
+    ' reached, not a NullReferenceException from the rollback of a transaction never begun.
+    <Fact>
+    Public Sub ShippingSavesGiveTheirFailureResultWhenTheDatabaseCannotBeOpened()
+        Dim shipping As New DataManagerShipping(ConnectionString & ";Connect Timeout=1")
+        Assert.False(shipping.UpdatePallet(1, "7", 1, 1))
+        Assert.False(shipping.UpdateBoxesPerFile(1, 1, 2, 0.5D, "", "user"))
+        Assert.Equal(-1, shipping.SaveShipmentFile(New DataTable, "user", "file.txt"))
+    End Sub
+
 End Class
