@@ -470,7 +470,7 @@ Partial Public Class DataManagerShipping
             ' from the web server's clock.
             SQL = "SELECT [dbo].[GetDateApplyingOffsetTimeZone](getutcdate())"
             cm.CommandText = SQL
-            fecha = CType(cm.ExecuteScalar(), String)
+            fecha = CDate(cm.ExecuteScalar()).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
             SQL = "INSERT INTO tblPallets (PalletId, EmployeeId, Employee, Boxes, InvoiceId, DateCreated, Type) VALUES "
             SQL &= "(" & PalletId.ToString & "," & EmployeeId.ToString & ",@Employee," & BoxCount.ToString & "," & InvoiceId.ToString & ",'" & fecha.ToString & "'," & Type.ToString & ")"
