@@ -196,9 +196,9 @@ Partial Public Class DBManagerHardgoods
             CommandTextDB += " Arrangement =" & Box.ThinBox.Arrangement.ToString & ","
             CommandTextDB += " Consumer = " & Box.ThinBox.Consumer.ToString & ","
             CommandTextDB += " [Bulk] = " & Box.ThinBox.Bulk.ToString & ","
-            CommandTextDB += " Length = " & Box.ThinBox.Length.ToString & ","
-            CommandTextDB += " Width = " & Box.ThinBox.Width.ToString & ","
-            CommandTextDB += " Height = " & Box.ThinBox.Height.ToString & ","
+            CommandTextDB += " Length = " & Box.ThinBox.Length.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            CommandTextDB += " Width = " & Box.ThinBox.Width.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            CommandTextDB += " Height = " & Box.ThinBox.Height.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             CommandTextDB += " BoxTypeId = " & Box.ThinBox.BoxTypeId.ToString & ","
             ' A FullEquivalent of zero or less is stored as NULL.
             If (Box.ThinBox.FullEquivalent > 0) Then CommandTextDB += " FullEquivalent = " & Box.ThinBox.FullEquivalent.ToString & "," Else CommandTextDB += " FullEquivalent = NULL, "
@@ -232,7 +232,7 @@ Partial Public Class DBManagerHardgoods
 
                 CommandDB.Parameters("@Type").Value = If(ThinHardgoodComponent.Hardgood.HardgoodType.Name, String.Empty)
                 CommandTextDB = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                CommandTextDB += "(0,@BoxCode,@Type," & ThinHardgoodComponent.Hardgood.Id.ToString & "," & ThinHardgoodComponent.Quantity.ToString & ")"
+                CommandTextDB += "(0,@BoxCode,@Type," & ThinHardgoodComponent.Hardgood.Id.ToString & "," & ThinHardgoodComponent.Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 CommandDB.CommandText = CommandTextDB
                 CommandDB.ExecuteNonQuery()
 
