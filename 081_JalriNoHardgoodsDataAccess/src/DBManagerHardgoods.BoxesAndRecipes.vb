@@ -291,9 +291,9 @@ Partial Public Class DBManagerHardgoods
             CommandTextDB += "," & Box.ThinBox.Arrangement.ToString
             CommandTextDB += "," & Box.ThinBox.Consumer.ToString
             CommandTextDB += "," & Box.ThinBox.Bulk.ToString
-            CommandTextDB += "," & Box.ThinBox.Length.ToString
-            CommandTextDB += "," & Box.ThinBox.Width.ToString
-            CommandTextDB += "," & Box.ThinBox.Height.ToString
+            CommandTextDB += "," & Box.ThinBox.Length.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            CommandTextDB += "," & Box.ThinBox.Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            CommandTextDB += "," & Box.ThinBox.Height.ToString(System.Globalization.CultureInfo.InvariantCulture)
             CommandTextDB += "," & Box.ThinBox.BoxTypeId.ToString
             If (Box.ThinBox.FullEquivalent > 0) Then CommandTextDB += "," & Box.ThinBox.FullEquivalent.ToString Else CommandTextDB &= ",NULL"
             CommandTextDB += "," & Box.ThinBox.BoxesPerPallet.ToString
@@ -315,7 +315,7 @@ Partial Public Class DBManagerHardgoods
 
                 CommandDB.Parameters("@Type").Value = If(ThinHardgoodComponent.Hardgood.HardgoodType.Name, String.Empty)
                 CommandTextDB = "INSERT INTO tblBoxesAndHardgoods (CompanyId, BoxCode, Type, HardgoodId, Quantity) VALUES "
-                CommandTextDB += "(0,@BoxCode,@Type," & ThinHardgoodComponent.Hardgood.Id.ToString & "," & ThinHardgoodComponent.Quantity.ToString & ")"
+                CommandTextDB += "(0,@BoxCode,@Type," & ThinHardgoodComponent.Hardgood.Id.ToString & "," & ThinHardgoodComponent.Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
                 CommandDB.CommandText = CommandTextDB
                 CommandDB.ExecuteNonQuery()
 
