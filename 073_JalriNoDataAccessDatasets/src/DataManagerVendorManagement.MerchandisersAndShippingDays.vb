@@ -48,7 +48,7 @@ Partial Public Class DataManagerVendorManagement
                     strSQL += " StateId, City , Address, ZipCode, Salary, SalaryApplicationMode,  EmploymentDate, UserId, WorkEndDate, Comments, IsAdmin) VALUES "
                     strSQL &= "(" & MerchandiserId.ToString & "," & FirstName & "," & LastName & "," & Picture & "," & Sex.ToString & "," & SocialSecurity & "," & LicenseNumber & ","
                     strSQL &= Code & "," & EMail & "," & HomePhone & "," & MobilePhone & ","
-                    strSQL &= IIf(StateId <> -1, StateId.ToString, "NULL") & "," & City & "," & Address & "," & ZipCode & "," & Salary.ToString & "," & ApplicationMode.ToString & "," & EmploymentDate & ","
+                    strSQL &= IIf(StateId <> -1, StateId.ToString, "NULL") & "," & City & "," & Address & "," & ZipCode & "," & Salary.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & ApplicationMode.ToString & "," & EmploymentDate & ","
                     strSQL &= IIf(UserId <> -10, UserId, "NULL").ToString & "," & WorkEndDate & "," & Comments & ", " & IsAdmin & ")"
 
                     Command.CommandText = strSQL
