@@ -137,7 +137,7 @@ Partial Public Class DataManagerVendorManagement
 
                     strSQL &= " ,ZipCode = " & ZipCode
 
-                    strSQL &= " ,Salary = " & Salary.ToString
+                    strSQL &= " ,Salary = " & Salary.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                     strSQL &= " ,SalaryApplicationMode = " & ApplicationMode.ToString
 
