@@ -1583,6 +1583,11 @@ Public Class DataManagerPrinting
 
 
         Else
+            ' Hyphens in the data are held aside from the dash removal below and restored at the end.
+            UPCComments = UPCComments?.Replace("-"c, ChrW(3))
+            PullDate = PullDate?.Replace("-"c, ChrW(3))
+            RetailPrice = RetailPrice?.Replace("-"c, ChrW(3))
+            Name = Name?.Replace("-"c, ChrW(3))
             If UPCTypeId = 0 Then   'Deshoje
                 si = Chr(2) & "Kf0040"
                 si = si & Chr(2) & "L"
@@ -1630,9 +1635,9 @@ Public Class DataManagerPrinting
                     si = si & "Q" & Format(CInt(Quantity / 2), "#0000") & vbCr
                 End If
                 si = si & "E"
-                ' This strips every hyphen in the whole script, including hyphens inside Name,
-                ' PullDate, RetailPrice and UPCComments. The hyphens in the literals only separate
-                ' the command fields for reading.
+                ' This strips every hyphen in the whole script. Hyphens inside Name, PullDate,
+                ' RetailPrice and UPCComments are held aside and restored. The hyphens in the
+                ' literals only separate the command fields for reading.
                 si = si.Replace("-", "")
 
                 'STEMS
@@ -1878,6 +1883,7 @@ Public Class DataManagerPrinting
                 si = si.Replace("-", "")
 
             End If
+            si = si?.Replace(ChrW(3), "-"c)
 
         End If
 
