@@ -1679,6 +1679,10 @@ Public Class DataManagerPrinting
                 si = si & "<[Fs'1015:0220''08''33''B:B''0040:0070']>" & vbCr
                 si = si & "<[Fs'0675:0345''09''00''B:B''0020:0028']>" & vbCr
                 si = si & "<[Fs'0675:0310''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 si = si & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 si = si & "<[Ds'01''" & Name & "']>" & vbCr
                 si = si & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -1700,9 +1704,10 @@ Public Class DataManagerPrinting
                 Else
                     si = si & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
-                ' Every apostrophe becomes ʺ after the data has been appended, so apostrophes in
-                ' Name, RetailPrice, UPCComments or PullDate are converted as well.
+                ' Every delimiter apostrophe becomes ʺ after the data has been appended. Apostrophes
+                ' in Name, RetailPrice, UPCComments or PullDate are held aside and restored.
                 si = si.Replace("'", "ʺ")
+                si = si.Replace(ChrW(1), "'"c)
 
             ElseIf UPCTypeId = 2 Then   'Generic UOC (ORDEN DE COMPRA 4X6 / 102x152 mm)
                 si = "<[Cl'0396:1020:0364']>" & vbCr
@@ -1718,6 +1723,10 @@ Public Class DataManagerPrinting
                 si = si & "<[Fs'0995:0250''08''33''B:B''0040:0070']>" & vbCr
                 si = si & "<[Fs'0560:0280''09''00''B:B''0020:0028']>" & vbCr
                 si = si & "<[Fs'0710:0330''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 si = si & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 si = si & "<[Ds'01''" & Name & "']>" & vbCr
                 si = si & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -1734,6 +1743,7 @@ Public Class DataManagerPrinting
                     si = si & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 si = si.Replace("'", "ʺ")
+                si = si.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 5 Then   '102x76 mm (4 x 3 IN)
                 si = Chr(2) & "Kf0040"
                 si = si & Chr(2) & "L"
