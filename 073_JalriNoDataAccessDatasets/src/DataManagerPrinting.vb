@@ -1870,10 +1870,10 @@ Public Class DataManagerPrinting
                     ' under 14 characters. The first word that does not fit, and every word after
                     ' it, goes to the second line, which is cut to 14. For "Mixed Bouquet Deluxe",
                     ' "Mixed Bouquet" is 13 characters and stays on line one, and "Deluxe" moves
-                    ' down.
+                    ' down. A first word of 14 or more characters stays on the first line, cut to 14.
                     For i = 0 To arr.Length - 1
                         If vez = False Then
-                            If (strName & arr(i).Trim).Length < 14 Then
+                            If (strName & arr(i).Trim).Length < 14 OrElse strName.Trim = "" Then
                                 strName = strName & arr(i).Trim & " "
                             Else
                                 vez = True
@@ -1883,7 +1883,7 @@ Public Class DataManagerPrinting
                             strName2 = strName2 & arr(i).Trim & " "
                         End If
                     Next
-                    si = si & "1911S000-1540-1700-0290-026" & strName.Trim & vbCr
+                    si = si & "1911S000-1540-1700-0290-026" & Left(strName.Trim, 14) & vbCr
                     si = si & "1911S000-1400-1700-0290-026" & Left(strName2, 14).Trim & vbCr
                 End If
 
