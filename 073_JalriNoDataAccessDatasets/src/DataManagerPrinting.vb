@@ -2021,6 +2021,11 @@ Public Class DataManagerPrinting
 
 
         Else
+            ' Hyphens in the data are held aside from the dash removal below and restored at the end.
+            UPCComments = UPCComments?.Replace("-"c, ChrW(3))
+            PullDate = PullDate?.Replace("-"c, ChrW(3))
+            RetailPrice = RetailPrice?.Replace("-"c, ChrW(3))
+            Name = Name?.Replace("-"c, ChrW(3))
             If UPCTypeId = 0 Then   'Deshoje
                 si = Chr(2) & "Kf0040"
                 si = si & Chr(2) & "L"
@@ -2296,6 +2301,7 @@ Public Class DataManagerPrinting
                 si = si.Replace("-", "")
 
             End If
+            si = si?.Replace(ChrW(3), "-"c)
 
         End If
 
