@@ -2111,6 +2111,10 @@ Public Class DataManagerPrinting
                 si = si & "<[Fs'1015:0220''08''33''B:B''0040:0070']>" & vbCr
                 si = si & "<[Fs'0675:0345''09''00''B:B''0020:0028']>" & vbCr
                 si = si & "<[Fs'0675:0310''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 si = si & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 si = si & "<[Ds'01''" & Name & "']>" & vbCr
                 si = si & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -2133,6 +2137,7 @@ Public Class DataManagerPrinting
                     si = si & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 si = si.Replace("'", "ʺ")
+                si = si.Replace(ChrW(1), "'"c)
 
             ElseIf UPCTypeId = 2 Then   'Generic UOC (ORDEN DE COMPRA 4X6 / 102x152 mm)
                 si = "<[Cl'0396:1020:0364']>" & vbCr
@@ -2148,6 +2153,10 @@ Public Class DataManagerPrinting
                 si = si & "<[Fs'0995:0250''08''33''B:B''0040:0070']>" & vbCr
                 si = si & "<[Fs'0560:0280''09''00''B:B''0020:0028']>" & vbCr
                 si = si & "<[Fs'0710:0330''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 si = si & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 si = si & "<[Ds'01''" & Name & "']>" & vbCr
                 si = si & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -2164,6 +2173,7 @@ Public Class DataManagerPrinting
                     si = si & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 si = si.Replace("'", "ʺ")
+                si = si.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 5 Then   '102x76 mm (4 x 3 IN)
                 si = Chr(2) & "Kf0040"
                 si = si & Chr(2) & "L"
