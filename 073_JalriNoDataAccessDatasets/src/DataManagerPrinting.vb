@@ -2291,7 +2291,7 @@ Public Class DataManagerPrinting
 
                     For i = 0 To arr.Length - 1
                         If vez = False Then
-                            If (strName & arr(i).Trim).Length < 14 Then
+                            If (strName & arr(i).Trim).Length < 14 OrElse strName.Trim = "" Then
                                 strName = strName & arr(i).Trim & " "
                             Else
                                 vez = True
@@ -2301,7 +2301,7 @@ Public Class DataManagerPrinting
                             strName2 = strName2 & arr(i).Trim & " "
                         End If
                     Next
-                    si = si & "1911S000-1540-1700-0290-026" & strName.Trim & vbCr
+                    si = si & "1911S000-1540-1700-0290-026" & Left(strName.Trim, 14) & vbCr
                     si = si & "1911S000-1400-1700-0290-026" & Left(strName2, 14).Trim & vbCr
                 End If
 
