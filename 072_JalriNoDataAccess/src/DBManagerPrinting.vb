@@ -510,6 +510,11 @@ Public Class DBManagerPrinting
             ' With no template and a UPCTypeId other than 0 to 8 or 10, the result stays "".
             ' PrintUPCs then sends nothing and returns False.
             GetUPCText = Template
+            ' Hyphens in the data are held aside from the dash removal below and restored at the end.
+            UPCComments = UPCComments?.Replace("-"c, ChrW(3))
+            PullDate = PullDate?.Replace("-"c, ChrW(3))
+            RetailPrice = RetailPrice?.Replace("-"c, ChrW(3))
+            Name = Name?.Replace("-"c, ChrW(3))
             If UPCTypeId = 0 Then
                 '1x4 UPC
                 GetUPCText = Chr(2) & "Kf0040"
@@ -563,10 +568,9 @@ Public Class DBManagerPrinting
                 End If
                 GetUPCText = GetUPCText & "E"
                 ' The hyphens in the layout strings only separate the numbers, and they are
-                ' stripped here. The replace runs over the whole text after the values are
-                ' inserted, so any hyphen inside the name, comments, price or pull date is dropped
-                ' too: a price "12-99" prints as "1299". Every Kf0040 layout except type 0 ends
-                ' this way.
+                ' stripped here. Hyphens inside the name, comments, price or pull date are held
+                ' aside before the layouts and restored at the end, so a price "12-99" prints as
+                ' "12-99". Every Kf0040 layout except type 0 ends this way.
                 GetUPCText = GetUPCText.Replace("-", "")
             ElseIf UPCTypeId = 4 Then
                 '1x4 UPC
@@ -817,6 +821,7 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "E"
                 GetUPCText = GetUPCText.Replace("-", "")
             End If
+            GetUPCText = GetUPCText?.Replace(ChrW(3), "-"c)
         End If
     End Function
 
