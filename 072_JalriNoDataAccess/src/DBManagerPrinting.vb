@@ -611,6 +611,10 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "<[Fs'1015:0220''08''33''B:B''0040:0070']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0675:0345''09''00''B:B''0020:0028']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0675:0310''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 GetUPCText = GetUPCText & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'01''" & Name & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -633,9 +637,10 @@ Public Class DBManagerPrinting
                     GetUPCText = GetUPCText & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 ' This runs after the values are inserted. Every ' written as a delimiter in the
-                ' commands above becomes ʺ, and so does any apostrophe in the name, comments or
-                ' price. A change to these commands must allow for that substitution.
+                ' commands above becomes ʺ; an apostrophe in the name, comments, price or pull
+                ' date is held aside and restored. A change to these commands must allow for that.
                 GetUPCText = GetUPCText.Replace("'", "ʺ")
+                GetUPCText = GetUPCText.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 2 Then
                 GetUPCText = "<[Cl'0396:1020:0364']>" & vbCr
                 GetUPCText = GetUPCText & "<[Cc]>" & vbCr
@@ -650,6 +655,10 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "<[Fs'0995:0250''08''33''B:B''0040:0070']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0560:0280''09''00''B:B''0020:0028']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0710:0330''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 GetUPCText = GetUPCText & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'01''" & Name & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -668,6 +677,7 @@ Public Class DBManagerPrinting
                     GetUPCText = GetUPCText & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 GetUPCText = GetUPCText.Replace("'", "ʺ")
+                GetUPCText = GetUPCText.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 5 Then
                 '1x4 UPC
                 GetUPCText = Chr(2) & "Kf0040"
