@@ -807,10 +807,9 @@ Public Class DBManagerPrinting
                             If Not WasSecondLineAssigned Then
                                 ' Once line two has started, a later short word that would still
                                 ' fit on line one is not moved back. If the first word alone is 14
-                                ' characters or longer, line one stays empty and all words go to
-                                ' line two. Double spaces in Name produce empty words, and each
-                                ' one adds a space.
-                                If (Substr1 + Lines(indice).Trim).Length < 14 Then
+                                ' characters or longer, it is cut to 14 on line one. Double spaces
+                                ' in Name produce empty words, and each one adds a space.
+                                If (Substr1 + Lines(indice).Trim).Length < 14 OrElse Substr1.Trim = "" Then
                                     Substr1 += Lines(indice).Trim + " "
                                 Else
                                     WasSecondLineAssigned = True
@@ -822,7 +821,7 @@ Public Class DBManagerPrinting
                                 End If
                             End If
                         Next
-                        GetUPCText = GetUPCText & "1911S000-1540-1700-0290-026" & Substr1.Trim & vbCr
+                        GetUPCText = GetUPCText & "1911S000-1540-1700-0290-026" & Left(Substr1.Trim, 14) & vbCr
                         GetUPCText = GetUPCText & "1911S000-1400-1700-0290-026" & Left(Substr2, 14).Trim & vbCr
                     End If
                 End If
