@@ -1019,6 +1019,11 @@ Public Class DBManagerPrinting
             Return GetUPCText
         Else
             GetUPCText = Template
+            ' Hyphens in the data are held aside from the dash removal below and restored at the end.
+            UPCComments = UPCComments?.Replace("-"c, ChrW(3))
+            PullDate = PullDate?.Replace("-"c, ChrW(3))
+            RetailPrice = RetailPrice?.Replace("-"c, ChrW(3))
+            Name = Name?.Replace("-"c, ChrW(3))
             If UPCTypeId = 0 Then
                 '1x4 UPC
                 GetUPCText = Chr(2) & "Kf0040"
@@ -1289,6 +1294,7 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "E"
                 GetUPCText = GetUPCText.Replace("-", "")
             End If
+            GetUPCText = GetUPCText?.Replace(ChrW(3), "-"c)
         End If
     End Function
 
