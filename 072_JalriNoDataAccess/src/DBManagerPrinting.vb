@@ -1110,6 +1110,10 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "<[Fs'1015:0220''08''33''B:B''0040:0070']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0675:0345''09''00''B:B''0020:0028']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0675:0310''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 GetUPCText = GetUPCText & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'01''" & Name & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -1128,6 +1132,7 @@ Public Class DBManagerPrinting
                     GetUPCText = GetUPCText & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 GetUPCText = GetUPCText.Replace("'", "ʺ")
+                GetUPCText = GetUPCText.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 2 Then
                 GetUPCText = "<[Cl'0396:1020:0364']>" & vbCr
                 GetUPCText = GetUPCText & "<[Cc]>" & vbCr
@@ -1142,6 +1147,10 @@ Public Class DBManagerPrinting
                 GetUPCText = GetUPCText & "<[Fs'0995:0250''08''33''B:B''0040:0070']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0560:0280''09''00''B:B''0020:0028']>" & vbCr
                 GetUPCText = GetUPCText & "<[Fs'0710:0330''10''00''B:B''0020:0028']>" & vbCr
+                Name = Name?.Replace("'"c, ChrW(1))
+                RetailPrice = RetailPrice?.Replace("'"c, ChrW(1))
+                UPCComments = UPCComments?.Replace("'"c, ChrW(1))
+                PullDate = PullDate?.Replace("'"c, ChrW(1))
                 GetUPCText = GetUPCText & "<[Db'00''" & Left(UPC, 11) & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'01''" & Name & "']>" & vbCr
                 GetUPCText = GetUPCText & "<[Ds'02''" & RetailPrice & "']>" & vbCr
@@ -1160,6 +1169,7 @@ Public Class DBManagerPrinting
                     GetUPCText = GetUPCText & "<[Pi'" & Format(CInt(Quantity / 2), "#0000") & "''000''2:C:6:2:0''0']>" & vbCr
                 End If
                 GetUPCText = GetUPCText.Replace("'", "ʺ")
+                GetUPCText = GetUPCText.Replace(ChrW(1), "'"c)
             ElseIf UPCTypeId = 5 Then
                 '1x4 UPC
                 GetUPCText = Chr(2) & "Kf0040"
