@@ -1283,7 +1283,7 @@ Public Class DBManagerPrinting
                         'Code to split string intwo seprate strings with one side has no more than 14 characters and the second side contains the last characters of the original string
                         For indice = 0 To Lines.Length - 1
                             If Not WasSecondLineAssigned Then
-                                If (Substr1 + Lines(indice).Trim).Length < 14 Then
+                                If (Substr1 + Lines(indice).Trim).Length < 14 OrElse Substr1.Trim = "" Then
                                     Substr1 += Lines(indice).Trim + " "
                                 Else
                                     WasSecondLineAssigned = True
@@ -1295,7 +1295,7 @@ Public Class DBManagerPrinting
                                 End If
                             End If
                         Next
-                        GetUPCText = GetUPCText & "1911S000-1540-1700-0290-026" & Substr1.Trim & vbCr
+                        GetUPCText = GetUPCText & "1911S000-1540-1700-0290-026" & Left(Substr1.Trim, 14) & vbCr
                         GetUPCText = GetUPCText & "1911S000-1400-1700-0290-026" & Left(Substr2, 14).Trim & vbCr
                     End If
                 End If
