@@ -809,8 +809,10 @@ Partial Public Class DataManagerSales
         If SortMode IsNot Nothing AndAlso Not Global.System.Text.RegularExpressions.Regex.IsMatch(SortMode, "^\s*(ASC|DESC)?\s*$", opts) Then
             Throw New ArgumentException("Invalid sort direction.", "SortMode")
         End If
-        ' SortMode is appended after the whole list, so it governs only the last column.
+        ' SortMode is appended after the whole list, so it governs only the last column, unless
+        ' that column already carries its own ASC or DESC.
         ' "Customer, DueDate" with DESC sorts Customer ascending and DueDate descending.
+        If Global.System.Text.RegularExpressions.Regex.IsMatch(SortBy, "\s(ASC|DESC)\s*$", opts) Then SortMode = ""
         Return " ORDER BY " & SortBy & " " & SortMode
     End Function
 
