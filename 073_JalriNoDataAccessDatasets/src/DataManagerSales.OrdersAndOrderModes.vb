@@ -88,7 +88,7 @@ Partial Public Class DataManagerSales
         ' The direction from SortMode is appended once, after the whole column list, so it
         ' applies only to the last column. For example, SortBy "DueDate, Customer" with "DESC"
         ' sorts Customer descending within ascending DueDate.
-        SQL += " ORDER BY " & SortColumns(SortBy) & " " & SortDirection(SortMode)
+        SQL += OrderByClause(SortBy, SortMode)
         Result = GetDataTable(SQL)
         Return Result
     End Function
