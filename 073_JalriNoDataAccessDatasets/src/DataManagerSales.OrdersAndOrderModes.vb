@@ -165,7 +165,7 @@ Partial Public Class DataManagerSales
         SQL += " qryCustomers.AccountNumber, qryCustomers.Name, qryCustomers.Address, qryCustomers.City, qryCustomers.State, qryCustomers.ZipCode, tblOrders.Released, tblSaleTypes.Name,"
         SQL += " tblSaleTypes.LocalProduction, qryCustomers.ProductionPlant, qryCustomers.ProductionPlantAlias, qryCustomers.ProductionPlantId,"
         SQL += " tblOrders.IsMultiStoreOrder"
-        SQL += " ORDER BY " & SortColumns(SortBy) & " " & SortDirection(SortMode)
+        SQL += OrderByClause(SortBy, SortMode)
         Result = GetDataTable(SQL)
         Return Result
     End Function
