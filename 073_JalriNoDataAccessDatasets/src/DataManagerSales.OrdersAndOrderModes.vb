@@ -212,7 +212,7 @@ Partial Public Class DataManagerSales
             SQL += " AND (TotalBoxes = 0"
             SQL += " OR Freight = 0)"
         End If
-        SQL += " ORDER BY " & SortColumns(SortBy) & " " & SortDirection(SortMode)
+        SQL += OrderByClause(SortBy, SortMode)
         Result = GetDataTable(SQL)
         Return Result
     End Function
