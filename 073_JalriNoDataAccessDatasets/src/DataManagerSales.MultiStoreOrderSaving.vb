@@ -433,6 +433,7 @@ Partial Public Class DataManagerSales
             End If
 
             tran.Commit()
+            Updated = True
 
             dtProducts = GetOrderLines(OrderId)
             dtOrderLinesAndCustomers = GetOrderLinesAndCustomers(OrderId)
@@ -440,10 +441,11 @@ Partial Public Class DataManagerSales
             dtProducts.Columns("Bunches").Expression = "IIF(PackUnit = 0, Pack * Boxes, Boxes * (Pack / Stems))"
             dtProducts.Columns.Add("PercentBunches", GetType(System.Single), "(Bunches / SUM(Bunches)) * 100")
             dtOrderLinesAndCustomers.Columns.Add("Id", GetType(System.Int32))
-            Updated = True
         Catch ex As Exception
-            If tran IsNot Nothing Then tran.Rollback()
-            Updated = False
+            If Not Updated AndAlso tran IsNot Nothing Then
+                tran.Rollback()
+                Updated = False
+            End If
         Finally
             cn.Close()
             If tran IsNot Nothing Then tran.Dispose()
