@@ -840,6 +840,7 @@ Public Class DataManagerSystemAdministration
         Dim cmd As New SqlCommand
         Dim transac As SqlTransaction
         Dim applied As Integer = -1
+        Dim committed As Boolean = False
         Const Function_Name As String = "ChangeSaleOrderRecipeId"
         Dim LineSpecification As DataManagerProducts.OrderLineSpecification = GetOrderLineSpecification(LineId)
         Try
@@ -906,12 +907,15 @@ Public Class DataManagerSystemAdministration
                 ExecuteChanged("PackUnit", 0, PackUnit, OrderId, LineId, OldRecipeId, ChangedBy, cmd, ProductId)
             End If
             transac.Commit()
+            committed = True
             ' Runs after Commit on its own connection, so its writes are outside the
             ' transaction just committed.
             FixUPCProperties(ProductId, orderLineSpecification)
         Catch ex As Exception
-            If transac IsNot Nothing Then transac.Rollback()
-            applied = -1
+            If Not committed Then
+                If transac IsNot Nothing Then transac.Rollback()
+                applied = -1
+            End If
         Finally
             ConnectionStringSales.Close()
             If transac IsNot Nothing Then transac.Dispose()
