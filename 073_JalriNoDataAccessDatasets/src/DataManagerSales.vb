@@ -766,6 +766,7 @@ Public Class DataManagerSales
         query = "SELECT OrderId, InvoiceId FROM tblOrders"
         query &= " WHERE DueDate >= '" & today & "'"
         query &= " AND CustomerId = " & CustomerId.ToString
+        query &= " AND CompanyId = " & CompanyId.ToString
         query &= " ORDER BY InvoiceId"
 
         table = GetDataTable(query)
