@@ -488,14 +488,14 @@ Partial Public Class DataManagerShipping
             trans.Commit()
             CreatePallet = True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             ' -1 tells the caller no pallet was saved, since PalletId was already set before the
             ' Try.
             PalletId = -1
             CreatePallet = False
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
