@@ -89,6 +89,7 @@ Public Class SalesCustomersPrintingTests
 
         Assert.Equal(" ORDER BY tblOrders.DueDate DESC, [Customer] ASC",
                      CallPrivate(Nothing, GetType(DataManagerSales), "OrderByClause", "tblOrders.DueDate DESC, [Customer]", "ASC"))
+        Assert.Equal(" ORDER BY DueDate DESC ", CallPrivate(Nothing, GetType(DataManagerSales), "OrderByClause", "DueDate DESC", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() CallPrivate(Nothing, GetType(DataManagerSales), "OrderByClause", "Name; DROP TABLE tblOrders", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() CallPrivate(Nothing, GetType(DataManagerSales), "BuildOrderBy", "DueDate", "DESC; --"))
         Assert.Equal("[tblOrders].[Due]]Date]", CallPrivate(Nothing, GetType(DataManagerSales), "SqlColumnName", "tblOrders.[Due]]Date]"))
