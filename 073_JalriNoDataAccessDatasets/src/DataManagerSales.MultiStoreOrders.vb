@@ -434,7 +434,7 @@ Partial Public Class DataManagerSales
         sql &= " GROUP BY qryMultiStoreSalesLines.CompanyId, qryMultiStoreSalesLines.OrderId, tblStoreOrders.DateAssigned, qryMultiStoreSalesLines.CustomerId, qryMultiStoreSalesLines.Customer, qryMultiStoreSalesLines.StoreAssigned,"
         sql &= " tblStoreOrders.EmployeeAssigned,qryMultiStoreSalesLines.OrderCustomerId, qryMultiStoreSalesLines.DueDate, tblStoreOrders.StoreOrderId, tblStoreOrders.IsTemporary, tblStoreOrders.Boxes "
         sql += " HAVING CompanyId = " & CompanyId.ToString
-        sql &= " AND tblStoreOrders.IsTemporary <> 1"
+        sql &= " AND ISNULL(tblStoreOrders.IsTemporary, 0) <> 1"
         sql += " AND DueDate >= " & FormatSQLString(DueDateFrom & " 00:00")
         sql += " AND DueDate <= " & FormatSQLString(DueDateTo & " 23:59")
 
@@ -450,6 +450,7 @@ Partial Public Class DataManagerSales
             sql &= " AND (tblStoreOrders.StoreOrderid IS NULL) "
         End If
 
+        sql &= " ORDER BY " & FormatOrderBy(SortBy, SortMode)
         sql &= " UPDATE #tempStoreOrders SET "
         sql &= " TotalItems = (SELECT MAX(IndexId) FROM #tempStoreOrders) "
         ' Pages start at 1: PageNumber 3 with ItemsPerPage 20 covers IndexId 41 to 60. Only
@@ -458,8 +459,7 @@ Partial Public Class DataManagerSales
         sql &= " WHERE IndexId = " & CType((((PageNumber - 1) * ItemsPerPage) + 1), String)
         sql &= " SELECT * FROM #tempStoreOrders "
         sql &= " WHERE IndexId >= " & CType((((PageNumber - 1) * ItemsPerPage) + 1), String) & " AND IndexId <= " & CType(((PageNumber - 1) * ItemsPerPage) + ItemsPerPage, String)
-        ' This ORDER BY only orders the rows already picked for the page; which rows land on a
-        ' page follows the IndexId given at insert.
+        ' IndexId is given at insert in this same order, so each page holds the next rows of it.
         sql += " ORDER BY " & FormatOrderBy(SortBy, SortMode)
         sql &= " DROP TABLE #tempStoreOrders "
 
@@ -504,7 +504,7 @@ Partial Public Class DataManagerSales
         sql &= " GROUP BY qryMultiStoreSalesLines.CompanyId, qryMultiStoreSalesLines.OrderId, tblStoreOrders.DateAssigned, qryMultiStoreSalesLines.CustomerId, qryMultiStoreSalesLines.Customer, qryMultiStoreSalesLines.StoreAssigned,"
         sql &= " tblStoreOrders.EmployeeAssigned,qryMultiStoreSalesLines.OrderCustomerId, qryMultiStoreSalesLines.DueDate, tblStoreOrders.StoreOrderId, tblStoreOrders.IsTemporary, tblStoreOrders.Boxes , qryMultiStoreSalesLines.PONumber "
         sql += " HAVING CompanyId = " & CompanyId.ToString
-        sql &= " AND tblStoreOrders.IsTemporary <> 1"
+        sql &= " AND ISNULL(tblStoreOrders.IsTemporary, 0) <> 1"
         sql += " AND DueDate >= " & FormatSQLString(DueDateFrom & " 00:00")
         sql += " AND DueDate <= " & FormatSQLString(DueDateTo & " 23:59")
 
