@@ -129,9 +129,9 @@ Partial Public Class DataManagerSales
     End Function
 
     ''' <summary>
-    ''' Returns the summed QuantityAssigned, 0 when the line has no rows, and also 0 on any
-    ''' failure, including a connection error or an Integer overflow in CInt. A caller cannot
-    ''' tell a failure from nothing assigned.
+    ''' Returns the summed QuantityAssigned, or 0 when the line has no rows. Any failure,
+    ''' including a connection error or an Integer overflow in CInt, is raised to the caller,
+    ''' so a failure is never mistaken for nothing assigned.
     ''' </summary>
     Public Function GetProductOrdeLineQuantityAssigned(OrderLineId As Integer) As Integer
         Dim sResult As String
@@ -148,7 +148,7 @@ Partial Public Class DataManagerSales
             iQuantityAssigned = CInt(cmd.ExecuteScalar())
 
         Catch ex As Exception
-            iQuantityAssigned = 0
+            Throw
         Finally
             ' Runs on every path; Close is allowed on a connection whose Open failed.
             cnNW.Close()
