@@ -188,16 +188,16 @@ Partial Public Class DataManagerShipping
             sSQL = sSQL & " dbo.qryPackageDeliveryLines.CarrierGroupId, dbo.qryPackageDeliveryLines.GroupingProductMode, "
             sSQL = sSQL & " dbo.qryPackageDeliveryLines.CustomerId, dbo.qryPackageDeliveryLines.WorkOrderNumber "
             sSQL = sSQL & " HAVING SUM(dbo.qryPackageDeliveryLines.Boxes) > 0 "
-            sSQL = sSQL & " ORDER BY dbo.qryPackageDeliveryLines.PackageDeliveryId, dbo.qryPackageDeliveryLines.WorkOrderNumber, "
-            sSQL = sSQL & " dbo.qryPackageDeliveryLines.AWB, dbo.qryPackageDeliveryLines.StartSequence ASC "
+            sSQL = sSQL & " ORDER BY dbo.qryPackageDeliveryLines.PackageDeliveryId, dbo.qryPackageDeliveryLines.WorkOrderNumber ASC "
 
 
             Dim TiesTable As DataTable = GetDataTable(sSQL, 900)
-            ' Without a primary key on GrowerTable, Merge appends the tie rows after the
+            ' Each tie row is imported into GrowerTable by column name and appended after the
             ' grower rows, and that is what places the tied packages last. The tie query uses
-            ' the same column names as the first query, so MissingSchemaAction.Ignore has no
-            ' extra columns to drop.
-            GrowerTable.Merge(TiesTable, True, MissingSchemaAction.Ignore)
+            ' the same column names as the first query, so every column finds its match.
+            For Each TieRow As DataRow In TiesTable.Rows
+                GrowerTable.ImportRow(TieRow)
+            Next
             Return GrowerTable
 
         End If
