@@ -503,10 +503,10 @@ Partial Public Class DataManagerShipping
             & " AND  ExternalSequenceNumber " + IIf(ExternalSequenceNumber <> -1, " = " & ExternalSequenceNumber.ToString(), " IS NULL")
 
         ' Rows(0) throws on an empty result and the Catch turns that into Nothing. Any other query
-        ' error also comes back as Nothing. With several matches, only the first row is returned.
+        ' error reaches the caller. With several matches, only the first row is returned.
         Try
             Return Me.GetDataTable(sql).Rows(0)
-        Catch
+        Catch ex As IndexOutOfRangeException
             Return Nothing
         End Try
 
