@@ -526,7 +526,7 @@ Partial Public Class DataManagerShipping
         builder &= "<td></td>"
         builder &= "<td style='width:20px;text-align:right'><b>Total:</b></td>"
         builder &= "<td style='width:38px;text-align:right;border-style:ridge;border-width:2px;'><b>" & totalCubic.ToString("#,###,###,###0") & "</b></td>"
-        builder &= "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & totalCubic.ToString("#,###,###,###0") & "</b></td>"
+        builder &= "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & totalBoxes.ToString("#,###,###,###0") & "</b></td>"
         builder &= "<td style='width:96px;text-align:right;border-style:ridge;border-width:0px;'></td>"
         builder &= "<td style='width:98px;text-align:right;border-style:ridge;border-width:2px;'><b>" & totalItems.ToString("$#,###,###,###0.000") & "</b></td>"
         builder &= "</tr>"
