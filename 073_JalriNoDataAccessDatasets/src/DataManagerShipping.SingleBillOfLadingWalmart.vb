@@ -78,7 +78,7 @@ Partial Public Class DataManagerShipping
         sb.Append("</tr>")
         ''------- Ship To --------------------------------------------------------------------
         sb.Append("<tr>")
-        sb.Append("<td class='<tdheader>' align='center' colSpan='4'><b>SHIP TO</b>")
+        sb.Append("<td <tdheader> align='center' colSpan='4'><b>SHIP TO</b>")
         sb.Append("</td>")
         sb.Append("</tr>")
         sb.Append("<tr>")
@@ -232,7 +232,7 @@ Partial Public Class DataManagerShipping
         sb.Append("<tr>")
         ' The customer order table has eight columns, and every row below must keep eight
         ' cells, counting colSpan, for the grid to line up.
-        sb.Append("<td class='<tdheader>' align='center' colSpan='8'>CUSTOMER ORDER INFORMATION</td>")
+        sb.Append("<td <tdheader> align='center' colSpan='8'>CUSTOMER ORDER INFORMATION</td>")
         sb.Append("</tr>")
         sb.Append("<tr align='center' bgColor='white'>")
         sb.Append("<td width='200' rowSpan='2' valign='top'>CUSTOMER PURCHASE<br>")
@@ -548,7 +548,7 @@ Partial Public Class DataManagerShipping
         sbCarrierInformation.Append("<tr>")
         ' The header spans all ten columns of the carrier table, which is built on its own and
         ' spliced into the divCarrierInformation placeholder.
-        sbCarrierInformation.Append("		<td class='<tdheader>' align='center' colSpan='10'>CARRIER INFORMATION</td>")
+        sbCarrierInformation.Append("		<td <tdheader> align='center' colSpan='10'>CARRIER INFORMATION</td>")
         sbCarrierInformation.Append("</tr>")
         sbCarrierInformation.Append("	<tr align='center' bgColor='white'>")
         sbCarrierInformation.Append("		<td colSpan='2'>HANDLING UNIT</td>")
