@@ -60,7 +60,7 @@ Partial Public Class DataManagerShipping
 
         Dim _po As String
         Dim _idx As Integer
-        Dim _orderDate As Date
+        Dim _orderDate As String
         Dim _invoice As String
 
         If _data.Rows.Count > 0 Then
@@ -82,7 +82,7 @@ Partial Public Class DataManagerShipping
             End If
 
             ' DueDate is what prints as ORDER DATE.
-            _orderDate = Date.Parse(_rowOrder("DueDate")).ToString("MM/dd/yyyy")
+            _orderDate = Date.Parse(_rowOrder("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         Dim _aq As Integer
@@ -345,7 +345,7 @@ Partial Public Class DataManagerShipping
         _orderInfo = _dmSales.GetOrder(OrderId)
         Dim _po As String
         Dim _idx As Integer
-        Dim _orderDate As Date
+        Dim _orderDate As String
         Dim _invoice As String
         Dim _comments As String
         ' Rows(0) throws on an empty table, so OrderId must match an order. When Comments is
@@ -367,7 +367,7 @@ Partial Public Class DataManagerShipping
                 _invoice = StoreOrderId.ToString("#000000")
             End If
 
-            _orderDate = Date.Parse(_rowOrder("DueDate")).ToString("MM/dd/yyyy")
+            _orderDate = Date.Parse(_rowOrder("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         Dim _aq As Integer
