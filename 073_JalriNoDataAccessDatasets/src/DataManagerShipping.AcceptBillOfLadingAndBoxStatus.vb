@@ -135,7 +135,7 @@ Partial Public Class DataManagerShipping
             SQL &= ", PalletsShipped = " & PalletsShipped.ToString
             SQL &= ", ShippingComments = @ShippingComments"
 
-            SQL &= ", Freight = " & (FreightPerCubicFeet * BoxesVolume).ToString
+            SQL &= ", Freight = " & (FreightPerCubicFeet * BoxesVolume).ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             If PalletExchange Then
                 SQL &= ", PalletExchange = 1"
@@ -554,7 +554,7 @@ Partial Public Class DataManagerShipping
         Finally
             If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
@@ -585,7 +585,7 @@ Partial Public Class DataManagerShipping
         Finally
             If reader IsNot Nothing AndAlso Not reader.IsClosed Then reader.Close()
             cn.Close()
-            cmd.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             cn.Dispose()
         End Try
 
