@@ -91,7 +91,7 @@ Partial Public Class DataManagerShipping
         ' come from that row. Alias may be DBNull, which is checked when the store number is
         ' written.
         customer = dmcustomers.GetCustomer(dsDetail.Rows(0)("CustomerId")).Rows(0)("Alias")
-        Dim logo As String = dtCompanyInfo.Rows(0)("Logo")
+        Dim logo As String = dtCompanyInfo.Rows(0)("Logo").ToString()
 
         Dim htmlHeaderString As String
         htmlHeaderString &= "<div style='width:666px;' id='divCompany' runat='server'>"
@@ -217,7 +217,7 @@ Partial Public Class DataManagerShipping
 
                 ' firstDetail is passed by reference so the column line count carries from one
                 ' product to the next. dtOrders collects every segment for paging.
-                htmlHeaderString &= CreateProductTableAlrezaLines(orderId, storeId, sku, currentProductId, pack, price, slot, CompanyId, firstDetail, numberLines, dtOrders)
+                CreateProductTableAlrezaLines(orderId, storeId, sku, currentProductId, pack, price, slot, CompanyId, firstDetail, numberLines, dtOrders)
                 totalBunches += CInt(drOrderLine("TotalBoxes"))
                 totalUnits += CDbl(CStr(drOrderLine("UnitsIN")))
             End If
