@@ -138,12 +138,18 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
 
         If dt("PalletsShipped") IsNot DBNull.Value Then
             html = html.Replace("<txtPalletShippedHTML>", dt("PalletsShipped"))
+        Else
+            html = html.Replace("<txtPalletShippedHTML>", String.Empty)
         End If
         If dt("RacksShipped") IsNot DBNull.Value Then
             html = html.Replace("<txtRacksShippedHTML>", dt("RacksShipped"))
+        Else
+            html = html.Replace("<txtRacksShippedHTML>", String.Empty)
         End If
         If dt("ShippingComments") IsNot DBNull.Value Then
-            html = html.Replace("<txtCommentsHTML>", dt("ShippingComments"))
+            html = html.Replace("<txtCommentsHTML>", System.Net.WebUtility.HtmlEncode(CType(dt("ShippingComments"), String)))
+        Else
+            html = html.Replace("<txtCommentsHTML>", String.Empty)
         End If
 
         dtLines = dms.GetStoreOrderLines(CompanyId, fOrderId, fStoreId, "ProductId, Slot", "Desc")
@@ -157,6 +163,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
             If dt("PONumber") IsNot DBNull.Value Then
                 html = html.Replace("<lblPONumberHTML>", CType(dt("PONumber"), String).Trim)
             Else
+                html = html.Replace("<lblPONumberHTML>", String.Empty)
             End If
 
             dtCustomer = dmC.GetCustomer(dtLines.Rows(0)("CustomerId"))
@@ -246,7 +253,8 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
         Dim sql As String
         Dim cnn As New SqlConnection(cnnString)
         Dim Cmd As New SqlCommand
-        Dim tr As SqlTransaction
+        Dim tr As SqlTransaction = Nothing
+        Dim Attached As Boolean = False
         Dim dt As New DataTable
         Try
             sql = " SELECT * FROM qryOrderShipmentLines" _
@@ -280,6 +288,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
                         Cmd.ExecuteNonQuery()
 
                         BoxesAssigned += 1
+                        Attached = True
 
                         sql = " UPDATE tblorderShipmentLines" _
                               & " SET BoxesAssigned = " & BoxesAssigned.ToString _
@@ -292,14 +301,14 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
             End If
 
             tr.Commit()
-            Return True
+            Return Attached
 
         Catch ex As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             Return False
         Finally
             cnn.Close()
-            tr.Dispose()
+            If tr IsNot Nothing Then tr.Dispose()
             Cmd.Dispose()
             cnn.Dispose()
         End Try
@@ -353,26 +362,26 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
         sql &= " FROM dbo.qryOrderShipments " _
                 & " WHERE 1=1 "
 
-        If (SearchParamsShipments.DateTo = Nothing = True) Then SearchParamsShipments.DateTo = SearchParamsShipments.DateFrom
+        If (SearchParamsShipments.DateTo.HasValue = False) Then SearchParamsShipments.DateTo = SearchParamsShipments.DateFrom
 
         If SearchParamsShipments.SearchDateType = SearchDateType.DueDate Then
-            If (SearchParamsShipments.DateFrom <> Nothing = True) Then
-                sql &= " AND DueDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sql &= " AND DueDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+            If (SearchParamsShipments.DateFrom.HasValue = True) Then
+                sql &= " AND DueDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sql &= " AND DueDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
         If SearchParamsShipments.SearchDateType = SearchDateType.DeliveryDate Then
-            If (SearchParamsShipments.DateFrom <> Nothing = True) Then
-                sql &= " AND DeliveryDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sql &= " AND DeliveryDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+            If (SearchParamsShipments.DateFrom.HasValue = True) Then
+                sql &= " AND DeliveryDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sql &= " AND DeliveryDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
         If SearchParamsShipments.SearchDateType = SearchDateType.ShipDate Then
-            If (SearchParamsShipments.DateFrom <> Nothing = True) Then
-                sql &= " AND shipDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sql &= " AND shipDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+            If (SearchParamsShipments.DateFrom.HasValue = True) Then
+                sql &= " AND shipDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sql &= " AND shipDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
