@@ -30,7 +30,7 @@ Partial Public Class DataManagerShipping
 
         'Get Count index pagining
         If SearchParamsShipments.ItemsPerPage <> Nothing And SearchParamsShipments.CurrentPage <> Nothing Then 'With Pagings
-            SqlString &= "WITH Lines as (SELECT *, ROW_NUMBER() OVER(ORDER BY " & SearchParamsShipments.SortBy & " " & SearchParamsShipments.SortMode & ") AS IndexRow "
+            SqlString &= "WITH Lines as (SELECT *, ROW_NUMBER() OVER(ORDER BY " & ToOrderBy(SearchParamsShipments.SortBy, SearchParamsShipments.SortMode) & ") AS IndexRow "
         Else 'Without Pagining
             SqlString &= " SELECT qryOrderLinesAndShipments.* "
         End If
@@ -119,11 +119,11 @@ Partial Public Class DataManagerShipping
         End If
         'Final CustomerId
         If SearchParamsShipments.FinalCustomerIds <> "" AndAlso Not String.IsNullOrEmpty(SearchParamsShipments.FinalCustomerIds) Then
-            sqlFilters &= " AND FinalCustomerId IN (" & SearchParamsShipments.FinalCustomerIds & ") "
+            sqlFilters &= " AND FinalCustomerId IN (" & ToIdList(SearchParamsShipments.FinalCustomerIds) & ") "
         End If
         'CustomerId
         If SearchParamsShipments.CustomerIds <> "" AndAlso Not String.IsNullOrEmpty(SearchParamsShipments.CustomerIds) Then
-            sqlFilters &= " AND CustomerId IN (" & SearchParamsShipments.CustomerIds & ") "
+            sqlFilters &= " AND CustomerId IN (" & ToIdList(SearchParamsShipments.CustomerIds) & ") "
         End If
         'ProductCode
         If Not String.IsNullOrEmpty(SearchParamsShipments.Product) Then
@@ -177,7 +177,7 @@ Partial Public Class DataManagerShipping
                 SqlString &= sqlFilters & ") SELECT (SELECT COUNT(*) FROM Lines) AS MaxIndex, * FROM Lines WHERE IndexRow BETWEEN ((" & SearchParamsShipments.CurrentPage.ToString().Trim() & " - 1) * " & SearchParamsShipments.ItemsPerPage.ToString().Trim() & ") + 1  AND ((" & SearchParamsShipments.CurrentPage.ToString().Trim() & "- 1) * " & SearchParamsShipments.ItemsPerPage.ToString().Trim() & ") + " & SearchParamsShipments.ItemsPerPage.ToString().Trim() & " "
 
             End If
-            SqlString &= " ORDER BY " & SearchParamsShipments.SortBy & " " & SearchParamsShipments.SortMode
+            SqlString &= " ORDER BY " & ToOrderBy(SearchParamsShipments.SortBy, SearchParamsShipments.SortMode)
             dt = GetDataTable(SqlString)
             Logs.InsertLog(SqlString)
         End If
@@ -291,6 +291,7 @@ Partial Public Class DataManagerShipping
     Function GetBoxesShipped(ByVal FieldName As String, ByVal PONumberOrderId As String, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
         Dim SqlString As String = " SELECT * FROM [qryFinalProductInventoryBoxesShipped]"
         Dim filter As String = ""
+        If Not System.Text.RegularExpressions.Regex.IsMatch(If(FieldName, ""), "^[\w\.]+$") Then Throw New ArgumentException("Invalid field name.")
 
         If FieldName <> "PONumber" And FieldName <> "OrderId" Then
             If filter = "" Then
@@ -342,7 +343,7 @@ Partial Public Class DataManagerShipping
         End If
         'Consecutive
         If SearchShipmentsParams.Consecutive <> "" Then
-            SqlString += " AND Consecutive in(" + SearchShipmentsParams.Consecutive.ToString.Trim + ")"
+            SqlString += " AND Consecutive in(" + ToSqlInList(SearchShipmentsParams.Consecutive.ToString.Trim) + ")"
         End If
 
         'HomeAwbNumber
@@ -501,11 +502,11 @@ Partial Public Class DataManagerShipping
             sqlstring = "UPDATE tblFinalProductInventory SET"
             sqlstring &= " DateStored = GETDATE()"
             sqlstring &= " WHERE CompanyId = " & CompanyId.ToString
-            sqlstring &= " AND BoxId IN(" & BoxIds.ToString & ")"
+            sqlstring &= " AND BoxId IN(" & ToIdList(BoxIds) & ")"
             sqlstring &= " AND Status = -1"
             sqlstring &= " AND PalletId IS NULL"
             cmd.CommandText = sqlstring
-            cmd.ExecuteNonQuery()
+            result = cmd.ExecuteNonQuery()
 
             'Update the actual zoneId (if assigned)
             If ZoneId >= 0 Then
@@ -513,7 +514,7 @@ Partial Public Class DataManagerShipping
 
                 sqlstring &= " Status = " & ZoneId.ToString
                 sqlstring &= " WHERE CompanyId = " & CompanyId.ToString
-                sqlstring &= " AND BoxId IN(" & BoxIds.ToString & ")"
+                sqlstring &= " AND BoxId IN(" & ToIdList(BoxIds) & ")"
                 sqlstring &= " AND PalletId IS NULL"
 
                 cmd.CommandText = sqlstring
