@@ -643,7 +643,7 @@ Partial Public Class DataManagerShipping
 
                 cmd.CommandText = sql
                 ' Parameters are not cleared, so the @PalletId added above is reused here.
-                cmd.ExecuteNonQuery()
+                If x > 0 Then cmd.ExecuteNonQuery()
 
             End If
 
@@ -710,13 +710,13 @@ Partial Public Class DataManagerShipping
             tran.Commit()
 
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             b = False
         Finally
             cn.Close()
             cmd.Dispose()
             cn.Dispose()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
         End Try
 
         Return b
