@@ -226,6 +226,10 @@ Partial Public Class DataManagerShipping
 
     Public Function BuildStrHtmlForBarCode(ByVal InvoiceId As Integer, ByVal PalletId As Integer, ByVal PalletNumber As Integer, ByVal OrderId As Integer, ByVal LoadNumber As String, ByVal PONumber As String, ByVal Customer As String, ByVal Carrier As String, ByVal CreatedBy As String, ByVal DueDate As Date, ByVal TotalBoxes As Integer) As String
         Dim Str As String = ""
+        Dim RowSpan As Integer = 5
+        If Not IsNothing(LoadNumber) And Not IsDBNull(LoadNumber) Then
+            RowSpan = 6
+        End If
 
         Str = "<table cellspacing='1' width='100%' style='font-size:17px;'>"
         Str = Str & "<tr style='height:20px'>"
@@ -234,8 +238,8 @@ Partial Public Class DataManagerShipping
         ' The barcode and its caption encode "P" plus PalletNumber padded to six digits, so 42
         ' gives P000042. This uses the PalletNumber argument, while PALLET No. above comes
         ' from GetPalletNumber, so the two values can differ.
-        Str = Str & "<td rowspan='5' colspan='2' style='text-align: center'>Pallet ID:<br /><img src='" & Code128Rendering.MakeBarcodeImageBase64("P" & PalletNumber.ToString("#000000")) & "' height='80px' width='144px' style='margin-left: -11px;' /><br><span style='font-size:16;FONT-FAMILY:Verdana'>P" & PalletNumber.ToString("#000000") & "</span></td>"
-        Str = Str & "<td rowspan='5'  width='150' height='150' style='font-size:18px;font-weight:bold;' align='center' valign='middle'>Boxes:<br><span style='font-size:110px; width: 150px; height: 150px;'>" & TotalBoxes.ToString & "</span></td>"
+        Str = Str & "<td rowspan='" & RowSpan.ToString & "' colspan='2' style='text-align: center'>Pallet ID:<br /><img src='" & Code128Rendering.MakeBarcodeImageBase64("P" & PalletNumber.ToString("#000000")) & "' height='80px' width='144px' style='margin-left: -11px;' /><br><span style='font-size:16;FONT-FAMILY:Verdana'>P" & PalletNumber.ToString("#000000") & "</span></td>"
+        Str = Str & "<td rowspan='" & RowSpan.ToString & "'  width='150' height='150' style='font-size:18px;font-weight:bold;' align='center' valign='middle'>Boxes:<br><span style='font-size:110px; width: 150px; height: 150px;'>" & TotalBoxes.ToString & "</span></td>"
         Str = Str & "</tr>"
 
         If Not IsNothing(LoadNumber) And Not IsDBNull(LoadNumber) Then
