@@ -127,7 +127,7 @@ Partial Public Class DataManagerShipping
             CommandText = "UPDATE tblStoreOrders SET "
             CommandText += " BOLAcceptedDate = GETDATE() "
 
-            If Not drCustomerGroup("BOLAcceptanceMode") Is DBNull.Value Then
+            If Not drCustomerGroup Is Nothing AndAlso Not drCustomerGroup("BOLAcceptanceMode") Is DBNull.Value Then
                 If CInt(drCustomerGroup("BOLAcceptanceMode")) = 0 Then
                     CommandText += " WHERE StoreOrderId = " & StoreOrderId.ToString
                 Else
@@ -415,6 +415,9 @@ Partial Public Class DataManagerShipping
         CommandText += " ORDER BY qryBoxesTracking.BoxCode "
 
         dtLines = GetDataTable(CommandText)
+        If dtLines.Rows.Count = 0 Then
+            Return ""
+        End If
         If dtLines.Rows(0)("StoreId") Is DBNull.Value Then
             FirstStoreId = -1
         Else
@@ -537,7 +540,8 @@ Partial Public Class DataManagerShipping
         htmlPallet = htmlPallet & "</table>"
 
 
-        htmlToReturn = "<div style='position:absolute;width:10in;height:8in;top:" & TopValue.ToString & "in;'>"
+        TopValue = PageTopMargin
+        htmlToReturn = "<div style='position:absolute;width:10in;height:8in;top:" & TopValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & "in;'>"
 
         htmlToReturn = htmlToReturn & "<table border='0' cellspacing='0' width='100%' style='font-size:22pt;'>" '--> aqui empieza la tabla principal donde se construye el PDF
         htmlToReturn = htmlToReturn & "<tr vAlign='top'>"
