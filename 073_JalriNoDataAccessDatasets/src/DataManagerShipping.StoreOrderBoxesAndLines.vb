@@ -151,7 +151,7 @@ Partial Public Class DataManagerShipping
         PalletSummary += "</tr>"
         PalletSummary += "</table>"
 
-        tmpTopMargin = 0.5F
+        tmpTopMargin = PageTopMargin
         strOutput = "<div style='position:absolute;width:9in;height:8in;top:" + tmpTopMargin.ToString() + "in;left:0.3in'>"
         strOutput += "<table border='0' cellspacing='0' width='98%' style='font-size:22pt;'>"
         strOutput += "<tr vAlign='top'>"
