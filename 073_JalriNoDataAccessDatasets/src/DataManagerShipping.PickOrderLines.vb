@@ -253,6 +253,13 @@ Partial Public Class DataManagerShipping
                 obj = Cmd.ExecuteScalar
                 If Not obj Is Nothing Then
                     ShippingPickOrderLineBoxesPickedId = CInt(obj)
+                    qs = "UPDATE tblInvoicedPOLines SET "
+                    qs &= "BoxesPicked = BoxesPicked - (SELECT Boxes FROM tblShippingPickOrderLinesBoxesPicked "
+                    qs &= "WHERE ShippingPickOrderLineBoxesPickedId = " & ShippingPickOrderLineBoxesPickedId.ToString & ") "
+                    qs &= "WHERE InvoiceId = " & CInt(dr("InvoiceId")).ToString & " "
+                    qs &= "AND LineId = " & CInt(dr("LineId")).ToString
+                    Cmd.CommandText = qs
+                    Cmd.ExecuteNonQuery()
                     qs = "UPDATE tblShippingPickOrderLinesBoxesPicked SET "
                     qs &= "ShippingPickOrderLineId = " & ShippingPickOrderLineId.ToString & ","
                     qs &= "InvoiceId = " & CInt(dr("InvoiceId")).ToString & ","
@@ -271,9 +278,10 @@ Partial Public Class DataManagerShipping
                 Cmd.CommandText = qs
                 Cmd.ExecuteNonQuery()
 
-                ' This runs for every row, on the update path as well as the insert path, so
-                ' BoxesPicked on the invoice line grows by the row's full Boxes value on each
-                ' save. Both delete methods below subtract the stored Boxes, so keep all three
+                ' This runs for every row, on the update path as well as the insert path. On
+                ' the update path the previously stored Boxes was subtracted above, so
+                ' BoxesPicked on the invoice line reflects the row's current Boxes value. Both
+                ' delete methods below subtract the stored Boxes, so keep all three
                 ' in step when changing either side.
                 qs = "UPDATE tblInvoicedPOLines SET "
                 qs &= "BoxesPicked = BoxesPicked + " & CDbl(dr("Boxes")).ToString & " "
