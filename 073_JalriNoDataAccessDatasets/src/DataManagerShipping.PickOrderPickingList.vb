@@ -213,8 +213,8 @@ Partial Public Class DataManagerShipping
             sSQL &= "dbo.tblInvoicedPOLines.UnitPrice, dbo.tblInvoicedPOLines.StartSequence, dbo.tblInvoicedPOLines.EndSequence, ISNULL(dbo.tblInvoicedPOLines.CharSequence, ''), dbo.tblCustomers.Name, "
             sSQL &= "ISNULL(dbo.tblCustomers.Address, ''), ISNULL(dbo.tblCustomers.City, ''), dbo.tblStates.Code, dbo.tblCountries.Name, dbo.tblCountries.Code, "
             sSQL &= "ISNULL(dbo.tblCustomers.ZipCode, ''), ISNULL(dbo.tblCustomers.ContactEmail, ''), ISNULL(dbo.tblStoreOrders.PONumber, ''), ISNULL(dbo.tblCustomers.Phone, ''), dbo.tblCarrierGroupsAndBoxWeights.BoxWeight, dbo.tblCarrierGroupsAndBoxWeights.PackType, "
-            sSQL &= "dbo.tblStoreOrders.StoreOrderId "
-            sSQL &= "ORDER BY dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
+            sSQL &= "dbo.tblStoreOrders.StoreOrderId, dbo.tblShippingPickOrderLines.CustomerId "
+            sSQL &= "ORDER BY dbo.tblShippingPickOrderLines.CustomerId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
         End If
         dt = GetDataTable(sSQL)
         Return dt
