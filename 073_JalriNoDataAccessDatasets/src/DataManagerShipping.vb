@@ -570,11 +570,11 @@ Partial Public Class DataManagerShipping
 
             Return True
         Catch ex As Exception
-            myTransation.Rollback()
+            If myTransation IsNot Nothing Then myTransation.Rollback()
             Return False
         Finally
             myConnection.Close()
-            myTransation.Dispose()
+            If myTransation IsNot Nothing Then myTransation.Dispose()
             myCommand.Dispose()
             myConnection.Dispose()
         End Try
