@@ -224,9 +224,9 @@ Partial Public Class DataManagerShipping
         sqlQuery &= "            AND qryCoolerWorkOrderLines.AWBDay = tblInvoicedPOLineBoxes.AWBDay  "
         sqlQuery &= "            AND qryCoolerWorkOrderLines.StartSequence = tblInvoicedPOLineBoxes.StartSequence  "
         sqlQuery &= "            AND qryCoolerWorkOrderLines.EndSequence = tblInvoicedPOLineBoxes.EndSequence  "
-        ' Plain equality is not true when both CharSequence values are NULL, so boxes with a
-        ' NULL CharSequence are not returned.
-        sqlQuery &= "            AND qryCoolerWorkOrderLines.CharSequence = tblInvoicedPOLineBoxes.CharSequence"
+        ' CharSequence is compared with ISNULL on both sides, so a NULL CharSequence matches
+        ' a NULL or empty one.
+        sqlQuery &= "            AND ISNULL(qryCoolerWorkOrderLines.CharSequence,'') = ISNULL(tblInvoicedPOLineBoxes.CharSequence,'')"
         sqlQuery &= "            AND qryCoolerWorkOrderLines.ShippingPickOrderId = " & ShippingPickOrderId.ToString
         sqlQuery &= "            AND qryCoolerWorkOrderLines.WorkOrderNumber = " & WorkOrderNumber.ToString & ")"
         dtShippingPickOrderLineBox = GetDataTable(sqlQuery)
