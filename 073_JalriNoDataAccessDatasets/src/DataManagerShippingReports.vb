@@ -94,7 +94,7 @@ Public Class DataManagerShippingReports
                             If ColsArray(I).Contains("CustomerGroup ") Then
                                 CreateTemp += "CustomerGroup  char(50),"
                             Else
-                                If ColsArray(I).Substring(0, 9).Contains("Customer ") Then
+                                If ColsArray(I).StartsWith("Customer ", StringComparison.Ordinal) Then
                                     CreateTemp += "Customer varchar(150),"
                                 Else
                                     If ColsArray(I).Contains("CustomerSubGroup ") Then
@@ -243,7 +243,7 @@ Public Class DataManagerShippingReports
             sql = sql & " AND ShipmentDate <= '" & DateTo & " 23:59'"
         End If
         If CDbl(CustomerGroupIds) <> -1 Then
-            sql = sql & " AND GroupId = " & CustomerGroupIds.ToString()
+            sql = sql & " AND GroupId IN ( " & CustomerGroupIds.ToString() & " ) "
         End If
         If Customers <> "-1" Then
             sql = sql & " AND CustomerId IN (" & Customers & ")"
@@ -256,6 +256,13 @@ Public Class DataManagerShippingReports
         End If
         If SaleTypes <> "-1" Then
             sql = sql & " AND SaleTypeId IN (" & SaleTypes & ")"
+        End If
+
+        If FinalCustomerSubGroupIds <> "-1" Then
+            sql = sql & " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupIds & ")"
+        End If
+        If FinalCustomerIds <> "-1" Then
+            sql = sql & " AND FinalCustomerId IN (" & FinalCustomerIds & ")"
         End If
 
         sql = sql & " GROUP BY " & GroupByColumns
