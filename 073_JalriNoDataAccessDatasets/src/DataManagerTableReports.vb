@@ -43,6 +43,11 @@ Public Class DataManagerTableReports
     Public Function GetCustomers(ByVal CompanyId As Integer, ByVal Columns As String, ByVal SalesPeople As String, ByVal Customers As String,
                                  ByVal Status As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQLString As String
+        EnsureSqlPattern(Columns, ColumnListPattern, "Columns")
+        EnsureSqlPattern(SalesPeople, IdListPattern, "SalesPeople")
+        EnsureSqlPattern(Customers, IdListPattern, "Customers")
+        EnsureSqlPattern(SortBy, ColumnListPattern, "SortBy")
+        EnsureSqlPattern(If(SortMode, ""), "^\s*(ASC|DESC)?\s*$", "SortMode")
         SQLString = "SELECT " & Columns
         SQLString &= " FROM qryCustomers WHERE CompanyId = " & CompanyId.ToString
         If SalesPeople <> "-1" Then SQLString &= " AND SalesPersonId IN (" & SalesPeople & ")"
@@ -55,12 +60,21 @@ Public Class DataManagerTableReports
         Return ds
     End Function
 
+    Private Const ColumnListPattern As String = "^\s*(\[[^\]]+\]|[\w.]+)(\s*,\s*(\[[^\]]+\]|[\w.]+))*\s*$"
+    Private Const IdListPattern As String = "^\s*-?\d+(\s*,\s*-?\d+)*\s*$"
+
+    Private Shared Sub EnsureSqlPattern(ByVal value As String, ByVal pattern As String, ByVal name As String)
+        If value Is Nothing OrElse Not Regex.IsMatch(value, pattern, RegexOptions.IgnoreCase) Then
+            Throw New ArgumentException("Invalid value.", name)
+        End If
+    End Sub
+
 
     Public Function GetScheduledReport() As DataTable
         Dim SQLString As String
         SQLString = "select CONVERT(CHAR(10), GetDate(), 101) + ' ' +  LEFT(CONVERT(VARCHAR(8), ExecutionStartDateTime, 8), 5),* from dbo.tblScheduledReports " &
                     " where (GetDate() >= cast(CONVERT(CHAR(10), GetDate(), 101) + ' ' +  LEFT(CONVERT(VARCHAR(8), ExecutionStartDateTime, 8), 5) as datetime) " &
-                    "  And ((LastExecutionDateTime Is null) Or (LastExecutionDateTime < GetDate()))) or ExecutionStartDateTime is null "
+                    "  And ((LastExecutionDateTime Is null) Or (LastExecutionDateTime < cast(CONVERT(CHAR(10), GetDate(), 101) + ' ' +  LEFT(CONVERT(VARCHAR(8), ExecutionStartDateTime, 8), 5) as datetime)))) or ExecutionStartDateTime is null "
 
         Return Me.GetDataTable(SQLString)
     End Function
@@ -128,7 +142,7 @@ Public Class DataManagerTableReports
             comm.CommandText = ""
 
         Catch ex As Exception
-            dt = Nothing
+            Throw
         Finally
             conn.Close()
             conn.Dispose()
