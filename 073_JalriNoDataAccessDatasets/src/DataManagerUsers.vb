@@ -86,6 +86,7 @@ Public Class DataManagerUsers
         Dim cn As New SqlConnection(ConnectionString)
         Dim cm As New SqlCommand
 
+        Try
         If dt.Rows.Count > 0 Then
             GroupId = CInt(dt.Rows(0).Item("UserGroupId"))
             UserId = CInt(dt.Rows(0).Item("UserId"))
@@ -107,10 +108,12 @@ Public Class DataManagerUsers
             cm.CommandText = strQuery
             cm.ExecuteNonQuery()
         End If
+        Finally
         dt.Dispose()
         cn.Close()
         cm.Dispose()
         cn.Dispose()
+        End Try
         Return UserLoggedIn
     End Function
 
@@ -189,7 +192,7 @@ Public Class DataManagerUsers
             cm.Connection = cn
             cm.CommandType = CommandType.Text
             cm.Transaction = tr
-            distinctPermissions = Permissions.Distinct.ToArray()
+            distinctPermissions = Permissions
             Id = GetNextId("tblUserGroups", "UserGroupId")
             strQuery = "INSERT INTO tblUserGroups (UserGroupId, CompanyId, Name, SpecialPermissions,UserGroupRole) VALUES "
             strQuery &= "(" & Id.ToString
@@ -205,6 +208,7 @@ Public Class DataManagerUsers
             If distinctPermissions IsNot Nothing Then
                 cantPermisos = distinctPermissions.Length - 2
                 For i = 0 To cantPermisos
+                    If Array.IndexOf(Permissions, Permissions(i)) < i Then Continue For
                     strQuery = "INSERT INTO tblUserGroupPermissions (UserGroupId, CompanyId, MenuId, PermissionId, SpecialPermissions) VALUES "
                     strQuery &= "(" & Id.ToString
                     strQuery &= "," & CompanyId.ToString
@@ -525,7 +529,7 @@ Public Class DataManagerUsers
             Try
                 contextCommand.ExecuteNonQuery()
             Catch exSql As SqlException
-                If exSql.ErrorCode = -2146232060 Then
+                If exSql.Number = 2627 OrElse exSql.Number = 2601 Then
                     Dim OldValue = ",'" & UserName.Replace("'", "`") & "','" & Password.Replace("'", "`") & "'"
                     Dim NewValue = ",'" & UserName.Replace("'", "`") & "1" & "','" & Password.Replace("'", "`") & "'"
                     strQuery = strQuery.Replace(OldValue, NewValue)
@@ -786,6 +790,8 @@ Public Class DataManagerUsers
             sbQuery.Append("WHERE (UserName = @UserName And [Password] = @EncryptedPassword)")
         ElseIf Not String.IsNullOrEmpty(Email) Then
             sbQuery.Append("WHERE (Email = @Email And [Password] = @EncryptedPassword)")
+        Else
+            sbQuery.Append("WHERE 1 = 0")
         End If
         Dim query = sbQuery.ToString
         Using cn As New SqlConnection(ConnectionString)
