@@ -109,13 +109,13 @@ Partial Public Class DataManagerVendorManagement
 
             tran.Commit()
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             Return False
         Finally
             cm.Dispose()
             cn.Close()
             cn.Dispose()
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
         End Try
         Return True
     End Function
@@ -213,8 +213,10 @@ Partial Public Class DataManagerVendorManagement
                 End If
 
                 SQL &= " WHERE VendorManagementGroupStoreDailySaleId = " & DailySale.Item("VendorManagementGroupStoreDailySaleId").ToString
-                cm.CommandText = SQL
-                cm.ExecuteNonQuery()
+                If DailySale.Item("StoreId") IsNot DBNull.Value Or DailySale.Item("ProductId") IsNot DBNull.Value Or DailySale.Item("CategoryItem") IsNot DBNull.Value Then
+                    cm.CommandText = SQL
+                    cm.ExecuteNonQuery()
+                End If
 
                 dtBuyerItemCode = GetDataTable("SELECT * FROM tblVendorManagementGroupStoreDailySales  WHERE VendorManagementGroupStoreDailySaleId = " & DailySale.Item("VendorManagementGroupStoreDailySaleId").ToString)
 
@@ -232,11 +234,13 @@ Partial Public Class DataManagerVendorManagement
             cn.Dispose()
         End Try
 
-        dmSales.UpdateVendorManagementGroupStoreWeeklySalesFromDailySales( _
-         dtUpdatedData.Rows(0).Item("CustomerGroupId"), _
-         dtUpdatedData.Compute("MIN(DateSold)", ""), _
-         dtUpdatedData.Compute("MAX(DateSold)", ""), _
-         BuyerItemCodes)
+        If dtUpdatedData.Rows.Count > 0 Then
+            dmSales.UpdateVendorManagementGroupStoreWeeklySalesFromDailySales( _
+             dtUpdatedData.Rows(0).Item("CustomerGroupId"), _
+             dtUpdatedData.Compute("MIN(DateSold)", ""), _
+             dtUpdatedData.Compute("MAX(DateSold)", ""), _
+             BuyerItemCodes)
+        End If
     End Sub
     ''' <summary>
     ''' Save daily sales data
