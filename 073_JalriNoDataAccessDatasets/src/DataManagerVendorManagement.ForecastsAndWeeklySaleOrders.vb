@@ -45,6 +45,7 @@ Partial Public Class DataManagerVendorManagement
                     " tblCustomerGroupStoreWeeklySalesProjections.StoreId = tblCustomerGroupStoreWeeklySalesConsensus.StoreId " &
                     " WHERE tblCustomerGroupStoreWeeklySalesProjections.PeriodId = " & dr.Item("PeriodId").ToString() &
                     " AND tblCustomerGroupStoreWeeklySalesProjections.WeekForeCasted = " & dr.Item("LastWeekForeCasted").ToString() &
+                    " AND tblCustomerGroupStoreWeeklySalesProjections.CustomerGroupId = " & CustomerGroupId.ToString() &
                     " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IS NULL "
             'load the DataTable
             If GetDataTable(sql).Rows.Count = 0 Then
@@ -388,6 +389,7 @@ Partial Public Class DataManagerVendorManagement
                     " FROM tblCustomerGroupStoreWeeklySalesConsensus INNER JOIN tblCustomers ON tblCustomerGroupStoreWeeklySalesConsensus.StoreId = tblCustomers.CustomerId " &
                     " INNER JOIN tblCustomerGroupProductCategoryItems ON tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode = tblCustomerGroupProductCategoryItems.BuyerItemCode " &
                     " WHERE PeriodId = " & PeriodId.ToString() & " AND tblCustomerGroupStoreWeeklySalesConsensus.CustomerGroupId = " & CustomerGroupId.tostring() & " AND tblCustomers.StatusId = 1 " &
+                    IIf(CustomerIdValues <> "", " AND tblCustomers.CustomerId IN(" & CustomerIdValues & ") ", "") &
                     IIf(ProductCategoryIds <> "-1", "AND tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId IN(" & ToNumericList(ProductCategoryIds) & ")", "") &
                     IIf(ProductCategoryItemIds <> "-1", "AND tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryItemId IN(" & ToNumericList(ProductCategoryItemIds) & ")", "") &
                     " GROUP BY PeriodId, tblCustomerGroupStoreWeeklySalesConsensus.StoreId, tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode, tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId " &
@@ -399,6 +401,7 @@ Partial Public Class DataManagerVendorManagement
                     " INNER JOIN tblCustomerGroupProductCategoryItems ON tblCustomerGroupStoreWeeklySalesProjections.BuyerItemCode = tblCustomerGroupProductCategoryItems.BuyerItemCode " &
                     " WHERE PeriodId = " & PeriodId.ToString() & " " &
                     " AND WeekForecasted = " & dr.Item("LastWeekForecasted").ToString() & " AND tblCustomerGroupStoreWeeklySalesProjections.CustomerGroupId = " & CustomerGroupId.tostring() & " AND tblCustomers.StatusId = 1 " &
+                    IIf(CustomerIdValues <> "", " AND tblCustomers.CustomerId IN(" & CustomerIdValues & ") ", "") &
                     IIf(ProductCategoryIds <> "-1", "AND tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId IN(" & ToNumericList(ProductCategoryIds) & ")", "") &
                     IIf(ProductCategoryItemIds <> "-1", "AND tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryItemId IN(" & ToNumericList(ProductCategoryItemIds) & ")", "") &
                     " GROUP BY PeriodId, tblCustomerGroupStoreWeeklySalesProjections.StoreId, tblCustomerGroupStoreWeeklySalesProjections.BuyerItemCode, tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryId " &
