@@ -18,7 +18,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
     Public Function SaveDistrict(ByVal DistrictId As Integer, ByVal CustomerGroupId As Integer, ByVal Name As String, ByVal Code As String, ByVal ManagerId As Integer, ByVal Comments As String, ByVal DistrictsAndStores As String) As Object
         Dim SqlConnection As New SqlConnection(ConnectionString)
         Dim SqlCommand As New SqlCommand
-        Dim SqlTransaction As SqlTransaction
+        Dim SqlTransaction As SqlTransaction = Nothing
         Dim SQL As String
 
         Dim IsNewDistrict As Boolean = (DistrictId = -1)
@@ -77,7 +77,13 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             'District succesfully added
             Return New With {.Done = True, .Message = "Saved Successfully"}
         Catch ex As Exception
+            If SqlTransaction IsNot Nothing AndAlso SqlTransaction.Connection IsNot Nothing Then SqlTransaction.Rollback()
             Return New With {.Done = False, .Message = ex.Message}
+        Finally
+            SqlConnection.Close()
+            SqlCommand.Dispose()
+            SqlConnection.Dispose()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Dispose()
         End Try
 
     End Function
@@ -168,14 +174,14 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             'District succesfully added
             Return True
         Catch
-            SqlTransaction.Rollback()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Rollback()
             'An error ocurred
             Return False
         Finally
             SqlConnection.Close()
             SqlCommand.Dispose()
             SqlConnection.Dispose()
-            SqlTransaction.Dispose()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Dispose()
         End Try
 
     End Function
@@ -199,6 +205,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         FormatToSQL(Code)
 
         Try
+            Dim dtDistrictsAndStoresOriginal As DataTable = GetDistrictsAndStores(DistrictId)
             SqlConnection.Open()
 
             'Get SqlTransaction object for managing transactions
@@ -224,18 +231,6 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             'Update District
             SqlCommand.ExecuteNonQuery()
 
-            'Commit the transaction
-            SqlTransaction.Commit()
-
-            SqlConnection.Close()
-
-            Dim dtDistrictsAndStoresOriginal As DataTable = GetDistrictsAndStores(DistrictId)
-            SqlConnection.Open()
-
-            'Get SqlTransaction object for managing transactions
-            SqlTransaction = SqlConnection.BeginTransaction
-            SqlCommand.Transaction = SqlTransaction
-
             'Inserts each customer for this district
             Dim dr As DataRow
             Dim drs As DataRow()
@@ -243,7 +238,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
                 If dr("SuplentMerchandiserId") IsNot DBNull.Value Then
                     drs = dtDistrictsAndStoresOriginal.Select("CustomerId = " & dr("CustomerId") & " AND MerchandiserId = " & dr("MerchandiserId") & " AND SuplentMerchandiserId = " & dr("SuplentMerchandiserId") & " AND DistrictId = " & DistrictId.ToString)
                 Else
-                    drs = dtDistrictsAndStoresOriginal.Select("CustomerId = " & dr("CustomerId") & " AND MerchandiserId = " & dr("MerchandiserId") & " AND DistrictId = " & DistrictId.ToString)
+                    drs = dtDistrictsAndStoresOriginal.Select("CustomerId = " & dr("CustomerId") & " AND MerchandiserId = " & dr("MerchandiserId") & " AND SuplentMerchandiserId IS NULL AND DistrictId = " & DistrictId.ToString)
                 End If
 
 
@@ -286,13 +281,13 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             Return True
         Catch ex As Exception
             'An error ocurred
-            SqlTransaction.Rollback()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Rollback()
             Return False
         Finally
             SqlConnection.Close()
             SqlCommand.Dispose()
             SqlConnection.Dispose()
-            SqlTransaction.Dispose()
+            If SqlTransaction IsNot Nothing Then SqlTransaction.Dispose()
         End Try
 
 
@@ -499,7 +494,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += " AND ProductTypeId IN (" & ToIdList(ProductTypeId) & ")"
         End If
         If BuyerItemCode <> "-1" Then
-            SQL += " AND  BuyerItemCode IN ('" & BuyerItemCode.Replace("'", "''") & "')"
+            SQL += " AND  BuyerItemCode IN ('" & BuyerItemCode.Trim.Replace("'", "''").Replace(",", "','") & "')"
         End If
         If DistrictId <> "-1" Then
             SQL += " AND DistrictId = " & DistrictId.ToString.Trim
@@ -526,7 +521,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += " AND ProductId IN (" & ToIdList(ProductTypeId) & ")"
         End If
         If BuyerItemCode <> "-1" Then
-            SQL += " AND  BuyerItemCode IN ('" & BuyerItemCode.Replace("'", "''") & "')"
+            SQL += " AND  BuyerItemCode IN ('" & BuyerItemCode.Trim.Replace("'", "''").Replace(",", "','") & "')"
         End If
         If DistrictId <> "-1" Then
             SQL += " AND DistrictId = " & DistrictId.ToString.Trim
