@@ -220,7 +220,7 @@ Public Class DataManagerVendors
                         CreatedBy,
                         DateCreated,
                         TermsId.ToString,
-                        CreditLimit.ToString,
+                        CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture),
                         TaxId,
                         VendorTypeId.ToString,
                         Comments)
@@ -268,7 +268,7 @@ Public Class DataManagerVendors
         End If
         If Not Freight = 0 Then
             sb.AppendFormat(",{0}",
-                              Freight.ToString)
+                              Freight.ToString(System.Globalization.CultureInfo.InvariantCulture))
         Else
             sb.Append(",NULL")
         End If
@@ -367,7 +367,7 @@ Public Class DataManagerVendors
                                 If Not NewSystemUser Is Nothing Then
                                     If NewSystemUser.Count > 0 Then
                                         For Each GlobalUserId In NewSystemUser
-                                            Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString & "'")
+                                            Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString.Replace("'", "''") & "'")
                                             If DrAux.Count > 0 Then
                                                 sb.Clear()
                                                 sb.AppendFormat(" UPDATE tblUsers SET GlobalId = {0}", FormatSQLString(GlobalUserId.UserId))
@@ -405,7 +405,7 @@ Public Class DataManagerVendors
             Return True
         Catch ex As Exception
             InsertVendor = False
-            If command Is Nothing Then
+            If command Is Nothing AndAlso tran IsNot Nothing Then
                 tran.Rollback()
             End If
             Throw ex
@@ -413,7 +413,7 @@ Public Class DataManagerVendors
         Finally
             If command Is Nothing Then
                 conTrans.Close()
-                tran.Dispose()
+                If tran IsNot Nothing Then tran.Dispose()
                 conTrans.Dispose()
                 CommandTrans.Dispose()
             End If
@@ -484,6 +484,7 @@ Public Class DataManagerVendors
                 End If
             Next
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -529,7 +530,7 @@ Public Class DataManagerVendors
                 End Using
             End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
@@ -565,7 +566,8 @@ Public Class DataManagerVendors
                 End Using
             End Using
         Catch ex As Exception
-
+            Command.Parameters.Clear()
+            Throw
         End Try
     End Function
 
@@ -728,7 +730,7 @@ Public Class DataManagerVendors
                          CreatedBy & "," &
                          DateCreated & "," &
                          TermsId.ToString & "," &
-                         CreditLimit.ToString & "," &
+                         CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," &
                          TaxId & "," &
                          VendorTypeId.ToString & "," &
                          Comments
@@ -921,7 +923,7 @@ Public Class DataManagerVendors
         sb.AppendFormat(", ZipCode = {0}", ZipCode)
         sb.AppendFormat(", Phone = {0}", Phone)
         sb.AppendFormat(", Fax = {0}", Fax)
-        sb.AppendFormat(", CreditLimit = {0}", CreditLimit.ToString)
+        sb.AppendFormat(", CreditLimit = {0}", CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture))
         sb.AppendFormat(", TermsId = {0}", TermsId.ToString)
         sb.AppendFormat(", Comments = {0}", Comments)
         sb.AppendFormat(", VendorTypeId = {0}", VendorTypeId.ToString)
@@ -963,7 +965,7 @@ Public Class DataManagerVendors
             sb.Append(", PODocumentFormatId = NULL")
         End If
         If Not Freight = 0 Then
-            sb.AppendFormat(", Freight = {0}", Freight.ToString)
+            sb.AppendFormat(", Freight = {0}", Freight.ToString(System.Globalization.CultureInfo.InvariantCulture))
         Else
             sb.Append(", Freight = NULL")
         End If
@@ -1071,7 +1073,7 @@ Public Class DataManagerVendors
                                 If Not NewSystemUser Is Nothing Then
                                     If NewSystemUser.Count > 0 Then
                                         For Each GlobalUserId In NewSystemUser
-                                            Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString & "'")
+                                            Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString.Replace("'", "''") & "'")
                                             If DrAux.Count > 0 Then
                                                 sb.Clear()
                                                 sb.AppendFormat(" UPDATE tblUsers SET GlobalId = {0}", FormatSQLString(GlobalUserId.UserId))
@@ -1155,7 +1157,7 @@ Public Class DataManagerVendors
             Return (True)
         Catch ex As Exception
             UpdateVendor = False
-            If command Is Nothing Then
+            If command Is Nothing AndAlso tran IsNot Nothing Then
                 tran.Rollback()
             End If
             Throw ex
@@ -1163,7 +1165,7 @@ Public Class DataManagerVendors
         Finally
             If command Is Nothing Then
                 conTrans.Close()
-                tran.Dispose()
+                If tran IsNot Nothing Then tran.Dispose()
                 conTrans.Dispose()
                 CommandTrans.Dispose()
             End If
@@ -1173,10 +1175,11 @@ Public Class DataManagerVendors
         Dim sqlCom As String
         If UsersId.Length > 0 Then
 
-            sqlCom += "Delete tblVendorsUsers WHERE UserId IN ( " & ToIdList(String.Join(",", UsersId)) & ")"
+            sqlCom += "Delete tblVendorsUsers WHERE VendorId = " & VendorId.ToString & " AND UserId IN ( " & ToIdList(String.Join(",", UsersId)) & ")"
             command.CommandText = sqlCom
             command.ExecuteNonQuery()
         End If
+        Return True
     End Function
     Public Function UpdateVendor(ByRef Id As Integer, _
                              ByVal Code As String, _
@@ -1284,7 +1287,7 @@ Public Class DataManagerVendors
             strSQL = strSQL & ", ZipCode = " & ZipCode
             strSQL = strSQL & ", Phone = " & Phone
             strSQL = strSQL & ", Fax = " & Fax
-            strSQL = strSQL & ", CreditLimit = " & CreditLimit.ToString
+            strSQL = strSQL & ", CreditLimit = " & CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL = strSQL & ", TermsId = " & TermsId.ToString
             strSQL = strSQL & ", Comments = " & Comments
             strSQL = strSQL & ", VendorTypeId = " & VendorTypeId.ToString
@@ -1712,6 +1715,7 @@ Public Class DataManagerVendors
     Public Function GetVendorsByVendorType(ByVal CompanyId As Integer, ByVal VendorTypeId As Integer, ByVal SortBy As String, ByVal SortMode As String)
         Dim strSQL As String = " SELECT * FROM qryVendorAndVendorTypes"
         strSQL += " WHERE VendorTypeId = " & VendorTypeId.ToString
+        strSQL += " AND VendorId IN (SELECT VendorId FROM tblVendors WHERE CompanyId = " & CompanyId.ToString & ")"
         strSQL = strSQL & OrderByClause(SortBy, SortMode)
         Return (Me.GetDataTable(strSQL))
     End Function
@@ -1891,7 +1895,7 @@ Public Class DataManagerVendors
         Dim DMBGlobalUsers As DBManagerUsers = New DBManagerUsers(Me.GlobalConnString, "")
         Dim DMBGlobalVendor As DBManagerVendors = New DBManagerVendors(Me.GlobalConnString)
         Dim NewSystemClient As BusinessEntities.SystemClient
-        Dim xmlMStream As New System.IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes(dtUsersXML))
+        Dim xmlMStream As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(dtUsersXML))
         NewSystemClient = DMBGlobalVendor.GetGlobalSystemClientByBusinessUnitId(BusinessUnitId)
         dtUsers.ReadXml(xmlMStream)
 
