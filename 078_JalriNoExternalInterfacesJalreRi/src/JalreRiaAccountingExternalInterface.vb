@@ -183,6 +183,9 @@ Public Class JalreRiaAccountingExternalInterface
                         Exit Sub
                     End If
 
+                Else
+                    RaiseEvent ExecutionEvent(New ExecutionEventArgs(ExecutionEventType.Error, "Error", String.Concat("Order line not found for: ", ExternalSalesManagerEdi, " - ", ExternalSalesManagerProduct, " - ", strVendorCode, " - ", BoxSize)))
+                    Exit Sub
                 End If
             Next
 
