@@ -26,8 +26,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal ProductCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + ProductCode.Split("-")(0).ToString.Trim + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + ProductCode.Split("-")(1).ToString.Trim + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(ProductCode.Split("-")(0).ToString.Trim) + "' "
+        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(ProductCode.Split("-")(1).ToString.Trim) + "' "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -35,8 +35,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal FlowerColorCode As String, ByVal CCODCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + FlowerColorCode.Trim + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + CCODCode.Trim + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(FlowerColorCode.Trim) + "' "
+        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(CCODCode.Trim) + "' "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -44,8 +44,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal FlowerCode As String, ByVal ColorCode As String, ByVal CCODCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + FlowerCode.Trim + ColorCode.Trim + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + CCODCode.Trim + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(FlowerCode.Trim + ColorCode.Trim) + "' "
+        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(CCODCode.Trim) + "' "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -84,6 +84,10 @@ Public Class JalreRiaFoxProProductExternalInterfaces
         End Try
 
         Return dt
+    End Function
+
+    Private Shared Function EscapeVFPLiteral(ByVal Value As String) As String
+        Return Value.Replace("'", "' + CHR(39) + '")
     End Function
 #End Region
 
