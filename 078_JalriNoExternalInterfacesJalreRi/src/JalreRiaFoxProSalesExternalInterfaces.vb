@@ -550,6 +550,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
                     Catch ex As Exception
 
                         RaiseEvent ExecutionEvent(New ExecutionEventArgs(Enums.ExecutionEventType.Error, "Save Sale Orders", "Error saving Sale Order: " & poNumber & " - " & ex.Message))
+                        Continue For
 
                     End Try
 
@@ -614,10 +615,11 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
 
                 ' Each copy starts from a fresh clone of the imported order rather than the
                 ' merged one, so the date shifts do not compound and saved-only fields do not
-                ' leak between weeks. Only DueDate and FulFillmentDate are moved.
+                ' leak between weeks. Only DueDate, DeliveryDate and FulFillmentDate are moved.
                 toSaveSaleOrder = CType(ImportedPrebookOrder.DeepClone(), SaleOrder)
 
                 toSaveSaleOrder.DueDate = toSaveSaleOrder.DueDate.AddDays(7 * i)
+                toSaveSaleOrder.DeliveryDate = toSaveSaleOrder.DeliveryDate.AddDays(7 * i)
                 toSaveSaleOrder.FulFillmentDate = toSaveSaleOrder.DueDate.AddDays(daysBeforeFulfillementDate * -1)
 
                 retrievedSaleorder = dbManagerSales.GetSaleOrder(toSaveSaleOrder.PONumber, toSaveSaleOrder.SalesProgram, toSaveSaleOrder.DueDate, toSaveSaleOrder.Customer)
