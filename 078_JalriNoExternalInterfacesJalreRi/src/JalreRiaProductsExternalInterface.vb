@@ -639,7 +639,7 @@ Public Class JalreRiaProductsExternalInterface
         If HardgoodComponentsCollection.Count = 0 Then
             Dim ThinHardgoodComponent As New ThinHardgoodComponent
             Dim ThinHardgood As ThinHardgood
-            ThinHardgood = HardgoodsDataAccess.GetThinHardgoodFromVendorCode("DEF", "food")
+            ThinHardgood = HardgoodsDataAccess.GetThinHardgoodFromVendorCode("DEF", "Sleeve")
             If Not ThinHardgood Is Nothing Then
                 'default sleeve was found
                 ThinHardgoodComponent.Hardgood = ThinHardgood
@@ -938,7 +938,7 @@ Public Class JalreRiaProductsExternalInterface
                     r("TypeId") = Row2("TypeId")
                     r("GradeId") = Row2("GradeId")
                     r("ColorId") = Row2("ColorId")
-                    r("GradeId") = Row2("GradeId")
+                    r("VarietyId") = Row2("VarietyId")
                     r("Stems") = Row2("Stems")
                     r("Checked") = False
                     dtIndexes2.Rows.Add(r)
@@ -967,7 +967,7 @@ Public Class JalreRiaProductsExternalInterface
             StrSQLCommand = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                             " (codigo + variedad) AS FlowerCode " + _
                             " FROM Bridezo " & _
-                            " WHERE (florvaried = '" + ProductRow("Florvaried").ToString().Trim() + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim() + "') "
+                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim() + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim() + "') "
 
             dtProductComponents2 = FoxproTools.GetFoxproDBFreeTable(StrSQLCommand, Me._BouquelliFilePath, "Bridezo.dbf")
 
@@ -1002,16 +1002,18 @@ Public Class JalreRiaProductsExternalInterface
             End If
 
             If dtProductComponents2.Select("rccod IS NOT NULL AND rccod <>''").Length = 0 Then
-                ProductRow("bunches") = ProductRow("bunches") * _TotalQuantity
+                ProductRow("bunches") = ProductRow("bunches") * IIf(_TotalQuantity = 0, 1, _TotalQuantity)
                 ProductRow.AcceptChanges()
                 dtComplexComboComponents.ImportRow(ProductRow)
             Else
+                Dim ParentTotalQuantity As Integer = _TotalQuantity
                 If _TotalQuantity = 0 Then
                     _TotalQuantity = ProductRow("Bunches")
                 Else
                     _TotalQuantity = _TotalQuantity * ProductRow("Bunches")
                 End If
                 GetComplexComboProductComponents(ProductRow("FlowerCode").ToString().Trim(), ProductRow("rccod").ToString().Trim(), dtProductComponents2, dtComplexComboComponents)
+                _TotalQuantity = ParentTotalQuantity
             End If
         Next
         _TotalQuantity = 0
