@@ -236,8 +236,8 @@ Public Class JalreRiaSQLSalesExternalInterfaces
     End Function
 
     Protected Function SaveSaleOrders(ByVal ImportedPrebookOrders As List(Of SaleOrder)) As List(Of SaleOrder)
-        For Each ipo As SaleOrder In ImportedPrebookOrders
-            If ipo IsNot Nothing Then ipo = SaveSaleOrder(ipo)
+        For i As Integer = 0 To ImportedPrebookOrders.Count - 1
+            If ImportedPrebookOrders(i) IsNot Nothing Then ImportedPrebookOrders(i) = SaveSaleOrder(ImportedPrebookOrders(i))
         Next
         Return ImportedPrebookOrders
     End Function
