@@ -140,7 +140,7 @@ Public Class JalreRiaShipmentsExternalInterface
         FechaArchivo = OrderShipment.ShipmentDate
         Dim fechaArray() As String = FechaArchivo.Split("/")
         Dim fechaEntrega As Date
-        fechaEntrega = CDate(OrderShipment.ShipmentDate.ToString("MM/dd/yyyy"))
+        fechaEntrega = OrderShipment.ShipmentDate.Date
         Dim year, month, day As String
         year = fechaEntrega.Year
         month = fechaEntrega.Month
@@ -234,7 +234,7 @@ Public Class JalreRiaShipmentsExternalInterface
         FechaArchivo = OrderShipment.ShipmentDate
         Dim fechaArray() As String = FechaArchivo.Split("/")
         Dim fechaEntrega As Date
-        fechaEntrega = CDate(Format(OrderShipment.ShipmentDate, "MM/dd/yyyy"))
+        fechaEntrega = OrderShipment.ShipmentDate.Date
         Dim year, month, day As String
         year = fechaEntrega.Year
         month = fechaEntrega.Month
@@ -329,8 +329,8 @@ Public Class JalreRiaShipmentsExternalInterface
             Dim drSettings As DataRow = DataManagerSettings.GetJalreRiaSettings()
             Dim OrderShipmentFileStandardName As String
 
-            ' Encoding.ASCII turns every non-ASCII character in the XML into '?'.
-            ms = New MemoryStream(Encoding.ASCII.GetBytes(dtXml))
+            ' The XML is read back from its UTF-8 bytes.
+            ms = New MemoryStream(Encoding.UTF8.GetBytes(dtXml))
             ' DataTable.ReadXml does not infer a schema, so dtXml must include one, as written
             ' with XmlWriteMode.WriteSchema.
             dtJalreRiaOrderShipmentLines.ReadXml(ms)
@@ -389,7 +389,7 @@ Public Class JalreRiaShipmentsExternalInterface
             FechaArchivo = OrderShipment.ShipmentDate
             Dim fechaArray() As String = FechaArchivo.Split("/")
             Dim fechaEntrega As Date
-            fechaEntrega = CDate(Format(OrderShipment.ShipmentDate, "MM/dd/yyyy"))
+            fechaEntrega = OrderShipment.ShipmentDate.Date
             Dim year, month, day, fileNameAssigned As String
             year = fechaEntrega.Year
             month = fechaEntrega.Month
@@ -555,8 +555,8 @@ Public Class JalreRiaShipmentsExternalInterface
         dtFileData = FoxproTools.GetFoxproDBFreeTable(Path, FileName)
         dtOrderShipmentLines = GetOrderShipmentLinesAndAWBNumbers(dtFileData)
 
-        ' Exceptions from SaveAWBNumbers, and the one thrown for a Nothing table, are caught here
-        ' and not passed on.
+        ' Exceptions from SaveAWBNumbers, and the one thrown for a Nothing table, are passed on
+        ' to the caller.
         Try
 
             If dtOrderShipmentLines IsNot Nothing Then
@@ -566,7 +566,7 @@ Public Class JalreRiaShipmentsExternalInterface
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -708,6 +708,8 @@ Public Class JalreRiaShipmentsExternalInterface
             Catch ex2 As Exception
                 objEvent.WriteEntry(ex2.Message, EventLogEntryType.Error)
             End Try
+
+            objEvent.Close()
 
 
         End Try
@@ -1725,7 +1727,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
             fillingSearch = selectFilter.Replace("<comercia>", Customer).Replace("<CodCaja>", codcaja).Replace("<TipCaja>", tipCaja).Replace("<Flor>", Flor)
 
-            drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString() & "", _
+            drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString(System.Globalization.CultureInfo.InvariantCulture) & "", _
                    "Comercia, vuelo, Cliente, Sopo, Tipcaja, Codcaja, Equ_full ASC")
 
             If drLines.Length > 0 Then
