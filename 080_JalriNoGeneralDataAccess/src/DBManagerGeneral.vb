@@ -218,8 +218,8 @@ Public Class DBManagerGeneral
         SqlCommand.CommandText = SqlQuery
         SqlCommand.Parameters.AddWithValue("@WeekId", Year_WeekNumber)
         Try
-            SeasonName = Index & SqlCommand.ExecuteScalar
-            If IsDBNull(SeasonName) Then SeasonName = Index & "-"
+            Dim Value As Object = SqlCommand.ExecuteScalar
+            If Value Is Nothing OrElse IsDBNull(Value) Then SeasonName = Index & "-" Else SeasonName = Index & Value.ToString
         Catch ex As Exception
             Throw ex
         Finally
@@ -1561,7 +1561,11 @@ Public Class DBManagerGeneral
             Else
                 Command.CommandText = " UPDATE  tblWeeklyCalendar SET BaseSeasonId = " & FormatSQLString(SeasonId)
             End If
-            Command.CommandText &= " WHERE   WeeklyCalendarId IN (" & WeeklyCalendarIds.ToString & ")"
+            Dim Ids As New List(Of String)
+            For Each Part As String In WeeklyCalendarIds.Split(","c)
+                Ids.Add(Integer.Parse(Part.Trim).ToString)
+            Next
+            Command.CommandText &= " WHERE   WeeklyCalendarId IN (" & String.Join(",", Ids.ToArray()) & ")"
             Command.ExecuteNonQuery()
             IsUpdated = True
         Catch ex As Exception
@@ -1660,6 +1664,7 @@ Public Class DBManagerGeneral
         If Column.StartsWith("[") AndAlso Column.EndsWith("]") Then
             Column = Builder.UnquoteIdentifier(Column)
         End If
+        If Column.Length = 0 Then Return String.Empty
         Dim Direction As String = If(String.Equals(If(SortMode, String.Empty).Trim, "DESC", StringComparison.OrdinalIgnoreCase), "DESC", "ASC")
         Return " ORDER BY " & Builder.QuoteIdentifier(Column) & " " & Direction
     End Function
@@ -2150,7 +2155,8 @@ Public Class DBManagerGeneral
             numRegistros = SqlCommand.ExecuteScalar()
             If CInt(numRegistros) > 0 Then Result = True
             Return Result
-        Catch
+        Catch ex As Exception
+            Throw ex
         Finally
             SqlConnection.Close()
             SqlCommand.Dispose()
@@ -2281,7 +2287,8 @@ Public Class DBManagerGeneral
             SqlCommand.CommandType = CommandType.Text
             SqlQuery = "  SELECT EstimatedFullBoxCharge FROM tblSupplyChainRoutes WHERE DefaultOriginCityId = " & CityId.ToString
             SqlCommand.CommandText = SqlQuery
-            EstimatedFullBox = CType(SqlCommand.ExecuteScalar, Decimal)
+            Dim Value As Object = SqlCommand.ExecuteScalar
+            If Value IsNot Nothing AndAlso Not IsDBNull(Value) Then EstimatedFullBox = CType(Value, Decimal)
         Catch ex As Exception
             EstimatedFullBox = Nothing
         Finally
@@ -2684,7 +2691,7 @@ Public Class DBManagerGeneral
     End Sub
 
     Function ExistWeekId(ByVal WeekId As String) As Boolean
-        Dim sqlQuery As String = "SELECT ISNULL(COUNT(WeekId),0) FROM [dbo].[tblWeeklyCalendar] WHERE WeekId = " & WeekId.ToString
+        Dim sqlQuery As String = "SELECT ISNULL(COUNT(WeekId),0) FROM [dbo].[tblWeeklyCalendar] WHERE WeekId = " & Integer.Parse(WeekId.Trim).ToString
         If CInt(Me.GetScalar(sqlQuery).ToString) > 0 Then
             Return True
         Else
@@ -2785,24 +2792,27 @@ Public Class DBManagerGeneral
         Dim Connection As New SqlConnection(Me.ConnString)
         Dim Command As New SqlCommand
         Dim CustumerName As String
+        Dim DataTable As DataTable
         Connection.Open()
-        Command.Connection = Connection
+        Try
+            Command.Connection = Connection
 
-        Dim SqlQuery As String = "select Name from tblcustomers where customerId = " & CustumerId.ToString() & ""
-        Command.CommandText = SqlQuery
-        CustumerName = CType(Command.ExecuteScalar, String)
-        If NegotiationStageTypeId = 1 Then
-            SqlQuery = " SELECT * FROM [TblOrderTypeInitial] WHERE client LIKE '%' + @SearchText + '%' "
-        Else
-            SqlQuery = " SELECT * FROM [TblOrderTypeExtemporaneous] WHERE client LIKE '%' + @SearchText + '%' "
-        End If
+            Dim SqlQuery As String = "select Name from tblcustomers where customerId = " & CustumerId.ToString() & ""
+            Command.CommandText = SqlQuery
+            CustumerName = CType(Command.ExecuteScalar, String)
+            If NegotiationStageTypeId = 1 Then
+                SqlQuery = " SELECT * FROM [TblOrderTypeInitial] WHERE client LIKE '%' + @SearchText + '%' "
+            Else
+                SqlQuery = " SELECT * FROM [TblOrderTypeExtemporaneous] WHERE client LIKE '%' + @SearchText + '%' "
+            End If
 
 
-        Dim DataTable As DataTable = GetSearchDataTable(SqlQuery, CustumerName.ToString)
-
-        Connection.Close()
-        Command.Dispose()
-        Connection.Dispose()
+            DataTable = GetSearchDataTable(SqlQuery, CustumerName.ToString)
+        Finally
+            Connection.Close()
+            Command.Dispose()
+            Connection.Dispose()
+        End Try
 
         Return DataTable
 
