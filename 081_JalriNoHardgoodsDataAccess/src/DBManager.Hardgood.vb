@@ -175,7 +175,7 @@ Partial Public Class DBManagerHardgoods
         Else
             MyCommandText += ", Description = " + DBManagerCommon.FormatSQLString(Candle.Description)
         End If
-        MyCommandText &= ", DateTransferred = GETDATE()"
+        MyCommandText &= ", DateModified = GETDATE()"
         MyCommandText += " WHERE ForeignId = " + DBManagerCommon.FormatSQLString(Candle.Id)
         MyCommandText += " AND OwnerCompanyId = " + DBManagerCommon.FormatSQLString(Candle.OwnerId)
 
