@@ -124,10 +124,10 @@ Partial Public Class DBManagerHardgoods
         Dim DataReaderDB As IDataReader
         Dim CommandText As String = "Select * from tblBoxes WHERE BoxCode = @BoxCode"
 
-        ConnectionDB.Open()
         CommandDB.Connection = ConnectionDB
         CommandDB.CommandText = CommandText
         CommandDB.Parameters.AddWithValue("@BoxCode", Box.BoxCode.ToString)
+        ConnectionDB.Open()
 
         Try
 
@@ -216,6 +216,9 @@ Partial Public Class DBManagerHardgoods
             ' Added now with an empty value so each loop pass only sets Value. The UPDATE
             ' itself does not use it.
             CommandDB.Parameters.AddWithValue("@Type", String.Empty)
+
+            CommandDB.CommandText = " DELETE FROM tblBoxesAndHardgoods WHERE BoxCode IN (SELECT BoxCode FROM tblBoxes WHERE OwnerCompanyId = " & Box.ThinBox.OwnerId.ToString & " AND ForeignCode = @ForeignCode)"
+            CommandDB.ExecuteNonQuery()
 
             CommandDB.CommandText = CommandTextDB
             CommandDB.ExecuteNonQuery()
