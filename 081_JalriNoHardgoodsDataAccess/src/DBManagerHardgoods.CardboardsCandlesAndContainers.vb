@@ -100,6 +100,7 @@ Partial Public Class DBManagerHardgoods
 
         Catch ex As Exception
             GetCandle = Nothing
+            Throw
         Finally
             If Not sqlDataReader Is Nothing AndAlso Not sqlDataReader.IsClosed Then
                 sqlDataReader.Close()
@@ -138,6 +139,7 @@ Partial Public Class DBManagerHardgoods
             End If
         Catch ex As Exception
             GetCandleExternal = Nothing
+            Throw
         Finally
             If Not sqlDataReader Is Nothing AndAlso Not sqlDataReader.IsClosed Then
                 sqlDataReader.Close()
@@ -279,6 +281,7 @@ Partial Public Class DBManagerHardgoods
             End If
         Catch ex As Exception
             GetContainer = Nothing
+            Throw
         Finally
             If Not sqlDataReader Is Nothing AndAlso Not sqlDataReader.IsClosed Then
                 sqlDataReader.Close()
@@ -357,6 +360,7 @@ Partial Public Class DBManagerHardgoods
             End If
         Catch ex As Exception
             GetContainerExternal = Nothing
+            Throw
         Finally
             If Not sqlDataReader Is Nothing AndAlso Not sqlDataReader.IsClosed Then
                 sqlDataReader.Close()
