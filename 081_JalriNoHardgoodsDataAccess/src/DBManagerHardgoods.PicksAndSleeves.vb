@@ -94,7 +94,7 @@ Partial Public Class DBManagerHardgoods
             End If
 
         Catch ex As Exception
-            GetPick = Nothing
+            Throw
 
         Finally
             If Not oDBReader Is Nothing AndAlso Not oDBReader.IsClosed Then
@@ -133,7 +133,7 @@ Partial Public Class DBManagerHardgoods
             End If
 
         Catch ex As Exception
-            GetPickExternal = Nothing
+            Throw
 
         Finally
             If Not oDBReader Is Nothing AndAlso Not oDBReader.IsClosed Then
@@ -257,7 +257,7 @@ Partial Public Class DBManagerHardgoods
             End If
 
         Catch ex As Exception
-            GetSleeve = Nothing
+            Throw
 
         Finally
             If Not oDBReader Is Nothing AndAlso Not oDBReader.IsClosed Then
@@ -296,7 +296,7 @@ Partial Public Class DBManagerHardgoods
             End If
 
         Catch ex As Exception
-            GetSleeveExternal = Nothing
+            Throw
 
         Finally
             If Not oDBReader Is Nothing AndAlso Not oDBReader.IsClosed Then
