@@ -198,7 +198,7 @@ Partial Public Class DBManagerHardgoods
                 ThinHardgood = Nothing
             End If
         Catch ex As Exception
-            ThinHardgood = Nothing
+            Throw
         Finally
             If Not rdr Is Nothing Then
                 If Not rdr.IsClosed Then
@@ -540,7 +540,7 @@ Partial Public Class DBManagerHardgoods
                 ThinHardgood = Nothing
             End If
         Catch ex As Exception
-            ThinHardgood = Nothing
+            Throw
         Finally
             ' The reader must be closed before the caller can run another reader on the same
             ' connection.
