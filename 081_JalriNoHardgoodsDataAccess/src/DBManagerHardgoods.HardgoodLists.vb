@@ -453,8 +453,7 @@ Partial Public Class DBManagerHardgoods
     End Function
 
     ''' <summary>
-    ''' Unlike the other getters, no default sort is filled in. A failed read is swallowed and
-    ''' returns whatever rows were read before it.
+    ''' Unlike the other getters, no default sort is filled in. Returns Nothing on a failed read.
     ''' </summary>
     Public Function GetBoxes(ByVal SortBy As String, ByVal SortMode As String) As List(Of ThinBox)
         Dim SQLConnection As New SqlConnection(ConnString)
@@ -479,7 +478,7 @@ Partial Public Class DBManagerHardgoods
                 SList.Add(SBox)
             End While
         Catch ex As Exception
-            SBox = Nothing
+            SList = Nothing
         Finally
             If Not SQLDataReader Is Nothing Then
                 If Not SQLDataReader.IsClosed Then
