@@ -215,7 +215,7 @@ Partial Public Class DBManagerHardgoods
         loThinBox.ForeignCode = FormatLoadEntitieString(DataReader.Item("ForeignCode"))
         loThinBox.DateModified = FormatLoadEntitieDate(DataReader.Item("DateModified"))
         ' Runs a further lookup for every box loaded and needs BoxCode set first. If that lookup
-        ' throws, the exception leaves this function, so GetBox returns Nothing for the whole box.
+        ' throws, the exception leaves this function, and GetBox passes it on to its caller.
         loThinBox.ThinBoxHardgoods = GetThinBoxHardgoods(loThinBox.BoxCode)
 
         Return loThinBox
@@ -270,7 +270,7 @@ Partial Public Class DBManagerHardgoods
 
             End If
         Catch ex As Exception
-            loBox = Nothing
+            Throw
         Finally
             ' The reader is closed before the connection it reads from. The check covers an
             ' ExecuteReader that threw before a reader was assigned.
