@@ -537,7 +537,7 @@ Partial Public Class DBManagerProducts
 
     ''' <summary>
     ''' This returns the stem total for one flower recipe. With no matching rows SUM gives NULL, and
-    ''' the Integer cast throws rather than returning 0.
+    ''' 0 is returned.
     ''' </summary>
     Protected Function GetFlowerRecipesTotalStems(ByVal FlowerRecipeId As Integer, ByRef Command As SqlCommand) As Object
         Dim Stems As Integer
@@ -548,7 +548,8 @@ Partial Public Class DBManagerProducts
         With Command
             .CommandText = sCmd
             .Parameters.AddWithValue("@FlowerRecipeId", FlowerRecipeId)
-            Stems = CType(.ExecuteScalar(), Integer)
+            Dim oStems As Object = .ExecuteScalar()
+            If oStems Is Nothing OrElse IsDBNull(oStems) Then Stems = 0 Else Stems = CType(oStems, Integer)
             .Parameters.Clear()
             .CommandText = ""
         End With
