@@ -368,8 +368,8 @@ Partial Public Class DBManagerProducts
             oRecipe.Quantity = FormatLoadEntitieInteger(DataReader("Stems"))
         End If
 
-        ' Pack is also set to -1 when Stems, not Pack, is null.
-        If DataReader("Stems") Is DBNull.Value Then
+        ' Pack is set to -1 when Pack is null.
+        If DataReader("Pack") Is DBNull.Value Then
             oRecipe.Pack = -1
         Else
             oRecipe.Pack = FormatLoadEntitieInteger(DataReader("Pack"))
@@ -392,13 +392,17 @@ Partial Public Class DBManagerProducts
             oRecipe.HardgoodRecipe.HardgoodComponents = Nothing
         Else
             'Recipe Flowers
-            oRecipe.FlowerRecipe.Id = DataReader("FlowerRecipeId")
-            ' The ids are converted straight to Integer, so a DBNull FlowerRecipeId or
-            ' HardgoodRecipeId throws. Only the flag above skips these reads.
-            oRecipe.FlowerRecipe.FlowerComponents = GetFlowerRecipeNewModel(DataReader("FlowerRecipeId"), FlowerRecipeProperties)
+            ' A DBNull FlowerRecipeId or HardgoodRecipeId skips the matching reads, leaving those
+            ' members at their defaults.
+            If Not DataReader("FlowerRecipeId") Is DBNull.Value Then
+                oRecipe.FlowerRecipe.Id = DataReader("FlowerRecipeId")
+                oRecipe.FlowerRecipe.FlowerComponents = GetFlowerRecipeNewModel(DataReader("FlowerRecipeId"), FlowerRecipeProperties)
+            End If
 
             'Recipe Hardgood
-            oRecipe.HardgoodRecipe.HardgoodComponents = GetHardgoodRecipeNewModel(DataReader("HardgoodRecipeId"), HardgoodRecipeProperties)
+            If Not DataReader("HardgoodRecipeId") Is DBNull.Value Then
+                oRecipe.HardgoodRecipe.HardgoodComponents = GetHardgoodRecipeNewModel(DataReader("HardgoodRecipeId"), HardgoodRecipeProperties)
+            End If
         End If
 
         oRecipe.LifeCycle = DataReader("LifeCycle")
