@@ -379,6 +379,7 @@ Partial Public Class DBManagerProducts
             SqlConnection1.Close()
             SqlConnection1.Dispose()
             da1.Dispose()
+            Throw
         End Try
 
         Return result
