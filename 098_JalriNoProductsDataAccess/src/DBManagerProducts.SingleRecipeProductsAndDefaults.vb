@@ -55,10 +55,11 @@ Partial Public Class DBManagerProducts
 
         ' ItemsPerPage must be at least 1 here, since 0 gives TOP (-1), which SQL Server
         ' rejects.
-        Sql &= " SELECT TOP (" & ItemsPerPage.ToString().Trim() & " -1) tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo"
+        Sql &= " SELECT * FROM (SELECT TOP (" & ItemsPerPage.ToString().Trim() & " -1) tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo"
         Sql &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
         Sql &= " WHERE tblRecipes.LifeCycle = 0 " & " AND tblRecipes.RecipeId > " & RecipeId.ToString().Trim() & " "
         Sql &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId "
+        Sql &= " ORDER BY " & CStr(IIf(SortBy <> "", SortBy, "RecipeId")) & ") AS NextRecipes "
         Sql &= " ORDER BY "
         If SortBy <> "" Then
             Sql &= SortBy.ToString()
