@@ -119,7 +119,7 @@ Partial Public Class DBManagerProducts
                 End If
 
                 'Get the stems for the current recipe
-                SQL = "SELECT Stems = SUM(Stems) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & recipe.FlowerRecipe.ID.ToString
+                SQL = "SELECT Stems = ISNULL(SUM(Stems), 0) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & recipe.FlowerRecipe.ID.ToString
                 cmd.CommandText = SQL
                 ' Stems are summed from the stored rows, so a reused list counts its existing
                 ' components rather than the ones passed in. For example, rows of 10 and 15
@@ -192,12 +192,12 @@ Partial Public Class DBManagerProducts
             ReturnValue = True
 
         Catch ex As Exception
-            tx.Rollback()
+            If tx IsNot Nothing Then tx.Rollback()
             ReturnValue = False
             Throw ex
         Finally
             cn.Close()
-            tx.Dispose()
+            If tx IsNot Nothing Then tx.Dispose()
             cn.Dispose()
             cmd.Dispose()
 
