@@ -166,7 +166,7 @@ Partial Public Class DBManagerProducts
                     End If
                 End If
 
-                strSQL = "SELECT Stems = SUM(Stems) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & UpdatedRecipe.FlowerRecipe.Id.ToString
+                strSQL = "SELECT Stems = ISNULL(SUM(Stems), 0) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & UpdatedRecipe.FlowerRecipe.Id.ToString
                 MyDbCommand.CommandText = strSQL
                 Stems = CInt(MyDbCommand.ExecuteScalar())
 
@@ -244,8 +244,13 @@ Partial Public Class DBManagerProducts
 
         Else
 
-            If Not Recipe.FlowerRecipe.Id = UpdatedRecipe.FlowerRecipe.Id And _
-               Not Recipe.HardgoodRecipe.Id = UpdatedRecipe.HardgoodRecipe.Id And Recipe.LifeCycle = ProductLifeCycle.Undefined Then
+            If ContextCommand Is Nothing Then
+                MyDbCommand.Dispose()
+                MyDBConnection.Dispose()
+            End If
+
+            If (Not Recipe.FlowerRecipe.Id = UpdatedRecipe.FlowerRecipe.Id OrElse _
+               Not Recipe.HardgoodRecipe.Id = UpdatedRecipe.HardgoodRecipe.Id) And Recipe.LifeCycle = ProductLifeCycle.Undefined Then
 
                 If EqualsRecipeId.HasValue Then
                     EqualsRecipeId = Recipe.Id
