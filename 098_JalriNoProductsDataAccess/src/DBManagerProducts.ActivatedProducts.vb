@@ -399,7 +399,7 @@ Partial Public Class DBManagerProducts
 
         End If
 
-        SQLString &= " SELECT tblCombos.ProductId, tblCombos.IntegrationCode, tblCombos.Name, (SELECT SUM (Quantity) FROM tblComboRecipes WHERE ComboId = tblCombos.ComboId) AS Pack , tblCombos.ComboId AS RecipeId,"
+        SQLString &= " SELECT tblCombos.ProductId, tblCombos.Name, tblCombos.IntegrationCode, (SELECT SUM (Quantity) FROM tblComboRecipes WHERE ComboId = tblCombos.ComboId) AS Pack , tblCombos.ComboId AS RecipeId,"
         SQLString &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
         SQLString &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
         SQLString &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold,  "
@@ -436,7 +436,7 @@ Partial Public Class DBManagerProducts
         Try
             dr = cmd.ExecuteReader
             While dr.Read
-                lProduct.Add(LoadThinProduct(dr))
+                lProduct.Add(LoadProduct(dr, False))
             End While
         Catch ex As Exception
             Throw ex
