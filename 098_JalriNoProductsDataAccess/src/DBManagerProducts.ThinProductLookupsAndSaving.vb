@@ -69,7 +69,7 @@ Partial Public Class DBManagerProducts
             ' For a combo, Pack is the total component quantity and Stems weights each
             ' component by its stem count. Two of a 10-stem recipe and three of a 12-stem
             ' recipe give Pack 5 and Stems 2*10 + 3*12 = 56.
-            SqlQuery &= " SELECT tblCombos.ProductId, tblCombos.IntegrationCode, tblCombos.Name, (SELECT SUM (Quantity) FROM tblComboRecipes WHERE ComboId = tblCombos.ComboId) AS Pack , tblCombos.ComboId AS RecipeId,"
+            SqlQuery &= " SELECT tblCombos.ProductId, tblCombos.Name, tblCombos.IntegrationCode, (SELECT SUM (Quantity) FROM tblComboRecipes WHERE ComboId = tblCombos.ComboId) AS Pack , tblCombos.ComboId AS RecipeId,"
             SqlQuery &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
             SqlQuery &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SqlQuery &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold,  "
@@ -591,6 +591,7 @@ Partial Public Class DBManagerProducts
                 If DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).IntegrationCode.ToString.Length > 4 Then
 
                     SqlConn.Open()
+                    Try
                     Command.Connection = SqlConn
 
 
@@ -640,9 +641,11 @@ Partial Public Class DBManagerProducts
                         WorkerThread.Start(Product)
                     End If
 
+                    Finally
                     SqlConn.Close()
                     Command.Dispose()
                     SqlConn.Dispose()
+                    End Try
                 End If
             Else
                 'Aqui entrou quando o produto está ativo, porém o cálculo do custo é feito somente na CylaFen
