@@ -96,7 +96,9 @@ Partial Public Class DBManagerProducts
 
             ' Child calls get ContextCommand, not command. Without a caller command, each child
             ' opens its own connection, separate from this one.
-            DeleteAssortedFlowerGradesAssortmentsSalesProgram(productFlowerGradeAssortment.Id, ContextCommand)
+            If Not DeleteAssortedFlowerGradesAssortmentsSalesProgram(productFlowerGradeAssortment.Id, ContextCommand) Then
+                Throw New Exception("Error deleting sales programs of AssortedProductFlowerGradeAssortment")
+            End If
             ' Links are deleted and then re-inserted, so an empty SalesProgramIds leaves the
             ' assortment with no sales programs.
             For Each salesProgramId As Integer In productFlowerGradeAssortment.SalesProgramIds
@@ -232,14 +234,14 @@ Partial Public Class DBManagerProducts
             trx.Commit()
         Catch ex As Exception
             Result = False
-            trx.Rollback()
+            If Not trx Is Nothing Then trx.Rollback()
             ' Every failure, including a database error, surfaces with this one message. The
             ' original exception is not attached.
             Throw New Exception("Item Cannot Be Deleted Because Assortment Is Already Defined")
         Finally
             cn.Close()
             cmd.Dispose()
-            trx.Dispose()
+            If Not trx Is Nothing Then trx.Dispose()
             cn.Dispose()
         End Try
         Return Result
@@ -288,12 +290,12 @@ Partial Public Class DBManagerProducts
             trx.Commit()
         Catch ex As Exception
             Result = False
-            trx.Rollback()
+            If Not trx Is Nothing Then trx.Rollback()
             Throw ex
         Finally
             cn.Close()
             cmd.Dispose()
-            trx.Dispose()
+            If Not trx Is Nothing Then trx.Dispose()
             cn.Dispose()
         End Try
         Return Result
@@ -316,9 +318,11 @@ Partial Public Class DBManagerProducts
             cmd.CommandType = CommandType.Text
             cmd.Transaction = trx
 
-            ' The link delete catches its own errors and returns False. That result is not
-            ' checked, so a failure there does not stop the deletes below.
-            DeleteAssortedFlowerGradesAssortmentsSalesProgram(AssortedProductFlowerGradeAssortmentId, cmd)
+            ' The link delete catches its own errors and returns False. A False result stops the
+            ' deletes below and rolls the transaction back.
+            If Not DeleteAssortedFlowerGradesAssortmentsSalesProgram(AssortedProductFlowerGradeAssortmentId, cmd) Then
+                Throw New Exception("Error deleting sales programs of AssortedProductFlowerGradeAssortment")
+            End If
 
             ' Options go before the assortment row they are keyed by.
             sqlstring = "DELETE FROM tblAssortedProductFlowerGradeAssortmentOptions WHERE AssortedProductFlowerGradeAssortmentId = " + AssortedProductFlowerGradeAssortmentId.ToString
@@ -332,11 +336,11 @@ Partial Public Class DBManagerProducts
             trx.Commit()
             DeleteProductFlowerGradeAssortment = True
         Catch ex As Exception
-            trx.Rollback()
+            If Not trx Is Nothing Then trx.Rollback()
             DeleteProductFlowerGradeAssortment = False
         Finally
             cn.Close()
-            trx.Dispose()
+            If Not trx Is Nothing Then trx.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
