@@ -483,9 +483,9 @@ Partial Public Class DBManagerProducts
 
         Command.CommandText = "SaveOrderLineProductionPlanningFlowers"
 
-        ' Only this exact server version string takes the XML path. Every other version, later
-        ' builds included, goes to the Else branch and sends the DataTable itself.
-        If Command.Connection.ServerVersion = "09.00.1399" Then
+        ' Every build of major server version 09 takes the XML path. Every other version goes to
+        ' the Else branch and sends the DataTable itself.
+        If Command.Connection.ServerVersion.StartsWith("09.") Then
             For Each dc As DataColumn In dtProductionPlanningOrderLinesFlowers.Columns
                 ' Attribute mapping makes WriteXml write each column as an attribute of its row
                 ' element. This changes the caller's table, whose columns keep the mapping
