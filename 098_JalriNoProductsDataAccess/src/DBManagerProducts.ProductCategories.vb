@@ -242,9 +242,14 @@ Partial Public Class DBManagerProducts
             parameter = New SqlParameter("@ProductCategoryId", ProductCategoryId)
             Command.Parameters.Add(parameter)
 
-            ' DirectCast works here because ExecuteScalar returns a boxed Integer, which
-            ' unboxes to Nullable(Of Integer).
-            Result = DirectCast(Command.ExecuteScalar(), Nullable(Of Integer))
+            ' A NULL result comes back as DBNull and maps to Nothing. Otherwise ExecuteScalar
+            ' returns a boxed Integer, which unboxes to Nullable(Of Integer).
+            Dim Scalar As Object = Command.ExecuteScalar()
+            If Scalar Is Nothing OrElse Scalar Is DBNull.Value Then
+                Result = Nothing
+            Else
+                Result = DirectCast(Scalar, Nullable(Of Integer))
+            End If
 
         Catch ex As Exception
 
@@ -549,7 +554,9 @@ Partial Public Class DBManagerProducts
             command.Transaction.Commit()
 
         Catch ex As Exception
-            command.Transaction.Rollback()
+            If command.Transaction IsNot Nothing Then
+                command.Transaction.Rollback()
+            End If
             Throw ex
         Finally
             If hasTransaction Then
@@ -640,6 +647,7 @@ Partial Public Class DBManagerProducts
 
         Catch ex As Exception
             Transaction.Rollback()
+            Throw ex
         Finally
             Connection.Close()
             Transaction.Dispose()
