@@ -431,8 +431,9 @@ Partial Public Class DBManagerQuote
 
         Else
             'Si ya existe lo actualizamos
-            Query = " UPDATE tblProductQuoteHardgoodRecipes SET Cost = " & ProductQuoteHardgoodRecipe.Cost.ToString
-            Query = Query & " ,SuggestedCost = " & ProductQuoteHardgoodRecipe.SuggestedCost.ToString
+            Query = " UPDATE tblProductQuoteHardgoodRecipes SET Cost = " & ProductQuoteHardgoodRecipe.Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            Query = Query & " ,SuggestedCost = " & ProductQuoteHardgoodRecipe.SuggestedCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            Query = Query & " ,HardgoodRecipeId = " & ProductQuoteHardgoodRecipe.HardgoodRecipeId.ToString
             Query = Query & " WHERE ProductQuoteHardgoodRecipeId = " & ProductQuoteHardgoodRecipe.Id.ToString
 
             Command.CommandText = Query
@@ -1167,11 +1168,13 @@ Partial Public Class DBManagerQuote
                 ' Sincronizacion del producto original con el producto quote 
                 HardgoodRecipe.Id = -1
                 HardgoodRecipe.ProductQuoteRecipeId = ProductQuote.ProductQuoteRecipes(Index).Id
+                HardgoodRecipe.HardgoodRecipeId = ThinHardgoodComponent.Id
 
                 ' Convertir el producto en hardgood
                 HardgoodComponent.Id = ThinHardgoodComponent.Id
                 HardgoodComponent.Hardgood.HardgoodType.Name = ThinHardgoodComponent.Hardgood.HardgoodType.Name
                 HardgoodComponent.Hardgood.Id = ThinHardgoodComponent.Hardgood.Id
+                HardgoodComponent.Quantity = ThinHardgoodComponent.Quantity
                 HardgoodRecipe.ThinHardgoodComponent = HardgoodComponent
 
                 HardgoodRecipe.Cost = 0
@@ -1309,7 +1312,7 @@ Partial Public Class DBManagerQuote
             ProductQuote = ConvertProductQuoteFromProduct(ProductQuote, Product)
 
             'Guardando el producto
-            SaveProductQuote(ProductQuote)
+            SaveProductQuote(ProductQuote, Command)
 
             'Realizar los cambios
             Transaction.Commit()
