@@ -527,7 +527,8 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
 
         Dim poNumber As String
 
-        For Each _saleorder As SaleOrder In ImportedPrebookOrders
+        For i As Integer = 0 To ImportedPrebookOrders.Count - 1
+            Dim _saleorder As SaleOrder = ImportedPrebookOrders(i)
 
             ' Entries that are Nothing, because customer matching failed, and orders whose
             ' lines were all dropped are skipped here without another event. Their warnings or
@@ -543,9 +544,8 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
 
                     Try
 
-                        ' Reassigning the loop variable does not change the list, so the
-                        ' returned list still holds the imported orders, not the saved ones.
                         _saleorder = Me.SaveSaleOrder(_saleorder)
+                        ImportedPrebookOrders(i) = _saleorder
 
                     Catch ex As Exception
 
