@@ -1860,7 +1860,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
             fillingSearch = selectFilter.Replace("<comercia>", Customer).Replace("<CodCaja>", codcaja).Replace("<TipCaja>", tipCaja).Replace("<Flor>", Flor)
 
-            drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString() & "", _
+            drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString(System.Globalization.CultureInfo.InvariantCulture) & "", _
                    "Comercia, vuelo, Cliente, Sopo, Tipcaja, Codcaja, Equ_full ASC")
 
             If drLines.Length > 0 Then
@@ -1899,7 +1899,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
                 fillingSearch = selectFilter.Replace("<comercia>", Customer).Replace("<CodCaja>", codcaja).Replace("<TipCaja>", tipCaja).Replace("<Flor>", Flor)
 
-                drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString() & "", _
+                drLines = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch & " AND equ_full = " & SearchFull.ToString(System.Globalization.CultureInfo.InvariantCulture) & "", _
                    "Comercia, vuelo, Cliente, Sopo, Tipcaja, Codcaja, Equ_full ASC")
 
 
