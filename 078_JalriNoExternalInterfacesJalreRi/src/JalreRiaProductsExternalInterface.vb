@@ -100,7 +100,7 @@ Public Class JalreRiaProductsExternalInterface
             Command = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                      " (codigo + variedad) AS FlowerCode " + _
                      " FROM Bridezo " & _
-                     " WHERE (florvaried = '" + FlowerVariety + "') AND (ccod = '" + CCOD + "') "
+                     " WHERE (florvaried = '" + FlowerVariety.Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + CCOD.Replace("'", "' + CHR(39) + '") + "') "
 
             ProductComponents = FoxproTools.GetFoxproDBFreeTable(Command, Me._BouquelliFilePath, "Bridezo.dbf")
 
@@ -280,7 +280,7 @@ Public Class JalreRiaProductsExternalInterface
             Command = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                      " (codigo + variedad) AS FlowerCode " + _
                      " FROM Bridezo " & _
-                     " WHERE (florvaried = '" + FlowerVariety + "') AND (ccod = '" + CCOD + "') "
+                     " WHERE (florvaried = '" + FlowerVariety.Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + CCOD.Replace("'", "' + CHR(39) + '") + "') "
 
             ProductComponents = FoxproTools.GetFoxproDBFreeTable(Command, Me._BouquelliFilePath, "Bridezo.dbf")
 
