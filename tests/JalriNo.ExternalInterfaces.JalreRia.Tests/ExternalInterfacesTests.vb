@@ -47,6 +47,39 @@ Public Class ExternalInterfacesTests
         Assert.Equal(0.75D, CDec(Left(1)("equ_full")))
     End Sub
 
+    ' Under a culture that writes decimals with a comma, both splits still find the line whose
+    ' equ_full equals SearchFull: 0.75 with 6 of 8 boxes splits in two, 0.875 with 7 in three.
+    <Fact>
+    Public Sub SplitDecimalFindsTheLineUnderACommaDecimalCulture()
+        Dim Shipments As New JalreRiaShipmentsExternalInterface("Tester", ConnectionString)
+        Dim Sizes As New DataTable()
+        Sizes.Columns.Add("BoxSizeCode", GetType(String))
+        Sizes.Columns.Add("FullEquivalent", GetType(Integer))
+        Sizes.Rows.Add("EB", 8)
+        Dim Filters As New List(Of String) From {"comercia = '<comercia>' AND tipcaja='<TipCaja>'"}
+        Dim Cases As Object()() = {New Object() {0.75D, 6D, New Decimal() {2D, 4D}, 2D}, New Object() {0.875D, 7D, New Decimal() {1D, 2D, 4D}}}
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            For Each TestCase As Object() In Cases
+                Dim Lines As DataTable = ShipmentLines()
+                For Each Name As String In {"vuelo", "cliente", "sopo", "codcaja", "flor"}
+                    Lines.Columns.Add(Name, GetType(String))
+                Next
+                Lines.Rows.Add("C1", "EB", TestCase(1), TestCase(0), "", "", "", "X", "R")
+                Lines.AcceptChanges()
+                Dim Args As New List(Of Object) From {Lines.Clone(), Lines, Lines.Rows(0), "C1", TestCase(0), Filters, 8, Sizes, 0.125D}
+                If TestCase.Length = 4 Then Args.Add(TestCase(3))
+                Dim Split As MethodInfo = GetType(JalreRiaShipmentsExternalInterface).GetMethods(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(m) m.Name = "GetSplitDecimal" AndAlso m.GetParameters().Length = Args.Count)
+
+                Assert.True(CBool(Split.Invoke(Shipments, Args.ToArray())))
+                Assert.Equal(CType(TestCase(2), Decimal()), Lines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("ncajas"))).OrderBy(Function(n) n).ToArray())
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+    End Sub
+
     Private Shared Function Component(ByVal Quantity As Integer, ByVal VarietyId As Integer, ByVal Stems As Integer) As ThinRecipeComponent
         Dim RecipeComponent As New ThinRecipeComponent()
         RecipeComponent.Quantity = Quantity
