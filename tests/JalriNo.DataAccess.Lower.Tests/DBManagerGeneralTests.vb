@@ -35,4 +35,11 @@ Public Class DBManagerGeneralTests
         Assert.Equal(365, _manager.GetJulianDay(New Date(2023, 12, 31)))
     End Sub
 
+    <Fact>
+    Public Sub OrderByIsLeftOutWhenNoSortColumnIsGiven()
+        Dim Build As MethodInfo = GetType(DBManagerGeneral).GetMethod("BuildOrderByClause", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Equal("", Build.Invoke(_manager, New Object() {"", "DESC"}))
+        Assert.Equal(" ORDER BY [Name] DESC", Build.Invoke(_manager, New Object() {"[Name]", "desc"}))
+    End Sub
+
 End Class
