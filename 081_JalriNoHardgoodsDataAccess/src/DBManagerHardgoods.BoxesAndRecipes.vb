@@ -114,8 +114,8 @@ Partial Public Class DBManagerHardgoods
     End Function
 
     ''' <summary>
-    ''' Looks up the stored box by the given box's BoxCode. Returns Nothing when no row exists
-    ''' or the read fails. A null Box or BoxCode throws before the Try and reaches the caller.
+    ''' Looks up the stored box by the given box's BoxCode. Returns Nothing when no row exists;
+    ''' a failed read throws. A null Box or BoxCode throws before the Try and reaches the caller.
     ''' </summary>
     Public Function GetBoxExternal(ByVal Box As ThinBox) As ThinBox
 
@@ -143,7 +143,7 @@ Partial Public Class DBManagerHardgoods
 
         Catch ex As Exception
 
-            Return Nothing
+            Throw
 
         Finally
 
