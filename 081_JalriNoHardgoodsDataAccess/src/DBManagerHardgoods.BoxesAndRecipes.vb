@@ -18,7 +18,7 @@ Partial Public Class DBManagerHardgoods
 
 
     ''' <summary>
-    ''' Returns Nothing both when the box has no hardgood rows and when the query fails. An
+    ''' Returns Nothing when the box has no hardgood rows; a failed query throws. An
     ''' empty list is never returned.
     ''' </summary>
     Public Function GetThinBoxHardgoods(ByVal BoxCode As String) As List(Of ThinBoxHardgood)
@@ -61,7 +61,7 @@ Partial Public Class DBManagerHardgoods
 
         Catch ex As Exception
 
-            ThinBoxHardgoodList = Nothing
+            Throw
 
         Finally
             If DataReaderDB IsNot Nothing Then
