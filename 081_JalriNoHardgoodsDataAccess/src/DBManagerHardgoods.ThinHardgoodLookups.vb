@@ -332,7 +332,7 @@ Partial Public Class DBManagerHardgoods
                 ThinHardgood = Nothing
             End If
         Catch ex As Exception
-            ThinHardgood = Nothing
+            Throw
         Finally
             If Not rdr Is Nothing Then
                 If Not rdr.IsClosed Then
