@@ -257,8 +257,7 @@ Partial Public Class DBManagerHardgoods
             If rdr.Read Then
                 ThinHardgood = LoadThinHardgood(rdr)
                 ' A blank vendor code falls back to the stored code, looked up by the found id
-                ' and type. A Nothing vendor code throws here, and the Catch below turns that
-                ' into a Nothing result.
+                ' and type. A Nothing vendor code throws here.
                 If (VendorCode.Trim = "") Then
                     ThinHardgood.VendorCode = GetHardgoodVendorCode(ThinHardgood.Id, ThinHardgood.HardgoodType).ToString().Trim
                 Else
@@ -268,7 +267,7 @@ Partial Public Class DBManagerHardgoods
                 ThinHardgood = Nothing
             End If
         Catch ex As Exception
-            ThinHardgood = Nothing
+            Throw
         Finally
             If Not rdr Is Nothing Then
                 If Not rdr.IsClosed Then
