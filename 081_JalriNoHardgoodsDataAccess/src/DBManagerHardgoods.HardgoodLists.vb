@@ -606,8 +606,8 @@ Partial Public Class DBManagerHardgoods
 
     ''' <summary>
     ''' Searches only tblHardgoods and uses the first matching row. It returns Nothing when nothing
-    ''' matches or the read fails. A TransferHardgoodBy value other than the three listed leaves the
-    ''' command text empty, which also ends in Nothing.
+    ''' matches; a failed read throws. A TransferHardgoodBy value other than the three listed leaves the
+    ''' command text empty, so the read fails.
     ''' </summary>
     Public Function GetHardgoodExternal(ByVal Hardgood As ThinHardgood, ByVal TransferHardgoodBy As String) As ThinHardgood
         Dim SHardgood As ThinHardgood
@@ -635,7 +635,7 @@ Partial Public Class DBManagerHardgoods
                 SHardgood = Nothing
             End If
         Catch ex As Exception
-            SHardgood = Nothing
+            Throw
         Finally
             If Not SQLDataReader Is Nothing Then
                 If Not SQLDataReader.IsClosed Then
