@@ -646,11 +646,11 @@ Partial Public Class DBManagerProducts
             Transaction.Commit()
 
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Throw ex
         Finally
             Connection.Close()
-            Transaction.Dispose()
+            If Transaction IsNot Nothing Then Transaction.Dispose()
             Command.Dispose()
             Connection.Dispose()
         End Try
