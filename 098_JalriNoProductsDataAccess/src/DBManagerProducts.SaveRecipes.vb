@@ -79,11 +79,11 @@ Partial Public Class DBManagerProducts
             .CommandType = CommandType.StoredProcedure
             .CommandText = "SaveFlowerRecipes"
 
-            ' For this one ServerVersion string the table is sent as an XML string with its
+            ' For every build of server version 09 the table is sent as an XML string with its
             ' schema, columns written as attributes, instead of as a table-valued parameter. This
             ' branch also sends @RecipeId, which the other branch does not. Changing ColumnMapping
             ' alters the table's columns for any later use.
-            If Command.Connection.ServerVersion = "09.00.1399" Then
+            If Command.Connection.ServerVersion.StartsWith("09.") Then
                 For Each col As DataColumn In dtFlowerRecipe.Columns
                     col.ColumnMapping = MappingType.Attribute
                 Next
