@@ -285,8 +285,8 @@ Partial Public Class DBManagerProducts
             .CommandType = CommandType.StoredProcedure
             .CommandText = "SaveHardgoodRecipes"
 
-            ' This is the same XML path as for flowers, selected by the same ServerVersion string.
-            If Command.Connection.ServerVersion = "09.00.1399" Then
+            ' This is the same XML path as for flowers, selected by the same server version.
+            If Command.Connection.ServerVersion.StartsWith("09.") Then
                 For Each col As DataColumn In dthardgoodrecipe.Columns
                     col.ColumnMapping = MappingType.Attribute
                 Next
