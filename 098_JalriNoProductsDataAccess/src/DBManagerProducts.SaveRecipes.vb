@@ -408,7 +408,7 @@ Partial Public Class DBManagerProducts
             .CommandText = "SaveRecipe"
 
             ' In the XML branch only dtRecipe and @RecipeId are sent.
-            If Command.Connection.ServerVersion = "09.00.1399" Then
+            If Command.Connection.ServerVersion.StartsWith("09.") Then
                 For Each col As DataColumn In dtRecipe.Columns
                     col.ColumnMapping = MappingType.Attribute
                 Next
