@@ -473,7 +473,7 @@ Partial Public Class DBManagerProducts
 
             ' In the XML branch only the combo table, the combo-recipes table and @ComboId are
             ' sent.
-            If Command.Connection.ServerVersion = "09.00.1399" Then
+            If Command.Connection.ServerVersion.StartsWith("09.") Then
                 For Each col As DataColumn In dtCombo.Columns
                     col.ColumnMapping = MappingType.Attribute
                 Next
