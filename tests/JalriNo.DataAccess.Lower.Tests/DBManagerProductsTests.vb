@@ -19,4 +19,10 @@ Public Class DBManagerProductsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DeleteProductFlowerGradeAssortmentReturnsFalseWhenNoServerAnswers()
+        Dim Manager As New JalriNo.Products.DataAccess.DBManagerProducts("Data Source=127.0.0.1,1;Initial Catalog=JalriNo;Connect Timeout=1")
+        Assert.False(Manager.DeleteProductFlowerGradeAssortment(1))
+    End Sub
+
 End Class
