@@ -723,6 +723,9 @@ Partial Public Class DataManagerSales
             Return True
 
         Catch ex As System.Exception
+            ' A reader left open by the throw in the loop is closed first, as the rollback
+            ' cannot run while it is open.
+            If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Reader.Close()
             If TR IsNot Nothing Then TR.Rollback()
             Return False
 
