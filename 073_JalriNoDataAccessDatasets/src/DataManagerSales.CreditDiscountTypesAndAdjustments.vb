@@ -329,9 +329,9 @@ Partial Public Class DataManagerSales
         ' An empty DueDateTo leaves the range open at the top.
         If Not DueDateTo = "" Then sSql &= " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & " 23:59'"
 
-        ' ORDER BY is added only when both parts pass the character check. Otherwise the rows come
-        ' back in no set order.
-        If IsSafeSortExpression(SortBy) AndAlso IsSafeSortExpression(SortMode) Then sSql &= " ORDER BY " & SortBy & " " & SortMode
+        ' ORDER BY is added only when a sort column is given and both parts pass the character
+        ' check. Otherwise the rows come back in no set order.
+        If Not String.IsNullOrWhiteSpace(SortBy) AndAlso IsSafeSortExpression(SortBy) AndAlso IsSafeSortExpression(SortMode) Then sSql &= " ORDER BY " & SortBy & " " & SortMode
 
         Return Me.GetDataTable(sSql)
 
@@ -776,7 +776,7 @@ Partial Public Class DataManagerSales
             sSql &= " AND Status = " & Status.ToString
         End If
 
-        If IsSafeSortExpression(SortBy) AndAlso IsSafeSortExpression(SortMode) Then sSql &= " ORDER BY " & SortBy & " " & SortMode
+        If Not String.IsNullOrWhiteSpace(SortBy) AndAlso IsSafeSortExpression(SortBy) AndAlso IsSafeSortExpression(SortMode) Then sSql &= " ORDER BY " & SortBy & " " & SortMode
 
         Return Me.GetDataTable(sSql)
 
