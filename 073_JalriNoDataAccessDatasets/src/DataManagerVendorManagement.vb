@@ -269,6 +269,8 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
                 SQL &= " MerchandiserId = " & dr("MerchandiserId") & " "
                 If dr("SuplentMerchandiserId") IsNot DBNull.Value Then
                     SQL &= " AND  SuplentMerchandiserId = " & dr("SuplentMerchandiserId")
+                Else
+                    SQL &= " AND  SuplentMerchandiserId IS NULL"
                 End If
                 SqlCommand.CommandText = SQL
                 SqlCommand.ExecuteNonQuery()
