@@ -119,6 +119,7 @@ Public Class ProductionShippingReportsTests
         Assert.False(shipping.UpdatePallet(1, "7", 1, 1))
         Assert.False(shipping.UpdateBoxesPerFile(1, 1, 2, 0.5D, "", "user"))
         Assert.Equal(-1, shipping.SaveShipmentFile(New DataTable, "user", "file.txt"))
+        Assert.False(shipping.StoreBoxesByPalletId(1, 2, 7, 3, 4, 5))
     End Sub
 
 End Class

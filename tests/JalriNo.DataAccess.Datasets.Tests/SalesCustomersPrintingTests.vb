@@ -113,6 +113,15 @@ Public Class SalesCustomersPrintingTests
         Assert.False(manager.UpdateOrderPermission(1, True, "7"))
     End Sub
 
+    ' A server that cannot be reached makes the district saves give False, not a
+    ' NullReferenceException from the rollback of a transaction never begun.
+    <Fact>
+    Public Sub DistrictSavesGiveFalseWhenTheServerCannotBeReached()
+        Dim manager As New DataManagerVendorManagement(ConnectionString & ";Connect Timeout=1")
+        Assert.False(manager.InsertDistrict(0, 1, "North", "N1", -1, "", manager.GetDistrictsAndStoresDataTable()))
+        Assert.False(manager.UpdateDistrict(1, 1, "North", "N1", -1, "", manager.GetDistrictsAndStoresDataTable()))
+    End Sub
+
     <Fact>
     Public Sub UpdateWeeklySaleOrdersWithNoPeriodsUpdatesNothing()
         Call New DataManagerSales(ConnectionString).UpdateWeeklySaleOrders(1, New List(Of Integer), 0, New SqlClient.SqlCommand())
