@@ -160,7 +160,7 @@ Partial Public Class DataManagerShipping
 
             SQL = "UPDATE tblOrderLines SET Freight = "
             SQL &= "(SELECT BoxLength * BoxWidth * BoxHeight / 1728 FROM qryShippingOrderLines"
-            SQL &= " WHERE qryShippingOrderLines.LineId = tblOrderLines.LineId) * " & FreightPerCubicFeet.ToString
+            SQL &= " WHERE qryShippingOrderLines.LineId = tblOrderLines.LineId) * " & FreightPerCubicFeet.ToString(System.Globalization.CultureInfo.InvariantCulture)
             SQL &= " WHERE OrderId = " & OrderId.ToString
 
             cmd.CommandText = SQL
