@@ -532,7 +532,7 @@ Partial Public Class DataManagerShipping
             ' Freight is the customer-carrier cubic rate times the order's total box volume, e.g.
             ' a rate of 2.5 and 20 cubic feet give 50. A missing rate or volume becomes 0, so the
             ' bill is still recorded with zero freight.
-            Sql += ", Freight = " + (Freight * BoxesVolume).ToString()
+            Sql += ", Freight = " + (Freight * BoxesVolume).ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql += ", PalletExchange = 0"
             Sql += " WHERE OrderId = " + OrderId.ToString()
 
@@ -543,7 +543,7 @@ Partial Public Class DataManagerShipping
             ' multiplying by the line's Boxes as the order total above does.
             Sql = "UPDATE tblOrderLines SET Freight = "
             Sql += "(SELECT BoxLength * BoxWidth * BoxHeight / 1728 FROM qryShippingOrderLines"
-            Sql += " WHERE qryShippingOrderLines.LineId = tblOrderLines.LineId) * " + Freight.ToString()
+            Sql += " WHERE qryShippingOrderLines.LineId = tblOrderLines.LineId) * " + Freight.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Sql += " WHERE OrderId = " + OrderId.ToString()
 
             myCommand.CommandText = Sql
