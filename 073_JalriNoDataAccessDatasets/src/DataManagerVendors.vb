@@ -1115,7 +1115,7 @@ Public Class DataManagerVendors
                                 If Not SystemUsersList Is Nothing Then
                                     If SystemUsersList.Count > 0 Then
                                         For Each GlobalUserId In SystemUsersList
-                                            Dim DrAux() As DataRow = dtUserIds.Select("UserName = '" & GlobalUserId.UserName.ToString & "'")
+                                            Dim DrAux() As DataRow = dtUserIds.Select("UserName = '" & GlobalUserId.UserName.ToString.Replace("'", "''") & "'")
                                             If DrAux.Count > 0 Then
                                                 sb.Clear()
                                                 sb.AppendFormat(" UPDATE tblUsers SET GlobalId = {0}", FormatSQLString(GlobalUserId.UserId))
