@@ -1921,7 +1921,7 @@ Public Class DataManagerVendors
                         If Not SystemUsersList Is Nothing Then
                             If SystemUsersList.Count > 0 Then
                                 For Each GlobalUserId In SystemUsersList
-                                    Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString & "'")
+                                    Dim DrAux() As DataRow = dtUsers.Select("UserName = '" & GlobalUserId.UserName.ToString.Replace("'", "''") & "'")
                                     If DrAux.Count > 0 Then
                                         strSQL = " UPDATE tblUsers SET GlobalId = " & DataManagerCommon.FormatSQLString(GlobalUserId.UserId)
                                         strSQL = strSQL & " WHERE UserId = " & DataManagerCommon.FormatSQLString(DrAux(0).Item("UserId"))
