@@ -21,4 +21,12 @@ Public Class ProcurementOrderSavingTests
         Assert.False(manager.DeleteFlowerQualityCredit(1))
         Assert.False(manager.ValueQualityCredit(1, 1.5, 0, 0, "inspector"))
     End Sub
+
+    ' Unlinking users from one vendor leaves their links to other vendors alone.
+    <Fact>
+    Public Sub DeleteVendorsUsersUnlinksTheUsersFromThatVendorOnly()
+        Dim command As New SqlClient.SqlCommand
+        Assert.ThrowsAny(Of InvalidOperationException)(Function() New DataManagerVendors(ConnectionString).DeleteVendorsUsers(7, {"3"}, command))
+        Assert.Contains("WHERE VendorId = 7 AND UserId IN", command.CommandText)
+    End Sub
 End Class

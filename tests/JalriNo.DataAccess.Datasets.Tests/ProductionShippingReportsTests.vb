@@ -111,8 +111,9 @@ Public Class ProductionShippingReportsTests
         Assert.False(products.SetConsumerPack(1, 3, 2, "QB", 2.5F))
     End Sub
 
-    ' The pallet and shipment-file saves give their failure result when the server cannot be
-    ' reached, not a NullReferenceException from the rollback of a transaction never begun.
+    ' The pallet, shipment-file, box-attach and auto bill of lading saves give their failure
+    ' result when the server cannot be reached, not a NullReferenceException from the rollback
+    ' of a transaction never begun.
     <Fact>
     Public Sub ShippingSavesGiveTheirFailureResultWhenTheDatabaseCannotBeOpened()
         Dim shipping As New DataManagerShipping(ConnectionString & ";Connect Timeout=1")
@@ -120,6 +121,8 @@ Public Class ProductionShippingReportsTests
         Assert.False(shipping.UpdateBoxesPerFile(1, 1, 2, 0.5D, "", "user"))
         Assert.Equal(-1, shipping.SaveShipmentFile(New DataTable, "user", "file.txt"))
         Assert.False(shipping.StoreBoxesByPalletId(1, 2, 7, 3, 4, 5))
+        Assert.False(shipping.AttachBoxToShipment(1, 1))
+        Assert.False(shipping.AutoBillOfLading(1, "user"))
     End Sub
 
 End Class
