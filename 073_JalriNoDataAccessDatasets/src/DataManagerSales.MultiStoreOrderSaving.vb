@@ -343,7 +343,11 @@ Partial Public Class DataManagerSales
                         StrSql &= " VALUES ( "
                         StrSql &= OrderLineId.ToString & ", "
                         StrSql &= drOrderLinesAndCustomers(i)("CustomerId") & ", "
-                        StrSql &= drOrderLinesAndCustomers(i)("Boxes") & ", "
+                        If Not drOrderLinesAndCustomers(i)("Boxes") Is DBNull.Value Then
+                            StrSql &= drOrderLinesAndCustomers(i)("Boxes") & ", "
+                        Else
+                            StrSql &= "0, "
+                        End If
                         If Not drOrderLinesAndCustomers(i)("Price") Is DBNull.Value Then
                             StrSql &= Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
                         Else
