@@ -300,8 +300,16 @@ Partial Public Class DataManagerSales
                         Else
                             StrSql = " UPDATE tblOrderLinesAndCustomers SET "
                             StrSql &= " CustomerId = " & drOrderLinesAndCustomers(i)("CustomerId") & ", "
-                            StrSql &= " Boxes = " & drOrderLinesAndCustomers(i)("Boxes") & ", "
-                            StrSql &= " Price = " & Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
+                            If Not drOrderLinesAndCustomers(i)("Boxes") Is DBNull.Value Then
+                                StrSql &= " Boxes = " & drOrderLinesAndCustomers(i)("Boxes") & ", "
+                            Else
+                                StrSql &= " Boxes = 0, "
+                            End If
+                            If Not drOrderLinesAndCustomers(i)("Price") Is DBNull.Value Then
+                                StrSql &= " Price = " & Convert.ToString(drOrderLinesAndCustomers(i)("Price"), System.Globalization.CultureInfo.InvariantCulture) & ", "
+                            Else
+                                StrSql &= " Price = 0, "
+                            End If
                             StrSql &= " DateModified = GETDATE(), "
                             StrSql &= " ModifiedBy = " & CreatedBy.ToString
                             StrSql &= " WHERE LineId = " & dr("LineId") & " AND CustomerId = " & drOrderLinesAndCustomers(i)("CustomerId")
