@@ -522,6 +522,7 @@ Partial Public Class DataManagerSales
             sql &= " AND (tblStoreOrders.StoreOrderid IS NULL) "
         End If
 
+        sql &= " ORDER BY " & FormatOrderBy(SortBy, SortMode)
         ' A page past the last row updates nothing and returns no rows.
         sql &= " UPDATE #tempStoreOrders SET "
         sql &= " TotalItems = (SELECT MAX(IndexId) FROM #tempStoreOrders) "
