@@ -45,16 +45,16 @@ Partial Public Class DataManagerShipping
             SQL &= " WHERE CompanyId = " & CompanyId.ToString
             SQL &= " AND BoxId = " & BoxId.ToString
             ' A box already on a pallet is left as it is; the pallet count below is raised
-            ' whatever this update matched.
+            ' only when this update matched the box.
             SQL &= " AND PalletId IS NULL "
             cm.CommandText = SQL
-            cm.ExecuteNonQuery()
-
-            SQL = "UPDATE tblPallets SET "
-            SQL &= " Boxes = Boxes + 1"
-            SQL &= " WHERE PalletId = " & PalletId.ToString
-            cm.CommandText = SQL
-            cm.ExecuteNonQuery()
+            If cm.ExecuteNonQuery() > 0 Then
+                SQL = "UPDATE tblPallets SET "
+                SQL &= " Boxes = Boxes + 1"
+                SQL &= " WHERE PalletId = " & PalletId.ToString
+                cm.CommandText = SQL
+                cm.ExecuteNonQuery()
+            End If
             AddBoxToPallet = True
             trans.Commit()
         Catch ex As Exception
