@@ -59,10 +59,10 @@ Partial Public Class DataManagerShipping
             trans.Commit()
         Catch ex As Exception
             AddBoxToPallet = False
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
