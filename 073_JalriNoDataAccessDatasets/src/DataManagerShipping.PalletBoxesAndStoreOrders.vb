@@ -115,10 +115,10 @@ Partial Public Class DataManagerShipping
             trans.Commit()
         Catch ex As Exception
             RemoveBoxFromPallet = False
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
         Finally
             cn.Close()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
