@@ -328,13 +328,13 @@ Partial Public Class DataManagerShipping
             trans.Commit()
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             StoreBox = False
         Finally
             cn.Close()
             cm.Dispose()
             cn.Dispose()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
         End Try
 
 
