@@ -101,16 +101,16 @@ Partial Public Class DataManagerShipping
             SQL &= " AND BoxId = " & BoxId.ToString
             SQL &= " AND PalletId = " & PalletId.ToString
             cm.CommandText = SQL
-            cm.ExecuteNonQuery()
-
-            SQL = "UPDATE tblPallets SET "
-            SQL &= " Boxes = Boxes - 1"
-            SQL &= " WHERE PalletId = " & PalletId.ToString
-            ' Keeps the count from going below zero. At zero this update matches no row and the
-            ' call still returns True.
-            SQL &= " AND Boxes >= 1"
-            cm.CommandText = SQL
-            cm.ExecuteNonQuery()
+            If cm.ExecuteNonQuery() > 0 Then
+                SQL = "UPDATE tblPallets SET "
+                SQL &= " Boxes = Boxes - 1"
+                SQL &= " WHERE PalletId = " & PalletId.ToString
+                ' Keeps the count from going below zero. At zero this update matches no row and the
+                ' call still returns True.
+                SQL &= " AND Boxes >= 1"
+                cm.CommandText = SQL
+                cm.ExecuteNonQuery()
+            End If
             RemoveBoxFromPallet = True
             trans.Commit()
         Catch ex As Exception
