@@ -167,7 +167,11 @@ Partial Public Class DataManagerShipping
             If dr.Read Then
                 InvoiceId = CType(dr("InvoiceId"), Integer)
                 ' The box's zone is kept in the Status column; StoreBox writes ZoneId there.
-                ZoneId = CType(dr("Status"), Integer)
+                If dr("Status") IsNot DBNull.Value Then
+                    ZoneId = CType(dr("Status"), Integer)
+                Else
+                    ZoneId = Nothing
+                End If
                 AllowMixPallets = CType(dr("AllowMixPallets"), Boolean)
                 RecipeId = CType(dr("RecipeId"), Integer)
                 ' Nothing means the box is on no pallet; the group and work order ids use -1 for
