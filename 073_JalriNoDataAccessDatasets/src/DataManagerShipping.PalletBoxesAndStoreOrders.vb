@@ -392,7 +392,11 @@ Partial Public Class DataManagerShipping
         Else
             With _dt.Rows(0)
                 OrderId = CType(.Item("OrderId"), Integer)
-                ZoneId = CType(.Item("Status"), Integer)
+                If .Item("Status") IsNot DBNull.Value Then
+                    ZoneId = CType(.Item("Status"), Integer)
+                Else
+                    ZoneId = Nothing
+                End If
                 RecipeId = CType(.Item("RecipeId"), Integer)
                 ' Casting DBNull to Integer throws, so each Try maps a NULL column to its empty
                 ' value.
