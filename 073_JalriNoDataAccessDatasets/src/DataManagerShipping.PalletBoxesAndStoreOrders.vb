@@ -279,11 +279,13 @@ Partial Public Class DataManagerShipping
                 cm.CommandText = SQL
                 Affected = cm.ExecuteNonQuery()
 
-                SQL = "UPDATE tblPallets SET "
-                SQL &= " Boxes = Boxes - 1"
-                SQL &= " WHERE PalletId = " & CType(PalletId, String)
-                cm.CommandText = SQL
-                cm.ExecuteNonQuery()
+                If Affected > 0 Then
+                    SQL = "UPDATE tblPallets SET "
+                    SQL &= " Boxes = Boxes - 1"
+                    SQL &= " WHERE PalletId = " & CType(PalletId, String)
+                    cm.CommandText = SQL
+                    cm.ExecuteNonQuery()
+                End If
             End If
 
             'Store the order&store id only when a box assigment it's done
