@@ -299,7 +299,7 @@ Partial Public Class DataManagerShipping
                 SQL &= " AND BoxId = " & BoxId.ToString
                 SQL &= " AND PalletId IS NULL"
                 cm.CommandText = SQL
-                cm.ExecuteNonQuery()
+                Affected = cm.ExecuteNonQuery()
                 ' It is passed the same command, so the boxes-produced update joins this
                 ' transaction.
                 UpdateBoxesProduced(LineId, cm)
@@ -320,9 +320,9 @@ Partial Public Class DataManagerShipping
             End If
 
             ' Affected holds the row count of the last update that stores it. That is the zone
-            ' update when ZoneId >= 0, otherwise the pallet unlink when PalletId was given; the
-            ' store assignment never sets it. With ZoneId < 0 and PalletId Nothing it stays 0, so
-            ' the result is False even though the assignment was made.
+            ' update when ZoneId >= 0, otherwise the store assignment when one is made, otherwise
+            ' the pallet unlink when PalletId was given. When none of them runs it stays 0, so
+            ' the result is False.
             If Affected = 0 Then
                 StoreBox = False
             Else
