@@ -488,10 +488,20 @@ Partial Public Class DataManagerShipping
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
 
+            SQL = "UPDATE tblPallets SET Boxes = tblPallets.Boxes - Moved.BoxCount"
+            SQL &= " FROM tblPallets INNER JOIN (SELECT PalletId, COUNT(*) AS BoxCount FROM tblFinalProductInventory"
+            SQL &= " WHERE CompanyId = " & CompanyId.ToString
+            SQL &= " AND BoxId IN (" & ToIdList(BoxIds) & ")"
+            SQL &= " AND PalletId IS NOT NULL AND PalletId <> " & PalletId.ToString
+            SQL &= " GROUP BY PalletId) AS Moved ON tblPallets.PalletId = Moved.PalletId"
+            cm.CommandText = SQL
+            cm.ExecuteNonQuery()
+
             SQL = "UPDATE tblFinalProductInventory SET "
             SQL &= " PalletId = " & PalletId.ToString
             SQL &= " WHERE CompanyId = " & CompanyId.ToString
-            ' Listed boxes are set to the new pallet whatever pallet they were on.
+            ' Listed boxes are set to the new pallet whatever pallet they were on; the counts of
+            ' the pallets they leave were lowered above.
             SQL &= " AND BoxId IN (" & ToIdList(BoxIds) & ")"
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
