@@ -709,7 +709,7 @@ Partial Public Class DataManagerShipping
         If Status <> -1 Then
             Select Case Status
                 Case 0
-                    _sql &= " AND (SUM(BoxesAssigned) < SUM(StoreBoxes)) "
+                    _sql &= " AND (SUM(qryMultiStoreSalesLines.BoxesAssignedtoStore) < SUM(StoreBoxes)) "
                 Case 1
                     _sql &= " AND (CASE WHEN tblStoreOrders.StoreOrderId IS NOT NULL THEN (SELECT SUM(BoxesShipped) FROM tblOrderLinesAndCustomers WHERE CustomerId = tblStoreOrders.StoreId AND LineId IN ("
                     _sql &= " SELECT LineId FROM tblOrderLines WHERE OrderId = qryMultiStoreSalesLines.OrderId)) ELSE 0 END) < SUM(StoreBoxes) "
