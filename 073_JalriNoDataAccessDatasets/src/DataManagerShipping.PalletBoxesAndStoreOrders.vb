@@ -719,6 +719,13 @@ Partial Public Class DataManagerShipping
             End Select
         End If
 
+        Dim _sortDirection As String = "ASC"
+        If String.Equals(If(SortMode, "").Trim(), "DESC", StringComparison.OrdinalIgnoreCase) Then
+            _sortDirection = "DESC"
+        End If
+        ' IndexId is given in the chosen sort order, so each page holds the next rows of it.
+        _sql &= " ORDER BY [" & If(SortBy, "").Trim().Replace("]", "]]") & "] " & _sortDirection
+
         ' TotalItems is set only on the first row of the page and holds the highest IndexId, which
         ' is the count of all matching rows. An empty page gets no total.
         _sql &= " UPDATE #tempQryMultiStoreSalesLines SET "
@@ -728,13 +735,8 @@ Partial Public Class DataManagerShipping
         _sql &= " SELECT * FROM #tempQryMultiStoreSalesLines "
         ' PageNumber is 1-based, so page 3 with 20 per page reads IndexId 41 to 60.
         _sql &= " WHERE IndexId >= " & CType(((PageNumber - 1) * ItemsPerPage) + 1, String) & " AND IndexId <= " & CType((PageNumber - 1) * ItemsPerPage + ItemsPerPage, String)
-        Dim _sortDirection As String = "ASC"
-        If String.Equals(If(SortMode, "").Trim(), "DESC", StringComparison.OrdinalIgnoreCase) Then
-            _sortDirection = "DESC"
-        End If
-        ' The sort applies to the rows of the chosen page only. SortBy is taken as one bracketed
-        ' name with ] doubled, so it must be a column of the temp table. Any SortMode but DESC, in
-        ' any case, sorts ascending.
+        ' SortBy is taken as one bracketed name with ] doubled, so it must be a column of the
+        ' temp table. Any SortMode but DESC, in any case, sorts ascending.
         _sql &= " ORDER BY [" & If(SortBy, "").Trim().Replace("]", "]]") & "] " & _sortDirection
 
         _sql &= " DROP TABLE #tempQryMultiStoreSalesLines "
