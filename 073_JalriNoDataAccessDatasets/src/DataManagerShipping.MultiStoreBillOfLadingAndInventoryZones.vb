@@ -35,7 +35,7 @@ Partial Public Class DataManagerShipping
         Select Case Status
             Case -1
             Case 0
-                CommandText += " AND (SUM(BoxesAssigned) < SUM(StoreBoxes)) "
+                CommandText += " AND (SUM(qryMultiStoreSalesLines.BoxesAssignedtoStore) < SUM(StoreBoxes)) "
             Case 1
                 CommandText += " AND (SELECT COUNT(*) FROM tblFinalProductInventory "
                 CommandText += " WHERE Status = -2 AND CustomerId = tblStoreOrders.StoreId AND LineId IN ("
