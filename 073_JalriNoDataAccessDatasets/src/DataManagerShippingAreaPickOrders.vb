@@ -216,7 +216,7 @@ Partial Public Class DataManagerShipping
         ' varchar without a length keeps at most 30 characters.
         sqlQuery &= "           CAST(AWB as varchar) + CAST(AWBYear as varchar) + CAST(AWBMonth as varchar) "
         sqlQuery &= "           + CAST(AWBDAY as varchar)+ CAST(StartSequence as varchar) "
-        sqlQuery &= "           + CAST(EndSequence as varchar) + CAST(CharSequence as varchar) AS Serial"
+        sqlQuery &= "           + CAST(EndSequence as varchar) + CAST(ISNULL(CharSequence,'') as varchar) AS Serial"
         sqlQuery &= " FROM      tblInvoicedPOLineBoxes "
         sqlQuery &= " WHERE      EXISTS (SELECT * FROM qryCoolerWorkOrderLines WHERE qryCoolerWorkOrderLines.AWB = tblInvoicedPOLineBoxes.AWB"
         sqlQuery &= "            AND qryCoolerWorkOrderLines.AWBYear = tblInvoicedPOLineBoxes.AWBYear"
