@@ -101,6 +101,7 @@ Partial Public Class DataManagerVendorManagement
                     " tblCustomerGroupStoreWeeklySalesProjections.StoreId = tblCustomerGroupStoreWeeklySalesConsensus.StoreId " &
                     " WHERE tblCustomerGroupStoreWeeklySalesProjections.PeriodId = " & dr.Item("PeriodId").ToString() &
                     " AND tblCustomerGroupStoreWeeklySalesProjections.WeekForeCasted = " & dr.Item("LastWeekForeCasted").ToString() &
+                    " AND tblCustomerGroupStoreWeeklySalesProjections.CustomerGroupId = " & CustomerGroupId.ToString() &
                     " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IS NULL "
             'load the DataTable
             If GetDataTable(sql).Rows.Count = 0 Then
