@@ -379,8 +379,12 @@ Partial Public Class DataManagerSalesReports
            If Customers <> "-1" Then Sql &= " AND tblInvoices.CustomerId IN (" & Customers & ")"
            dtData = GetDataTable(Sql)
            Try
-               Flowers = dtData.Rows(0)("Sales") - dtData.Rows(0)("Freight")
-               Freight = dtData.Rows(0)("Freight")
+               If dtData.Rows(0)("Freight") Is DBNull.Value Then
+                   Freight = 0
+               Else
+                   Freight = dtData.Rows(0)("Freight")
+               End If
+               Flowers = dtData.Rows(0)("Sales") - Freight
            Catch
                Flowers = 0
                Freight = 0
