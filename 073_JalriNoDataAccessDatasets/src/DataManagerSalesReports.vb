@@ -1676,7 +1676,7 @@ Partial Public Class DataManagerSalesReports
                End If
 
                cnx.Close()
-               cmd.Dispose()
+               If cmd IsNot Nothing Then cmd.Dispose()
                cnx.Dispose()
            End Try
        End Function
