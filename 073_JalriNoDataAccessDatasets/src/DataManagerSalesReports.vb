@@ -592,7 +592,11 @@ Partial Public Class DataManagerSalesReports
                    Sql &= " HAVING SUM(Balance) - " & Opencredit & " = 0"
            End Select
 
-           Sql &= " ORDER BY ISNULL(BillCustomer, Customer) " & SortMode
+           If SortBy <> "" Then
+               Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Else
+               Sql &= " ORDER BY ISNULL(BillCustomer, Customer) " & SortMode
+           End If
 
            Return GetDataTable(Sql)
        End Function
