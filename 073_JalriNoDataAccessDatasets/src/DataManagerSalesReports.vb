@@ -1434,8 +1434,10 @@ Partial Public Class DataManagerSalesReports
                                Else
 
 
-                                   If column.DataType.ToString = "System.String" OrElse column.DataType.ToString = "System.Date" Then
+                                   If column.DataType.ToString = "System.String" Then
                                        Sql &= " AND " & column.ColumnName & " = '" & CStr(dr(column.ColumnName)).Trim & "'"
+                                   ElseIf column.DataType.ToString = "System.DateTime" Then
+                                       Sql &= " AND " & column.ColumnName & " = '" & CDate(dr(column.ColumnName)).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
                                    Else
                                        Sql &= " AND " & column.ColumnName & " = " & CStr(dr(column.ColumnName)).Trim
 
