@@ -1540,10 +1540,12 @@ Partial Public Class DataManagerSalesReports
                    newDr("RealHardgoodsCost") = 0
                    newDr("RealPackingCost") = 0
                    newDr("RealDirectLabor") = operator0.GetDirectLabor(lotes)
-                   newDr("RealDirectCost") = newDr("RealFlowersCost") + newDr("RealShrinkage") + newDr("RealHardgoodsCost") + newDr("RealPackingCost") + newDr("RealDirectLabor")
-                   newDr("RealGrossMargin") = dr("Amount") - dr("Freight") - newDr("RealDirectCost")
                    newDr("RealOverhead") = 0
-                   newDr("RealNetMargin") = newDr("RealGrossMargin") - newDr("RealOverhead")
+                   If flowersCost >= 0 Then
+                       newDr("RealDirectCost") = newDr("RealFlowersCost") + newDr("RealShrinkage") + newDr("RealHardgoodsCost") + newDr("RealPackingCost") + newDr("RealDirectLabor")
+                       newDr("RealGrossMargin") = dr("Amount") - dr("Freight") - newDr("RealDirectCost")
+                       newDr("RealNetMargin") = newDr("RealGrossMargin") - newDr("RealOverhead")
+                   End If
                    newDr("RealFOBPrice") = dr("Amount") - dr("Freight")
                    newDr("RealFreight") = dr("Freight")
                    newDr("RealDeliveryPrice") = dr("Amount")
