@@ -1799,7 +1799,7 @@ Partial Public Class DataManagerSalesReports
              ByRef dtCredits As DataTable, ByRef dtPayments As DataTable, ByRef dtDiscounts As DataTable)
            Dim Sql As String
 
-           Sql = String.Format("EXEC GetSalesAndPayments '{0}', '{1}', '{2}'", DateFrom, DateTo, Customers)
+           Sql = String.Format("EXEC GetSalesAndPayments '{0}', '{1}', '{2}'", EscapeSqlText(DateFrom), EscapeSqlText(DateTo), EscapeSqlText(Customers))
            dtSales = GetDataTable(Sql)
 
            Sql = "SELECT CAST(CAST(MONTH(DueDate) AS varchar)+ '/' + CAST(DAY(DueDate) AS varchar) + '/' + CAST(YEAR(DueDate) AS varchar) AS smalldatetime) AS DueDate, SUM(TotalAmount) AS Debits FROM tblInvoices"
