@@ -1920,6 +1920,9 @@ Partial Public Class DataManagerSalesReports
            If CarrierGroupIds <> "-1" Then
                Sql += " AND CarrierGroupId IN(" & CarrierGroupIds & ")"
            End If
+           If BoxCode <> "-1" Then
+               Sql += " AND BoxCode IN(" & BoxCode & ")"
+           End If
 
            If GroupByColumns <> "" Then
                Sql &= " GROUP BY " & GroupByColumns
