@@ -2065,7 +2065,7 @@ Partial Public Class DataManagerSalesReports
            Else
                Dim arrSlots() As String = Slots.Split(",")
                For Each slot As String In arrSlots
-                   strSlots &= slot & ","
+                   strSlots &= DataManagerCommon.FormatSQLString(slot) & ","
                Next
                strSlots = strSlots.Remove(strSlots.Length - 1, 1)
            End If
