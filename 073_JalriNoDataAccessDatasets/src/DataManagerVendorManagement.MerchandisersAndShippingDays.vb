@@ -129,7 +129,7 @@ Partial Public Class DataManagerVendorManagement
 
                     strSQL &= " ,MobilePhone = " & MobilePhone
 
-                    strSQL &= " ,StateId = " & StateId.ToString
+                    strSQL &= " ,StateId = " & IIf(StateId <> -1, StateId.ToString, "NULL")
 
                     strSQL &= " ,City = " & City
 
