@@ -205,7 +205,7 @@ Partial Public Class DataManagerVendorManagement
         Dim strSQL As String
         Dim Datatable As DataTable
 
-        strSQL = "SELECT tblMerchandisers.*, tblStates.Name AS State, tblStates.CountryId  FROM tblMerchandisers INNER JOIN "
+        strSQL = "SELECT tblMerchandisers.*, tblStates.Name AS State, tblStates.CountryId  FROM tblMerchandisers LEFT OUTER JOIN "
         strSQL &= "tblStates ON  tblStates.StateId = tblMerchandisers.StateId "
         strSQL &= " WHERE MerchandiserId = " & MerchandiserId.ToString
 
