@@ -222,7 +222,7 @@ Partial Public Class DataManagerVendorManagement
         Dim Datatable As DataTable
 
         strSQL = "SELECT tblMerchandisers.*, tblStates.Name AS State "
-        strSQL &= " FROM tblMerchandisers INNER JOIN "
+        strSQL &= " FROM tblMerchandisers LEFT OUTER JOIN "
         strSQL &= "tblStates ON  tblStates.StateId = tblMerchandisers.StateId "
 
         If StortBy <> "" Then
