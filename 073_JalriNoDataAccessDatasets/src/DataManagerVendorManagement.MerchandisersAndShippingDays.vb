@@ -243,7 +243,7 @@ Partial Public Class DataManagerVendorManagement
 
         strSQL = "SELECT tblMerchandisers.MerchandiserId, tblMerchandisers.FirstName, tblMerchandisers.LastName, tblStates.Name AS State,tblMerchandisers. City, 
                   tblMerchandisers.HomePhone, tblMerchandisers.MobilePhone, tblMerchandisers.Salary, tblMerchandisers.Comments "
-        strSQL &= " FROM tblMerchandisers INNER JOIN "
+        strSQL &= " FROM tblMerchandisers LEFT OUTER JOIN "
         strSQL &= "tblStates ON  tblStates.StateId = tblMerchandisers.StateId "
 
 
