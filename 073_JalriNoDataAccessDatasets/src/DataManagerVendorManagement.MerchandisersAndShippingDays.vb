@@ -288,7 +288,7 @@ Partial Public Class DataManagerVendorManagement
         strSQL &= " tblMerchandisers.LastName, tblMerchandisers.Picture, tblMerchandisers.SocialSecurity, tblMerchandisers.LicenseNumber, tblMerchandisers.EmploymentDate, "
         strSQL &= " tblMerchandisers.WorkEndDate, tblMerchandisers.EMail, tblMerchandisers.HomePhone, tblMerchandisers.MobilePhone, tblMerchandisers.FullName, "
         strSQL &= " tblMerchandisers.SalaryApplicationMode, tblMerchandisers.StateId, tblMerchandisers.UserId, tblMerchandisers.IsAdmin "
-        strSQL &= " FROM tblMerchandisers INNER JOIN "
+        strSQL &= " FROM tblMerchandisers LEFT OUTER JOIN "
         strSQL &= "tblStates ON  tblStates.StateId = tblMerchandisers.StateId  WHERE  tblMerchandisers.FullName LIKE '%" & SearchParameter & "%' OR "
         strSQL &= " tblStates.Name LIKE '%" & SearchParameter & "%' OR "
         strSQL &= " tblMerchandisers.HomePhone LIKE '%" & SearchParameter & "%' OR "
