@@ -283,8 +283,10 @@ Partial Public Class DataManagerVendorManagement
                 End If
 
                 SQL &= " WHERE VendorManagementUPCStoreDailySaleId = " & DailySale.Item("VendorManagementUPCStoreDailySaleId").ToString
-                cm.CommandText = SQL
-                cm.ExecuteNonQuery()
+                If DailySale.Item("StoreId") IsNot DBNull.Value Or DailySale.Item("ProductId") IsNot DBNull.Value Or DailySale.Item("CategoryItem") IsNot DBNull.Value Then
+                    cm.CommandText = SQL
+                    cm.ExecuteNonQuery()
+                End If
 
                 dtBuyerItemCode = GetDataTable("SELECT * FROM tblVendorManagementUPCStoreDailySales WHERE VendorManagementUPCStoreDailySaleId = " & DailySale.Item("VendorManagementUPCStoreDailySaleId").ToString)
 
