@@ -656,11 +656,11 @@ Public Class DataManagerUsers
             tr.Commit()
             result = True
         Catch ex As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             Throw
         Finally
             cn.Close()
-            tr.Dispose()
+            If tr IsNot Nothing Then tr.Dispose()
             cm.Dispose()
             cn.Dispose()
         End Try
