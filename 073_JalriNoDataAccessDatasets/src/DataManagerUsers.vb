@@ -926,11 +926,11 @@ Public Class DataManagerUsers
             tr.Commit()
             result = True
         Catch ex As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             result = False
         End Try
         cn.Close()
-        tr.Dispose()
+        If tr IsNot Nothing Then tr.Dispose()
         cm.Dispose()
         cn.Dispose()
         Return result
