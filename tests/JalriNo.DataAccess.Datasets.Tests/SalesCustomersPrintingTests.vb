@@ -113,13 +113,18 @@ Public Class SalesCustomersPrintingTests
         Assert.False(manager.UpdateOrderPermission(1, True, "7"))
     End Sub
 
-    ' A server that cannot be reached makes the district saves give False, not a
-    ' NullReferenceException from the rollback of a transaction never begun.
+    ' With no server, the district, store order return and user group saves give False and the
+    ' invoice credits report raises the connection error, not a NullReferenceException from the
+    ' cleanup of a transaction or command never begun.
     <Fact>
-    Public Sub DistrictSavesGiveFalseWhenTheServerCannotBeReached()
-        Dim manager As New DataManagerVendorManagement(ConnectionString & ";Connect Timeout=1")
+    Public Sub VendorAndUserSavesGiveFalseWhenTheServerCannotBeReached()
+        Dim unreachable As String = ConnectionString & ";Connect Timeout=1"
+        Dim manager As New DataManagerVendorManagement(unreachable)
         Assert.False(manager.InsertDistrict(0, 1, "North", "N1", -1, "", manager.GetDistrictsAndStoresDataTable()))
         Assert.False(manager.UpdateDistrict(1, 1, "North", "N1", -1, "", manager.GetDistrictsAndStoresDataTable()))
+        Assert.False(manager.SaveStoreOrderReturns(New DataTable, "user"))
+        Assert.False(New DataManagerUsers(unreachable).UpdateUserGroup(1, 1, "Sales", Nothing, Nothing))
+        Assert.Throws(Of SqlClient.SqlException)(Sub() Call New DataManagerSalesReports(unreachable).GetInvoiceCredits(1, "-1", "-1", "-1", "-1", "20240101", "20240131", 0))
     End Sub
 
     <Fact>
