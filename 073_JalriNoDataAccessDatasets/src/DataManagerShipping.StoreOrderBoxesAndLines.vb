@@ -261,7 +261,7 @@ Partial Public Class DataManagerShipping
             cmd.Parameters.AddWithValue("@BillOfLading", BillOfLading)
             SQLQuery &= ", PalletsShipped = " & PalletsShipped.ToString
             SQLQuery &= ", ShippingComments = " & Comments
-            SQLQuery &= ", Freight = " & Freight.ToString
+            SQLQuery &= ", Freight = " & Freight.ToString(System.Globalization.CultureInfo.InvariantCulture)
             If PalletExchange Then
                 SQLQuery &= ", PalletExchange = 1"
             Else
