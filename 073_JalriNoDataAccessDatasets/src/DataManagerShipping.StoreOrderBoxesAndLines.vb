@@ -54,6 +54,9 @@ Partial Public Class DataManagerShipping
         Sql += " ORDER BY qryBoxesTracking.BoxCode "
 
         dt = Me.GetDataTable(Sql)
+        If dt.Rows.Count = 0 Then
+            Return ""
+        End If
 
         CustomerId = CType(dt.Rows(0)("StoreId"), Integer)
         OrderId = CType(dt.Rows(0)("OrderId"), Integer)
