@@ -760,8 +760,11 @@ Partial Public Class DataManagerShipping
         ' Order By Box Code'
         sql &= " ORDER BY BoxCode ASC"
         dtPallet = GetDataTable(sql)
-        ' A pallet with no boxes has no row 0 and throws here. Order, invoice, employee and
-        ' pallet number all come from the first row, which has the lowest BoxCode.
+        If dtPallet.Rows.Count = 0 Then
+            Return ""
+        End If
+        ' Order, invoice, employee and pallet number all come from the first row, which has
+        ' the lowest BoxCode.
         OrderId = CInt(dtPallet.Rows(0)("OrderId"))
         InvoiceId = CInt(dtPallet.Rows(0)("InvoiceId"))
         Dim Employee As String = CStr(dtPallet.Rows(0)("Employee")).Trim
