@@ -601,7 +601,7 @@ Partial Public Class DataManagerShipping
     ''' </remarks>
     Public Function UpdatePallet(ByVal PalletId As Integer, ByVal BoxId As String, ByVal TotalBoxes As Integer, ByVal CompanyId As Integer) As Boolean
         ' Boxes is overwritten with the caller's TotalBoxes, not counted from the table, so
-        ' the caller must pass the new total. Both updates commit together or not at all.
+        ' the caller must pass the new total. All updates commit together or not at all.
         Dim sql As String
         Dim cnn As New SqlClient.SqlConnection(Me.ConnectionString)
         Dim cmd As New SqlClient.SqlCommand
@@ -618,14 +618,21 @@ Partial Public Class DataManagerShipping
             sql &= " WHERE PalletId = " & PalletId.ToString
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
+            sql = "UPDATE tblPallets SET Boxes = Boxes - 1"
+            sql &= " WHERE PalletId <> " & PalletId.ToString
+            sql &= " AND PalletId IN (SELECT PalletId FROM tblFinalProductInventory"
+            sql &= " WHERE CompanyId = " & CompanyId.ToString & " AND BoxId = @BoxId)"
+            cmd.CommandText = sql
+            cmd.Parameters.AddWithValue("@BoxId", BoxId)
+            cmd.ExecuteNonQuery()
             ' Update Boxes assigned in the tblFinalProductInventory
             sql = "UPDATE tblFinalProductInventory SET "
             sql &= " PalletId = " & PalletId.ToString
             sql &= " WHERE CompanyId = " & CompanyId.ToString
-            ' The box is moved onto this pallet even if it already carries another PalletId.
+            ' The box is moved onto this pallet even if it already carries another PalletId;
+            ' the count of the pallet it leaves was lowered above.
             sql &= " AND BoxId = @BoxId"
             cmd.CommandText = sql
-            cmd.Parameters.AddWithValue("@BoxId", BoxId)
             cmd.ExecuteNonQuery()
 
             tx.Commit()
