@@ -824,7 +824,7 @@ Partial Public Class DataManagerShipping
         ' Start Bar Bode'
         ' Pallet Summary'
 
-        strHTML = "<div style='position:absolute;width:10in;height:8in;top:0.5in;'>"
+        strHTML = "<div style='position:absolute;width:10in;height:8in;top:" & PageTopMargin.ToString(System.Globalization.CultureInfo.InvariantCulture) & "in;'>"
         strHTML &= "<table border='0' cellspacing='0' width='100%' style='font-size:22pt;'>"
         strHTML &= "<tr vAlign='top'>"
         ' PackingList picks the layout: 0, 1 and 2 each have a builder. Any other value leaves
