@@ -45,9 +45,9 @@ Partial Public Class DataManagerShipping
 
         dtOrderLines = dtSales.GetStoreOrderLines(StoreOrderId)
         Dim InvoiceNumber As String
-        Dim OrderDate As Date
-        ' Header fields come from the first line only. With no lines, PONumber and
-        ' InvoiceNumber stay Nothing, OrderDate keeps the default Date value, and both
+        Dim OrderDate As String
+        ' Header fields come from the first line only. With no lines, PONumber,
+        ' InvoiceNumber and OrderDate stay Nothing, and both
         ' customer addresses are empty new instances. The page still renders, with blank
         ' fields and zero totals.
         If dtOrderLines.Rows.Count > 0 Then
@@ -65,9 +65,8 @@ Partial Public Class DataManagerShipping
                 ' stays "1234567".
                 InvoiceNumber = StoreOrderId.ToString("#000000")
             End If
-            ' The ORDER DATE shown is the first line's DueDate. Formatting it to text and
-            ' parsing it back drops the time of day, leaving midnight.
-            OrderDate = CDate(DateTime.Parse(drOrderLine("DueDate")).ToString("MM/dd/yyyy"))
+            ' The ORDER DATE shown is the first line's DueDate, without the time of day.
+            OrderDate = DateTime.Parse(drOrderLine("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
         Dim amount, TotalAmount As Double
         Dim Pieces, TotalBoxes, quantity As Integer
