@@ -287,7 +287,7 @@ Partial Public Class DataManagerShipping
 
 
         dtOrderLines = dtSales.GetStoreOrderLines(StoreOrderId)
-        Dim OrderDate As Date
+        Dim OrderDate As String
         Dim InvoiceNumber As String
         ' As in the acknowledgment, only the first line supplies the header fields. An empty
         ' order leaves them blank or at their defaults.
@@ -303,7 +303,7 @@ Partial Public Class DataManagerShipping
                 InvoiceNumber = StoreOrderId.ToString("#000000")
             End If
             ' The time of day is dropped. The date shown is the first line's DueDate.
-            OrderDate = CDate(DateTime.Parse(drOrderLine("DueDate")).ToString("MM/dd/yyyy"))
+            OrderDate = DateTime.Parse(drOrderLine("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
         Dim upc As String
         Dim amount, totalamount As Double
