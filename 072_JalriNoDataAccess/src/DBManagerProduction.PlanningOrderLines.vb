@@ -302,10 +302,9 @@ Partial Public Class DBManagerProduction
                 cmd.CommandText = "SaveProductionPlanningOrderLines"
 
 
-                ' Only a connection reporting exactly this server version string gets the XML text
-                ' as @dataset. Every other server gets the DataTable itself as a table-valued
-                ' parameter.
-                If cmd.Connection.ServerVersion = "09.00.1399" Then
+                ' Every build of server version 09 gets the XML text as @dataset. Every other
+                ' server gets the DataTable itself as a table-valued parameter.
+                If cmd.Connection.ServerVersion.StartsWith("09.") Then
                     cmd.Parameters.AddWithValue("@dataset", sb.ToString)
                 Else
                     ' A DataTable passed through AddWithValue becomes a structured parameter, and
