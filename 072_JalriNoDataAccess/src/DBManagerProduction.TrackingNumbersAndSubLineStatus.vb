@@ -103,10 +103,10 @@ Partial Public Class DBManagerProduction
 
             Command.CommandType = CommandType.StoredProcedure
             Command.CommandText = "PlanningAndRejectOrderLines"
-            ' The table is sent as XML text only when the server reports exactly this version
-            ' string. Every other server receives it as a table-valued parameter. The XML is
-            ' built on every call either way.
-            If (Command.Connection.ServerVersion = "09.00.1399") Then
+            ' The table is sent as XML text to every build of server version 09. Every other
+            ' server receives it as a table-valued parameter. The XML is built on every call
+            ' either way.
+            If (Command.Connection.ServerVersion.StartsWith("09.")) Then
                 Command.Parameters.AddWithValue("@dataset", xmlOrderLineStatus.ToString())
             Else
                 Command.Parameters.AddWithValue("@OrderLineStatus", dtOrderLineStatus)
