@@ -352,7 +352,7 @@ Partial Public Class DataManagerProducts
 
         ' Runs inside the transaction after the inserts, so the sum includes the rows just
         ' written. For a reused flower recipe it sums the stored rows.
-        strSql = "SELECT Stems = SUM(Stems) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & intFlowerRecipeId.ToString
+        strSql = "SELECT Stems = ISNULL(SUM(Stems), 0) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & intFlowerRecipeId.ToString
         cmdSql.CommandText = strSql
         Dim flowerRecipeStems As Integer = cmdSql.ExecuteScalar
 
