@@ -496,7 +496,7 @@ Partial Public Class DataManagerProducts
           End If
         End If
 
-        strSql = "SELECT Stems = SUM(Stems) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & intFlowerRecipeId.ToString
+        strSql = "SELECT Stems = ISNULL(SUM(Stems), 0) FROM tblFlowerRecipes WHERE FlowerRecipeId = " & intFlowerRecipeId.ToString
         cmdSql.CommandText = strSql
         Dim flowerRecipeStems As Integer = cmdSql.ExecuteScalar
 
