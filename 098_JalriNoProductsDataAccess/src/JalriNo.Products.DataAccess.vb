@@ -43,9 +43,15 @@ Partial Public Class DBManagerProducts
             Item.FlowerRecipe.FlowerComponents = Nothing
             Item.HardgoodRecipe.HardgoodComponents = Nothing
         Else
-            Item.FlowerRecipe.Id = DataReader("FlowerRecipeId")
-            Item.FlowerRecipe.FlowerComponents = GetFlowerRecipe(DataReader("FlowerRecipeId"))
-            Item.HardgoodRecipe.HardgoodComponents = GetHardgoodRecipe(DataReader("HardgoodRecipeId"))
+            ' A DBNull FlowerRecipeId or HardgoodRecipeId skips the matching reads, leaving those
+            ' members at their defaults.
+            If Not DataReader("FlowerRecipeId") Is DBNull.Value Then
+                Item.FlowerRecipe.Id = DataReader("FlowerRecipeId")
+                Item.FlowerRecipe.FlowerComponents = GetFlowerRecipe(DataReader("FlowerRecipeId"))
+            End If
+            If Not DataReader("HardgoodRecipeId") Is DBNull.Value Then
+                Item.HardgoodRecipe.HardgoodComponents = GetHardgoodRecipe(DataReader("HardgoodRecipeId"))
+            End If
         End If
         Item.LifeCycle = DataReader("LifeCycle")
         Item.ParentId = Cast(DataReader("ParentRecipeId"), TypeCode.Int32, False)
