@@ -306,7 +306,7 @@ Public Class DBManagerVendors
             SQL += ", ZipCode = " & FormatSQLString(Vendor.Location.ZipCode)
             SQL += ", Phone = " & FormatSQLString(Vendor.Phone)
             SQL += ", Fax = " & FormatSQLString(Vendor.Fax)
-            SQL &= ", CreditLimit = " & Vendor.CreditLimit.ToString
+            SQL &= ", CreditLimit = " & Vendor.CreditLimit.ToString(System.Globalization.CultureInfo.InvariantCulture)
             SQL &= ", TermsId = " & Vendor.TermsId.ToString
             SQL += ", Comments = " & FormatSQLString(Vendor.Comments)
             SQL &= ", VendorTypeId = " & Vendor.VendorTypeId.ToString
