@@ -161,14 +161,15 @@ Partial Public Class DataManagerVendorManagement
 
         For Each Row As DataRow In ResultTable.Rows
             ' A store counts as covered if any consensus row exists for the same period and
-            ' store, whatever its slot or customer group. Only stores from the latest run are
-            ' checked.
+            ' store, whatever its slot or customer group. Only this group's stores from the latest
+            ' run are checked.
             SQLString = " SELECT DISTINCT tblCustomerGroupStoreWeeklySalesProjections.StoreId " & _
                         " FROM tblCustomerGroupStoreWeeklySalesProjections LEFT OUTER JOIN tblCustomerGroupStoreWeeklySalesConsensus ON " & _
                         " tblCustomerGroupStoreWeeklySalesProjections.PeriodId = tblCustomerGroupStoreWeeklySalesConsensus.PeriodId AND " & _
                         " tblCustomerGroupStoreWeeklySalesProjections.StoreId = tblCustomerGroupStoreWeeklySalesConsensus.StoreId " & _
                         " WHERE tblCustomerGroupStoreWeeklySalesProjections.PeriodId = " & Row("PeriodId").ToString & " AND" & _
                         " tblCustomerGroupStoreWeeklySalesProjections.WeekForeCasted = " & Row("LastWeekForeCasted").ToString & " AND" & _
+                        " tblCustomerGroupStoreWeeklySalesProjections.CustomerGroupId = " & CustomerGroupId.ToString & " AND" & _
                         " tblCustomerGroupStoreWeeklySalesConsensus.StoreId IS NULL "
             If Me.GetDataTable(SQLString).Rows.Count = 0 Then
                 ' Set only when no store of the latest run lacks consensus.
