@@ -412,6 +412,7 @@ Partial Public Class DataManagerSales
             " tblCustomerGroupStoreWeeklySalesProjections.StoreId = tblCustomerGroupStoreWeeklySalesConsensus.StoreId " & _
             " WHERE tblCustomerGroupStoreWeeklySalesProjections.PeriodId = " & rowOrder("CustomerGroupCalendarPeriodId").ToString() & " AND tblCustomerGroupStoreWeeklySalesProjections.WeekForeCasted = ( SELECT MAX(WeekForecasted) FROM tblCustomerGroupStoreWeeklySalesProjections AS Projections_1 WHERE Projections_1.StoreId = tblCustomerGroupStoreWeeklySalesProjections.StoreId AND " & _
             " Projections_1.PeriodId = tblCustomerGroupStoreWeeklySalesProjections.PeriodId) " & _
+            " AND tblCustomerGroupStoreWeeklySalesProjections.CustomerGroupId = " & CustomerGroupId.ToString() & _
             " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IS NULL "
             Dim dtWeekForecasted As DataTable
             Dim drWeekForecasted As DataRow
