@@ -52,6 +52,7 @@ Partial Public Class DBManagerAccounting
     ''' so the server's default ascending order applies.
     ''' </summary>
     Private Function BuildOrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
+        If String.IsNullOrWhiteSpace(SortBy) Then Return ""
         Dim Parts As String() = SortBy.ToString.Trim().Split("."c)
         For i As Integer = 0 To Parts.Length - 1
             ' Brackets already present are stripped first, so "[Name]" becomes "[Name]" and
