@@ -149,8 +149,8 @@ Partial Public Class DBManagerHardgoods
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no row has this id or when any error occurs while reading. An error
-    ''' opening the connection is still raised, because Open is outside the Try.
+    ''' Returns Nothing when no row has this id; an error while reading throws. An error
+    ''' opening the connection is raised as well, because Open is outside the Try.
     ''' </summary>
     Public Function GetHardgood(ByVal HardgoodId As Integer) As ThinHardgood
         Dim Connection As SqlConnection = New SqlConnection(ConnString)
@@ -178,7 +178,7 @@ Partial Public Class DBManagerHardgoods
                 MyHardgood = Nothing
             End If
         Catch ex As Exception
-            MyHardgood = Nothing
+            Throw
         Finally
             If Not Reader Is Nothing Then
                 If Not Reader.IsClosed Then
