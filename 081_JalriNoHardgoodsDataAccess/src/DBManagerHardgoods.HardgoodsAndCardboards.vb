@@ -308,7 +308,7 @@ Partial Public Class DBManagerHardgoods
                 MyHardgood = Nothing
             End If
         Catch ex As Exception
-            MyHardgood = Nothing
+            Throw
         Finally
             If Not Reader Is Nothing Then
                 If Not Reader.IsClosed Then
