@@ -437,7 +437,7 @@ Partial Public Class DBManagerHardgoods
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no row has this id or when reading fails. The type name is always set
+    ''' Returns Nothing when no row has this id; a failed read throws. The type name is always set
     ''' to "Cardboard".
     ''' </summary>
     Public Function GetCardboard(ByVal CardboardId As Integer) As Cardboard
@@ -465,7 +465,7 @@ Partial Public Class DBManagerHardgoods
                 MyCardboard = Nothing
             End If
         Catch ex As Exception
-            MyCardboard = Nothing
+            Throw
         Finally
             If Not Reader Is Nothing Then
                 If Not Reader.IsClosed Then
