@@ -505,7 +505,7 @@ Partial Public Class DBManagerHardgoods
                 MyCardboard = Nothing
             End If
         Catch ex As Exception
-            MyCardboard = Nothing
+            Throw
         Finally
             If Not Reader Is Nothing Then
                 If Not Reader.IsClosed Then
