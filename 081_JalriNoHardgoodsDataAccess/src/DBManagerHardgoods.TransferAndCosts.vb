@@ -12,7 +12,7 @@ Partial Public Class DBManagerHardgoods
 
     ''' <summary>
     ''' TransferHardgoodBy must be "Name", "IntegrationCode" or "VendorCode". Any other value leaves
-    ''' the command text empty, ExecuteReader throws, and the caller gets Nothing. Only the first
+    ''' the command text empty and ExecuteReader throws to the caller. Only the first
     ''' matching row is loaded.
     ''' </summary>
     Public Function GetCardboardExternal(ByVal Cardboard As Cardboard, ByVal TransferHardgoodBy As String) As Cardboard
@@ -33,7 +33,7 @@ Partial Public Class DBManagerHardgoods
         End If
 
         ' The connection opens outside the Try, so a connection failure reaches the caller. Query
-        ' or load errors return Nothing, the same result as no match.
+        ' or load errors reach it too.
         sqlConnection1.Open()
         cmd.Connection = sqlConnection1
         cmd.CommandText = SQLQuery
@@ -48,7 +48,7 @@ Partial Public Class DBManagerHardgoods
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not reader Is Nothing Then
                 If Not reader.IsClosed Then
