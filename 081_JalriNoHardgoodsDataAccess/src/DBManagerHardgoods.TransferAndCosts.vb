@@ -220,7 +220,7 @@ Partial Public Class DBManagerHardgoods
                 Return Nothing
             End If
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If Not reader Is Nothing Then
                 If Not reader.IsClosed Then
