@@ -437,7 +437,7 @@ Partial Public Class DBManagerHardgoods
                 ' The @BoxCode parameter added above stays on the command, so this query reuses
                 ' it. The count is sent as a decimal such as "5.000", so multiplying by
                 ' FullEquivalentFactor stays in decimal arithmetic.
-                SQLCommand.CommandText = "  SELECT Convert(Decimal(12,3)," & Boxes.ToString("#0.000") & ")*FullEquivalentFactor  "
+                SQLCommand.CommandText = "  SELECT Convert(Decimal(12,3)," & Boxes.ToString("#0.000", System.Globalization.CultureInfo.InvariantCulture) & ")*FullEquivalentFactor  "
                 SQLCommand.CommandText &= " FROM tblBoxes INNER JOIN tblBoxSizes ON tblBoxes.BoxSizeCode = tblBoxSizes.BoxSizeCode "
                 SQLCommand.CommandText &= " WHERE RTRIM(BoxCode) = @BoxCode"
                 EquivalentFullBoxes = SQLCommand.ExecuteScalar
