@@ -664,8 +664,8 @@ Public Class DataManagerSales
                                                          New SqlParameter("@SaleTypeId", SaleTypeId),
                                                          New SqlParameter("@InvoiceStatus", InvoiceStatus),
                                                          New SqlParameter("@SearchThirdPartyServices", SearchThirdPartyServices),
-                                                         New SqlParameter("@SortBy", SortMode),
-                                                         New SqlParameter("@SortMode", SortBy),
+                                                         New SqlParameter("@SortBy", SortBy),
+                                                         New SqlParameter("@SortMode", SortMode),
                                                          New SqlParameter("@ShowOrdersOnZero", ShowOrdersInZero),
                                                          New SqlParameter("@HideBoxesZero", hideBoxesZero),
                                                          New SqlParameter("@StoreType", StoreType)})
