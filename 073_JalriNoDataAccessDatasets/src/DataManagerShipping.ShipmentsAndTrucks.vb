@@ -334,7 +334,7 @@ Partial Public Class DataManagerShipping
         End If
         'CustomerId
         If SearchShipmentsParams.CustomerIds <> "" Then
-            SqlString += " AND CustomerId = " + SearchShipmentsParams.CustomerIds.ToString.Trim
+            SqlString += " AND CustomerId = " + ToIdList(SearchShipmentsParams.CustomerIds.ToString.Trim)
         End If
 
         'ShipmentId
