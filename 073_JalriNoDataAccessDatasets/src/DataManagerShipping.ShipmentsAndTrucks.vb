@@ -374,7 +374,7 @@ Partial Public Class DataManagerShipping
         End If
 
         'Final sort by 
-        SqlString += " ORDER BY " + SearchShipmentsParams.SortBy + " " + SearchShipmentsParams.SortMode
+        SqlString += " ORDER BY " + ToOrderBy(SearchShipmentsParams.SortBy, SearchShipmentsParams.SortMode)
         Return GetDataTable(SqlString)
 
     End Function
