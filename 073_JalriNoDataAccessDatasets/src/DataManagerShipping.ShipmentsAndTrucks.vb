@@ -389,7 +389,7 @@ Partial Public Class DataManagerShipping
         End If
         'CustomerId
         If SearchShipmentsParams.CustomerIds <> "" Then
-            SqlString += " AND CustomerId IN(" + SearchShipmentsParams.CustomerIds.ToString.Trim + ")"
+            SqlString += " AND CustomerId IN(" + ToIdList(SearchShipmentsParams.CustomerIds.ToString.Trim) + ")"
         End If
 
         'ShipmentId
