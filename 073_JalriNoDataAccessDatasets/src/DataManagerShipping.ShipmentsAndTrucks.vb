@@ -398,7 +398,7 @@ Partial Public Class DataManagerShipping
         End If
         'Consecutive
         If SearchShipmentsParams.Consecutive <> "" Then
-            SqlString += " AND Consecutive in(" + SearchShipmentsParams.Consecutive.ToString.Trim + ")"
+            SqlString += " AND Consecutive in(" + ToSqlInList(SearchShipmentsParams.Consecutive.ToString.Trim) + ")"
         End If
 
         'HomeAwbNumber
