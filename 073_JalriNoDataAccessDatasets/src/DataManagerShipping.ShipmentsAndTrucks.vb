@@ -432,7 +432,7 @@ Partial Public Class DataManagerShipping
         SqlString &= " GROUP BY ShipmentDate, Customer, CustomerCode, CustomerId, AirwaybillArrivalOrder, MasterAWBNumber, HomeAWBNumber, ShipmentName, PrintUsdasDate, OrderShipmentId "
 
         'Final sort by 
-        SqlString += " ORDER BY " + SearchShipmentsParams.SortBy + " " + SearchShipmentsParams.SortMode
+        SqlString += " ORDER BY " + ToOrderBy(SearchShipmentsParams.SortBy, SearchShipmentsParams.SortMode)
 
         Return GetDataTable(SqlString)
 
