@@ -585,11 +585,11 @@ Public Class DataManagerSystemAdministration
 
                     End If
                 End If
-                ' ProductId and IsCombo are recomputed from tblCombos only, so a RecipeId that
-                ' is not a combo id gets NULL for both.
+                ' ProductId and IsCombo are recomputed from tblCombos; a RecipeId that is not a
+                ' combo id keeps the line's current values for both.
                 strQuery = "UPDATE tblOrderLines SET "
-                strQuery = strQuery & "  ProductId = (SELECT ProductId FROM tblCombos WHERE ComboId = tblOrderLines.RecipeId) "
-                strQuery = strQuery & ", IsCombo = (Select 1 FROM tblCombos WHERE ComboId = tblOrderLines.RecipeId) "
+                strQuery = strQuery & "  ProductId = ISNULL((SELECT ProductId FROM tblCombos WHERE ComboId = tblOrderLines.RecipeId), ProductId) "
+                strQuery = strQuery & ", IsCombo = ISNULL((Select 1 FROM tblCombos WHERE ComboId = tblOrderLines.RecipeId), IsCombo) "
                 strQuery = strQuery & ", Stems = " & MgrProduct.GetStems(RecipeId).ToString
                 strQuery = strQuery & ", Roses = " & MgrProduct.GetRoseStems(RecipeId).ToString
                 strQuery = strQuery & " WHERE LineId = " & LineId.ToString
