@@ -1256,9 +1256,9 @@ Public Class DataManagerSystemAdministration
             ' example for a field name that matches none of the branches.
             Applied = 1
         Catch ex As Exception
-            ' Errors are swallowed and reported as 0, so the caller goes on with the remaining
-            ' fields and still commits.
+            ' Errors are passed on to the caller, which rolls back its transaction.
             Applied = 0
+            Throw
         End Try
         Return Applied
     End Function
