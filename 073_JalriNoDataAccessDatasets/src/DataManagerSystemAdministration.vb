@@ -1470,8 +1470,7 @@ Public Class DataManagerSystemAdministration
         Return result
     End Function
     ''' <summary>
-    ''' True when the procedure's first value is non-zero. Errors also give False, which callers
-    ''' read as "no label at this sequence number", so they skip the component update.
+    ''' True when the procedure's first value is non-zero. Errors are passed on to the caller.
     ''' </summary>
     Public Function GetUPCLabelPropertyBySequenceNumber(ByVal ProductId As Integer, ByVal PropertyName As String, ByVal Value As String, ByVal SequenceNumber As Integer) As Boolean
         Dim strQuery As String
@@ -1503,6 +1502,7 @@ Public Class DataManagerSystemAdministration
 
         Catch ex As Exception
             result = False
+            Throw
         Finally
             ConnectionStringItemSales.Close()
             cmd.Dispose()
