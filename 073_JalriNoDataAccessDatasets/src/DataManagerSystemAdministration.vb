@@ -1811,7 +1811,7 @@ Public Class DataManagerSystemAdministration
                 command.ExecuteNonQuery()
 
                 ' CopyToDataTable throws InvalidOperationException when no row has the box
-                ' code, and the Catch below turns that into a silent stop.
+                ' code, and the Catch below passes it on to the caller.
                 Dim Products = (From tbl In LocalProducts Where tbl.Field(Of String)("BoxSizeCode").Trim = BoxCode).CopyToDataTable()
                 For Each itemProduct As DataRow In Products.Rows
                     ' Quantities are matched by SequenceNumber, so every component is updated
@@ -1863,8 +1863,9 @@ Public Class DataManagerSystemAdministration
             End If
         Catch ex As Exception
             PullDate = String.Empty
-            rowF.Close()
+            If rowF IsNot Nothing Then rowF.Close()
             command.Parameters.Clear()
+            Throw
         End Try
 
         ' ChangeSaleOrderRecipeId passes its own name, so this block never runs for it.
