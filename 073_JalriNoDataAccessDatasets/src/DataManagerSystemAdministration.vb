@@ -1975,11 +1975,10 @@ Public Class DataManagerSystemAdministration
                         Dim PropertyId As Integer
                         For Each row As DataRow In hardtype.Rows
                             haspropiertyvalues = Convert.ToInt32(row("HardgoodRecipePropertyValueId"))
-                            ' pullDateValue is overwritten by every row, whatever its Name, so
-                            ' after the loop it holds the last row's Value. Only rows named
-                            ' PullDate are added to the two lists.
-                            pullDateValue = row("Value").ToString.Trim
+                            ' Only rows named PullDate set pullDateValue and are added to the
+                            ' two lists, so after the loop it holds the last pull date read.
                             If row("Name") = "PullDate" Then
+                                pullDateValue = row("Value").ToString.Trim
                                 ' Separators are removed entirely, so "X¦Y¦" becomes "XY".
                                 pullDateValue = pullDateValue.Replace("¦", String.Empty)
 
