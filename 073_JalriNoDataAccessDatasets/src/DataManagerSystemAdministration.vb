@@ -2018,8 +2018,8 @@ Public Class DataManagerSystemAdministration
                         Dim PropertyId As Integer
                         For Each row As DataRow In hardtype.Rows
                             haspropiertyvalues = Convert.ToInt32(row("HardgoodRecipePropertyValueId"))
-                            pullDateValue = row("Value").ToString.Trim
                             If row("Name") = "PullDate" Then
+                                pullDateValue = row("Value").ToString.Trim
                                 pullDateValue = pullDateValue.Replace("¦", String.Empty)
 
                                 ListOfValuesToChange.Add(pullDateValue)
