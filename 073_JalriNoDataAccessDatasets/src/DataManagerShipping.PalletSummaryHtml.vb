@@ -286,7 +286,7 @@ Partial Public Class DataManagerShipping
         Dim DueDate As Date
 
         ' The company must exist, since an empty result throws on Rows(0).
-        CompLogo = CStr(dmc.GetCompanyInfo(CompanyId).Rows(0).Item("Logo")).Trim
+        CompLogo = dmc.GetCompanyInfo(CompanyId).Rows(0).Item("Logo").ToString.Trim
         'Get Pallets Detail by Items
         str = "SELECT Boxes = COUNT(BoxId), BoxCode, OrderId, InvoiceId, CustomerId, Pack, ProductName, Slot, Employee  "
         ' Both subqueries run once per result row. TOP(1) without ORDER BY takes whichever row
