@@ -86,6 +86,14 @@ Public Class ProductionShippingReportsTests
         Assert.Null(CallPrivate(general, GetType(DataManagerGeneral), "TransformServiceResult", New ServiceResult With {.Value = "{}"}, "GetBoxes"))
     End Sub
 
+    ' A short column such as "Slot " no longer makes the flowers-shipped report throw.
+    <Fact>
+    Public Sub CreateTempTableFromFlowersShippedReportTakesColumnsShorterThanNineCharacters()
+        Dim reports As New DataManagerShippingReports(ConnectionString)
+        Assert.Equal("CREATE TABLE #temp (Slot  char(30),Customer varchar(150))",
+                     CallPrivate(reports, GetType(DataManagerShippingReports), "CreateTempTableFromFlowersShippedReport", "Slot ,Customer AS Customer"))
+    End Sub
+
     ' A server that cannot be reached makes the production saves give False, as their summaries
     ' promise, rather than a NullReferenceException from the cleanup of an unset transaction or command.
     <Fact>
