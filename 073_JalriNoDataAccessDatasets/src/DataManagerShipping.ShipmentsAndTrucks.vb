@@ -54,16 +54,16 @@ Partial Public Class DataManagerShipping
         'Due Date
         If SearchParamsShipments.SearchDateType = SearchDateType.DueDate Then
             If SearchParamsShipments.DateFrom <> Nothing Then
-                sqlFilters &= " AND DueDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sqlFilters &= " AND DueDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+                sqlFilters &= " AND DueDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sqlFilters &= " AND DueDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
         'Delivery Date
         If SearchParamsShipments.SearchDateType = SearchDateType.DeliveryDate Then
             If SearchParamsShipments.DateFrom <> Nothing Then
-                sqlFilters &= " AND DeliveryDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sqlFilters &= " AND DeliveryDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+                sqlFilters &= " AND DeliveryDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sqlFilters &= " AND DeliveryDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
 
@@ -74,8 +74,8 @@ Partial Public Class DataManagerShipping
                 sqlFilters &= " SELECT DISTINCT LineId FROM tblOrderLines "
                 sqlFilters &= " WHERE LineId IN (SELECT OrderLineId FROM tblOrderShipmentLines WHERE Boxes > 0 AND OrderShipmentId IN "
                 sqlFilters &= " (SELECT OrderShipmentId FROM tblOrdershipments WHERE ShipmentDate BETWEEN "
-                sqlFilters &= "'" & SearchParamsShipments.DateFrom.Value & " 00:00' AND "
-                sqlFilters &= "'" & SearchParamsShipments.DateTo.Value & " 23:59')))"
+                sqlFilters &= "'" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND "
+                sqlFilters &= "'" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')))"
             End If
         End If
 
@@ -86,15 +86,15 @@ Partial Public Class DataManagerShipping
                 sqlFilters &= " SELECT DISTINCT LineId FROM tblOrderLines "
                 sqlFilters &= " WHERE LineId IN (SELECT OrderLineId FROM tblOrderShipmentLines WHERE Boxes > 0 AND OrderShipmentId IN "
                 sqlFilters &= " (SELECT OrderShipmentId FROM tblOrdershipments WHERE ShipmentDate BETWEEN "
-                sqlFilters &= "'" & SearchParamsShipments.DateFrom.Value & " 00:00' AND "
-                sqlFilters &= "'" & SearchParamsShipments.DateTo.Value & " 23:59')))"
+                sqlFilters &= "'" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND "
+                sqlFilters &= "'" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')))"
             End If
         End If
         'Ship date
         If SearchParamsShipments.SearchDateType = SearchDateType.ShipDate Then
             If SearchParamsShipments.DateFrom <> Nothing Then
-                sqlFilters &= " AND qryOrderLinesAndShipments.shipDate >= '" & SearchParamsShipments.DateFrom.Value & " 00:00' "
-                sqlFilters &= " AND qryOrderLinesAndShipments.shipDate <= '" & SearchParamsShipments.DateTo.Value & " 23:59' "
+                sqlFilters &= " AND qryOrderLinesAndShipments.shipDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
+                sqlFilters &= " AND qryOrderLinesAndShipments.shipDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
         End If
         'Status orders
