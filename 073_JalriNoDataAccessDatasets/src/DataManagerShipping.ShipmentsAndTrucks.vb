@@ -421,11 +421,11 @@ Partial Public Class DataManagerShipping
 
         'Date search
         If SearchShipmentsParams.DateTo IsNot Nothing And SearchShipmentsParams.DateFrom IsNot Nothing Then
-            SqlString += " AND ShipmentDate BETWEEN '" & SearchShipmentsParams.DateFrom.Value & " 00:00'" &
-                         " AND '" & SearchShipmentsParams.DateTo.Value & " 23:59'"
+            SqlString += " AND ShipmentDate BETWEEN '" & SearchShipmentsParams.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" &
+                         " AND '" & SearchShipmentsParams.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         ElseIf SearchShipmentsParams.DateFrom IsNot Nothing And SearchShipmentsParams.DateTo Is Nothing Then
-            SqlString += " AND ShipmentDate BETWEEN '" & SearchShipmentsParams.DateFrom.Value & "  00:00'" &
-                         " AND '" & SearchShipmentsParams.DateFrom.Value & " 23:59'"
+            SqlString += " AND ShipmentDate BETWEEN '" & SearchShipmentsParams.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "  00:00'" &
+                         " AND '" & SearchShipmentsParams.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
         End If
 
 
