@@ -321,8 +321,8 @@ Partial Public Class DataManagerShipping
     ''' Creation Date: 2022-08-01
     ''' </remarks>
     Public Function StoreBox(ByVal CompanyId As Integer, ByVal ZoneId As Integer, ByVal BoxId As Long) As Boolean
-        ' A box with PalletId set is never touched here. The result reflects only the zone
-        ' update.
+        ' A box with PalletId set is never touched here. The result reflects the zone update,
+        ' or the DateStored stamp when ZoneId is negative.
         Dim sql As String
 
         Dim cnn As New SqlClient.SqlConnection(Me.ConnectionString)
@@ -338,14 +338,14 @@ Partial Public Class DataManagerShipping
             sql &= " DateStored = GETDATE()"
             sql &= " WHERE CompanyId = " & CompanyId.ToString
             sql &= " AND BoxId = " & BoxId.ToString
-            ' DateStored is stamped only while Status is -1. Its row count is ignored, so a
-            ' box already in a zone keeps its first stamp.
+            ' DateStored is stamped only while Status is -1, so a box already in a zone keeps
+            ' its first stamp.
             sql &= " AND Status = -1"
             sql &= " AND PalletId IS NULL"
             cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-            ' A negative ZoneId skips the move and leaves BoxesStored at 0. The call then
-            ' returns False even if DateStored was just set. Each update commits on its own.
+            BoxesStored = cmd.ExecuteNonQuery()
+            ' A negative ZoneId skips the move, so BoxesStored keeps the DateStored count.
+            ' Each update commits on its own.
             If ZoneId >= 0 Then
                 sql = "UPDATE tblFinalProductInventory SET "
                 sql &= " Status = " & ZoneId
