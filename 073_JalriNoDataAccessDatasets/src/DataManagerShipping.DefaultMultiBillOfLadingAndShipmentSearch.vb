@@ -354,7 +354,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
         Dim sql As String = String.Empty
 
         If (SearchParamsShipments.ItemsPerPage <> 0 And SearchParamsShipments.CurrentPage <> 0) Then
-            sql &= "WITH Orders as (SELECT *, ROW_NUMBER() OVER(ORDER BY " & SearchParamsShipments.SortBy & " " & SearchParamsShipments.SortMode & ") AS IndexRow "
+            sql &= "WITH Orders as (SELECT *, ROW_NUMBER() OVER(ORDER BY " & ToOrderBy(SearchParamsShipments.SortBy, SearchParamsShipments.SortMode) & ") AS IndexRow "
         Else
             sql = " SELECT * "
         End If
@@ -423,7 +423,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
             sql &= ") SELECT (SELECT COUNT(*) FROM Orders) AS MaxIndex, * FROM Orders WHERE IndexRow BETWEEN ((" & SearchParamsShipments.CurrentPage.ToString.Trim & " - 1) * " & SearchParamsShipments.ItemsPerPage.ToString.Trim & ") + 1  AND ((" & SearchParamsShipments.CurrentPage.ToString.Trim & "- 1) * " & SearchParamsShipments.ItemsPerPage.ToString.Trim & ") + " & SearchParamsShipments.ItemsPerPage.ToString.Trim & " "
         End If
 
-        sql &= " ORDER BY " & SearchParamsShipments.SortBy & " " & SearchParamsShipments.SortMode
+        sql &= " ORDER BY " & ToOrderBy(SearchParamsShipments.SortBy, SearchParamsShipments.SortMode)
 
         Return GetDataTable(sql)
 
