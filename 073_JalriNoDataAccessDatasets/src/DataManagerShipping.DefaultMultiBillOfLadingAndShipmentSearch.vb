@@ -407,7 +407,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
 
 
         If SearchParamsShipments.FinalCustomerIds <> "" AndAlso String.IsNullOrEmpty(SearchParamsShipments.FinalCustomerIds) = False Then
-            sql &= " AND FinalCustomerId IN (" & SearchParamsShipments.FinalCustomerIds & ") "
+            sql &= " AND FinalCustomerId IN (" & ToIdList(SearchParamsShipments.FinalCustomerIds) & ") "
         End If
 
         If SearchParamsShipments.CustomerIds <> "" AndAlso String.IsNullOrEmpty(SearchParamsShipments.CustomerIds) = False Then
