@@ -411,7 +411,7 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
         End If
 
         If SearchParamsShipments.CustomerIds <> "" AndAlso String.IsNullOrEmpty(SearchParamsShipments.CustomerIds) = False Then
-            sql &= " AND CustomerId IN (" & SearchParamsShipments.CustomerIds & ") "
+            sql &= " AND CustomerId IN (" & ToIdList(SearchParamsShipments.CustomerIds) & ") "
         End If
 
         If SearchParamsShipments.ExcludeLocalMarket = True Then
