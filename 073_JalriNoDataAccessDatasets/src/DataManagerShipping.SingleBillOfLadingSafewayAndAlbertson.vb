@@ -29,7 +29,7 @@ Partial Public Class DataManagerShipping
         Dim BillingAddress As DataManagerCompanies.Address = New DataManagerCompanies.Address
 
         Dim order As String
-        Dim dtDate As Date
+        Dim dtDate As String
 
         dt = dataMgrSales.GetOrderLines(OrderId)
         ' Only the first line supplies the PO number, customer, order number and due date; the
@@ -50,9 +50,8 @@ Partial Public Class DataManagerShipping
                 order = OrderId.ToString("#000000")
             End If
 
-            ' Formatting to MM/dd/yyyy and converting back drops the time of day, so the ORDER
-            ' DATE cell prints only the date.
-            dtDate = CDate(DateTime.Parse(row("DueDate")).ToString("MM/dd/yyyy"))
+            ' The ORDER DATE cell prints only the date, as MM/dd/yyyy.
+            dtDate = DateTime.Parse(row("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         Dim Amount As Double
