@@ -292,7 +292,7 @@ Partial Public Class DataManagerShipping
         Dim BillingAddress As DataManagerCompanies.Address = New DataManagerCompanies.Address
 
         Dim order As String
-        Dim dtDate As Date
+        Dim dtDate As String
 
         dt = dataMgrSales.GetOrderLines(OrderId)
         If dt.Rows.Count > 0 Then
@@ -306,7 +306,7 @@ Partial Public Class DataManagerShipping
             ' reads IntegrationOrderNumber.
             order = OrderId.ToString("#000000")
 
-            dtDate = CDate(DateTime.Parse(row("DueDate")).ToString("MM/dd/yyyy"))
+            dtDate = DateTime.Parse(row("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         Dim Amount As Double
