@@ -749,7 +749,7 @@ Partial Public Class DataManagerShipping
 
 
         ' Gets Company Logo
-        Dim logoFilePath As String = CStr(dm.GetCompanyInfo(CompanyId).Rows(0)("Logo")).Trim
+        Dim logoFilePath As String = dm.GetCompanyInfo(CompanyId).Rows(0)("Logo").ToString.Trim
         ' Obtains the Packing List Style
         PackingList = CInt(dbs.GetProductionSettings()("PackingList"))
 
