@@ -395,7 +395,7 @@ Partial Public Class DataManagerShipping
 
         Dim MngCompanies As New DataManagerCompanies(MyBase.ConnectionString)
         dtCompany = MngCompanies.GetCompanyInfo(CompanyId)
-        CompanyLogo = CStr(dtCompany.Rows(0)("Logo")).Trim
+        CompanyLogo = dtCompany.Rows(0)("Logo").ToString.Trim
 
         Dim MngSales As New DataManagerSales(MyBase.ConnectionString)
 
