@@ -1416,7 +1416,7 @@ Public Class DataManagerQuality
         CompanyPhone = CStr(drCompany("PhoneNumber")).Trim
         CompanyFax = CStr(drCompany("Fax")).Trim
         CompanyZipCode = CStr(drCompany("ZipCode")).Trim
-        CompanyLogo = CStr(drCompany("Logo")).Trim
+        CompanyLogo = drCompany("Logo").ToString.Trim
 
         ' Obteniendo informacion del Quality Credit:
         dtQualityCredit = dmPurchaseOrders.GetFlowerQualityCredit(QualityCreditId)
