@@ -622,7 +622,7 @@ Partial Public Class DataManagerHumanResources
 
             strSQL &= "<tr valign='top'>"
             strSQL &= "<td>Department:</td><td>" & System.Net.WebUtility.HtmlEncode(CStr(drEmployee.Item("Department")).Trim) & "</td>"
-            strSQL &= "<td rowspan='4'><img src='../Images/Logos/" & CStr(drCompany.Item("Logo")).Trim & "' style='width:88px;height:110px;'></td>"
+            strSQL &= "<td rowspan='4'><img src='../Images/Logos/" & drCompany.Item("Logo").ToString.Trim & "' style='width:88px;height:110px;'></td>"
             strSQL &= "</tr>"
 
             strSQL &= "<tr valign='top'>"
