@@ -679,7 +679,7 @@ Partial Public Class DataManagerSalesReports
                CompanyPhone = CStr(dr("PhoneNumber")).Trim
                CompanyFax = CStr(dr("Fax")).Trim
                CompanyZipCode = CStr(dr("ZipCode")).Trim
-               CompanyLogo = CStr(dr("Logo")).Trim
+               CompanyLogo = dr("Logo").ToString.Trim
            Else
                CompanyAddress = dr("BillAddress").ToString.Trim
                CompanyCity = dr("BillCity").ToString.Trim
