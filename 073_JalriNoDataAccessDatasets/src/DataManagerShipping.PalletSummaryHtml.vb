@@ -401,7 +401,7 @@ Partial Public Class DataManagerShipping
             HtmlSummary = HtmlSummary & "</tr>"
             HtmlSummary = HtmlSummary & "</table>"
             'Final str BY Pallet
-            TopMargin = 0.5
+            TopMargin = PageTopMargin
             ColSpan = 3
             strPallet = "<div style='position:absolute;width:11in;height:8in;top:" & TopMargin.ToString & "in;left:0.3in'>"
             strPallet = strPallet & "<table border='0' cellspacing='0' width='98%' style='font-size:22pt;'>"
