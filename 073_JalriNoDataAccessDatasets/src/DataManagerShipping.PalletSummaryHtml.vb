@@ -403,7 +403,7 @@ Partial Public Class DataManagerShipping
             'Final str BY Pallet
             TopMargin = PageTopMargin
             ColSpan = 3
-            strPallet = "<div style='position:absolute;width:11in;height:8in;top:" & TopMargin.ToString & "in;left:0.3in'>"
+            strPallet = "<div style='position:absolute;width:11in;height:8in;top:" & TopMargin.ToString(System.Globalization.CultureInfo.InvariantCulture) & "in;left:0.3in'>"
             strPallet = strPallet & "<table border='0' cellspacing='0' width='98%' style='font-size:22pt;'>"
             strPallet = strPallet & "<tr vAlign='top'>"
             strPallet = strPallet & "<td width='110'><img src='../Images/Logos/" & WebUtility.HtmlEncode(CompLogo) & "' style='width:88px;height:110px;'></td>"
