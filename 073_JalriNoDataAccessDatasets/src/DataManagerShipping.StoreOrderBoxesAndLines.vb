@@ -155,7 +155,7 @@ Partial Public Class DataManagerShipping
         PalletSummary += "</table>"
 
         tmpTopMargin = PageTopMargin
-        strOutput = "<div style='position:absolute;width:9in;height:8in;top:" + tmpTopMargin.ToString() + "in;left:0.3in'>"
+        strOutput = "<div style='position:absolute;width:9in;height:8in;top:" + tmpTopMargin.ToString(System.Globalization.CultureInfo.InvariantCulture) + "in;left:0.3in'>"
         strOutput += "<table border='0' cellspacing='0' width='98%' style='font-size:22pt;'>"
         strOutput += "<tr vAlign='top'>"
         strOutput += "<td width='110'><img src='../Images/Logos/" + CompanyLogo + "' style='width:88px;height:110px;'></td>"
