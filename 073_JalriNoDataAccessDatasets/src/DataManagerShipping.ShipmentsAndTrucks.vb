@@ -46,14 +46,14 @@ Partial Public Class DataManagerShipping
         sqlFilters = " WHERE 1=1 "
 
         ' DateTo
-        If (SearchParamsShipments.DateTo = Nothing) Then
+        If (SearchParamsShipments.DateTo.HasValue = False) Then
             SearchParamsShipments.DateTo = SearchParamsShipments.DateFrom
         End If
 
         'Evaluate DateType Search
         'Due Date
         If SearchParamsShipments.SearchDateType = SearchDateType.DueDate Then
-            If SearchParamsShipments.DateFrom <> Nothing Then
+            If SearchParamsShipments.DateFrom.HasValue Then
                 sqlFilters &= " AND DueDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
                 sqlFilters &= " AND DueDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
@@ -61,7 +61,7 @@ Partial Public Class DataManagerShipping
 
         'Delivery Date
         If SearchParamsShipments.SearchDateType = SearchDateType.DeliveryDate Then
-            If SearchParamsShipments.DateFrom <> Nothing Then
+            If SearchParamsShipments.DateFrom.HasValue Then
                 sqlFilters &= " AND DeliveryDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
                 sqlFilters &= " AND DeliveryDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
@@ -69,7 +69,7 @@ Partial Public Class DataManagerShipping
 
         'Shipment Date Search
         If SearchParamsShipments.SearchDateType = SearchDateType.ShipmentDate Then
-            If SearchParamsShipments.DateFrom <> Nothing Then
+            If SearchParamsShipments.DateFrom.HasValue Then
                 sqlFilters &= " AND LineId IN ("
                 sqlFilters &= " SELECT DISTINCT LineId FROM tblOrderLines "
                 sqlFilters &= " WHERE LineId IN (SELECT OrderLineId FROM tblOrderShipmentLines WHERE Boxes > 0 AND OrderShipmentId IN "
@@ -81,7 +81,7 @@ Partial Public Class DataManagerShipping
 
         'Confirm Date Search
         If SearchParamsShipments.SearchDateType = SearchDateType.ConfirmDate Then
-            If SearchParamsShipments.DateFrom <> Nothing Then
+            If SearchParamsShipments.DateFrom.HasValue Then
                 sqlFilters &= " AND LineId IN ("
                 sqlFilters &= " SELECT DISTINCT LineId FROM tblOrderLines "
                 sqlFilters &= " WHERE LineId IN (SELECT OrderLineId FROM tblOrderShipmentLines WHERE Boxes > 0 AND OrderShipmentId IN "
@@ -92,7 +92,7 @@ Partial Public Class DataManagerShipping
         End If
         'Ship date
         If SearchParamsShipments.SearchDateType = SearchDateType.ShipDate Then
-            If SearchParamsShipments.DateFrom <> Nothing Then
+            If SearchParamsShipments.DateFrom.HasValue Then
                 sqlFilters &= " AND qryOrderLinesAndShipments.shipDate >= '" & SearchParamsShipments.DateFrom.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
                 sqlFilters &= " AND qryOrderLinesAndShipments.shipDate <= '" & SearchParamsShipments.DateTo.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
             End If
