@@ -179,8 +179,8 @@ Public Class DBManagerInventories
         objConn.Open()
         objComm.Connection = objConn
         objComm.CommandText = " SELECT * FROM tblInventoryPickingOrders " &
-                              " WHERE (" & SearchParam.DateColumnName & " BETWEEN '" & SearchParam.DateFrom.ToShortDateString & " 00:00' " &
-                              " AND '" & SearchParam.DateTo.ToShortDateString & " 23:59') "
+                              " WHERE (" & SearchParam.DateColumnName & " BETWEEN '" & SearchParam.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " &
+                              " AND '" & SearchParam.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
         If SearchParam.ProductionTask <> JalriNo.Enums.ProductionTask.Undefined Then
             objComm.CommandText &= " AND ProductionTaskId = " & Integer.Parse(SearchParam.ProductionTask).ToString
         End If
