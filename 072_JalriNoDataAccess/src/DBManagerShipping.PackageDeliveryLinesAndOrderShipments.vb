@@ -345,8 +345,8 @@ Partial Public Class DBManagerShipping
 
             ' Covers whole days. DateFrom 1 and DateTo 3 span midnight of the 1st up to, not
             ' including, midnight of the 4th.
-            Command.CommandText &= " (ShipmentDate >= '" & SearchParam.DateFrom.ToShortDateString & " 00:00:00 AM' " & _
-                                    " AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToShortDateString & " 00:00:00 AM')"
+            Command.CommandText &= " (ShipmentDate >= '" & SearchParam.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00' " & _
+                                    " AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00')"
             ' -1 means any carrier.
             If SearchParam.CarrierId <> -1 Then
                 Command.CommandText &= " AND tblOrderShipments.CarrierId = " & Int32.Parse(SearchParam.CarrierId).ToString
