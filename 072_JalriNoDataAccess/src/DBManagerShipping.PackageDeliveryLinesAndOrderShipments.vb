@@ -419,8 +419,8 @@ Partial Public Class DBManagerShipping
         End If
 
         If SearchParam.DateFrom.ToString <> "" Then
-            Command.CommandText &= " AND (ShipmentDate BETWEEN '" & SearchParam.DateFrom.ToShortDateString & " 00:00'" & _
-                                    " AND '" & SearchParam.DateTo.ToShortDateString & " 23:59')"
+            Command.CommandText &= " AND (ShipmentDate BETWEEN '" & SearchParam.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" & _
+                                    " AND '" & SearchParam.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         End If
 
         ' -1 means any carrier.
