@@ -440,11 +440,11 @@ Partial Public Class DBManagerProcurement
         Dim Conn As New SqlConnection(Me.ConnString)
         Dim Command As New SqlCommand
         Dim Reader As SqlDataReader
-        ' The day is bounded by its short date text from 00:00 to 23:59, so only DueDate's date
+        ' The day is bounded by its yyyyMMdd date text from 00:00 to 23:59, so only DueDate's date
         ' part matters.
         Dim Sql As String = "SELECT POId FROM tblFlowerOrders " &
                             "WHERE FlowerPurchaseStandingOrderId = " & FlowerPurchaseStandingOrderId.ToString & " AND " &
-                            "DueDate BETWEEN '" & DueDate.ToShortDateString & " 00:00' AND '" & DueDate.ToShortDateString + " 23:59'"
+                            "DueDate BETWEEN '" & DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'"
         Dim POId As Object
 
         Conn.Open()
