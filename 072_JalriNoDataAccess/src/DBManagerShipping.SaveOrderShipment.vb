@@ -57,8 +57,8 @@ Partial Public Class DBManagerShipping
         End If
 
         If SearchParam.DateFrom.ToShortDateString() <> "" Then
-            cmd.CommandText &= " AND (ShipmentDate >= '" & SearchParam.DateFrom.ToShortDateString() &
-                " 00:00:00 AM'  AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToShortDateString() & " 00:00:00 AM') "
+            cmd.CommandText &= " AND (ShipmentDate >= '" & SearchParam.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) &
+                " 00:00:00'  AND ShipmentDate < '" & SearchParam.DateTo.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00') "
         End If
 
         If SearchParam.CarrierId <> -1 Then
