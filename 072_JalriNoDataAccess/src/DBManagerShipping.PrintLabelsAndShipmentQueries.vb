@@ -216,8 +216,8 @@ Partial Public Class DBManagerShipping
     Public Function GetDataTableOrderShipmentSerials(ShipmentName As String, ShipmentDate As Date, Consecutive As String) As DataTable
         Dim Query As String = " SELECT *" _
         & " FROM qryOrderShipmentLinesSerialNumbers " _
-        & " WHERE ShipmentDate >= '" + ShipmentDate.ToShortDateString() + " 00:00' " _
-        & " AND ShipmentDate <= '" + ShipmentDate.ToShortDateString() + " 23:59'" _
+        & " WHERE ShipmentDate >= '" + ShipmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' " _
+        & " AND ShipmentDate <= '" + ShipmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'" _
         & " AND LTRIM(ShipmentName) = '" & ShipmentName.ToString().Trim().Replace("'", "''") + "' AND Boxes>0 AND Consecutive ='" + Consecutive.ToString().Trim().Replace("'", "''") + "'"
 
         Return GetDataTable(Query)
