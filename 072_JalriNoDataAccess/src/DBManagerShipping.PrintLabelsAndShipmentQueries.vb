@@ -249,8 +249,8 @@ Partial Public Class DBManagerShipping
                              & " (SELECT ISNULL(COUNT(tblOrderShipmentLines.Boxes),0)FROM tblOrderShipmentLines" _
                                       & " WHERE tblOrderShipmentLines.OrderShipmentId = tblOrderShipments.OrderShipmentId) AS TotalLines" _
                              & " FROM tblOrderShipments  " _
-                             & " WHERE (tblOrderShipments.ShipmentDate BETWEEN '" + DateShipment.ToShortDateString().ToString() _
-                             & " 00:00' AND '" + DateShipment.ToShortDateString().ToString() + " 23:59') " _
+                             & " WHERE (tblOrderShipments.ShipmentDate BETWEEN '" + DateShipment.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) _
+                             & " 00:00' AND '" + DateShipment.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59') " _
                              & " AND (((SELECT ISNULL(SUM(tblOrderShipmentLines.Boxes),0)FROM tblOrderShipmentLines " _
                                       & " WHERE tblOrderShipmentLines.OrderShipmentId = tblOrderShipments.OrderShipmentId) <> 0 " _
                                       & " AND  " _
