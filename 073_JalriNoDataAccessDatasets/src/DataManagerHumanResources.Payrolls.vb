@@ -300,7 +300,7 @@ Partial Public Class DataManagerHumanResources
         Dim dtbUnsorted As DataTable
 
         dtDateTo = dtDateTo.AddDays(6)
-        strDateTo = Format(dtDateTo, "MM/dd/yyyy")
+        strDateTo = dtDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         If Departments <> "-1" Then strDepartments = ToIdList(Departments)
 
         strSQL = "SELECT EmployeeId, FirstName, LastName FROM qryPayrollsHourly "
