@@ -318,10 +318,8 @@ Partial Public Class DBManagerAccounting
                         Else
                             UpdatePriceLevelDate(PriceLevelDate, cm)
                         End If
-                        ' Dates are kept by ToShortDateString text, so the time part is
-                        ' dropped and the current culture's short date format must be one the
-                        ' server reads.
-                        Dates += FormatSQLString(PriceLevelDate.ApplicationDate.ToShortDateString) + ","
+                        ' Dates are kept by yyyyMMdd text, so the time part is dropped.
+                        Dates += FormatSQLString(PriceLevelDate.ApplicationDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ","
                     Next
 
                     Dates = Dates.TrimEnd(",")
