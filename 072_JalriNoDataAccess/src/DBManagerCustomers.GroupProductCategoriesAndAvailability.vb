@@ -402,13 +402,13 @@ Partial Public Class DBManagerCustomers
                 ' For a new record, any existing match is a duplicate.
                 If Exists >= 1 Then Throw New Exception("Error: Availability already exists.")
 
-                ' Formatting with "MM/dd/yyyy" keeps only month, day and year, so any time of
+                ' Formatting with "yyyyMMdd" keeps only year, month and day, so any time of
                 ' day on DateFrom or DateTo is not stored.
                 SqlCommand.CommandText = "INSERT INTO tblCustomerGroupSpecialOrderProductsAvailability (CustomerGroupId, UPC, DateFrom, DateTo, FlowerColorId) " &
                                          "VALUES(" & CustomerGroupSpecialOrderProductAvailability.CustomerGroup.Id.ToString & "," &
                                                      "@UPC," &
-                                                     FormatSQLString(Format(CustomerGroupSpecialOrderProductAvailability.DateFrom, "MM/dd/yyyy")) & "," &
-                                                     FormatSQLString(Format(CustomerGroupSpecialOrderProductAvailability.DateTo, "MM/dd/yyyy")) & ","
+                                                     FormatSQLString(CustomerGroupSpecialOrderProductAvailability.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & "," &
+                                                     FormatSQLString(CustomerGroupSpecialOrderProductAvailability.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
                 If CustomerGroupSpecialOrderProductAvailability.FlowerColor IsNot Nothing Then
                     SqlCommand.CommandText &= CustomerGroupSpecialOrderProductAvailability.FlowerColor.Id.ToString & ")"
                 Else
@@ -429,8 +429,8 @@ Partial Public Class DBManagerCustomers
                 SqlCommand.CommandText = "UPDATE tblCustomerGroupSpecialOrderProductsAvailability SET " &
                                          " CustomerGroupId = " & CustomerGroupSpecialOrderProductAvailability.CustomerGroup.Id.ToString & "," &
                                          " UPC = @UPC," &
-                                         " DateFrom = " & FormatSQLString(Format(CustomerGroupSpecialOrderProductAvailability.DateFrom, "MM/dd/yyyy")) & "," &
-                                         " DateTo = " & FormatSQLString(Format(CustomerGroupSpecialOrderProductAvailability.DateTo, "MM/dd/yyyy")) & ","
+                                         " DateFrom = " & FormatSQLString(CustomerGroupSpecialOrderProductAvailability.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & "," &
+                                         " DateTo = " & FormatSQLString(CustomerGroupSpecialOrderProductAvailability.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
 
                 If CustomerGroupSpecialOrderProductAvailability.FlowerColor IsNot Nothing Then
                     SqlCommand.CommandText &= "FlowerColorId = " & CustomerGroupSpecialOrderProductAvailability.FlowerColor.Id.ToString
