@@ -35,8 +35,8 @@ Partial Public Class DBManagerSales
             " tblOrderLinesAndCustomers ON tblOrderLines.LineId = tblOrderLinesAndCustomers.LineId INNER JOIN " &
             " tblStoreOrders ON tblOrderLines.OrderId = tblStoreOrders.OrderId AND tblOrderLinesAndCustomers.CustomerId = tblStoreOrders.StoreId " &
             " WHERE tblStoreOrders.StoreId = " & StoreId.ToString() &
-            " AND tblStoreOrders.EstimatedDelivery >='" & Format(DateFrom, "MM/dd/yyyy") & " 00:00'" &
-            " AND tblStoreOrders.EstimatedDelivery <='" & Format(DateTo, "MM/dd/yyyy") & " 23:59'" &
+            " AND tblStoreOrders.EstimatedDelivery >='" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" &
+            " AND tblStoreOrders.EstimatedDelivery <='" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'" &
             " AND  RTRIM(tblOrderLines.Slot) = @Slot "
             ' The column side is right-trimmed in SQL and the parameter is fully trimmed, so
             ' trailing blanks on either side do not stop a match.
