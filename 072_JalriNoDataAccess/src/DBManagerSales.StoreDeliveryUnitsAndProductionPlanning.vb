@@ -79,8 +79,8 @@ Partial Public Class DBManagerSales
             Command.CommandText = " SELECT SUM(QuantitySold) AS Units " &
             " FROM tblVendorManagementGroupStoreDailySales " &
             " WHERE StoreId = " & StoreId.ToString() &
-            " AND DateSold >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00'" &
-            " AND DateSold <= '" & Format(DateTo, "MM/dd/yyyy") & " 23:59'" &
+            " AND DateSold >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" &
+            " AND DateSold <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'" &
             " AND  RTRIM(BuyerItemCode) = @Slot "
             Command.Parameters.AddWithValue("@Slot", Slot.Trim())
             Dim Value As Object = Command.ExecuteScalar()
