@@ -122,9 +122,9 @@ Partial Public Class DBManagerSales
         " ON  tblCustomerGroupUPCProducts.CustomerGroupProductCategoryItemId = tblCustomerGroupProductCategoryItems.CustomerGroupProductCategoryItemId " &
         " WHERE tblSpecialOrders.ShipToId =  " & StoreId.ToString &
         " AND " &
-        " tblSpecialOrders.DeliveryDate >= '" & DeliveryDateFrom.ToString("MM/dd/yyyy") & " 00:00'" &
+        " tblSpecialOrders.DeliveryDate >= '" & DeliveryDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" &
         " AND " &
-        " tblSpecialOrders.DeliveryDate <= '" & DeliveryDateTo.ToString("MM/dd/yyyy") & " 23:59'" &
+        " tblSpecialOrders.DeliveryDate <= '" & DeliveryDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'" &
         " AND " &
         " RTRIM(tblCustomerGroupProductCategoryItems.BuyerItemCode) = " & FormatSQLString(Slot) &
         " AND tblSpecialOrders.Approved IS NOT NULL "
