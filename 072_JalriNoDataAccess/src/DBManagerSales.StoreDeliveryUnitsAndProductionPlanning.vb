@@ -199,7 +199,7 @@ Partial Public Class DBManagerSales
         Dim SQL As String =
         "SELECT tblOrders.* " &
         "FROM tblOrders INNER JOIN tblForecastDailySaleOrders ON tblOrders.OrderId = tblForecastDailySaleOrders.OrderId "
-        SQL += " WHERE tblForecastDailySaleOrders.DueDate >='" & (DueDate.ToString("MM/dd/yyyy")) & " 00:00' AND tblForecastDailySaleOrders.DueDate <= '" & (DueDate.ToString("MM/dd/yyyy")) & " 23:59'"
+        SQL += " WHERE tblForecastDailySaleOrders.DueDate >='" & (DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & " 00:00' AND tblForecastDailySaleOrders.DueDate <= '" & (DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & " 23:59'"
 
         Connection.Open()
         Command.Connection = Connection
