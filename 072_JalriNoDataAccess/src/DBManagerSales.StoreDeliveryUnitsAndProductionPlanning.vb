@@ -316,7 +316,7 @@ Partial Public Class DBManagerSales
         SQLMain += " WHERE CustomerId = " & CustomerId.ToString
         ' Uses the local clock of the machine running this code, and keeps orders due from the
         ' start of today onward.
-        SQLMain += " AND DueDate >= '" & Now().ToString("MM/dd/yyyy") & " 00:00'"
+        SQLMain += " AND DueDate >= '" & Now().ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
         SQLMain += " ORDER BY InvoiceId ASC "
 
         Connection.Open()
