@@ -37,7 +37,7 @@ Partial Public Class DBManagerSales
             isMultiStore = 0
         End Try
         cmp_ModificationReportItems = Me.GetModificationReportItems(SaleOrder)
-        SaleOrder.DueDate = SaleOrder.DueDate.ToString("MM/dd/yyyy") & " " & "00:00"
+        SaleOrder.DueDate = SaleOrder.DueDate.Date
         Dim modifiedBy As String = FormatSQLString(SaleOrder.CreatedBy)
 
         Try
@@ -50,7 +50,7 @@ Partial Public Class DBManagerSales
             SqlString = "UPDATE tblOrders SET "
             SqlString &= "CustomerId = " & SaleOrder.Customer.Id.ToString & ","
             SqlString &= "CarrierId = " & SaleOrder.Carrier.Id.ToString & ","
-            SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("MM/dd/yyyy")) & ","
+            SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
             SqlString &= "WeekId = " & weekId.ToString & ","
             SqlString &= "PONumber = " & FormatSQLString(SaleOrder.PONumber) & ","
             SqlString &= "CutoffTime = " & FormatSQLString(SaleOrder.CutoffTime) & ","
@@ -65,14 +65,14 @@ Partial Public Class DBManagerSales
             SqlString &= "SalesProgram = " & CInt(SaleOrder.SalesProgram).ToString & ","
             SqlString &= "LabelPrintingMode = " & CInt(SaleOrder.LabelPrintingMode).ToString & ","
             SqlString &= "StoreAllocationEnabled = " & If(SaleOrder.StoreAllocationEnabled, 1, 0).ToString & ","
-            SqlString &= "EstimatedDelivery = " & FormatSQLString(SaleOrder.DueDate.AddDays(Me.GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, cm)).ToString("MM/dd/yyyy")) & ","
+            SqlString &= "EstimatedDelivery = " & FormatSQLString(SaleOrder.DueDate.AddDays(Me.GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, cm)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
             SqlString &= "DeliveryDate = " & FormatSQLString(SaleOrder.DeliveryDate) & ","
 
             If SaleOrder.FulFillmentDate.HasValue Then
-                SqlString &= "FulfillmentDate = " & FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy"))
+                SqlString &= "FulfillmentDate = " & FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             Else
                 Dim daysBeforeFF As Integer = objDBManagerSettings.GetProductionSettings.Item("DaysBeforeFulfillmentDate")
-                SqlString &= "FulfillmentDate = " & FormatSQLString(SaleOrder.DueDate.AddDays((daysBeforeFF * -1)).ToString("MM/dd/yyyy"))
+                SqlString &= "FulfillmentDate = " & FormatSQLString(SaleOrder.DueDate.AddDays((daysBeforeFF * -1)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             End If
 
             SqlString &= " WHERE OrderId = " & SaleOrder.Id.ToString
@@ -496,7 +496,7 @@ Partial Public Class DBManagerSales
                     SqlString = "UPDATE tblInvoices SET TotalAmount = "
                     SqlString &= "ROUND((SELECT SUM(Boxes * Price * Pack) FROM tblOrderLines WHERE OrderId = " & SaleOrder.Id.ToString & "), 2),"
                     SqlString &= "CustomerId = " & SaleOrder.Customer.Id.ToString & ","
-                    SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("MM/dd/yyyy")) & ","
+                    SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
                     SqlString &= "PONumber = " & FormatSQLString(SaleOrder.PONumber)
 
                     SqlString &= " WHERE OrderId = " & SaleOrder.Id.ToString
@@ -510,7 +510,7 @@ Partial Public Class DBManagerSales
                     SqlString &= " WHERE  (tblStoreOrders.StoreOrderId = tblInvoices.StoreOrderId) "
                     SqlString &= " ), 0), 2),  "
                     SqlString &= "CustomerId = " & SaleOrder.Customer.Id.ToString & ","
-                    SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("MM/dd/yyyy")) & ","
+                    SqlString &= "DueDate = " & FormatSQLString(SaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
                     SqlString &= "PONumber = " & FormatSQLString(SaleOrder.PONumber)
                     SqlString &= " WHERE tblInvoices.OrderId = " & SaleOrder.Id.ToString
                 End If
