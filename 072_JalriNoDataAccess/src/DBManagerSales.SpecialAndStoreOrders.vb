@@ -157,13 +157,13 @@ Partial Public Class DBManagerSales
             ' plus the store's transit days for DueDate's weekday. For example, a transit time
             ' of 2 gives a delivery two days after DueDate.
             If Not StoreOrder.EstimatedDelivery.HasValue OrElse StoreOrder.EstimatedDelivery.Value.Year <= 1900 Then
-                SQLStatement &= "EstimatedDelivery = " & FormatSQLString(StoreOrderInDb.DueDate.AddDays(GetCustomerTransitTime(StoreOrder.StoreId, StoreOrderInDb.DueDate.DayOfWeek, Command)).ToString("MM/dd/yyyy")) & ","
+                SQLStatement &= "EstimatedDelivery = " & FormatSQLString(StoreOrderInDb.DueDate.AddDays(GetCustomerTransitTime(StoreOrder.StoreId, StoreOrderInDb.DueDate.DayOfWeek, Command)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
                 StoreOrder.EstimatedDelivery = StoreOrderInDb.DueDate.AddDays(GetCustomerTransitTime(StoreOrder.StoreId, StoreOrderInDb.DueDate.DayOfWeek, Command))
             Else
                 ' .Days truncates, so only a date at least one whole day before DueDate is
                 ' rejected. A date on DueDate or later passes.
                 If StoreOrderInDb.DueDate.Subtract(StoreOrder.EstimatedDelivery.Value).Days > 0 Then Throw New Exception("Delivery Date '" & Format(StoreOrder.EstimatedDelivery, "MM/dd/yyyy") & "' cannot be upper than DueDate: '" & Format(StoreOrderInDb.DueDate, "MM/dd/yyyy") & "'")
-                SQLStatement &= "EstimatedDelivery = " & FormatSQLString(Format(StoreOrder.EstimatedDelivery, "MM/dd/yyyy")) & ","
+                SQLStatement &= "EstimatedDelivery = " & FormatSQLString(StoreOrder.EstimatedDelivery.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & ","
             End If
             SQLStatement &= " IsAllocated = " & FormatSQLString(StoreOrder.IsAllocated)
             SQLStatement &= " WHERE StoreOrderId = " & StoreOrder.Id.ToString
