@@ -420,7 +420,7 @@ Partial Public Class DBManagerSales
                                   " FROM tblOrderLinesAndCustomers INNER JOIN " & _
                                   " tblOrderLines ON tblOrderLinesAndCustomers.LineId = tblOrderLines.LineId INNER JOIN " & _
                                   " tblStoreOrders ON tblOrderLines.OrderId = tblStoreOrders.OrderId AND tblOrderLinesAndCustomers.CustomerId = tblStoreOrders.StoreId " & _
-                                  " WHERE tblStoreOrders.EstimatedDelivery ='" & Format(DeliveryDate, "MM/dd/yyyy") & "' AND " & _
+                                  " WHERE tblStoreOrders.EstimatedDelivery ='" & DeliveryDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND " & _
                                   " tblStoreOrders.StoreId = " & StoreId.ToString & " AND " & _
                                   " RTRIM(tblOrderLines.Slot) = @Slot "
             ' Both the column and the argument are trimmed, so trailing spaces in the slot
