@@ -352,7 +352,7 @@ Partial Public Class DBManagerSales
 
         ' The range runs from DueDateFrom at 00:00 through DueDateTo at 23:59, with both days
         ' included.
-        query &= " WHERE (tblOrders.DueDate >= '" & DueDateFrom.ToString("MM/dd/yyyy") & " 00:00') AND (tblOrders.DueDate <= '" & DueDateTo.ToString("MM/dd/yyyy") & " 23:59') AND "
+        query &= " WHERE (tblOrders.DueDate >= '" & DueDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00') AND (tblOrders.DueDate <= '" & DueDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AND "
         query &= " (tblOrderLinesAndCustomers.CustomerId IN (" & storeList & ") "
 
         query &= ")"
