@@ -491,7 +491,7 @@ Partial Public Class DBManagerSales
                 Query &= OldSaleOrder.CompanyId.ToString & ","
                 Query &= ChildSaleOrder.Customer.Id & ","
                 Query &= ChildSaleOrder.Carrier.Id.ToString & ","
-                Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.DueDate.ToString("MM/dd/yyyy")) + ","
+                Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ","
                 Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.PONumber) + ","
                 Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.CutoffTime) + ","
                 Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.Comments) + ","
@@ -507,13 +507,13 @@ Partial Public Class DBManagerSales
                 Query &= "0,"
                 Query &= Math.Abs(CInt(ChildSaleOrder.Allocated)).ToString & ","
                 If ChildSaleOrder.FulFillmentDate.HasValue Then
-                    Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy")) + ")"
+                    Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.FulFillmentDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ")"
                 Else
                     Dim DaysBeforeFulfillmentDate As Integer = CInt(DBSettings.GetProductionSettings.Item("DaysBeforeFulfillmentDate"))
                     ' With no fulfillment date, the child is set DaysBeforeFulfillmentDate days
                     ' before its due date; for example, due on the 10th with a setting of 2 gives
                     ' the 8th.
-                    Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.DueDate.AddDays(DaysBeforeFulfillmentDate * -1).ToString("MM/dd/yyyy")) + ")"
+                    Query += DBManagerCommon.FormatSQLString(ChildSaleOrder.DueDate.AddDays(DaysBeforeFulfillmentDate * -1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ")"
                 End If
 
                 Command.CommandText = Query
