@@ -66,7 +66,7 @@ Partial Public Class DBManagerSales
             SqlNewOrder &= SaleOrder.CompanyId.ToString & ","
             SqlNewOrder &= SaleOrder.Customer.Id & ","
             SqlNewOrder &= SaleOrder.Carrier.Id.ToString & ","
-            SqlNewOrder += FormatSQLString(SaleOrder.DueDate.ToString("MM/dd/yyyy")) + ","
+            SqlNewOrder += FormatSQLString(SaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ","
             SqlNewOrder &= weekId.ToString & ","
             SqlNewOrder += FormatSQLString(SaleOrder.PONumber) + ","
             SqlNewOrder += FormatSQLString(SaleOrder.CutoffTime) + ","
@@ -85,7 +85,7 @@ Partial Public Class DBManagerSales
             SqlNewOrder &= CInt(SaleOrder.LabelPrintingMode).ToString & ","
             SqlNewOrder &= Math.Abs(CInt(SaleOrder.StoreAllocationEnabled)).ToString & ","
 
-            Dim deliveryDateToInsert As String = SaleOrder.DueDate.AddDays(GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, SqlCmd)).ToString("MM/dd/yyyy")
+            Dim deliveryDateToInsert As String = SaleOrder.DueDate.AddDays(GetCustomerTransitTime(SaleOrder.Customer.Id, SaleOrder.DueDate.DayOfWeek, SqlCmd)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
             SqlNewOrder += FormatSQLString(deliveryDateToInsert) + ","
             SqlNewOrder += FormatSQLString(SaleOrder.DeliveryDate) + ","
@@ -95,10 +95,10 @@ Partial Public Class DBManagerSales
                 SqlNewOrder &= "NULL,"
             End If
             If SaleOrder.FulFillmentDate.HasValue Then
-                SqlNewOrder += FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy")) + ")"
+                SqlNewOrder += FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ")"
             Else
                 columnNumberBefore = CInt(SettingsManager.GetProductionSettings()("DaysBeforeFulfillmentDate"))
-                SqlNewOrder += FormatSQLString(SaleOrder.DueDate.AddDays(columnNumberBefore * -1).ToString("MM/dd/yyyy")) + ")"
+                SqlNewOrder += FormatSQLString(SaleOrder.DueDate.AddDays(columnNumberBefore * -1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ")"
             End If
             SqlCmd.CommandText = SqlNewOrder
 
