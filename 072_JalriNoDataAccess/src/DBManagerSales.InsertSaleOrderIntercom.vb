@@ -69,7 +69,7 @@ Partial Public Class DBManagerSales
             strSQL = strSQL + SaleOrder.CompanyId.ToString & ","
             strSQL = strSQL + "@CustomerId,"
             strSQL = strSQL + CType(SaleOrder.Carrier.Id, Integer).ToString & ","
-            strSQL = strSQL + FormatSQLString(SaleOrder.DueDate.ToString("MM/dd/yyyy")) + ","
+            strSQL = strSQL + FormatSQLString(SaleOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) + ","
             strSQL = strSQL + FormatSQLString(SaleOrder.PONumber) + ","
             strSQL = strSQL + FormatSQLString(SaleOrder.CutoffTime) + ","
             strSQL = strSQL + FormatSQLString(SaleOrder.Comments) + ","
@@ -90,10 +90,10 @@ Partial Public Class DBManagerSales
             strSQL = strSQL + CType(SaleOrder.LabelPrintingMode, Integer).ToString & ","
 
             If SaleOrder.FulFillmentDate IsNot Nothing Then
-                strSQL = strSQL + FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("MM/dd/yyyy"))
+                strSQL = strSQL + FormatSQLString(SaleOrder.FulFillmentDate.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             Else
                 nDaysBeforeFulfillmentDate = CInt(dbMngProductionSettings.GetProductionSettings()("DaysBeforeFulfillmentDate"))
-                strSQL = strSQL + FormatSQLString(SaleOrder.DueDate.AddDays(nDaysBeforeFulfillmentDate * (-1)).ToString("MM/dd/yyyy"))
+                strSQL = strSQL + FormatSQLString(SaleOrder.DueDate.AddDays(nDaysBeforeFulfillmentDate * (-1)).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             End If
 
             strSQL = strSQL + ")"
