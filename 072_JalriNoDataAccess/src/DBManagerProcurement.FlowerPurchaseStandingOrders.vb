@@ -32,12 +32,12 @@ Partial Public Class DBManagerProcurement
             query += "VendorId = " + Me.FormatSQLString(result.VendorId) + ","
             query += "Reference = " + Me.FormatSQLString(result.Reference) + ","
             ' The time of day is dropped, so StartDate is always stored at midnight in
-            ' MM/dd/yyyy form.
-            query += "StartDate = " + Me.FormatSQLString(result.StartDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+            ' yyyyMMdd form.
+            query += "StartDate = " + Me.FormatSQLString(result.StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
             ' An EndDate equal to GetDateNullValue is compared on the date part only, and it
             ' is stored as NULL to mean an open-ended order.
             If result.EndDate.ToString("MM/dd/yyyy") <> Me.GetDateNullValue.ToString("MM/dd/yyyy") Then
-                query += "EndDate = " + Me.FormatSQLString(result.EndDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+                query += "EndDate = " + Me.FormatSQLString(result.EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
             Else
                 query &= "EndDate = NULL,"
             End If
