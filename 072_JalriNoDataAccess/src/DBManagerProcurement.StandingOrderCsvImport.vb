@@ -148,9 +148,9 @@ Partial Public Class DBManagerProcurement
                 Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.VendorId) + ","
                 Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.Reference) + ","
                 Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.POType) + ","
-                Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.StartDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+                Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
                 If ProductPurchaseStandingOrderInserted.EndDate.ToString("MM/dd/yyyy") <> GetDateNullValue.ToString("MM/dd/yyyy") Then
-                    Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.EndDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+                    Sql += FormatSQLString(ProductPurchaseStandingOrderInserted.EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
                 Else
                     Sql += "NULL" & ","
                 End If
