@@ -309,11 +309,11 @@ Partial Public Class DBManagerProcurement
             sql += FormatSQLString(t.Reference) + ","
             sql += FormatSQLString(t.POType) + ","
             ' Only the date part is kept and stored as midnight.
-            sql += FormatSQLString(t.StartDate.ToString("MM/dd/yyyy") + " 00:00") + ","
+            sql += FormatSQLString(t.StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00") + ","
             ' An EndDate on the same calendar day as GetDateNullValue() means no end date and
             ' is stored as NULL.
             If t.EndDate.ToString("MM/dd/yyyy") <> GetDateNullValue().ToString("MM/dd/yyyy") Then
-                sql += FormatSQLString(t.EndDate.ToString("MM/dd/yyyy") + " 00:00") + ","
+                sql += FormatSQLString(t.EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00") + ","
             Else
                 sql += "NULL,"
             End If
