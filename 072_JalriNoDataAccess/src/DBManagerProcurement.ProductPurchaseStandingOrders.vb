@@ -49,12 +49,12 @@ Partial Public Class DBManagerProcurement
             strSQL += "VendorId = " + FormatSQLString(_ProductPurchaseStandingOrder.VendorId) + ","
             strSQL += "Reference = " + FormatSQLString(_ProductPurchaseStandingOrder.Reference) + ","
             ' The time is always saved as midnight, so only the day counts.
-            strSQL += "StartDate = " + FormatSQLString(_ProductPurchaseStandingOrder.StartDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+            strSQL += "StartDate = " + FormatSQLString(_ProductPurchaseStandingOrder.StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
 
             ' Only the date parts are compared. A date equal to GetDateNullValue means there is no
             ' end date, so the column is stored as NULL.
             If _ProductPurchaseStandingOrder.EndDate.ToString("MM/dd/yyyy") <> GetDateNullValue.ToString("MM/dd/yyyy") Then
-                strSQL += "EndDate = " + FormatSQLString(_ProductPurchaseStandingOrder.EndDate.ToString("MM/dd/yyyy") & " 00:00") + ","
+                strSQL += "EndDate = " + FormatSQLString(_ProductPurchaseStandingOrder.EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00") + ","
             Else
                 strSQL &= "EndDate = NULL,"
             End If
