@@ -432,7 +432,7 @@ Partial Public Class DBManagerProcurement
 
             Sql = " SELECT POId " _
                   + " FROM tblFlowerOrders WHERE FlowerPurchaseStandingOrderId = " + ProductPurchaseOrder.FlowerPurchaseStandingOrderId.ToString _
-                  + " AND (DueDate >='" + Format(ProductPurchaseOrder.DueDate, "MM/dd/yyyy") + " 00:00' AND DueDate <= '" + Format(ProductPurchaseOrder.DueDate, "MM/dd/yyyy") + " 23:59')  AND POType = 1"
+                  + " AND (DueDate >='" + ProductPurchaseOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' AND DueDate <= '" + ProductPurchaseOrder.DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59')  AND POType = 1"
 
             Command.CommandType = CommandType.Text
             Command.CommandText = Sql
