@@ -161,7 +161,7 @@ Public Class DBManagerGeneral
         SqlCommand.Connection = SqlConnection
         SqlCommand.CommandText = " SELECT TOP 1 SeasonId " & _
                                  " FROM qrySeasonsAndIntervals " & _
-                                 " WHERE '" & DateToFind.ToString("MM/dd/yyyy") & "'" & _
+                                 " WHERE '" & DateToFind.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'" & _
                                  " BETWEEN " & _
                                  " CAST(CAST(FirstMonth AS varchar) + '/' + CAST(FirstDay AS varchar) + " & _
                                  " '/' + CAST([Year] AS varchar) AS smalldatetime) " & _
