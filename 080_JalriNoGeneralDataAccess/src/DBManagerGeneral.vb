@@ -1502,8 +1502,8 @@ Public Class DBManagerGeneral
         Connection.Open()
         Command.Connection = Connection
         Command.CommandText = "SELECT * FROM tblWeeklyCalendar WHERE DateFrom <= '" & _
-                        Format(WeekDate, "MM/dd/yyyy") & " 00:00'" & _
-                        " AND DateTo>='" & Format(WeekDate, "MM/dd/yyyy") & " 00:00' "
+                        WeekDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" & _
+                        " AND DateTo>='" & WeekDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' "
         Try
             DataReader = Command.ExecuteReader()
             If DataReader.Read Then
