@@ -67,7 +67,7 @@ Partial Public Class DataManagerHumanResources
                              " FROM tblEmployeesDailyTimeAttendances INNER JOIN tblEmployees ON " & _
                              " tblEmployeesDailyTimeAttendances.EmployeeId = tblEmployees.EmployeeId LEFT OUTER JOIN qryProductionGroupsAndEmployees ON " & _
                              " tblEmployeesDailyTimeAttendances.EmployeeId = qryProductionGroupsAndEmployees.EmployeeId " & _
-                             " WHERE tblEmployeesDailyTimeAttendances.WorkDate = '" & Format(WorkDate, "MM/dd/yyyy") & " 00:00' " & _
+                             " WHERE tblEmployeesDailyTimeAttendances.WorkDate = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " & _
                               IIf(DepartmentIds.IndexOf("-1") = -1, " AND tblEmployees.DepartmentId IN(" & FormatIdList(DepartmentIds) & ") ", "") & _
                               IIf(EmploymentStatusIds.IndexOf("-1") = -1, " AND tblEmployees.EmploymentStatusId IN(" & FormatIdList(EmploymentStatusIds) & ") ", "") & _
                               IIf(WorkGroupIds.IndexOf("-1") = -1, " AND qryProductionGroupsAndEmployees.GroupId IN(" & FormatIdList(WorkGroupIds) & ") ", "") & _
