@@ -102,9 +102,9 @@ Partial Public Class DataManagerHumanResources
                    CInt(EmployeeId).ToString & "," & _
                    DataManagerCommon.FormatSQLString(sFullName) & "," & _
                    DataManagerCommon.FormatSQLString(sLastName) & "," & _
-                   DataManagerCommon.FormatSQLString(Format(WorkDate, "MM/dd/yyyy")) & "," & _
-                   DataManagerCommon.FormatSQLString(Format(WorkDate, "MM/dd/yyyy") & " " & TimeIn) & "," & _
-                   DataManagerCommon.FormatSQLString(Format(WorkDate, "MM/dd/yyyy") & " " & TimeOut) & "," & _
+                   DataManagerCommon.FormatSQLString(WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)) & "," & _
+                   DataManagerCommon.FormatSQLString(WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " " & TimeIn) & "," & _
+                   DataManagerCommon.FormatSQLString(WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " " & TimeOut) & "," & _
                    CInt(TimeAttendanceType).ToString & "," & _
                    "NULL,"
             ' Only breaks get a sequence number. Every other type stores NULL.
