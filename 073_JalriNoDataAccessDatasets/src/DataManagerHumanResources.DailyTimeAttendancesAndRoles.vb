@@ -230,13 +230,13 @@ Partial Public Class DataManagerHumanResources
                                                               ByVal Punched As String, _
                                                               ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sSQL As String
-        ' The date uses the fixed MM/dd/yyyy format used elsewhere in this class.
+        ' The date uses the fixed yyyyMMdd format used elsewhere in this class.
         Dim sTimeAttendances As String = "(SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = qryEmployees.EmployeeId AND " & _
-                                         " WorkDate = '" & Format(WorkDate, "MM/dd/yyyy") & "')"
+                                         " WorkDate = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "')"
 
         sSQL = " SELECT qryEmployees.*, " & _
                " TimeAttendances = ISNULL((SELECT COUNT(*) FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = qryEmployees.EmployeeId AND " & _
-               " WorkDate = '" & Format(WorkDate, "MM/dd/yyyy") & "'),0) FROM qryEmployees " & _
+               " WorkDate = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'),0) FROM qryEmployees " & _
                " WHERE WorkEndDate Is NULL " & _
                IIf(DepartmentIds.IndexOf("-1") = -1, " AND DepartmentId IN(" & FormatIdList(DepartmentIds) & ") ", "") & _
                IIf(EmploymentStatusIds.IndexOf("-1") = -1, " AND EmploymentStatusId IN(" & FormatIdList(EmploymentStatusIds) & ") ", "") & _
