@@ -276,7 +276,7 @@ Partial Public Class DataManagerHumanResources
         ' Uses the same RawData2 and Processed filter as GetTimeAttendanceHandPunchEvents, so
         ' a True result means that method has rows for the same day.
         cmCafe.CommandText = "SELECT COUNT(*) FROM tblTimeAttendanceHandPunchEvents WHERE " & _
-                             " EventDate >='" & Format(WorkDate, "MM/dd/yyyy") & " 00:00' AND EventDate <='" & Format(WorkDate, "MM/dd/yyyy") & " 23:59' " & _
+                             " EventDate >='" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND EventDate <='" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' " & _
                              " AND (tblTimeAttendanceHandPunchEvents.RawData2 LIKE '030%' OR tblTimeAttendanceHandPunchEvents.RawData2 LIKE '010%') " & _
                              " AND Processed = 0 "
         Try
