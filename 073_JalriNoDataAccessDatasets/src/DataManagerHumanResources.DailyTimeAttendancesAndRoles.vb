@@ -318,7 +318,7 @@ Partial Public Class DataManagerHumanResources
         sSQL &= "tblWorkOrders.Boxes * tblOrderLines.Bunches * tblOrderLines.Price AS Sales "
         sSQL &= "FROM tblWorkOrders INNER JOIN "
         sSQL &= "tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId "
-        sSQL &= "WHERE (tblWorkOrders.DateAssigned >= '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00') AND (tblWorkOrders.DateAssigned <= '" & Format(DateTo, "MM/dd/yyyy") & " 23:59')"
+        sSQL &= "WHERE (tblWorkOrders.DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00') AND (tblWorkOrders.DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         ' The work-group list is always applied and has no "-1" escape, unlike the task and
         ' product lists below. Orders with no DateFinished are left out.
         sSQL &= "AND (tblWorkOrders.DateFinished IS NOT NULL) AND tblWorkOrders.WorkGroupId In ( " & FormatIdList(WorkGroupIds) & ")"
