@@ -860,8 +860,8 @@ Partial Public Class DataManagerSales
 
         sQuery = "SELECT * "
         sQuery += " FROM qryInvoicesAndPayments"
-        sQuery += " WHERE (" & New SqlCommandBuilder().QuoteIdentifier(FilterBy) & " BETWEEN '" & DateFrom.ToString("MM/dd/yyyy") & " 00:00'"
-        sQuery += "                             AND '" & DateTo.ToString("MM/dd/yyyy") & " 23:59')"
+        sQuery += " WHERE (" & New SqlCommandBuilder().QuoteIdentifier(FilterBy) & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
+        sQuery += "                             AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
 
         If InvoiceTypeId <> InvoiceType.All Then
             sQuery += " AND InvoiceTypeId = " & CType(InvoiceTypeId, Integer).ToString
