@@ -32,8 +32,8 @@ Partial Public Class DataManagerSales
                 INNER JOIN dbo.qryCustomers ON dbo.tblInvoices.CustomerId = dbo.qryCustomers.CustomerId )")
 
         SqlStr.Append("Select PaymentType, AccountType, Comments, InvoiceTypeId, Invoice, PaymentId, Amount,PaymentDate,ReferenceDate, PONumber, Customer, ReferenceNumber, UserTransaction,  [Action],  LogDateCreated FROM InvoiceAndPaymentsAndLogs")
-        SqlStr.Append(" WHERE (" & SqlColumnName(FilterBy) & " BETWEEN '" & DateFrom.ToString("MM/dd/yyyy") & " 00:00'")
-        SqlStr.Append("  AND '" & DateTo.ToString("MM/dd/yyyy") & " 23:59')")
+        SqlStr.Append(" WHERE (" & SqlColumnName(FilterBy) & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'")
+        SqlStr.Append("  AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')")
 
         If InvoiceTypeId <> DataManagerSales.InvoiceType.All Then SqlStr.Append(" AND InvoiceTypeId = " & CInt(InvoiceTypeId).ToString)
 
