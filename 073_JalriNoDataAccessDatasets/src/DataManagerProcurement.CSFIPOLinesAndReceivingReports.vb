@@ -635,7 +635,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         sSql = " SELECT " & QryColumns & " FROM qrySaleEstimatesFlowerNeeds "
-        sSql &= " WHERE " & SearchBy & " BETWEEN '" & Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Format(DateTo, "MM/dd/yyyy") & " 23:59' "
+        sSql &= " WHERE " & SearchBy & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         sSql &= IIf(CustomerGroups <> "-1", " AND CustomerGroupId IN (" & CustomerGroups & ") ", "")
         sSql &= IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "")
         sSql &= IIf(FinalCustomers <> "-1", " AND FinalCustomerId IN (" & FinalCustomers & ") ", "")
