@@ -527,7 +527,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
     Public Function GetProductionUsedHardgoods(ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
         Dim Query As String = " CREATE TABLE  #ProducedOrderLines (OrderLineId int NOT NULL) " &
             " INSERT INTO #ProducedOrderLines " &
-            "SELECT  OrderLineId FROM tblProductionWorkOrderLines INNER JOIN tblProductionWorkOrders ON tblProductionWorkOrders.ProductionWorkOrderId = tblProductionWorkOrderLines.ProductionWorkOrderId  WHERE tblProductionWorkOrders.DateAssigned BETWEEN '" & Format(DateFrom, "MM/dd/yyyy HH:mm") & "' AND '" & Format(DateTo, "MM/dd/yyyy HH:mm") & "' "
+            "SELECT  OrderLineId FROM tblProductionWorkOrderLines INNER JOIN tblProductionWorkOrders ON tblProductionWorkOrders.ProductionWorkOrderId = tblProductionWorkOrderLines.ProductionWorkOrderId  WHERE tblProductionWorkOrders.DateAssigned BETWEEN '" & DateFrom.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & DateTo.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' "
 
         Query &= " CREATE TABLE  #HardgoodNeeds (ShortDateAssigned smalldatetime,  LineId INT, ProductId INT, RecipeId INT, ProductName VARCHAR (100),   Bunches INT, BoxesProduced INT,  BoxesToProduce INT, BunchesProduced DECIMAL(18,2), BunchesToProduce  DECIMAL (18,2),  QuantityProduced INT , QuantityToProduce INT , TotalQuantityToProduceCost  DECIMAL (18,2),  TotalQuantityProducedCost DECIMAL (18,2)) "
 
