@@ -550,8 +550,8 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Dim Query As String
         Query = (" SELECT ShortDateOut, COUNT(*) AS Boxes, SUM(Units) AS Units, SUM(Units * Cost) AS Cost  " &
         " FROM qryHardgoodUnitsTracking  " &
-        " WHERE DateOut BETWEEN '" & Format(DateFrom, "MM/dd/yyyy HH:mm") & "' AND " &
-        "'" & Format(DateTo, "MM/dd/yyyy HH:mm") & "' ") +
+        " WHERE DateOut BETWEEN '" & DateFrom.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' AND " &
+        "'" & DateTo.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' ") +
         IIf(DumpingReasonIds.IndexOf("-1") = -1, "AND DumpingReasonId IN(" & DumpingReasonIds & ") ", "") +
         " GROUP BY ShortDateOut "
 
