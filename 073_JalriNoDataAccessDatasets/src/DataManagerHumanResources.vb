@@ -199,7 +199,7 @@ Partial Public Class DataManagerHumanResources
             strSQL += " AND DepartmentId = " & DepartmentId.ToString
         End If
 
-        strSQL += " AND (SELECT TOP 1 EmployeeId FROM tblEmployeesDailyTimeAttendances WHERE WorkDate = '" & Format(Now, "MM/dd/yyyy") & "' AND tblEmployeesDailyTimeAttendances.EmployeeId = qryEmployees.EmployeeId) IS NOT NULL"
+        strSQL += " AND (SELECT TOP 1 EmployeeId FROM tblEmployeesDailyTimeAttendances WHERE WorkDate = '" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblEmployeesDailyTimeAttendances.EmployeeId = qryEmployees.EmployeeId) IS NOT NULL"
 
         strSQL += " AND WorkEndDate IS NULL"
 
