@@ -215,8 +215,8 @@ Partial Public Class DataManagerProduction
         " (SELECT SUM(dbo.GetFullEquivalentBoxes(tblProductionPlanningOrderLines.Boxes, tblOrderLines.BoxCode)) FROM tblProductionPlanningOrderLines INNER JOIN tblOrderLines ON tblOrderLines.LineId = tblProductionPlanningOrderLines.OrderLineId WHERE tblProductionPlanningOrderLines.ProductionPlanningOrderId = tblProductionPlanningOrders.ProductionPlanningOrderId) AS TotalFullBoxes, " &
         " NULL" &
         " FROM tblProductionPlanningOrders" &
-        " WHERE DatePlanned >='" & Format(DatePlannedFrom, "MM/dd/yyyy") & " 00:00' " &
-        " AND DatePlanned <='" & Format(DatePlannedTo, "MM/dd/yyyy") & " 23:59' "
+        " WHERE DatePlanned >='" & DatePlannedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " &
+        " AND DatePlanned <='" & DatePlannedTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
 
         If Not String.IsNullOrEmpty(Origin) Then
             ' Orders with no Origin are returned whatever Origin is requested.
