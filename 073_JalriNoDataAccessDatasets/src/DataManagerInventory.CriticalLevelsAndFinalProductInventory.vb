@@ -164,8 +164,8 @@ Partial Public Class DataManagerInventory
         sSQL &= " FROM tblFinalProductPhysicalInventories LEFT OUTER JOIN tblCustomers ON "
         sSQL &= " tblFinalProductPhysicalInventories.CustomerId = tblCustomers.CustomerId "
         ' The range covers whole days, from 00:00 on DateFrom through 23:59 on DateTo.
-        sSQL &= " WHERE (StartDate >= '" & DateFrom.ToString("MM/dd/yyyy") & " 00:00' " &
-        "AND StartDate <='" & DateTo.ToString("MM/dd/yyyy") & " 23:59') "
+        sSQL &= " WHERE (StartDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' " &
+        "AND StartDate <='" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
         ' Hyphens are kept so negative zone ids such as -2 pass through. At least one id is
         ' required, or "IN ()" fails.
         sSQL &= " AND (StorageZoneId IN (" & Regex.Replace(StorageZoneIds.ToString, "[^0-9,\s-]", "") & ")) "
