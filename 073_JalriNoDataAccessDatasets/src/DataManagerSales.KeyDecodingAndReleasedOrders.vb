@@ -502,7 +502,7 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetStoreOrderLines(ByVal StoreId As Integer, ByVal DueDate As Date) As DataTable
         Dim strSQL As String = "  SELECT * FROM qryStoreOrderLines "
-        strSQL &= " WHERE StoreId = " & StoreId.ToString & " AND (DueDate >='" & Format(DueDate, "MM/dd/yyyy") & " 00:00' AND DueDate <='" & Format(DueDate, "MM/dd/yyyy") & " 23:59')"
+        strSQL &= " WHERE StoreId = " & StoreId.ToString & " AND (DueDate >='" & DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND DueDate <='" & DueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59')"
         strSQL &= " ORDER BY LineId ASC "
         Return GetDataTable(strSQL)
     End Function
