@@ -443,12 +443,11 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Public Function GetEmployeesTimeAttendancesSummary(ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
         Dim strSQL As String
-        ' The dates go in as text. The '/' in the format is the current culture's date
-        ' separator, and the server reads the literal by its own date format setting, so both
-        ' must agree on month first. Any time part of DateFrom or DateTo is dropped.
+        ' The dates go in as yyyyMMdd text, which the server reads the same under any date
+        ' format setting. Any time part of DateFrom or DateTo is dropped.
         strSQL = " SELECT EmployeeId, [Name] AS FirstName, LastName, SUM(ISNULL(Duration, 0)) AS HoursWorked " & _
                  " FROM tblEmployeesDailyTimeAttendances " & _
-                 " WHERE WorkDate >= '" & Format(DateFrom, "MM/dd/yyyy") & "' AND WorkDate <= '" & Format(DateTo, "MM/dd/yyyy") & "' AND [Type] = 0 " & _
+                 " WHERE WorkDate >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND WorkDate <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND [Type] = 0 " & _
                  " GROUP BY EmployeeId, [Name], LastName "
 
         Return GetDataTable(strSQL)
