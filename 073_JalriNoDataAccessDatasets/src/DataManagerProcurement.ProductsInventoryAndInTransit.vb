@@ -296,12 +296,12 @@ Partial Public Class DataManagerProcurement
         SQL = SQL & " ISNULL(( "
         SQL = SQL & " SELECT SUM(BunchesPending) "
         SQL = SQL & " FROM qrySingleProductSold "
-        SQL = SQL & " WHERE (" & DateColumn & " >= '" & Now.ToString("MM/dd/yyyy") & " 00:00' AND " & DateColumn & " <= '" & CDate(DateTo).AddDays(-1).ToString("MM/dd/yyyy") & " 23:59') "
+        SQL = SQL & " WHERE (" & DateColumn & " >= '" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND " & DateColumn & " <= '" & CDate(DateTo).AddDays(-1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') "
         SQL = SQL & " AND RecipeId = qrySingleProductsPurchased.RecipeId "
         SQL = SQL & WhereClause
         SQL = SQL & " ), 0)) AS Bunches "
         SQL = SQL & " FROM qrySingleProductsPurchased "
-        SQL = SQL & " WHERE (DueDate >= '" & Now.ToString("MM/dd/yyyy") & " 00:00' AND DueDate <= '" & CDate(DateTo).AddDays(-1).ToString("MM/dd/yyyy") & " 23:59') AND DateClosed IS NULL "
+        SQL = SQL & " WHERE (DueDate >= '" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND DueDate <= '" & CDate(DateTo).AddDays(-1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AND DateClosed IS NULL "
 
         If ExcludedProductsRecipeIds.Count > 0 Then
             SQL = SQL & " AND RecipeId NOT IN (" & RecipeIdsExcluded & ") "
