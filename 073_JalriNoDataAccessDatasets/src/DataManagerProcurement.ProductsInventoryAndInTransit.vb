@@ -413,12 +413,12 @@ Partial Public Class DataManagerProcurement
         SQL = SQL & " ISNULL(( "
         SQL = SQL & " SELECT SUM(StemsPending) AS Stems "
         SQL = SQL & " FROM qrySingleProductSoldStems "
-        SQL = SQL & " WHERE " & DateColumn & " >='" & Now.ToString("MM/dd/yyyy") & " 00:00' and " & DateColumn & " <= '" & CDate(DateTo).AddDays(-1).ToString("MM/dd/yyyy") & " 23:59' AND "
+        SQL = SQL & " WHERE " & DateColumn & " >='" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' and " & DateColumn & " <= '" & CDate(DateTo).AddDays(-1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' AND "
         SQL = SQL & JoinFields
         SQL = SQL & WhereClause
         SQL = SQL & " ), 0) AS StemsFromBalance "
         SQL = SQL & " FROM qryFlowersInTransit "
-        SQL = SQL & " WHERE DueDate >='" & Now.ToString("MM/dd/yyyy") & " 00:00' and DueDate <= '" & CDate(DateTo).AddDays(-1).ToString("MM/dd/yyyy") & " 23:59' "
+        SQL = SQL & " WHERE DueDate >='" & Now.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' and DueDate <= '" & CDate(DateTo).AddDays(-1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' "
         SQL = SQL & WhereClause
         SQL = SQL & " GROUP BY " & GroupingFields & GroupingFieldsAlias
 
