@@ -28,7 +28,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         SQL = " SELECT " & QryColumns & " FROM qryOrderAllProductsFlowersNeeds " & _
-              " WHERE " & DatabaseDateInfo & " BETWEEN '" & Microsoft.VisualBasic.Format(DateFrom, "MM/dd/yyyy") & " 00:00' AND '" & Microsoft.VisualBasic.Format(DateTo, "MM/dd/yyyy") & " 23:59' " & _
+              " WHERE " & DatabaseDateInfo & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' " & _
               IIf(CustomerGroups <> "-1", " AND GroupId IN (" & CustomerGroups & ") ", "") & _
               IIf(Customers <> "-1", " AND CustomerId IN (" & Customers & ") ", "") & _
               IIf(FinalCustomers <> "-1", " AND FinalCustomerId IN (" & FinalCustomers & ") ", "")
