@@ -68,7 +68,7 @@ Partial Public Class DataManagerHumanResources
             cmd.Connection = cn
             cmd.CommandType = CommandType.Text
 
-            strSQL = "UPDATE tblPayrolls SET Closed = '" & Format(Today, "MM/dd/yyyy") & "'"
+            strSQL = "UPDATE tblPayrolls SET Closed = '" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQL &= " WHERE PayrollId = " & PayrollId.ToString
             cmd.CommandText = strSQL
             cmd.ExecuteNonQuery()
