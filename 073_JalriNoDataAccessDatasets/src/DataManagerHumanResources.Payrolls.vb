@@ -487,7 +487,7 @@ Partial Public Class DataManagerHumanResources
         strSQL &= " WHERE CompanyId = " & CompanyId.ToString
         strSQL &= " AND SalaryTypeId = 0"
         strSQL &= " AND WorkEndDate IS NULL"
-        strSQL &= " AND (EmploymentDate <='" & Format(dtDateTo, "MM/dd/yyyy") & "' OR EmploymentDate IS NULL)"
+        strSQL &= " AND (EmploymentDate <='" & dtDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' OR EmploymentDate IS NULL)"
         dtb = GetDataTable(strSQL, 300)
 
         For Each drEmployee In dtb.Rows
@@ -495,7 +495,7 @@ Partial Public Class DataManagerHumanResources
         Next
         If Indexes.Length > 0 Then
             Indexes = Indexes.Substring(0, Indexes.Length - 1)
-            dtbTemp = dm.GetEmployeeWork(Indexes, Format(DateFrom, "MM/dd/yyyy"), Format(dtDateTo, "MM/dd/yyyy"))
+            dtbTemp = dm.GetEmployeeWork(Indexes, DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture), dtDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
         End If
 
         Try
@@ -534,7 +534,7 @@ Partial Public Class DataManagerHumanResources
 
             Next
 
-            strSQL = "UPDATE tblPayrolls SET ProductionProcessed = '" & Format(Today, "MM/dd/yyyy") & "'"
+            strSQL = "UPDATE tblPayrolls SET ProductionProcessed = '" & Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQL &= " WHERE PayrollId = " & PayrollId.ToString
             cmd.CommandTimeout = 300
             cmd.CommandText = strSQL
