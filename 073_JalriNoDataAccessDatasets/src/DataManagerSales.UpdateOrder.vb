@@ -67,7 +67,7 @@ Partial Public Class DataManagerSales
 
         Dim dtTimeDue As Date = DueDate
         dtTimeDue = dtTimeDue.AddDays(GetCustomerTransitTime(CustomerId, Nothing))
-        strEstimatedDelivery = dtTimeDue.ToString("MM/dd/yyyy")
+        strEstimatedDelivery = dtTimeDue.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         i = 0
 
@@ -109,7 +109,7 @@ Partial Public Class DataManagerSales
 
             Dim intNumberDaysBeforeDeliveryDate As Integer = DataManagerSettings.GetProductionSettings()("DaysBeforeFulfillmentDate")
 
-            strSQL = strSQL & "FulfillmentDate" & " = " & FormatSQLString(dtDueDate.AddDays(intNumberDaysBeforeDeliveryDate * -1).ToString("MM/dd/yyyy"))
+            strSQL = strSQL & "FulfillmentDate" & " = " & FormatSQLString(dtDueDate.AddDays(intNumberDaysBeforeDeliveryDate * -1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
 
 
 
