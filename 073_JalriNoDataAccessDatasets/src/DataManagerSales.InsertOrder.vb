@@ -29,7 +29,7 @@ Partial Public Class DataManagerSales
         Dim FinalDueDate As DateTime
         FinalDueDate = DueDate
         FinalDueDate = FinalDueDate.AddDays(GetCustomerTransitTime(CustomerId, Nothing))
-        Dim EstimatedDelivery As String = FinalDueDate.ToString("MM/dd/yyyy")
+        Dim EstimatedDelivery As String = FinalDueDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         Dim NewDueDate As DateTime = DueDate
         Dim ReleaseAllSaleLines As Boolean = CType(_DBManagerSettings.GetSalesSettings()("GenerateFarmLineOnSaleLineApproval"), Boolean)
 
@@ -91,7 +91,7 @@ Partial Public Class DataManagerSales
             Sql += IIf(AutoCompleteOpenMarketOrders And SalesProgram = JalriNo.Enums.SalesProgram.OpenMarket, DueDate, "NULL") + ","
             Sql += IIf(FinalCustomerId.ToString = "-1", "NULL", CLng(FinalCustomerId).ToString) + ","
             Dim DaysBeforeFulfillment As Integer = CType(DataManagerSettings.GetProductionSettings()("DaysBeforeFulfillmentDate"), Integer)
-            Sql &= FormatSQLString(NewDueDate.AddDays(DaysBeforeFulfillment * -1).ToString("MM/dd/yyyy"))
+            Sql &= FormatSQLString(NewDueDate.AddDays(DaysBeforeFulfillment * -1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture))
             Sql &= ")"
             _SqlCommand.CommandText = Sql
             _SqlCommand.ExecuteNonQuery()
