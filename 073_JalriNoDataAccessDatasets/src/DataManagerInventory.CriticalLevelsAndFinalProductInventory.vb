@@ -34,7 +34,7 @@ Partial Public Class DataManagerInventory
         Dim oConn As New SqlConnection(ConnectionString)
         Dim oCmd As New SqlCommand
         Dim oTrans As SqlTransaction
-        Dim sDateCreated As String = Format(Date.Now, "MM/dd/yyyy HH:mm")
+        Dim sDateCreated As String = Date.Now.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
         Dim iRowsAffected As Int32
         Dim sSafetyTime As Object
         Dim sOrderLeadTime As Object
