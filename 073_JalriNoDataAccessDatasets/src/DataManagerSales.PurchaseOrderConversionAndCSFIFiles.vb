@@ -86,7 +86,7 @@ Partial Public Class DataManagerSales
                 sql &= POId.ToString & ","
                 sql &= CompanyId.ToString & ","
                 sql &= VendorId.ToString & ",'"
-                sql &= Format(DueDate, "MM/dd/yyyy HH:mm") & "',"
+                sql &= DueDate.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
                 sql &= "@TimeRequired,"
                 sql &= "@DateCreated,"
                 sql &= "1,"
