@@ -409,7 +409,7 @@ Partial Public Class DataManagerProcurement
         Dim dbTransaction As SqlTransaction = Nothing
         Dim SQLStr As String
         Dim n As Integer
-        Dim Now As String = Format(DateTime.Now, "MM/dd/yyyy HH:mm")
+        Dim Now As String = DateTime.Now.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
 
         FormatToSQL(ProductCode)
         FormatToSQL(SleeveCode)
