@@ -450,8 +450,8 @@ Partial Public Class DataManagerSalesReports
            Sql = "SELECT " & Columns & ", COUNT(*) AS Quantity "
            Sql &= " FROM qryOrdersHistory"
            Sql &= " WHERE CompanyId=" + CompanyId.ToString
-           Sql &= String.Format(" AND {0} >= '", strDateType) & DateFrom.ToString("yyyy/MM/dd") & " 00:00:00'"
-           Sql &= String.Format(" AND {0} <= '", strDateType) & DateTo.ToString("yyyy/MM/dd") + " 23:59:59'"
+           Sql &= String.Format(" AND {0} >= '", strDateType) & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00'"
+           Sql &= String.Format(" AND {0} <= '", strDateType) & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59'"
            If SaleTypeId >= 0 Then Sql &= " AND SaleTypeId = " & SaleTypeId.ToString
            If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople.Trim & ")"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers.Trim & ")"
