@@ -29,7 +29,7 @@ Partial Public Class DataManagerHumanResources
         Dim BreakFinal As Date
         Dim numero, numero2 As Integer
         Dim StartIP, FinishIP, FinishP As Nullable(Of Date)
-        Dim WorkDateText As String = Format(WorkDate, "MM/dd/yyyy HH:mm:ss")
+        Dim WorkDateText As String = WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         Try
             Connection.Open()
             Transaction = Connection.BeginTransaction()
@@ -71,8 +71,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & InitialP.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -87,8 +87,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -101,8 +101,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & FinishF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -136,8 +136,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & InitialP.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -152,8 +152,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -166,14 +166,14 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & StartTF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(StartTF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & StartTF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                         Command.ExecuteNonQuery()
 
                     ElseIf InTime >= FinishE And OutTime >= FinishE And OutTime < FinishF1 Then
@@ -186,8 +186,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & FinishE.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
@@ -202,8 +202,8 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= TypeBreak.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= BreakNumber.ToString & ")"
@@ -217,28 +217,28 @@ Partial Public Class DataManagerHumanResources
                         Command.CommandText &= "'" & Name(i) & " ',"
                         Command.CommandText &= "'" & LastName(i) & " ',"
                         Command.CommandText &= "'" & WorkDateText & " ',"
-                        Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                        Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
+                        Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                        Command.CommandText &= "'" & FinishF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                         Command.CommandText &= Type.ToString & " ,"
                         Command.CommandText &= "'" & Comments & "', "
                         Command.CommandText &= "NULL)"
                         Command.ExecuteNonQuery()
 
-                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishE, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                        Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishE.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & FinishF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                         Command.ExecuteNonQuery()
                     Else
                         Throw New Exception("Error saving breaks")
                     End If
                 ElseIf numero = 2 Or numero >= 4 Then
                     Try
-                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start <= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT MAX(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start <= '" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                         StartIP = Command.ExecuteScalar()
                         StartIP = TruncateToMinute(StartIP.Value)
                     Catch ex As Exception
                         StartIP = Nothing
                     End Try
                     Try
-                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start >= '" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT MIN(Start) AS Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start >= '" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                         Permisson = Command.ExecuteScalar()
                         Permisson = TruncateToMinute(Permisson.Value)
                     Catch ex As Exception
@@ -246,10 +246,10 @@ Partial Public Class DataManagerHumanResources
                     End Try
 
                     If StartIP.HasValue And Permisson.HasValue Then
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & Format(StartIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & StartIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                         FinishIP = Command.ExecuteScalar()
                         FinishIP = TruncateToMinute(FinishIP.Value)
-                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                        Command.CommandText = " SELECT Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Start = '" & Permisson.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                         FinishF1 = Command.ExecuteScalar()
                         FinishF1 = TruncateToMinute(FinishF1)
                         If OutTime >= FinishIP AndAlso OutTime <= FinishF1 Then
@@ -260,8 +260,8 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
                             Command.CommandText &= "'" & WorkDateText & " ',"
-                            Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
-                            Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & FinishIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                            Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                             Command.CommandText &= Type.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= "NULL)"
@@ -276,8 +276,8 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
                             Command.CommandText &= "'" & WorkDateText & " ',"
-                            Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                            Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                            Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                             Command.CommandText &= TypeBreak.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= BreakNumber.ToString & ")"
@@ -290,14 +290,14 @@ Partial Public Class DataManagerHumanResources
                             Command.CommandText &= "'" & Name(i) & " ',"
                             Command.CommandText &= "'" & LastName(i) & " ',"
                             Command.CommandText &= "'" & WorkDateText & " ',"
-                            Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                            Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
+                            Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                            Command.CommandText &= "'" & Permisson.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                             Command.CommandText &= Type.ToString & " ,"
                             Command.CommandText &= "'" & Comments & "', "
                             Command.CommandText &= "NULL)"
                             Command.ExecuteNonQuery()
 
-                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                            Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & Permisson.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                             Command.ExecuteNonQuery()
                         Else
                             Throw New Exception("Error saving breaks")
@@ -305,7 +305,7 @@ Partial Public Class DataManagerHumanResources
                     Else
 
                         Try
-                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish >= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT MIN(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish >= '" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                             FinishP = Command.ExecuteScalar()
                             FinishP = TruncateToMinute(FinishP.Value)
                         Catch ex As Exception
@@ -313,7 +313,7 @@ Partial Public Class DataManagerHumanResources
                         End Try
 
                         Try
-                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish <= '" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT MAX(Finish) AS Finish FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish <= '" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                             FinishIP = Command.ExecuteScalar()
                             FinishIP = TruncateToMinute(FinishIP.Value)
                         Catch ex As Exception
@@ -323,11 +323,11 @@ Partial Public Class DataManagerHumanResources
                         If FinishP.HasValue And FinishIP.HasValue Then
 
                             Command.CommandText _
-                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & Format(FinishP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & FinishP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                             StartIP = Command.ExecuteScalar()
                             StartIP = TruncateToMinute(StartIP.Value)
 
-                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' AND Type= 1"
+                            Command.CommandText = " SELECT Start FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId= " & EmployeeIds(i).ToString & " AND  WorkDate = '" & WorkDateText & "' AND Finish = '" & FinishIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type= 1"
                             Permisson = Command.ExecuteScalar()
                             Permisson = TruncateToMinute(Permisson.Value)
 
@@ -342,8 +342,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & BreakInitial.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -359,8 +359,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -373,14 +373,14 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & BreakFinal.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(BreakInitial, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(BreakFinal, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & BreakInitial.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & BreakFinal.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
                             Else
                                 Throw New Exception("Error saving breaks")
@@ -394,8 +394,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & InitialP.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -410,8 +410,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -424,14 +424,14 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & Permisson.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(InitialP, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(Permisson.Value, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & InitialP.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & Permisson.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
 
                             ElseIf InTime > InitialP AndAlso OutTime < FinishF1 AndAlso StartIP.HasValue And FinishIP.HasValue Then
@@ -442,8 +442,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & FinishIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
@@ -458,8 +458,8 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(InTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & InTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= TypeBreak.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= BreakNumber.ToString & ")"
@@ -472,14 +472,14 @@ Partial Public Class DataManagerHumanResources
                                 Command.CommandText &= "'" & Name(i) & " ',"
                                 Command.CommandText &= "'" & LastName(i) & " ',"
                                 Command.CommandText &= "'" & WorkDateText & " ',"
-                                Command.CommandText &= "'" & Format(OutTime, "MM/dd/yyyy HH:mm:ss") & " ',"
-                                Command.CommandText &= "'" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & " ',"
+                                Command.CommandText &= "'" & OutTime.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
+                                Command.CommandText &= "'" & FinishF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ',"
                                 Command.CommandText &= Type.ToString & " ,"
                                 Command.CommandText &= "'" & Comments & "', "
                                 Command.CommandText &= "NULL)"
                                 Command.ExecuteNonQuery()
 
-                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & Format(FinishIP.Value, "MM/dd/yyyy HH:mm:ss") & "' And Finish = '" & Format(FinishF1, "MM/dd/yyyy HH:mm:ss") & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
+                                Command.CommandText = " DELETE FROM tblEmployeesDailyTimeAttendances WHERE Start = '" & FinishIP.Value.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And Finish = '" & FinishF1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' And EmployeeId= " & EmployeeIds(i).ToString & " AND WorkDate = '" & WorkDateText & "'"
                                 Command.ExecuteNonQuery()
 
                             Else
