@@ -137,10 +137,9 @@ Partial Public Class DBManagerCustomers
 
         strSql = "SELECT TOP 1 tblFacilities.FacilityId,tblFacilities.Name,tblFacilities.Code FROM tblFacilities INNER JOIN tblCustomerFacilities ON tblFacilities.FacilityId = tblCustomerFacilities.FacilityId "
         strSql += "WHERE CustomerId = " & CustomerId.ToString & " And tblCustomerFacilities.DateFrom = (Select MAX(tblCustomerFacilities.DateFrom) FROM tblCustomerFacilities WHERE "
-        ' DueDate is turned into text with the current culture's date format, so SQL Server must
-        ' be able to read that format.
-        strSql += "tblCustomerFacilities.DateFrom <= '" & DueDate & "' AND tblCustomerFacilities.CustomerId = " & CustomerId.ToString & ") AND "
-        strSql += "tblCustomerFacilities.DateTo = (Select MIN(tblCustomerFacilities.DateTo) FROM tblCustomerFacilities WHERE tblCustomerFacilities.DateTo >= '" & DueDate & "' AND tblCustomerFacilities.CustomerId = " & CustomerId.ToString & ")"
+        ' DueDate is turned into yyyyMMdd HH:mm:ss text, which SQL Server reads in any language.
+        strSql += "tblCustomerFacilities.DateFrom <= '" & DueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblCustomerFacilities.CustomerId = " & CustomerId.ToString & ") AND "
+        strSql += "tblCustomerFacilities.DateTo = (Select MIN(tblCustomerFacilities.DateTo) FROM tblCustomerFacilities WHERE tblCustomerFacilities.DateTo >= '" & DueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND tblCustomerFacilities.CustomerId = " & CustomerId.ToString & ")"
 
         _facility = GetDataTable(strSql)
 
