@@ -199,7 +199,7 @@ Partial Public Class DataManagerProcurement
         ' BoxCode is stored as an empty string.
         strSQL = "INSERT INTO tblFarmLines (LineId, Boxes, Pack, BoxCode, VendorId, Cost, DateCreated, CreatedBy) VALUES ("
         strSQL += LineId.ToString + "," + Boxes.ToString + "," + Pack.ToString + ",@BoxCode,-1,"
-        strSQL += Cost.ToString + ",'" + DateTime.Now.ToString + "',@CreatedBy)"
+        strSQL += Cost.ToString + ",'" + DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "',@CreatedBy)"
         Command.Parameters.AddWithValue("@BoxCode", If(BoxCode, ""))
         Command.Parameters.AddWithValue("@CreatedBy", CreatedBy.Trim)
 
