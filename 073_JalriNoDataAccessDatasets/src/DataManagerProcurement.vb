@@ -236,7 +236,7 @@ Partial Public Class DataManagerProcurement
 
             sql = "INSERT INTO tblFarmLines (LineId, Boxes, Pack, BoxCode, VendorId, Cost, ComponentId, DateCreated, CreatedBy) VALUES ("
             sql += LineId.ToString + "," + Boxes.ToString + "," + Pack.ToString + ",@BoxCode,-1," + Cost.ToString + "," + ComponentId.ToString
-            sql += ",'" + DateTime.Now.ToString + "',@CreatedBy)"
+            sql += ",'" + DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "',@CreatedBy)"
             Command.Parameters.AddWithValue("@BoxCode", If(BoxCode, ""))
             Command.Parameters.AddWithValue("@CreatedBy", CreatedBy.Trim)
 
