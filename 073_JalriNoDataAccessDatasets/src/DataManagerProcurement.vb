@@ -411,7 +411,7 @@ Partial Public Class DataManagerProcurement
             ' NULL.
             If VendorId > 0 Then
                 sql = "UPDATE tblFarmLines SET VendorId = " + VendorId.ToString
-                sql += ", DateAssigned = '" + DateAssigned.ToString + "', AssignedBy = @AssignedBy "
+                sql += ", DateAssigned = '" + DateAssigned.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "', AssignedBy = @AssignedBy "
                 sql += " WHERE SubLineId IN (" + FarmLineIds + ")"
                 Command.Parameters.AddWithValue("@AssignedBy", AssignedBy.Trim)
             Else
