@@ -76,9 +76,9 @@ Partial Public Class DBManagerSales
             ' covers whole days, from 00:00 on DateFrom to 23:59 on DateTo.
             If Params.PONumber = "" And Params.OrderNumber = "" Then
                 If Params.DateFilter = "DueDate" Then
-                    Cmd &= " AND DueDate >= '" & CStr(Params.DateFrom) & " 00:00' AND DueDate <= '" & CStr(Params.DateTo) & " 23:59'"
+                    Cmd &= " AND DueDate >= '" & Params.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND DueDate <= '" & Params.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
                 ElseIf Params.DateFilter = "FulfillmentDate" Then
-                    Cmd &= " AND FulfillmentDate >= '" & CStr(Params.DateFrom) & " 00:00' AND FulfillmentDate <= '" & CStr(Params.DateTo) & " 23:59'"
+                    Cmd &= " AND FulfillmentDate >= '" & Params.DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND FulfillmentDate <= '" & Params.DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
                 End If
             End If
 
