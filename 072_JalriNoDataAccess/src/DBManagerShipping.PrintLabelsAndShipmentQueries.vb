@@ -489,8 +489,8 @@ Partial Public Class DBManagerShipping
 
     Public Function GetOrderShipmentsByDateAndName(ByVal DateFrom As String, ByRef DateTo As String, ByVal Name As String) As DataTable
         Dim Query As String = "SELECT * FROM tblOrderShipments "
-        Query += " WHERE Active = 1 AND Name = '" + Name.ToString().Replace("'", "''") + "' AND ShipmentDate>='" & CDate(DateFrom).Date & " 00:00'" _
-            & " AND ShipmentDate<='" & CDate(DateTo).Date & " 23:59'"
+        Query += " WHERE Active = 1 AND Name = '" + Name.ToString().Replace("'", "''") + "' AND ShipmentDate>='" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" _
+            & " AND ShipmentDate<='" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
 
         Dim dt As DataTable = GetDataTable(Query)
         Return dt
