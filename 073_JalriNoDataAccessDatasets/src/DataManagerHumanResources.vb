@@ -444,7 +444,7 @@ Partial Public Class DataManagerHumanResources
                                     , ByVal EmployeeKey As String _
                                     ) As Boolean
 
-        Dim strDtToday As String = Today
+        Dim strDtToday As String = Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         Dim blnResult As Boolean
         Dim strSQL As String
 
