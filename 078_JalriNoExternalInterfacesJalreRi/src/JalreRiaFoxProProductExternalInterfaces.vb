@@ -26,8 +26,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal ProductCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(ProductCode.Split("-")(0).ToString.Trim) + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(ProductCode.Split("-")(1).ToString.Trim) + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = " + Tools.Data.FoxproTools.FormatToFoxpro(ProductCode.Split("-")(0).ToString.Trim, TypeCode.String) + " "
+        VFPSqlQueryBridezo += " AND ccod= " + Tools.Data.FoxproTools.FormatToFoxpro(ProductCode.Split("-")(1).ToString.Trim, TypeCode.String) + " "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -35,8 +35,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal FlowerColorCode As String, ByVal CCODCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(FlowerColorCode.Trim) + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(CCODCode.Trim) + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = " + Tools.Data.FoxproTools.FormatToFoxpro(FlowerColorCode.Trim, TypeCode.String) + " "
+        VFPSqlQueryBridezo += " AND ccod= " + Tools.Data.FoxproTools.FormatToFoxpro(CCODCode.Trim, TypeCode.String) + " "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -44,8 +44,8 @@ Public Class JalreRiaFoxProProductExternalInterfaces
     Public Function GetCCODRecipeByCode(ByVal FlowerCode As String, ByVal ColorCode As String, ByVal CCODCode As String) As DataTable Implements IJalreRiaProductsExternalInterface.GetCCODRecipeByCode
         Dim VFPSqlQueryBridezo As String
         VFPSqlQueryBridezo = "  SELECT * FROM Bridezo "
-        VFPSqlQueryBridezo += " WHERE florvaried = '" + EscapeVFPLiteral(FlowerCode.Trim + ColorCode.Trim) + "' "
-        VFPSqlQueryBridezo += " AND ccod= '" + EscapeVFPLiteral(CCODCode.Trim) + "' "
+        VFPSqlQueryBridezo += " WHERE florvaried = " + Tools.Data.FoxproTools.FormatToFoxpro(FlowerCode.Trim + ColorCode.Trim, TypeCode.String) + " "
+        VFPSqlQueryBridezo += " AND ccod= " + Tools.Data.FoxproTools.FormatToFoxpro(CCODCode.Trim, TypeCode.String) + " "
 
         Return Tools.Data.FoxproTools.GetFoxproDBFreeTable(VFPSqlQueryBridezo, _Path, "Bridezo.dbf")
     End Function
@@ -86,9 +86,6 @@ Public Class JalreRiaFoxProProductExternalInterfaces
         Return dt
     End Function
 
-    Private Shared Function EscapeVFPLiteral(ByVal Value As String) As String
-        Return Value.Replace("'", "' + CHR(39) + '")
-    End Function
 #End Region
 
 #Region "Events"
