@@ -545,7 +545,7 @@ Public Class DataManagerGeneral
         Return GetDataTable("SELECT * FROM tblStates WHERE CountryId = " & CountryId.ToString)
     End Function
     Public Function GetStates(ByVal Code As String) As DataTable
-        Return GetDataTable("SELECT * FROM tblStates WHERE Code ='" & Code.ToString.Replace("'", "''") & "'")
+        Return GetDataTable("SELECT * FROM tblStates WHERE Code ='" & Code.Replace("'", "''") & "'")
     End Function
     Public Function GetCurrencies() As DataTable
         Return GetDataTable("SELECT * FROM TblCurrencies ")
