@@ -158,7 +158,7 @@ Public Class DataManagerHardgoods
         id = GetNextID("tblSleeves", "SleeveId")
         sql = "INSERT INTO tblSleeves (CompanyId, SleeveId, Name, VendorId, Thickness,VendorCode"
         sql &= ", CategoryId, PatternId, ShapeId, Cost, Bottom, Length, [Top], IntegrationCode) VALUES "
-        sql &= "(" & CompanyId.ToString() & "," & id.ToString & ",'" & name.ToString().Replace("'", "`") & "'," & vendor.ToString
+        sql &= "(" & CompanyId.ToString() & "," & id.ToString & ",'" & name.Replace("'", "`") & "'," & vendor.ToString
         sql &= "," & thickness.ToString(System.Globalization.CultureInfo.InvariantCulture)
         If vendorCode = "" Then
             sql &= ",NULL"
@@ -211,7 +211,7 @@ Public Class DataManagerHardgoods
 
         Dim sql As String
         sql = "UPDATE tblSleeves SET"
-        sql &= " Name = '" & name.ToString().Replace("'", "`") & "',"
+        sql &= " Name = '" & name.Replace("'", "`") & "',"
         sql &= " VendorId = " & vendor.ToString() & ","
         sql &= " Thickness = " & thickness.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
         sql &= " VendorCode = '" & EscapeSqlText(vendorCode.ToString) & "',"
