@@ -336,7 +336,7 @@ Partial Public Class DataManagerAccounting
             ' months of any year are selected.
             Sql = "  SELECT *, CAST(CAST([Year] as varchar) + replicate('0', 2 - len(CAST([Month] as varchar))) + CAST([Month] as varchar) AS int) "
             Sql = Sql & " FROM tblFlowerVendorReturns WHERE  "
-            Sql = Sql & " CAST(CAST([Year] as varchar) + replicate('0', 2 - len(CAST([Month] as varchar))) + CAST([Month] as varchar) AS int)< " & YearMonth.ToString
+            Sql = Sql & " CAST(CAST([Year] as varchar) + replicate('0', 2 - len(CAST([Month] as varchar))) + CAST([Month] as varchar) AS int)< " & YearMonth
             Sql = Sql & " AND FlowerTypeId = " & FlowerTypeId.ToString
 
             If drv("FlowerGradeId") IsNot DBNull.Value Then
