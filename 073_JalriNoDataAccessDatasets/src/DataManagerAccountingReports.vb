@@ -183,8 +183,8 @@ Public Class DataManagerAccountingReports
         Query &= " FROM qryOrdersAndCSFIInvoicesPaymentsStatus"
         Query &= " WHERE "
         If PONumber = "-1" Then
-            Query &= " DueDate >= '" & DateFrom.ToString.Replace("'", "''") & "'"
-            Query &= " AND DueDate <= '" & DateTo.ToString.Replace("'", "''") & "'"
+            Query &= " DueDate >= '" & DateFrom.Replace("'", "''") & "'"
+            Query &= " AND DueDate <= '" & DateTo.Replace("'", "''") & "'"
             If Customers <> "-1" Then
                 Query &= " AND CustomerId IN (" & Customers & ")"
             End If
@@ -242,7 +242,7 @@ Public Class DataManagerAccountingReports
         Dim Query As String = "SELECT " & QueryColumns
         Query &= " TotalAmount = SUM(qryInvoiceLinesAndShipment.TotalCost)"
         Query &= " FROM qryInvoiceLinesAndShipment"
-        Query &= " WHERE qryInvoiceLinesAndShipment.DueDate >= '" & DateFrom.ToString.Replace("'", "''") & " 00:00' AND qryInvoiceLinesAndShipment.DueDate <= '" & DateTo.ToString.Replace("'", "''") & " 23:59' "
+        Query &= " WHERE qryInvoiceLinesAndShipment.DueDate >= '" & DateFrom.Replace("'", "''") & " 00:00' AND qryInvoiceLinesAndShipment.DueDate <= '" & DateTo.Replace("'", "''") & " 23:59' "
 
         If Customers <> "-1" Then
             Query &= " AND qryInvoiceLinesAndShipment.CustomerId IN (" & Customers & ") "
@@ -271,9 +271,9 @@ Public Class DataManagerAccountingReports
 
         Select Case FilterDate
             Case "0" 'Filter by Invoice Date
-                WhereDate = "InvoiceDate >= '" & DateFrom.ToString.Replace("'", "''") & " 00:00' AND InvoiceDate <= '" & DateTo.ToString.Replace("'", "''") & " 23:59' "
+                WhereDate = "InvoiceDate >= '" & DateFrom.Replace("'", "''") & " 00:00' AND InvoiceDate <= '" & DateTo.Replace("'", "''") & " 23:59' "
             Case "1" 'Filter by Payment Date
-                WhereDate = "PaymentDate >= '" & DateFrom.ToString.Replace("'", "''") & " 00:00' AND PaymentDate <= '" & DateTo.ToString.Replace("'", "''") & " 23:59' "
+                WhereDate = "PaymentDate >= '" & DateFrom.Replace("'", "''") & " 00:00' AND PaymentDate <= '" & DateTo.Replace("'", "''") & " 23:59' "
             Case "2" 'Filter invoice lines without payments
                 WhereDate = "PaymentDate IS NULL"
         End Select
