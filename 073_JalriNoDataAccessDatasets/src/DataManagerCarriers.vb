@@ -168,7 +168,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         If StateId = "-1" Then
             StateId = "NULL"
         Else
-            StateId = "'" & StateId.ToString.Replace("'", "''") & "'"
+            StateId = "'" & StateId.Replace("'", "''") & "'"
         End If
 
 
@@ -301,7 +301,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         If String.IsNullOrEmpty(IntegrationStrategyId.ToString) Or IntegrationStrategyId.ToString = "-1" Then
             IntegrationStrategyId = "NULL"
         Else
-            IntegrationStrategyId = "'" & IntegrationStrategyId.ToString.Replace("'", "''") & "'"
+            IntegrationStrategyId = "'" & IntegrationStrategyId.Replace("'", "''") & "'"
         End If
 
         Dim Tra As SqlClient.SqlTransaction
@@ -545,7 +545,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         If String.IsNullOrEmpty(IntegrationStrategyId.ToString) Or IntegrationStrategyId.ToString = "-1" Then
             IntegrationStrategyId = "NULL"
         Else
-            IntegrationStrategyId = "'" & IntegrationStrategyId.ToString.Replace("'", "''") & "'"
+            IntegrationStrategyId = "'" & IntegrationStrategyId.Replace("'", "''") & "'"
         End If
 
         Dim Tra As SqlClient.SqlTransaction
@@ -675,7 +675,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
                 For Each Dr In Dt.Rows
                     Customers = Customers & Dr("Name").ToString.Trim & vbCrLf
                 Next
-                Throw New Exception("Error. The carrier is associated to the following clients: " & vbCrLf & Customers.ToString & vbCrLf & "It should be removed from these clients first.")
+                Throw New Exception("Error. The carrier is associated to the following clients: " & vbCrLf & Customers & vbCrLf & "It should be removed from these clients first.")
             End If
 
             SQL = "SELECT COUNT(*) FROM tblCustomersAndShippingDays WHERE CarrierId = " & Id.ToString()
@@ -685,7 +685,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
                 For Each Dr In Dt.Rows
                     Customers = Customers & Dr("Name").ToString.Trim & vbCrLf
                 Next
-                Throw New Exception("Error. This carrier is associated to the following customers: " & vbCrLf & Customers.ToString)
+                Throw New Exception("Error. This carrier is associated to the following customers: " & vbCrLf & Customers)
             End If
 
             ' Codes are deleted before the carrier row, in the same transaction.
@@ -1262,7 +1262,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             If Times2.Length > 0 Then
                 ' Drops the trailing comma, so "'a','b'," becomes "'a','b'".
                 Times2 = Times2.Substring(0, Times2.Length - 1)
-                SQL = "DELETE FROM tblCarrierGroupPickups WHERE Time NOT IN (" & Times2.ToString & ") AND"
+                SQL = "DELETE FROM tblCarrierGroupPickups WHERE Time NOT IN (" & Times2 & ") AND"
             Else
                 ' With no times sent, every pickup of the group is deleted.
                 SQL = "DELETE FROM tblCarrierGroupPickups WHERE "
@@ -1438,7 +1438,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
 
         ' ShortName is trimmed and must not be Nothing. The exception from Rows(0) on an empty
         ' result is what makes the function return Nothing.
-        SQL = "SELECT *  FROM tblCarriers  WHERE ShortName = '" & ShortName.ToString.Trim.Replace("'", "''") & "'"
+        SQL = "SELECT *  FROM tblCarriers  WHERE ShortName = '" & ShortName.Trim.Replace("'", "''") & "'"
         Dim Dr As DataRow
         Try
             Dr = GetDataTable(SQL).Rows(0)
