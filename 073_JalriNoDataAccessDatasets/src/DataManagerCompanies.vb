@@ -1356,7 +1356,7 @@ ByVal LastName As String) As Boolean
         Id = Me.GetNextID("tblMailAlerts", "MailAlertId")
 
         sqlQuery = "INSERT INTO tblMailAlerts (MailAlertId, AlertId, Email, FirstName, LastName) VALUES "
-        sqlQuery = sqlQuery & "(" + Id.ToString() + "," + AlertId.ToString() + "," & "'" + Email.ToString().Replace("'", "''") & "','" + FirstName.ToString().Replace("'", "''") & "','" + LastName.ToString().Replace("'", "''") + "')"
+        sqlQuery = sqlQuery & "(" + Id.ToString() + "," + AlertId.ToString() + "," & "'" + Email.Replace("'", "''") & "','" + FirstName.Replace("'", "''") & "','" + LastName.Replace("'", "''") + "')"
 
         Try
             sqlConTalreVikERP.Open()
@@ -1382,9 +1382,9 @@ ByVal LastName As String) As Boolean
         Dim sqlConTalreVikERP As New SqlConnection(ConnectionString)
 
         sqlQuery = "UPDATE tblMailAlerts SET AlertId = " & AlertId.ToString()
-        sqlQuery += ", Email = '" & Email.ToString().Replace("'", "''") & "'"
-        sqlQuery += ", FirstName = '" & FirstName.ToString().Replace("'", "''") & "'"
-        sqlQuery += ", LastName = '" & LastName.ToString().Replace("'", "''") & "'"
+        sqlQuery += ", Email = '" & Email.Replace("'", "''") & "'"
+        sqlQuery += ", FirstName = '" & FirstName.Replace("'", "''") & "'"
+        sqlQuery += ", LastName = '" & LastName.Replace("'", "''") & "'"
         sqlQuery = sqlQuery & " WHERE MailAlertId = " & Id.ToString()
 
         Try
