@@ -612,7 +612,7 @@ Partial Public Class DataManagerCustomers
 
         strSQL = " SELECT RecipeId FROM tblCustomerRecipeIdentifiers WHERE CustomerGroupId = "
         strSQL &= " (SELECT CustomerGroupId FROM tblCustomers WHERE CustomerId = " & CustomerId.ToString() & ") "
-        strSQL &= " AND CustomerId IS NULL AND Slot = '" & Replace(Solt.ToString().Trim(), "'", "''") + "'"
+        strSQL &= " AND CustomerId IS NULL AND Slot = '" & Replace(Solt.Trim(), "'", "''") + "'"
 
         dt = GetDataTable(strSQL)
 
