@@ -276,7 +276,7 @@ Partial Public Class DataManagerCustomers
             Statement &= ", DefaultSingleBillOfLadingDocument = " & IIf(DefaultSingleBillOfLadingDocument.HasValue, DefaultSingleBillOfLadingDocument.ToString(), "NULL")
             Statement &= ", DefaultMultiBillOfLadingDocument = " & IIf(DefaultMultiBillOfLadingDocument.HasValue, DefaultMultiBillOfLadingDocument.ToString(), "NULL")
             Statement &= ", StoreCategory = " & IIf(StoreCategory.HasValue, StoreCategory.ToString(), "NULL")
-            Statement &= ", State = " & IIf(State <> "", "'" & State.ToString().Trim & "'", "NULL")
+            Statement &= ", State = " & IIf(State <> "", "'" & State.Trim & "'", "NULL")
             Statement &= ", BillState = " & IIf(BillState <> "", "'" & BillState.ToString().Trim & "'", "NULL")
             Statement &= ", ApprovalRequired = " & Math.Abs(CInt(IsApprovalRequired))
             Statement &= ", StandingOrderApprovalRequired = " & Math.Abs(CInt(IsStandingOrderApprovalRequired))
