@@ -1548,7 +1548,7 @@ Public Class DataManagerFlowers
             strSQL += IIf(Active, " qryFlowers.Active = 1", "qryFlowers.Active = 0")
 
             ' LIKE treats % and _ in the search text as wildcards. Only apostrophes are doubled.
-            strSQL = strSQL & " AND Variety LIKE '%" & FlowerSearchText.ToString.Replace("'", "''") & "%'"
+            strSQL = strSQL & " AND Variety LIKE '%" & FlowerSearchText.Replace("'", "''") & "%'"
             strSQL = strSQL & " AND  TypeId = " & TypeId.ToString
 
         Else
@@ -1558,7 +1558,7 @@ Public Class DataManagerFlowers
             strSQL = strSQL & " LEFT JOIN  tblFlowersCodes ON qryFlowers.FlowerId = tblFlowersCodes.FlowerId"
             strSQL = strSQL & " WHERE  tblFlowersCodes.CodeTypeId=1  AND "
             strSQL += IIf(Active, " qryFlowers.Active = 1", "qryFlowers.Active = 0")
-            strSQL = strSQL & " AND Variety LIKE '%" & FlowerSearchText.ToString.Replace("'", "''") & "%'"
+            strSQL = strSQL & " AND Variety LIKE '%" & FlowerSearchText.Replace("'", "''") & "%'"
         End If
 
 
