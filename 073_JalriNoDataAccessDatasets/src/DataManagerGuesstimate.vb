@@ -567,7 +567,7 @@ Public Class DataManagerGuesstimate
                     Sql = Sql + "'0',"
                     Sql = Sql + "'" & Row("Boxes") & "',"
                     Sql = Sql + "'" + ProductCodes(Row("ProductTypeId")) + "-" + Format(Row("RecipeId"), "#00000") + "',"
-                    Sql = Sql + "'" + strModifiedDate.ToString + "'"
+                    Sql = Sql + "'" + strModifiedDate + "'"
                     Sql = Sql + ")"
                     SqlCommand.CommandText = Sql
 
@@ -592,7 +592,7 @@ Public Class DataManagerGuesstimate
                     Else
                         Sql = Sql + "NULL,"
                     End If
-                    Sql = Sql + "'" + strModifiedDate.ToString + "'"
+                    Sql = Sql + "'" + strModifiedDate + "'"
                     Sql = Sql + ")"
                     SqlCommand.CommandText = Sql
 
