@@ -212,19 +212,19 @@ Partial Public Class DataManagerHumanResources
             commandFinal = commandFinal.Replace("<BOXID1>", EmployeeRow("EmployeeId").ToString())
             ' "#00000" pads to five digits, so 42 prints as 00042. Ids above 99999 print in full
             ' and are longer.
-            commandFinal = commandFinal.Replace("<BOXCODETEXT1>", Format(EmployeeRow("EmployeeId"), "#00000")).ToString()
+            commandFinal = commandFinal.Replace("<BOXCODETEXT1>", Format(EmployeeRow("EmployeeId"), "#00000"))
 
             commandFinal = commandFinal.Replace("<CompanyEmployeeCode2>", Trim(CompanyRow("Code").ToString()) + Trim(EmployeeRow("EmployeeCode").ToString()))
             commandFinal = commandFinal.Replace("<BOXID2>", EmployeeRow("EmployeeId").ToString())
-            commandFinal = commandFinal.Replace("<BOXCODETEXT2>", Format(EmployeeRow("EmployeeId"), "#00000")).ToString()
+            commandFinal = commandFinal.Replace("<BOXCODETEXT2>", Format(EmployeeRow("EmployeeId"), "#00000"))
 
             commandFinal = commandFinal.Replace("<CompanyEmployeeCode3>", Trim(CompanyRow("Code").ToString()) + Trim(EmployeeRow("EmployeeCode").ToString()))
             commandFinal = commandFinal.Replace("<BOXID3>", EmployeeRow("EmployeeId").ToString())
-            commandFinal = commandFinal.Replace("<BOXCODETEXT3>", Format(EmployeeRow("EmployeeId"), "#00000")).ToString()
+            commandFinal = commandFinal.Replace("<BOXCODETEXT3>", Format(EmployeeRow("EmployeeId"), "#00000"))
 
             ' The output is the filled template repeated once per pass, so the printer receives
             ' all passes as one script.
-            command = command + commandFinal.ToString()
+            command = command + commandFinal
         Next
 
         PrintPackingLabelsString = command
@@ -277,23 +277,23 @@ Partial Public Class DataManagerHumanResources
                 'Reemplazamos los CompanyCode 
                 templatestrScript = templatestrScript.Replace("<CompanyCode1>", Trim(CompanyRow("Code").ToString()))
                 'Reemplazamos los TextComando 37 y 38
-                templatestrScript = templatestrScript.Replace("<TextCommand1>", commandName.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandBAR1>", CommandText.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandName1>", EmployeeName.ToString())
+                templatestrScript = templatestrScript.Replace("<TextCommand1>", commandName)
+                templatestrScript = templatestrScript.Replace("<TextCommandBAR1>", CommandText)
+                templatestrScript = templatestrScript.Replace("<TextCommandName1>", EmployeeName)
                 'Reemplazamos los CompanyCode 
                 templatestrScript = templatestrScript.Replace("<CompanyCode2>", Trim(CompanyRow("Code").ToString()))
                 'Reemplazamos los TextComando 37 y 38
-                templatestrScript = templatestrScript.Replace("<TextCommand2>", commandName.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandBAR2>", CommandText.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandName2>", EmployeeName.ToString())
+                templatestrScript = templatestrScript.Replace("<TextCommand2>", commandName)
+                templatestrScript = templatestrScript.Replace("<TextCommandBAR2>", CommandText)
+                templatestrScript = templatestrScript.Replace("<TextCommandName2>", EmployeeName)
                 'Reemplazamos los CompanyCode 
                 templatestrScript = templatestrScript.Replace("<CompanyCode3>", Trim(CompanyRow("Code").ToString()))
                 'Reemplazamos los TextComando 37 y 38
-                templatestrScript = templatestrScript.Replace("<TextCommand3>", commandName.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandBAR3>", CommandText.ToString())
-                templatestrScript = templatestrScript.Replace("<TextCommandName3>", EmployeeName.ToString())
+                templatestrScript = templatestrScript.Replace("<TextCommand3>", commandName)
+                templatestrScript = templatestrScript.Replace("<TextCommandBAR3>", CommandText)
+                templatestrScript = templatestrScript.Replace("<TextCommandName3>", EmployeeName)
                 ' Each pass fills all three slots with the same command, name and company code.
-                ArrayLabels = ArrayLabels + templatestrScript.ToString()
+                ArrayLabels = ArrayLabels + templatestrScript
             Next
         End If
         PrintCommandLabelsString = ArrayLabels
@@ -309,15 +309,15 @@ Partial Public Class DataManagerHumanResources
 
         For i = 1 To CantidadLabels
             commandFinal = PrinterScript
-            commandFinal = commandFinal.Replace("<TextCommand1>", commandName.ToString())
-            commandFinal = commandFinal.Replace("<TextCommandBAR1>", CommandText.ToString())
-            commandFinal = commandFinal.Replace("<TextCommandName1>", EmployeeName.ToString())
+            commandFinal = commandFinal.Replace("<TextCommand1>", commandName)
+            commandFinal = commandFinal.Replace("<TextCommandBAR1>", CommandText)
+            commandFinal = commandFinal.Replace("<TextCommandName1>", EmployeeName)
 
-            commandFinal = commandFinal.Replace("<TextCommand2>", commandName.ToString())
-            commandFinal = commandFinal.Replace("<TextCommandBAR2>", CommandText.ToString())
-            commandFinal = commandFinal.Replace("<TextCommandName2>", EmployeeName.ToString())
+            commandFinal = commandFinal.Replace("<TextCommand2>", commandName)
+            commandFinal = commandFinal.Replace("<TextCommandBAR2>", CommandText)
+            commandFinal = commandFinal.Replace("<TextCommandName2>", EmployeeName)
 
-            command = command + commandFinal.ToString()
+            command = command + commandFinal
         Next
         ScriptTemplate = command
     End Function
@@ -373,7 +373,7 @@ Partial Public Class DataManagerHumanResources
                 ' is still present.
                 script = script.Replace(script.Substring(script.LastIndexOf("^FO580"), script.LastIndexOf("^XZ") - script.LastIndexOf("^FO580")), " ")
             End If
-            resultLabels = resultLabels + script.ToString()
+            resultLabels = resultLabels + script
         End If
         PrintCommandLabelsString = resultLabels
     End Function
