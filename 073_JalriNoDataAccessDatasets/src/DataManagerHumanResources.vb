@@ -68,15 +68,15 @@ Partial Public Class DataManagerHumanResources
 
         If SearchText <> "" Then
             If SearchBy = 0 Then ' Employee
-                strSQL += " AND ( FirstName LIKE '%" & SearchText.ToString.Trim.Replace("'", "''") & "%'"
-                strSQL += " OR LastName LIKE '%" & SearchText.ToString.Trim.Replace("'", "''") & "%' )"
+                strSQL += " AND ( FirstName LIKE '%" & SearchText.Trim.Replace("'", "''") & "%'"
+                strSQL += " OR LastName LIKE '%" & SearchText.Trim.Replace("'", "''") & "%' )"
             Else
-                strSQL += " AND EmployeeCode LIKE '%" & SearchText.ToString.Trim.Replace("'", "''") & "%'"
+                strSQL += " AND EmployeeCode LIKE '%" & SearchText.Trim.Replace("'", "''") & "%'"
             End If
 
         End If
         If Department <> "-1" Then
-            strSQL += " AND Department ='" & Department.ToString.Trim.Replace("'", "''") & "'"
+            strSQL += " AND Department ='" & Department.Trim.Replace("'", "''") & "'"
         End If
         strSQL += " AND WorkEndDate IS NULL"
 
@@ -379,7 +379,7 @@ Partial Public Class DataManagerHumanResources
         Dim strSQL As String
         Dim dt As DataTable
 
-        strSQL = "SELECT EmployeeId FROM qryEmployees WHERE EmployeeCode = '" & EmployeeCode.ToString.Replace("'", "''") & "'"
+        strSQL = "SELECT EmployeeId FROM qryEmployees WHERE EmployeeCode = '" & EmployeeCode.Replace("'", "''") & "'"
 
         dt = GetDataTable(strSQL)
 
@@ -392,7 +392,7 @@ Partial Public Class DataManagerHumanResources
         Dim strSQL As String
         Dim dt As DataTable
 
-        strSQL = "SELECT EmployeeId FROM tblEmployees WHERE EmployeeKey = '" & EmployeeKey.ToString.Replace("'", "''") & "'"
+        strSQL = "SELECT EmployeeId FROM tblEmployees WHERE EmployeeKey = '" & EmployeeKey.Replace("'", "''") & "'"
 
         dt = GetDataTable(strSQL)
 
@@ -569,7 +569,7 @@ Partial Public Class DataManagerHumanResources
 
             If ValidateCompanyEmployee() Then
                 EmployeeCode = "'" & "T" & EmployeeId & "'"
-                strSQL += EmployeeCode.ToString & ","
+                strSQL += EmployeeCode & ","
             Else
                 strSQL += EmployeeCode & ","
             End If
