@@ -472,10 +472,10 @@ Partial Public Class DataManagerProducts
         For Each filter In elements
             If filter.Trim = "" Then Continue For
             If Not flagfilter Then
-                sql &= " WHERE RecipeId = " & filter.ToString
+                sql &= " WHERE RecipeId = " & filter
                 flagfilter = True
             Else
-                sql &= " OR RecipeId = " & filter.ToString
+                sql &= " OR RecipeId = " & filter
             End If
         Next
         If Not flagfilter Then sql &= " WHERE 1 = 0"
@@ -568,11 +568,11 @@ Partial Public Class DataManagerProducts
                 For Each filter In elements
                     If filter <> "" Then
                         If Not flagseason Then
-                            sql &= " WHERE (SeasonId = " & filter.ToString
+                            sql &= " WHERE (SeasonId = " & filter
                             flagfilter = True
                             flagseason = True
                         Else
-                            sql &= " OR SeasonId = " & filter.ToString
+                            sql &= " OR SeasonId = " & filter
                         End If
                     End If
                 Next
@@ -580,10 +580,10 @@ Partial Public Class DataManagerProducts
                 For Each filter In elements
                     If filter <> "" AndAlso CDbl(filter) <> -1 Then
                         If Not flagseason Then
-                            sql &= " AND (SeasonId = " & filter.ToString
+                            sql &= " AND (SeasonId = " & filter
                             flagseason = True
                         Else
-                            sql &= " OR  SeasonId = " & filter.ToString
+                            sql &= " OR  SeasonId = " & filter
                         End If
                     End If
                 Next
