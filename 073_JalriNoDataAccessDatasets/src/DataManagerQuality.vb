@@ -1093,7 +1093,7 @@ Public Class DataManagerQuality
         Dim Result As Boolean = False
         Dim ValuedField As String = "DateValued"
 
-        sql = "SELECT " + ValuedField.ToString + " FROM tblFlowerQualityCredits "
+        sql = "SELECT " + ValuedField + " FROM tblFlowerQualityCredits "
         sql = sql + " WHERE POLineId = " + POLineId.ToString
         sql = sql + " AND POtype =" + CInt(POType).ToString
 
