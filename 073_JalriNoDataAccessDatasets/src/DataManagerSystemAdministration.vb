@@ -455,7 +455,7 @@ Public Class DataManagerSystemAdministration
                         ' stored as "Upc" matches the field "UPC".
                         Dim currentHargoods = productHasTypeUPC _
                                                         .AsEnumerable _
-                                                        .Where(Function(x) x.Field(Of String)("Name").Trim.ToUpper = FieldName.ToString.Trim.ToUpper).ToList
+                                                        .Where(Function(x) x.Field(Of String)("Name").Trim.ToUpper = FieldName.Trim.ToUpper).ToList
 
 
                         Dim nameLabes As List(Of String) = currentHargoods _
@@ -1048,7 +1048,7 @@ Public Class DataManagerSystemAdministration
 
         Try
             strQuery = "UPDATE tblOrderLines Set "
-            strQuery = strQuery & " UPC = " & DataManagerCommon.FormatSQLString(UPCLine.ToString)
+            strQuery = strQuery & " UPC = " & DataManagerCommon.FormatSQLString(UPCLine)
             If Not AllowUPCEdition Then
                 strQuery = strQuery & ", UPCBox = " & DataManagerCommon.FormatSQLString(UPCBox.ToString)
             End If
@@ -1078,7 +1078,7 @@ Public Class DataManagerSystemAdministration
         PullDateLine = PullDateLine.Replace("?", "¦")
         Try
             strQuery = "UPDATE tblOrderLines Set "
-            strQuery = strQuery & " PullDate = " & DataManagerCommon.FormatSQLString(PullDateLine.ToString) & ","
+            strQuery = strQuery & " PullDate = " & DataManagerCommon.FormatSQLString(PullDateLine) & ","
             strQuery = strQuery & " PullDateBox = " & DataManagerCommon.FormatSQLString(PullDateBox.ToString)
             strQuery = strQuery & " WHERE LineId = " & lineId.ToString
             cmdDatabase.CommandText = strQuery
@@ -1106,7 +1106,7 @@ Public Class DataManagerSystemAdministration
         RetailPriceLine = RetailPriceLine.Replace("?", "¦")
         Try
             strQuery = "UPDATE tblOrderLines Set "
-            strQuery = strQuery & " RetailPrice = " & DataManagerCommon.FormatSQLString(RetailPriceLine.ToString) & ","
+            strQuery = strQuery & " RetailPrice = " & DataManagerCommon.FormatSQLString(RetailPriceLine) & ","
             strQuery = strQuery & " RetailPriceBox = " & DataManagerCommon.FormatSQLString(RetailPriceBox.ToString)
             strQuery = strQuery & " WHERE LineId = " & lineId.ToString
             cmdDatabase.CommandText = strQuery
@@ -2165,7 +2165,7 @@ Public Class DataManagerSystemAdministration
         Dim productHasTypeUPC = HasHargoodTypeUpcLabel(ProductId)
         Dim currentHargoods = productHasTypeUPC _
                                                         .AsEnumerable _
-                                                        .Where(Function(x) x.Field(Of String)("Name").Trim.ToUpper = FieldName.ToString.Trim.ToUpper).ToList
+                                                        .Where(Function(x) x.Field(Of String)("Name").Trim.ToUpper = FieldName.Trim.ToUpper).ToList
 
 
         Dim nameLabes As List(Of String) = currentHargoods _
