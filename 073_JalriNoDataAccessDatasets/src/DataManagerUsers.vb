@@ -480,10 +480,10 @@ Public Class DataManagerUsers
             If email = String.Empty Then
                 strQuery &= ", NULL"
             Else
-                strQuery &= ",'" & email.ToString.Replace("'", "''") & "'"
+                strQuery &= ",'" & email.Replace("'", "''") & "'"
             End If
             If cultura <> String.Empty Then
-                strQuery &= ",'" & cultura.ToString.Replace("'", "''") & "')"
+                strQuery &= ",'" & cultura.Replace("'", "''") & "')"
             Else
                 strQuery &= ", NULL )"
             End If
@@ -524,7 +524,7 @@ Public Class DataManagerUsers
             Else
                 strQuery &= ",'" & Comments.Replace("'", "`") & "'"
             End If
-            strQuery &= ",'" & Code.ToString.Replace("'", "''") & "')"
+            strQuery &= ",'" & Code.Replace("'", "''") & "')"
             contextCommand.CommandText = strQuery
             Try
                 contextCommand.ExecuteNonQuery()
