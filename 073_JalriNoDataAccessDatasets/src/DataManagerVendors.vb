@@ -603,7 +603,7 @@ Public Class DataManagerVendors
             If dtVendorRecipeIdentifiers.Rows.Count > 0 Then
                 str = Left(str, str.Length - 1)
                 sqlCom = "DELETE tblVendorRecipeIdentifiers" + " WHERE VendorId = " & VendorId.ToString()
-                sqlCom = sqlCom + " AND  CustomerRecipeIdentifierId NOT IN (" + str.ToString + ")"
+                sqlCom = sqlCom + " AND  CustomerRecipeIdentifierId NOT IN (" + str + ")"
                 Command.CommandText = sqlCom
                 Command.ExecuteNonQuery()
             End If
