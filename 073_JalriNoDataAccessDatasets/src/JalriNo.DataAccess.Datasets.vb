@@ -420,7 +420,7 @@ Partial Public Class DataManagerProducts
         Dim dt As New DataTable
         Dim dt2 As New DataTable
 
-        BoxCode = BoxCode.ToString().Trim()
+        BoxCode = BoxCode.Trim()
 
         ' BoxCode is trimmed first, so surrounding spaces do not affect the match; a Nothing
         ' BoxCode throws.
