@@ -360,8 +360,7 @@ Partial Public Class DataManagerAccounting
     Public Function GetFlowerVendorReturns(ByVal VendorId As Integer, ByVal Year As Integer, ByVal Month As Integer, ByVal TypeId As Integer) As DataTable
         Dim sQuery As String = "SELECT * "
         sQuery += " FROM tblFlowerVendorReturns WHERE Year = " & Year.ToString & " AND Month = " & Month.ToString & " AND FlowerTypeId = " & TypeId.ToString & " AND VendorId = " & VendorId.ToString
-        Dim dt As DataTable = GetDataTable(sQuery)
-        Return dt
+        Return GetDataTable(sQuery)
     End Function
 
     ''' <summary>
@@ -406,9 +405,8 @@ Partial Public Class DataManagerAccounting
         ' GetPurchasesToDistributeByVendor relies on.
         sQuery += " ORDER BY FlowerTypeId ASC, FlowerGradeId DESC, FlowerColorId DESC, FlowerVarietyId DESC "
 
-        Dim dt As DataTable = GetDataTable(sQuery)
+        Return GetDataTable(sQuery)
 
-        Return dt
 
 
     End Function
