@@ -47,8 +47,7 @@ Partial Public Class DataManagerAccounting
         SQLString = SQLString & " WHERE (dbo.tblFlowerOrders.VendorId = " & VendorId.ToString & ") AND (dbo.tblFlowerOrders.DateReceived < '" & InitialDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
         SQLString = SQLString & " AND (dbo.tblFlowerOrderLines.StemsPendingForReturning > 0) AND (tblFlowerOrderLines.BoxesReceived * tblFlowerOrderLines.Stems * tblFlowerOrderLines.Pack > 0) AND (tblFlowerOrderLinesReturns.Stems > 0)"
         SQLString = SQLString & " ORDER BY dbo.tblFlowerOrderLines.TypeId, Year, Month, POLineId ASC"
-        Dim ResultTable As DataTable = GetDataTable(SQLString, 900)
-        Return ResultTable
+        Return GetDataTable(SQLString, 900)
     End Function
 
     Public Function GetFlowerReturnsDetail(ByVal VendorId As Integer, ByVal Month As Integer, ByVal Year As Integer, ByVal InitialDate As Date, ByVal FlowerTypeId As Integer, ByVal FlowerGradeId As Nullable(Of Integer), ByVal FlowerColorId As Nullable(Of Integer), ByVal FlowerVarietyId As Nullable(Of Integer)) As DataTable
@@ -105,8 +104,7 @@ Partial Public Class DataManagerAccounting
         ' SQL Server sorts NULL as the lowest value. Within each type, the DESC keys therefore
         ' place lines without a grade, color or variety after lines that have one.
         SQLString = SQLString & " ORDER BY dbo.tblFlowerOrderLines.TypeId ASC, tblFlowerOrderLines.GradeId DESC, tblFlowerOrderLines.ColorId DESC, tblFlowerOrderLines.VarietyId DESC,Year, Month, POLineId ASC"
-        Dim ResultTable As DataTable = GetDataTable(SQLString, 900)
-        Return ResultTable
+        Return GetDataTable(SQLString, 900)
     End Function
 
     Public Function GetExistingAccountingMonthEndClosing() As DataTable
@@ -118,8 +116,7 @@ Partial Public Class DataManagerAccounting
         SQLString &= " FROM tblAccountingMonthEndClosing "
         SQLString &= " ORDER BY Year DESC, Month DESC"
 
-        Dim ResultTable As DataTable = GetDataTable(SQLString)
-        Return ResultTable
+        Return GetDataTable(SQLString)
 
     End Function
 
@@ -222,9 +219,8 @@ Partial Public Class DataManagerAccounting
         SQLString &= " GROUP BY tblAccountingOrderLinesCustomerFlowersInventory.FlowerTypeId, tblAccountingOrderLinesCustomerFlowersInventory.FlowerGradeId, "
         SQLString &= " tblAccountingOrderLinesCustomerFlowersInventory.FlowerColorId, tblAccountingOrderLinesCustomerFlowersInventory.FlowerVarietyId "
 
-        Dim ResultTable As DataTable = Me.GetDataTable(SQLString)
+        Return Me.GetDataTable(SQLString)
 
-        Return ResultTable
     End Function
 
     ''' <summary>
@@ -314,9 +310,8 @@ Partial Public Class DataManagerAccounting
         SQLString &= " AND YEAR(ClaimDate) = " & ClaimDate.Year.ToString & " AND MONTH(ClaimDate) = " & ClaimDate.Month.ToString & " AND DAY(ClaimDate) = " & ClaimDate.Day.ToString
         SQLString &= " GROUP BY tblCreditAndDebitAdjustments.CustomerId, YEAR(ClaimDate) , MONTH(ClaimDate) , DAY(ClaimDate), ClaimNumber "
 
-        Dim ResultTable As DataTable = GetDataTable(SQLString)
+        Return GetDataTable(SQLString)
 
-        Return ResultTable
 
     End Function
 
@@ -329,9 +324,8 @@ Partial Public Class DataManagerAccounting
         ' Comparing year, month and day separately matches the whole day and ignores the time part
         ' of ClaimDate.
         SQLString &= " AND YEAR(ClaimDate) =" & ClaimDate.Year.ToString & " AND MONTH(ClaimDate) = " & ClaimDate.Month.ToString & " AND  DAY(ClaimDate)=" & ClaimDate.Day.ToString
-        Dim ResultTable As DataTable = GetDataTable(SQLString)
 
-        Return ResultTable
+        Return GetDataTable(SQLString)
 
     End Function
 
@@ -344,9 +338,8 @@ Partial Public Class DataManagerAccounting
         ' As above, the time part of DueDate plays no role in the match.
         SQLString &= " YEAR(DueDate) =" & DueDate.Year.ToString & " AND MONTH(DueDate) = " & DueDate.Month.ToString & " AND  DAY(DueDate)=" & DueDate.Day.ToString & " AND "
         SQLString &= " CustomerId = " & FormatSQLString(Customerid)
-        Dim ResultTable As DataTable = GetDataTable(SQLString)
 
-        Return ResultTable
+        Return GetDataTable(SQLString)
 
     End Function
     Public Function GetInvoiceLines(ByVal Search As String) As DataTable
@@ -366,8 +359,7 @@ Partial Public Class DataManagerAccounting
         SQLString &= "     VendorCode LIKE '%" & Search & "%' "
         SQLString &= " ) "
 
-        Dim ResultTable As DataTable = GetDataTable(SQLString)
-        Return ResultTable
+        Return GetDataTable(SQLString)
     End Function
 
     Public Function GetInvoicesFreightsFromExcel(ByVal dtFile As DataTable, ByVal Username As String, ByVal CarrierIds As String, ByVal DateFrom As String, ByVal DateTo As String, ByRef Message As String) As Integer
