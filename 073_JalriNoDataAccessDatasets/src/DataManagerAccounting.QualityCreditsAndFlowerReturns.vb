@@ -337,8 +337,7 @@ Partial Public Class DataManagerAccounting
         sql += " FROM tblFlowerReturns WHERE AccountingMonthEndClosingId = " & AccountingMonthEndClosingId.ToString
         sql += " GROUP BY FlowerTypeId, FlowerColorId, FlowerVarietyId, FlowerGradeId, StemPrice, StemCost"
         sql += " ORDER BY FlowerTypeId ASC, FlowerColorId DESC, FlowerVarietyId DESC, FlowerGradeId DESC "
-        Dim Result As DataTable = Me.GetDataTable(sql)
-        Return Result
+        Return Me.GetDataTable(sql)
     End Function
 
     ''' <summary>
@@ -364,8 +363,7 @@ Partial Public Class DataManagerAccounting
         sql += " tblFlowers.Variety "
         sql += " ORDER BY tblFlowerReturns.FlowerTypeId, tblFlowerReturns.FlowerColorId DESC, tblFlowerReturns.FlowerVarietyId DESC, tblFlowerReturns.FlowerGradeId DESC"
 
-        Dim Result As DataTable = Me.GetDataTable(sql)
-        Return Result
+        Return Me.GetDataTable(sql)
     End Function
     ''' <summary>
     ''' Same aggregation and order as the single-argument overload, limited to one flower type.
@@ -378,8 +376,7 @@ Partial Public Class DataManagerAccounting
         sql += " FlowerTypeId = " & FlowerTypeId.ToString
         sql += " GROUP BY FlowerTypeId, FlowerColorId, FlowerVarietyId, FlowerGradeId, StemPrice, StemCost"
         sql += " ORDER BY FlowerTypeId ASC, FlowerColorId DESC, FlowerVarietyId DESC, FlowerGradeId DESC "
-        Dim Result As DataTable = Me.GetDataTable(sql)
-        Return Result
+        Return Me.GetDataTable(sql)
     End Function
     ''' <summary>
     ''' Selects by Year and Month, not by closing id. FlowerTypeIds is a comma-separated list such
@@ -403,8 +400,7 @@ Partial Public Class DataManagerAccounting
         sql += " tblFlowerVendorReturns.VendorId = " & VendorId.ToString
         sql += " ORDER BY tblFlowerVendorReturns.FlowerTypeId ASC, tblFlowerVendorReturns.FlowerGradeId DESC, tblFlowerVendorReturns.FlowerColorId DESC, "
         sql += " tblFlowerVendorReturns.FlowerVarietyId DESC "
-        Dim Result As DataTable = Me.GetDataTable(sql)
-        Return Result
+        Return Me.GetDataTable(sql)
 
     End Function
     ''' <summary>
