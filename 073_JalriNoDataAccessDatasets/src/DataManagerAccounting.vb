@@ -26,16 +26,14 @@ Partial Public Class DataManagerAccounting
         Query &= " FROM qryProfitAndLossStatement WHERE Duedate >= '" & DateFrom & " 00:00' AND DueDate<='" & DateTo & " 23:59' "
         Query &= " GROUP BY ProductionPlantId, ProductionPlant, CustomerGroupId, CustomerGroup "
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetUsedProductionPlants() As DataTable
         Dim Query As String = ""
 
         Query = "SELECT ProductionPlantId, NickName AS ProductionPlant FROM qryProductionPlants "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetOrderAndZALRINOInvoicesPaymentsByPONumber(ByVal PONumber As String, ByVal DateFrom As String, ByVal DateTo As String, ByVal Customers As String) As DataTable
@@ -59,8 +57,7 @@ Partial Public Class DataManagerAccounting
         End If
         Query &= " GROUP BY InvoiceId,AccountNumber,Invoice,PONumber,DueDate,TotalAmount,TotalPaid,Balance,InvDate,FullBoxes,StoreOrderId"
         Query &= " ORDER BY AccountNumber,Invoice"
-        Dim DT As DataTable = GetDataTable(Query, 15 * 60)
-        Return DT
+        Return GetDataTable(Query, 15 * 60)
     End Function
 
     Public Function GetOrderAndZALRINOInvoicesPaymentsByInvoice(ByVal InvoiceIds As String, DateFrom As Date, DateTo As Date, ByVal Customers As String) As DataTable
@@ -88,8 +85,7 @@ Partial Public Class DataManagerAccounting
         End If
         Query &= " GROUP BY AccountNumber,Invoice,PONumber,DueDate,CustomerAccount,ZALRINOInvoiceId,InvDate,CustomerId,StoreOrderId "
         Query &= " ORDER BY CustomerAccount,ZALRINOInvoiceId"
-        Dim DT As DataTable = GetDataTable(Query, 15 * 60)
-        Return DT
+        Return GetDataTable(Query, 15 * 60)
     End Function
 
 
@@ -109,8 +105,7 @@ Partial Public Class DataManagerAccounting
             Query &= " PONumber = '" & PONumber.Replace("'", "''") & "'"
         End If
         Query &= " ORDER BY AccountNumber"
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetZALRINOCustomerAccounts(ByVal CustomerAccounts As String) As DataTable
@@ -121,8 +116,7 @@ Partial Public Class DataManagerAccounting
             Query &= " WHERE CustomerAccount IN (" & CustomerAccounts & ") "
         End If
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetZALRINOInvoicesByCustomerAccount(ByVal CustomerAccount As String, DateFrom As Date, DateTo As Date) As DataTable
@@ -134,8 +128,7 @@ Partial Public Class DataManagerAccounting
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
                  " ORDER BY CustomerAccount, InvoiceId, InvDate ASC"
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetZALRINOInvoices(ByVal CustomerAccounts As String, ByVal InvoiceId As Integer, DateFrom As Date, DateTo As Date) As DataTable
@@ -148,8 +141,7 @@ Partial Public Class DataManagerAccounting
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
                  " ORDER BY CustomerAccount, InvoiceId, InvDate ASC"
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetStoreOrdersByZALRINOInvoice(ByVal ZALRINOInvoiceId As Integer) As DataTable
@@ -160,8 +152,7 @@ Partial Public Class DataManagerAccounting
                               " GROUP BY PONumber, Invoice, DueDate " &
                               " ORDER BY PONumber, Invoice ASC"
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetZALRINOAndWebFlowerReport(ByVal ZALRINOInvoiceId As Integer) As DataTable
@@ -171,8 +162,7 @@ Partial Public Class DataManagerAccounting
         Query &= " GROUP BY CustomerAccount, InvoiceId, InvDate " &
                  " ORDER BY CustomerAccount, InvoiceId, InvDate ASC"
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
 
@@ -184,22 +174,19 @@ Partial Public Class DataManagerAccounting
         If CustomerIds <> "-1" Then Query = Query & " AND CustomerId IN (" & CustomerIds & ") "
         If Status <> EDIPaymentStatus.All Then Query = Query & " AND Status = " & CInt(Status)
         Query = Query & " ORDER BY " & SortBy & " " & SortMode
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetEDIPaymentsTransactions(ByVal ReferenceNumber As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim Query As String = "SELECT * FROM qryEDIPaymentsTransactions "
         Query = Query & " WHERE TransactionRefNumber LIKE '" & Replace(ReferenceNumber, "'", "''") & "' "
         Query = Query & " ORDER BY " & SortBy & " " & SortMode
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetEDIPaymentsTransactions(ByVal EDIPaymentId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim Query As String = "SELECT * FROM qryEDIPaymentsTransactions "
         Query = Query & " WHERE EDIPaymentId = " & EDIPaymentId.ToString
         Query = Query & " ORDER BY EDIPaymentId, " & SortBy & " " & SortMode
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetEDIPayments(ByVal Status As EDIPaymentStatus, ByVal CustomerGroups As String, ByVal CustomerIds As String, ByVal TransactionDateFrom As String, ByVal TransactionDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim Query As String = ""
@@ -218,8 +205,7 @@ Partial Public Class DataManagerAccounting
         If CustomerGroups <> "-1" Then Query = Query & " AND (SELECT COUNT(*) FROM qryEDIPaymentsTransactions WHERE qryEDIPaymentsTransactions.EDIPaymentId = tblEDIPayments.EDIPaymentId AND qryEDIPaymentsTransactions.CustomerGroupId IN (" & CustomerGroups & ")) > 0 "
         If CustomerIds <> "-1" Then Query = Query & " AND (SELECT COUNT(*) FROM qryEDIPaymentsTransactions WHERE qryEDIPaymentsTransactions.EDIPaymentId = tblEDIPayments.EDIPaymentId AND qryEDIPaymentsTransactions.CustomerId IN (" & CustomerIds & ")) > 0 "
         Query = Query & " ORDER BY " & SortBy & " " & SortMode
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetEDIPayments(ByVal ReferenceNumber As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim Query As String = " SELECT tblEDIPayments.*, TotalTransactionsAmount = (SELECT SUM(AmountPaid) FROM qryEDIPaymentsTransactions WHERE qryEDIPaymentsTransactions.EDIPaymentId = tblEDIPayments.EDIPaymentId), " & _
@@ -228,8 +214,7 @@ Partial Public Class DataManagerAccounting
         Query = Query & "FROM tblEDIPayments "
         Query = Query & " WHERE TransactionRefNumber LIKE '" & Replace(ReferenceNumber, "'", "''") & "' "
         Query = Query & " ORDER BY " & SortBy & " " & SortMode
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function ApplyEDIPayment(ByVal TransactionId As Integer, ByVal Invoice As Integer, CustomerId As Integer, ByVal RefNumber As String, ByVal PaymentAmount As Double, ByVal Balance As Double, ByVal Comments As String) As Boolean
         Return ApplyEDIPayment(TransactionId, Invoice, CustomerId, RefNumber, PaymentAmount, Balance, Comments, Nothing)
@@ -414,8 +399,7 @@ Partial Public Class DataManagerAccounting
         Query = " SELECT SUM(tblWorkOrders.Boxes) AS TotalBoxes, SUM(tblWorkOrders.Boxes * tblOrderLines.Pack * tblOrderLines.Price) AS TotalAmount "
         Query &= " FROM tblOrderLines INNER JOIN  tblWorkOrders ON tblOrderLines.LineId = tblWorkOrders.LineId "
         Query &= " WHERE tblWorkOrders.DateAssigned BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetPWOProductionAndSalesTotals(ByVal DateFrom As String, ByVal DateTo As String) As DataTable
@@ -427,8 +411,7 @@ Partial Public Class DataManagerAccounting
         Query &= " tblProductionWorkOrders.ProductionWorkOrderId = tblProductionWorkOrderLines.ProductionWorkOrderId INNER JOIN"
         Query &= " tblOrderLines ON tblProductionWorkOrderLines.OrderLineId = tblOrderLines.LineId"
         Query &= " WHERE tblProductionWorkOrders.DateAssigned BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetPWOProductionAndSalesTotalsProducts(ByVal DateFrom As String, ByVal DateTo As String) As DataTable
         Dim Query As String
@@ -440,8 +423,7 @@ Partial Public Class DataManagerAccounting
         Query &= " tblOrderLines ON tblProductionWorkOrderLines.OrderLineId = tblOrderLines.LineId INNER JOIN"
         Query &= " tblOrders ON tblOrderLines.OrderId = tblOrders.OrderId"
         Query &= " WHERE tblOrders.DueDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
     Public Function GetCustomerGroupProductionAndSalesTotals(ByVal CustomerGroupId As Integer, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
         Dim Query As String
@@ -453,8 +435,7 @@ Partial Public Class DataManagerAccounting
         Query &= " qryGroupsAndCustomers ON tblOrders.CustomerId = qryGroupsAndCustomers.CustomerId "
         Query += " WHERE qryGroupsAndCustomers.GroupId " + IIf(CustomerGroupId = -2, "IS NULL", " = " & CustomerGroupId.ToString)
         Query &= " AND tblWorkOrders.DateAssigned BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetPWOCustomerGroupProductionAndSalesTotals(ByVal CustomerGroupId As Integer, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
@@ -477,7 +458,6 @@ Partial Public Class DataManagerAccounting
         End If
 
         Query &= " AND tblProductionWorkOrders.DateAssigned BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 End Class
