@@ -43,9 +43,8 @@ Public Class DataManagerAccountingReports
 
         Query &= " ORDER BY " & Sortby & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(Query)
+        Return GetDataTable(Query)
 
-        Return dt
 
     End Function
 
@@ -221,9 +220,8 @@ Public Class DataManagerAccountingReports
 
         Query &= " ORDER BY BusinessType DESC, VendorId ASC, Invoice ASC "
 
-        Dim arPayableLines As DataTable = GetDataTable(Query)
+        Return GetDataTable(Query)
 
-        Return arPayableLines
 
     End Function
 
@@ -256,9 +254,8 @@ Public Class DataManagerAccountingReports
             Query &= " ORDER BY " & SortBy & " " & SortMode
         End If
 
-        Dim dt As DataTable = GetDataTable(Query)
+        Return GetDataTable(Query)
 
-        Return dt
     End Function
 
     Public Function GetInvoiceAndPaymentsReport(ByVal DateFrom As String, ByVal DateTo As String, ByRef FilterDate As String) As DataTable
@@ -327,9 +324,8 @@ Public Class DataManagerAccountingReports
                                "SELECT * " &
                                "FROM qryAccumulated ORDER BY InvoiceLineId, PaymentDate ASC"
 
-        Dim dt As DataTable = GetDataTable(Query)
+        Return GetDataTable(Query)
 
-        Return dt
     End Function
     Public Function GetFixedPriceReport(ImporterId As Integer, productIds As String, salesProgram As Integer, dateFilter As String, Search As String, dateFrom As String, dateTo As String) As DataSet
         Dim ds As DataSet = New DataSet("dsFixedPriceReport")
