@@ -858,14 +858,12 @@ Partial Public Class DataManagerCustomers
         strSQL &= "WHERE CompanyId = " & CompanyId.ToString
         strSQL &= " AND GroupId =  " & GroupId.ToString
         strSQL &= ") AS Bill ON Cus.CustomerId= Bill.BillToId GROUP BY Cus.Customerid,Cus.Name ) BILL ORDER BY Name"
-        Dim dt As DataTable = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetPhoneByCustomer(ByVal CustomerId As Integer) As DataTable
         Dim strSQL As String = "SELECT * FROM tblCustomerPhones WHERE CustomerId = " & CustomerId.ToString()
-        Dim dt As DataTable = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     ''' <summary>
