@@ -263,8 +263,7 @@ Partial Public Class DataManagerCustomers
         SQL = SQL + " WHERE qryCustomerRecipeIdentifiers.CustomerRecipeIdentifierId IN (" + FormatIdList(SearchParam.CustomerIds.ToString) + ")"
         SQL = SQL + FormatOrderBy(SearchParam.SortBy.ToString, SearchParam.SortMode.ToString)
 
-        Dim dtProducts As DataTable = GetDataTable(SQL)
-        Return dtProducts
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -424,9 +423,8 @@ Partial Public Class DataManagerCustomers
         SQL += " WHERE CompanyId = " + CompanyId.ToString
         SQL += " AND GroupId =  " + GroupId.ToString
         SQL += " ORDER BY Name"
-        Dim dt As DataTable = GetDataTable(SQL)
 
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -568,9 +566,8 @@ Partial Public Class DataManagerCustomers
         SQL = "  SELECT * FROM qryCustomers "
         SQL += " WHERE CompanyId = " + CompanyId.ToString + " AND CustomerType = 0 "
         SQL += " ORDER BY Name ASC "
-        Dim dt As DataTable = GetDataTable(SQL)
 
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -586,9 +583,8 @@ Partial Public Class DataManagerCustomers
         End If
 
         SQL += " ORDER BY Name ASC "
-        Dim dt As DataTable = GetDataTable(SQL)
 
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -616,9 +612,8 @@ Partial Public Class DataManagerCustomers
 
         Sql += " ORDER BY tblProductTypes.ProductTypeId ASC"
 
-        Dim dt As DataTable = GetDataTable(Sql)
+        Return GetDataTable(Sql)
 
-        Return dt
 
     End Function
 
@@ -628,9 +623,8 @@ Partial Public Class DataManagerCustomers
 
         Sql += " SELECT [ProductTypeId], [Code], [Name] FROM [tblProductTypes] "
 
-        Dim dt As DataTable = GetDataTable(Sql)
+        Return GetDataTable(Sql)
 
-        Return dt
 
 
     End Function
