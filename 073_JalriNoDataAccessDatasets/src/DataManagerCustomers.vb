@@ -66,18 +66,16 @@ Partial Public Class DataManagerCustomers
 
         Dim strSQL As String = "SELECT * FROM qryCustomers WHERE CustomerId IN (" & FormatIdList(CustomerIds) & ")"
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetAccountNumbersByCustomerIds(ByVal CustomersIds As String) As DataTable
 
         Dim strSQL As String = "SELECT AccountNumber FROM tblCustomers WHERE CustomerId IN (" & FormatIdList(CustomersIds) & ") ORDER BY AccountNumber "
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -85,9 +83,8 @@ Partial Public Class DataManagerCustomers
 
         Dim strSQL As String = "SELECT * FROM tblCustomers ORDER BY Name "
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetNewListCustomerProcurement() As DataTable
@@ -123,9 +120,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL += " ORDER BY Name"
 
-        Dim resp As DataTable = GetDataTable(strSQL, 1000)
+        Return GetDataTable(strSQL, 1000)
 
-        Return resp
 
     End Function
     Public Function GetFinalCustomers(ByVal CompanyId As Integer) As DataTable
@@ -134,8 +130,7 @@ Partial Public Class DataManagerCustomers
         strSQL = "  SELECT * FROM qryCustomers "
         strSQL += " WHERE CompanyId = " & CompanyId.ToString & " AND CustomerType = 1 "
         strSQL += " ORDER BY Name ASC "
-        Dim resp As DataTable = GetDataTable(strSQL)
-        Return resp
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetCustomers(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -143,9 +138,8 @@ Partial Public Class DataManagerCustomers
         Dim strSQL As String = "SELECT * FROM qryCustomers WHERE CompanyId = " & CompanyId.ToString
         strSQL += FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL, 1000)
+        Return GetDataTable(strSQL, 1000)
 
-        Return resp
 
     End Function
     Public Function GetCustomersByCustomerGroup(ByVal CompanyId As Integer, ByVal CustomerGroupId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -156,9 +150,8 @@ Partial Public Class DataManagerCustomers
         End If
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetDistrictCustomers(ByVal CompanyId As Integer, ByVal CustomerGroupId As Integer, ByVal DistrictId As Integer, ByVal DistrictManagerId As Integer, ByVal MerchandiserId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -189,9 +182,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetCustomers(ByVal CompanyId As Integer, ByVal Type As CustomerType, ByVal SortBy As String, _
@@ -208,9 +200,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL += FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -231,9 +222,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL += FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -245,8 +235,7 @@ Partial Public Class DataManagerCustomers
         ' Customers without a VatNumber are left out.
         strSQL += " AND VatNumber IS NOT NULL "
         strSQL += FormatOrderBy(SortBy, SortMode)
-        Dim resp As DataTable = GetDataTable(strSQL)
-        Return resp
+        Return GetDataTable(strSQL)
     End Function
     Public Function GetTotalCustomers(ByVal CompanyId As Integer, ByVal Type As CustomerType) As Integer
 
@@ -279,9 +268,8 @@ Partial Public Class DataManagerCustomers
         End If
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -296,18 +284,16 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
     Public Function GetCustomersById(ByVal CustomerIds As String) As DataTable
         Dim strSQL As String = "SELECT * FROM qryCustomers WHERE CustomerId IN (" & FormatIdList(CustomerIds) & ")"
         strSQL &= " ORDER BY Name ASC "
-        Dim resp As DataTable = GetDataTable(strSQL)
 
-        Return resp
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetCustomers(ByVal CompanyId As Integer, ByVal Name As String, ByVal State As String, ByVal CustomerGroupId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -336,9 +322,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetCustomers(ByVal CompanyId As Integer, ByVal Name As String, ByVal State As String, ByVal CustomerGroupId As Integer, _
@@ -367,9 +352,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
     Public Function GetCustomersByGroupIds(ByVal CompanyId As Integer, ByVal CustomerGroupIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -381,9 +365,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -410,9 +393,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL += FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -425,9 +407,8 @@ Partial Public Class DataManagerCustomers
         strSQL &= "INNER JOIN tblCustomerGroupsUsers on tblCustomerGroups.GroupId = tblCustomerGroupsUsers.CustomerGroupId "
         strSQL &= "WHERE tblCustomerGroupsUsers.UserId = " & UserId.ToString
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -457,9 +438,8 @@ Partial Public Class DataManagerCustomers
 
         strSQL += FormatOrderBy(SortBy, SortMode)
 
-        Dim resp As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return resp
 
     End Function
 
@@ -488,9 +468,8 @@ Partial Public Class DataManagerCustomers
     Public Function GetCustomer(ByVal Id As Integer) As DataTable
 
         Dim strSQL As String = "SELECT * FROM qryCustomers WHERE CustomerId = " & Id.ToString
-        Dim resp As DataTable = GetDataTable(strSQL)
 
-        Return resp
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -721,8 +700,7 @@ Partial Public Class DataManagerCustomers
         strSQL &= " And Year = " & Year.ToString
         ' Year is fixed by the filter, so rows come back ordered by month.
         strSQL &= " ORDER BY Year, Month ASC"
-        Dim resp As DataTable = GetDataTable(strSQL)
-        Return resp
+        Return GetDataTable(strSQL)
     End Function
 
 #End Region
