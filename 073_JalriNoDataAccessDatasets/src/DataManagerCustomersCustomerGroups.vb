@@ -278,8 +278,7 @@ Partial Public Class DataManagerCustomers
     Public Function GetCustomerGroupsProductCategoryItems(ByVal CustomerGroupId As Integer, ByVal CustomerGroupProductCategoryId As Integer) As System.Data.DataTable
         Dim sqlComm = "SELECT tblCustomerGroupProductCategoryItems.*, CAST(CustomerGroupProductCategoryItemId as VARCHAR) + '-' + BuyerItemCode AS CodeBuyerItem FROM tblCustomerGroupProductCategoryItems " & _
         " WHERE CustomerGroupId =" & CustomerGroupId.ToString & " AND CustomerGroupProductCategoryId = " & CustomerGroupProductCategoryId.ToString
-        Dim dt As System.Data.DataTable = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     Public Function GetCustomerGroupsCalendarPeriods(ByVal Year As Integer) As System.Data.DataTable
@@ -586,9 +585,8 @@ Partial Public Class DataManagerCustomers
            " tblCustomers.AccountNumber, tblCustomers.Alias " + _
            " ORDER BY tblDistricts.Name, tblCustomers.AccountNumber ASC"
 
-        Dim dt As DataTable = GetDataTable(sqlComm)
+        Return GetDataTable(sqlComm)
 
-        Return dt
     End Function
     ''' <summary>
     ''' With an id, the WHERE on tblCustomersStorageZones leaves only zone types assigned to
@@ -602,8 +600,7 @@ Partial Public Class DataManagerCustomers
             sqlComm = "SELECT * FROM tblStorageZoneTypes LEFT OUTER JOIN tblCustomersStorageZones ON tblStorageZoneTypes.StorageZoneTypeId=tblCustomersStorageZones.StorageZoneTypeId WHERE tblCustomersStorageZones.CustomerId=" + id.ToString
         End If
 
-        Dim dt As DataTable = Me.GetDataTable(sqlComm)
-        Return dt
+        Return Me.GetDataTable(sqlComm)
     End Function
     ''' <summary>
     ''' Deletes all zones of the customer, then inserts one per entry of the comma list. An id
@@ -687,8 +684,7 @@ Partial Public Class DataManagerCustomers
         ' ItemCode trims both parts, e.g. Code "R12  " and BuyerItemCode "A7" give "R12 - A7".
         Dim sqlComm = "SELECT tblCustomerGroupProductCategoryItems.*, RTRIM(Code) + ' - ' + RTRIM(BuyerItemCode) AS ItemCode " & _
         " FROM tblCustomerGroupProductCategoryItems "
-        Dim dt As System.Data.DataTable = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
