@@ -3149,9 +3149,8 @@ Public Class DataManagerFlowers
         strSQL = strSQL + If(Grade.ToString = "", "", "  AND tblFlowerGrades.GradeId= " & ToIdValue(Grade))
 
 
-        Dim dt As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return dt
 
 
     End Function
@@ -3376,9 +3375,8 @@ Public Class DataManagerFlowers
         strSQL = strSQL & " GROUP BY TF.TypeId,TF.Name,TF.Code, TF.FlowerFamilyId, FF.Identifier "
         strSQL = strSQL & " ORDER BY NameFlower "
 
-        Dim dt As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return dt
 
     End Function
 
@@ -3394,9 +3392,8 @@ Public Class DataManagerFlowers
         strSQL = strSQL & " WHERE VF.TypeId =" & FlowerId.ToString
         strSQL = strSQL & " ORDER BY Variety ASC "
 
-        Dim dt As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return dt
 
     End Function
 
@@ -3415,9 +3412,8 @@ Public Class DataManagerFlowers
         strSQL = strSQL & " GROUP BY TF.TypeId, tmp.FlowerVarietyID, F.Variety "
         strSQL = strSQL & " ORDER BY Variety "
 
-        Dim dt As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return dt
 
     End Function
 
@@ -3427,9 +3423,8 @@ Public Class DataManagerFlowers
         strSQL = "  SELECT TypeApplicationID, TypeApplicationName "
         strSQL = strSQL & " FROM tblFarmTypeApplications WHERE ACtive = 1 ORDER BY TypeApplicationName "
 
-        Dim dt As DataTable = GetDataTable(strSQL)
+        Return GetDataTable(strSQL)
 
-        Return dt
 
     End Function
 
