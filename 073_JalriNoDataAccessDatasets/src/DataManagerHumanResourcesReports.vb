@@ -51,8 +51,7 @@ Public Class DataManagerHumanResourcesReports
         'Generate query
         SQLString = " SELECT * FROM tblAbsenceTypes WHERE CompanyId = " & CompanyId.ToString
         'Return data
-        Dim ds As DataTable = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 
     ''' <summary>
@@ -284,8 +283,7 @@ Public Class DataManagerHumanResourcesReports
             SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         End If
         'Return data
-        Dim ds As DataTable = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 #End Region
 
@@ -396,8 +394,7 @@ Public Class DataManagerHumanResourcesReports
         End If
 
         'return data
-        Dim ds As DataTable = Me.GetDataTable(SqlString)
-        Return ds
+        Return Me.GetDataTable(SqlString)
     End Function
 
 #End Region
