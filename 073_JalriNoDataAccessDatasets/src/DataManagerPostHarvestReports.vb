@@ -383,8 +383,7 @@ Public Class DataManagerPostHarvestReports
         ' sortBy must be a plain comma-separated name list and sortMode must be ASC, DESC or
         ' empty, or ArgumentException is thrown before the query runs.
         SQLText += " ORDER BY " + SafeNameList(sortBy) + " " + SafeSortMode(sortMode)
-        Dim DT As DataTable = GetDataTable(SQLText)
-        Return DT
+        Return GetDataTable(SQLText)
     End Function
 
     Public Function GetFlowersInventoryReturn(flowerInventoryReturnTypeIds As String, flowerTypeIds As String, flowerColorIds As String, flowerVarietyIds As String, columns As String, sortBy As String, sortMode As String, zoneId As Integer) As DataTable
@@ -480,8 +479,7 @@ Public Class DataManagerPostHarvestReports
         sqlText += " AND BoxType = 7"
         sqlText += " GROUP BY " + groupByColumns
         sqlText += " ORDER BY " + SafeNameList(sortBy) + " " + SafeSortMode(sortMode)
-        Dim DT As DataTable = GetDataTable(sqlText, 3600)
-        Return DT
+        Return GetDataTable(sqlText, 3600)
     End Function
 
     Public Function GetFlowersHistoricalInventoryReturn(flowerInventoryReturnTypeIds As String, flowerTypeIds As String, flowerColorIds As String, flowerVarietyIds As String, dateTo As String, columns As String, sortBy As String, sortMode As String, zoneId As Integer) As DataTable
@@ -578,8 +576,7 @@ Public Class DataManagerPostHarvestReports
         sqlText += " AND BoxType = 7"
         sqlText += " GROUP BY " + groupByColumns
         sqlText += " ORDER BY " + SafeNameList(sortBy) + " " + SafeSortMode(sortMode)
-        Dim DT As DataTable = GetDataTable(sqlText, 3600)
-        Return DT
+        Return GetDataTable(sqlText, 3600)
     End Function
 
     Public Function GetFlowersInventoryOrderReturn(flowerInventoryReturnTypeIds As String, flowerTypeIds As String, flowerColorIds As String, flowerVarietyIds As String, columns As String, sortBy As String, sortMode As String) As DataTable
@@ -659,8 +656,7 @@ Public Class DataManagerPostHarvestReports
         sqlText += "WHERE Status >= 0 AND InventoryTypeId IS NOT NULL AND qryProductBoxesHardgoodsExplosion.HardgoodType = 'Sleeve' " + whereClas
         sqlText += " GROUP BY " + groupByColumns
         sqlText += " ORDER BY " + SafeNameList(sortBy) + " " + SafeSortMode(sortMode)
-        Dim DT As DataTable = GetDataTable(sqlText, 3600)
-        Return DT
+        Return GetDataTable(sqlText, 3600)
     End Function
 
     Public Function GetFlowersHistoricalInventoryOrderReturn(flowerInventoryReturnTypeIds As String, flowerTypeIds As String, flowerColorIds As String, flowerVarietyIds As String, dateTo As String, columns As String, sortBy As String, sortMode As String) As DataTable
@@ -731,8 +727,7 @@ Public Class DataManagerPostHarvestReports
         sqlText += "AND tblFinalProductInventory.DateCreated <= (DATEADD(minute, 1439, '" & SafeDateText(dateTo) & "')) " + whereClas
         sqlText += " GROUP BY " + groupByColumns
         sqlText += " ORDER BY " + SafeNameList(sortBy) + " " + SafeSortMode(sortMode)
-        Dim DT As DataTable = GetDataTable(sqlText, 3600)
-        Return DT
+        Return GetDataTable(sqlText, 3600)
     End Function
 
     ''' <summary>
