@@ -434,9 +434,8 @@ Partial Public Class DataManagerProducts
             End If
         Next
 
-        Dim distinctList = UserCustomers.Distinct().ToList()
+        Return UserCustomers.Distinct().ToList()
 
-        Return distinctList
 
     End Function
 
