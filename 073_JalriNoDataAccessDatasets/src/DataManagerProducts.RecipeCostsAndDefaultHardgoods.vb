@@ -57,9 +57,8 @@ Partial Public Class DataManagerProducts
         Dim query As String = "SELECT * FROM tblRecipePropertyValues" & _
                                         " WHERE RecipeId = " & RecipeId.ToString()
 
-        Dim dt As DataTable = Me.GetDataTable(query, 900)
+        Return Me.GetDataTable(query, 900)
 
-        Return dt
 
     End Function
 
