@@ -434,8 +434,7 @@ Partial Public Class DataManagerProducts
         End Select
         sql &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dataTable1 = GetDataTable(sql)
-        Return dataTable1
+        Return GetDataTable(sql)
     End Function
 
     ''' <summary>
