@@ -980,26 +980,22 @@ Public Class DataManagerQuality
 
     Public Function GetFlowerQualityCreditTypes() As DataTable
         Dim sql As String = "SELECT * FROM tblFlowerQualityCreditTypes ORDER BY QualityCreditTypeId "
-        Dim dtList As DataTable = GetDataTable(sql)
-        Return dtList
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetFlowerQualityCreditStatuses() As DataTable
         Dim sql As String = "SELECT * FROM tblFlowerQualityCreditStatus ORDER BY StatusId "
-        Dim dtList As DataTable = GetDataTable(sql)
-        Return dtList
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetFlowerQualityCreditStatus(ByVal StatusId As Integer) As DataTable
         Dim sql As String = "SELECT * FROM tblFlowerQualityCreditStatus WHERE StatusId = " & StatusId
-        Dim dtList As DataTable = GetDataTable(sql)
-        Return dtList
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetFlowerQualityCreditStatus(ByVal Status As String) As DataTable
         Dim sql As String = "SELECT * FROM tblFlowerQualityCreditStatus WHERE Status = '" & Replace(Status.Trim, "'", "''") & "'"
-        Dim dtList As DataTable = GetDataTable(sql)
-        Return dtList
+        Return GetDataTable(sql)
     End Function
 
     Function GetUPCInfo(ByVal OrderLineId As Integer) As UPInfo
