@@ -84,8 +84,7 @@ Public Class DataManagerSystemAdministration
 
         strQuery = strQuery & " WHERE RecipeId = " & ProductId.ToString
 
-        Dim dt As DataTable = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     ''' <summary>
@@ -1525,8 +1524,7 @@ Public Class DataManagerSystemAdministration
         strQuery += " tblHardgoodRecipes.Type = 'Other' AND tblHardgoodRecipes.HardgoodId = tblHardgoods.HardgoodId INNER JOIN tblHardgoodTypes ON"
         strQuery += " tblHardgoods.TypeId = tblHardgoodTypes.TypeId "
         strQuery = strQuery & " WHERE tblComboRecipes.ComboId =" & ProductId.ToString & " And RTrim(tblHardgoodTypes.Name) = 'UPC Label'"
-        Dim dt As DataTable = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
     ''' <summary>
     ''' Returns the property values, with the property Name, of every UPC label component of
@@ -1553,8 +1551,7 @@ Public Class DataManagerSystemAdministration
         strQuery = strQuery & " WHERE tblComboRecipes.ComboId=" & ProductId.ToString & " And RTRIM(tblHardgoodTypes.Name) = 'UPC Label'"
         strQuery += " GROUP BY tblHardgoodRecipes.Id, Properties.HardgoodRecipePropertyValueId)"
 
-        Dim dt As DataTable = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
     ''' <summary>
     ''' Returns the same rows as HasHargoodTypeUpcLabel plus ComboSequenceNumber. The outer join
@@ -1586,8 +1583,7 @@ Public Class DataManagerSystemAdministration
         strQuery = strQuery & " WHERE tblComboRecipes.ComboId=" & ProductId.ToString & " And RTRIM(tblHardgoodTypes.Name) = 'UPC Label'"
         strQuery += " GROUP BY tblHardgoodRecipes.Id, Properties.HardgoodRecipePropertyValueId)"
 
-        Dim dt As DataTable = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     ''' <summary>
@@ -2279,8 +2275,7 @@ Public Class DataManagerSystemAdministration
     ''' function; VB's implicit rules convert the result to Boolean.
     ''' </summary>
     Public Function GetAllowUPCEditionByOrder(ByVal OrderId As Integer) As Boolean
-        Dim value = GetScalar(String.Format("SELECT [dbo].[GetAllowUPCEditionByOrder]({0})", OrderId.ToString))
-        Return value
+        Return GetScalar(String.Format("SELECT [dbo].[GetAllowUPCEditionByOrder]({0})", OrderId.ToString))
     End Function
 
 End Class
