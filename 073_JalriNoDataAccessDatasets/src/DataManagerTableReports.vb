@@ -56,8 +56,7 @@ Public Class DataManagerTableReports
         SQLString &= " GROUP BY " & Columns
         SQLString &= " ORDER BY " & SortBy & " " & SortMode
         'Return data
-        Dim ds As DataTable = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 
     Private Const ColumnListPattern As String = "^\s*(\[[^\]]+\]|[\w.]+)(\s*,\s*(\[[^\]]+\]|[\w.]+))*\s*$"
@@ -114,8 +113,7 @@ Public Class DataManagerTableReports
 
     Public Function GetUPCGSIN(upcCode As String) As String
         Dim SQLString As String = String.Format("SELECT dbo.GetUPCGSIN('{0}')", Replace(upcCode, "'", "''"))
-        Dim val As String = Me.GetScalar(SQLString).ToString
-        Return val
+        Return Me.GetScalar(SQLString).ToString
     End Function
 
 
