@@ -1087,8 +1087,7 @@ Public Class DataManagerUsers
     End Function
 
     Public Function ValidateUserProductsRestricted(ByVal UserId As Integer) As Boolean
-        Dim result = Boolean.Parse(CStr(GetScalar("SELECT [dbo].[GetUserProductsRestricted](" & UserId.ToString & ")")))
-        Return result
+        Return Boolean.Parse(CStr(GetScalar("SELECT [dbo].[GetUserProductsRestricted](" & UserId.ToString & ")")))
     End Function
 
     Public Function GetSystemMovementsByUserId(ByVal UserId As Integer) As DataTable
