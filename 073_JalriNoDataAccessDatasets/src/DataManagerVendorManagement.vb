@@ -510,8 +510,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += " GROUP BY District, PeriodId, DistrictId, StoreId, Store"
         SQL += " ORDER BY District, PeriodId, DistrictId, StoreId, Store"
 
-        Dim dt As DataTable = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetWeeklyVendorSalesConsensusByDistrict(ByVal ProductTypeId As String, ByVal BuyerItemCode As String, ByVal GroupId As Integer, ByVal DistrictId As Integer, ByVal PeriodIds As String) As DataTable
@@ -533,8 +532,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += " GROUP BY qryCustomerGroupStoreWeeklySalesConsensus.Name, PeriodId, DistrictId, StoreId"
         SQL += " ORDER BY qryCustomerGroupStoreWeeklySalesConsensus.Name, PeriodId, DistrictId, StoreId"
 
-        Dim dt As DataTable = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetWeeklyVendorUnitByDistrict(ByVal ProductTypeId As String, ByVal BuyerItemCode As String, ByVal GroupId As Integer, ByVal DistrictId As Integer, ByVal PeriodIds As String) As DataTable
