@@ -1,4 +1,4 @@
-' Types the data managers use unqualified and no file held, written from their callers.
+' Types the data managers use unqualified.
 
 ' Customers' UPC label layouts (tblCustomers.UpcLabelTypeId), numbered as DataManagerPrinting.GetUPCText
 ' numbers the same layouts.
