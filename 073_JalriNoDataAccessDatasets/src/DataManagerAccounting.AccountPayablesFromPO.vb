@@ -156,15 +156,15 @@ Partial Public Class DataManagerAccounting
         Dim intPOTypeId As Integer = CInt(drLine("POTypeId"))
 
         Select Case intPOTypeId
-            Case 0 '--Flowers
+            Case Enums.POTypes.Flowers
                 intAccountingAccountTypeId = 1
                 strCode = "-"
                 dblCost = CDec(drLine("CostPerUnit"))
-            Case 1 '--Products
+            Case Enums.POTypes.Products
                 intAccountingAccountTypeId = 1
                 strCode = drLine("Code").ToString
                 dblCost = CDec(drLine("CostPerUnit"))
-            Case 2 '--Hardgoods
+            Case Enums.POTypes.Hardgoods
                 strUnitOfMeasureCode = "CA"
                 intAccountingAccountTypeId = 2
                 strCode = "-"
@@ -243,7 +243,7 @@ Partial Public Class DataManagerAccounting
         Dim dblCost As Decimal
 
         Select Case CInt(drLine("POTypeId"))
-            Case 0 '--Flowers
+            Case Enums.POTypes.Flowers
                 intCostUnit = CInt(drLine("CostUnit"))
                 If intCostUnit = 0 Then
                     dblUnits = CDec(drLine("BoxesReceived")) * CDec(drLine("Pack"))
@@ -251,10 +251,10 @@ Partial Public Class DataManagerAccounting
                     dblUnits = CDec(drLine("BoxesReceived")) * CDec(drLine("Pack")) * CDec(drLine("Stems"))
                 End If
                 dblCost = CDec(drLine("CostPerUnit"))
-            Case 1 '--Products
+            Case Enums.POTypes.Products
                 dblUnits = CDec(drLine("BoxesReceived")) * CDec(drLine("Pack"))
                 dblCost = CDec(drLine("CostPerUnit"))
-            Case 2 '--Hardgoods
+            Case Enums.POTypes.Hardgoods
                 dblUnits = CDec(drLine("BoxesReceived")) * CDec(drLine("Pack"))
                 dblCost = CDec(drLine("Cost"))
         End Select
