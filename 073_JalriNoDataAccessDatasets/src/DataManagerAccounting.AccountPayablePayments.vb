@@ -160,11 +160,11 @@ Partial Public Class DataManagerAccounting
         Dim AccountType As Integer
 
         Select Case POType
-            Case Is <= 2
+            Case Is <= POTypes.Hardgoods
                 AccountType = 0
-            Case 3
+            Case POTypes.Debit_Notes
                 AccountType = 1
-            Case 4
+            Case POTypes.Freight
                 AccountType = 2
         End Select
 
@@ -612,16 +612,16 @@ Partial Public Class DataManagerAccounting
                 End Select
 
                 Select Case CInt(Row("PaymentType"))
-                    Case 0
+                    Case PaymentTypes.Credit
                         Color = "DimGray"
                         PaymentType = "Credit"
-                    Case 1
+                    Case PaymentTypes.OpenCredit
                         Color = "red"
                         PaymentType = "Open Credit"
-                    Case 2
+                    Case PaymentTypes.Payment
                         Color = "black"
                         PaymentType = "Payment"
-                    Case 3
+                    Case PaymentTypes.Discount
                         Color = "navy"
                         PaymentType = "Discount"
                 End Select
