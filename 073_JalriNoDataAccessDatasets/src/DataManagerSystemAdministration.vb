@@ -487,14 +487,14 @@ Public Class DataManagerSystemAdministration
                             orderLineProducts = GetOrderLinesProducts(ProductId, cmd)
                             For Each row As DataRow In orderLineProducts.Rows
                                 Dim SequenceNumber = Integer.Parse(row("SequenceNumber").ToString)
-                                Dim y As Boolean = False
+                                Dim labelHasProperty As Boolean = False
                                 Dim nameProperty As String
                                 Dim message As String
                                 ' Only components whose label has this property at that
                                 ' sequence number are updated. Every call in this class passes
                                 ' "" as the value.
-                                y = GetUPCLabelPropertyBySequenceNumber(ProductId, FieldName, "", SequenceNumber)
-                                If y Then
+                                labelHasProperty = GetUPCLabelPropertyBySequenceNumber(ProductId, FieldName, "", SequenceNumber)
+                                If labelHasProperty Then
                                     ' Property names map to component columns: Name to
                                     ' UpcName, UPC to UpcNumber, and anything else to a column
                                     ' of the same name.
@@ -1170,13 +1170,13 @@ Public Class DataManagerSystemAdministration
                         UpdateRecipeUPCLabelsPropertyValue(ProductId, fieldName, splitedInfo(0))
                         Dim orderLineProducts As DataTable = GetOrderLinesProducts(ProductId, command)
                         For Each row As DataRow In orderLineProducts.Rows
-                            Dim y As Boolean = False
+                            Dim labelHasProperty As Boolean = False
 
                             Dim SequenceNumber = Integer.Parse(row("SequenceNumber").ToString)
 
-                            y = GetUPCLabelPropertyBySequenceNumber(ProductId, fieldName, "", SequenceNumber)
+                            labelHasProperty = GetUPCLabelPropertyBySequenceNumber(ProductId, fieldName, "", SequenceNumber)
 
-                            If y Then
+                            If labelHasProperty Then
                                 Dim nameProperty As String
                                 If fieldName = "Name" Then
                                     nameProperty = "UpcName"
@@ -2231,7 +2231,7 @@ Public Class DataManagerSystemAdministration
             orderLineProducts = GetOrderLinesProducts(OldProductLineId, Command)
             Dim firsIteration As Integer = 0
             For Each row As DataRow In orderLineProducts.Rows
-                Dim y = False
+                Dim labelHasProperty = False
                 Dim propertyName As String
                 Dim SequenceNumber = Integer.Parse(row("SequenceNumber").ToString)
                 Dim newValue As String
@@ -2242,8 +2242,8 @@ Public Class DataManagerSystemAdministration
                     newValue = ""
                 End Try
 
-                y = GetUPCLabelPropertyBySequenceNumber(ProductId, FieldName, "", SequenceNumber)
-                If y Then
+                labelHasProperty = GetUPCLabelPropertyBySequenceNumber(ProductId, FieldName, "", SequenceNumber)
+                If labelHasProperty Then
                     If FieldName = "Name" Then
                         propertyName = "UpcName"
                     Else
