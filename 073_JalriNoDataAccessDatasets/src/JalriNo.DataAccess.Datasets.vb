@@ -414,7 +414,7 @@ Partial Public Class DataManagerProducts
     Public Function GetBoxHardgoods(ByVal CompanyId As Integer, ByVal BoxCode As String) As DataTable
 
         Dim Sql As String
-        Dim Sql3 As String
+        Dim HardgoodType As String
         Dim Prefix As String
 
         Dim dt As New DataTable
@@ -434,11 +434,11 @@ Partial Public Class DataManagerProducts
 
         For Each Row As DataRow In dt.Rows
 
-            Sql3 = CStr(Row.Item("Type"))
+            HardgoodType = CStr(Row.Item("Type"))
 
             ' Type is trimmed before matching, so values padded with trailing spaces still reach a
             ' case.
-            Select Case Sql3.Trim
+            Select Case HardgoodType.Trim
                 Case "Other"
                     Sql = "SELECT Name FROM tblHardgoods WHERE HardgoodId = " & CStr(Row.Item("HardgoodId"))
                     Prefix = "HG"
