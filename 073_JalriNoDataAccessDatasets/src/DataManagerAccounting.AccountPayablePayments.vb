@@ -214,7 +214,7 @@ Partial Public Class DataManagerAccounting
         Dim strSQL As String = ""
         Dim Retorno As Boolean = False
         Dim I As Integer
-        Dim J As Integer
+        Dim PayableId As Integer
 
         Dim lstAccountPayablesId As New List(Of Integer)
 
@@ -223,19 +223,19 @@ Partial Public Class DataManagerAccounting
 
         Try
             For I = 0 To AccountPayablePayments.Length - 1
-                J = CInt(Me.GetAccountPayablePayment(AccountPayablePayments(I)).Rows(0)("AccountPayableId"))
-                If lstAccountPayablesId.IndexOf(J) < 0 Then
-                    lstAccountPayablesId.Add(J)
+                PayableId = CInt(Me.GetAccountPayablePayment(AccountPayablePayments(I)).Rows(0)("AccountPayableId"))
+                If lstAccountPayablesId.IndexOf(PayableId) < 0 Then
+                    lstAccountPayablesId.Add(PayableId)
                 End If
                 strSQL = " DELETE FROM tblAccountsPayablesAndPayments WHERE PaymentId = " & AccountPayablePayments(I).ToString & " AND CheckId Is NULL"
                 Comm.CommandText = strSQL
                 Comm.ExecuteNonQuery()
             Next
 
-            For Each J In lstAccountPayablesId
+            For Each PayableId In lstAccountPayablesId
                 strSQL = " UPDATE tblAccountsPayables SET "
-                strSQL &= " TotalPaid = " & Me.GetAccountPayableTotalPaid(J).ToString(System.Globalization.CultureInfo.InvariantCulture)
-                strSQL &= " WHERE AccountPayableId = " & J.ToString
+                strSQL &= " TotalPaid = " & Me.GetAccountPayableTotalPaid(PayableId).ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= " WHERE AccountPayableId = " & PayableId.ToString
                 Comm.CommandText = strSQL
                 Comm.ExecuteNonQuery()
             Next
