@@ -221,8 +221,8 @@ Public MustInherit Class DataManagerIntercom
                 LineId = GetNextId(Comm, "tblOrderLines", "LineId")
 
                 For Each DataRow In OrderLines.Rows
-                    UPC = CType(DataRow("BoxCode"), String)
-                    UPC = FormatSqlString(UPC)
+                    BoxCode = CType(DataRow("BoxCode"), String)
+                    BoxCode = FormatSqlString(BoxCode)
 
                     Try
                         Name = DataRow("Name")
@@ -246,10 +246,10 @@ Public MustInherit Class DataManagerIntercom
                     End Try
 
                     Try
-                        BoxCode = DataRow("UPC")
-                        BoxCode = FormatSqlString(BoxCode)
+                        UPC = DataRow("UPC")
+                        UPC = FormatSqlString(UPC)
                     Catch ex As Exception
-                        BoxCode = "NULL"
+                        UPC = "NULL"
                     End Try
 
                     Try
@@ -276,9 +276,9 @@ Public MustInherit Class DataManagerIntercom
                     Query += "," + CType(DataRow("RecipeId"), String)
                     Query += "," + CType(DataRow("IsCombo"), String)
                     Query += "," + Name.ToUpper
-                    Query += "," + UPC.ToUpper
+                    Query += "," + BoxCode.ToUpper
                     Query += "," + Slot
-                    Query += "," + BoxCode
+                    Query += "," + UPC
                     Query += "," + PullDate
                     Query += "," + RetailPrice
                     Query += "," + CType(DataRow("Boxes"), String)
@@ -307,9 +307,9 @@ Public MustInherit Class DataManagerIntercom
                         Query += "," + CType(DataRow("RecipeId"), String)
                         Query += "," + CType(DataRow("IsCombo"), String)
                         Query += "," + Name.ToUpper
-                        Query += "," + UPC.ToUpper
+                        Query += "," + BoxCode.ToUpper
                         Query += "," + Slot
-                        Query += "," + BoxCode
+                        Query += "," + UPC
                         Query += "," + PullDate
                         Query += "," + RetailPrice
                         Query += "," + CType(DataRow("Boxes"), String)
