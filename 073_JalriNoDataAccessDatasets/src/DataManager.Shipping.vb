@@ -17,8 +17,8 @@ Partial Public Class DataManagerShipping
         Dim ManagerSales As New DataManagerSales(AppUser)
         Dim ManagerCustomers As New DataManagerCustomers(AppUser)
         Dim HTML As String
-        Dim dataSet As DataTable
-        Dim dataSet2 As DataTable
+        Dim dtStoreOrderLines As DataTable
+        Dim dtOrder As DataTable
         Dim comments As String
         Dim row As DataRow
         Dim row2 As DataRow
@@ -28,21 +28,21 @@ Partial Public Class DataManagerShipping
         Dim customerBillingAddress As New DataManagerCompanies.Address
         ' Each row is one line item. Every row shares the PO, customer and due date, so only the
         ' first row is read for the header.
-        dataSet = ManagerSales.GetStoreOrderLines(StoreOrderId)
+        dtStoreOrderLines = ManagerSales.GetStoreOrderLines(StoreOrderId)
         ' GetOrder must return at least one row, because Rows(0) is read without a count check.
-        dataSet2 = ManagerSales.GetOrder(OrderId)
+        dtOrder = ManagerSales.GetOrder(OrderId)
 
         ' A DBNull comment leaves comments as Nothing, and EncodeHtmlText then writes an empty
         ' cell.
-        If Not dataSet2.Rows(0)("Comments") Is DBNull.Value Then
-            comments = dataSet2.Rows(0)("Comments")
+        If Not dtOrder.Rows(0)("Comments") Is DBNull.Value Then
+            comments = dtOrder.Rows(0)("Comments")
         End If
         Dim dateOrder As Date
         ' With no lines, strPO, PONumber and both customer addresses stay at their initial values
         ' and dateOrder keeps its default. The document still renders, with empty header fields
         ' and no item rows.
-        If (dataSet.Rows.Count > 0) Then
-            row = dataSet.Rows(0)
+        If (dtStoreOrderLines.Rows.Count > 0) Then
+            row = dtStoreOrderLines.Rows(0)
             strPO = row("PONumber").ToString()
             customerShippingAddress = ManagerCustomers.GetShippingAddress(row("CustomerId"))
             customerBillingAddress = ManagerCustomers.GetBillingAddress(row("CustomerId"))
@@ -173,7 +173,7 @@ Partial Public Class DataManagerShipping
         HTML += "</tr>"
         ' Totals are added before the zero-box check. A line with 0 boxes adds nothing to boxes or
         ' quantity and is not printed, but its Amount still counts toward the total.
-        For Each row2 In dataSet.Rows
+        For Each row2 In dtStoreOrderLines.Rows
             UPC = ManagerSales.GetUPCFromOrderLine(CInt(row2("LineId")), True)
             ' CStr of a DBNull throws, so Boxes, Amount and Pack must be present on every line.
             ' Parsing uses the current culture.
@@ -236,7 +236,7 @@ Partial Public Class DataManagerShipping
         Dim ManagerSales As New DataManagerSales(AppUser)
         Dim ManagerCustomers As New DataManagerCustomers(AppUser)
         Dim HTML As String
-        Dim dataSet As DataTable
+        Dim dtStoreOrderLines As DataTable
         Dim strPO As String
         Dim row As DataRow
         Dim row2 As DataRow
@@ -244,9 +244,9 @@ Partial Public Class DataManagerShipping
         Dim dateOrder As Date
         Dim customerShippingAddress As New DataManagerCompanies.Address
         Dim customerBillingAddress As New DataManagerCompanies.Address
-        dataSet = ManagerSales.GetStoreOrderLines(StoreOrderId)
-        If (dataSet.Rows.Count > 0) Then
-            row = dataSet.Rows(0)
+        dtStoreOrderLines = ManagerSales.GetStoreOrderLines(StoreOrderId)
+        If (dtStoreOrderLines.Rows.Count > 0) Then
+            row = dtStoreOrderLines.Rows(0)
             strPO = row("PONumber").ToString()
             ' The ship-to address is looked up by the line's StoreId, while bill-to uses
             ' CustomerId, so the store receives the delivery and the chain is billed.
@@ -381,7 +381,7 @@ Partial Public Class DataManagerShipping
         HTML += "</tr>"
         ' Zero-box lines are skipped in the output, but their Amount is still added to
         ' Totalamount.
-        For Each row2 In dataSet.Rows
+        For Each row2 In dtStoreOrderLines.Rows
             UPC = ManagerSales.GetUPCFromOrderLine(CInt(row2("LineId")), True)
             ' Boxes, Amount and Pack must be non-null numeric text, or the parse throws.
             Boxes = Integer.Parse(CStr(row2("Boxes")))
