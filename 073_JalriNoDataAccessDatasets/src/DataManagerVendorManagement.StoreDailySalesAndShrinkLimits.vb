@@ -500,13 +500,13 @@ Partial Public Class DataManagerVendorManagement
         cm.Connection = cn
 
         Try
-            Dim tempId As Object
+            Dim ShrinkLimitId As Object
             For Each VendorManagementStoreCategoryItemShrinkLimit As DataRow In dtVendorManagementStoreCategoryItemShrinkLimits.Rows
                 'First check if exists
                 cm.CommandText = "SELECT VendorManagementStoreCategoryItemShrinkLimitId FROM tblVendorManagementStoreCategoryItemShrinkLimits " & _
                  " WHERE CustomerGroupProductCategoryItemId = " & VendorManagementStoreCategoryItemShrinkLimit.Item("CustomerGroupProductCategoryItemId").ToString
-                tempId = cm.ExecuteScalar()
-                If tempId Is Nothing Then
+                ShrinkLimitId = cm.ExecuteScalar()
+                If ShrinkLimitId Is Nothing Then
                     cm.CommandText = "INSERT INTO tblVendorManagementStoreCategoryItemShrinkLimits(CustomerGroupProductCategoryItemId, ShrinkMinLimit, ShrinkMaxLimit) " & _
                      "VALUES ( " & _
                      VendorManagementStoreCategoryItemShrinkLimit.Item("CustomerGroupProductCategoryItemId").ToString & "," & FormatSQLString(VendorManagementStoreCategoryItemShrinkLimit.Item("ShrinkMinLimit")) & _
@@ -514,7 +514,7 @@ Partial Public Class DataManagerVendorManagement
                 Else
                     cm.CommandText = "UPDATE tblVendorManagementStoreCategoryItemShrinkLimits SET ShrinkMinLimit = " & FormatSQLString(VendorManagementStoreCategoryItemShrinkLimit.Item("ShrinkMinLimit")) & _
                     ",ShrinkMaxLimit = " & FormatSQLString(VendorManagementStoreCategoryItemShrinkLimit.Item("ShrinkMaxLimit")) & _
-                    " WHERE VendorManagementStoreCategoryItemShrinkLimitId = " & tempId.ToString
+                    " WHERE VendorManagementStoreCategoryItemShrinkLimitId = " & ShrinkLimitId.ToString
                 End If
                 cm.ExecuteNonQuery()
             Next
