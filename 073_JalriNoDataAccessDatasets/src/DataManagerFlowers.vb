@@ -813,11 +813,11 @@ Public Class DataManagerFlowers
         Dim cmd As New SqlCommand
         Dim trans As SqlTransaction
         Dim strSQL As String
-        Dim tempCost As Single
+        Dim DefaultCost As Single
 
         ' Reads the season-0 default for this key before the transaction starts. The insert rule
         ' below compares against it.
-        tempCost = GetFlowerCost(CompanyId, FlowerId, GradeId, ColorId, 0)
+        DefaultCost = GetFlowerCost(CompanyId, FlowerId, GradeId, ColorId, 0)
 
         Try
             cn.Open()
@@ -838,7 +838,7 @@ Public Class DataManagerFlowers
             ' default or is itself the default. Example: default 0.50, season 3 set to 0.50. The
             ' season-3 row is deleted and none is inserted, so a season-3 lookup falls back to
             ' 0.50. A Cost of 0 or less only clears the entry.
-            If (Cost <> tempCost Or SeasonId = 0) And Cost > 0 Then
+            If (Cost <> DefaultCost Or SeasonId = 0) And Cost > 0 Then
                 strSQL = "INSERT INTO tblFlowerCost (CompanyId, SeasonId, TypeId, GradeId, ColorId, Cost) VALUES "
                 strSQL = strSQL & "(" & CompanyId.ToString
                 strSQL = strSQL & "," & SeasonId.ToString & "," & FlowerId.ToString
