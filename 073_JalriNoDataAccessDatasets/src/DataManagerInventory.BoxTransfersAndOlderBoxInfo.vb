@@ -722,7 +722,6 @@ Partial Public Class DataManagerInventory
         Return sLabel
     End Function
     Public Function GetPurchaseOrderInventoryItems(POLineId As Integer, Boxes As Integer, POType As FlowerBoxTypes) As DataTable
-        Dim dt As DataTable
         Dim sql As String
 
         ' Returns the newest Boxes items for the line and type; Boxes of 0 returns no rows.
@@ -734,9 +733,7 @@ Partial Public Class DataManagerInventory
         sql += " AND POTypeId = " & CInt(POType).ToString()
         sql += " ORDER BY PurchaseOrderInventoryItemId DESC"
 
-        dt = GetDataTable(sql)
-
-        Return dt
+        Return GetDataTable(sql)
 
     End Function
 #End Region
