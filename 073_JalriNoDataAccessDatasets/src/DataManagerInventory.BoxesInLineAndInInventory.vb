@@ -205,15 +205,12 @@ Partial Public Class DataManagerInventory
     ''' </summary>
     Public Function GetInInventoryHardgoodBoxIds(ByVal POLineId As Integer, ByVal Boxes As Integer) As DataTable
         Dim strSQL As String
-        Dim data As DataTable
 
         strSQL = "SELECT TOP " & Boxes.ToString & " BoxId FROM tblHardgoodsInventory WHERE POLineId = " & POLineId.ToString
         strSQL &= " AND InPhysicalInventory = 1 "
         strSQL &= " ORDER BY BoxId DESC"
 
-        data = GetDataTable(strSQL)
-
-        Return data
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -278,16 +275,13 @@ Partial Public Class DataManagerInventory
                                                ByVal Boxes As Integer,
                                                ByVal BoxType As FlowerBoxTypes) As DataTable
         Dim strSQL As String
-        Dim data As DataTable
 
         strSQL = "SELECT TOP " & Boxes.ToString & " BoxId FROM tblFlowersInventory WHERE POLineId = " & POLineId.ToString
         strSQL &= " AND BoxType = " & CInt(BoxType).ToString
         strSQL &= " AND InPhysicalInventory = 1 "
         strSQL &= " ORDER BY BoxId DESC"
 
-        data = GetDataTable(strSQL)
-
-        Return data
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -299,7 +293,6 @@ Partial Public Class DataManagerInventory
                                                     ByVal Boxes As Integer,
                                                     ByVal BoxType As FlowerBoxTypes) As DataTable
         Dim strSQL As New Text.StringBuilder
-        Dim data As DataTable
 
         strSQL.AppendFormat("SELECT TOP {0} tblInventoryItems.Identifier ", Boxes.ToString)
         strSQL.Append("FROM tblFlowersInventory INNER JOIN tblInventoryItems ON tblFlowersInventory.InventoryItemId = tblInventoryItems.InventoryItemId ")
@@ -308,9 +301,7 @@ Partial Public Class DataManagerInventory
         strSQL.Append(" AND InPhysicalInventory = 1 ")
         strSQL.Append("ORDER BY BoxId DESC")
 
-        data = GetDataTable(strSQL.ToString)
-
-        Return data
+        Return GetDataTable(strSQL.ToString)
     End Function
 
     ''' <summary>
@@ -321,7 +312,6 @@ Partial Public Class DataManagerInventory
                                                           ByVal BoxType As FlowerBoxTypes,
                                                           ByVal Pack As Integer) As DataTable
         Dim strSQL As New Text.StringBuilder
-        Dim data As DataTable
 
         strSQL.AppendFormat("SELECT TOP {0} tblInventoryItems.Identifier ", Boxes.ToString)
         strSQL.Append("FROM tblFlowersInventory INNER JOIN tblInventoryItems ON tblFlowersInventory.InventoryItemId = tblInventoryItems.InventoryItemId ")
@@ -331,9 +321,7 @@ Partial Public Class DataManagerInventory
         strSQL.Append(" AND InPhysicalInventory = 1 ")
         strSQL.Append("ORDER BY BoxId DESC")
 
-        data = GetDataTable(strSQL.ToString)
-
-        Return data
+        Return GetDataTable(strSQL.ToString)
     End Function
     ''' <summary>
     ''' Picks the inventory query for the PO type; any other type returns Nothing without a
@@ -365,11 +353,9 @@ Partial Public Class DataManagerInventory
     ''' </summary>
     Public Function GetHardgoodsInventoryByPOLine(ByVal POLineId As Integer) As DataTable
         Dim strSQL As String = ""
-        Dim data As DataTable
 
         strSQL = "SELECT * FROM qryHardgoodsInventory WHERE POLineId = " & POLineId.ToString
-        data = GetDataTable(strSQL)
-        Return data
+        Return GetDataTable(strSQL)
     End Function
 #End Region
 
@@ -439,7 +425,6 @@ Partial Public Class DataManagerInventory
     ''' </summary>
     Public Function GetUnassignedFinalProductBoxes(ByVal SaleOrderLineId As Integer) As DataTable
         Dim cm As New DataManagerSales(ConnectionString)
-        Dim dt As DataTable
         Dim dr As DataRow
         Dim strSQL As String = ""
 
@@ -464,9 +449,7 @@ Partial Public Class DataManagerInventory
             strSQL &= " PullDateBox " & IIf(dr("PullDateBox") Is DBNull.Value, " IS ", " = ") & DataManagerGeneral.FormatSQLString(dr("PullDateBox"))
         End If
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
