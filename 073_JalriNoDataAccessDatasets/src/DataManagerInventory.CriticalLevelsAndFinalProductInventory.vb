@@ -9,7 +9,6 @@ Partial Public Class DataManagerInventory
 #Region "Critical Levels"
     Public Function GetHargoodsCriticalLevels(ByVal HardgoodId As String, ByVal Type As String) As DataTable
         Dim sSQL As String
-        Dim oTable As DataTable
 
         sSQL = "SELECT * "
         sSQL &= " FROM tblHardgoodsInventoryCriticalLevels"
@@ -19,9 +18,7 @@ Partial Public Class DataManagerInventory
         sSQL &= " AND Type = '" & Replace(Type, "'", "''") & "'"
 
 
-        oTable = GetDataTable(sSQL)
-
-        Return oTable
+        Return GetDataTable(sSQL)
     End Function
     Public Function InsertHardgoodsCriticalLevels(ByVal HardgoodId As Integer, ByVal Type As String,
                                                   ByVal SafetyTime As Object, ByVal OrderLeadTime As Object,
@@ -178,9 +175,7 @@ Partial Public Class DataManagerInventory
             sSQL &= " AND (FinishedDate IS NULL) "
         End If
 
-        Dim oTable As DataTable = GetDataTable(sSQL)
-
-        Return oTable
+        Return GetDataTable(sSQL)
     End Function
 
     ''' <summary>
@@ -270,9 +265,8 @@ Partial Public Class DataManagerInventory
 
 
         End If
-        Dim oTable As DataTable = GetDataTable(sSQL, 1800)
 
-        Return oTable
+        Return GetDataTable(sSQL, 1800)
     End Function
 
     ''' <summary>
@@ -350,9 +344,8 @@ Partial Public Class DataManagerInventory
 
 
         End If
-        Dim oTable As DataTable = GetDataTable(sSQL, 1800)
 
-        Return oTable
+        Return GetDataTable(sSQL, 1800)
     End Function
 
 
@@ -389,9 +382,7 @@ Partial Public Class DataManagerInventory
               " tblStorageZones.Name, tblFinalProductInventory.Status, tblOrders.BillOfLading "
 
 
-        Dim oTable As DataTable = GetDataTable(sSQL, 3600)
-
-        Return oTable
+        Return GetDataTable(sSQL, 3600)
     End Function
     Public Function BatchFileIsLoaded(Status As Integer, CustomerId As Integer) As Boolean
         Dim sSQL As String
