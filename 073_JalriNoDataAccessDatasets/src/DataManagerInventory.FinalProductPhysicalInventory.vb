@@ -496,7 +496,6 @@ Partial Public Class DataManagerInventory
         Dim BoxType As Integer
 
         Dim BoxIdInt As Integer?
-        Dim dtBoxType As DataTable
 
         ' Get Box Id Int
         Dim dmc As JalriNo.SupplyChain.DataAccess.DBManagerSupplyChain = New JalriNo.SupplyChain.DataAccess.DBManagerSupplyChain(Me.dbConnectionString)
@@ -619,8 +618,7 @@ Partial Public Class DataManagerInventory
 
         End If
 
-        dtBoxType = GetDataTable(BoxIdStr.ToString)
-        Return dtBoxType
+        Return GetDataTable(BoxIdStr.ToString)
 
     End Function
     Public Function GetHardgoodInventoryBox(BoxId As Long) As DataTable
