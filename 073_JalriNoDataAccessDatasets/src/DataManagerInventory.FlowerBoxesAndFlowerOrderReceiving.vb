@@ -386,8 +386,7 @@ Partial Public Class DataManagerInventory
         strSQL = strSQL & " WHERE tblFlowersInventory.POLineId = " & POLineId.ToString() & " AND tblFlowersInventory.BoxType = " & CInt(BoxType).ToString()
         strSQL = strSQL & " ORDER BY tblFlowersInventory.BoxId DESC"
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     ''' <summary>
