@@ -466,7 +466,6 @@ Partial Public Class DataManagerInventory
     ''' </summary>
     Private Function GetCountBoxesNotReccived(ByVal InventoryItemIds As Object, ByVal TotalItems As Integer) As Integer
         Dim boxesReceived As Integer
-        Dim boxesnotReceived As Integer
         Dim strSql As String = " DECLARE @Identifiers TABLE(Identifier nvarchar(200));"
         strSql &= " DECLARE @SplitBy VARCHAR = ',';"
         strSql &= " INSERT INTO @Identifiers "
@@ -480,8 +479,7 @@ Partial Public Class DataManagerInventory
             cn.Open()
             boxesReceived = CInt(cmd.ExecuteScalar())
         End Using
-        boxesnotReceived = TotalItems - boxesReceived
-        Return boxesnotReceived
+        Return TotalItems - boxesReceived
     End Function
 
     ''' <summary>
