@@ -25,7 +25,6 @@ Partial Public Class DataManagerInventory
 #Region "GetHardgoodBoxesInProduction"
 
     Public Function GetHardgoodBoxesInProduction(CompanyId As Short, Type As String) As DataTable
-        Dim Table As DataTable
         Dim SQL As String
         SQL = "SELECT CompanyId, BoxId, InvoiceId, Customer, Name, Type, SUM(Units) AS Units"
         SQL = SQL & " FROM qryHardgoodUnitsTracking"
@@ -37,8 +36,7 @@ Partial Public Class DataManagerInventory
         SQL = SQL & " GROUP BY CompanyId, BoxId, InvoiceId, Customer, Name, Type"
         SQL = SQL & " HAVING SUM(Units)>0"
         SQL = SQL & " ORDER BY BoxId"
-        Table = GetDataTable(SQL)
-        Return Table
+        Return GetDataTable(SQL)
     End Function
 
 #End Region
@@ -334,11 +332,9 @@ Partial Public Class DataManagerInventory
 
     Public Function GetFlowerStorageZones(SortBy As String, SortMode As String) As DataTable
         Dim SQL As String
-        Dim Table As DataTable
         SQL = "Select * FROM tblFlowerStorageZones"
         SQL = SQL & " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortDirection(SortMode)
-        Table = GetDataTable(SQL)
-        Return Table
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetDefaultStorageZone() As Integer
@@ -365,11 +361,9 @@ Partial Public Class DataManagerInventory
 #Region "HardgoodsStorageZones"
     Public Function GetHardgoodStorageZones(SortBy As String, SortMode As String) As DataTable
         Dim SQL As String
-        Dim Table As DataTable
         SQL = "Select * FROM tblHardgoodStorageZones"
         SQL = SQL & " ORDER BY " & QuoteSortColumn(SortBy) & " " & SortDirection(SortMode)
-        Table = GetDataTable(SQL)
-        Return Table
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetHardgoodStorageZones() As DataTable
@@ -457,13 +451,11 @@ Partial Public Class DataManagerInventory
 
     Public Function GetFlowerStorageZone(ZoneId As Integer) As DataTable
         Dim SQL As String
-        Dim Table As DataTable
         SQL = "Select * FROM tblFlowerStorageZones "
         If ZoneId <> -1 Then
             SQL = SQL & " WHERE ZoneId = " & ZoneId.ToString
         End If
-        Table = GetDataTable(SQL)
-        Return Table
+        Return GetDataTable(SQL)
     End Function
 
     Public Function InsertFlowerStorageZone(ByRef ZoneId As Integer, Name As String, Optional IsStagingZone As Boolean = False) As Boolean
@@ -563,13 +555,11 @@ Partial Public Class DataManagerInventory
 #Region "MaintenanceHardgoodsStorageZones"
     Public Function GetHardgoodStorageZone(ZoneId As Integer) As DataTable
         Dim SQL As String
-        Dim Table As DataTable
         SQL = "Select * FROM tblHardgoodStorageZones "
         If ZoneId <> -1 Then
             SQL = SQL & " WHERE ZoneId = " & ZoneId.ToString
         End If
-        Table = GetDataTable(SQL)
-        Return Table
+        Return GetDataTable(SQL)
     End Function
 
     Public Function InsertHardgoodStorageZone(ByRef ZoneId As Integer, Name As String, Auxiliary As Integer, Planning As Integer) As Boolean
