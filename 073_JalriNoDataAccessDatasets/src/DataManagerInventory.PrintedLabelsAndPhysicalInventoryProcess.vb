@@ -487,8 +487,7 @@ Partial Public Class DataManagerInventory
         strSQL.AppendLine(String.Format("AND tblFlowersInventory.BoxType = {0}", CInt(BoxType)))
         strSQL.AppendLine("ORDER BY tblFlowersInventory.BoxId DESC ")
 
-        Dim dt As DataTable = GetDataTable(strSQL.ToString)
-        Return dt
+        Return GetDataTable(strSQL.ToString)
 
     End Function
     ''' <summary>
@@ -578,15 +577,13 @@ Partial Public Class DataManagerInventory
     ''' back.
     ''' </summary>
     Public Function GetSummaryInvenotryProcess(ByVal InventoryId As Integer) As DataTable
-        Dim dt As DataTable
         Dim strSQL = "Select isnull(sum(case PhysicalInventoryAction when 0 then 1 else 0 end), 0) Lost "
         strSQL += ",isnull(sum(case PhysicalInventoryAction when 1 then 1 else 0 end),0) Skip"
         strSQL += ",isnull(sum(case PhysicalInventoryAction when 2 then 1 else 0 end),0) Load"
         strSQL += ",isnull(sum(case PhysicalInventoryAction when 3 then 1 else 0 end),0) Entry"
         strSQL += " FROM tblfinalproductInventoryPostharvestTransaction"
         strSQL += " WHERE InventoryId =" + InventoryId.ToString() + " AND Process= 1"
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     ''' <summary>
