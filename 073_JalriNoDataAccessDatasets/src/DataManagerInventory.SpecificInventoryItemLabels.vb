@@ -128,7 +128,6 @@ Partial Public Class DataManagerInventory
 
       Public Function GetPurchaseOrderLines(ByVal PurchaseOrderId As String) As DataTable
 
-          Dim dt As DataTable
           Dim sql As String
 
           ' Long.Parse restricts the id to a number before it enters the SQL text. Empty or
@@ -136,15 +135,12 @@ Partial Public Class DataManagerInventory
           sql = " SELECT * FROM qryFlowerOrderLines WHERE POId = " & Long.Parse(PurchaseOrderId).ToString
           sql &= " ORDER BY POLineId ASC "
 
-          dt = MyBase.GetDataTable(sql)
-
-          Return dt
+          Return MyBase.GetDataTable(sql)
 
       End Function
 
       Public Function GetAllPurchaseOrderLines(ByVal PurchaseOrderId As String) As DataTable
 
-          Dim dt As DataTable
           Dim sql As String
 
           ' BoxType 0 marks flower lines and 1 marks product lines, which matches the BoxType
@@ -156,9 +152,7 @@ Partial Public Class DataManagerInventory
           ' In a UNION ALL, ORDER BY sorts the combined flower and product rows.
           sql &= " ORDER BY POLineId ASC "
 
-          dt = MyBase.GetDataTable(sql)
-
-          Return dt
+          Return MyBase.GetDataTable(sql)
 
       End Function
 
