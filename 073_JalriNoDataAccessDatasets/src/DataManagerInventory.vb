@@ -67,9 +67,7 @@ Partial Public Class DataManagerInventory
         Dim strSQL As String = "SELECT * FROM tblFlowerDumpingReasons"
         strSQL &= " ORDER BY Name"
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetDumpingReasonId(ByVal Name As String) As DataTable
@@ -79,8 +77,7 @@ Partial Public Class DataManagerInventory
         ' names repeat.
         strSQL &= " WHERE LTRIM(NAME) = '" & Name.ToString().Trim().Replace("'", "''") & "'"
         strSQL &= " ORDER BY Name"
-        Dim dt As DataTable = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
 #End Region
