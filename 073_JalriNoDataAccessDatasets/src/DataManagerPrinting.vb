@@ -1370,7 +1370,6 @@ Public Class DataManagerPrinting
     End Function
     Public Function GetUPCComments(OrderLineId As Integer) As String
 
-        Dim si As String = Nothing
         Dim params As New List(Of SqlClient.SqlParameter)
 
         params.Add(New SqlClient.SqlParameter("@LineId", OrderLineId))
@@ -1378,9 +1377,7 @@ Public Class DataManagerPrinting
         Dim ds As DataSet = ExecuteProcedureDataSet("GetUPCComments", params)
         ' This throws when the procedure returns no row. A DBNull value becomes "" through
         ' ToString.
-        si = ds.Tables(0).Rows(0).Item("UPCComments").ToString()
-
-        Return si
+        Return ds.Tables(0).Rows(0).Item("UPCComments").ToString()
     End Function
     Public Function GetBoxesInWorkOrder(WorkOrderId As Integer) As DataTable
 
