@@ -6,7 +6,6 @@ Partial Public Class DataManagerProcurement
                                             ByVal DateTo As String, bBoxesOnHand As Boolean, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim sSql As String
-        Dim oDT As DataTable
         Dim hasCustomerAccountNull As Boolean = False
         Dim hasColorCCODNull As Boolean = False
         Dim hasAWBNull As Boolean = False
@@ -101,9 +100,7 @@ Partial Public Class DataManagerProcurement
 
         sSql &= " ORDER BY " & SortBy & " " & SortMode
 
-        oDT = MyBase.GetDataTable(sSql, 900)
-
-        Return oDT
+        Return MyBase.GetDataTable(sSql, 900)
 
     End Function
 
@@ -125,22 +122,18 @@ Partial Public Class DataManagerProcurement
     Public Function GetAdjustment() As DataTable
 
         Dim sSql As String
-        Dim oDT As DataTable
 
         sSql = "SELECT * FROM qryAdjustments"
-        oDT = MyBase.GetDataTable(sSql)
-        Return oDT
+        Return MyBase.GetDataTable(sSql)
 
     End Function
 
     Public Function GetAdjustmentApplicationModes() As DataTable
 
         Dim sSql As String
-        Dim oDT As DataTable
 
         sSql = "SELECT * FROM tblAdjustmentApplicationModes"
-        oDT = MyBase.GetDataTable(sSql)
-        Return oDT
+        Return MyBase.GetDataTable(sSql)
 
     End Function
 
@@ -346,15 +339,12 @@ Partial Public Class DataManagerProcurement
     End Function
 
     Public Function GetHardgoodOrderLinesByPO(ByVal PO As Integer) As DataTable
-        Dim oResponse As DataTable
         Dim sSql As String
 
         sSql = "SELECT * FROM qryHardgoodOrderLines WHERE POId=" & PO.ToString
         sSql &= " ORDER BY POLineId"
 
-        oResponse = Me.GetDataTable(sSql)
-
-        Return oResponse
+        Return Me.GetDataTable(sSql)
     End Function
     Public Function GetHardgoodOrderLinesByPOLineId(ByVal POLineId As Integer, ByRef Command As SqlClient.SqlCommand) As DataRow
         Dim oDT As DataTable
@@ -372,7 +362,6 @@ Partial Public Class DataManagerProcurement
     End Function
     Public Function GetHardgoodsInventoryByPoId(ByVal POIds As String) As DataTable
 
-        Dim oDT As DataTable
         Dim sSql As String
         sSql = " SELECT "
         sSql &= " POId, POLineId,DateLabelsPrinted,IntegrationCode ,COUNT(boxid) TotalBox,ZoneId,Cost,TaxId "
@@ -380,13 +369,10 @@ Partial Public Class DataManagerProcurement
         sSql &= " WHERE POId IN (" & POIds & ") "
         sSql &= " GROUP BY POId, POLineId,ZoneId,IntegrationCode,DateLabelsPrinted,Cost,TaxId ORDER BY DateLabelsPrinted ASC  "
 
-        oDT = Me.GetDataTable(sSql)
-
-        Return oDT
+        Return Me.GetDataTable(sSql)
 
     End Function
     Public Function GetHardgoodUnitsTrackingByDateOut(ByVal Customers As String, ByVal DumpingReasons As String, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
-        Dim oDT As DataTable
         Dim sSql As String
         sSql = "SELECT  dateout,IntegrationCode,sum(units) as TotalUnits, ZoneId "
         sSql &= " FROM qryHardgoodUnitsTracking "
@@ -401,13 +387,10 @@ Partial Public Class DataManagerProcurement
         End If
         sSql &= " GROUP BY dateout,IntegrationCode,ZoneId ORDER BY dateout ASC  "
 
-        oDT = Me.GetDataTable(sSql)
-
-        Return oDT
+        Return Me.GetDataTable(sSql)
 
     End Function
     Public Function GetHardgoodUnitsTrackingByDateOutiId(ByVal Customers As String, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
-        Dim oDT As DataTable
         Dim sSql As String
 
         sSql = "SELECT  dbo.tblHardgoodUnitsTracking.Id, "
@@ -430,13 +413,10 @@ Partial Public Class DataManagerProcurement
         End If
 
 
-        oDT = Me.GetDataTable(sSql)
-
-        Return oDT
+        Return Me.GetDataTable(sSql)
 
     End Function
     Public Function GetPurchaseOrdersReceivingProcessReport(ByVal Vendors As String, ByVal Flowers As String, ByVal Colors As String, ByVal Boxes As String, ByVal DateFrom As String, ByVal DateTo As String, ByVal IsPartner As Boolean, ByVal QueryColumns As String, ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim oDT As DataTable
         Dim sSql As String
 
         sSql = "SELECT " & QueryColumns
@@ -467,12 +447,10 @@ Partial Public Class DataManagerProcurement
         If SortBy <> "" Then
             sSql &= " ORDER BY " & SortBy & " " & SortMode
         End If
-        oDT = Me.GetDataTable(sSql)
-        Return oDT
+        Return Me.GetDataTable(sSql)
     End Function
 
     Public Function GetPurchaseOrdersReceivingProcessReport(ByVal PoId As Integer, ByVal IsPartner As Boolean, ByVal QueryColumns As String, ByVal GroupByColumns As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim oDT As DataTable
         Dim sSql As String
 
         sSql = "SELECT " & QueryColumns
@@ -493,9 +471,7 @@ Partial Public Class DataManagerProcurement
             sSql &= " ORDER BY " & SortBy & " " & SortMode
         End If
 
-        oDT = Me.GetDataTable(sSql)
-
-        Return oDT
+        Return Me.GetDataTable(sSql)
     End Function
 
     Public Sub UpdateReferenceNumber(ByVal OrderId As Integer, ByVal ReferenceNumber As String, ByVal OldReferenceNumber As String, ByVal UserName As String)
