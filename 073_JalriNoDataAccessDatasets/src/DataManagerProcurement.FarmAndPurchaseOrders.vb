@@ -46,8 +46,7 @@ Partial Public Class DataManagerProcurement
 
 		sql &= " DROP TABLE #tempQryFarmOrders "
 
-		Dim dt As DataTable = GetDataTable(sql, 3600)
-		Return dt
+		Return GetDataTable(sql, 3600)
 
 	End Function
 
@@ -59,8 +58,7 @@ Partial Public Class DataManagerProcurement
 		sql &= " AND Reference LIKE '%" & Reference.Trim.Replace("'", "''") & "%'"
 		sql &= BuildOrderByClause(SortBy, SortMode)
 
-		Dim dt As DataTable = GetDataTable(sql, 3600)
-		Return dt
+		Return GetDataTable(sql, 3600)
 
 	End Function
 
@@ -90,8 +88,7 @@ Partial Public Class DataManagerProcurement
 		sql &= " WHERE IndexId >= " & ((PageNumber - 1) * ItemsPerPage + 1) & " AND IndexId <= " & (PageNumber - 1) * ItemsPerPage + ItemsPerPage
 		sql &= " DROP TABLE #tempQryFarmOrders "
 
-		Dim dt As DataTable = GetDataTable(sql, 3600)
-		Return dt
+		Return GetDataTable(sql, 3600)
 
 	End Function
 
@@ -123,8 +120,7 @@ Partial Public Class DataManagerProcurement
 		sql &= " WHERE IndexId >= " & ((PageNumber - 1) * ItemsPerPage + 1) & " AND IndexId <= " & (PageNumber - 1) * ItemsPerPage + ItemsPerPage
 		sql &= " DROP TABLE #tempQryFarmOrders "
 
-		Dim dt As DataTable = GetDataTable(sql, 3600)
-		Return dt
+		Return GetDataTable(sql, 3600)
 
 	End Function
 
@@ -442,8 +438,7 @@ Partial Public Class DataManagerProcurement
 		Dim sql As String
 		sql = "SELECT * FROM qryFlowerOrders WHERE FlowerOrderId = " & FlowerOrderId.ToString
 
-		Dim dt As DataTable = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 
 	End Function
 
@@ -508,8 +503,7 @@ Partial Public Class DataManagerProcurement
 				sql = " SELECT *, BoxCode = '-' FROM qryHardgoodOrderLines WHERE HardgoodOrderId = " & PurchaseOrderId.ToString
 		End Select
 		sql &= " ORDER BY POLineId ASC "
-		Dim dt As DataTable = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 
 	End Function
 
@@ -532,9 +526,8 @@ Partial Public Class DataManagerProcurement
 				sql = " SELECT *, BoxCode = '-' FROM qryHardgoodOrderLines WHERE HardgoodOrderId = " & PurchaseOrderId.ToString
 		End Select
 		sql &= " ORDER BY POLineId ASC "
-		Dim dt As DataTable = GetDataTable(sql)
 
-		Return dt
+		Return GetDataTable(sql)
 
 	End Function
 
@@ -550,8 +543,7 @@ Partial Public Class DataManagerProcurement
 		End If
 		sql &= BuildOrderByClause(sortBy, sortMode)
 
-		Dim dt As DataTable = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 	End Function
 
 #End Region
@@ -564,8 +556,7 @@ Partial Public Class DataManagerProcurement
 		sql = "SELECT * FROM qryProductOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString
 
 		sql &= " ORDER BY POLineId"
-		Dim dt As DataTable = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 
 	End Function
 
@@ -575,8 +566,7 @@ Partial Public Class DataManagerProcurement
 		sql = "SELECT * FROM qryProductOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString
 
 		sql &= " ORDER BY POLineId"
-		Dim dt As DataTable = GetDataTable(sql, Command)
-		Return dt
+		Return GetDataTable(sql, Command)
 
 	End Function
 
@@ -592,8 +582,7 @@ Partial Public Class DataManagerProcurement
 		End If
 		sql &= BuildOrderByClause(sortBy, sortMode)
 
-		Dim dt As DataTable = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 	End Function
 
 	Private Shared Function BuildOrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
