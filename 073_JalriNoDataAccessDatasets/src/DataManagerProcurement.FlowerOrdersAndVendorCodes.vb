@@ -253,9 +253,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-    Dim dt As DataTable = GetDataTable(strSQL)
-
-    Return dt
+    Return GetDataTable(strSQL)
 
   End Function
 
@@ -312,9 +310,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetApproveFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, POType As Enums.POTypes, ApproveFlowerOrder As Boolean, CityId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -361,9 +357,7 @@ Partial Public Class DataManagerProcurement
 
 
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetApproveFlowerOrders(SearchText As String, ApproveFlowerOrder As Boolean, DueDateFrom As String, DueDateTo As String, CityId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -403,9 +397,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
     Public Function GetFlowerOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, POType As Enums.POTypes, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         SortBy = SqlOrderPart(SortBy)
@@ -441,9 +433,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     ' '' Get FLOWER orders SpecifyingDateColumn 
@@ -511,9 +501,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL, 60)
-
-        Return dt
+        Return GetDataTable(strSQL, 60)
     End Function
 
     ' '' Get All  FLOWER orders
@@ -549,9 +537,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
 
@@ -602,9 +588,7 @@ Partial Public Class DataManagerProcurement
         'Sort
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL, 60)
-
-        Return dt
+        Return GetDataTable(strSQL, 60)
     End Function
 
 
@@ -613,9 +597,7 @@ Partial Public Class DataManagerProcurement
         Dim strSQL As String = "SELECT * FROM tblFarmOrdersAndChanges WHERE OrderId = " & OrderId.ToString()
         strSQL &= " ORDER BY LogDate"
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     'Get Changes of a Flower Order
@@ -628,9 +610,7 @@ Partial Public Class DataManagerProcurement
         query.AppendFormat(" WHERE FlowerOrderId = {0}", CInt(OrderId.ToString))
         query.Append(" ORDER BY CreationUTCDate")
 
-        Dim dt As DataTable = GetDataTable(query.ToString)
-
-        Return dt
+        Return GetDataTable(query.ToString)
     End Function
 
     'Get last vendor cost of a given product
@@ -820,9 +800,7 @@ Partial Public Class DataManagerProcurement
 
         strSQL &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim dt As DataTable = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
 End Class
