@@ -359,7 +359,6 @@ Partial Public Class DataManagerProcurement
 
     Public Function GetFlowerOrdersAndBoxes(ByVal OrderIds As String, ByVal POType As POTypes, ByVal VendorId As Integer, _
         ByVal DueDateFrom As String, ByVal DueDateTo As String) As DataTable
-        Dim dt As DataTable
         Dim Sentence As String
 
         Sentence = " SELECT tblFlowerOrders.FlowerOrderId, tblFlowerOrders.POId, tblFlowerOrders.CompanyId, tblFlowerOrders.VendorId, tblFlowerOrders.Reference, "
@@ -395,12 +394,10 @@ Partial Public Class DataManagerProcurement
         Sentence &= " dbo.tblFlowerOrders.DateCreated, dbo.tblFlowerOrders.CreatedBy, dbo.tblVendors.Name, dbo.tblFlowerOrders.DateReceived, "
         Sentence &= " dbo.tblFlowerOrders.POType, dbo.tblFlowerOrders.WeekId, dbo.tblFlowerOrders.ShipToId, dbo.tblFlowerOrders.DateClosed, tblFlowerOrders.RelatedOrderId, tblFlowerOrders.FlowerOrderShipmentId, "
         Sentence &= " dbo.tblGlobalCompanies.Name, dbo.tblFlowerOrderShipments.ShipmentDate,tblFlowerOrders.DateTransferred "
-        dt = GetDataTable(Sentence)
-        Return dt
+        Return GetDataTable(Sentence)
     End Function
 
     Public Function GetHardgoodOrders(ByVal OrderIds As String, ByVal VendorId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String) As DataTable
-        Dim dt As DataTable
         Dim Sentence As String
 
         Sentence = " SELECT dbo.tblHardgoodOrders.HardgoodOrderId, dbo.tblHardgoodOrders.POId, dbo.tblHardgoodOrders.CompanyId, dbo.tblHardgoodOrders.VendorId, "
@@ -427,8 +424,7 @@ Partial Public Class DataManagerProcurement
         Sentence &= " dbo.tblHardgoodOrders.Reference, dbo.tblHardgoodOrders.DueDate, dbo.tblHardgoodOrders.TimeRequired, dbo.tblHardgoodOrders.DateCreated, "
         Sentence &= " dbo.tblHardgoodOrders.CreatedBy, dbo.tblHardgoodOrders.DateReceived, dbo.tblHardgoodOrders.Comments, dbo.tblVendors.Name, "
         Sentence &= " dbo.tblHardgoodOrders.DateClosed, tblHardgoodOrders.RelatedOrderId, tblHardgoodOrders.DateTransferred, tblGlobalCompanies.Name"
-        dt = GetDataTable(Sentence)
-        Return dt
+        Return GetDataTable(Sentence)
     End Function
 
 #End Region
