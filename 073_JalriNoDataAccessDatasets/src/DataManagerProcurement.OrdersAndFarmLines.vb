@@ -11,7 +11,6 @@ Partial Public Class DataManagerProcurement
     'Get Flower Orders and the boxes added to the same PO
     Public Function GetProductOrdersAndBoxes(OrderIds As String, POType As POTypes, VendorId As Integer, DueDateFrom As String, DueDateTo As String) As DataTable
         Dim strSQL As String
-        Dim dtPOs As DataTable
 
 
         strSQL = " SELECT  dbo.tblFlowerOrders.FlowerOrderId, dbo.tblFlowerOrders.POId, dbo.tblFlowerOrders.CompanyId, dbo.tblFlowerOrders.VendorId, "
@@ -51,9 +50,7 @@ Partial Public Class DataManagerProcurement
         strSQL = strSQL & " tblGlobalCompanies.Name, tblFlowerOrderShipments.ShipmentDate, tblFlowerOrders.DateTransferred"
         strSQL = strSQL & " ORDER BY dbo.tblFlowerOrders.FlowerOrderId"
 
-        dtPOs = Me.GetDataTable(strSQL)
-
-        Return dtPOs
+        Return Me.GetDataTable(strSQL)
     End Function
 
 #End Region
@@ -68,7 +65,6 @@ Partial Public Class DataManagerProcurement
                                   SalesProgram As Integer, DateFrom As DateTime, DateTo As DateTime,
                                   SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT OrderId, tblOrders.CustomerId, InvoiceId, tblCustomers.Name, PONumber, DueDate, SalesProgram, "
         strSQL &= "  TotalBoxes = (SELECT SUM(Boxes) FROM tblOrderLines WHERE OrderId = tblOrders.OrderId), "
@@ -86,16 +82,14 @@ Partial Public Class DataManagerProcurement
             strSQL &= " AND tblOrders.SalesProgram = " & SalesProgram.ToString
         End If
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetOrdersAndFarmLines(PONumber As String, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT OrderId, tblOrders.CustomerId, InvoiceId, tblCustomers.Name, PONumber, DueDate, SalesProgram, "
         strSQL &= "  TotalBoxes = (SELECT SUM(Boxes) FROM tblOrderLines WHERE OrderId = tblOrders.OrderId), "
@@ -105,15 +99,13 @@ Partial Public Class DataManagerProcurement
         strSQL &= " WHERE PONumber LIKE '%" & Replace(PONumber, "'", "''") & "%' "
 
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetOrdersAndFarmLines(InvoiceId As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT OrderId, tblOrders.CustomerId, InvoiceId, tblCustomers.Name, PONumber, DueDate, SalesProgram, "
         strSQL &= "  TotalBoxes = (SELECT SUM(Boxes) FROM tblOrderLines WHERE OrderId = tblOrders.OrderId), "
@@ -123,15 +115,13 @@ Partial Public Class DataManagerProcurement
         strSQL &= " WHERE InvoiceId = " & InvoiceId.ToString
 
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetOrderLinesAndFarmLines(OrderId As Integer, GroupColumns As String, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = " SELECT LineId, ProductId, RecipeId, VendorCode, Slot, Name, BoxCode, Boxes, Pack, PackUnit, Price, "
         strSQL &= " FarmBoxes = (SELECT IsNull(SUM(Boxes),0) FROM tblFarmLines WHERE LineId = tblOrderLines.LineId)"
@@ -139,9 +129,8 @@ Partial Public Class DataManagerProcurement
 
         strSQL &= " WHERE OrderId = " & OrderId.ToString
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -174,15 +163,13 @@ Partial Public Class DataManagerProcurement
 
     Public Function GetFarmOrders(InvoiceId As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT * "
         strSQL &= " FROM qryFarmOrdersLight "
         strSQL &= " WHERE InvoiceId = " & InvoiceId.ToString
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -190,7 +177,6 @@ Partial Public Class DataManagerProcurement
                                   SalesProgram As Integer, DueDateFrom As DateTime,
                                   DueDateTo As DateTime, OnlyPendingToExport As Boolean, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT * "
         strSQL &= "  , Boxes = IsNull((SELECT SUM(Boxes) FROM tblFarmLines WHERE SequenceNumber = qryFarmOrdersLight.SequenceNumber"
@@ -214,31 +200,27 @@ Partial Public Class DataManagerProcurement
             strSQL &= " AND DateExported IS NULL "
         End If
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetSaleOrderFarmOrders(OrderId As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT * FROM tblFarmOrders "
 
         strSQL &= " WHERE OrderId = " & OrderId.ToString
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetFarmOrder(OrderId As Integer, VendorId As Integer, SequenceNumber As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT * FROM tblFarmOrders "
         strSQL &= " WHERE VendorId = " & VendorId.ToString
@@ -246,31 +228,27 @@ Partial Public Class DataManagerProcurement
 
         strSQL &= " AND OrderId = " & OrderId.ToString
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Overloads Function GetFarmOrderLines(OrderId As Integer, VendorId As Integer, SequenceNumber As Integer, SortBy As String, SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
         strSQL = "  SELECT * FROM tblFarmLines "
         strSQL &= " WHERE VendorId = " & VendorId.ToString
         strSQL &= " AND SequenceNumber = " & SequenceNumber.ToString
         strSQL &= " AND LineId IN ( SELECT LineId FROM tblOrderLines WHERE OrderId = " & OrderId.ToString & ")"
         strSQL &= BuildOrderByClause(SortBy, SortMode)
-        dtResults = GetDataTable(strSQL)
 
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetLastFarmOrderLinesByRecipe(RecipeId As Integer, NumRows As Integer, bIsCombo As Boolean) As DataTable
         Dim strSQL As String
-        Dim dtResults As DataTable
 
 
         strSQL = ""
@@ -282,9 +260,7 @@ Partial Public Class DataManagerProcurement
         End If
         strSQL &= " ORDER BY SubLineId DESC"
 
-        dtResults = GetDataTable(strSQL)
-
-        Return dtResults
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -559,7 +535,6 @@ Partial Public Class DataManagerProcurement
 
     Public Function GetZALRINOInvoicedPOLinesFilterValues(Filter As String) As DataTable
         Dim strSQL As String
-        Dim dtInvoicedPOLines As DataTable
 
         If Not System.Text.RegularExpressions.Regex.IsMatch(Filter, "^[\w\[\]]+$") Then
             Throw New ArgumentException("Invalid filter column.", "Filter")
@@ -568,23 +543,18 @@ Partial Public Class DataManagerProcurement
         strSQL &= " FROM tblInvoicedPOLines"
         strSQL &= " ORDER BY " & Filter.ToString
 
-        dtInvoicedPOLines = GetDataTable(strSQL)
-
-        Return dtInvoicedPOLines
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetZALRINOInvoicedPOLinesFilterValues(Filter As String, ByVal SQLAlias As String) As DataTable
         Dim strSQL As String
-        Dim dtInvoicedPOLines As DataTable
 
         strSQL = "SELECT DISTINCT ISNULL(" & Filter.ToString & ", '-') AS " & SQLAlias
         strSQL &= " FROM tblInvoicedPOLines"
         strSQL &= " ORDER BY " & SQLAlias
 
-        dtInvoicedPOLines = GetDataTable(strSQL)
-
-        Return dtInvoicedPOLines
+        Return GetDataTable(strSQL)
 
     End Function
 
