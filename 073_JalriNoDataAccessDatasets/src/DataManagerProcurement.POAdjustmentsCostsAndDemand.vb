@@ -21,9 +21,7 @@ Partial Public Class DataManagerProcurement
         sSQL += " WHERE (tblHardgoodOrderAdjustments.HardgoodOrderId = " + HardgoodOrderId.ToString() + ")"
         sSQL += " ORDER BY  tblPOAdjustmentTypes.Name"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -38,9 +36,7 @@ Partial Public Class DataManagerProcurement
         sSQL += " WHERE (tblFlowerOrderAdjustments.FlowerOrderId = " + FlowerOrderId.ToString() + ")"
         sSQL += " ORDER BY  tblPOAdjustmentTypes.Name"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
     Public Function UpdateHardgoodOrderAdjustmentsToPay(ByVal dtProducts As Object) As Boolean
@@ -244,9 +240,8 @@ Partial Public Class DataManagerProcurement
             sSQL += " AND VarietyId = " + VarietyId.ToString()
         End If
         sSQL += " ORDER BY AVGCostStems ASC"
-        Dim dt As DataTable = GetDataTable(sSQL)
 
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -284,9 +279,8 @@ Partial Public Class DataManagerProcurement
         End If
         sSQL += " GROUP BY Vendor, VendorId "
         sSQL += " ORDER BY AVGCostStems ASC"
-        Dim dt As DataTable = GetDataTable(sSQL)
 
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -321,9 +315,8 @@ Partial Public Class DataManagerProcurement
             sSQL += " AND VarietyId = " + VarietyId.ToString()
         End If
         sSQL += " ORDER BY DueDate DESC"
-        Dim dt As DataTable = GetDataTable(sSQL)
 
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -347,9 +340,7 @@ Partial Public Class DataManagerProcurement
         sSQL += " GROUP BY Vendor, VendorId "
         sSQL += " ORDER BY avgCostHardgood ASC"
         
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
     Public Function GetHardgoodAVGCost(ByVal Type As String, ByVal HardgoodId As Integer, ByVal VendorIds As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
@@ -370,9 +361,7 @@ Partial Public Class DataManagerProcurement
 
         sSQL += " ORDER BY avgCostHardgood ASC"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -392,9 +381,7 @@ Partial Public Class DataManagerProcurement
 
         sSQL += " ORDER BY DueDate DESC"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
@@ -418,10 +405,8 @@ Partial Public Class DataManagerProcurement
         End If
         sSQL += " GROUP BY Vendor, VendorId  Order by avgCostProduct ASC"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
 
-
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
 
@@ -444,10 +429,8 @@ Partial Public Class DataManagerProcurement
         End If
         sSQL += "Order by avgCostProduct ASC"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
 
-
-        Return dt
+        Return GetDataTable(sSQL)
 
 
     End Function
@@ -466,9 +449,7 @@ Partial Public Class DataManagerProcurement
         End If
         sSQL += " ORDER BY DueDate DESC"
 
-        Dim dt As DataTable = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
 
     End Function
@@ -561,9 +542,7 @@ Partial Public Class DataManagerProcurement
         End If
         sSQL += " ORDER BY " + SortBy + " " + SortMode
 
-        Dim data As DataTable = GetDataTable(sSQL, 3600)
-
-        Return data
+        Return GetDataTable(sSQL, 3600)
     End Function
 
     Public Function GetProductionPlan(ByVal SaleOrderTypes As String, ByVal ProductTypeIds As String, ByVal CustomerIds As String, ByVal CustomerGroupIds As String, _
@@ -625,9 +604,7 @@ Partial Public Class DataManagerProcurement
         sSQL &= " GROUP BY ProductId, RecipeId, Name "
         sSQL &= " HAVING SUM(BunchesInInventory) > 0 "
 
-        Dim data As DataTable = GetDataTable(sSQL, 3600)
-
-        Return data
+        Return GetDataTable(sSQL, 3600)
     End Function
 
 #End Region
