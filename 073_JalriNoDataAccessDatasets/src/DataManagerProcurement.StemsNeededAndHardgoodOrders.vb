@@ -148,24 +148,18 @@ Partial Public Class DataManagerProcurement
 #Region "Public Functions"
 
     Public Function GetHardgoodOrder(ByVal OrderId As Integer) As DataTable
-        Dim driver As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrders WHERE HardgoodOrderId = " + OrderId.ToString
 
-        driver = GetDataTable(SQL)
-
-        Return driver
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetHardgoodOrderLines(ByVal HardgoodOrderId As Integer, ByVal Command As System.Data.SqlClient.SqlCommand) As DataTable
-        Dim drivers As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrderLines"
 
         SQL += " WHERE HardgoodOrderId = " + HardgoodOrderId.ToString
         SQL += " ORDER BY POLineId"
 
-        drivers = GetDataTable(SQL, Command)
-
-        Return drivers
+        Return GetDataTable(SQL, Command)
 
 
     End Function
@@ -192,15 +186,12 @@ Partial Public Class DataManagerProcurement
 
 
     Public Function GetHardgoodOrderLines(ByVal HardgoodOrderId As Integer) As DataTable
-        Dim drivers As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrderLines"
 
         SQL += " WHERE HardgoodOrderId = " + HardgoodOrderId.ToString
         SQL += " ORDER BY POLineId"
 
-        drivers = GetDataTable(SQL)
-
-        Return drivers
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -269,7 +260,6 @@ Partial Public Class DataManagerProcurement
     End Function
 
     Public Function GetHardgoodOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal UserId As String = Nothing, Optional ByVal IsRequest As Integer = -1) As DataTable
-        Dim pos As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrders"
 
         SQL = SQL + " WHERE DueDate >= '" + Replace(DueDateFrom, "'", "''") + " 00:00'"
@@ -288,15 +278,12 @@ Partial Public Class DataManagerProcurement
 
         SQL += BuildOrderByClause(SortBy, SortMode)
 
-        pos = GetDataTable(SQL)
-
-        Return pos
+        Return GetDataTable(SQL)
 
 
     End Function
 
     Public Function GetHardgoodOrders(ByVal SearchText As String, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal UserId As String = Nothing, Optional ByVal Isrequest As Integer = -1) As DataTable
-        Dim pos As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrders WHERE "
         Dim SafeSearchText As String = Replace(SearchText, "'", "''")
 
@@ -317,15 +304,12 @@ Partial Public Class DataManagerProcurement
 
         SQL += BuildOrderByClause(SortBy, SortMode)
 
-        pos = GetDataTable(SQL)
-
-        Return pos
+        Return GetDataTable(SQL)
 
     End Function
 
     Public Function GetHardgoodOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CountryId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal StatusId As Integer, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal IsRequest As Integer = -1) As DataTable
 
-        Dim pos As DataTable
         Dim SQL As String = "SELECT * FROM qryHardgoodOrders"
 
         If StatusId = 0 Then
@@ -360,21 +344,16 @@ Partial Public Class DataManagerProcurement
         End If
         SQL += BuildOrderByClause(SortBy, SortMode)
 
-        pos = GetDataTable(SQL)
-
-        Return pos
+        Return GetDataTable(SQL)
 
     End Function
 
     Public Function GetHardgoodOrderHistory(ByVal OrderId As Integer) As DataTable
-        Dim drivers As DataTable
         Dim SQL As String = "SELECT * FROM tblHardgoodOrdersAndChanges WHERE HardgoodOrderId = " + OrderId.ToString
 
         SQL += " ORDER BY LogDate"
 
-        drivers = GetDataTable(SQL)
-
-        Return drivers
+        Return GetDataTable(SQL)
 
     End Function
 
