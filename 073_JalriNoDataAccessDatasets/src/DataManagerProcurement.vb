@@ -526,18 +526,14 @@ Partial Public Class DataManagerProcurement
     End Sub
 
     Public Function GetOrderLines(ByVal OrderId As Integer) As DataTable
-        Dim dt As DataTable
         Dim sql As String
 
         sql = "SELECT * FROM tblOrderLines WHERE OrderId = " + OrderId.ToString
 
-        dt = GetDataTable(sql)
-
-        Return dt
+        Return GetDataTable(sql)
 
     End Function
     Public Function GetFarmProducts(ByVal CompanyId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal ProductsPending As Boolean, ByVal SearchText As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         sql = "SELECT * FROM qryFarmOrderLines WHERE CompanyId = " + CompanyId.ToString
         sql += " AND DueDate >= '" + Replace(DueDateFrom, "'", "''") + "'"
@@ -564,8 +560,7 @@ Partial Public Class DataManagerProcurement
 
         sql += OrderByClause(SortBy, SortMode)
 
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     Public Sub GetFarmBoxesStatus(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal Reference As String, ByRef FarmProducts As FarmProductStatus())
@@ -674,7 +669,6 @@ Partial Public Class DataManagerProcurement
 
 
     Public Function GetFarmOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CustomerId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         sql = "SELECT * FROM qryFarmOrders WHERE CompanyId = " + CompanyId.ToString
         ' DueDateFrom is always applied and DueDateTo only when non-empty. Both are expected as
@@ -695,13 +689,11 @@ Partial Public Class DataManagerProcurement
 
         sql += OrderByClause(SortBy, SortMode)
 
-        dt = GetDataTable(sql, 3600)
-        Return dt
+        Return GetDataTable(sql, 3600)
 
     End Function
 
     Public Function GetFarmOrders(ByVal CompanyId As Integer, ByVal VendorId As Integer, ByVal CustomerId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal ItemsPerPage As Integer, ByVal PageNumber As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         ' Creation, fill, paging, total and drop all run as one batch on one call, because the
         ' temp table exists only for that session.
@@ -750,8 +742,7 @@ Partial Public Class DataManagerProcurement
          " AND IndexId <= " & CStr((PageNumber - 1) * ItemsPerPage + ItemsPerPage)
         sql += " DROP TABLE #tempQryFarmOrders "
 
-        dt = GetDataTable(sql, 3600)
-        Return dt
+        Return GetDataTable(sql, 3600)
 
     End Function
 
