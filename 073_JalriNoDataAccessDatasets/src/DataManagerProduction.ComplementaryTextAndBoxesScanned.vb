@@ -694,11 +694,8 @@ Partial Public Class DataManagerProduction
     Public Function GetCodeHarver() As DataTable
         Dim SqlStr As String = "  SELECT Prefix"
         SqlStr &= " FROM [dbo].[Settings.General]"
-        Dim DataTable As DataTable
 
-        DataTable = GetDataTable(SqlStr)
-
-        Return DataTable
+        Return GetDataTable(SqlStr)
     End Function
 
 End Class
