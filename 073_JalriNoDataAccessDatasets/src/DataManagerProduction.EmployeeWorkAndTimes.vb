@@ -183,9 +183,7 @@ Partial Public Class DataManagerProduction
         sqlSelect &= " ORDER BY EmployeeId "
         ' Drops #temp within the same batch so the table is gone before the session ends.
         sqlSelect &= " drop table #temp "
-        Dim dta As DataTable
-        dta = GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
-        Return dta
+        Return GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
     End Function
 
     ''' <summary>
@@ -200,9 +198,7 @@ Partial Public Class DataManagerProduction
         sqlSelect &= "  CAST(CAST(MONTH(DateFinished) AS varchar) + '/' + CAST(DAY(DateFinished) AS varchar) + '/' + CAST(YEAR(DateFinished) AS varchar) AS smalldatetime) AS DateFinished, DateAssigned AS DateAssignedFormated, DateFinished AS DateFinishedFormated, BaseHourlyRate , HoursWorked , PaymentAmount "
         sqlSelect &= " FROM tblProductionWorkOrderEmployees "
         sqlSelect &= " WHERE (tblProductionWorkOrderEmployees.DateAssigned >= @DateFrom + ' 00:00' AND tblProductionWorkOrderEmployees.DateAssigned <= @DateTo + ' 23:59') AND  (tblProductionWorkOrderEmployees.DateFinished IS NOT NULL)  AND tblProductionWorkOrderEmployees.EmployeeId IN (" & EmployeeIdList & ")"
-        Dim dta As DataTable
-        dta = GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
-        Return dta
+        Return GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
     End Function
 
     ''' <summary>
@@ -255,9 +251,7 @@ Partial Public Class DataManagerProduction
         End If
         sqlSelect &= " ORDER BY EmployeeId "
         sqlSelect &= " drop table #temp "
-        Dim dta As DataTable
-        dta = GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
-        Return dta
+        Return GetParameterizedDataTable(sqlSelect, DateRangeParameters(DateFrom, DateTo))
     End Function
 
     ''' <summary>
