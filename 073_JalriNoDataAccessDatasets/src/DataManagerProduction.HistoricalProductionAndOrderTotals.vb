@@ -220,7 +220,6 @@ Partial Public Class DataManagerProduction
     Public Function GetWorkGroupWorkTemp(ByVal WorkGroupIds As String, ByVal TaskIds As String, ByVal ProductTypes As String,
                                         ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
         Dim sqlTxt As String
-        Dim dt As DataTable
 
         sqlTxt = " SELECT * FROM qryProductionWorkOrderLines "
         sqlTxt += " WHERE (qryProductionWorkOrderLines.DateAssigned >= '" + DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00') AND (qryProductionWorkOrderLines.DateAssigned <= '" + DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59')"
@@ -238,9 +237,7 @@ Partial Public Class DataManagerProduction
 
         sqlTxt += " ORDER BY qryProductionWorkOrderLines.DateAssigned ASC "
 
-        dt = Me.GetDataTable(sqlTxt, 3600)
-
-        Return dt
+        Return Me.GetDataTable(sqlTxt, 3600)
     End Function
 
     ''' <summary>
@@ -462,7 +459,6 @@ Partial Public Class DataManagerProduction
     Public Function GetOrdersTotals(ByVal CompanyId As Integer, ByVal CustomerIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal CustomerGroupId As Integer) As DataTable
 
         Dim sqlTxt As String
-        Dim dt As DataTable
 
         ' sqlTxt starts as Nothing, and VB concatenation treats that as empty text. SUM with
         ' no GROUP BY always returns one row, with NULLs when nothing matches.
@@ -494,9 +490,7 @@ Partial Public Class DataManagerProduction
 
         sqlTxt += " AND LocalProduction = 1 AND Released = 1"
 
-        dt = Me.GetDataTable(sqlTxt)
-
-        Return dt
+        Return Me.GetDataTable(sqlTxt)
     End Function
 
     ''' <summary>
@@ -506,7 +500,6 @@ Partial Public Class DataManagerProduction
     Public Function GetOrdersAllocationTotals(ByVal CompanyId As Integer, ByVal CustomerId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String) As DataTable
 
         Dim sqlTxt As String
-        Dim dt As DataTable
 
         sqlTxt += " SELECT SUM(TotalBoxes) AS TotalBoxes ,"
         sqlTxt += " SUM(BoxesAssigned) AS BoxesAssigned FROM qryOrders WHERE CompanyId = " + CompanyId.ToString
@@ -526,15 +519,12 @@ Partial Public Class DataManagerProduction
             End If
         End If
 
-        dt = Me.GetDataTable(sqlTxt)
-
-        Return dt
+        Return Me.GetDataTable(sqlTxt)
     End Function
 
     Public Function GetOrdersTotals(ByVal CompanyId As Integer, ByVal CustomerIds As String, ByVal SalesPersonId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal CustomerGroupId As Integer) As DataTable
 
         Dim sqlTxt As String
-        Dim dt As DataTable
 
         sqlTxt += " SELECT SUM(TotalBoxes) AS TotalBoxes ,"
         sqlTxt += " SUM(BoxesProduced) AS BoxesProduced, SUM(BoxesAssigned) AS BoxesAssigned FROM qryProductionOrders WHERE CompanyId = " + CompanyId.ToString
@@ -561,9 +551,7 @@ Partial Public Class DataManagerProduction
         sqlTxt += " AND SalesPersonId = " + SalesPersonId.ToString
         sqlTxt += " AND LocalProduction = 1 AND Released = 1"
 
-        dt = Me.GetDataTable(sqlTxt)
-
-        Return dt
+        Return Me.GetDataTable(sqlTxt)
     End Function
 
 
@@ -576,7 +564,6 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Public Function GetOrderss(ByVal CompanyId As Integer, ByVal CustomerIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal ItemsPerPage As Integer, ByVal PageNumber As Integer, ByVal CustomerGroupId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sqlTxt As String
-        Dim dt As DataTable
 
         ' The temp table, insert, update and select go to the server as one batch, so
         ' #tempTblProductionOrders still exists for the later statements.
@@ -631,9 +618,8 @@ Partial Public Class DataManagerProduction
         ' Pages are 1-based. For example, page 3 with 10 per page returns IndexId 21 to 30. A
         ' page past the end returns no rows.
         sqlTxt += " WHERE IndexId >= " + ((PageNumber - 1) * ItemsPerPage + 1).ToString + " AND IndexId <= " + ((PageNumber - 1) * ItemsPerPage + ItemsPerPage).ToString
-        dt = Me.GetDataTable(sqlTxt)
 
-        Return dt
+        Return Me.GetDataTable(sqlTxt)
     End Function
 
 #End Region
