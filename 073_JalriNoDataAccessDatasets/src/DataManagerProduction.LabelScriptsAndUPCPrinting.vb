@@ -174,14 +174,12 @@ Partial Public Class DataManagerProduction
     End Function
 
     Public Function GetUPCComments(ByVal OrderLineId As Integer) As String
-        Dim strReturn As String = Nothing
         Dim SqlParameters As New List(Of SqlParameter)
         SqlParameters.Add(New SqlParameter("@LineId", OrderLineId))
         Dim Ds As DataSet = ExecuteProcedureDataSet("GetUPCComments", SqlParameters)
         ' Rows(0) throws when the procedure returns no row. A DBNull comment becomes an empty
         ' string through ToString.
-        strReturn = Ds.Tables(0).Rows(0)("UPCComments").ToString
-        Return strReturn
+        Return Ds.Tables(0).Rows(0)("UPCComments").ToString
     End Function
 
     ' New Printing System
