@@ -53,7 +53,6 @@ Partial Public Class DataManagerProduction
     ''' to match any customer.
     ''' </summary>
     Function GetProductionWorkOrderLineForMultiStore(ByVal BoxId As Integer, StoreOrderId As Integer, ByVal CustomerId As Integer) As DataTable
-        Dim DT As DataTable
         Dim SQL As String = "SELECT tblFinalProductInventory.BoxId, tblProductionWorkOrderLines.ProductionWorkOrderId, tblProductionWorkOrderLines.ProductionWorkOrderLineId, qryCustomers.CompanyId, tblProductionWorkOrders.EmployeeId,   " &
         " ISNULL(tblProductionWorkOrders.Employee, tblProductionWorkOrders.ProductionGroup) AS Employee, tblProductionWorkOrders.DateAssigned, tblProductionWorkOrders.PaymentTypeId,   " &
         " tblProductionWorkOrders.MainTaskId, tblProductionWorkOrders.AdditionalTasks, tblProductionWorkOrders.ProductionGroupId,   " &
@@ -94,8 +93,7 @@ Partial Public Class DataManagerProduction
             SQL &= "  AND tblFinalProductInventory.CustomerId = " & CustomerId.ToString()
         End If
 
-        DT = GetDataTable(SQL)
-        Return DT
+        Return GetDataTable(SQL)
     End Function
 
 
@@ -103,7 +101,6 @@ Partial Public Class DataManagerProduction
     ''' Returns the work order line data for one production work order line.
     ''' </summary>
     Function GetProductionWorkOrderLine(ByVal ProductionWorkOrderLineId As Integer, ByVal Command As SqlCommand) As DataTable
-        Dim DT As DataTable
         Dim SQL As String = " SELECT tblProductionWorkOrders.ProductionWorkOrderId, tblProductionWorkOrderLines.ProductionWorkOrderLineId,  qryCustomers.CompanyId, tblProductionWorkOrders.EmployeeId, " &
         " ISNULL(tblProductionWorkOrders.Employee, tblProductionWorkOrders.ProductionGroup) AS Employee, tblProductionWorkOrders.DateAssigned, tblProductionWorkOrders.PaymentTypeId, " &
         " tblProductionWorkOrders.MainTaskId, tblProductionWorkOrders.AdditionalTasks, tblProductionWorkOrders.ProductionGroupId, " &
@@ -135,8 +132,7 @@ Partial Public Class DataManagerProduction
         SQL &= "           tblCombos ON tblOrderLines.RecipeId = tblCombos.ComboId"
         SQL &= " WHERE (tblProductionWorkOrderLines.ProductionWorkOrderLineId = " & ProductionWorkOrderLineId.ToString() & ")"
 
-        DT = GetDataTable(SQL, Command)
-        Return DT
+        Return GetDataTable(SQL, Command)
     End Function
 
     ''' <summary>
@@ -147,7 +143,6 @@ Partial Public Class DataManagerProduction
         ' as a parameter.
         SortBy = OrderByColumns(SortBy)
         SortMode = SortDirection(SortMode)
-        Dim DT As DataTable
         Dim SQL As String = " SELECT tblProductionWorkOrderLines.ProductionWorkOrderLineId, tblProductionWorkOrderLines.ProductionWorkOrderId, tblProductionWorkOrderLines.OrderLineId, tblProductionWorkOrders.CreatedBy, tblProductionWorkOrders.DateAssigned, "
         ' Boxes counts only the boxes of each work order line. BoxesAssigned counts every box of
         ' the order line, whatever its work order, so it holds the same value on every row.
@@ -164,8 +159,7 @@ Partial Public Class DataManagerProduction
         ' SortMode only applies to the last sort column. For example, SortBy "DueDate DESC,
         ' PONumber" with SortMode "asc" gives "ORDER BY DueDate DESC, PONumber ASC".
         SQL &= " ORDER BY " & SortBy & " " & SortMode
-        DT = GetDataTable(SQL)
-        Return DT
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -183,7 +177,6 @@ Partial Public Class DataManagerProduction
         SortBy = OrderByColumns(SortBy)
         SortMode = SortDirection(SortMode)
 
-        Dim DT As DataTable
         ' IndexId numbers the rows 1, 2, 3 and so on in sort order, and the paging below selects
         ' by it. A temp table made in this batch is dropped when its session ends.
         Dim SQL As String = " CREATE TABLE #tempTblProductionOrders (IndexId int IDENTITY (1, 1) NOT NULL, "
@@ -255,8 +248,7 @@ Partial Public Class DataManagerProduction
         ' IndexId 41 to 60.
         SQL &= " WHERE IndexId >= " & ((PageNumber - 1) * ItemsPerPage + 1).ToString & " AND IndexId <= " & ((PageNumber - 1) * ItemsPerPage + ItemsPerPage).ToString
 
-        DT = GetDataTable(SQL, 180) 'ThreeMinutes)
-        Return DT
+        Return GetDataTable(SQL, 180) 'ThreeMinutes)
     End Function
 
     ''' <summary>
@@ -270,7 +262,6 @@ Partial Public Class DataManagerProduction
         SortBy = OrderByColumns(SortBy)
         SortMode = SortDirection(SortMode)
 
-        Dim DT As DataTable
         Dim SQL As String = " CREATE TABLE #tempTblProductionOrders (IndexId int IDENTITY (1, 1) NOT NULL, "
         SQL &= " OrderId int, InvoiceId int, Customer varchar(50), FinalCustomer varchar(50), PONumber varchar(50), " &
                 " DueDate smalldatetime , FulfillmentDate smalldatetime, Carrier varchar(50), CutoffTime char(5), " &
@@ -322,8 +313,7 @@ Partial Public Class DataManagerProduction
         SQL &= " SELECT * FROM #tempTblProductionOrders "
         SQL &= " WHERE IndexId >= " & ((PageNumber - 1) * ItemsPerPage + 1).ToString & " AND IndexId <= " & ((PageNumber - 1) * ItemsPerPage + ItemsPerPage).ToString
 
-        DT = GetDataTable(SQL, 180) 'ThreeMinutes)
-        Return DT
+        Return GetDataTable(SQL, 180) 'ThreeMinutes)
     End Function
 
     ''' <summary>
@@ -334,7 +324,6 @@ Partial Public Class DataManagerProduction
         CustomerIds = FormatIdList(CustomerIds)
         FinalCustomerId = FormatIdList(FinalCustomerId)
         DateColumn = ColumnName(DateColumn)
-        Dim DT As DataTable
         Dim SQL As String
         SQL &= " SELECT SUM(TotalBoxes) AS TotalBoxes ,  SUM((TotalBoxes - BoxesProduced)) AS BoxesPending, "
         SQL &= " SUM(BoxesProduced) AS BoxesProduced, SUM(BoxesAssigned) AS BoxesAssigned FROM qryProductionOrders WHERE CompanyId = " & CompanyId.ToString
@@ -367,8 +356,7 @@ Partial Public Class DataManagerProduction
 
         SQL &= " AND LocalProduction = 1 AND Released = 1"
 
-        DT = GetDataTable(SQL)
-        Return DT
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -379,7 +367,6 @@ Partial Public Class DataManagerProduction
         CustomerIds = FormatIdList(CustomerIds)
         FinalCustomerId = FormatIdList(FinalCustomerId)
         DateColumn = ColumnName(DateColumn)
-        Dim DT As DataTable
         Dim SQL As String
         SQL &= " SELECT SUM(TotalBoxes) AS TotalBoxes, SUM(BoxesPlanned) AS BoxesPlanned, SUM(BoxesInProcess) AS BoxesInProcess, SUM(BoxesProduced) AS BoxesProduced, SUM(BoxesAssigned) AS BoxesAssigned, SUM((TotalBoxes - BoxesProduced)) AS BoxesPending,"
         SQL &= " SUM(TotalUnits) AS TotalUnits, SUM(UnitsPlanned) AS UnitsPlanned, SUM(UnitsInProcess) AS UnitsInProcess, SUM(UnitsProduced) AS UnitsProduced, SUM(UnitsAssigned) AS UnitsAssigned, SUM((TotalUnits - UnitsProduced)) AS UnitsPending,"
@@ -417,8 +404,7 @@ Partial Public Class DataManagerProduction
 
         SQL &= " AND LocalProduction = 1 AND Released = 1"
 
-        DT = GetDataTable(SQL, 180)
-        Return DT
+        Return GetDataTable(SQL, 180)
 
     End Function
 
