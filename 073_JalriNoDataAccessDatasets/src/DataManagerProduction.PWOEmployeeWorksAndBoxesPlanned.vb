@@ -90,7 +90,6 @@ Partial Public Class DataManagerProduction
 
     'Devuelve la informacion del total de trabajo realizado en un periodo determinado
     Public Function GetEmployeeWorks(ByVal CompanyId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim dtWorks As DataTable
         Dim drWork As DataRow
 
         Dim Sql As String = "SELECT EmployeeId, Employee, WorkId, 'SupportWork' AS WorkType, DateAssigned, DateFinished, '-' AS Name, '-' AS BoxCode, 0 AS Boxes, 0 AS Pack, Payment, 1 AS PaymentTypeId, CAST(DATEDIFF([Minute], DateAssigned, DateFinished) AS FLOAT) / 60 AS HoursWorked, 0 AS TotalHoursWorked FROM tblProductionWork"
@@ -122,14 +121,11 @@ Partial Public Class DataManagerProduction
         Sql &= " AND tblProductionWork.DateFinished IS NOT NULL"
         Sql &= " ORDER BY Employee, EmployeeId, DateAssigned, WorkId ASC"
 
-        dtWorks = GetDataTable(Sql)
-
-        Return dtWorks
+        Return GetDataTable(Sql)
 
     End Function
 
     Public Function GetEmployeeAllWorks(ByVal CompanyId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim dtWorks As DataTable
 
         Dim Sql As String = "SELECT EmployeeId, Employee, WorkId, 'SupportWork' AS WorkType, DateAssigned, DateFinished, '-' AS Name, '-' AS BoxCode, 0 AS Boxes, 0 AS Pack, Payment, 1 AS PaymentTypeId, CAST(DATEDIFF([Minute], DateAssigned, DateFinished) AS FLOAT) / 60 AS HoursWorked, 0 AS TotalHoursWorked FROM tblProductionWork"
         Sql &= " WHERE CompanyId = " & CompanyId.ToString
@@ -157,9 +153,7 @@ Partial Public Class DataManagerProduction
         Sql &= " AND tblProductionWork.DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 11:59 PM'"
         Sql &= " ORDER BY Employee, DateAssigned ASC"
 
-        dtWorks = GetDataTable(Sql)
-
-        Return dtWorks
+        Return GetDataTable(Sql)
 
     End Function
 
@@ -377,8 +371,7 @@ Partial Public Class DataManagerProduction
             sql &= " WHERE Active = 1"
         End If
         sql &= ToOrderByClause(SortBy, SortMode)
-        Dim dt As DataTable = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
     Public Function GetUPCLabels(ByVal OnlyActive As Boolean, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sql As String = "SELECT * FROM tblUPCLabels WHERE UsedInNewPrintPage = 0 "
@@ -386,8 +379,7 @@ Partial Public Class DataManagerProduction
             sql &= " AND Active = 1"
         End If
         sql &= ToOrderByClause(SortBy, SortMode)
-        Dim dt As DataTable = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     'Obtiene la primera actividad que realizo un empleado en una fecha y para un tipo de trabajo
