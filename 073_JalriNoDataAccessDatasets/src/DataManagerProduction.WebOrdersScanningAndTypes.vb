@@ -122,7 +122,6 @@ Partial Public Class DataManagerProduction
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetAllZonesAndAreas() As DataTable
-        Dim result As DataTable
 
         ' The LEFT JOINs keep zones that have no areas or definitions, and those rows carry
         ' nulls in the area columns. CapicityPerRow is Columns*Levels, e.g. 4 columns and 3
@@ -134,9 +133,7 @@ Partial Public Class DataManagerProduction
 	LEFT JOIN tblStorageZoneAreas ON tblStorageZones.ZoneId = tblStorageZoneAreas.ZoneId
 	LEFT JOIN tblStorageZoneAreaDefinition ON  tblStorageZoneAreas.ZoneAreaId = tblStorageZoneAreaDefinition.StorageZoneAreaId "
 
-        result = GetDataTable(query)
-
-        Return result
+        Return GetDataTable(query)
     End Function
 
     ''' <summary>
