@@ -56,8 +56,7 @@ Partial Public Class DataManagerProduction
         If WorkGroupId <> -1 Then
             Sql &= " AND GroupId = " & WorkGroupId.ToString
         End If
-        Dim Rows As DataTable = GetDataTable(Sql)
-        Return Rows
+        Return GetDataTable(Sql)
     End Function
     'tiene tres "selects" para que muestre lo los que ya tienen y los que no
     'los selects se hacen para cuando se tiene horas laborales y que se les debe pagar
@@ -90,8 +89,7 @@ Partial Public Class DataManagerProduction
         ' The sort applies to the whole union. OrderByColumns and SortDirection throw on anything
         ' outside the known columns and directions.
         Sql &= " ORDER BY " & OrderByColumns(SortBy) & " " & SortDirection(SortMode)
-        Dim Rows As DataTable = GetDataTable(Sql)
-        Return Rows
+        Return GetDataTable(Sql)
     End Function
 
     'consultar la orden de trabajo
@@ -101,16 +99,14 @@ Partial Public Class DataManagerProduction
         Sql &= " WHERE CompanyId = " & CompanyId.ToString
         Sql &= " AND DateFinished IS NULL"
         Sql &= " AND WorkGroupId = " & WorkGroupId.ToString
-        Dim Rows As DataTable = GetDataTable(Sql)
-        Return Rows
+        Return GetDataTable(Sql)
     End Function
 
     Public Function PWOGetWorkGroupOrder(ByVal CompanyId As Integer, ByVal WorkGroupId As Integer) As DataTable
         Dim Sql As String = "SELECT * FROM tblProductionWorkOrders "
         Sql &= " WHERE(DateFinished Is NULL)"
         Sql &= " AND ProductionGroupId = " & WorkGroupId.ToString
-        Dim Rows As DataTable = GetDataTable(Sql)
-        Return Rows
+        Return GetDataTable(Sql)
     End Function
 
     Public Function GetPeopleNotWorking(ByVal CompanyId As Integer, ByVal DepartmentId As Integer) As DataTable
@@ -413,8 +409,7 @@ Partial Public Class DataManagerProduction
                             " tblProductionWorkOrderEmployees.DateAssigned >='" & Replace(DateFrom, "'", "''") & " 00:00' AND tblProductionWorkOrderEmployees.DateAssigned <='" & Replace(DateTo, "'", "''") & " 23:59' AND tblProductionWorkOrderEmployees.EmployeeId IN(" & ToIdList(EmployeeIds) & ") AND tblProductionWorkOrders.PaymentTypeId = 0 " & _
                             " GROUP BY tblProductionWorkOrderEmployees.EmployeeId " & _
                             " ORDER BY tblProductionWorkOrderEmployees.EmployeeId ASC "
-        Dim Rows As DataTable = GetDataTable(Sql, 3600)
-        Return Rows
+        Return GetDataTable(Sql, 3600)
     End Function
 
     ''' <summary>
