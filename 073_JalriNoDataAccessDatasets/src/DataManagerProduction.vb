@@ -100,7 +100,6 @@ Partial Public Class DataManagerProduction
 
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal CustomerIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim dtResult As DataTable
         Dim parameters As New List(Of SqlParameter)
         Dim cmdSQL As String = "SELECT * FROM qryProductionOrders WHERE CompanyId = " & CompanyId.ToString
 
@@ -121,13 +120,11 @@ Partial Public Class DataManagerProduction
         ' Only orders flagged for local production and already released are listed.
         cmdSQL &= " AND LocalProduction = 1 AND Released = 1"
         cmdSQL &= " ORDER BY " & ToOrderBy(SortBy, SortMode)
-        dtResult = GetDataTableReader(cmdSQL, parameters)
-        Return dtResult
+        Return GetDataTableReader(cmdSQL, parameters)
     End Function
 
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal CustomerId As Integer, ByVal SalesPersonId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim dtResult As DataTable
         Dim cmdSQL As String = "SELECT * FROM qryProductionOrders WHERE CompanyId = " & CompanyId.ToString
 
         Dim parameters As New List(Of SqlParameter)
@@ -146,27 +143,22 @@ Partial Public Class DataManagerProduction
 
         cmdSQL &= " AND LocalProduction = 1 AND Released = 1"
         cmdSQL &= " ORDER BY " & ToOrderBy(SortBy, SortMode)
-        dtResult = GetDataTableReader(cmdSQL, parameters)
-        Return dtResult
+        Return GetDataTableReader(cmdSQL, parameters)
     End Function
 
     Public Function GetOrderLines(ByVal OrderId As Integer) As DataTable
 
-        Dim dtResult As DataTable
         Dim cmdSQL As String = "SELECT * FROM tblOrderLines WHERE OrderId = " & OrderId.ToString
         cmdSQL &= " ORDER BY LineId"
 
-        dtResult = GetDataTable(cmdSQL)
-        Return dtResult
+        Return GetDataTable(cmdSQL)
     End Function
 
     Public Function GetOrderLine(ByVal LineId As Integer) As DataTable
-        Dim dtResult As DataTable
         Dim cmdSQL As String = "  SELECT * "
         cmdSQL &= " FROM tblOrderLines WHERE LineId = " & LineId.ToString
-        dtResult = GetDataTable(cmdSQL)
 
-        Return dtResult
+        Return GetDataTable(cmdSQL)
     End Function
 
     Public Function GetPlanningOrderLinesByBomIdMRP(ByVal BomIds As String) As DataTable
@@ -176,11 +168,9 @@ Partial Public Class DataManagerProduction
     End Function
 
     Public Function GetOrderLinesDt(ByVal LineIds As String) As DataTable
-        Dim dtResult As DataTable
         ' An empty or malformed LineIds throws inside ToIdList before the query runs.
         Dim cmdSQL As String = "SELECT * FROM qryOrderLines WHERE LineId IN ( " & ToIdList(LineIds) & ")"
-        dtResult = GetDataTable(cmdSQL)
-        Return dtResult
+        Return GetDataTable(cmdSQL)
     End Function
     Public Function GetOrderLinesForBOMDocument(ByVal lineIds As String, bomId As Integer) As DataTable
         Dim parameters As New List(Of SqlParameter)
@@ -198,21 +188,17 @@ Partial Public Class DataManagerProduction
 
 
     Public Function GetOrderLinesForBOMDocument(ByVal LineIds As String) As DataTable
-        Dim dtResult As DataTable
         Dim cmdSQL As String = "  SELECT   LineId, Boxes, BoxesAssigned, ProductId, RecipeId, IsCombo, Name, VendorCode, ProductCode, OrderId, PONumber, Customer, CustomerId, "
         cmdSQL += " FinalCustomer, stemsperbunch, Stems, Pack, PackUnit, RetailPrice, Slot, BoxCode, ExternalSequenceNumber, PullDate, UPC, DueDate, UPCName, UPCText1, LineComments "
         cmdSQL += " FROM qryOrderLines  "
         cmdSQL += " WHERE LineId IN ( " & ToIdList(LineIds) & ")"
-        dtResult = GetDataTable(cmdSQL)
-        Return dtResult
+        Return GetDataTable(cmdSQL)
     End Function
 
     Public Function GetOrderLineSubLines(ByVal LineId As Integer) As DataTable
 
-        Dim dtResult As DataTable
         Dim cmdSQL As String = "SELECT OrderSubLineId, OrderId, LineId, ShipMethodCode, PONumber, Boxes FROM tblOrderSubLines WHERE LineId =" & LineId.ToString
-        dtResult = GetDataTable(cmdSQL)
-        Return dtResult
+        Return GetDataTable(cmdSQL)
     End Function
 
     ''' <summary>
