@@ -34,9 +34,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " GROUP BY " & Columns
         Query &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim DT As DataTable = GetDataTable(Query)
-
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetProductionTableReportNewProductModel(ByVal CompanyId As Integer, ByVal Columns As String,
@@ -66,9 +64,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " GROUP BY " & Columns
         Query &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim DT As DataTable = GetDataTable(Query)
-
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetProductionTableReport(ByVal CompanyId As Integer, ByVal Columns As String,
@@ -98,9 +94,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " GROUP BY " & Columns
         Query &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim DT As DataTable = GetDataTable(Query)
-
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetProductionTableReportOrderStructureType(ByVal CompanyId As Integer, ByVal Columns As String,
@@ -141,9 +135,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId"
         Query &= " WHERE tblWorkOrders.DateAssigned BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
 
-        Dim DT As DataTable = GetDataTable(Query, 15 * 60)
-
-        Return DT
+        Return GetDataTable(Query, 15 * 60)
     End Function
 
     Public Function GetProductionTempMRP(ByVal CompanyId As Integer, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
@@ -165,9 +157,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryProductionWorkOrderLines "
         Query &= " WHERE qryProductionWorkOrderLines.DateAssigned BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
 
-        Dim DT As DataTable = GetDataTable(Query, 15 * 60)
-
-        Return DT
+        Return GetDataTable(Query, 15 * 60)
     End Function
 
     Public Function GetFinalProductInventoryBoxesPackedMRP(ByRef BoxesPacked As Integer, ByRef UnitsPacked As Integer, ByRef StemsPacked As Integer, ByRef AmountPacked As Single, ByRef FullBoxesToProducePacked As Decimal, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
@@ -286,8 +276,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
             Query &= " AND (qryFlowersAndComboProduced.Variety = '" & FlowerVariety.ToString.Replace("'", "''") & "') "
         End If
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetProduction(ByVal CompanyId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date,
@@ -320,8 +309,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " GROUP BY  qryFlowersAndComboProduced.TypeId,  qryFlowersAndComboProduced.Flower,  qryFlowersAndComboProduced.ColorId,  qryFlowersAndComboProduced.Color, "
         Query &= " qryFlowersAndComboProduced.GradeId,   qryFlowersAndComboProduced.Grade, qryFlowersAndComboProduced.VarietyId, qryFlowersAndComboProduced.Variety "
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetStemsUsed(ByVal CompanyId As Integer, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal FlowerTypeId As Integer, ByVal FlowerColorId As Integer,
@@ -417,8 +405,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " qryDetailedProductsNoComboDumped.GradeId, qryDetailedProductsNoComboDumped.Grade, qryDetailedProductsNoComboDumped.VarietyId "
         If Interval Then Query &= " , qryDetailedProductsNoComboDumped.YearOut, qryDetailedProductsNoComboDumped.MonthOut, qryDetailedProductsNoComboDumped.DayOut "
 
-        Dim DT As DataTable = GetDataTable(Query)
-        Return DT
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetWorkOrdersReport(ByVal Columns As String, ByVal TaskIds As String, ByVal ProductIds As String,
@@ -451,9 +438,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         If Columns.Length > 0 Then Query &= " GROUP BY " & Columns.Substring(0, Columns.Length - 1)
         Query &= " ORDER BY " & SortBy & " " & SortMode
 
-        Dim DT As DataTable = GetDataTable(Query, 15 * 60)
-
-        Return DT
+        Return GetDataTable(Query, 15 * 60)
     End Function
     Public Function GetBOMStems(ByVal columns As String, ByVal CustomersIds As String, ByVal BOMId As Integer, ByVal BatchId As Integer, ByVal DateFrom As String, ByVal DateTo As String)
         Dim DT As New Data.DataTable
