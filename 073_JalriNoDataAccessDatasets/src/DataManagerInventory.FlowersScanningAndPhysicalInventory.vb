@@ -254,7 +254,7 @@ Partial Public Class DataManagerInventory
 
 
                         drItem = dtInventoryItems.NewRow
-                        drItem("Identifier") = currentReadingLine.ToString.Trim()
+                        drItem("Identifier") = currentReadingLine.Trim()
                         dtInventoryItems.Rows.Add(drItem)
                     End If
                 End If
