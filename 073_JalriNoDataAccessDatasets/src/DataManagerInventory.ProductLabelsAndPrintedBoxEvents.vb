@@ -442,7 +442,7 @@ Partial Public Class DataManagerInventory : Inherits JalriNo.DataAccess.Datasets
         ' With the default format '#0000000000', a counter of 42 becomes "0000000042". Any
         ' backtick in the result becomes an apostrophe.
         boxIdentifier = Format(boxIdentifierCounter, boxIdentifierFormat).Replace("`", "'").Trim
-        inventoryItem.Identifier = boxIdentifier.ToString
+        inventoryItem.Identifier = boxIdentifier
         inventoryItem.Pack = Pack
         inventoryItem.ContainerCode = boxCode
         inventoryItem.DateCreated = Now.Date
