@@ -277,8 +277,8 @@ Partial Public Class DataManagerInventory
 
               drName = CStr(drOrderLine("Name")).Trim
               printerScript = printerScript.Replace("<PONumber>", Format(POId, "#000000"))
-              printerScript = printerScript.Replace("<DatePrinted>", Format(CDate(Today.Date), "MM/dd/yy"))
-              printerScript = printerScript.Replace("<Product>", CStr(drName))
+              printerScript = printerScript.Replace("<DatePrinted>", Format(Today.Date, "MM/dd/yy"))
+              printerScript = printerScript.Replace("<Product>", drName)
               printerScript = printerScript.Replace("<BoxCode>", CStr(drOrderLine("BoxCode")).Trim)
               printerScript = printerScript.Replace("<Pack>", CStr(drOrderLine("Pack")))
               ' This method always prints a blank integration code. GetInventoryItemLabelScripts
@@ -475,8 +475,8 @@ Partial Public Class DataManagerInventory
           If printerScript <> "" Then
               Dim drName = CStr(drOrderLine("Name")).Trim
               printerScript = printerScript.Replace("<PONumber>", Format(POId, "#000000"))
-              printerScript = printerScript.Replace("<DatePrinted>", Format(CDate(Today.Date), "MM/dd/yy"))
-              printerScript = printerScript.Replace("<Product>", CStr(drName))
+              printerScript = printerScript.Replace("<DatePrinted>", Format(Today.Date, "MM/dd/yy"))
+              printerScript = printerScript.Replace("<Product>", drName)
               printerScript = printerScript.Replace("<BoxCode>", CStr(drOrderLine("BoxCode")).Trim)
               printerScript = printerScript.Replace("<Pack>", CStr(drOrderLine("Pack")))
               If drOrderLine.Table.Columns.Contains("IntegrationCode") AndAlso
