@@ -619,7 +619,7 @@ Partial Public Class DataManagerProcurement
             ' padded to at least four characters. Ids below 36^4 (1,679,616) give exactly four
             ' characters. Padding never truncates, so larger ids give longer codes.
             Dim current As String = managerGeneral.ConvertToBase(Convert.ToInt32(row("PurchaseOrderBoxId")), 36)
-            current = current.ToString().PadLeft(4, "0"c)
+            current = current.PadLeft(4, "0"c)
             current = row("VendorCode").ToString().Trim() & current
             ' OrderReference uses at least six digits, so 123 becomes "000123". MasterGuide joins
             ' AWBNumbers and ShortAWBNumber with no separator.
