@@ -329,7 +329,7 @@ Partial Public Class DataManagerProduction
             strUPC = strUPCName
             ' A UPC name made up only of "-" and "|" counts as blank, and the recipe name is shown
             ' instead. For example, "-|-" becomes "".
-            If strUPCName.Replace("-", "").ToString().Replace("|", "") = "" Then
+            If strUPCName.Replace("-", "").Replace("|", "") = "" Then
                 strDescription = CStr(dr("Name")).Trim
             Else
                 strDescription = strUPCName
