@@ -764,15 +764,15 @@ Partial Public Class DataManagerProduction
                 Dim CodeBarUpdated As String = ""
                 Dim CodeBarUPCAI As String = ""
                 If LabelId = 1 Then
-                    CodeBarUpdated = "(01)" & gtinPrefix & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#000000000000").ToString() & "(15)"
+                    CodeBarUpdated = "(01)" & gtinPrefix & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#000000000000") & "(15)"
                     CodeBarUPCAI = "(10)"
                 Else
                     If CheckSum <> -1 Then
                         ' Takes the first 11 digits padded to 11, then the check digit. The
                         ' result is 14 digits once the one-character prefix is counted.
-                        CodeBarUpdated = "01" & gtinPrefix & Format(Convert.ToDouble(Left(oBoxLabels.UPC.UPCNumber.Trim(), 11)), "#00000000000").ToString() & CheckSum.ToString() & "15"
+                        CodeBarUpdated = "01" & gtinPrefix & Format(Convert.ToDouble(Left(oBoxLabels.UPC.UPCNumber.Trim(), 11)), "#00000000000") & CheckSum.ToString() & "15"
                     Else
-                        CodeBarUpdated = "01" & gtinPrefix & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber.Trim()), "#000000000000").ToString() & "15"
+                        CodeBarUpdated = "01" & gtinPrefix & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber.Trim()), "#000000000000") & "15"
                     End If
                     CodeBarUPCAI = "10"
                 End If
@@ -811,10 +811,10 @@ Partial Public Class DataManagerProduction
                 If LabelId = 1 Then
                     ' No prefix and no check digit here. The UPC number is padded to 14 digits
                     ' as stored.
-                    CodeBarUpdated = "(01)" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000").ToString() & "(15)"
+                    CodeBarUpdated = "(01)" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000") & "(15)"
                     CodeBarUPCAI = "(10)"
                 Else
-                    CodeBarUpdated = "01" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000").ToString() & "15"
+                    CodeBarUpdated = "01" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000") & "15"
                     CodeBarUPCAI = "10"
                 End If
                 ' The PullDate '12/08/2018' to '181208'
@@ -827,7 +827,7 @@ Partial Public Class DataManagerProduction
                 CodeBarUpdated += pullDateCodeBar & CodeBarUPCAI & tmpOrderId
                 ' LabelId 0 gets the bracketed form, just as LabelId 1 does.
                 If LabelId = 0 Then
-                    Dim CodeBarUpdatedTmp As String = "(01)" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000").ToString() & "(15)"
+                    Dim CodeBarUpdatedTmp As String = "(01)" & Format(Convert.ToDouble(oBoxLabels.UPC.UPCNumber), "#00000000000000") & "(15)"
                     Dim CodeBarUPCAITmp As String = "(10)"
                     CodeBarUpdatedTmp += pullDateCodeBar & CodeBarUPCAITmp & tmpOrderId
                     CodeBarUpdated = CodeBarUpdatedTmp
