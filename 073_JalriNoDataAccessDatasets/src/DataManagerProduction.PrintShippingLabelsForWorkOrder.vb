@@ -814,15 +814,15 @@ Partial Public Class DataManagerProduction
                     ' (01), (15) and (10) are GS1 application identifiers for the GTIN, the
                     ' best-before date and the batch or lot. Position 1 prints them in
                     ' readable parentheses, and other positions use the bare digits.
-                    CodeBar = "(01)" & GTINNumber & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#000000000000").ToString & "(15)" 'Prefix 
+                    CodeBar = "(01)" & GTINNumber & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#000000000000") & "(15)" 'Prefix 
                     UCCPrefix = "(10)"
                 Else
                     ' A -1 check digit makes the code pad the whole UPC to 12 digits instead
                     ' of the first 11 plus the digit.
                     If CheckSumDigit <> -1 Then
-                        CodeBar = "01" & GTINNumber & Format(Convert.ToDouble(Left(Label.UPC.UPCNumber.Trim, 11)), "#00000000000").ToString & CheckSumDigit.ToString & "15"
+                        CodeBar = "01" & GTINNumber & Format(Convert.ToDouble(Left(Label.UPC.UPCNumber.Trim, 11)), "#00000000000") & CheckSumDigit.ToString & "15"
                     Else
-                        CodeBar = "01" & GTINNumber & Format(Convert.ToDouble(Label.UPC.UPCNumber.Trim), "#000000000000").ToString & "15"
+                        CodeBar = "01" & GTINNumber & Format(Convert.ToDouble(Label.UPC.UPCNumber.Trim), "#000000000000") & "15"
                     End If
                     UCCPrefix = "10"
                 End If
@@ -862,10 +862,10 @@ Partial Public Class DataManagerProduction
                 If PrinterPosition = 1 Then
                     ' This variant pads the bare UPC to 14 digits, with no extension digit and
                     ' no recomputed check digit.
-                    SimpleCodeBar = "(01)" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000").ToString & "(15)"
+                    SimpleCodeBar = "(01)" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000") & "(15)"
                     UCCPrefix = "(10)"
                 Else
-                    SimpleCodeBar = "01" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000").ToString & "15"
+                    SimpleCodeBar = "01" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000") & "15"
                     UCCPrefix = "10"
                 End If
 
@@ -881,7 +881,7 @@ Partial Public Class DataManagerProduction
                 SimpleCodeBar = SimpleCodeBar + PullDatoBar + UCCPrefix + OrdenForCodebar
                 ' Position 0 gets the parenthesized form, the same as position 1.
                 If PrinterPosition = 0 Then
-                    Dim codebar1 As String = "(01)" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000").ToString & "(15)"
+                    Dim codebar1 As String = "(01)" & Format(Convert.ToDouble(Label.UPC.UPCNumber), "#00000000000000") & "(15)"
                     Dim codebar2 As String = "(10)"
                     codebar1 = codebar1 + PullDatoBar + codebar2 + OrdenForCodebar
                     SimpleCodeBar = codebar1
