@@ -673,13 +673,13 @@ Partial Public Class DataManagerProduction
                 Dim strTextPonumber As String = ""
                 Select Case PrinterModelId
                     Case 1
-                        strCodeBar = "(01)" + GTINExtensionDigit + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#000000000000").ToString() + "(15)"
+                        strCodeBar = "(01)" + GTINExtensionDigit + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#000000000000") + "(15)"
                         strTextPonumber = "(10)"
                     Case Else
                         If CheckSum <> -1 Then
-                            strCodeBar = "01" + GTINExtensionDigit + Format(System.Convert.ToDouble(Left(boxLabeInfoWorkLine.UPC.UPCNumber.Trim, 11)), "#00000000000").ToString() + CheckSum.ToString + "15"
+                            strCodeBar = "01" + GTINExtensionDigit + Format(System.Convert.ToDouble(Left(boxLabeInfoWorkLine.UPC.UPCNumber.Trim, 11)), "#00000000000") + CheckSum.ToString + "15"
                         Else
-                            strCodeBar = "01" + GTINExtensionDigit + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber.Trim), "#000000000000").ToString() + "15"
+                            strCodeBar = "01" + GTINExtensionDigit + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber.Trim), "#000000000000") + "15"
                         End If
                         strTextPonumber = "10"
                 End Select
@@ -717,10 +717,10 @@ Partial Public Class DataManagerProduction
                     Case 1
                         ' The simple code pads the UPC to 14 digits with no extension or check
                         ' digit. For model 0 it is rebuilt in the parenthesized form.
-                        strCodeBar = "(01)" + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000").ToString() + "(15)"
+                        strCodeBar = "(01)" + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000") + "(15)"
                         strTextPonumber = "(10)"
                     Case Else
-                        strCodeBar = "01" + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000").ToString() + "15"
+                        strCodeBar = "01" + Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000") + "15"
                         strTextPonumber = "10"
                 End Select
 
@@ -735,7 +735,7 @@ Partial Public Class DataManagerProduction
                 strCodeBar += dateFormated + strTextPonumber + strOrderId
 
                 If PrinterModelId = 0 Then
-                    Dim tempCodeBar As String = "(01)" & Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000").ToString() + "(15)"
+                    Dim tempCodeBar As String = "(01)" & Format(System.Convert.ToDouble(boxLabeInfoWorkLine.UPC.UPCNumber), "#00000000000000") + "(15)"
                     Dim strTextPonumber2 As String = "(10)"
                     tempCodeBar += dateFormated + strTextPonumber2 + strOrderId
                     strCodeBar = tempCodeBar
