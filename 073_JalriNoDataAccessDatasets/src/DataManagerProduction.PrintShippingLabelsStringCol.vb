@@ -34,7 +34,7 @@ Partial Public Class DataManagerProduction
 
         Dim lstParams As New List(Of SqlParameter)
         lstParams.Add(New SqlParameter("@orderId", Integer.Parse(CStr(drWorkOrder("OrderId")))))
-        lstParams.Add(New SqlParameter("@companyId", CInt(CompanyId)))
+        lstParams.Add(New SqlParameter("@companyId", CompanyId))
         lstParams.Add(New SqlParameter("@customerId", Integer.Parse(CStr(drWorkOrder("CustomerId")))))
 
         Dim dsResult As DataSet = ExecuteProcedureDataSet("GetShippingLabel", lstParams)
@@ -217,7 +217,7 @@ Partial Public Class DataManagerProduction
         ' With 13 digits the checksum is at most 243, so 1000 minus it stays positive and the
         ' result is 0 to 9. For a checksum of 3 this gives 997 Mod 10 = 7.
         checkDigit = ((1000 - checksum)) Mod 10
-        Return CInt(checkDigit)
+        Return checkDigit
 
     End Function
 
