@@ -645,11 +645,11 @@ Partial Public Class DataManagerProduction
         ' ChecksumDigit is compared as a number, so it must hold numeric text. The value -1
         ' means the UPC already carries its own last digit.
         If ChecksumDigit <> -1 Then
-            Script = "(01)" & GTINExtensionDigit & Format(System.Convert.ToDouble(Left(UPCNumber.Trim, 11)), "#00000000000").ToString + ChecksumDigit.ToString + "(15)"
+            Script = "(01)" & GTINExtensionDigit & Format(System.Convert.ToDouble(Left(UPCNumber.Trim, 11)), "#00000000000") + ChecksumDigit.ToString + "(15)"
         Else
             ' The whole trimmed UPC is zero-padded to at least 12 digits. For example, "4567"
             ' gives "000000004567".
-            Script = "(01)" & GTINExtensionDigit & Format(System.Convert.ToDouble(UPCNumber.Trim), "#000000000000").ToString + "(15)"
+            Script = "(01)" & GTINExtensionDigit & Format(System.Convert.ToDouble(UPCNumber.Trim), "#000000000000") + "(15)"
         End If
         Script = Script + FormatDay + Sscc + Order
         Return Script
