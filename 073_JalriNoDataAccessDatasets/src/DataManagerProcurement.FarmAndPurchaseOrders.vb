@@ -323,9 +323,9 @@ Partial Public Class DataManagerProcurement
 
 				For Each cOrderChanges In oc
 					cm.Parameters.Clear()
-					cm.Parameters.AddWithValue("@FieldName", If(CStr(cOrderChanges.FieldName), ""))
-					cm.Parameters.AddWithValue("@OldValue", If(CStr(cOrderChanges.OldValue), ""))
-					cm.Parameters.AddWithValue("@NewValue", If(CStr(cOrderChanges.NewValue), ""))
+					cm.Parameters.AddWithValue("@FieldName", If(cOrderChanges.FieldName, ""))
+					cm.Parameters.AddWithValue("@OldValue", If(cOrderChanges.OldValue, ""))
+					cm.Parameters.AddWithValue("@NewValue", If(cOrderChanges.NewValue, ""))
 
 					sql = "INSERT INTO tblFarmOrdersAndChanges (OrderId, ChangedBy, "
 					sql &= "FieldName, OldValue, NewValue, Product, LogDate) VALUES ("
@@ -335,7 +335,7 @@ Partial Public Class DataManagerProcurement
 					sql &= "@OldValue,"
 					sql &= "@NewValue,"
 					If Not cOrderChanges.Product = "" Then
-						cm.Parameters.AddWithValue("@Product", CStr(cOrderChanges.Product))
+						cm.Parameters.AddWithValue("@Product", cOrderChanges.Product)
 						sql &= "@Product,"
 					Else
 						sql &= "NULL,"
