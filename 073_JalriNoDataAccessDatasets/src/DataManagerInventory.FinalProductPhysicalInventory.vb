@@ -560,7 +560,7 @@ Partial Public Class DataManagerInventory
         ' BoxType picks the source of the box: 0 is a flower order line, 1 is a product order line
         ' and 2 is a farm harvest reception. Any other value appends no SELECT after the history
         ' batch.
-        If BoxType = 0 Then
+        If BoxType = FlowerBoxTypes.Flowers Then
 
             BoxIdStr.Append(" SELECT tblFlowersInventory.BoxId, tblFlowerColors.Name AS Color, tblFlowerTypes.Name AS Flower, tblFlowerGrades.Name AS Grade, tblFlowers.Variety AS Variety, ")
             BoxIdStr.Append(" tblFlowerOrderLines.BoxCode, tblFlowerOrderLines.Pack, tblFlowersInventory.DumpingReasonId, tblFlowerOrders.POId AS PONumber, tblFlowerOrders.Reference, tblFlowerOrders.DueDate, tblVendors.Name AS Vendor, tblFlowerStorageZones.Name AS Zone, '0' AS POType, ")
@@ -582,7 +582,7 @@ Partial Public Class DataManagerInventory
             BoxIdStr.Append(" tblFlowerDumpingReasons ON tblFlowersInventory.DumpingReasonId = tblFlowerDumpingReasons.DumpingReasonId ")
             BoxIdStr.AppendFormat(" WHERE tblFlowersInventory.BoxId = {0} ", BoxIdInt.ToString)
 
-        ElseIf BoxType = 1 Then
+        ElseIf BoxType = FlowerBoxTypes.Products Then
 
             BoxIdStr.Append(" SELECT tblFlowersInventory.BoxId, tblFlowersInventory.DumpingReasonId, tblProductOrderLines.RecipeId, tblProductOrderLines.ProductId, tblProductOrderLines.Name, tblProductOrderLines.Pack, ")
             BoxIdStr.Append(" tblProductOrderLines.BoxCode, tblFlowerOrders.POId AS PONumber, tblFlowerOrders.DueDate, tblVendors.Name AS Vendor, tblFlowerOrders.Reference, tblFlowerStorageZones.Name AS Zone, '1' AS POType, ")
@@ -599,7 +599,7 @@ Partial Public Class DataManagerInventory
             BoxIdStr.Append(" tblFlowerDumpingReasons ON tblFlowersInventory.DumpingReasonId = tblFlowerDumpingReasons.DumpingReasonId ")
             BoxIdStr.AppendFormat(" WHERE tblFlowersInventory.BoxId = {0}", BoxIdInt.ToString)
 
-        ElseIf BoxType = 2 Then
+        ElseIf BoxType = FlowerBoxTypes.Harvest Then
 
             ' The type 2 row has no PackInventory or InventoryMoved column, even though
             ' @HistoryMoved is still computed.
