@@ -161,7 +161,7 @@ Partial Public Class DataManagerInventory
       ''' </summary>
       Public Function GetStorageZone(ByVal POLineId As Integer, ByVal BoxType As Integer) As String
 
-          If BoxType = 0 Then
+          If BoxType = FlowerBoxTypes.Flowers Then
               Return GetStorageZone(POLineId)
           Else
               Return GetProductStorageZone(POLineId)
