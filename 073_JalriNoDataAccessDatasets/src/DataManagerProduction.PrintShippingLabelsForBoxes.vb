@@ -49,8 +49,8 @@ Partial Public Class DataManagerProduction
     ''' </summary>
     Public Function PrintShippingLabels(CompanyId As Integer, ServerPath As String, PrinterName As String, drWorkOrder As DataRow, dtBoxes As DataTable, Optional CustomerLabelsQuantity As Integer = 0, Optional CustomerShippingLabelTypeId As Integer = -1) As Boolean
         Dim dtPo As New DataTable
-        Dim cmd3 As SqlClient.SqlConnection = New SqlClient.SqlConnection(cnSQLStirng)
-        Dim da3 As SqlClient.SqlDataAdapter
+        Dim cn As SqlClient.SqlConnection = New SqlClient.SqlConnection(cnSQLStirng)
+        Dim da As SqlClient.SqlDataAdapter
 
         Dim WorkLine As String
 
@@ -90,9 +90,9 @@ Partial Public Class DataManagerProduction
         cntSales.GetOrderModesByLineId(orderLineId, OrderModeShippingLabelsDelivery, OrderModeInvoicing, ShippingModeShippingLabelsPrinting)
 
         Query = "SELECT SUM(Boxes) AS Boxes FROM tblOrderLines WHERE OrderId = @OrderId"
-        da3 = New SqlClient.SqlDataAdapter(Query, cmd3)
-        da3.SelectCommand.Parameters.AddWithValue("@OrderId", drWorkOrder("OrderId"))
-        da3.Fill(dtPo)
+        da = New SqlClient.SqlDataAdapter(Query, cn)
+        da.SelectCommand.Parameters.AddWithValue("@OrderId", drWorkOrder("OrderId"))
+        da.Fill(dtPo)
         ' SUM always returns one row. With no order lines the value is DBNull, the assignment
         ' throws, and the method returns False before anything prints.
         Try
@@ -102,12 +102,12 @@ Partial Public Class DataManagerProduction
         End Try
 
         Query = "SELECT * FROM tblCompanies WHERE CompanyId = @CompanyId"
-        da3 = New SqlClient.SqlDataAdapter(Query, cmd3)
-        da3.SelectCommand.Parameters.AddWithValue("@CompanyId", CompanyId)
+        da = New SqlClient.SqlDataAdapter(Query, cn)
+        da.SelectCommand.Parameters.AddWithValue("@CompanyId", CompanyId)
         ' dtPo is reused across queries, and Clear drops only its rows. A missing company or
         ' customer row makes the Rows(0) reads below throw.
         dtPo.Clear()
-        da3.Fill(dtPo)
+        da.Fill(dtPo)
 
         Dim DevicePrinterName As String
         Dim LabelId As Integer
@@ -132,10 +132,10 @@ Partial Public Class DataManagerProduction
         End If
 
         Query = "SELECT * FROM qryCustomers WHERE CustomerId = @CustomerId"
-        da3 = New SqlClient.SqlDataAdapter(Query, cmd3)
-        da3.SelectCommand.Parameters.AddWithValue("@CustomerId", drWorkOrder("CustomerId"))
+        da = New SqlClient.SqlDataAdapter(Query, cn)
+        da.SelectCommand.Parameters.AddWithValue("@CustomerId", drWorkOrder("CustomerId"))
         dtPo.Clear()
-        da3.Fill(dtPo)
+        da.Fill(dtPo)
 
         CustomerName = CType(dtPo.Rows(0)("Name"), String).Trim.ToUpper
         If dtPo.Rows(0)("Phone") IsNot DBNull.Value Then
@@ -164,9 +164,9 @@ Partial Public Class DataManagerProduction
             CustomerZipCode = ""
         End If
 
-        cmd3.Close()
-        da3.Dispose()
-        cmd3.Dispose()
+        cn.Close()
+        da.Dispose()
+        cn.Dispose()
 
         Dim boxId As Integer
         Dim Retail As Integer = CType(drWorkOrder("Boxes"), Integer)
