@@ -209,9 +209,9 @@ Partial Public Class DataManagerProcurement
     ''' "L25" and 5 May gives "E5", so the result is two or three characters long.
     ''' </summary>
     Public Function GetJulianDay(JulianDate As Date) As String
-        Dim int As Integer = 64
+        Dim MonthLetterOffset As Integer = 64
         ' Adding 64 maps month 1 to character 65, "A", and month 12 to "L".
-        Dim MonthLetter = Chr(Integer.Parse(JulianDate.Month.ToString()) + int).ToString
+        Dim MonthLetter = Chr(Integer.Parse(JulianDate.Month.ToString()) + MonthLetterOffset).ToString
         Dim Day = JulianDate.Day.ToString
         Dim Julian = CStr(MonthLetter & Day)
         Return Julian
