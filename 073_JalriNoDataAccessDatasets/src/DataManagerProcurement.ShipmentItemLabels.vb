@@ -213,8 +213,7 @@ Partial Public Class DataManagerProcurement
         ' Adding 64 maps month 1 to character 65, "A", and month 12 to "L".
         Dim MonthLetter = Chr(Integer.Parse(JulianDate.Month.ToString()) + MonthLetterOffset).ToString
         Dim Day = JulianDate.Day.ToString
-        Dim Julian = MonthLetter & Day
-        Return Julian
+        Return MonthLetter & Day
     End Function
 
     ''' <summary>
