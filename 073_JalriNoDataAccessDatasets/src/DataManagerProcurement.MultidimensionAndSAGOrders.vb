@@ -317,10 +317,8 @@ Partial Public Class DataManagerProcurement
         sql = "SELECT Reference, ReferenceId FROM tblExternalApplicationTransaction " & _
                 "WHERE ExternalApplicationId = 1 AND EntityType = 'PO' AND EntityId = '" & POId.ToString() & "'"
 
-        Dim table As DataTable
-        table = GetDataTable(sql)
 
-        Return table
+        Return GetDataTable(sql)
 
     End Function
 
@@ -524,7 +522,6 @@ Partial Public Class DataManagerProcurement
                                 ByVal SortBy As String,
                                 ByVal SortMode As String,
                                 Optional ByVal ExcludeRequests As Boolean = False) As DataTable
-        Dim dt As DataTable
         Dim sql As String = "SELECT  POId,FlowerOrderId, Vendor,Country,Reference,InvoiceNumber,Carrier,DueDate,TimeRequired,CreatedBy,DateCreated,DateReceived,DateClosed, " & _
                         "POType, CostingSystemAcceptanceDate FROM qryFlowerOrders"
 
@@ -589,8 +586,7 @@ Partial Public Class DataManagerProcurement
 
         sql = sql & " ORDER BY " & CheckSortClause(SortBy, SortMode)
 
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     Private Shared Function CheckIdList(ByVal Ids As String) As String
