@@ -178,9 +178,7 @@ Partial Public Class DataManagerProduction
 
         End If
 
-        Dim labelString As String = ScriptResult
-
-        Return labelString
+        Return ScriptResult
 
     End Function
 
@@ -213,11 +211,9 @@ Partial Public Class DataManagerProduction
             position += 1
         Next
 
-        Dim checkDigit As Integer
         ' With 13 digits the checksum is at most 243, so 1000 minus it stays positive and the
         ' result is 0 to 9. For a checksum of 3 this gives 997 Mod 10 = 7.
-        checkDigit = ((1000 - checksum)) Mod 10
-        Return checkDigit
+        Return ((1000 - checksum)) Mod 10
 
     End Function
 
