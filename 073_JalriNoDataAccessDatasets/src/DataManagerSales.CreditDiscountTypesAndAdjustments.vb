@@ -433,7 +433,7 @@ Partial Public Class DataManagerSales
                         sSql = "INSERT INTO tblOrdersAndChanges (OrderId, ChangedBy, "
                         sSql &= "FieldName, OldValue, NewValue, Product, LogDate) VALUES ("
                         sSql &= OrderId.ToString & ","
-                        sSql &= "'" & CreatedBy.ToString.Replace("'", "''") & "',"
+                        sSql &= "'" & CreatedBy.Replace("'", "''") & "',"
                         sSql &= "'Carrier',"
                         sSql &= "'" & OldCarrierName.Replace("'", "''") & "',"
                         sSql &= "'" & NewCarrierName.Replace("'", "''") & "',"
@@ -1009,7 +1009,7 @@ Partial Public Class DataManagerSales
         sSql = "SELECT DISTINCT Customer, ProductId, RecipeId, Name, PullDate, RetailPrice "
         ' A match on the start of the UPC is enough. Percent and underscore in UPCNumber still act
         ' as LIKE wildcards.
-        sSql &= " FROM qryOrderLines WHERE UPC LIKE '" & UPCNumber.ToString.Trim.Replace("'", "''") & "%'"
+        sSql &= " FROM qryOrderLines WHERE UPC LIKE '" & UPCNumber.Trim.Replace("'", "''") & "%'"
 
         Return Me.GetDataTable(sSql)
 
