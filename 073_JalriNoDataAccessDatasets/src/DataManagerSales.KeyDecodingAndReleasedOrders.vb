@@ -297,7 +297,7 @@ Partial Public Class DataManagerSales
                     strSQL = "UPDATE tblOrders SET " & _
                     " Released = " & Me.FormatSQLString(Released.ToString) & _
                     " WHERE OrderId = " & ArOrderId.ToString()
-                    oCommand.CommandText = strSQL.ToString.Trim
+                    oCommand.CommandText = strSQL.Trim
                     oCommand.ExecuteNonQuery()
                     ' The old and new values are logged as 0 or 1. LineId -1 is stored as NULL.
                     Me.InsertOrderChange(ArOrderId, UserFullName, "Released", iOldReleased, Released, "N/A", "-1", oCommand)
