@@ -312,7 +312,7 @@ Partial Public Class DataManagerSales
         Dim sSql As String = "SELECT * FROM tblOrdersAndChanges WHERE OrderId = " & OrderId.ToString
         sSql = sSql & " AND FieldName IN (" & FieldsChanged & ")"
         sSql = sSql & " AND LogDate >= '" & ChangedFromDate.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
-        sSql = sSql & " AND Product = '" & Product.ToString.Replace("'", "''") & "'"
+        sSql = sSql & " AND Product = '" & Product.Replace("'", "''") & "'"
         sSql = sSql & " ORDER BY LogDate"
 
         Dim dt As DataTable = GetDataTable(sSql)
