@@ -161,8 +161,8 @@ Partial Public Class DataManagerSales
                     sql &= "," & VendorId.ToString & ","
                     sql &= "@DateCreated,"
                     sql &= "@CreatedBy,'"
-                    sql &= ProductVendorCode.ToString.Replace("'", "''") & "','"
-                    sql &= SleeveCode.ToString.Replace("'", "''") & "'"
+                    sql &= ProductVendorCode.Replace("'", "''") & "','"
+                    sql &= SleeveCode.Replace("'", "''") & "'"
                     sql &= ")"
                     cm.CommandText = sql
                     cm.ExecuteNonQuery()
@@ -272,7 +272,7 @@ Partial Public Class DataManagerSales
 
     ''' <summary>
     ''' The outputs are reset first, so a missing row leaves empty strings rather than Nothing; the
-    ''' inserts call ToString on them.
+    ''' inserts call Replace on them.
     ''' </summary>
     Private Sub GetProductVendorCode(ByVal RecipeId As Integer, ByVal VendorId As Integer, _
                                      ByRef ProductCode As String, ByRef SleeveCode As String)
@@ -665,7 +665,7 @@ Partial Public Class DataManagerSales
     Public Function GetFarmOrders(ByVal OrderIds As String) As DataTable
         Dim sql As String
         Dim SafeIds As New List(Of String)
-        For Each IdPart As String In OrderIds.ToString.Split(","c)
+        For Each IdPart As String In OrderIds.Split(","c)
             Dim Id As Integer
             If Integer.TryParse(IdPart.Trim, Id) Then SafeIds.Add(Id.ToString)
         Next
