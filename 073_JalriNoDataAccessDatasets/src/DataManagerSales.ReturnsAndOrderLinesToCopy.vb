@@ -334,7 +334,7 @@ Partial Public Class DataManagerSales
     Public Function GetRecipeIdOrderIsInvoiced(ByVal RecipeId As String) As Boolean
         Dim sql As String = " SELECT ISNULL(COUNT(*),0) AS CountInvoiced "
         sql = sql & " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId "
-        sql = sql & " WHERE tblOrders.Invoice IS NOT NULL AND tblOrderLines.RecipeId = '" + Replace(RecipeId.ToString.Trim, "'", "''") + "'"
+        sql = sql & " WHERE tblOrders.Invoice IS NOT NULL AND tblOrderLines.RecipeId = '" + Replace(RecipeId.Trim, "'", "''") + "'"
 
         Dim dt As DataTable = Me.GetDataTable(sql)
 
@@ -342,7 +342,7 @@ Partial Public Class DataManagerSales
         sql = sql & " FROM tblOrderLines INNER JOIN "
         sql = sql & " tblComboRecipes ON tblOrderLines.RecipeId = tblComboRecipes.ComboId INNER JOIN "
         sql = sql & " tblOrders ON tblOrderLines.OrderId = tblOrders.OrderId "
-        sql = sql & " WHERE tblOrders.Invoice IS NOT NULL AND tblComboRecipes.RecipeId = '" + Replace(RecipeId.ToString.Trim, "'", "''") + "'"
+        sql = sql & " WHERE tblOrders.Invoice IS NOT NULL AND tblComboRecipes.RecipeId = '" + Replace(RecipeId.Trim, "'", "''") + "'"
 
         Dim dtRecipes As DataTable = Me.GetDataTable(sql)
 
@@ -374,11 +374,11 @@ Partial Public Class DataManagerSales
         sql &= "  INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
         sql &= " INNER JOIN tblJalreRiaFlowersDictionary ON tblFlowerRecipes.ColorId = tblJalreRiaFlowersDictionary.ColorId AND "
         sql &= "  tblFlowerRecipes.TypeId = tblJalreRiaFlowersDictionary.TypeId "
-        sql &= " WHERE tblCustomers.AccountNumber = '" & CustomerCode.ToString.Trim & "' "
+        sql &= " WHERE tblCustomers.AccountNumber = '" & CustomerCode.Trim & "' "
         sql &= " AND tblOrders.SalesProgram = 2 "
         sql &= " AND tblorders.DueDate BETWEEN '" & DueDate.ToString.Trim & " 00:00' AND '" & DueDate.ToString.Trim & " 23:59' "
         sql &= " AND tblOrderLines.Name = '" & Product.ToString & "' AND tblOrderLines.ExternalSequenceNumber = " & Item.ToString.Trim & " "
-        sql &= " AND REPLACE(REPLACE(tblOrders.PONumber,'OM',''),tblOrders.OrderId,'') = '" & ShipmentName.ToString.Trim & "'"
+        sql &= " AND REPLACE(REPLACE(tblOrders.PONumber,'OM',''),tblOrders.OrderId,'') = '" & ShipmentName.Trim & "'"
 
         dt = Me.GetDataTable(sql)
 
@@ -386,10 +386,10 @@ Partial Public Class DataManagerSales
             sql = " SELECT tblOrders.OrderId, tblCustomers.AccountNumber AS CustomerCode, tblOrders.DueDate "
             sql = sql & " FROM tblOrders INNER JOIN "
             sql = sql & " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId "
-            sql = sql & " WHERE tblCustomers.AccountNumber = '" & CustomerCode.ToString.Trim & "' "
+            sql = sql & " WHERE tblCustomers.AccountNumber = '" & CustomerCode.Trim & "' "
             sql = sql & " AND tblOrders.SalesProgram = 2 "
             sql = sql & " AND tblOrders.DueDate BETWEEN '" & DueDate.ToString.Trim & " 00:00' AND '" & DueDate.ToString.Trim & " 23:59'"
-            sql = sql & " AND REPLACE(REPLACE(tblorders.PONumber,'OM',''),OrderId,'') = '" & ShipmentName.ToString.Trim & "'"
+            sql = sql & " AND REPLACE(REPLACE(tblorders.PONumber,'OM',''),OrderId,'') = '" & ShipmentName.Trim & "'"
 
             dt = Me.GetDataTable(sql)
         End If
