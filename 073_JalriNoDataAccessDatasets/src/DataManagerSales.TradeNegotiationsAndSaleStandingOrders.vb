@@ -506,7 +506,7 @@ Partial Public Class DataManagerSales
         Dim oSQL As String
         Dim sPONumbers As String
         For Each PONumber As String In PONumbers
-            sPONumbers &= "'" & PONumber.ToString.Replace("'", "''") & "',"
+            sPONumbers &= "'" & PONumber.Replace("'", "''") & "',"
         Next
         sPONumbers = sPONumbers.Remove(sPONumbers.Length - 1, 1)
         ' The case-sensitive collation makes 'po1' and 'PO1' different numbers. Sub-lines with
