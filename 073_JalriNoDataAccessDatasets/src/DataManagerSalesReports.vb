@@ -2356,7 +2356,7 @@ Partial Public Class DataManagerSalesReports
 
            strSql = "SELECT " & ColumnsSelected & " SubTotal,Ajustes,Total FROM JalreRia.qryPoscosechaOtrasSalidas WHERE 1=1 "
 
-           If SearchText.ToString().Trim() <> "" Then
+           If SearchText.Trim() <> "" Then
                strSql &= " AND Referencia LIKE '%" & EscapeSqlText(SearchText) & "%' OR "
                strSql &= " Cliente LIKE '%" & EscapeSqlText(SearchText) & "%' OR "
                strSql &= " Empleado LIKE '%" & EscapeSqlText(SearchText) & "%' OR "
@@ -2365,11 +2365,11 @@ Partial Public Class DataManagerSalesReports
 
                If OrderType <> "-1" Then
                    OrderType = OrderType.Substring(0, OrderType.Length - 3)
-                   strSql &= " AND ( " & OrderType.ToString().Trim() & ")"
+                   strSql &= " AND ( " & OrderType.Trim() & ")"
 
                End If
-               If CustomerType.ToString().Trim() <> "" Then
-                   strSql &= " AND " & CustomerType.ToString().Trim()
+               If CustomerType.Trim() <> "" Then
+                   strSql &= " AND " & CustomerType.Trim()
                End If
                strSql &= " AND FechaHora BETWEEN  '" & DateFrom.ToString().Trim() & "' AND '" & DateTo.ToString().Trim() & "'"
 
