@@ -330,7 +330,7 @@ Partial Public Class DataManagerShipping
     ''' </summary>
     Public Function GetOrderShipmentByShipmentDay(ByVal DateFrom As String, ByRef DateTo As String) As DataTable
         Dim SQL As String = "SELECT * FROM tblOrderShipments "
-        SQL &= " WHERE ShipmentDate>='" & DateFrom.ToString.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate<='" & DateTo.ToString.Trim.Replace("'", "''") & " 23:59'"
+        SQL &= " WHERE ShipmentDate>='" & DateFrom.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate<='" & DateTo.Trim.Replace("'", "''") & " 23:59'"
         Dim OrderShipmentIds As DataTable = Me.GetDataTable(SQL)
         Return OrderShipmentIds
     End Function
@@ -398,7 +398,7 @@ Partial Public Class DataManagerShipping
 
         Dim SQL As String = "SELECT * FROM tblShippingLabels WHERE active = 1"
 
-        Return GetDataTable(SQL.ToString.Trim)
+        Return GetDataTable(SQL.Trim)
 
     End Function
 
@@ -441,7 +441,7 @@ Partial Public Class DataManagerShipping
     Public Function GetOrderShipmentLinesByShipmentDate(ByVal DateFrom As String, ByVal DateTo As String) As datatable
 
         Dim SQL As String = " SELECT * FROM qryOrderShipmentLines "
-        SQL &= " WHERE ShipmentDate>='" & DateFrom.ToString.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate<='" & DateTo.ToString.Trim.Replace("'", "''") & " 23:59'"
+        SQL &= " WHERE ShipmentDate>='" & DateFrom.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate<='" & DateTo.Trim.Replace("'", "''") & " 23:59'"
         Sql &= " ORDER BY OrderShipmentId, OrderShipmentLineId "
 
         Return Me.GetDataTable(SQL)
@@ -467,7 +467,7 @@ Partial Public Class DataManagerShipping
 
     Public Function GetOrderShipmentByDateShipment(ByVal DateFrom As String, ByVal DateTo As String) As datatable
         Dim SQL As String = " SELECT * FROM qryOrderShipmentLinesSerialNumbers "
-        SQL &= " WHERE ShipmentDate >='" & DateFrom.ToString.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate <='" & DateTo.ToString.Trim.Replace("'", "''") & " 23:59'"
+        SQL &= " WHERE ShipmentDate >='" & DateFrom.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate <='" & DateTo.Trim.Replace("'", "''") & " 23:59'"
         SQL &= " AND Boxes>0 "
         Return Me.GetDataTable(SQL)
     End Function
@@ -478,7 +478,7 @@ Partial Public Class DataManagerShipping
     ''' </summary>
     Public Function GetOrderShipmentByDateShipmentId(ByVal DateFrom As String, ByVal DateTo As String, ByVal ShipmentType As Integer) As Integer
         Dim SQL As String = " SELECT ISNULL(OrderShipmentId,-1) FROM tblOrderShipments "
-        SQL &= " WHERE ShipmentDate >='" & DateFrom.ToString.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate <='" & DateTo.ToString.Trim.Replace("'", "''") & " 23:59'"
+        SQL &= " WHERE ShipmentDate >='" & DateFrom.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate <='" & DateTo.Trim.Replace("'", "''") & " 23:59'"
         SQL &= " AND ShipmentType =  " & ShipmentType.ToString
         Return CInt(GetScalar(SQL))
     End Function
