@@ -365,7 +365,7 @@ Partial Public Class DataManagerShipping
                 htmlString &= "<div id='divGroup' style='position:relative;left:-8px;top:5px;width:666px;height:880px;'>"
                 ' counter2 is zero-based. It gives each page's logo a distinct id (imgLogo0,
                 ' imgLogo1, ...), while the page label shows counter2 + 1.
-                htmlString &= HTMLHeaderString.ToString().Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
+                htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
                 htmlString &= "<table id='tblTable' style='position:relative;left:-8px;top:5px;width:100%;'>"
                 htmlString &= "<tr>"
                 htmlString &= "<td valign='top'>"
@@ -420,7 +420,7 @@ Partial Public Class DataManagerShipping
                     ' (counter2 = 2) starts at 2110px.
                     htmlString &= "<div style='position:absolute;width:8in;height:11.00in;top:" + (counter2 * 1055).ToString() + "px;text-align:center;'>"
                     htmlString &= "<div id='divGroup' style='position:relative;left:-8px;top:5px;width:666px;height:880px;'>"
-                    htmlString &= HTMLHeaderString.ToString().Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
+                    htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
                     htmlString &= "<table id='tblTable' style='position:relative;left:-8px;top:5px;width:100%;'>"
                     htmlString &= "<tr>"
                     htmlString &= "<td valign='top'>"
@@ -451,7 +451,7 @@ Partial Public Class DataManagerShipping
         ' TotalPages can be filled only once all pages exist. The Replace is case-sensitive and
         ' runs over the whole document; product type headings are uppercased, so it matches only
         ' mixed-case text such as detail names.
-        htmlString = htmlString.ToString.Replace("Consumer Bunch", "GARDEN BUNCH").Replace("<TotalPages>", (counter2 + 1).ToString())
+        htmlString = htmlString.Replace("Consumer Bunch", "GARDEN BUNCH").Replace("<TotalPages>", (counter2 + 1).ToString())
         Return htmlString
 
     End Function
