@@ -842,7 +842,7 @@ Partial Public Class DataManagerShipping
         ' The trailer cell appears only when a trailer number was found, so this row may have
         ' one or two cells.
         If Not IsNothing(TrailerNumber) And Not IsDBNull(TrailerNumber) Then
-            strHTML &= "<td width='250' height='150' style='font-size:18px;font-weight:bold;' align='center' valign='middle'>Trailer:<br><span style='font-size:120px; width: 250px; height: 150px; word-break: break-all; '>" & TrailerNumber.ToString().Trim & "</span></td>"
+            strHTML &= "<td width='250' height='150' style='font-size:18px;font-weight:bold;' align='center' valign='middle'>Trailer:<br><span style='font-size:120px; width: 250px; height: 150px; word-break: break-all; '>" & TrailerNumber.Trim & "</span></td>"
         End If
         strHTML &= "<td>" & strBoxBarCode & "</td>"
         strHTML &= "</tr>"
