@@ -219,7 +219,7 @@ Partial Public Class DataManagerShipping
         TmpCommand.Connection = New SqlClient.SqlConnection(CONNECTION_STRING)
         TmpCommand.Connection.Open()
         TmpCommand.CommandText = sSQL
-        TmpCommand.Parameters.AddWithValue("@BoxCode", BoxCode.ToString.Trim)
+        TmpCommand.Parameters.AddWithValue("@BoxCode", BoxCode.Trim)
         Dim tmpReader As SqlClient.SqlDataReader = Nothing
         Try
             tmpReader = TmpCommand.ExecuteReader()
@@ -237,7 +237,7 @@ Partial Public Class DataManagerShipping
 
                 ' The message carries the trimmed box code. The Finally block still closes the
                 ' reader and the connection on this path.
-                Throw New Exception("Exception. There is not defined a box '" & BoxCode.ToString.Trim & "' for Carrier group.")
+                Throw New Exception("Exception. There is not defined a box '" & BoxCode.Trim & "' for Carrier group.")
 
             End If
 
