@@ -138,9 +138,9 @@ Partial Public Class DataManagerShipping
                 For Each number As String In cadNumber
                     counter += 1
                     sqlFilters &= " ("
-                    sqlFilters &= " ProductCode LIKE '" & number.ToString().Replace("'", "''") & "' "
-                    sqlFilters &= " OR ProductName LIKE '" & number.ToString().Replace("'", "''") & "' "
-                    sqlFilters &= " OR VendorCode  LIKE '" & number.ToString().Replace("'", "''") & "' "
+                    sqlFilters &= " ProductCode LIKE '" & number.Replace("'", "''") & "' "
+                    sqlFilters &= " OR ProductName LIKE '" & number.Replace("'", "''") & "' "
+                    sqlFilters &= " OR VendorCode  LIKE '" & number.Replace("'", "''") & "' "
                     If counter < cadNumber.Length Then sqlFilters &= ") OR " Else sqlFilters &= ") "
                 Next
                 sqlFilters &= ") "
@@ -295,17 +295,17 @@ Partial Public Class DataManagerShipping
 
         If FieldName <> "PONumber" And FieldName <> "OrderId" Then
             If filter = "" Then
-                filter &= FieldName.ToString & " >= '" & DateFrom.ToString.Replace("'", "''") & "'"
-                If DateTo <> "" Then filter &= " AND " & FieldName.ToString & " <= '" & DateTo.ToString.Replace("'", "''") & " 23:59:59'"
+                filter &= FieldName.ToString & " >= '" & DateFrom.Replace("'", "''") & "'"
+                If DateTo <> "" Then filter &= " AND " & FieldName.ToString & " <= '" & DateTo.Replace("'", "''") & " 23:59:59'"
             Else
-                filter &= " AND " & FieldName.ToString & " >= '" & DateFrom.ToString.Replace("'", "''") & "'"
-                If DateTo <> "" Then filter &= " AND " & FieldName.ToString & " <= '" & DateTo.ToString.Replace("'", "''") & "' 23:59:59"
+                filter &= " AND " & FieldName.ToString & " >= '" & DateFrom.Replace("'", "''") & "'"
+                If DateTo <> "" Then filter &= " AND " & FieldName.ToString & " <= '" & DateTo.Replace("'", "''") & "' 23:59:59"
             End If
         Else
             If filter = "" Then
-                filter &= FieldName.ToString & " like '" & "%" & PONumberOrderId.ToString.Replace("'", "''") & "%'"
+                filter &= FieldName.ToString & " like '" & "%" & PONumberOrderId.Replace("'", "''") & "%'"
             Else
-                filter &= " AND " & FieldName.ToString & " like '%" & PONumberOrderId.ToString.Replace("'", "''") & "%'"
+                filter &= " AND " & FieldName.ToString & " like '%" & PONumberOrderId.Replace("'", "''") & "%'"
             End If
         End If
         If filter <> "" Then
@@ -477,7 +477,7 @@ Partial Public Class DataManagerShipping
         Dim SqlString As String = ""
         SqlString = "SELECT SUM(Boxes) AS Boxes, SUM(FullBoxes) AS FEB, CustomerId " +
             "FROM qryOrderShipmentLines  " +
-            "WHERE OrderShipmentId = " & OrderShipmentId.ToString + " AND LTRIM(CustomerCode) = '" & CustomerId.ToString.Trim.Replace("'", "''") & "' " +
+            "WHERE OrderShipmentId = " & OrderShipmentId.ToString + " AND LTRIM(CustomerCode) = '" & CustomerId.Trim.Replace("'", "''") & "' " +
             "GROUP BY CustomerId "
         Return GetDataTable(SqlString)
 
