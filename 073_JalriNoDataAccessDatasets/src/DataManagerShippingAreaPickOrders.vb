@@ -44,10 +44,10 @@ Partial Public Class DataManagerShipping
         sqlQuery &= " AND RTRIM(dbo.qryPackageDeliveryLines.AWB) = " & FormatSQLString(AWB)
         sqlQuery &= " AND RTRIM(dbo.qryPackageDeliveryLines.StartSequence) = " & FormatSQLString(StartSequence)
         sqlQuery &= " AND RTRIM(dbo.qryPackageDeliveryLines.EndSequence) = " & FormatSQLString(EndSequence)
-        ' CharSequence must not be Nothing, or ToString throws. A blank value matches rows
+        ' CharSequence must not be Nothing, or Trim throws. A blank value matches rows
         ' whose CharSequence is NULL or blank. Quotes are doubled so the value stays one SQL
         ' literal.
-        sqlQuery &= " AND RTRIM(ISNULL(dbo.qryPackageDeliveryLines.CharSequence,'')) = '" & CharSequence.ToString.Trim.Replace("'", "''") & "'"
+        sqlQuery &= " AND RTRIM(ISNULL(dbo.qryPackageDeliveryLines.CharSequence,'')) = '" & CharSequence.Trim.Replace("'", "''") & "'"
         ' Every non-aggregated SELECT expression, ISNULL wrappers included, has to appear here
         ' verbatim. A column added to the SELECT list needs the same expression added here.
         sqlQuery &= " GROUP BY dbo.qryPackageDeliveryLines.DeliveryDate, dbo.qryPackageDeliveryLines.InvoiceId, dbo.qryPackageDeliveryLines.AWB, "
