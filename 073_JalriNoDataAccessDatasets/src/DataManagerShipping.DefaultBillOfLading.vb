@@ -520,13 +520,13 @@ Partial Public Class DataManagerShipping
 
         ' This runs after every other replacement, and the logo file name inside it is
         ' HTML-encoded.
-        BoLPanel = BoLPanel.Replace("<src>", ImageName.ToString())
+        BoLPanel = BoLPanel.Replace("<src>", ImageName)
         Return BoLPanel.ToString
     End Function
 
     Private Function LoadImageLogo(ByVal fileNameLogo As String) As String
         ' The path is relative to the page's own URL, so the page must sit one folder below
-        ' the folder that holds Images. A Nothing file name throws on ToString.
+        ' the folder that holds Images. A Nothing file name throws on Trim.
         Dim ImageName As String = "src='../Images/Logos/" & HtmlText(fileNameLogo.Trim()) & "'"
         Return ImageName
 
