@@ -402,7 +402,7 @@ Partial Public Class DataManagerSales
                     StrSql &= "'0'" & ","
                     StrSql &= "'" & dr("Boxes") & "',"
                     StrSql &= "'" & DataManagerProducts.ProductCodes(dr("ProductId")) & "-" & Format(dr("RecipeId"), "#00000") & "',"
-                    StrSql &= "'" & DateChange.ToString() & "'"
+                    StrSql &= "'" & DateChange & "'"
                     StrSql &= ")"
                     cmd.CommandText = StrSql
                     cmd.ExecuteNonQuery()
@@ -419,7 +419,7 @@ Partial Public Class DataManagerSales
                     StrSql &= OrderId.ToString() & ","
                     StrSql &= CreatedBy.ToString() & ","
                     StrSql &= "@FieldName, @OldValue, @NewValue, @Product,"
-                    StrSql &= "'" & DateChange.ToString() & "'"
+                    StrSql &= "'" & DateChange & "'"
                     StrSql &= ")"
                     cmd.CommandText = StrSql
                     cmd.Parameters.Clear()
