@@ -220,7 +220,7 @@ Partial Public Class DataManagerSales
             sSql.AppendLine("LEFT OUTER JOIN tblOrderlines ON tblOrdersAndChanges.LineId = tblOrderlines.LineId ")
             sSql.AppendFormat("WHERE tblOrdersAndChanges.OrderId = {0} ", OrderId.ToString())
             If String.IsNullOrEmpty(ChangesOrders) = False Then
-                sSql.AppendFormat(" AND FieldName IN ({0})) ", ChangesOrders.ToString())
+                sSql.AppendFormat(" AND FieldName IN ({0})) ", ChangesOrders)
             Else
                 sSql.AppendLine(" AND FieldName NOT IN ('Fullfillment date', 'UPCName')) ")
             End If
@@ -239,7 +239,7 @@ Partial Public Class DataManagerSales
             sSql.AppendFormat("WHERE tblOrdersAndChanges.OrderId = {0} ", OrderId.ToString())
 
             If String.IsNullOrEmpty(ChangesOrders) = False Then
-                sSql.AppendFormat(" AND FieldName IN ({0})", ChangesOrders.ToString())
+                sSql.AppendFormat(" AND FieldName IN ({0})", ChangesOrders)
             Else
                 sSql.AppendLine(" AND (FieldName NOT IN ('Fullfillment date','UPCName') OR (FieldName IN ('RetailPrice','PullDate') AND LEN(REPLACE(REPLACE(REPLACE(REPLACE(TRIM(OldValue), '¦', ''), '0', ''), '.',''), '$', '')) > 1 AND OldValue <> NewValue ))")
             End If
