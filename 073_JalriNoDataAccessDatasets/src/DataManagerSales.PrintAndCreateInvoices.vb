@@ -94,7 +94,7 @@ Partial Public Class DataManagerSales
                 sSQL &= "'" & "-" & "',"
                 sSQL &= "'" & Format(nNewInvoice, "#000000") & "',"
                 sSQL &= "'" & "N/A" & "',"
-                sSQL &= "'" & sLogTime.ToString & "'"
+                sSQL &= "'" & sLogTime & "'"
                 sSQL &= ")"
 
                 cmd.CommandText = sSQL
@@ -625,7 +625,7 @@ Partial Public Class DataManagerSales
                 sSQL &= "'" & "-" & "',"
                 sSQL &= "'" & Format(nNewInvoice, "#000000") & "',"
                 sSQL &= "'" & "N/A" & "',"
-                sSQL &= "'" & sLogTime.ToString & "'"
+                sSQL &= "'" & sLogTime & "'"
                 sSQL &= ")"
 
                 cmd.CommandText = sSQL
