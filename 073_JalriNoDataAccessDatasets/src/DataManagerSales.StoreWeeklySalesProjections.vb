@@ -235,7 +235,7 @@ Partial Public Class DataManagerSales
                 drwLY("YearSold") = strPeriodId.Substring(0, 4)
                 ' DateTo must describe the current week, not the last-year week the row came
                 ' from.
-                drwLY("DateTo") = dtbCustomerGroupsCalendar.Select("PeriodId = " & strPeriodId.ToString()).FirstOrDefault()("DateTo")
+                drwLY("DateTo") = dtbCustomerGroupsCalendar.Select("PeriodId = " & strPeriodId).FirstOrDefault()("DateTo")
 
                 Dim strGetProjectionSQL = "select * from tblCustomerGroupStoreWeeklySalesProjections where " & _
                 " StoreId = " & drwLY("StoreId").ToString() & " AND " & _
