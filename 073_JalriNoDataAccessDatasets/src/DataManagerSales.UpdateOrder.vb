@@ -402,7 +402,7 @@ Partial Public Class DataManagerSales
                     strSQL = strSQL & "'" & drwProduct("Boxes") & "',"
                     strSQL = strSQL & "'" & DataManagerProducts.ProductCodes(drwProduct("ProductId")) & "-" &
                         Format(drwProduct("RecipeId"), "#00000") & "',"
-                    strSQL = strSQL & "'" & dtString.ToString & "'"
+                    strSQL = strSQL & "'" & dtString & "'"
                     strSQL = strSQL & ")"
                     objCommand.CommandText = strSQL
                     objCommand.ExecuteNonQuery()
@@ -422,7 +422,7 @@ Partial Public Class DataManagerSales
                     strSQL = strSQL & "@OldValue,"
                     strSQL = strSQL & "@NewValue,"
                     strSQL = strSQL & "@Product,"
-                    strSQL = strSQL & "'" & dtString.ToString & "'"
+                    strSQL = strSQL & "'" & dtString & "'"
                     strSQL = strSQL & ")"
                     objCommand.CommandText = strSQL
                     objCommand.Parameters.Clear()
