@@ -454,7 +454,7 @@ Public Class DataManagerSales
             qry &= "@OldBox,"
             qry &= "@BoxCode,"
             qry &= "@Product,"
-            qry &= "'" & ChangeDate.ToString & "'"
+            qry &= "'" & ChangeDate & "'"
             qry &= ")"
             cmd.Parameters.AddWithValue("@ChangedBy", ChangedBy.ToString)
             cmd.Parameters.AddWithValue("@OldBox", OldBox)
@@ -535,7 +535,7 @@ Public Class DataManagerSales
             qry &= "'Carrier',"
             qry &= "@OldCarrier,"
             qry &= "@Carrier,"
-            qry &= "'" & ChangeDate.ToString & "'"
+            qry &= "'" & ChangeDate & "'"
             qry &= ")"
             cmd.Parameters.AddWithValue("@ChangedBy", ChangedBy.ToString)
             cmd.Parameters.AddWithValue("@OldCarrier", oldCarrier)
