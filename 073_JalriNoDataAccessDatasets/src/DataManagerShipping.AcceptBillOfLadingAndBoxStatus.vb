@@ -174,7 +174,7 @@ Partial Public Class DataManagerShipping
             SQL &= "'N/A',"
             SQL &= "'Accepted',"
             SQL &= "'N/A',"
-            SQL &= "'" & LogDate.ToString & "'"
+            SQL &= "'" & LogDate & "'"
             SQL &= ")"
 
             cmd.CommandText = SQL
