@@ -300,7 +300,7 @@ Partial Public Class DataManagerShipping
         ' The logo is inserted only after the whole string is built. This keeps the token in
         ' one spot and leaves the rest of the markup untouched.
         Dim _lo As String = LoadImageLogo(_logoData)
-        _return = _return.Replace("<src>", _lo.ToString)
+        _return = _return.Replace("<src>", _lo)
 
 
         Return _return
@@ -564,7 +564,7 @@ Partial Public Class DataManagerShipping
         _return += "</table>"
 
         Dim _lo As String = LoadImageLogo(_logoData)
-        _return = _return.Replace("<src>", _lo.ToString)
+        _return = _return.Replace("<src>", _lo)
 
 
         Return _return
