@@ -257,9 +257,9 @@ Partial Public Class DataManagerShipping
         HTML += "</table>"
 
         ' Whatever LoadImageLogo returns is placed inside the img tag where the placeholder
-        ' stood. A Nothing return throws at ToString.
+        ' stood.
         Dim imagelogo As String = LoadImageLogo(CompanyLogo)
-        HTML = HTML.Replace("<src>", imagelogo.ToString)
+        HTML = HTML.Replace("<src>", imagelogo)
 
         Return HTML
 
@@ -481,9 +481,9 @@ Partial Public Class DataManagerShipping
         HTML += "</tr>"
         HTML += "</table>"
 
-        ' The returned text is placed inside the img tag. A Nothing return throws at ToString.
+        ' The returned text is placed inside the img tag.
         Dim imagelogo As String = LoadImageLogo(CompanyLogo)
-        HTML = HTML.Replace("<src>", imagelogo.ToString)
+        HTML = HTML.Replace("<src>", imagelogo)
 
         Return HTML
 
