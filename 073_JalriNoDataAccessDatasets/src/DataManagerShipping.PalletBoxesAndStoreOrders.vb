@@ -483,7 +483,7 @@ Partial Public Class DataManagerShipping
             fecha = CDate(cm.ExecuteScalar()).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
             SQL = "INSERT INTO tblPallets (PalletId, EmployeeId, Employee, Boxes, InvoiceId, DateCreated, Type) VALUES "
-            SQL &= "(" & PalletId.ToString & "," & EmployeeId.ToString & ",@Employee," & BoxCount.ToString & "," & InvoiceId.ToString & ",'" & fecha.ToString & "'," & Type.ToString & ")"
+            SQL &= "(" & PalletId.ToString & "," & EmployeeId.ToString & ",@Employee," & BoxCount.ToString & "," & InvoiceId.ToString & ",'" & fecha & "'," & Type.ToString & ")"
             cm.Parameters.AddWithValue("@Employee", Employee.Trim)
             cm.CommandText = SQL
             cm.ExecuteNonQuery()
