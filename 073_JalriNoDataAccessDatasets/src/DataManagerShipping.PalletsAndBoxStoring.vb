@@ -554,7 +554,7 @@ Partial Public Class DataManagerShipping
             sql = "INSERT INTO tblPallets (PalletId, EmployeeId, Employee, Boxes, InvoiceId, DateCreated) VALUES "
             ' Boxes is the count of comma entries in BoxIds, not the number of rows the update
             ' below matches. For example, "5,9,12" gives 3.
-            sql &= "(" & PalletId.ToString & "," & EmployeeId.ToString & ",@Employee," & TotalBoxes.ToString & "," & InvoiceId.ToString & ",'" & dateCreated.ToString & "' )"
+            sql &= "(" & PalletId.ToString & "," & EmployeeId.ToString & ",@Employee," & TotalBoxes.ToString & "," & InvoiceId.ToString & ",'" & dateCreated & "' )"
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@Employee", Employee.Trim)
             cmd.ExecuteNonQuery()
