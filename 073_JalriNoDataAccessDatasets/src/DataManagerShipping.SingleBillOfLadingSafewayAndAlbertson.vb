@@ -265,7 +265,7 @@ Partial Public Class DataManagerShipping
         ' The logo is substituted last, after all other markup exists, and Replace swaps every
         ' "<src>" in the finished string.
         Dim imageStr As String = LoadImageLogo(LogoCompany)
-        result = result.Replace("<src>", imageStr.ToString())
+        result = result.Replace("<src>", imageStr)
         '////////////////////////////////////////////////////////////////////////////////////////////////////////
 
         Return result
@@ -511,7 +511,7 @@ Partial Public Class DataManagerShipping
 
 
         Dim imageStr As String = LoadImageLogo(LogoCompany)
-        result = result.Replace("<src>", imageStr.ToString())
+        result = result.Replace("<src>", imageStr)
         '////////////////////////////////////////////////////////////////////////////////////////////////////
 
         Return result
