@@ -448,11 +448,11 @@ Partial Public Class DataManagerShipping
 
         ' Text from the database is HTML-encoded before insertion. Only values built here from
         ' numbers, dates or constants go in unencoded.
-        sb = sb.Replace("<lblCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyName.ToString))
-        sb = sb.Replace("<lblAddressCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyAddress.ToString))
-        sb = sb.Replace("<lblCityStateCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyCityStateZipCode.ToString))
+        sb = sb.Replace("<lblCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyName))
+        sb = sb.Replace("<lblAddressCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyAddress))
+        sb = sb.Replace("<lblCityStateCompanyHTML>", System.Net.WebUtility.HtmlEncode(CompanyCityStateZipCode))
         ' The SID is a fixed digit string, so it goes in without encoding.
-        sb = sb.Replace("<lblSIDHTML>", CompanySIDNumber.ToString)
+        sb = sb.Replace("<lblSIDHTML>", CompanySIDNumber)
 
         ''' -- Customer PO Number
         dtInvoice = _DataManagerSales.GetOrder(OrderId)
