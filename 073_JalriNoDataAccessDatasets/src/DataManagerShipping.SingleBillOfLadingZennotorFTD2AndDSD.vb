@@ -282,7 +282,7 @@ Partial Public Class DataManagerShipping
         logoSRC = LoadImageLogo(logo)
 
         'replace <src> with image src
-        builder = builder.Replace("<src>", logoSRC.ToString)
+        builder = builder.Replace("<src>", logoSRC)
 
         Return builder
     End Function
@@ -537,7 +537,7 @@ Partial Public Class DataManagerShipping
         logoSRC = LoadImageLogo(logo)
 
         'replace <src> with image src
-        builder = builder.Replace("<src>", logoSRC.ToString)
+        builder = builder.Replace("<src>", logoSRC)
 
         Return builder
     End Function
