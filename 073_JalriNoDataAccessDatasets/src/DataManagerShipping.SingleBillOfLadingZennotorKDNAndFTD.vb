@@ -249,7 +249,7 @@ Partial Public Class DataManagerShipping
         Dim str As String = LoadImageLogo(imageLogo)
 
         ' This must run after all markup is built, so the logo lands in the single img tag.
-        htmlTable = htmlTable.Replace("<src>", str.ToString())
+        htmlTable = htmlTable.Replace("<src>", str)
 
         Return htmlTable
     End Function
@@ -486,7 +486,7 @@ Partial Public Class DataManagerShipping
 
         ' The placeholder is replaced only after the comments block is added, so the one img
         ' tag receives the logo.
-        htmlTable = htmlTable.Replace("<src>", str.ToString())
+        htmlTable = htmlTable.Replace("<src>", str)
 
         Return htmlTable
     End Function
