@@ -558,7 +558,7 @@ Partial Public Class DataManagerShipping
             Sql += "'N/A',"
             Sql += "'Accepted',"
             Sql += "'N/A',"
-            Sql += "'" + LogDate.ToString() + "'"
+            Sql += "'" + LogDate + "'"
             Sql += ")"
             myCommand.CommandText = Sql
             ' The parameter is added only here, after the earlier commands on the same SqlCommand
