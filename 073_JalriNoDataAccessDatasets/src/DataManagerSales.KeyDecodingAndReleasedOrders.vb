@@ -357,8 +357,7 @@ Partial Public Class DataManagerSales
     Public Function GetCustomerRecipeIdentifierDetail(ByVal CustomerRecipeIdentifierId As Integer, ByVal Command As SqlCommand) As DataTable
         Dim strSQL = "SELECT tblCustomerRecipeIdentifiers.*, (SELECT ProductTypeId FROM qryAllProducts WHERE Code = tblCustomerRecipeIdentifiers.RecipeId) AS ProductId " & _
         " FROM tblCustomerRecipeIdentifiers WHERE ParentCustomerRecipeIdentifierId = " & CustomerRecipeIdentifierId.ToString()
-        Dim dt As DataTable = Me.GetDataTable(strSQL, Command)
-        Return dt
+        Return Me.GetDataTable(strSQL, Command)
     End Function
 
 #End Region
