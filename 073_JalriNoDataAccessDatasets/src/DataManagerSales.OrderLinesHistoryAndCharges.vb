@@ -26,8 +26,7 @@ Partial Public Class DataManagerSales
         params.Add(New SqlClient.SqlParameter() With {.ParameterName = "@OrderId", .SqlDbType = SqlDbType.Int, .Value = OrderId})
 
         Dim sSQL As String = "SELECT * FROM qryOrderLines WHERE OrderId = @OrderId ORDER BY LineId"
-        Dim dt As DataTable = GetDataTableReader(sSQL, params)
-        Return dt
+        Return GetDataTableReader(sSQL, params)
     End Function
 
     Public Function GetIfIsInShipping(ByVal OrderId As Integer, ByVal POTypeId As Integer) As Boolean
@@ -53,8 +52,7 @@ Partial Public Class DataManagerSales
         params.Add(New SqlClient.SqlParameter() With {.ParameterName = "@CodeTypeId", .SqlDbType = SqlDbType.Int, .Value = CodeTypeId})
 
         Dim sSQL As String = "SELECT Code FROM tblCustomerCodes WHERE CustomerId = @CustomerId AND CodeTypeId = @CodeTypeId"
-        Dim dt As DataTable = GetDataTableReader(sSQL, params)
-        Return dt
+        Return GetDataTableReader(sSQL, params)
     End Function
 
     Public Function GetOrderLines(ByVal OrderId As Integer, ByVal SortString As String) As DataTable
@@ -62,8 +60,7 @@ Partial Public Class DataManagerSales
         Dim sSql As String = "SELECT * FROM qryOrderLines WHERE OrderId = " & OrderId.ToString
         sSql = sSql & " ORDER BY " & SortColumns(SortString)
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -72,8 +69,7 @@ Partial Public Class DataManagerSales
         Dim sSql As String = "SELECT * FROM qryOrderLines WHERE LineId IN (" & IdList(LineIds) & ")"
         sSql = sSql & " ORDER BY InvoiceId, Name"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -82,8 +78,7 @@ Partial Public Class DataManagerSales
         Dim sSql As String = "SELECT * FROM qrySingleProducts WHERE RecipeId IN (SELECT RecipeId FROM tblOrderLines WHERE LineId IN(" & IdList(LineIds) & "))"
         sSql = sSql & " ORDER BY RecipeId, Name"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -114,8 +109,7 @@ Partial Public Class DataManagerSales
 
         sSql = sSql & OrderByClause(SortBy, SortMode)
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -152,8 +146,7 @@ Partial Public Class DataManagerSales
 
         sSql = sSql & OrderByClause(SortBy, SortMode)
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -184,8 +177,7 @@ Partial Public Class DataManagerSales
             sSql = sSql & " AND QuoteLineId IS NULL"
         End If
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -195,8 +187,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " AND Boxes > 0"
         sSql = sSql & " ORDER BY LineId"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -246,8 +237,7 @@ Partial Public Class DataManagerSales
 
             sSql.AppendLine("ORDER BY LogDate")
         End If
-        Dim dt As DataTable = GetDataTable(sSql.ToString())
-        Return dt
+        Return GetDataTable(sSql.ToString())
     End Function
 
     Public Function GetOrderHistory(ByVal OrderId As Integer) As DataTable
@@ -258,8 +248,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " WHERE OrderId = " & OrderId.ToString
         sSql = sSql & " ORDER BY LogDate"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -275,16 +264,13 @@ Partial Public Class DataManagerSales
         sSql = sSql + IIf(ChangesOrders.ToString <> "", " AND CH.FieldName IN (" & ChangesOrders.ToString & ")", " AND CH.FieldName NOT IN ('PullDate','RetailPrice','Slot/SKU','UPCName')")
         sSql = sSql & " ORDER BY ChangeUtcDate"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
     Public Function GetVoided(ByVal OrderId As Integer) As DataTable
         Dim sSql As String = "SELECT VoidedBy, DateVoided FROM tblOrders WHERE OrderId = " & OrderId.ToString
-        Dim dt As DataTable = GetDataTable(sSql)
-
-        Return dt
+        Return GetDataTable(sSql)
     End Function
 
     Public Function GetOrderHistory(ByVal OrderId As Integer, _
@@ -300,8 +286,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & ")"
         sSql = sSql & " ORDER BY LogDate"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -315,8 +300,7 @@ Partial Public Class DataManagerSales
         sSql = sSql & " AND Product = '" & Product.Replace("'", "''") & "'"
         sSql = sSql & " ORDER BY LogDate"
 
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
 
@@ -343,8 +327,7 @@ Partial Public Class DataManagerSales
         sSql &= " GROUP BY ProductId, ISNULL(OriginalRecipeId, RecipeId) , Name, BoxCode, Slot, UPCName, UPC, RetailPrice, VendorCode, IntegrationCode, Pack, Price, Stems, ISNULL(OriginalRecipeIsCombo, IsCombo), FinalCustomer, PackUnit, CostUnit, UPCBox, RetailPriceBox "
         sSql = sSql & OrderByClause(SortBy, SortMode)
 
-        Dim dt As DataTable = GetDataTable(sSql, 360)
-        Return dt
+        Return GetDataTable(sSql, 360)
 
     End Function
 
@@ -393,8 +376,7 @@ Partial Public Class DataManagerSales
         Dim sSql As String = "SELECT * FROM tblCharges"
         sSql = sSql & " WHERE CompanyId=" & CompanyId.ToString
         sSql = sSql & OrderByClause(SortBy, SortMode)
-        Dim dt As DataTable = GetDataTable(sSql)
-        Return dt
+        Return GetDataTable(sSql)
 
     End Function
     Public Function GetOrderCharges(ByVal OrderId As Integer, ByVal dtCharges As DataTable) As DataTable
