@@ -169,8 +169,7 @@ Partial Public Class DataManagerSales
         sb.Append(" tblOrders.IsMultiStoreOrder, tblOrders.FinalCustomerId, qryCustomers.Name,tblOrders.OrderReference,tblOrders.IsMaster, tblOrders.IsRealOrder, Outputs.OutputId, tblOrders.isAnnuled ")
         sb.Append(" ORDER BY " & SqlOrderBy(SortBy, SortMode))
 
-        Dim dt As DataTable = GetDataTable(sb.ToString)
-        Return dt
+        Return GetDataTable(sb.ToString)
     End Function
     ''' <summary>
     ''' Same idea as SearchOrders, with more filters. Here only -1 disables SaleTypeId, and it
@@ -370,7 +369,6 @@ Partial Public Class DataManagerSales
         clausulaSQL &= " tblOrders.IsMultiStoreOrder, tblOrders.FinalCustomerId, qryCustomers.Name,tblOrders.OrderReference,tblOrders.IsMaster, tblOrders.IsRealOrder, tblOrders.isAnnuled  "
         clausulaSQL &= " ,tblOrders.CreationUTCDate, tblOrders.ModificationUTCDate, tblOrdersPrinted.PrintedDate  "
         clausulaSQL &= " ORDER BY " & SqlOrderBy(SortBy, SortMode)
-        Dim dt As DataTable = GetDataTable(clausulaSQL)
-        Return dt
+        Return GetDataTable(clausulaSQL)
     End Function
 End Class
