@@ -635,9 +635,7 @@ Partial Public Class DataManagerSales
         oSQL &= " AND Pack = " & DataManagerCommon.FormatSQLString(BoxesPerBox)
         oSQL &= " AND ExternalSequenceNumber = " & DataManagerCommon.FormatSQLString(Item)
 
-        Dim odata As DataTable = Me.GetDataTable(oSQL)
-
-        Return odata
+        Return Me.GetDataTable(oSQL)
     End Function
 
 End Class
