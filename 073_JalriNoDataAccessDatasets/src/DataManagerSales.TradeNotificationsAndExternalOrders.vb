@@ -65,15 +65,13 @@ Partial Public Class DataManagerSales
         ' Only users in the 'Admin Orders' group with a non-empty email are returned.
         sql += " WHERE tblUserGroups.Name = 'Admin Orders' And tblUsers.Email IS NOT NULL  And tblUsers.Email <>'' "
 
-        Dim dt As DataTable = Me.GetDataTable(sql)
-        Return dt
+        Return Me.GetDataTable(sql)
     End Function
     'ExcludeANegotiationStatus
     Public Function ExcludeANegotiationStatus() As DataTable
         Dim sql As String = " SELECT * FROM [Settings.Propagation]"
 
-        Dim dt As DataTable = Me.GetDataTable(sql)
-        Return dt
+        Return Me.GetDataTable(sql)
     End Function
 
     ''' <summary>
@@ -96,8 +94,7 @@ Partial Public Class DataManagerSales
         ' returned.
         sql += "WHERE tblCustomers.IsPropagation=1 And tblUsers.Email IS NOT NULL And tblUsers.Email <>'' "
 
-        Dim table As DataTable = Me.GetDataTable(sql)
-        Return table
+        Return Me.GetDataTable(sql)
     End Function
 
     Public Function GetCancelOrderTradeNegotiation() As DataTable
@@ -638,7 +635,6 @@ Partial Public Class DataManagerSales
         stListFlowersId = stListFlowersId.Substring(0, stListFlowersId.Length - 1)
         ' The ids are Integers, so the IN list holds only numbers and commas.
         Dim SQl As String = "SELECT  LTRIM(RTRIM(FlowerType))AS FlowerType,LTRIM(RTRIM(primarycolor))AS primarycolor ,variety,* FROM qryflowers where flowerid IN(" + stListFlowersId + ")"
-        Dim dt As DataTable = Me.GetDataTable(SQl)
-        Return dt
+        Return Me.GetDataTable(SQl)
     End Function
 End Class
