@@ -111,8 +111,7 @@ Partial Public Class DataManagerSales
         If Not Regex.IsMatch(If(SortBy, ""), "^[\w\.\[\]\s,]*$") Then Throw New ArgumentException("Invalid sort column.", "SortBy")
         If Not Regex.IsMatch(If(SortMode, ""), "^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Invalid sort mode.", "SortMode")
         Sql += " ORDER BY " & SortBy & " " & SortMode
-        Dim result As DataTable = GetDataTable(Sql)
-        Return result
+        Return GetDataTable(Sql)
     End Function
 
 
@@ -194,8 +193,7 @@ Partial Public Class DataManagerSales
         If Not Regex.IsMatch(If(SortBy, ""), "^[\w\.\[\]\s,]*$") Then Throw New ArgumentException("Invalid sort column.", "SortBy")
         If Not Regex.IsMatch(If(SortMode, ""), "^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Invalid sort mode.", "SortMode")
         Sql += " ORDER BY " & SortBy & " " & SortMode
-        Dim result As DataTable = GetDataTable(Sql)
-        Return result
+        Return GetDataTable(Sql)
     End Function
 
 
