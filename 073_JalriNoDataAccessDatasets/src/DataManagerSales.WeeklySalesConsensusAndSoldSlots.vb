@@ -89,9 +89,7 @@ Partial Public Class DataManagerSales
 
     Public Function GetCustomerGroupStoreWeeklySalesConsensus(ByVal StoreId As Integer, ByVal ProductId As Integer, ByVal BuyerItemCode As String, ByVal PeriodId As Integer, ByRef Command As SqlCommand) As Integer
 
-        Dim Total As Integer = 0
-
-        Return Total
+        Return 0
     End Function
 
     Public Function GetSoldSlotsNamesNotInCategory(ByVal CustomerGroupId As Integer, _
