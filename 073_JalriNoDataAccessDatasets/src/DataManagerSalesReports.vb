@@ -462,8 +462,7 @@ Partial Public Class DataManagerSalesReports
            Sql &= " GROUP BY " & Columns
            Sql &= " ORDER BY " & SortBy & " " & SortMode
 
-           Dim objDt As DataTable = GetDataTable(Sql, 900)
-           Return objDt
+           Return GetDataTable(Sql, 900)
        End Function
 
        Public Sub GetSales(ByVal CompanyId As Integer, ByVal SalesPersonId As Integer, _
@@ -1949,9 +1948,7 @@ Partial Public Class DataManagerSalesReports
                  IIf(GroupByColumns <> "", " GROUP BY " & GroupByColumns, "") & _
                  " ORDER BY " & SortBy & " " & SortMode
 
-           Dim objDt As DataTable = GetDataTable(Sql, 900)
-
-           Return objDt
+           Return GetDataTable(Sql, 900)
        End Function
 
        Public Function GetWeeklyTrackerReport(ByVal CustomerGroupId As Integer, ByVal DistrictId As Integer, ByVal StoreId As Integer, _
@@ -1976,9 +1973,7 @@ Partial Public Class DataManagerSalesReports
                  IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & ProductTypes & ")", "") & _
                  IIf(Not strSlots = "-1", " AND BuyerItemCode IN(" & strSlots & ")", "")
 
-           Dim objDt As DataTable = GetDataTable(Sql, 900)
-
-           Return objDt
+           Return GetDataTable(Sql, 900)
        End Function
 
        Public Function GetVendorManagementGroupStoreDailySales(ByVal ProductTypes As String, ByVal Slots As String, ByVal CustomerGroupId As Integer, _
@@ -2025,9 +2020,7 @@ Partial Public Class DataManagerSalesReports
            If Not strSlots.ToString = "" Then
                Sql &= IIf(Not strSlots.ToString = "-1", " AND BuyerItemCode IN(" & strSlots & ")", "")
            End If
-           Dim objDt As DataTable = GetDataTable(Sql, 3600)
-
-           Return objDt
+           Return GetDataTable(Sql, 3600)
        End Function
 
        Public Function GetStoreGoalsReport(ByVal CustomerGroupId As Integer, ByVal DistrictId As Integer, ByVal StoreIds As String,
@@ -2271,9 +2264,7 @@ Partial Public Class DataManagerSalesReports
                  IIf(StoreId <> -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & StoreId.ToString & ")", "") &
                  IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
-           Dim objDt As DataTable = GetDataTable(Sql, 900)
-
-           Return objDt
+           Return GetDataTable(Sql, 900)
        End Function
 
        Public Function GetWeeklyTrackingReportConsensus(ByVal CustomerGroupId As Integer, ByVal DistrictId As Integer, _
@@ -2311,9 +2302,7 @@ Partial Public Class DataManagerSalesReports
                  IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
 
-           Dim objDt As DataTable = GetDataTable(Sql, 3600)
-
-           Return objDt
+           Return GetDataTable(Sql, 3600)
        End Function
 
        Public Function GetOrderSubLinesReport(ByVal CustomerIds As String,
