@@ -527,8 +527,7 @@ Partial Public Class DataManagerShipping
     Private Function LoadImageLogo(ByVal fileNameLogo As String) As String
         ' The path is relative to the page's own URL, so the page must sit one folder below
         ' the folder that holds Images. A Nothing file name throws on Trim.
-        Dim ImageName As String = "src='../Images/Logos/" & HtmlText(fileNameLogo.Trim()) & "'"
-        Return ImageName
+        Return "src='../Images/Logos/" & HtmlText(fileNameLogo.Trim()) & "'"
 
     End Function
 
