@@ -220,8 +220,7 @@ Partial Public Class DataManagerShipping
 
     Public Function GetShipmentFileLinesByOrderShipmentLineId(ByVal OrderShipmentLineId As Integer) As DataTable
         Dim SQL As String = " SELECT * FROM qryOrderShipmentFileLines WHERE OrderShipmentLineId = " & OrderShipmentLineId.ToString & " ORDER BY OrderShipmentId "
-        Dim SaleOrderAssgmentData = Me.GetDataTable(SQL)
-        Return SaleOrderAssgmentData
+        Return Me.GetDataTable(SQL)
     End Function
 
     Public Function GetShipmentLinesByOrderShipmentLineId(ByVal OrderShipmentLineId As Integer, ByVal companyTypeId As Integer, ByVal AllowPartializationsOnShipments As Boolean) As DataTable
@@ -248,8 +247,7 @@ Partial Public Class DataManagerShipping
         End If
 
 
-        Dim SaleOrderAssgmentData = Me.GetDataTable(SQL)
-        Return SaleOrderAssgmentData
+        Return Me.GetDataTable(SQL)
 
     End Function
 
@@ -331,8 +329,7 @@ Partial Public Class DataManagerShipping
     Public Function GetOrderShipmentByShipmentDay(ByVal DateFrom As String, ByRef DateTo As String) As DataTable
         Dim SQL As String = "SELECT * FROM tblOrderShipments "
         SQL &= " WHERE ShipmentDate>='" & DateFrom.Trim.Replace("'", "''") & " 00:00' AND ShipmentDate<='" & DateTo.Trim.Replace("'", "''") & " 23:59'"
-        Dim OrderShipmentIds As DataTable = Me.GetDataTable(SQL)
-        Return OrderShipmentIds
+        Return Me.GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -352,8 +349,7 @@ Partial Public Class DataManagerShipping
             " GROUP BY tblOrderShipmentLines.OrderShipmentId, tblOrderShipmentLines.OrderLineId, tblOrderShipmentLines.OrderShipmentLineId, " & _
             " tblOrderShipmentLines.Boxes, tblOrderShipmentLines.FullBoxes " & _
         " HAVING (tblOrderShipmentLines.Boxes - SUM(ISNULL(tblOrderShipmentFileLines.Boxes, 0))) > 0"
-        Dim OrderShipmentLineBoxesData As DataTable = GetDataTable(SQL)
-        Return OrderShipmentLineBoxesData
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetSequenceNumber(ByVal OrderShipmentId As Integer) As Integer
