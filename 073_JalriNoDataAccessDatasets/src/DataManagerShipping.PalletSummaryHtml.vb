@@ -544,9 +544,7 @@ Partial Public Class DataManagerShipping
         str = str & " qryBoxesTracking ON qryCustomersAndGroups.CustomerId = qryBoxesTracking.CustomerId ON "
         str = str & " tblOrderLines.LineId = qryBoxesTracking.LineId AND tblStoreOrders.StoreId = qryBoxesTracking.StoreId "
         str = str & " WHERE BoxId = " & BoxId.ToString
-        Dim dt As DataTable = GetDataTable(str)
-
-        Return dt
+        Return GetDataTable(str)
     End Function
 
 End Class
