@@ -161,15 +161,11 @@ Partial Public Class DataManagerShipping
     End Function
 
     Public Function IsRequiredPalletLabel(ByVal PalletId As Integer) As Boolean
-        Dim NoLabelRequired As Object = Convert.ToBoolean(GetScalar(String.Format("SELECT [dbo].[IsRequiredPalletLabel] ({0})", PalletId)))
-
-        Return NoLabelRequired
+        Return Convert.ToBoolean(GetScalar(String.Format("SELECT [dbo].[IsRequiredPalletLabel] ({0})", PalletId)))
     End Function
 
     Public Function IsDocumentsConsolidate(ByVal PalletId As Integer) As Boolean
-        Dim IsConsolidate As Object = Convert.ToBoolean(GetScalar(String.Format("SELECT  [dbo].[IsDocumentsConsolidate] ({0})", PalletId)))
-
-        Return IsConsolidate
+        Return Convert.ToBoolean(GetScalar(String.Format("SELECT  [dbo].[IsDocumentsConsolidate] ({0})", PalletId)))
     End Function
 
     Public Function ValidateDeleteStorageZone(ByVal id As Integer) As Boolean
