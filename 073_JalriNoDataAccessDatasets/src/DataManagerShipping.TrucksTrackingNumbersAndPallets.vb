@@ -752,8 +752,7 @@ Partial Public Class DataManagerShipping
     Public Function GetPalletLabelScript(ByVal PalletId As Integer,
                                       ByVal OrderId As Integer) As String
         ' Both ids are integers, so formatting them straight into the EXEC needs no quoting.
-        Dim script As String = GetScalar(String.Format("EXEC GetPalletLabelByWalmart {0}, {1}", PalletId, OrderId)).ToString()
-        Return script
+        Return GetScalar(String.Format("EXEC GetPalletLabelByWalmart {0}, {1}", PalletId, OrderId)).ToString()
     End Function
 
     ''' <summary>
