@@ -160,7 +160,7 @@ Partial Public Class DataManagerShipping
             sqlFilters &= " AND BoxSizeCode = '" & SearchParamsShipments.BoxCode.Replace("'", "''") & "'"
         End If
         'Sales Program
-        If SearchParamsShipments.SalesProgram <> -1 Then
+        If SearchParamsShipments.SalesProgram <> Enums.SalesProgram.All Then
             sqlFilters &= " AND SalesProgram = " & SearchParamsShipments.SalesProgram.GetHashCode.ToString()
         End If
         'ExcludeLocalMarket
