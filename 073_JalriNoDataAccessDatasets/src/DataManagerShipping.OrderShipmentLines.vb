@@ -649,7 +649,7 @@ Partial Public Class DataManagerShipping
         Dim sql As String = "SELECT DISTINCT StoreOrderId FROM qryPackageDeliveryLinesTrackingReport" _
                             & " WHERE CompanyId = " & CompanyId.ToString _
                             + IIf(CustomerIds <> "-1", " AND OrderCustomerId IN (" & FormatIdList(CustomerIds) & ")", "") _
-                            + IIf(SalesProgram <> -1, " AND SalesProgram = " & CInt(SalesProgram).ToString(), "") _
+                            + IIf(SalesProgram <> Enums.SalesProgram.All, " AND SalesProgram = " & CInt(SalesProgram).ToString(), "") _
                             + IIf(VendorCode <> "", " AND RTRIM(VendorCode) = '" & Replace(VendorCode, "'", "''") & "'", "") _
                             + IIf(DateFrom <> "" And DateTo <> "", " AND (DueDate BETWEEN '" & Replace(DateFrom, "'", "''") & " 00:00' AND '" & Replace(DateTo, "'", "''") & " 23:59') ", "") _
                             + " ORDER BY StoreOrderId ASC "
