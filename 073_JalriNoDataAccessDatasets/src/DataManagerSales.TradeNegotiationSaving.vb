@@ -247,17 +247,17 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
             Next
         End If
 
-        Dim data1 As DataTable = ExcludeANegotiationStatus()
+        Dim dtPropagationSettings As DataTable = ExcludeANegotiationStatus()
 
         ' When an existing stage is edited and ExtemporaneousReplace is the text "False", the
-        ' parent stage's validity replaces the customer's rule. data1 must have at least one
+        ' parent stage's validity replaces the customer's rule. dtPropagationSettings must have at least one
         ' row.
-        If Not (TradeNegotiationStageId = -1) And (data1.Rows(0).Item("ExtemporaneousReplace") = "False") Then
-            Dim data2 As DataTable = GetDaysOfValidityParent(TradeNegotiationStageId)
+        If Not (TradeNegotiationStageId = -1) And (dtPropagationSettings.Rows(0).Item("ExtemporaneousReplace") = "False") Then
+            Dim dtParentValidity As DataTable = GetDaysOfValidityParent(TradeNegotiationStageId)
             Dim ChildDaysValidity As Integer = 0
 
             ' As above, the last row wins, and no rows set validity to 0.
-            For Each dr As DataRow In data2.Rows
+            For Each dr As DataRow In dtParentValidity.Rows
                 ChildDaysValidity = Convert.ToInt32(CStr(dr("DaysValidity")).ToString())
             Next
 
@@ -269,13 +269,13 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
 
         ' When an order stage is edited, its first and last weeks must match the stored
         ' negotiation exactly. Intermediate weeks may differ.
-        If NegotiationStageTypeId = Order And (data1.Rows(0).Item("ExtemporaneousReplace") = "False") And Not (TradeNegotiationStageId = -1) Then
+        If NegotiationStageTypeId = Order And (dtPropagationSettings.Rows(0).Item("ExtemporaneousReplace") = "False") And Not (TradeNegotiationStageId = -1) Then
 
-            Dim data3 As DataTable = GetTradeNegotiation(CStr(TradeNegotiationStageId))
+            Dim dtStoredNegotiation As DataTable = GetTradeNegotiation(CStr(TradeNegotiationStageId))
             ' Compute returns an Object that is converted to Integer implicitly; the stored
             ' Week values must therefore be numeric.
-            Dim weekInitial As Integer = data3.Compute("min(Week)", "")
-            Dim weekFinal As Integer = data3.Compute("max(Week)", "")
+            Dim weekInitial As Integer = dtStoredNegotiation.Compute("min(Week)", "")
+            Dim weekFinal As Integer = dtStoredNegotiation.Compute("max(Week)", "")
             Dim weekInitialExtemporaneous As Integer = dt.Compute("min(Week)", "")
             Dim weekFinalExtemporaneous As Integer = dt.Compute("max(Week)", "")
 
