@@ -1347,8 +1347,8 @@ Partial Public Class DataManagerSalesReports
            Dim drProfit As DataTable
            Dim drLine As DataRow
            Dim column As DataColumn
-           Dim operator0 As New DataManagerProduction(ConnString)
-           Dim operator1 As New DataManagerInventory(ConnString)
+           Dim dmProduction As New DataManagerProduction(ConnString)
+           Dim dmInventory As New DataManagerInventory(ConnString)
            Dim quoteFlowersCost As Double
            Dim quoteShrinkage As Double
            Dim quoteHardgoodsCost As Double
@@ -1529,7 +1529,7 @@ Partial Public Class DataManagerSalesReports
                        End If
                    Next
                    lotes = lotes.Substring(0, lotes.Length - 1)
-                   flowersCost = operator1.GetFlowerCost(CompanyId, lotes)
+                   flowersCost = dmInventory.GetFlowerCost(CompanyId, lotes)
                    If flowersCost >= 0 Then
                        newDr("RealFlowersCost") = flowersCost
                    Else
@@ -1538,7 +1538,7 @@ Partial Public Class DataManagerSalesReports
                    newDr("RealShrinkage") = 0
                    newDr("RealHardgoodsCost") = 0
                    newDr("RealPackingCost") = 0
-                   newDr("RealDirectLabor") = operator0.GetDirectLabor(lotes)
+                   newDr("RealDirectLabor") = dmProduction.GetDirectLabor(lotes)
                    newDr("RealOverhead") = 0
                    If flowersCost >= 0 Then
                        newDr("RealDirectCost") = newDr("RealFlowersCost") + newDr("RealShrinkage") + newDr("RealHardgoodsCost") + newDr("RealPackingCost") + newDr("RealDirectLabor")
