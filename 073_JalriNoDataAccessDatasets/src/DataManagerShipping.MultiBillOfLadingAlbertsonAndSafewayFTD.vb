@@ -85,15 +85,15 @@ Partial Public Class DataManagerShipping
             _orderDate = Date.Parse(_rowOrder("DueDate")).ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
-        Dim _aq As Integer
-        Dim _as As Integer
-        Dim _ad As Integer
+        Dim _unitAmount As Integer
+        Dim _totalUnits As Integer
+        Dim _box As Integer
 
         Dim _logoData As String = _dmCompanies.GetCompanyLogo(CompanyId)
         Dim _logoSize As Integer = 100
 
         Dim _msg As String
-        Dim _year As Integer
+        Dim _totalBoxes As Integer
         Dim _phone As String
 
         _co = _dmCompanies.GetCompanyAddress(CompanyId)
@@ -233,23 +233,23 @@ Partial Public Class DataManagerShipping
 
             _bd = _dmSales.GetUPCFromOrderLine(_rowOrder("LineId"), True)
             _upc = _dmSales.GetUPCFromOrderLine(_rowOrder("LineId"), True)
-            ' _ad is the box count for this line.
-            _ad = Integer.Parse(_rowOrder("Boxes"))
+            ' _box is the box count for this line.
+            _box = Integer.Parse(_rowOrder("Boxes"))
             _amount = Double.Parse(_rowOrder("Amount"))
 
             ' The quantity in units is boxes times pack size: 3 boxes of pack 10 gives 30.
-            _aq = Integer.Parse(_rowOrder("Boxes")) * Integer.Parse(_rowOrder("Pack"))
+            _unitAmount = Integer.Parse(_rowOrder("Boxes")) * Integer.Parse(_rowOrder("Pack"))
 
             ' Totals are summed before the zero-box check below. A line with zero boxes does
             ' not appear in the table, but its Amount still counts toward the money total. Its
             ' units and boxes also add, though both are zero when boxes is zero.
             _total += _amount
-            _as += _aq
-            ' _year holds the running box count printed in the Total row.
-            _year += _ad
+            _totalUnits += _unitAmount
+            ' _totalBoxes holds the running box count printed in the Total row.
+            _totalBoxes += _box
 
             ' Lines with zero boxes are left off the printout.
-            If Integer.Parse(_ad) <> 0 Then
+            If Integer.Parse(_box) <> 0 Then
                 _return += "<tr style='font-size:8pt;height:70px; background-color:white; vertical-align:middle;'>"
                 If Not _rowOrder("Slot") Is System.DBNull.Value Then
                     _return += "<td>" & EncodeHtmlText(_rowOrder("Slot").ToString) & "<br><label style='width=184px;text-overflow:ellipsis; overflow:hidden;white-space:nowrap;'>" & EncodeHtmlText(_rowOrder("Name").ToString) & "</label></td>"
@@ -261,9 +261,9 @@ Partial Public Class DataManagerShipping
                 Dim _price As Decimal = _rowOrder("Price")
 
                 _return += "<td>" & EncodeHtmlText(_upc) & "</td>"
-                _return += "<td><label style='width:040px; text-align:right;'>" & _ad.ToString("#,###,###,###0") & "</label><br></td>"
+                _return += "<td><label style='width:040px; text-align:right;'>" & _box.ToString("#,###,###,###0") & "</label><br></td>"
                 ' The whole-number quantity prints with two decimals: 30 shows as "30.00".
-                _return += "<td><label style='width:110px; text-align:right;'>" & _aq.ToString("#,###,###,###0.00") & "</label></td>"
+                _return += "<td><label style='width:110px; text-align:right;'>" & _unitAmount.ToString("#,###,###,###0.00") & "</label></td>"
                 _return += "<td style='text-align:left;'>EA</td>"
                 ' Prices show three decimals with grouping: 1234.5 becomes "$1,234.500".
                 _return += "<td style='text-align:right;width:040px'>" & _price.ToString("$#,###,###,###0.000") & "</td>"
@@ -285,8 +285,8 @@ Partial Public Class DataManagerShipping
         ' above so the sums line up under them.
         _return += "<td></td>"
         _return += "<td style='width:20px;text-align:right'><b>Total:</b></td>"
-        _return += "<td style='width:38px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _year.ToString("#,###,###,###0") & "</b></td>"
-        _return += "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _as.ToString("#,###,###,###0.00") & "</b></td>"
+        _return += "<td style='width:38px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _totalBoxes.ToString("#,###,###,###0") & "</b></td>"
+        _return += "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _totalUnits.ToString("#,###,###,###0.00") & "</b></td>"
         _return += "<td style='width:96px;text-align:right;border-style:ridge;border-width:0px;'></td>"
         _return += "<td style='width:98px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _total.ToString("$#,###,###,###0.000") & "</b></td>"
 
@@ -371,8 +371,8 @@ Partial Public Class DataManagerShipping
         End If
 
         Dim _aq As Integer
-        Dim _as As Integer
-        Dim _ad As Integer
+        Dim _totalUnits As Integer
+        Dim _totalBoxes As Integer
 
         Dim _logoData As String = _dmCompanies.GetCompanyLogo(CompanyId)
         Dim _logoSize As Integer = 100
@@ -511,8 +511,8 @@ Partial Public Class DataManagerShipping
             ' These sums run before the zero-box check, so a hidden zero-box line still adds
             ' its Amount to the money total.
             _total += _amount
-            _as += _unitAmount
-            _ad += _box
+            _totalUnits += _unitAmount
+            _totalBoxes += _box
 
 
             ' Lines with zero boxes are not printed.
@@ -544,8 +544,8 @@ Partial Public Class DataManagerShipping
         _return += "<tr style='font-size:8pt;'>"
         _return += "<td></td>"
         _return += "<td style='width:20px;text-align:right'><b>Total:</b></td>"
-        _return += "<td style='width:38px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _ad.ToString("#,###,###,###0") & "</b></td>"
-        _return += "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _as.ToString("#,###,###,###0.00") & "</b></td>"
+        _return += "<td style='width:38px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _totalBoxes.ToString("#,###,###,###0") & "</b></td>"
+        _return += "<td style='width:108px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _totalUnits.ToString("#,###,###,###0.00") & "</b></td>"
         _return += "<td style='width:96px;text-align:right;border-style:ridge;border-width:0px;'></td>"
         _return += "<td style='width:98px;text-align:right;border-style:ridge;border-width:2px;'><b>" & _total.ToString("$#,###,###,###0.000") & "</b></td>"
         _return += "</tr>"
