@@ -607,8 +607,8 @@ Partial Public Class DataManagerShipping
         Dim cmd As SqlCommand = New SqlCommand
         Dim sql As String
         Dim tran As SqlTransaction
-        Dim x As Integer
-        Dim b As Boolean
+        Dim rowsAffected As Integer
+        Dim successful As Boolean
 
         Try
             cn.Open()
@@ -634,7 +634,7 @@ Partial Public Class DataManagerShipping
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@PalletId", PalletId)
-                x = cmd.ExecuteNonQuery()
+                rowsAffected = cmd.ExecuteNonQuery()
 
                 'COMO LIBERE LA CAJA DE UN PALLET
                 sql = "UPDATE tblPallets SET "
@@ -643,7 +643,7 @@ Partial Public Class DataManagerShipping
 
                 cmd.CommandText = sql
                 ' Parameters are not cleared, so the @PalletId added above is reused here.
-                If x > 0 Then cmd.ExecuteNonQuery()
+                If rowsAffected > 0 Then cmd.ExecuteNonQuery()
 
             End If
 
@@ -695,23 +695,23 @@ Partial Public Class DataManagerShipping
                 sql &= " AND PalletId IS NULL"
 
                 cmd.CommandText = sql
-                x = cmd.ExecuteNonQuery()
+                rowsAffected = cmd.ExecuteNonQuery()
             End If
 
-            ' x holds the row count of the last update that set it: the status update, else
+            ' rowsAffected holds the row count of the last update that set it: the status update, else
             ' the pallet release, else its initial 0. A call with a negative ZoneId and no
             ' PalletId therefore commits and still returns False.
-            If x = 0 Then
-                b = False
+            If rowsAffected = 0 Then
+                successful = False
             Else
-                b = True
+                successful = True
             End If
 
             tran.Commit()
 
         Catch ex As Exception
             If tran IsNot Nothing Then tran.Rollback()
-            b = False
+            successful = False
         Finally
             cn.Close()
             cmd.Dispose()
@@ -719,7 +719,7 @@ Partial Public Class DataManagerShipping
             If tran IsNot Nothing Then tran.Dispose()
         End Try
 
-        Return b
+        Return successful
 
     End Function
 
