@@ -656,10 +656,10 @@ Partial Public Class DataManagerSales
 
 
                     '*Based on tblCustomers.MultiStoreBillingMode
-                    If nMultiStoreBillingMode = 0 Then
+                    If nMultiStoreBillingMode = MultiStoreBillingMode.BillToMainCustomer Then
                         '*Bill to retail (tblCustomers.CustomerId)
                         sSQL &= "CustomerId,"
-                    ElseIf nMultiStoreBillingMode = 1 Then
+                    ElseIf nMultiStoreBillingMode = MultiStoreBillingMode.BillToStore Then
                         '*Bill to store
                         sSQL &= "StoreId AS CustomerId,"
                     End If
