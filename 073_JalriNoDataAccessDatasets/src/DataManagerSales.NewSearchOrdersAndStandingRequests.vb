@@ -47,7 +47,7 @@ Partial Public Class DataManagerSales
 
         If Not String.IsNullOrEmpty(SearchText.Trim) Then
             SearchText = SearchText.Trim.Replace("'", "''")
-            If CompanyTypeId = 1 Then
+            If CompanyTypeId = CompanyType.Comercializadora Then
                 Dim strTag As String = SearchText.Substring(0, 1)
                 If (strTag = "P" Or strTag = "p" Or strTag = "o" Or strTag = "O" Or strTag = "s" Or strTag = "S") Then
                     strCommand &= " AND tblOrders.OrderReference = '" & SearchText.ToString & "' "
