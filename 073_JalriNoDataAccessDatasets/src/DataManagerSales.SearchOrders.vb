@@ -213,7 +213,7 @@ Partial Public Class DataManagerSales
 
         If Not String.IsNullOrEmpty(SearchText.Trim) Then
             SearchText = SearchText.Trim.Replace("'", "''")
-            If (CompanyTypeId = 1) Then
+            If (CompanyTypeId = CompanyType.Comercializadora) Then
                 ' The text is non-empty after Trim, so Substring(0, 1) always has a character.
                 ' Only the first character is tested. "P-1024" and "Smith" both become exact
                 ' OrderReference matches, and "1024" becomes an OrderId match.
