@@ -229,7 +229,7 @@ Partial Public Class DataManagerShipping
         ' Planning partializations are joined only for company type 0 with partializations
         ' allowed. A shipment line can then return one row per planning order, and its Boxes
         ' comes from that planning order.
-        If (companyTypeId = 0 AndAlso AllowPartializationsOnShipments) Then
+        If (companyTypeId = CompanyType.Bouquetera AndAlso AllowPartializationsOnShipments) Then
             SQL = " SELECT  T1.* "
             SQL &= ",CASE WHEN T2.ShipmentPlanningOrderId IS NULL THEN T1.Boxes ELSE T2.Boxes END Boxes "
             SQL &= ",ISNULL(T2.ProductionPlanningOrderLineId, -1) AS ProductionPlanningOrderLineId "
