@@ -195,7 +195,7 @@ Partial Public Class DataManagerSales
         Dim sSql As New StringBuilder
         Dim dtCompany As DataTable = GetDataTable("SELECT CompanyTypeId FROM [Settings.General]")
         Dim nCompanyTypeId As Integer = CInt(dtCompany.Rows(0)("CompanyTypeId"))
-        If nCompanyTypeId = 1 Then
+        If nCompanyTypeId = Enums.CompanyType.Comercializadora Then
             sSql.AppendLine(";WITH TempOrdersAndChanges AS(")
             sSql.AppendLine("SELECT tblOrdersAndChanges.OrderId, tblOrdersAndChanges.ChangeId, tblOrdersAndChanges.ChangedBy, tblOrdersAndChanges.LogDate,")
             sSql.AppendLine("[dbo].[GetHistoryFieldLabel](tblOrdersAndChanges.FieldName) AS FieldName,")
