@@ -1054,7 +1054,7 @@ Partial Public Class DataManagerSalesReports
 
 
        Public Function GetStatementLines(ByVal CustomerId As Integer, ByVal Year As Integer, _
-       ByVal Month As Integer, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = 0) As DataTable
+       ByVal Month As Integer, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = Enums.GroupAReStatementsBy.ShipTo) As DataTable
            'Obtiene las lineas de la factura (creditos y factura del mes)
            Dim Sql As String
            Dim dtLines As DataTable
@@ -1128,7 +1128,7 @@ Partial Public Class DataManagerSalesReports
        End Function
 
        Private Function GetInvoicesStatement(ByVal CustomerId As Integer, ByVal Year As Integer, _
-    ByVal Month As Integer, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = 0) As DataTable
+    ByVal Month As Integer, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = Enums.GroupAReStatementsBy.ShipTo) As DataTable
            'Obtiene las facturas con pagos en el mes, solo las que no han sido pagadas en su totalidad
            Dim Sql As String = ""
            Dim DaysMonth As Integer
@@ -1282,7 +1282,7 @@ Partial Public Class DataManagerSalesReports
 
 
        Public Function GetAging(ByVal CustomerId As Integer, ByVal DateTo As Date, ByRef Current As Double, ByRef Bal1_30 As Double, _
-               ByRef Bal31_60 As Double, ByRef Over60 As Double, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = 0) As Double
+               ByRef Bal31_60 As Double, ByRef Over60 As Double, Optional ByVal GroupAReStatementsByEnum As Enums.GroupAReStatementsBy = Enums.GroupAReStatementsBy.ShipTo) As Double
            'Reporte historico de cartera hasta una fecha determinada
            Dim Sql As String
            Dim dt As DataTable
