@@ -332,7 +332,7 @@ Partial Public Class DataManagerShipping
         ' With company type 0 and partializations on, each shipment line repeats once per
         ' production planning row. Boxes then come from the planning row, and unplanned lines keep
         ' their own Boxes with Index 1 and planning line -1.
-        If companyTypeId = 0 AndAlso AllowPartializationsOnShipments Then
+        If companyTypeId = CompanyType.Bouquetera AndAlso AllowPartializationsOnShipments Then
             sql = " SELECT  T1.* "
             sql &= ",CASE WHEN T2.OrderShipmentLineId IS NULL THEN T1.Boxes ELSE T2.Boxes END Boxes "
             sql &= ",ISNULL(T2.PlanningOrderLineId, -1) AS ProductionPlanningOrderLineId  "
