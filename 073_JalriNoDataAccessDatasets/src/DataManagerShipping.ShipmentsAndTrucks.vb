@@ -37,7 +37,7 @@ Partial Public Class DataManagerShipping
 
 
         'Get All lines
-        If companyType = 0 AndAlso AllowPartializationsOnShipments Then
+        If companyType = Enums.CompanyType.Bouquetera AndAlso AllowPartializationsOnShipments Then
             SqlString &= " FROM dbo.qryOrderLinesAndShipmentsMRP AS qryOrderLinesAndShipments "
         Else
             SqlString &= " FROM dbo.qryOrderLinesAndShipments "
@@ -169,7 +169,7 @@ Partial Public Class DataManagerShipping
         End If
 
         Dim dt As DataTable
-        If companyType = 0 AndAlso AllowPartializationsOnShipments Then
+        If companyType = Enums.CompanyType.Bouquetera AndAlso AllowPartializationsOnShipments Then
             dt = GetShipmentPartializations(SqlString & sqlFilters, SearchParamsShipments)
         Else
             'Order Codition With Pagings
