@@ -88,7 +88,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                     Dim listaWeekOrder As New List(Of String)
                     Dim weekStoneInitialSummerCampaign As Integer
                     For Each dr As DataRow In dtDaysOfValidity.Rows
-                        Dim _year As Integer = CInt(CStr(dr("Year")).ToString())
+                        Dim _year As Integer = CInt(CStr(dr("Year")))
                         Dim _currentYear As Integer = CInt(System.DateTime.Now.ToString("yyyy"))
                         ' The rule year is compared with the current calendar year, not with
                         ' the year taken from CurrentYearWeek above.
@@ -96,7 +96,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                             Throw New Exception("No se puede crear el Pedido Extemporáneo. El cliente no se encuentra en el año/mes configurado en la regla de pedido. ")
                         End If
 
-                        Dim _week As String = CStr(dr("WeekYear")).ToString()
+                        Dim _week As String = CStr(dr("WeekYear"))
                         Dim _weekList() As String = _week.Split(",")
                         For i As Integer = 0 To _weekList.Length - 1
                             listaWeek.Add(_weekList(i).Trim())
@@ -106,7 +106,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                             ' listaWeekOrder keeps growing across rule rows, so each pass
                             ' checks every order week seen so far, not only the current one,
                             ' against the customer's allowed weeks.
-                            listaWeekOrder.Add(CStr(drRule("CurrentYearWeek")).ToString().Substring(4))
+                            listaWeekOrder.Add(CStr(drRule("CurrentYearWeek")).Substring(4))
                             ' This is a set difference, so duplicate weeks are ignored; any
                             ' order week missing from the rule's list rejects the whole save.
                             Dim noMatchesOrdler As List(Of String) = listaWeekOrder.Except(listaWeek).ToList()
@@ -115,12 +115,12 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
                                 Throw New Exception("No se puede crear el Pedido Extemporáneo. El cliente no se encuentra en el año/mes configurado en la regla de pedido. ")
                             End If
 
-                            Dim ruleSummerCampaign = CInt(CStr(drRule("CurrentYearWeek")).ToString())
+                            Dim ruleSummerCampaign = CInt(CStr(drRule("CurrentYearWeek")))
 
                             ' "N/A" means the rule has no initial stone week; the order's last
                             ' week is still taken for the final check.
-                            If CStr(dr("WeekStoneInitial")).ToString() <> "N/A" Then
-                                Dim stoneInitialWeekRule As Integer = CInt(CStr(dr("WeekStoneInitial")).ToString())
+                            If CStr(dr("WeekStoneInitial")) <> "N/A" Then
+                                Dim stoneInitialWeekRule As Integer = CInt(CStr(dr("WeekStoneInitial")))
                                 Dim weekRules = dbManagerGeneral.ValidateWeek(ruleSummerCampaign, stoneInitialWeekRule)
                                 ' Only the highest WeeklyCalendarId returned by ValidateWeek
                                 ' is used; an empty result gives 0, so no order week can fall
@@ -242,7 +242,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
             For Each dr As DataRow In data.Rows
                 ' When several rows exist, the last row's DaysValidity wins; with no rows it
                 ' stays 0.
-                Dim DaysValidity As Integer = Integer.Parse(CStr(dr("DaysValidity")).ToString())
+                Dim DaysValidity As Integer = Integer.Parse(CStr(dr("DaysValidity")))
                 _DaysValidity = DaysValidity
             Next
         End If
@@ -258,7 +258,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
 
             ' As above, the last row wins, and no rows set validity to 0.
             For Each dr As DataRow In dtParentValidity.Rows
-                ChildDaysValidity = Convert.ToInt32(CStr(dr("DaysValidity")).ToString())
+                ChildDaysValidity = Convert.ToInt32(CStr(dr("DaysValidity")))
             Next
 
             _DaysValidity = ChildDaysValidity
