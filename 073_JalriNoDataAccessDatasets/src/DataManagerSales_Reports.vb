@@ -295,8 +295,8 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function ContainsOrderOnlyBulk(orderId As Integer) As Boolean
 
-        Dim SRecipeId As String = ""
-        SRecipeId = " create TABLE #TablaTemporal " & _
+        Dim sqlSelect As String = ""
+        sqlSelect = " create TABLE #TablaTemporal " & _
         " (" & _
         "  OrderId numeric(18,0) NULL," & _
         "   LineId numeric(18,0) NULL" & _
@@ -320,7 +320,7 @@ Partial Public Class DataManagerSales
 
         ' The batch returns a row only when the order qualifies, so any positive count means
         ' True; an order with no qualifying line yields no result row.
-        If GetScalar(SRecipeId) > 0 Then
+        If GetScalar(sqlSelect) > 0 Then
             Return True
         Else
             Return False
@@ -334,12 +334,12 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetMultidimensionOrderInfo(orderIds As String)
         Dim dtOrders As DataTable
-        Dim SRecipeid As String = ""
+        Dim sqlSelect As String = ""
         Dim OrderBulkIds As String = ""
         orderIds = ToIdList(orderIds)
         ' This is the same all-bulk test as ContainsOrderOnlyBulk, applied to many orders;
         ' each qualifying order comes back once, as grouped by OrderId.
-        SRecipeid = " create TABLE #TablaTemporal " & _
+        sqlSelect = " create TABLE #TablaTemporal " & _
         " (" & _
         "  OrderId numeric(18,0) NULL," & _
         "   LineId numeric(18,0) NULL" & _
@@ -361,7 +361,7 @@ Partial Public Class DataManagerSales
         "" & _
         " DROP TABLE #TablaTemporal"
 
-        dtOrders = GetDataTable(SRecipeid)
+        dtOrders = GetDataTable(sqlSelect)
         For Each row As DataRow In dtOrders.Rows
             OrderBulkIds &= row("OrderId").ToString() & ","
         Next
@@ -373,7 +373,7 @@ Partial Public Class DataManagerSales
             ' BilltoId are excluded here and handled by GetMultiTransferDimensionOrderInfo.
             ' TotalStems is Boxes × Bunches × StemsPerBunch, so 2 boxes of 10 bunches of 25
             ' gives 500 stems and 20 bunches. Amount is Boxes × Pack × Price.
-            SRecipeid = " SELECT tblOrderLines.CostUnit, tblOrderlines.LineId AS OrderLineId, YEAR(tblOrders.DueDate) Year, MONTH(tblOrders.Duedate) MONTH, tblOrderLines.Price, " & _
+            sqlSelect = " SELECT tblOrderLines.CostUnit, tblOrderlines.LineId AS OrderLineId, YEAR(tblOrders.DueDate) Year, MONTH(tblOrders.Duedate) MONTH, tblOrderLines.Price, " & _
             " IntegrationCode, " & _
             " (Boxes * Bunches * StemsPerBunch) TotalStems, (Bunches * Boxes) TotalBunches, Case When tblOrders.CustomerId = 737 And " & _
             " (Select  BilltoId FROM tblCustomers WHERE customerId = tblOrders.finalcustomerid) Is Not NULL Then" & _
@@ -394,7 +394,7 @@ Partial Public Class DataManagerSales
             " And tblCustomers.BilltoId = (Select TOP 1 BilltoId FROM tblcompanies INNER JOIN tblCustomers On tblcompanies.Alias = tblCustomers.Alias)" & _
             " ) ORDER BY tblOrders.OrderId ASC "
 
-            dtOrders = GetDataTable(SRecipeid)
+            dtOrders = GetDataTable(sqlSelect)
             Return dtOrders
         End If
         dtOrders = Nothing
@@ -407,10 +407,10 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetMultiTransferDimensionOrderInfo(orderIds As String)
         Dim dtOrders As DataTable
-        Dim SRecipeid As String = ""
+        Dim sqlSelect As String = ""
         Dim OrderBulkIds As String = ""
         orderIds = ToIdList(orderIds)
-        SRecipeid = " create TABLE #TablaTemporal " & _
+        sqlSelect = " create TABLE #TablaTemporal " & _
         " (" & _
         "  OrderId numeric(18,0) NULL," & _
         "   LineId numeric(18,0) NULL" & _
@@ -431,14 +431,14 @@ Partial Public Class DataManagerSales
         " HAVING COUNT(#TablaTemporal.OrderId)=COUNT(tblOrderLines.OrderId)  " & _
         "" & _
         " DROP TABLE #TablaTemporal"
-        dtOrders = GetDataTable(SRecipeid)
+        dtOrders = GetDataTable(sqlSelect)
         For Each row As DataRow In dtOrders.Rows
             OrderBulkIds &= row("OrderId").ToString() & ","
         Next
 
         If OrderBulkIds.Length > 0 Then
             'Ajuste temporal
-            SRecipeid = " SELECT tblOrderLines.CostUnit, tblOrderlines.LineId AS OrderLineId, YEAR(tblOrders.DueDate) Year, MONTH(tblOrders.Duedate) MONTH, tblOrderLines.Price, " & _
+            sqlSelect = " SELECT tblOrderLines.CostUnit, tblOrderlines.LineId AS OrderLineId, YEAR(tblOrders.DueDate) Year, MONTH(tblOrders.Duedate) MONTH, tblOrderLines.Price, " & _
              " IntegrationCode, " & _
              " (Boxes * Bunches * StemsPerBunch) TotalStems, (Bunches * Boxes) TotalBunches, Case When tblOrders.CustomerId = 737 And " & _
              " (Select  BilltoId FROM tblCustomers WHERE customerId = tblOrders.finalcustomerid) Is Not NULL Then" & _
@@ -460,7 +460,7 @@ Partial Public Class DataManagerSales
         " tblOrders.Orderid IN (" & OrderBulkIds.Substring(0, OrderBulkIds.Length - 1) & ")" & _
         " And tblCustomers.BilltoId = (Select TOP 1 BilltoId FROM tblcompanies INNER JOIN tblCustomers On tblcompanies.Alias = tblCustomers.Alias)" & _
         " ) ORDER BY tblOrders.OrderId ASC "
-            dtOrders = GetDataTable(SRecipeid)
+            dtOrders = GetDataTable(sqlSelect)
             Return dtOrders
         End If
         dtOrders = Nothing
@@ -473,10 +473,10 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetSAGOrderInfo(orderIds As String)
         Dim dtOrders As DataTable
-        Dim SRecipeid As String = ""
+        Dim sqlSelect As String = ""
         Dim OrderBulkIds As String = ""
         orderIds = ToIdList(orderIds)
-        SRecipeid = " create TABLE #TablaTemporal " & _
+        sqlSelect = " create TABLE #TablaTemporal " & _
         " (" & _
         "  OrderId numeric(18,0) NULL," & _
         "   LineId numeric(18,0) NULL" & _
@@ -497,7 +497,7 @@ Partial Public Class DataManagerSales
         " HAVING COUNT(#TablaTemporal.OrderId)=COUNT(tblOrderLines.OrderId)  " & _
         "" & _
         " DROP TABLE #TablaTemporal"
-        dtOrders = GetDataTable(SRecipeid)
+        dtOrders = GetDataTable(sqlSelect)
         For Each row As DataRow In dtOrders.Rows
             OrderBulkIds &= row("OrderId").ToString() & ","
         Next
@@ -505,7 +505,7 @@ Partial Public Class DataManagerSales
         ' to qryProductBoxesExplosion yields one row per order line.
         If OrderBulkIds.Length > 0 Then
             'Ajuste temporal
-            SRecipeid = "SELECT tblOrderLines.CostUnit,tblOrderLines.StemsPerBunch, tblOrders.Orderid,tblOrders.Duedate,tblOrderLines.PullDate, " & _
+            sqlSelect = "SELECT tblOrderLines.CostUnit,tblOrderLines.StemsPerBunch, tblOrders.Orderid,tblOrders.Duedate,tblOrderLines.PullDate, " & _
             " CASE WHEN tblOrders.CustomerId = 737 AND " & _
             " (SELECT  BilltoId FROM tblCustomers WHERE customerId = tblOrders.finalcustomerid) IS NOT NULL THEN" & _
             " (SELECT TaxId FROM tblCustomers " & _
@@ -534,7 +534,7 @@ Partial Public Class DataManagerSales
             " FROM tblcompanies INNER JOIN tblCustomers ON tblcompanies.Alias = tblCustomers.Alias)" & _
             " ) ORDER BY tblOrders.OrderId ASC"
 
-            dtOrders = GetDataTable(SRecipeid, 700)
+            dtOrders = GetDataTable(sqlSelect, 700)
             Return dtOrders
         End If
         dtOrders = Nothing
@@ -548,10 +548,10 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetTemporalSAGOrderInfo(orderIds As String)
         Dim dtOrders As DataTable
-        Dim SRecipeid As String = ""
+        Dim sqlSelect As String = ""
         Dim OrderBulkIds As String = ""
         orderIds = ToIdList(orderIds)
-        SRecipeid = " create TABLE #TablaTemporal " & _
+        sqlSelect = " create TABLE #TablaTemporal " & _
         " (" & _
         "  OrderId numeric(18,0) NULL," & _
         "   LineId numeric(18,0) NULL" & _
@@ -572,7 +572,7 @@ Partial Public Class DataManagerSales
         " HAVING COUNT(#TablaTemporal.OrderId)=COUNT(tblOrderLines.OrderId)  " & _
         "" & _
         " DROP TABLE #TablaTemporal"
-        dtOrders = GetDataTable(SRecipeid)
+        dtOrders = GetDataTable(sqlSelect)
         For Each row As DataRow In dtOrders.Rows
             OrderBulkIds &= row("OrderId").ToString() & ","
         Next
@@ -580,7 +580,7 @@ Partial Public Class DataManagerSales
         ' method returns Nothing.
         If OrderBulkIds.Length > 0 Then
             'Ajuste temporal
-            SRecipeid = "SELECT tblOrderLines.CostUnit,tblOrderLines.StemsPerBunch, tblOrders.Orderid,tblOrders.Duedate,tblOrderLines.PullDate,tblCustomers.TaxId, tblCustomers.ApplyTax, " & _
+            sqlSelect = "SELECT tblOrderLines.CostUnit,tblOrderLines.StemsPerBunch, tblOrders.Orderid,tblOrders.Duedate,tblOrderLines.PullDate,tblCustomers.TaxId, tblCustomers.ApplyTax, " & _
             " tblOrderLines.CurrencyCode, tblorderLines.StemsReturned, tblOrderLines.DateReturned, tblOrderLines.ExchangeRate, CASE WHEN ISNULL(datevoided,0)=0 THEN 'N' ELSE 'S' END Voided, tblCustomers.PaymentConditionId, " & _
             " (Bunches * Boxes) TotalBunches, CAST(-tblOrderLines.StemsReturned AS DECIMAL(28,8)) AS TotalStems, tblOrderLines.PackUnit,tblOrderLines.Price, " & _
             " dbo.GetFlowerGradeCode(qryProductBoxesExplosion.GradeId) AS FlowerGradeStandardCode," & _
@@ -599,7 +599,7 @@ Partial Public Class DataManagerSales
             " WHERE tblOrders.Orderid IN (" & OrderBulkIds.Substring(0, OrderBulkIds.Length - 1) & ") AND tblorderLines.StemsReturned > 0" & _
             " ORDER BY tblOrders.OrderId ASC"
 
-            dtOrders = GetDataTable(SRecipeid)
+            dtOrders = GetDataTable(sqlSelect)
             Return dtOrders
         End If
         dtOrders = Nothing
