@@ -354,7 +354,7 @@ Partial Public Class DataManagerShipping
         Dim NumberDetailPart As Integer = 0
 
         Dim j As Integer
-        Dim counter2 As Integer = 0
+        Dim pageIndex As Integer = 0
         Dim htmlString As String
         For index As Integer = 0 To TablesLines.Count - 1
             'Aqui se anade el HTmlHeaderString al inicio de linea
@@ -363,9 +363,9 @@ Partial Public Class DataManagerShipping
 
                 htmlString &= "<div style='position:absolute;width:8in;height:11.00in;top:" + "0px;text-align:center;'>"
                 htmlString &= "<div id='divGroup' style='position:relative;left:-8px;top:5px;width:666px;height:880px;'>"
-                ' counter2 is zero-based. It gives each page's logo a distinct id (imgLogo0,
-                ' imgLogo1, ...), while the page label shows counter2 + 1.
-                htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
+                ' pageIndex is zero-based. It gives each page's logo a distinct id (imgLogo0,
+                ' imgLogo1, ...), while the page label shows pageIndex + 1.
+                htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", pageIndex.ToString()).Replace("<PageIndex>", (pageIndex + 1).ToString())
                 htmlString &= "<table id='tblTable' style='position:relative;left:-8px;top:5px;width:100%;'>"
                 htmlString &= "<tr>"
                 htmlString &= "<td valign='top'>"
@@ -415,12 +415,12 @@ Partial Public Class DataManagerShipping
                     htmlString &= "</div>"
                     htmlString &= HTMLFooterString.ToString()
                     htmlString &= "</div>"
-                    counter2 += 1
+                    pageIndex += 1
                     ' Pages are stacked by absolute position 1055px apart, so the third page
-                    ' (counter2 = 2) starts at 2110px.
-                    htmlString &= "<div style='position:absolute;width:8in;height:11.00in;top:" + (counter2 * 1055).ToString() + "px;text-align:center;'>"
+                    ' (pageIndex = 2) starts at 2110px.
+                    htmlString &= "<div style='position:absolute;width:8in;height:11.00in;top:" + (pageIndex * 1055).ToString() + "px;text-align:center;'>"
                     htmlString &= "<div id='divGroup' style='position:relative;left:-8px;top:5px;width:666px;height:880px;'>"
-                    htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", counter2.ToString()).Replace("<PageIndex>", (counter2 + 1).ToString())
+                    htmlString &= HTMLHeaderString.Replace("<ImageIndexValue>", pageIndex.ToString()).Replace("<PageIndex>", (pageIndex + 1).ToString())
                     htmlString &= "<table id='tblTable' style='position:relative;left:-8px;top:5px;width:100%;'>"
                     htmlString &= "<tr>"
                     htmlString &= "<td valign='top'>"
@@ -451,7 +451,7 @@ Partial Public Class DataManagerShipping
         ' TotalPages can be filled only once all pages exist. The Replace is case-sensitive and
         ' runs over the whole document; product type headings are uppercased, so it matches only
         ' mixed-case text such as detail names.
-        htmlString = htmlString.Replace("Consumer Bunch", "GARDEN BUNCH").Replace("<TotalPages>", (counter2 + 1).ToString())
+        htmlString = htmlString.Replace("Consumer Bunch", "GARDEN BUNCH").Replace("<TotalPages>", (pageIndex + 1).ToString())
         Return htmlString
 
     End Function
