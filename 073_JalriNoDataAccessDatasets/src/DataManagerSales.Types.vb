@@ -1,4 +1,4 @@
-' Types that DataManagerSales' methods take and that no file held: written from their callers
+' Types that DataManagerSales' methods take
 ' (order filters on tblOrders.IsMultiStoreOrder, tblOrdersAndCharges rows, InvoiceTypeId filters
 ' with -1 for all, payment conditions, the DML action of CreateDMLCommand, and the CSFI prebook text
 ' record built by GetCSFIPrebookOrderScript).
