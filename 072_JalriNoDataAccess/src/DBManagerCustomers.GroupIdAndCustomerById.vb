@@ -1,4 +1,4 @@
-' Members of DBManagerCustomers that its callers (DBManagerSales, Carriers, Production, 096) use and no piece of the class defines.
+' Members of DBManagerCustomers that its callers (DBManagerSales, Carriers, Production, 096) use: a customer's group id and a customer by id.
 Partial Public Class DBManagerCustomers
     Inherits DBManagerCommon
 
