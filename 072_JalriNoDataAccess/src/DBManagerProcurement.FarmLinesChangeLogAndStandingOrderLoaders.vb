@@ -1,4 +1,4 @@
-' Members that the other DBManagerProcurement pieces call and that no piece defines: farm lines
+' Members that the other DBManagerProcurement pieces call: farm lines
 ' read and recalculated on the caller's command, the purchase order change log
 ' (tblFlowerOrdersAndChanges), standing order loaders and the shipment header loader.
 Partial Public Class DBManagerProcurement
