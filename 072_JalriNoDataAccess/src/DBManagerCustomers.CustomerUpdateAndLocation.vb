@@ -153,17 +153,17 @@ Partial Public Class DBManagerCustomers
         Dim intCountryId As Integer
         Dim blnReturn As Boolean
 
-        intStateId = GetStateId((DirectCast(Location.State, ThinState).Code))
-        intCountryId = GetCountryId(DirectCast(Location.State, ThinState).Country.Code)
+        intStateId = GetStateId((Location.State.Code))
+        intCountryId = GetCountryId(Location.State.Country.Code)
 
-        If intCountryId = -1 Then intCountryId = InsertCountry(DirectCast(DirectCast(Location.State, ThinState).Country, Country)).Id
+        If intCountryId = -1 Then intCountryId = InsertCountry(DirectCast(Location.State.Country, Country)).Id
 
         If intStateId = -1 Then intStateId = InsertState(Location.State).Id
 
         If intStateId = -1 OrElse intCountryId = -1 Then Return False
 
-        DirectCast(Location.State, ThinState).Id = intStateId
-        DirectCast(DirectCast(Location.State, ThinState).Country, Country).Id = intCountryId
+        Location.State.Id = intStateId
+        DirectCast(Location.State.Country, Country).Id = intCountryId
 
         objConn.Open()
 
@@ -174,7 +174,7 @@ Partial Public Class DBManagerCustomers
             strSQL = "UPDATE tblCustomers SET "
             strSQL += "  Address = " + FormatSQLString(Location.Address)
             strSQL += ", City = " + FormatSQLString(Location.City)
-            strSQL += ", State = " + FormatSQLString(DirectCast(Location.State, ThinState).Name)
+            strSQL += ", State = " + FormatSQLString(Location.State.Name)
             strSQL += ", StateId = " + FormatSQLString(Location.State.Id)
             strSQL += ", ZipCode = " + FormatSQLString(Location.ZipCode)
 
