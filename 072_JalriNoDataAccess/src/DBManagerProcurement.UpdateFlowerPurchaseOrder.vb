@@ -275,7 +275,7 @@ Partial Public Class DBManagerProcurement
                             ' joined by single spaces.
                             sbInsert.Append("INSERT INTO tblFlowerOrdersAndChanges (FlowerOrderId, ChangedBy, ")
                             sbInsert.Append("FieldName, OldValue, NewValue, Product, LogDate) VALUES (")
-                            sbInsert.Append(FormatSQLString(CType(UpdatedFlowerPurchaseOrder.Id.ToString, String))).Append(",")
+                            sbInsert.Append(FormatSQLString(UpdatedFlowerPurchaseOrder.Id.ToString)).Append(",")
                             sbInsert.Append("@ChangedBy,")
                             sbInsert.Append("'Addition',")
                             sbInsert.Append("'-',")
