@@ -145,13 +145,13 @@ Partial Public Class DBManagerCustomers
                     End If
 
                     If CustomerRecipeIdentifier.Name <> "" Then
-                        SQL += FormatSQLString(CustomerRecipeIdentifier.Name.ToString.Trim) + ","
+                        SQL += FormatSQLString(CustomerRecipeIdentifier.Name.Trim) + ","
                     Else
                         SQL &= "NULL,"
                     End If
 
                     If CustomerRecipeIdentifier.ItemNumber <> "" Then
-                        SQL += FormatSQLString(CustomerRecipeIdentifier.ItemNumber.ToString.Trim) + ","
+                        SQL += FormatSQLString(CustomerRecipeIdentifier.ItemNumber.Trim) + ","
                     Else
                         SQL &= "NULL,"
                     End If
@@ -263,13 +263,13 @@ Partial Public Class DBManagerCustomers
                     End If
 
                     If CustomerRecipeIdentifier.Name <> "" Then
-                        SQL += " Name = " + FormatSQLString(CustomerRecipeIdentifier.Name.ToString.Trim) + ","
+                        SQL += " Name = " + FormatSQLString(CustomerRecipeIdentifier.Name.Trim) + ","
                     Else
                         SQL &= " Name = NULL, "
                     End If
 
                     If CustomerRecipeIdentifier.ItemNumber <> "" Then
-                        SQL += " ItemNumber = " + FormatSQLString(CustomerRecipeIdentifier.ItemNumber.ToString.Trim) + ","
+                        SQL += " ItemNumber = " + FormatSQLString(CustomerRecipeIdentifier.ItemNumber.Trim) + ","
                     Else
                         SQL &= " ItemNumber = NULL,"
                     End If
