@@ -170,14 +170,14 @@ Partial Public Class DBManagerCustomers
                     ' a Name of spaces only is stored as an empty string.
                     If CustomerRecipeIdentifier.Name <> "" Then
                         strSQL += "@Name,"
-                        AddRecipeIdentifierParameter(cmd, "@Name", CustomerRecipeIdentifier.Name.ToString.Trim)
+                        AddRecipeIdentifierParameter(cmd, "@Name", CustomerRecipeIdentifier.Name.Trim)
                     Else
                         strSQL += "NULL,"
                     End If
 
                     If CustomerRecipeIdentifier.ItemNumber <> "" Then
                         strSQL += "@ItemNumber,"
-                        AddRecipeIdentifierParameter(cmd, "@ItemNumber", CustomerRecipeIdentifier.ItemNumber.ToString.Trim)
+                        AddRecipeIdentifierParameter(cmd, "@ItemNumber", CustomerRecipeIdentifier.ItemNumber.Trim)
                     Else
                         strSQL += "NULL,"
                     End If
@@ -287,14 +287,14 @@ Partial Public Class DBManagerCustomers
 
                     If CustomerRecipeIdentifier.Name <> "" Then
                         strSQL += " Name = @Name,"
-                        AddRecipeIdentifierParameter(cmd, "@Name", CustomerRecipeIdentifier.Name.ToString.Trim)
+                        AddRecipeIdentifierParameter(cmd, "@Name", CustomerRecipeIdentifier.Name.Trim)
                     Else
                         strSQL += " Name = NULL, "
                     End If
 
                     If CustomerRecipeIdentifier.ItemNumber <> "" Then
                         strSQL += " ItemNumber = @ItemNumber,"
-                        AddRecipeIdentifierParameter(cmd, "@ItemNumber", CustomerRecipeIdentifier.ItemNumber.ToString.Trim)
+                        AddRecipeIdentifierParameter(cmd, "@ItemNumber", CustomerRecipeIdentifier.ItemNumber.Trim)
                     Else
                         strSQL += "ItemNumber = NULL,"
                     End If
