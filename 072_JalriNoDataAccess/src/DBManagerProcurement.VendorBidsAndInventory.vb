@@ -152,11 +152,11 @@ Partial Public Class DBManagerProcurement
         If VendorId.HasValue Then
             Filter &= " AND qryVendorsFlowersInventory.VendorId = " & VendorId.ToString
         End If
-        ' BoxeCode must not be Nothing, because ToString is called on it. Blank or whitespace-only
+        ' BoxeCode must not be Nothing, because Trim is called on it. Blank or whitespace-only
         ' codes skip the box code filter.
-        If BoxeCode.ToString.Trim <> "" Then
+        If BoxeCode.Trim <> "" Then
             ' Single quotes are doubled so the box code stays inside the SQL string literal.
-            Filter &= " AND qryVendorsFlowersInventory.BoxCode = '" & BoxeCode.ToString.Trim.Replace("'", "''") & "'"
+            Filter &= " AND qryVendorsFlowersInventory.BoxCode = '" & BoxeCode.Trim.Replace("'", "''") & "'"
         End If
 
         Return GetDataTable(Filter)
@@ -188,7 +188,7 @@ Partial Public Class DBManagerProcurement
         ' Callers must end VendorFlowerInventoryIds with a comma, because this drops the last
         ' character whatever it is. For example, "12,15," becomes "12,15", but "12,15" would
         ' become "12,1".
-        VendorFlowerInventoryIds = Left(VendorFlowerInventoryIds, VendorFlowerInventoryIds.ToString.Length - 1)
+        VendorFlowerInventoryIds = Left(VendorFlowerInventoryIds, VendorFlowerInventoryIds.Length - 1)
         VendorsFlowersInventories = GetFromVendorFlowersInventoryIds(VendorFlowerInventoryIds)
 
         Dim iCount As Integer = 0
@@ -305,7 +305,7 @@ Partial Public Class DBManagerProcurement
             Dim IdValue As Integer
             ' Entries that do not parse as integers are dropped. If none parse, the IN list is
             ' empty, SQL Server rejects the query, and the method returns Nothing.
-            For Each IdItem As String In VendorFlowerInventoryIds.ToString.Split(","c)
+            For Each IdItem As String In VendorFlowerInventoryIds.Split(","c)
                 If Integer.TryParse(IdItem.Trim, IdValue) Then SafeIds.Add(IdValue.ToString)
             Next
 
@@ -599,7 +599,7 @@ Partial Public Class DBManagerProcurement
         Dim IdValue As Integer
         ' Non-integer entries are dropped. With none left, the IN list is empty, which SQL Server
         ' rejects.
-        For Each IdItem As String In POIds.ToString.Split(","c)
+        For Each IdItem As String In POIds.Split(","c)
             If Integer.TryParse(IdItem.Trim, IdValue) Then SafeIds.Add(IdValue.ToString)
         Next
 
