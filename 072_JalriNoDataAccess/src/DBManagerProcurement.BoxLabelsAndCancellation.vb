@@ -45,7 +45,7 @@ Partial Public Class DBManagerProcurement
             BoxLabelText &= "^FO325,080 ^BCR,,Y,N,N,N^FD" & drLine("PurchaseOrderBoxId").ToString() & "^FS" & vbCrLf
             BoxLabelText &= "^FO210,050 ^A0R,85,140 ^FR ^FD" & drLine("RackNumber").ToString() & "^FS" & vbCrLf
             BoxLabelText &= "^FO210,220 ^A0R,50,35 ^FR ^FD" & drLine("AWBNumber").ToString() & drLine("ShortAWBNumber").ToString() & "^FS" & vbCrLf
-            BoxLabelText &= "^FO170,040 ^A0R,45,35^FDMID - " & CodeName.ToString().Trim() & "^FS"
+            BoxLabelText &= "^FO170,040 ^A0R,45,35^FDMID - " & CodeName.Trim() & "^FS"
 
 
 
@@ -97,7 +97,7 @@ Partial Public Class DBManagerProcurement
 
             End Try
 
-            BoxLabelText &= "^FO040,300^A0N,30,35^FD" & CodeName.ToString().Trim() & "^FS" & vbCrLf
+            BoxLabelText &= "^FO040,300^A0N,30,35^FD" & CodeName.Trim() & "^FS" & vbCrLf
 
 
             BoxLabelText &= "^XZ" & vbCrLf
@@ -150,7 +150,7 @@ Partial Public Class DBManagerProcurement
 
             BoxLabelText &= "^FO320,050 ^A0R,165,120 ^FR ^FD" & drLine("RackNumber").ToString() & "^FS" & vbCrLf
 
-            BoxLabelText &= "^FO270,040 ^A0R,50,25^FD" & CodeName.ToString().Trim() & "^FS" & vbCrLf
+            BoxLabelText &= "^FO270,040 ^A0R,50,25^FD" & CodeName.Trim() & "^FS" & vbCrLf
 
             BoxLabelText &= "^FO180,040 ^A0R,90,33^FD" & drLine("GeneralInformation").ToString() & "^FS" & vbCrLf
 
@@ -185,7 +185,7 @@ Partial Public Class DBManagerProcurement
             ' printed over it is reversed.
             BoxLabelText &= "^FO275,050 ^GB0,750,3^FS" & vbCrLf
 
-            BoxLabelText &= "^FO220,050 ^A0R,50,40^FDMID - " & CodeName.ToString().Trim() & "^FS"
+            BoxLabelText &= "^FO220,050 ^A0R,50,40^FDMID - " & CodeName.Trim() & "^FS"
 
             BoxLabelText &= "^FO150,050 ^A0R,80,60^FD" & drLine("GeneralInformation").ToString() & "^FS" & vbCrLf
 
@@ -400,7 +400,7 @@ Partial Public Class DBManagerProcurement
 
             sSQL = " UPDATE tblFlowerOrders SET DateVoided = GETDATE(), VoidedBy = @VoidedBy WHERE FlowerOrderId = " & FlowerOrderId.ToString()
             dbCmd.CommandText = sSQL
-            dbCmd.Parameters.AddWithValue("@VoidedBy", UserName.ToString().Trim())
+            dbCmd.Parameters.AddWithValue("@VoidedBy", UserName.Trim())
             dbCmd.ExecuteNonQuery()
             ' The same command object runs the next statements. Clearing drops @VoidedBy so they
             ' run with no leftover parameter.
