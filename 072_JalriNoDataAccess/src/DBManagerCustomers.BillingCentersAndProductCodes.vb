@@ -510,7 +510,7 @@ Partial Public Class DBManagerCustomers
 
         Dim dummyResult As String = GetScalar(SqlString)
 
-        Return dummyResult.ToString.Trim
+        Return dummyResult.Trim
     End Function
 
     ''' <summary>
@@ -536,7 +536,7 @@ Partial Public Class DBManagerCustomers
 
         Dim dummyResult As String = GetScalar(SqlString)
 
-        Return dummyResult.ToString.Trim
+        Return dummyResult.Trim
     End Function
 
 #Region "Customer Product Codes"
