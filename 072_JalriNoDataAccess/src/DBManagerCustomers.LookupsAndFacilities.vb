@@ -394,7 +394,7 @@ Partial Public Class DBManagerCustomers
         For Each AccountNumber As String In AccountNumberList
             ' Single quotes are doubled so each account number stays one literal. For example,
             ' {"A1", "O'B"} becomes 'A1','O''B'.
-            AccountNumbersQuery &= "'" + AccountNumber.ToString.Replace("'", "''") + "',"
+            AccountNumbersQuery &= "'" + AccountNumber.Replace("'", "''") + "',"
         Next
 
         If Not AccountNumbersQuery.Length > 0 Then Return CustomersAccountNumbers
