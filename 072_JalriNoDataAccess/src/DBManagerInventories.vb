@@ -1307,7 +1307,7 @@ Public Class DBManagerInventories
         Dim objStrBuilder As New System.Text.StringBuilder
         Dim BlnResult As Boolean = True
 
-        If Not (POOrderIds.ToString.Trim = "") Then
+        If Not (POOrderIds.Trim = "") Then
 
             Try
                 objConn.Open()
@@ -1567,7 +1567,7 @@ Public Class DBManagerInventories
                 If EmployeeFullName = "" Then
                     strSQLString &= ", MoveBoxesBy = NULL"
                 Else
-                    strSQLString &= ", MoveBoxesBy = '" & EmployeeFullName.ToString().Trim() & "'"
+                    strSQLString &= ", MoveBoxesBy = '" & EmployeeFullName.Trim() & "'"
                 End If
 
                 strSQLString &= " WHERE BoxId = " & IntBoxID.ToString
@@ -1639,7 +1639,7 @@ Public Class DBManagerInventories
         If (aMessages.Length > 0) Then
             oResult = New List(Of String)()
             For Each strMessage As String In aMessages
-                If (strMessage.ToString().Trim <> "") Then
+                If (strMessage.Trim <> "") Then
                     oResult.Add(strMessage)
                 End If
             Next
