@@ -369,7 +369,7 @@ Public Class DBManagerJalreRia
     ''' </summary>
     Public Function GetJalreRiaFlowerDictionary(FlowerCode As String) As DataRow
 
-        Dim sqlQuery = "SELECT * FROM qryJalreRiaFlowersDictionary WHERE Code = " + FormatSQLString(FlowerCode.ToString.Trim)
+        Dim sqlQuery = "SELECT * FROM qryJalreRiaFlowersDictionary WHERE Code = " + FormatSQLString(FlowerCode.Trim)
         Dim dtResult = GetDataTable(sqlQuery)
 
         If dtResult.Rows.Count = 0 Then
