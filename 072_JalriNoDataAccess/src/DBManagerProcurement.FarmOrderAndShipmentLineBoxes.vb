@@ -277,12 +277,12 @@ Partial Public Class DBManagerProcurement
             FarmOrderLine.Recipe = PMgr.InsertNewRecipe(FarmOrderLine.Recipe, Command)
         End If
 
-        IsDefined = PMgr.IsBoxCodeDefined(FarmOrderLine.BoxCode.ToString.Trim, Command)
+        IsDefined = PMgr.IsBoxCodeDefined(FarmOrderLine.BoxCode.Trim, Command)
 
         ' This check runs before any insert, so an undefined box code stops the line and, inside a
         ' shared transaction, the caller's rollback discards earlier rows.
         If Not IsDefined Then
-            Throw New Exception("Error: Box Code " + FarmOrderLine.BoxCode.ToString.Trim + " is not defined")
+            Throw New Exception("Error: Box Code " + FarmOrderLine.BoxCode.Trim + " is not defined")
         End If
 
         'Save the record
