@@ -38,7 +38,7 @@ Partial Public Class DBManagerProcurement
                 ' The duplicate check opens its own connection, so it runs outside this
                 ' transaction and does not see rows written by it. The Command argument is not
                 ' used by the check.
-                flAWBExists = IsDefinedAWBNumber(FlowerOrderShipment.Id, FlowerOrderShipment.AWBNumber.ToString.Trim, FlowerOrderShipment.AWB, FlowerOrderShipment.IsLEAWB, Command)
+                flAWBExists = IsDefinedAWBNumber(FlowerOrderShipment.Id, FlowerOrderShipment.AWBNumber.Trim, FlowerOrderShipment.AWB, FlowerOrderShipment.IsLEAWB, Command)
 
                 If flAWBExists Then
                     Throw New Exception("AWB NUMBER " + FlowerOrderShipment.AWBNumber.ToString + " already exist")
@@ -175,7 +175,7 @@ Partial Public Class DBManagerProcurement
 
                 If numLines = 0 Then
 
-                    flAWBExists = IsDefinedAWBNumber(FlowerOrderShipment.Id, FlowerOrderShipment.AWBNumber.ToString.Trim, FlowerOrderShipment.AWB, FlowerOrderShipment.IsLEAWB, Command)
+                    flAWBExists = IsDefinedAWBNumber(FlowerOrderShipment.Id, FlowerOrderShipment.AWBNumber.Trim, FlowerOrderShipment.AWB, FlowerOrderShipment.IsLEAWB, Command)
                     If flAWBExists Then
                         Throw New Exception("AWB NUMBER " + FlowerOrderShipment.AWBNumber.ToString + " already exist")
                     End If
