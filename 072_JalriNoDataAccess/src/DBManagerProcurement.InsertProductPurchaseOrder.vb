@@ -417,7 +417,7 @@ Partial Public Class DBManagerProcurement
                 ' References are compared after trimming, lowercasing and removing spaces, so "Ab
                 ' 12" and "ab12" count as unchanged. Lines without an OriginalReference are
                 ' skipped.
-                If Not pol.OriginalReference Is Nothing AndAlso pol.OriginalReference.ToString().Trim().ToLower().Replace(" ", "") <> pol.Reference.ToString().Trim().ToLower().Replace(" ", "") Then
+                If Not pol.OriginalReference Is Nothing AndAlso pol.OriginalReference.Trim().ToLower().Replace(" ", "") <> pol.Reference.Trim().ToLower().Replace(" ", "") Then
 
                     'Create the modifications report item
                     Dim reportItem As Object = New ModificationReportItem
