@@ -61,7 +61,7 @@ Partial Public Class DBManagerProcurement
                              " AND DueDate BETWEEN @DueDateFrom AND @DueDateTo"
         Dim pPurchaseOrder As HardgoodPurchaseOrder
         ' Trimming keeps surrounding spaces from the caller from preventing a match.
-        cmd.Parameters.AddWithValue("@Reference", Reference.ToString().Trim())
+        cmd.Parameters.AddWithValue("@Reference", Reference.Trim())
         ' BETWEEN is inclusive, so the match spans 00:00 through 23:59 of that day; DueDate must
         ' therefore be a date-only string.
         cmd.Parameters.AddWithValue("@DueDateFrom", DueDate.ToString() & " 00:00")
