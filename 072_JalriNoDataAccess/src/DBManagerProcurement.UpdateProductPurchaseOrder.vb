@@ -510,7 +510,7 @@ Partial Public Class DBManagerProcurement
                         End If
                     End If
                     If ProductPurchaseOrderLine.OriginalReference IsNot Nothing Then
-                        If ProductPurchaseOrderLine.OriginalReference.ToString.Trim.ToLower.Replace(" ", "") <> ProductPurchaseOrderLine.Reference.ToString.Trim.ToLower.Replace(" ", "") Then
+                        If ProductPurchaseOrderLine.OriginalReference.Trim.ToLower.Replace(" ", "") <> ProductPurchaseOrderLine.Reference.Trim.ToLower.Replace(" ", "") Then
                             Dim reportItem As Object = New ModificationReportItem
                             ProductPurchaseOrderLineProduct = ProductPurchaseOrderLine.Product.Name
                             With reportItem
