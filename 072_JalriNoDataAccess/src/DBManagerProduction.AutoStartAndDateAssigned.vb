@@ -293,7 +293,7 @@ Partial Public Class DBManagerProduction
                     If Manual = True Then
                         Result = True
 
-                        Throw New Exception("Production Group '" + ProductionWorkOrder.ProductionGroup.ToString().Trim() + "' is working in other WorkOrder.")
+                        Throw New Exception("Production Group '" + ProductionWorkOrder.ProductionGroup.Trim() + "' is working in other WorkOrder.")
                     End If
 
                 Next
