@@ -113,7 +113,7 @@ Partial Public Class DBManagerProduction
     Public Function GetProductionTableName(ByVal name As String) As Boolean
         Dim dt As New DataTable
         Dim existsName As Boolean = False
-        Dim sql As String = "SELECT * FROM tblProductionTables WHERE Name = '" & name.ToString.Replace("'", "''") & "'"
+        Dim sql As String = "SELECT * FROM tblProductionTables WHERE Name = '" & name.Replace("'", "''") & "'"
         sql &= " ORDER BY Name"
         dt = GetDataTable(sql)
         If dt.Rows.Count <> 0 Then
