@@ -703,7 +703,7 @@ Partial Public Class DBManagerProduction
 
         ' Single quotes are doubled so the value stays inside the string literal. The match is
         ' exact and covers all sublines.
-        Sqlstmt = "SELECT COUNT(TrackingNumber) AS CountTrackingNumber FROM tblTrackingNumbersSublines WHERE TrackingNumber = '" + TrackingNumber.ToString().Replace("'", "''") + "'"
+        Sqlstmt = "SELECT COUNT(TrackingNumber) AS CountTrackingNumber FROM tblTrackingNumbersSublines WHERE TrackingNumber = '" + TrackingNumber.Replace("'", "''") + "'"
         Result = GetScalar(Sqlstmt, Command)
         If (Result > 0) Then
             bolResult = True
