@@ -1077,7 +1077,7 @@ Public Class DBManagerUsers
 
         SQLCOmmand = "  SELECT  UserId, Name"
         SQLCOmmand &= " FROM qryUSers"
-        SQLCOmmand &= " WHERE Email = '" & Email.ToString.Replace("'", "''") & "'"
+        SQLCOmmand &= " WHERE Email = '" & Email.Replace("'", "''") & "'"
 
         dt = GetDataTable(SQLCOmmand)
 
