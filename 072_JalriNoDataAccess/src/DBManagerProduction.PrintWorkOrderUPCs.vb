@@ -178,11 +178,11 @@ Partial Public Class DBManagerProduction
         ' date below; Nothing or DBNull leaves the date as it is.
         Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
         ' The box Comments text is printed as the pallet number.
-        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim()
+        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
 
-        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()
-        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()
-        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim()
+        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()
+        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()
+        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim()
 
         ProductId = ProductionWorkOrderLine.SaleOrderLine.Product.Id
 
@@ -191,7 +191,7 @@ Partial Public Class DBManagerProduction
 
             ' For example, 10 boxes with 12 bunches each gives 120 labels.
             LabelQuantity = ProductionWorkOrderLine.BoxesToProduce * ProductionWorkOrderLine.SaleOrderLine.Bunches
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.ProductName.Trim()
             ' "-" marks an empty box field, which prints blank. Only the non-combo branch does
             ' this; combo labels take the UPCLabel values as they are.
             If BoxNumber = "-" Then BoxNumber = ""
@@ -223,7 +223,7 @@ Partial Public Class DBManagerProduction
 
             Dim ProductSpecification As New ThinProduct
             Dim Product As New Product
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.Trim()
             Dim idx1 As Integer = 0
 
 
@@ -289,18 +289,18 @@ Partial Public Class DBManagerProduction
 
         SO = DBSa.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
         Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
-        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim()
-        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()
-        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()
-        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim()
-        PullDateTitle = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDateTitle.ToString().Trim()
+        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
+        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()
+        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()
+        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim()
+        PullDateTitle = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDateTitle.Trim()
         ProductId = ProductionWorkOrderLine.SaleOrderLine.Product.Id
 
         If Not ProductionWorkOrderLine.SaleOrderLine.Product.IsCombo Then
 
 
             LabelQuantity = ProductionWorkOrderLine.BoxesToProduce * ProductionWorkOrderLine.SaleOrderLine.Bunches
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.ProductName.Trim()
             If BoxNumber = "-" Then BoxNumber = ""
             If Retailprice = "-" Then Retailprice = ""
             If PullDate = "-" Then PullDate = ""
@@ -326,7 +326,7 @@ Partial Public Class DBManagerProduction
             Dim ProductSpecification As New ThinProduct
             Dim Product As New Product
 
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.Trim()
             ' Replace removes every '¦' in the name, not just the trailing one.
             If ProductName <> String.Empty AndAlso ProductName.EndsWith("¦") = True Then
                 ProductName = ProductName.Replace("¦", "")
@@ -403,10 +403,10 @@ Partial Public Class DBManagerProduction
 
         SO = DBSa.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
         Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
-        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim()
-        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()
-        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()
-        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim()
+        PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
+        BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()
+        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()
+        Retailprice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim()
         ProductId = ProductionWorkOrderLine.SaleOrderLine.Product.Id
 
         If Not ProductionWorkOrderLine.SaleOrderLine.Product.IsCombo Then
@@ -415,7 +415,7 @@ Partial Public Class DBManagerProduction
             LabelQuantity = BoxLabelsQty * ProductionWorkOrderLine.SaleOrderLine.Bunches
             ' This overload names non-combo labels from Product.Name, not from
             ' SaleOrderLine.ProductName.
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.Trim()
             If BoxNumber = "-" Then BoxNumber = ""
             If Retailprice = "-" Then Retailprice = ""
             If PullDate = "-" Then PullDate = ""
@@ -440,7 +440,7 @@ Partial Public Class DBManagerProduction
 
             Dim ProductSpecification As New ThinProduct
             Dim Product As New Product
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.ToString().Trim()
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.Trim()
             Dim idx1 As Integer = 0
 
 
