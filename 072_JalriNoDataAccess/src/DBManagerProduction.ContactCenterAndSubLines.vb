@@ -258,18 +258,18 @@ Partial Public Class DBManagerProduction
         Dim saleorder As ThinSaleOrder = DbManagerSale.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
         ' The coded pull date applies only when this value is present, not DBNull, and equal to 1.
         Dim useDefautPullDate As Object = UsePullDateCoded(saleorder.Customer.Id)
-        Dim description As String = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim
+        Dim description As String = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim
 
 
-        UPCNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString.Trim
-        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString.Trim
-        RetailPrice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString.Trim
+        UPCNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim
+        PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim
+        RetailPrice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim
         CustomerId = ProductionWorkOrderLine.SaleOrderLine.Product.Id
 
         If Not ProductionWorkOrderLine.SaleOrderLine.Product.IsCombo Then
             ' Labels carry boxes times bunches, for example 3 boxes of 10 bunches gives 30.
             Quantity = (CDec(countBox) * ProductionWorkOrderLine.SaleOrderLine.Bunches)
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.ToString.Trim
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.Product.Name.Trim
             ' "-" stands for an empty field and is printed blank. The combo branch below passes
             ' such values through unchanged.
             If UPCNumber = "-" Then
@@ -308,12 +308,12 @@ Partial Public Class DBManagerProduction
             Dim thinProduct As ThinProduct = New ThinProduct
             Dim product As Product = New Product
 
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.ToString.Trim
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.Trim
             Units = 0
             ' Builds one label text per component product, with quantity equal to boxes times that
             ' product's quantity.
             For Each productSpecification As ProductSpecification In ProductionWorkOrderLine.SaleOrderLine.UPCProducts
-                ProductName = productSpecification.Product.Name.ToString.Trim
+                ProductName = productSpecification.Product.Name.Trim
                 UPCNumber = productSpecification.UPCLabel.Number
                 PullDate = productSpecification.UPCLabel.PullDate
                 RetailPrice = productSpecification.UPCLabel.RetailPrice
