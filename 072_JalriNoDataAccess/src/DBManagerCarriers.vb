@@ -907,8 +907,7 @@ Public Class DBManagerCarriers
 
     Public Function GetCarrierCodesDataTable() As DataTable
         Dim SQLQuery As Object = "SELECT * FROM tblCarrierCodes "
-        Dim DT As DataTable = GetDataTable(SQLQuery)
-        Return DT
+        Return GetDataTable(SQLQuery)
     End Function
 
     Public Function GetCarriers() As DataTable
@@ -997,8 +996,7 @@ Public Class DBManagerCarriers
 
     Public Function GetCustomerCarriersDataTable() As DataTable
         Dim SQLQuery As Object = "SELECT * FROM tblCustomersAndCarriers "
-        Dim DT As DataTable = GetDataTable(SQLQuery)
-        Return DT
+        Return GetDataTable(SQLQuery)
     End Function
     Public Function SetCarrierGlobalID(ByVal CarrierId As Integer)
         Dim DBConn As New SqlConnection(ConnString)
