@@ -592,9 +592,7 @@ Partial Public Class DBManagerCustomers
         Sql = Sql & " ORDER BY " & FormatOrderBy(SortBy, SortMode)
 
         ' Run Query
-        Dim CustomersTable As DataTable = GetDataTable(Sql)
-
-        Return CustomersTable
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
