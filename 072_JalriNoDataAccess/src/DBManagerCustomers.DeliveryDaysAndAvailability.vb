@@ -519,9 +519,7 @@ Exit_Function:
          + " AND DateFrom <=  " + FormatSQLString(DeliveryDate) _
          + " AND DateTo >=  " + FormatSQLString(DeliveryDate)
 
-        Dim oDT As DataTable = GetDataTable(oSql)
-
-        Return oDT
+        Return GetDataTable(oSql)
 
     End Function
 
@@ -573,9 +571,7 @@ Exit_Function:
               & " WHERE CustomerGroupId = " & CustomerGroupId.ToString _
               & " AND UPC = '" & Replace(UPC, "'", "''") & "'"
 
-        Dim oDT As DataTable = GetDataTable(oSql)
-
-        Return oDT
+        Return GetDataTable(oSql)
 
     End Function
 
@@ -590,9 +586,7 @@ Exit_Function:
               + " AND DateFrom<=" + FormatSQLString(DeliveryDate) _
               + " AND DateTo>=" + FormatSQLString(DeliveryDate)
 
-        Dim oDT As DataTable = GetDataTable(oSql)
-
-        Return oDT
+        Return GetDataTable(oSql)
 
     End Function
 
