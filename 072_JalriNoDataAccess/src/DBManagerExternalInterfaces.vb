@@ -19,8 +19,7 @@ Public Class DBManagerExternalInterfaces
     ''' </summary>
     Public Function GetEDIInternalVendorAccountsDateTable() As DataTable
         Dim sqlQuery = "SELECT * FROM tblEDIInternalVendorAccounts"
-        Dim DT = GetDataTable(sqlQuery)
-        Return DT
+        Return GetDataTable(sqlQuery)
     End Function
 #Region "Suppliers"
 
