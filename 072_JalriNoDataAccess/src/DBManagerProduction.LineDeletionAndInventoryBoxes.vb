@@ -436,8 +436,7 @@ Partial Public Class DBManagerProduction
         Dim strSQL As String = ""
         ' Active means a group is set and the order was assigned but not finished.
         strSQL = "SELECT * FROM tblProductionWorkOrders WHERE ProductionGroup IS NOT NULL AND (DateAssigned IS NOT NULL AND DateFinished IS NULL)"
-        Dim Dr As DataTable = Me.GetDataTable(strSQL)
-        Return Dr
+        Return Me.GetDataTable(strSQL)
     End Function
 
     Public Function GetProductionWorkGroupActiveAndDelete(ByVal InitialDate As String, ByVal FinalDate As String) As DataTable
@@ -448,8 +447,7 @@ Partial Public Class DBManagerProduction
         ' the last, so the whole last day is included.
         strSQL = "SELECT * FROM tblProductionWorkOrders WHERE NumberOfEmployees > 0 AND ProductionGroup IS NOT NULL AND (DateAssigned IS NOT NULL)" &
                                                                                 " AND DateAssigned >= '" & InitialDate.ToString.Replace("'", "''") & " 00:00' AND DateAssigned < DATEADD(day, 1, '" & FinalDate.ToString.Replace("'", "''") & " 00:00')"
-        Dim Dr As DataTable = Me.GetDataTable(strSQL)
-        Return Dr
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
@@ -466,8 +464,7 @@ Partial Public Class DBManagerProduction
         strSQL = strSQL & " WHERE  tblProductionWorkorderEmployees.ProductionWorkOrderId= " & workorderid.ToString
 
 
-        Dim data As DataTable = Me.GetDataTable(strSQL)
-        Return data
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
