@@ -213,14 +213,12 @@ Partial Public Class DBManagerProduction
     Public Function GetTotalboxesProduced(ProductionWorkOrderId As Integer, ByRef Command As SqlCommand) As Integer
         Dim SQL As String = " SELECT SUM(BoxesProduced) As TotalBoxesProduced FROM tblProductionWorkOrderLines where ProductionWOrkOrderId = " + ProductionWorkOrderId.ToString()
         Command.CommandText = SQL
-        Dim TotalBoxesProduced As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return TotalBoxesProduced
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
     Public Function GetBoxesToProduceByProductionWorkorderLine(ProductionWorkOrderLineId As Integer, ByRef Command As SqlCommand) As Integer
         Dim SQL As String = "SELECT BoxesToProduce FROM tblProductionWorkOrderLines WHERE ProductionWorkOrderLineId =  " + ProductionWorkOrderLineId.ToString()
         Command.CommandText = SQL
-        Dim BoxesToProduce As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return BoxesToProduce
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
 
     ''' <summary>
@@ -229,27 +227,23 @@ Partial Public Class DBManagerProduction
     Public Function GetBoxesProducedByProductionWorkorderLine(ProductionWorkOrderLineId As Integer, ByRef Command As SqlCommand) As Integer
         Dim SQL As String = "SELECT BoxesProduced FROM tblProductionWorkOrderLines WHERE ProductionWorkOrderLineId =  " + ProductionWorkOrderLineId.ToString()
         Command.CommandText = SQL
-        Dim BoxesProduced As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return BoxesProduced
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
     Public Function GetBoxesToProducedByLineId(LineId As Integer, ByRef Command As SqlCommand) As Integer
         Dim SQL As String = "SELECT BoxesToProduced FROM tblOrderLines WHERE LineId =  " + LineId.ToString()
         Command.CommandText = SQL
-        Dim BoxesToProduced As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return BoxesToProduced
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
     Public Function GetproductionWorkOrderLineIdFromFinalInVentoryBoxesReserving(BoxId As Integer, ByRef Command As SqlCommand) As Integer
         Dim SQL As String = "SELECT WorkOrderLineId FROM tblFinalProductInventoryBoxesReserving WHERE BoxId =  " + BoxId.ToString()
         Command.CommandText = SQL
-        Dim BoxesProduced As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return BoxesProduced
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
     Public Function GetproductionWorkOrderLineIdFromFinalInVentory(BoxId As Integer, ByRef Command As SqlCommand) As Integer
         ' WorkOrderId here is a production work order line id, as the joins in this class use it.
         Dim SQL As String = "SELECT WorkOrderId FROM tblFinalProductInventory WHERE BoxId =  " + BoxId.ToString()
         Command.CommandText = SQL
-        Dim BoxesProduced As Integer = Integer.Parse(Command.ExecuteScalar())
-        Return BoxesProduced
+        Return Integer.Parse(Command.ExecuteScalar())
     End Function
     Public Function IsPeopleWorkingInOtherWorkOrder(ProductionWorkOrder As ProductionWorkOrder, ByRef Command As SqlCommand) As Boolean
         Dim Result As Boolean = False
