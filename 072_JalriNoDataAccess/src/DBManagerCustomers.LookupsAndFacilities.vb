@@ -528,18 +528,14 @@ Partial Public Class DBManagerCustomers
         Dim sql As String = ""
         ' Only a final customer with CustomerType = 1 matches. Otherwise no row comes back.
         sql = "SELECT RTRIM(tblCustomers.Name) FROM tblOrders INNER JOIN tblCustomers ON tblCustomers.CustomerId = tblOrders.FinalCustomerId WHERE CustomerType = 1 AND OrderId = " + OrderId.ToString
-        Dim Result As String = Convert.ToString(GetScalar(sql))
-
-        Return Result
+        Return Convert.ToString(GetScalar(sql))
     End Function
 #Region "Customers"
     Public Function GetCustomerNameByOrderId(ByVal OrderId As Integer) As String
         Dim sql As String = ""
         ' The name is right-trimmed in SQL, so padding from the stored name is removed.
         sql = "SELECT RTRIM(tblCustomers.Name) FROM tblOrders INNER JOIN tblCustomers ON tblCustomers.CustomerId = tblOrders.CustomerId WHERE OrderId = " + OrderId.ToString
-        Dim Result As String = Convert.ToString(GetScalar(sql))
-
-        Return Result
+        Return Convert.ToString(GetScalar(sql))
     End Function
 
 
