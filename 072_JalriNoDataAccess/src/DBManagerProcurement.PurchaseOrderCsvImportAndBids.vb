@@ -401,8 +401,8 @@ Partial Public Class DBManagerProcurement
         ' DateTo is applied only when DateFrom is given. The range runs from 00:00 on DateFrom
         ' to 23:59 on DateTo.
         If DateFrom <> "" Then
-            SQLString &= " AND DueDate >='" & DateFrom.ToString.Replace("'", "''") & " 00:00'" & _
-                         " AND DueDate<='" & DateTo.ToString.Replace("'", "''") & " 23:59'"
+            SQLString &= " AND DueDate >='" & DateFrom.Replace("'", "''") & " 00:00'" & _
+                         " AND DueDate<='" & DateTo.Replace("'", "''") & " 23:59'"
         End If
 
         ' Quotes are doubled so the text can contain apostrophes. It is matched as a substring
