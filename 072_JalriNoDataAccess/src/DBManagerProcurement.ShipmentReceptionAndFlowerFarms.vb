@@ -302,7 +302,7 @@ Partial Public Class DBManagerProcurement
         Dim tmpMonthCSFI As String = ""
 
         tmpMonth = CInt(arrDueDate(0).ToString)
-        tmpYear = arrDueDate(1).ToString.Trim
+        tmpYear = arrDueDate(1).Trim
 
         If tmpMonth = 1 Then
             tmpMonthCSFI = "A"
