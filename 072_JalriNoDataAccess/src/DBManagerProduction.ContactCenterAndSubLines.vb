@@ -490,7 +490,7 @@ Partial Public Class DBManagerProduction
         End If
 
         OrderSubLineId = String.Join(",", OrderSubLineId.Split(","c).Where(Function(id) Integer.TryParse(id, Nothing)))
-        SQL = "Select * FROM [qryOrderSubLines] WHERE OrderSubLineId In (" & OrderSubLineId.ToString().Trim & ") And GiftMessage Is Not NULL  "
+        SQL = "Select * FROM [qryOrderSubLines] WHERE OrderSubLineId In (" & OrderSubLineId.Trim & ") And GiftMessage Is Not NULL  "
 
         ' Sort names are checked against the view's real columns through a zero-row query. An
         ' unknown name throws ArgumentException.
@@ -503,7 +503,7 @@ Partial Public Class DBManagerProduction
             SortBy = SortBy.Replace("ShipMethodCode", "IIF(LEN(SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode))) > 0, SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode)), ShipMethodCode)")
         End If
 
-        SQL &= " ORDER BY " & SortBy.ToString().Trim & " " & SortMode.ToString().Trim()
+        SQL &= " ORDER BY " & SortBy.Trim & " " & SortMode.Trim()
         DataTable = GetDataTable(SQL, 900)
 
         Return DataTable
@@ -525,7 +525,7 @@ Partial Public Class DBManagerProduction
         If SortBy.Contains("ShipMethodCode") Then
             SortBy = SortBy.Replace("ShipMethodCode", "IIF(LEN(SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode))) > 0, SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode)), ShipMethodCode)")
         End If
-        SQL &= " ORDER BY " & SortBy.ToString() & " " & SortMode.ToString().Trim()
+        SQL &= " ORDER BY " & SortBy.ToString() & " " & SortMode.Trim()
         DataTable = GetDataTable(SQL, 900)
 
         Return DataTable
