@@ -446,7 +446,7 @@ Partial Public Class DBManagerProduction
         ' range runs from 00:00 of the first day up to, but not including, 00:00 of the day after
         ' the last, so the whole last day is included.
         strSQL = "SELECT * FROM tblProductionWorkOrders WHERE NumberOfEmployees > 0 AND ProductionGroup IS NOT NULL AND (DateAssigned IS NOT NULL)" &
-                                                                                " AND DateAssigned >= '" & InitialDate.ToString.Replace("'", "''") & " 00:00' AND DateAssigned < DATEADD(day, 1, '" & FinalDate.ToString.Replace("'", "''") & " 00:00')"
+                                                                                " AND DateAssigned >= '" & InitialDate.Replace("'", "''") & " 00:00' AND DateAssigned < DATEADD(day, 1, '" & FinalDate.Replace("'", "''") & " 00:00')"
         Return Me.GetDataTable(strSQL)
     End Function
 
