@@ -640,11 +640,11 @@ Public Class DBManagerInventories
             Dim lBoxId = GetNextFlowerBoxID()
 
             'GetPack and BoxType
-            If POType = 0 Then  'Flowers
+            If POType = POTypes.Flowers Then  'Flowers
                 iPack = Integer.Parse(Me.GetScalar("SELECT Pack FROM tblFlowerOrderLines WHERE POLineId = " + POLineId.ToString()))
                 iBoxList = Integer.Parse(Me.GetScalar("SELECT (Boxes - BoxesReceived) FROM tblFlowerOrderLines WHERE POLineId = " + POLineId.ToString()))
 
-            ElseIf POType = 1 Then  'Products
+            ElseIf POType = POTypes.Products Then  'Products
                 iPack = Integer.Parse(Me.GetScalar("SELECT Pack FROM tblProductOrderLines WHERE POLineId = " + POLineId.ToString()))
                 iBoxList = Integer.Parse(Me.GetScalar("SELECT (Boxes - BoxesReceived) FROM tblProductOrderLines WHERE POLineId = " + POLineId.ToString()))
 
@@ -655,11 +655,11 @@ Public Class DBManagerInventories
                 Throw New Exception("Error: There are no boxes to be received.")
             End If
 
-            If POType = 0 Then  'Flowers
+            If POType = POTypes.Flowers Then  'Flowers
 
                 strSQLString = "UPDATE tblFlowerOrderLines SET "
 
-            ElseIf POType = 1 Then  'Products
+            ElseIf POType = POTypes.Products Then  'Products
                 strSQLString = "UPDATE tblProductOrderLines SET "
             End If
 
@@ -2371,7 +2371,7 @@ Public Class DBManagerInventories
                 poType = CInt(reader("POType"))
             End If
         End Using
-        Dim poLinesTable As String = If(poType = 0, "tblFlowerOrderLines", "tblProductOrderLines")
+        Dim poLinesTable As String = If(poType = POTypes.Flowers, "tblFlowerOrderLines", "tblProductOrderLines")
         Dim getLabelsPrintedSql As String = String.Format("SELECT SUM(LabelsPrinted) AS LabelsPrinted FROM {0} WHERE FlowerOrderId = @FlowerOrderId", poLinesTable)
         objCommand.CommandText = getLabelsPrintedSql
         objCommand.Parameters.Clear()
