@@ -237,7 +237,7 @@ Partial Public Class DBManagerProcurement
         Dim sqlQuery As String
         ' PoType 1 reads product order lines, which carry IntegrationCode. Other types read flower
         ' order lines and return NULL in its place, so both results have the same columns.
-        If PoType = 1 Then
+        If PoType = POTypes.Products Then
             sqlQuery = "SELECT POId,CustomerAccountNumber, POLineId, Slot, SlotNumber, BoxesInTransit, BoxesReceived, Pack, BoxCode, Name, ProductCode, Vendor, Customer, CustomerAccountNumber, InvoiceId , Reference,"
             ' The AWB is split into everything but its last 4 characters and its last 4
             ' characters. For example, "12345678901" gives "1234567" and "8901". An AWB shorter
@@ -263,7 +263,7 @@ Partial Public Class DBManagerProcurement
     Public Function GetFlowerOrderShipmentLinesByFlowerOrderShipmentId(FlowerOrderShipmentId As Integer, PurchaseOrderId As Integer, POType As Integer, SortBy As String, SortMode As String) As Object
 
         Dim sqlQuery As String
-        If POType = 1 Then
+        If POType = POTypes.Products Then
             sqlQuery = "SELECT POId,CustomerAccountNumber, POLineId, Slot, SlotNumber, BoxesInTransit, BoxesReceived, Pack, BoxCode, Name, ProductCode, Vendor, Customer, CustomerAccountNumber, InvoiceId , Reference,"
             sqlQuery += "SUBSTRING(AWBShipment, 1,LEN(AWBShipment) - 4) As FirstSegmentAWBShipment, 1 AS POType, SUBSTRING(HomeAWB, 1,LEN(HomeAWB) - 4) As FirstSegmentHomeAWB ,RTRIM(RIGHT(AWBShipment,4)) AS LastSegmentAWBShipment,"
             sqlQuery += "RTRIM(RIGHT(HomeAWB,4)) AS LastSegmentAWBHome,VendorCode,Boxes,MIdCode, ShippingDate, 1 as ScriptMode, IsLEAWB, AAO, AWB, IntegrationCode"
