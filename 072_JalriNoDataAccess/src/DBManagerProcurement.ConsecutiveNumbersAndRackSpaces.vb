@@ -80,7 +80,7 @@ Partial Public Class DBManagerProcurement
                         '-----------------------------------------------------
                         'valida si ya se genero un dato para esta linea de compra
                         'UPDATE
-                        If POType = 0 Then
+                        If POType = POTypes.Flowers Then
                             ' POType 0 writes to the flower order-line table; any other value
                             ' writes to the product order-line table.
                             strSql = " UPDATE tblFlowerOrderLines  SET BoxesInTransit = " & dtrLine("Boxes").ToString()
@@ -458,7 +458,7 @@ Partial Public Class DBManagerProcurement
             Command.CommandType = CommandType.Text
             Command.CommandText = strSql
             Command.ExecuteNonQuery()
-            If POType = 0 Then
+            If POType = POTypes.Flowers Then
                 strSql = " DELETE FROM tblFlowerOrderShipmentLines WHERE POLineId IN (SELECT POLineId FROM tblFlowerOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString() & ") AND FlowerOrderShipmentId = " & FlowerOrderShipmentId.ToString()
             Else
                 strSql = " DELETE FROM tblFlowerOrderShipmentLines WHERE POLineId IN (SELECT POLineId FROM tblProductOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString() & ") AND FlowerOrderShipmentId = " & FlowerOrderShipmentId.ToString()
@@ -529,7 +529,7 @@ Partial Public Class DBManagerProcurement
             Command.CommandType = CommandType.Text
             Command.CommandText = strSql
             Command.ExecuteNonQuery()
-            If POType = 0 Then
+            If POType = POTypes.Flowers Then
                 ' The DELETE and the UPDATE go to the server as one batch. BoxesInTransit is
                 ' reset on every line of the order, not only on lines of this shipment.
                 strSql = " DELETE FROM tblFlowerOrderShipmentLines WHERE POLineId IN (SELECT POLineId FROM tblFlowerOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString() & ") AND FlowerOrderShipmentId = " & FlowerOrderShipmentId.ToString()
