@@ -104,7 +104,7 @@ Partial Public Class DBManagerProcurement
             ' row.
             sbSQL.AppendLine("1,")
             sbSQL.AppendFormat("{0},", FormatSQLString(PurchaseOrder.CreatedBy))
-            PurchaseOrder.POType = 1
+            PurchaseOrder.POType = POTypes.Products
 
             ' Throughout this insert, -1 on an Id field means "none" and is written as NULL.
             If (PurchaseOrder.ShipToId = -1) Then
