@@ -494,7 +494,7 @@ Partial Public Class DBManagerProcurement
                     result = Me.HavePurchaseOrderInventoryItems(POLineId, POTypeId, FlowerOrderShipmentLineId, Command)
 
                     If result = False Then
-                        If POTypeId = 0 Then
+                        If POTypeId = POTypes.Flowers Then
                             ' BoxesInTransit is overwritten with this line's box count, not
                             ' added to.
                             sqlfoSL = " UPDATE tblFlowerOrderLines  SET BoxesInTransit = " & drFOSL("Boxes").ToString
