@@ -423,7 +423,7 @@ Partial Public Class DBManagerProcurement
         Dim strSQL As String
 
         ' A POTypeId of 0 reads flower lines. Every other value reads product lines.
-        If (POTypeId = 0) Then
+        If (POTypeId = POTypes.Flowers) Then
             strSQL = " SELECT * FROM qryFlowerOrderLines WHERE POLineId = " & POLineId.ToString()
         Else
             strSQL = " SELECT * FROM qryProductOrderLines WHERE POLineId = " & POLineId.ToString()
@@ -437,7 +437,7 @@ Partial Public Class DBManagerProcurement
         Dim dtProductOrdersLines As DataTable
         Dim strSQL As New StringBuilder
 
-        If (POTypeId = 0) Then
+        If (POTypeId = POTypes.Flowers) Then
             strSQL.AppendFormat("SELECT * FROM qryFlowerOrderLines WHERE POLineId = {0}", POLineId.ToString())
         Else
             strSQL.Append("SELECT POId,CustomerAccountNumber, POLineId, Slot, SlotNumber, BoxesInTransit, BoxesReceived, Pack, BoxCode, Name, ProductCode, Vendor, Customer, CustomerAccountNumber, InvoiceId , Reference,")
