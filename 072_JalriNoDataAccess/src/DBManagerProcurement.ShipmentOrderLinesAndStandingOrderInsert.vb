@@ -76,7 +76,7 @@ Partial Public Class DBManagerProcurement
     ''' </summary>
     Public Sub RemovePurchaseOrderBoxes(ByVal FlowerOrderId As Integer, ByVal FlowerOrderShipmentId As Integer, ByVal POType As Integer, ByRef Command As Data.SqlClient.SqlCommand)
         Dim dtLines As New DataTable
-        If POType = 0 Then
+        If POType = POTypes.Flowers Then
             dtLines = GetFlowerOrderLinesDateTable(FlowerOrderId)
         Else
             dtLines = GetProductOrderLinesDataTable(FlowerOrderId)
@@ -105,7 +105,7 @@ Partial Public Class DBManagerProcurement
         Dim POLineId As Integer
         Dim BoxCode As String
         Try
-            If POType = 0 Then
+            If POType = POTypes.Flowers Then
                 dtLines = GetFlowerOrderLinesDateTable(FlowerOrderId)
             Else
                 dtLines = GetProductOrderLinesDataTable(FlowerOrderId)
