@@ -395,9 +395,9 @@ Partial Public Class DBManagerProcurement
             Command.CommandType = CommandType.Text
             ' POType 0 and 1 read flower orders and 2 reads hardgood orders. Any other type, a
             ' missing order, a NULL number or any query error all come back as "".
-            If (POType = 0) Or (POType = 1) Then
+            If (POType = POTypes.Flowers) Or (POType = POTypes.Products) Then
                 SQLQuery = "  SELECT InvoiceNumber FROM tblFlowerOrders WHERE POId = " & POId.ToString
-            ElseIf (POType = 2) Then
+            ElseIf (POType = POTypes.Hardgoods) Then
                 SQLQuery = "  SELECT InvoiceNumber FROM tblHardgoodOrders WHERE POId = " & POId.ToString
             End If
             Command.CommandText = SQLQuery
