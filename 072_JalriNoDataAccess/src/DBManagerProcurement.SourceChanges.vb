@@ -52,7 +52,7 @@ Partial Public Class DBManagerProcurement
 
                     ' POTypeId 0 selects flower order lines, and any other value selects product
                     ' order lines.
-                    If POTypeId = 0 Then
+                    If POTypeId = POTypes.Flowers Then
                         query = " UPDATE tblFlowerOrderLines SET  "
                         ' BoxesInTransit drops by one per deleted item. For example, 3 unboxed
                         ' items on the line lower it by 3. All of it commits or rolls back
@@ -128,7 +128,7 @@ Partial Public Class DBManagerProcurement
                     .CommandText = query
                     .ExecuteNonQuery()
 
-                    If POTypeId = 0 Then
+                    If POTypeId = POTypes.Flowers Then
                         query = " UPDATE tblFlowerOrderLines SET  "
                         query &= " BoxesInTransit = BoxesInTransit - 1"
                         query &= " WHERE POLineId = " & POLineId.ToString
@@ -181,7 +181,7 @@ Partial Public Class DBManagerProcurement
                 .CommandType = CommandType.Text
                 ' POTypeId 0 reads flower order lines, and any other value reads product order
                 ' lines. Both tables expose the id as FlowerOrderId.
-                If POTypeId = 0 Then
+                If POTypeId = POTypes.Flowers Then
                     query = " SELECT FlowerOrderId FROM tblFlowerOrderLines WHERE POLineId = " & POLineId.ToString
                 Else
                     query = " SELECT FlowerOrderId FROM tblProductOrderLines WHERE POLineId = " & POLineId.ToString
@@ -217,7 +217,7 @@ Partial Public Class DBManagerProcurement
                 '  Assign Connection object to the command object
                 .Connection = cn
                 .CommandType = CommandType.Text
-                If POTypeId = 0 Then
+                If POTypeId = POTypes.Flowers Then
                     ' The POId is read from the qry views rather than the base line tables.
                     query = " SELECT POId FROM qryFlowerOrderLines WHERE POLineId = " & POLineId.ToString
                 Else
@@ -254,7 +254,7 @@ Partial Public Class DBManagerProcurement
                 '  Assign Connection object to the command object
                 .Connection = cn
                 .CommandType = CommandType.Text
-                If POTypeId = 0 Then
+                If POTypeId = POTypes.Flowers Then
                     query = " SELECT POId FROM qryFlowerOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString
                 Else
                     query = " SELECT POId FROM qryProductOrderLines WHERE FlowerOrderId = " & FlowerOrderId.ToString
