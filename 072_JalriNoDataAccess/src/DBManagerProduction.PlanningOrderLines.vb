@@ -259,7 +259,7 @@ Partial Public Class DBManagerProduction
 
         ' Only company type 2 filters the lines through the central status check; other types save
         ' every row passed in.
-        If CompanyTypeId = 2 Then
+        If CompanyTypeId = CompanyType.Poscosecha Then
 
 
             _dtProductionPlanningOrderLines = ValidateProductionPlanningOrderLinesCentralStatus(dtProductionPlanningOrderLines)
@@ -413,7 +413,7 @@ Partial Public Class DBManagerProduction
             cmd.CommandText = query
             CompanyTypeId = CType(cmd.ExecuteScalar, Integer)
 
-            If CompanyTypeId = 2 Then
+            If CompanyTypeId = CompanyType.Poscosecha Then
                 Dim GlobalId As Guid?
                 Dim RequestStatus As Integer?
                 Dim ConfirmationDate As DateTime?
