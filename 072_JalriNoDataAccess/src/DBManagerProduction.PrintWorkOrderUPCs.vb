@@ -176,7 +176,7 @@ Partial Public Class DBManagerProduction
         SO = DBSa.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
         ' The raw group setting is kept here. Only a value of 1 switches on the split pull
         ' date below; Nothing or DBNull leaves the date as it is.
-        Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
+        Dim PullDateCoded = Me.UsePullDateCoded(SO.Customer.Id)
         ' The box Comments text is printed as the pallet number.
         PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
 
@@ -198,11 +198,11 @@ Partial Public Class DBManagerProduction
             If Retailprice = "-" Then Retailprice = ""
             If PullDate = "-" Then PullDate = ""
 
-            If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
+            If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
                 ' A coded pull date must be exactly two characters, and it is split into two
                 ' one-character fields. For example, "X7" gives PullDate "X" and PullDate2
                 ' "7". Any other length blanks both.
-                If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+                If (CInt(PullDateCoded) = 1) Then
                     PullDate2 = PullDate
                     If (PullDate2.Trim().Length = 2) Then
                         PullDate = PullDate2.Substring(0, 1)
@@ -241,9 +241,9 @@ Partial Public Class DBManagerProduction
                 LabelQuantity = ProductionWorkOrderLine.BoxesToProduce * Spec.Product.Quantity
 
 
-                If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
+                If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
 
-                    If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+                    If (CInt(PullDateCoded) = 1) Then
                         PullDate2 = PullDate
                         If (PullDate2.Trim().Length = 2) Then
                             PullDate = PullDate2.Substring(0, 1)
@@ -288,7 +288,7 @@ Partial Public Class DBManagerProduction
         Dim SO As ThinSaleOrder
 
         SO = DBSa.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
-        Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
+        Dim PullDateCoded = Me.UsePullDateCoded(SO.Customer.Id)
         PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
         BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()
         PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()
@@ -305,8 +305,8 @@ Partial Public Class DBManagerProduction
             If Retailprice = "-" Then Retailprice = ""
             If PullDate = "-" Then PullDate = ""
 
-            If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
-                If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+            If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
+                If (CInt(PullDateCoded) = 1) Then
                     PullDate2 = PullDate
                     If (PullDate2.Trim().Length = 2) Then
                         PullDate = PullDate2.Substring(0, 1)
@@ -348,9 +348,9 @@ Partial Public Class DBManagerProduction
                 ' pack of 4 gives 20.
                 LabelQuantity = ProductionWorkOrderLine.BoxesToProduce * Spec.Product.Pack 'Qty
 
-                If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
+                If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
 
-                    If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+                    If (CInt(PullDateCoded) = 1) Then
                         PullDate2 = PullDate
                         If (PullDate2.Trim().Length = 2) Then
                             PullDate = PullDate2.Substring(0, 1)
@@ -402,7 +402,7 @@ Partial Public Class DBManagerProduction
         BoxLabelsQty = BoxLabels.Length - 1
 
         SO = DBSa.GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId)
-        Dim ProductionWorkOrderLinecodifiesed = Me.UsePullDateCoded(SO.Customer.Id)
+        Dim PullDateCoded = Me.UsePullDateCoded(SO.Customer.Id)
         PalletNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim()
         BoxNumber = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()
         PullDate = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()
@@ -420,8 +420,8 @@ Partial Public Class DBManagerProduction
             If Retailprice = "-" Then Retailprice = ""
             If PullDate = "-" Then PullDate = ""
 
-            If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
-                If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+            If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
+                If (CInt(PullDateCoded) = 1) Then
                     PullDate2 = PullDate
                     If (PullDate2.Trim().Length = 2) Then
                         PullDate = PullDate2.Substring(0, 1)
@@ -453,9 +453,9 @@ Partial Public Class DBManagerProduction
                 Retailprice = Spec.UPCLabel.RetailPrice
                 LabelQuantity = BoxLabelsQty * Spec.Product.Quantity
 
-                If (Not ProductionWorkOrderLinecodifiesed Is Nothing AndAlso Not ProductionWorkOrderLinecodifiesed Is DBNull.Value) Then
+                If (Not PullDateCoded Is Nothing AndAlso Not PullDateCoded Is DBNull.Value) Then
 
-                    If (CInt(ProductionWorkOrderLinecodifiesed) = 1) Then
+                    If (CInt(PullDateCoded) = 1) Then
                         PullDate2 = PullDate
                         If (PullDate2.Trim().Length = 2) Then
                             PullDate = PullDate2.Substring(0, 1)
