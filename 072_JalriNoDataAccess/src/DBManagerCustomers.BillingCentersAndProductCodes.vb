@@ -508,9 +508,9 @@ Partial Public Class DBManagerCustomers
         SqlString = "SELECT Code FROM tblCountries where CountryId = ( " & _
                     " SELECT CountryId FROM tblStates WHERE StateId = '" & StateId.ToString.Trim.Replace("'", "''") & "')"
 
-        Dim dummyResult As String = GetScalar(SqlString)
+        Dim CountryCode As String = GetScalar(SqlString)
 
-        Return dummyResult.Trim
+        Return CountryCode.Trim
     End Function
 
     ''' <summary>
@@ -534,9 +534,9 @@ Partial Public Class DBManagerCustomers
         Dim SqlString As String
         SqlString = "SELECT Name FROM tblCustomers WHERE CustomerId = '" & CustomerId.ToString.Replace("'", "''") & "'"
 
-        Dim dummyResult As String = GetScalar(SqlString)
+        Dim CustomerName As String = GetScalar(SqlString)
 
-        Return dummyResult.Trim
+        Return CustomerName.Trim
     End Function
 
 #Region "Customer Product Codes"
