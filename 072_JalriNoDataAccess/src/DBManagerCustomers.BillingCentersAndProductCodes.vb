@@ -506,7 +506,7 @@ Partial Public Class DBManagerCustomers
     Public Function GetCountryCode(StateId As String) As String
         Dim SqlString As String
         SqlString = "SELECT Code FROM tblCountries where CountryId = ( " & _
-                    " SELECT CountryId FROM tblStates WHERE StateId = '" & StateId.ToString.Trim.Replace("'", "''") & "')"
+                    " SELECT CountryId FROM tblStates WHERE StateId = '" & StateId.Trim.Replace("'", "''") & "')"
 
         Dim CountryCode As String = GetScalar(SqlString)
 
@@ -532,7 +532,7 @@ Partial Public Class DBManagerCustomers
     ''' <returns>The name of the customer selected, knowing the ID</returns>
     Public Function GetCustomerName(CustomerId As String) As String
         Dim SqlString As String
-        SqlString = "SELECT Name FROM tblCustomers WHERE CustomerId = '" & CustomerId.ToString.Replace("'", "''") & "'"
+        SqlString = "SELECT Name FROM tblCustomers WHERE CustomerId = '" & CustomerId.Replace("'", "''") & "'"
 
         Dim CustomerName As String = GetScalar(SqlString)
 
