@@ -77,9 +77,9 @@ Partial Public Class DBManagerCustomers
 
         Dim sSQL As String
         ' Single quotes are doubled so the customer id stays one string literal.
-        sSQL = "SELECT CustomerGroupId FROM tblCustomers WHERE CustomerId = '" + CustomerId.ToString.Replace("'", "''") + "'"
+        sSQL = "SELECT CustomerGroupId FROM tblCustomers WHERE CustomerId = '" + CustomerId.Replace("'", "''") + "'"
         Dim Result As String = GetScalar(sSQL)
-        Return Result.ToString.Trim
+        Return Result.Trim
     End Function
 
     Public Function GetThinCustomerGroupByName(ByVal Name As String) As BusinessEntities.ThinCustomerGroup
