@@ -70,7 +70,7 @@ Partial Public Class DBManagerProcurement
                 fOIn = fOIn & FlowerOrderId.ToString() & ","
             Next
             If fOIn <> "" Then
-                fOIn = fOIn.ToString().TrimEnd(","c)
+                fOIn = fOIn.TrimEnd(","c)
             End If
             ' With a single order, POTypes(0) selects the flower (0) or product line query.
             ' With several orders, one query reads both kinds of lines.
