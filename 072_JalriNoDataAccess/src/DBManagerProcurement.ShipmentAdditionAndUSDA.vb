@@ -473,7 +473,7 @@ Partial Public Class DBManagerProcurement
                 ' SerialBox and BarCode, and feeds HexaIdentifier.
                 serialboxshort = dbmg.ConvertToBase(Convert.ToInt32(row("PurchaseOrderBoxId")), 36)
 
-                serialboxshort = serialboxshort.ToString.PadLeft(4, "0")
+                serialboxshort = serialboxshort.PadLeft(4, "0")
                 Dim serialBoxBuffer As New Text.StringBuilder
                 serialBoxBuffer.Append(row("VendorCode").ToString.Trim).Append(serialboxshort)
                 serialboxshort = serialBoxBuffer.ToString()
