@@ -383,7 +383,7 @@ Partial Public Class DBManagerProcurement
         For Each DR As DataRow In FlowerOrderShipmentLinesDT.Rows
             POLineIdList &= DR.Item("POLineId").ToString & ","
         Next
-        POLineIdList = POLineIdList.ToString.TrimEnd(","c)
+        POLineIdList = POLineIdList.TrimEnd(","c)
         If POLineIdList <> "" Then IntegrationCodesDT = GetIntegrationProductOrderLines(POLineIdList)
         For Each DR As DataRow In IntegrationCodesDT.Rows
             Dim StrValue As String = ""
