@@ -16,8 +16,8 @@ Partial Public Class DBManagerCustomers
         Try
             ' No matching group converts to 0, and a NULL IntegrationBillTo fails the conversion
             ' and also returns 0. Callers cannot tell "none" from a stored 0.
-            Dim RecordCount As Integer = cmd.ExecuteScalar()
-            Return RecordCount
+            Dim IntegrationBillTo As Integer = cmd.ExecuteScalar()
+            Return IntegrationBillTo
         Catch ex As Exception
             Return 0
         Finally
@@ -180,7 +180,7 @@ Partial Public Class DBManagerCustomers
 
     Public Function GetCustomerRecipeIdentifierWeight(ByVal CustomerGroupId As Integer, ByVal RecipeId As Integer) As Decimal
         Dim cmd As New SqlClient.SqlCommand()
-        Dim RecordCount As Decimal
+        Dim Weight As Decimal
         Dim DBProducts As New Products.DataAccess.DBManagerProducts(ConnString)
 
         cmd.Connection = New SqlClient.SqlConnection(ConnString)
@@ -209,8 +209,8 @@ Partial Public Class DBManagerCustomers
             cmd.Connection.Open()
             ' The order-line join can return one row per matching order line, and ExecuteScalar
             ' keeps only the first row's value. No row converts to 0.
-            RecordCount = cmd.ExecuteScalar()
-            Return RecordCount
+            Weight = cmd.ExecuteScalar()
+            Return Weight
         Catch ex As Exception
             Return 0
         Finally
@@ -227,8 +227,8 @@ Partial Public Class DBManagerCustomers
         cmd.CommandText = "SELECT ISNULL(Slot,'') FROM tblCustomerRecipeIdentifiers WHERE CustomerGroupId = " + CustomerGroupId.ToString + " AND CustomerId IS NULL AND RecipeId = " + RecipeId.ToString + ""
         cmd.Connection.Open()
         Try
-            Dim RecordCount As String = cmd.ExecuteScalar().ToString
-            Return RecordCount
+            Dim Slot As String = cmd.ExecuteScalar().ToString
+            Return Slot
         Catch ex As Exception
             Return ""
         Finally
@@ -243,7 +243,7 @@ Partial Public Class DBManagerCustomers
     Public Function GetCustomerRecipeIdentifierItemNumber(ByVal CustomerGroupId As Integer, ByVal RecipeId As Integer) As String
         Dim DBProducts As New Products.DataAccess.DBManagerProducts(ConnString)
         Dim cmd As New SqlClient.SqlCommand()
-        Dim RecordCount As String
+        Dim ItemNumber As String
         Dim ActiveProductModel As Enums.ActiveProductModel
         ActiveProductModel = DBProducts.GetActiveProductModel
         cmd.Connection = New SqlClient.SqlConnection(ConnString)
@@ -270,8 +270,8 @@ Partial Public Class DBManagerCustomers
         Try
             ' No matching row makes ExecuteScalar return Nothing. ToString then throws, and the
             ' Catch returns an empty string.
-            RecordCount = cmd.ExecuteScalar().ToString
-            Return RecordCount
+            ItemNumber = cmd.ExecuteScalar().ToString
+            Return ItemNumber
         Catch ex As Exception
             Return ""
         Finally
