@@ -408,7 +408,7 @@ Partial Public Class DBManagerProduction
         Dim SqlCommand As New SqlCommand
         Dim strSQL As String
         Dim Connection As SqlConnection
-        Dim RecordCount As String
+        Dim CompleteName As String
         Connection = New SqlConnection(ConnString)
         SqlCommand = New SqlCommand
         SqlCommand.CommandType = CommandType.Text
@@ -421,7 +421,7 @@ Partial Public Class DBManagerProduction
             strSQL = strSQL & " FROM tblEmployees WHERE EmployeeId = " & EmployeeId.ToString()
             strSQL = strSQL & " ORDER BY CompleteName ASC"
             SqlCommand.CommandText = strSQL
-            RecordCount = SqlCommand.ExecuteScalar
+            CompleteName = SqlCommand.ExecuteScalar
         Catch ex As Exception
             Throw ex
         Finally
@@ -429,7 +429,7 @@ Partial Public Class DBManagerProduction
             Connection.Dispose()
             SqlCommand.Dispose()
         End Try
-        Return RecordCount
+        Return CompleteName
     End Function
 
     Public Function GetProductionWorkGroupActive() As DataTable
