@@ -68,55 +68,55 @@ Partial Public Class DBManagerProcurement
             cmd.ExecuteNonQuery()
 
 
-            For Each SaleStandingOrderLine As ProductPurchaseStandingOrderLine In _ProductPurchaseStandingOrder.Lines
+            For Each PurchaseStandingOrderLine As ProductPurchaseStandingOrderLine In _ProductPurchaseStandingOrder.Lines
 
                 'Update
-                If SaleStandingOrderLine.Id <> -1 Then
+                If PurchaseStandingOrderLine.Id <> -1 Then
 
                     strSQL = "UPDATE tblProductPurchaseStandingOrderLines SET "
 
                     ' ProductId takes the product type's Id, and RecipeId takes the product's own
                     ' Id. LoadProductPurchaseStandingOrderLine rebuilds the product from RecipeId,
                     ' so these two must stay in step.
-                    strSQL += " ProductId = " + FormatSQLString(SaleStandingOrderLine.Product.ProductType.Id)
-                    strSQL += ", RecipeId = " + FormatSQLString(SaleStandingOrderLine.Product.Id)
-                    strSQL += ", IsCombo = " + FormatSQLString(SaleStandingOrderLine.Product.IsCombo)
-                    strSQL += ", BoxCode = " + FormatSQLString(SaleStandingOrderLine.BoxCode)
-                    strSQL += ", Pack = " + FormatSQLString(SaleStandingOrderLine.Pack)
-                    strSQL += ", CostUnit = " + FormatSQLString(SaleStandingOrderLine.CostUnit)
-                    strSQL += ", CostPerUnit = " + FormatSQLString(SaleStandingOrderLine.CostPerUnit)
-                    strSQL += ", Stems = " + FormatSQLString(SaleStandingOrderLine.Stems)
+                    strSQL += " ProductId = " + FormatSQLString(PurchaseStandingOrderLine.Product.ProductType.Id)
+                    strSQL += ", RecipeId = " + FormatSQLString(PurchaseStandingOrderLine.Product.Id)
+                    strSQL += ", IsCombo = " + FormatSQLString(PurchaseStandingOrderLine.Product.IsCombo)
+                    strSQL += ", BoxCode = " + FormatSQLString(PurchaseStandingOrderLine.BoxCode)
+                    strSQL += ", Pack = " + FormatSQLString(PurchaseStandingOrderLine.Pack)
+                    strSQL += ", CostUnit = " + FormatSQLString(PurchaseStandingOrderLine.CostUnit)
+                    strSQL += ", CostPerUnit = " + FormatSQLString(PurchaseStandingOrderLine.CostPerUnit)
+                    strSQL += ", Stems = " + FormatSQLString(PurchaseStandingOrderLine.Stems)
 
                     ' A CustomerId of -1 means no customer and is stored as NULL. The loader skips
                     ' the name lookup for -1.
-                    If (SaleStandingOrderLine.CustomerId <> -1) Then
-                        strSQL += ", CustomerId = " + FormatSQLString(SaleStandingOrderLine.CustomerId)
+                    If (PurchaseStandingOrderLine.CustomerId <> -1) Then
+                        strSQL += ", CustomerId = " + FormatSQLString(PurchaseStandingOrderLine.CustomerId)
                     Else
                         strSQL &= ", CustomerId = NULL"
                     End If
 
-                    strSQL += ", UPCNumber = " + FormatSQLString(SaleStandingOrderLine.UPC)
-                    strSQL += ", SlotNumber = " + FormatSQLString(SaleStandingOrderLine.Slot)
-                    strSQL += ", RetailPrice = " + FormatSQLString(SaleStandingOrderLine.RetailPrice)
-                    strSQL += ", PullDate = " + FormatSQLString(SaleStandingOrderLine.PullDate)
-                    strSQL += ", Reference = " + FormatSQLString(SaleStandingOrderLine.Reference)
+                    strSQL += ", UPCNumber = " + FormatSQLString(PurchaseStandingOrderLine.UPC)
+                    strSQL += ", SlotNumber = " + FormatSQLString(PurchaseStandingOrderLine.Slot)
+                    strSQL += ", RetailPrice = " + FormatSQLString(PurchaseStandingOrderLine.RetailPrice)
+                    strSQL += ", PullDate = " + FormatSQLString(PurchaseStandingOrderLine.PullDate)
+                    strSQL += ", Reference = " + FormatSQLString(PurchaseStandingOrderLine.Reference)
 
-                    strSQL &= " WHERE PurchaseStandingOrderLineId = " & SaleStandingOrderLine.Id.ToString
+                    strSQL &= " WHERE PurchaseStandingOrderLineId = " & PurchaseStandingOrderLine.Id.ToString
 
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
 
                     ' A day with Id -1 is inserted; any other day is updated by its own Id. Day
                     ' rows that are missing from Days are neither updated nor deleted.
-                    For Each StanfigOrderLineDay As PurchaseStandingOrderLineDay In SaleStandingOrderLine.Days
-                        If StanfigOrderLineDay.StandingOrderLineDayId <> -1 Then
+                    For Each StandingOrderLineDay As PurchaseStandingOrderLineDay In PurchaseStandingOrderLine.Days
+                        If StandingOrderLineDay.StandingOrderLineDayId <> -1 Then
                             strSQL = "UPDATE tblProductPurchaseStandingOrderLinesAndDays SET " & _
-                            " [DayOfWeek] = " & StanfigOrderLineDay.DayOfWeek.ToString & ", " & _
-                            "Boxes = " & StanfigOrderLineDay.Boxes.ToString & " WHERE ProductPurchaseStandingOrderLineDayId = " & StanfigOrderLineDay.StandingOrderLineDayId.ToString
+                            " [DayOfWeek] = " & StandingOrderLineDay.DayOfWeek.ToString & ", " & _
+                            "Boxes = " & StandingOrderLineDay.Boxes.ToString & " WHERE ProductPurchaseStandingOrderLineDayId = " & StandingOrderLineDay.StandingOrderLineDayId.ToString
 
                         Else
                             strSQL = "INSERT INTO tblProductPurchaseStandingOrderLinesAndDays " & _
-                            "(PurchaseStandingOrderLineId, [DayOfWeek], Boxes) VALUES(" & SaleStandingOrderLine.Id.ToString & "," & StanfigOrderLineDay.DayOfWeek.ToString & "," & StanfigOrderLineDay.Boxes.ToString & ")"
+                            "(PurchaseStandingOrderLineId, [DayOfWeek], Boxes) VALUES(" & PurchaseStandingOrderLine.Id.ToString & "," & StandingOrderLineDay.DayOfWeek.ToString & "," & StandingOrderLineDay.Boxes.ToString & ")"
                         End If
 
                         cmd.CommandText = strSQL
@@ -129,8 +129,8 @@ Partial Public Class DBManagerProcurement
                     ' = 5. This must run after the day writes above. If the line has no day rows,
                     ' SUM returns NULL.
                     strSQL = "UPDATE tblProductPurchaseStandingOrderLines SET Boxes = " & _
-                    " (SELECT SUM(Boxes) FROM tblProductPurchaseStandingOrderLinesAndDays WHERE PurchaseStandingOrderLineId = " & SaleStandingOrderLine.Id.ToString & ")" & _
-                " WHERE PurchaseStandingOrderLineId = " & SaleStandingOrderLine.Id.ToString
+                    " (SELECT SUM(Boxes) FROM tblProductPurchaseStandingOrderLinesAndDays WHERE PurchaseStandingOrderLineId = " & PurchaseStandingOrderLine.Id.ToString & ")" & _
+                " WHERE PurchaseStandingOrderLineId = " & PurchaseStandingOrderLine.Id.ToString
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
 
@@ -143,37 +143,37 @@ Partial Public Class DBManagerProcurement
                     strSQL &= ", BoxCode, Pack, CostUnit, CostPerUnit, Stems, Boxes, SaleStandingOrderId, CustomerId, UPCNumber, SlotNumber, RetailPrice, PullDate, Reference) VALUES ("
                     strSQL &= _ProductPurchaseStandingOrder.Id.ToString
 
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Product.ProductType.Id)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Product.Id)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Product.IsCombo)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.BoxCode)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Pack)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.CostUnit)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.CostPerUnit)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Stems)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Product.ProductType.Id)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Product.Id)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Product.IsCombo)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.BoxCode)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Pack)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.CostUnit)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.CostPerUnit)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Stems)
                     ' Boxes starts at 0. The sum update further down fills it once the weekday
                     ' rows exist.
                     strSQL &= ",0"
 
                     ' SaleStandingOrderId is written only when a line is inserted. The update
                     ' branch leaves it unchanged.
-                    If SaleStandingOrderLine.SaleStandingOrderId <> -1 Then
-                        strSQL += "," + FormatSQLString(SaleStandingOrderLine.SaleStandingOrderId)
+                    If PurchaseStandingOrderLine.SaleStandingOrderId <> -1 Then
+                        strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.SaleStandingOrderId)
                     Else
                         strSQL &= ",NULL"
                     End If
 
-                    If (SaleStandingOrderLine.CustomerId <> -1) Then
-                        strSQL += "," + FormatSQLString(SaleStandingOrderLine.CustomerId)
+                    If (PurchaseStandingOrderLine.CustomerId <> -1) Then
+                        strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.CustomerId)
                     Else
                         strSQL &= ",NULL"
                     End If
 
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.UPC)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Slot)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.RetailPrice)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.PullDate)
-                    strSQL += "," + FormatSQLString(SaleStandingOrderLine.Reference)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.UPC)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Slot)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.RetailPrice)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.PullDate)
+                    strSQL += "," + FormatSQLString(PurchaseStandingOrderLine.Reference)
                     strSQL &= ")"
 
                     cmd.CommandText = strSQL
@@ -186,13 +186,13 @@ Partial Public Class DBManagerProcurement
 
                     ' The new Id is stored on the line so the day inserts and the Boxes sum can
                     ' refer to it.
-                    SaleStandingOrderLine.Id = CType(cmd.ExecuteScalar, Integer)
+                    PurchaseStandingOrderLine.Id = CType(cmd.ExecuteScalar, Integer)
 
                     'Insert Weekdays
-                    For Each StanfigOrderLineDay As PurchaseStandingOrderLineDay In SaleStandingOrderLine.Days
+                    For Each StandingOrderLineDay As PurchaseStandingOrderLineDay In PurchaseStandingOrderLine.Days
 
                         strSQL = "INSERT INTO tblProductPurchaseStandingOrderLinesAndDays " & _
-                            "(PurchaseStandingOrderLineId, [DayOfWeek], Boxes) VALUES(" & SaleStandingOrderLine.Id.ToString & "," & StanfigOrderLineDay.DayOfWeek.ToString & "," & StanfigOrderLineDay.Boxes.ToString & ")"
+                            "(PurchaseStandingOrderLineId, [DayOfWeek], Boxes) VALUES(" & PurchaseStandingOrderLine.Id.ToString & "," & StandingOrderLineDay.DayOfWeek.ToString & "," & StandingOrderLineDay.Boxes.ToString & ")"
 
                         cmd.CommandText = strSQL
                         cmd.ExecuteNonQuery()
@@ -200,8 +200,8 @@ Partial Public Class DBManagerProcurement
                     Next
 
                     strSQL = "UPDATE tblProductPurchaseStandingOrderLines SET Boxes = " & _
-                    " (SELECT SUM(Boxes) FROM tblProductPurchaseStandingOrderLinesAndDays WHERE PurchaseStandingOrderLineId = " & SaleStandingOrderLine.Id.ToString & ")" & _
-                " WHERE PurchaseStandingOrderLineId = " & SaleStandingOrderLine.Id.ToString
+                    " (SELECT SUM(Boxes) FROM tblProductPurchaseStandingOrderLinesAndDays WHERE PurchaseStandingOrderLineId = " & PurchaseStandingOrderLine.Id.ToString & ")" & _
+                " WHERE PurchaseStandingOrderLineId = " & PurchaseStandingOrderLine.Id.ToString
                     cmd.CommandText = strSQL
                     cmd.ExecuteNonQuery()
 
