@@ -316,7 +316,7 @@ Partial Public Class DBManagerCustomers
         Cmd.Connection = Conn
         Try
             found = CountSavedCustomerRecipeIdentifier(CustomerRecipeIdentifier, Cmd, Nothing)
-            If CInt(CustomerRecipeIdentifier.Id) = -1 Then
+            If CustomerRecipeIdentifier.Id = -1 Then
                 ' A new identifier may not match any saved one, so a count of 1 or more rejects it
                 ' before anything is written.
                 If found >= 1 Then
