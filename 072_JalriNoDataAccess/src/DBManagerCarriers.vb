@@ -365,7 +365,7 @@ Public Class DBManagerCarriers
                 SQLQuery += ", State = NULL"
                 SQLQuery += ", StateId = NULL"
             Else
-                SQLQuery += ", State = " + FormatSQLString(CType(Carrier.Location.State, General.BusinessEntities.ThinState).Name)
+                SQLQuery += ", State = " + FormatSQLString(Carrier.Location.State.Name)
                 SQLQuery += ", StateId = " + FormatSQLString(CType(Carrier.Location.State, Common.BusinessEntities.BusinessEntity).Id)
             End If
             SQLQuery += ", ZipCode = " + FormatSQLString(Carrier.Location.ZipCode)
@@ -712,7 +712,7 @@ Public Class DBManagerCarriers
         CarrierGroups = DBManCustomers.GetCustomerGroupCarrierGroups(Customer.CustomerGroupId)
         Dim ZipCodeStr As String
 
-        If CType(Customer.Location.State, General.BusinessEntities.ThinState).Country.Code.Trim = "US" Then
+        If Customer.Location.State.Country.Code.Trim = "US" Then
             ZipCodeStr = FormatZIPCode(Customer.Location.ZipCode)
         Else
             ZipCodeStr = Customer.Location.ZipCode.Trim
