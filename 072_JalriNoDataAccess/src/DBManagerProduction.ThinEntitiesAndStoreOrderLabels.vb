@@ -420,9 +420,7 @@ Partial Public Class DBManagerProduction
             Script = Script.Replace("<Customer>", Customer.Name)
             Script = Script.Replace("<ShippingStreet>", Customer.Location.Address)
             Script = Script.Replace("<ShippingCity>", Customer.Location.City)
-            ' Location.State must hold a ThinState, otherwise this cast throws
-            ' InvalidCastException.
-            Script = Script.Replace("<ShippingState>", CType(Customer.Location.State, ThinState).Code)
+            Script = Script.Replace("<ShippingState>", Customer.Location.State.Code)
             Script = Script.Replace("<ShippingZipCode>", Customer.Location.ZipCode)
 
         Else
