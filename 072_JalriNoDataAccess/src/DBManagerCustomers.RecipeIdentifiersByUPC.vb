@@ -257,10 +257,10 @@ Partial Public Class DBManagerCustomers
         ' model only combos do, and plain recipes go through GetRecipe.
         Select Case DBManagerProducts.GetActiveProductModel()
             Case ActiveProductModel.New
-                returnValue.Product = CType(DBManagerProducts.GetThinProduct(DataReader("RecipeId")), ThinProduct)
+                returnValue.Product = DBManagerProducts.GetThinProduct(DataReader("RecipeId"))
             Case Else
                 If DataReader("IsCombo") = True Then
-                    returnValue.Product = CType(DBManagerProducts.GetThinProduct(DataReader("RecipeId")), ThinProduct)
+                    returnValue.Product = DBManagerProducts.GetThinProduct(DataReader("RecipeId"))
                 Else
                     returnValue.Product = CType(DBManagerProducts.GetRecipe(CInt(DataReader("RecipeId")), False), ThinProduct)
                 End If
