@@ -381,7 +381,7 @@ Partial Public Class DBManagerSales
                    ' Unlike lines and store splits, sublines are matched on OrderId and LineId
                    ' only, without CompanyId.
                    For Each objDr As DataRow In (From d In dsSaleOrder.Tables(5)
-                                                 Where (CInt(d("OrderId")) = thinSaleOrder.Id AndAlso (CInt(d("LineId")) = CInt(SaleOrderLine.Id))))
+                                                 Where (CInt(d("OrderId")) = thinSaleOrder.Id AndAlso (CInt(d("LineId")) = SaleOrderLine.Id)))
                        Dim SaleOrderSubLine As New SaleOrderSubLine()
                        SaleOrderSubLine.Id = DBManagerCommon.Cast(objDr("OrderSubLineId"), TypeCode.Int32, False)
                        SaleOrderSubLine.OrderId = DBManagerCommon.Cast(objDr("OrderId"), TypeCode.Int32, False)
@@ -439,7 +439,7 @@ Partial Public Class DBManagerSales
                    Next
                    SaleOrderLine.OrderLineVendors = New List(Of SaleOrderLineVendor)
                    ' Vendors are matched on OrderLineId alone.
-                   For Each objDr As DataRow In (From d In dsSaleOrder.Tables(6) Where (CInt(d("OrderLineId")) = CInt(SaleOrderLine.Id)))
+                   For Each objDr As DataRow In (From d In dsSaleOrder.Tables(6) Where (CInt(d("OrderLineId")) = SaleOrderLine.Id))
                        Dim OrderLineVendor As Object = New SaleOrderLineVendor With {
                            .Id = DBManagerCommon.Cast(objDr("OrderLineVendorId"), TypeCode.Int32, False),
                            .OrderLineId = DBManagerCommon.Cast(objDr("OrderLineId"), TypeCode.Int32, False),
@@ -454,7 +454,7 @@ Partial Public Class DBManagerSales
                    ' Only the first matching box row becomes SaleOrderLineBox; further rows
                    ' for the line are ignored, and no row gives Nothing. Box rows are matched
                    ' on LineId alone.
-                   SaleOrderLine.SaleOrderLineBox = (From d In dsSaleOrder.Tables(7) Where (CInt(d("LineId")) = CInt(SaleOrderLine.Id))).Select(
+                   SaleOrderLine.SaleOrderLineBox = (From d In dsSaleOrder.Tables(7) Where (CInt(d("LineId")) = SaleOrderLine.Id)).Select(
                        Function(y)
                            Dim OrderLineBox = New SaleOrderLineBox()
                            OrderLineBox.Id = DBManagerCommon.Cast(y("OrderLineBoxId"), TypeCode.Int32, False)
@@ -531,7 +531,7 @@ Partial Public Class DBManagerSales
                    Dim comments As String = ""
                    ' Farm comments from table 8 are joined in row order with no separator:
                    ' "Cut short" and "Rush" give "Cut shortRush".
-                   For Each objDr As DataRow In (From dr In dsSaleOrder.Tables(8) Where CInt(dr("OrderLineId")) = CInt(SaleOrderLine.Id))
+                   For Each objDr As DataRow In (From dr In dsSaleOrder.Tables(8) Where CInt(dr("OrderLineId")) = SaleOrderLine.Id)
                        comments += DBManagerCommon.Cast(objDr("Comments"), TypeCode.String, False)
                    Next
                    SaleOrderLine.FarmComments = comments
@@ -672,7 +672,7 @@ Partial Public Class DBManagerSales
                thicSaleOrder.StoreOrders = New List(Of ThinStoreOrder)
                ' Store orders are matched on OrderId only.
                For Each r As DataRow In (From d In dsSaleOrder.Tables(13)
-                                         Where (CInt(d("OrderId")) = CInt(thinSaleOrder.Id)))
+                                         Where (CInt(d("OrderId")) = thinSaleOrder.Id))
                    Dim thinStoreOrder As New ThinStoreOrder
                    thinStoreOrder.Id = DBManagerCommon.Cast(r("StoreOrderId"), TypeCode.Int32, False)
                    thinStoreOrder.SaleOrderId = DBManagerCommon.Cast(r("OrderId"), TypeCode.Int32, False)
