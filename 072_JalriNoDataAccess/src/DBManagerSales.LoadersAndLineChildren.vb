@@ -18,7 +18,7 @@ Partial Public Class DBManagerSales
     ''' in Id, as the callers set it.
     ''' </summary>
     Public Function SaveModificationReportItems(ByVal ModificationReportItems As List(Of ModificationReportItem), ByRef Command As SqlCommand) As Boolean
-        For Each OrderItems In ModificationReportItems.GroupBy(Function(item) CInt(item.Id))
+        For Each OrderItems In ModificationReportItems.GroupBy(Function(item) item.Id)
             SaveModificationReportItems(OrderItems.Key, OrderItems.ToList(), Command.Connection, Command.Transaction)
         Next
         Return True
