@@ -58,7 +58,7 @@ Partial Public Class DBManagerSales
             If (User Is Nothing OrElse User.ToString().Trim() = "") Then
 
                 'Registro de que el producto se esta sustituyendo
-                processId = InsertOrderLineProductsSustitutionProcesses(LineId, Product.CreatedBy.ToString().Trim())
+                processId = InsertOrderLineProductsSustitutionProcesses(LineId, Product.CreatedBy.Trim())
                 Dim connection As New SqlClient.SqlConnection(ConnString)
                 Dim command As New SqlClient.SqlCommand
                 Dim dbhardgoods As New JalriNo.Hardgoods.DataAccess.DBManagerHardgoods(connectionString)
