@@ -49,7 +49,7 @@ Partial Public Class DBManagerSales
                 ' From here on, the Finally block releases this process on every exit, including
                 ' the Return Nothing below. When the line was already held, ProcessId stays
                 ' Nothing, and the other user's process is left alone.
-                ProcessId = InsertOrderLineProductsSustitutionProcesses(LineId, Product.CreatedBy.ToString().Trim())
+                ProcessId = InsertOrderLineProductsSustitutionProcesses(LineId, Product.CreatedBy.Trim())
                 Dim oDBManagerSettings As New DBManagerSettings(connectionString)
                 Dim ModificationReportItems As New List(Of ModificationReportItem)
                 Dim ModificationReportItem As ModificationReportItem
@@ -508,7 +508,7 @@ Partial Public Class DBManagerSales
                             Dim QuerySP As New Text.StringBuilder()
                             QuerySP.Append(" EXEC [dbo].[Production_GenerateProductionPlanningOrderLine] ")
                             QuerySP.Append(LineId.ToString() + _
-                            ",'" + Product.CreatedBy.ToString().Trim().Replace("'", "''") + "'")
+                            ",'" + Product.CreatedBy.Trim().Replace("'", "''") + "'")
                             Command.CommandText = QuerySP.ToString()
                             Command.ExecuteNonQuery()
 
