@@ -432,7 +432,7 @@ Partial Public Class DBManagerSales
 
         Try
             For index = 0 To SaleOrderLines.Count - 1
-                lineId = Convert.ToInt32(CType(SaleOrderLines(index), BusinessEntity).Id)
+                lineId = SaleOrderLines(index).Id
                 sql = " EXEC [dbo].[Production_GenerateProductionPlanningOrderLine] @LineId, @UserName"
                 cmd.CommandText = sql
                 ' One command is reused for every line, so its parameters are cleared on each
@@ -476,7 +476,7 @@ Partial Public Class DBManagerSales
 
                 Dim strProposalMessage As String = JsonConvert.SerializeObject(lstProposalMessage)
 
-                Dim data As String = "{'Session':{'SessionId':null,'UserId':null,'SystemClientId':null,'InstanceCode':null,'Culture':null},'RequestID':'6b55b4c5-de28-4774-1e25-f752bebb1cf2','ServiceName':'JalriNoShippingService','MethodName':'SaveOrdersRequestDeleteProposalOrderFromReader','Params':[{'Name':'message','Value':'" + strProposalMessage.ToString + "','Type':null,'Direction':1,'SerializedValue':false}],'GenericParams':null,'Args':null,'FullName':'','Serialized':true,'SerializerType':'GalviNor.Core.Serialization.JsonSerializer, GalviNor.Core.Serialization'}"
+                Dim data As String = "{'Session':{'SessionId':null,'UserId':null,'SystemClientId':null,'InstanceCode':null,'Culture':null},'RequestID':'6b55b4c5-de28-4774-1e25-f752bebb1cf2','ServiceName':'JalriNoShippingService','MethodName':'SaveOrdersRequestDeleteProposalOrderFromReader','Params':[{'Name':'message','Value':'" + strProposalMessage + "','Type':null,'Direction':1,'SerializedValue':false}],'GenericParams':null,'Args':null,'FullName':'','Serialized':true,'SerializerType':'GalviNor.Core.Serialization.JsonSerializer, GalviNor.Core.Serialization'}"
                 ' endPoint is concatenated directly with the service path, so it must end with a
                 ' slash.
                 Dim request As System.Net.HttpWebRequest = System.Net.WebRequest.Create(endPoint + "WinWebServiceCommand.svc/ExecuteCommandStream")
