@@ -236,7 +236,7 @@ Partial Public Class DBManagerSales
 
             DT = GetDataTable(SQL)
         Catch ex As Exception
-            Dim y As String = ex.Message.ToString
+            Dim y As String = ex.Message
             ' On any failure the result is Nothing rather than an empty table, so callers must
             ' test for Nothing.
             DT = Nothing
