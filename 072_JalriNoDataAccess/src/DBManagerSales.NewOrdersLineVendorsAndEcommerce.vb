@@ -341,7 +341,7 @@ Partial Public Class DBManagerSales
     ''' <remarks></remarks>
     Public Function SendProductToTvEvent(sender As Object, e As SqlClient.SqlInfoMessageEventArgs, ByRef dtComboId As DataTable)
 
-        Dim sqlErrors As String = e.Message.ToString
+        Dim sqlErrors As String = e.Message
 
         ' Put the TagPrefix as the Key of your identification
         If sqlErrors.StartsWith("PRODUCT SEND TO TV ") Then
