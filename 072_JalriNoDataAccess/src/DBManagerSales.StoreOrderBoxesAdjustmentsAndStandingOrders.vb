@@ -277,7 +277,7 @@ Partial Public Class DBManagerSales
             Transaction.Commit()
             Return "Boxes has been updated successfully"
         Catch ex As Exception
-            Dim Message As String = ex.Message.ToString
+            Dim Message As String = ex.Message
             Transaction.Rollback()
             ' Failures are returned as text instead of thrown, so callers can only tell
             ' success from failure by the message.
