@@ -234,7 +234,7 @@ Partial Public Class DBManagerShipping
                             & "  tblOrderShipmentLines.OrderShipmentLineId = tblOrderShipmentLinesSerialNumbers.OrderShipmentLineId " _
                             & " INNER JOIN tblOrders ON  " _
                             & " tblOrders.OrderId = tblOrderLines.OrderId" _
-                            & " WHERE tblInvoices.OrderShipmentId = " + OrderShipmentId.ToString() + " AND tblOrderShipmentLinesSerialNumbers.Consecutive = '" + Consecutive.Trim.ToString.Replace("'", "''") + "'" _
+                            & " WHERE tblInvoices.OrderShipmentId = " + OrderShipmentId.ToString() + " AND tblOrderShipmentLinesSerialNumbers.Consecutive = '" + Consecutive.Trim.Replace("'", "''") + "'" _
                             & " AND tblOrders.SalesProgram  <> 2"
         Dim Value As Decimal? = GetScalar(Query)
         If Not Value.HasValue Then Value = 0
