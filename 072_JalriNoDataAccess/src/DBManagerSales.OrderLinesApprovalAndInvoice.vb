@@ -353,7 +353,7 @@ Partial Public Class DBManagerSales
                         SO = GetOrderLinesByInventorySource(InventorySource, ListOrderLineIds, ListTotalBoxes, SO, ListBoxIds)
                         SO = SaveSaleOrderFixed(SO)
                         'No hay invoice de no ser asi Column 'InvoiceId' cannot be null.  String. The statement has been terminated.
-                        If SO.Invoice IsNot Nothing AndAlso SO.Invoice <> CType(-1, Integer) Then
+                        If SO.Invoice IsNot Nothing AndAlso SO.Invoice <> -1 Then
                             CreateInvoice(SO, UserFullName, ListBoxIds, ListTotalBoxes, ListOrderLineIds, InventorySource)
                         Else
                             ' Without an invoice, only the inventory items are recorded, with
@@ -392,9 +392,9 @@ Partial Public Class DBManagerSales
         Dim SaleOrders As Object
         Dim MaxIndex As Integer
         Dim m As Integer, i As Integer
-        If OrderLineIds IsNot Nothing AndAlso OrderLineIds.Count > CType(0, Integer) Then
+        If OrderLineIds IsNot Nothing AndAlso OrderLineIds.Count > 0 Then
             SOL = New SaleOrderLine()
-            MaxIndex = CType(OrderLineIds.Count - CType(1, Integer), Integer)
+            MaxIndex = OrderLineIds.Count - 1
             For i = 0 To MaxIndex
                 SOL = GetSaleOrderLine(CType(OrderLineIds(i), Integer))
 
@@ -403,9 +403,9 @@ Partial Public Class DBManagerSales
                     ' that line instead of adding a duplicate. For example, 4 existing boxes plus
                     ' "3" gives 7.
                     SaleOrders = (From line In SaleOrder.Lines Where line.Id = SOL.Id Select line).ToList()
-                    If SaleOrders.Count > CType(0, Integer) Then
-                        For m = 0 To CType(SaleOrder.Lines.Count - CType(1, Integer), Integer)
-                            If SaleOrder.Lines.Item(m).Id = SaleOrders(CType(0, Integer)).Id Then
+                    If SaleOrders.Count > 0 Then
+                        For m = 0 To SaleOrder.Lines.Count - 1
+                            If SaleOrder.Lines.Item(m).Id = SaleOrders(0).Id Then
                                 SaleOrder.Lines.Item(m).Boxes += CType(TotalBoxes(i), Double)
                             End If
                         Next
@@ -413,7 +413,7 @@ Partial Public Class DBManagerSales
                         ' Id -1 marks the copy as a new line. The child lists are replaced with
                         ' empty ones so stores, adjustments and sublines from the source line are
                         ' not carried over.
-                        SOL.Id = CType(-1, Integer)
+                        SOL.Id = -1
                         SOL.SaleOrderLineStores = New List(Of ThinSaleOrderLineStore)
                         SOL.OrderLineAdjustments = New List(Of OrderLineAdjustment)
                         SOL.SubLines = New List(Of SaleOrderSubLine)
@@ -425,7 +425,7 @@ Partial Public Class DBManagerSales
                         SaleOrder.Lines = New List(Of SaleOrderLine)
                     End If
                     ' Only new copies are appended. Merged lines were already updated in place.
-                    If SOL.Id = CType(-1, Integer) Then
+                    If SOL.Id = -1 Then
                         SaleOrder.Lines.Add(SOL)
                     End If
                 End If
@@ -442,15 +442,15 @@ Partial Public Class DBManagerSales
     ''' </summary>
     Private Function ClearFieldSaleOrderLines(SaleOrderLine As SaleOrderLine) As SaleOrderLine
 
-        SaleOrderLine.BoxesAssigned = CType(0, Integer)
-        SaleOrderLine.BoxesInProcess = CType(0, Integer)
-        SaleOrderLine.BoxesInvoiced = CType(0, Integer)
-        SaleOrderLine.BoxesPending = CType(0, Integer)
-        SaleOrderLine.BoxesPlanned = CType(0, Integer)
-        SaleOrderLine.BoxesProduced = CType(0, Integer)
-        SaleOrderLine.BoxesProjected = CType(0, Integer)
-        SaleOrderLine.BoxesShipped = CType(0, Integer)
-        SaleOrderLine.BoxesToProduced = CType(0, Integer)
+        SaleOrderLine.BoxesAssigned = 0
+        SaleOrderLine.BoxesInProcess = 0
+        SaleOrderLine.BoxesInvoiced = 0
+        SaleOrderLine.BoxesPending = 0
+        SaleOrderLine.BoxesPlanned = 0
+        SaleOrderLine.BoxesProduced = 0
+        SaleOrderLine.BoxesProjected = 0
+        SaleOrderLine.BoxesShipped = 0
+        SaleOrderLine.BoxesToProduced = 0
 
         SaleOrderLine.FullBoxesAssigned = CType(0, Decimal)
         SaleOrderLine.FullBoxesInProcess = CType(0, Decimal)
