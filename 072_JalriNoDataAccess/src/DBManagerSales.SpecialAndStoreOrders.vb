@@ -170,7 +170,7 @@ Partial Public Class DBManagerSales
 
             Command.CommandText = SQLStatement
             Command.ExecuteNonQuery()
-            UpdateStoreOrderLines(DirectCast(StoreOrder, StoreOrder), Command)
+            UpdateStoreOrderLines(StoreOrder, Command)
 
             'BOXES
             Dim BoxesTotal As Integer
