@@ -406,8 +406,8 @@ Partial Public Class DBManagerSales
                     strSQL += ")"
                     cmd.CommandText = strSQL
                     cmd.Parameters.AddWithValue("@NewValue", CType(saleStore.Boxes, String))
-                    cmd.Parameters.AddWithValue("@Product", GetProductCategoryCode(CType(saleOrderLine.Product.ProductType.Id, Integer)) & "-" &
-                        Format(CType(saleOrderLine.Product.Id, Integer), "#00000") + " [" & saleStore.StoreId & "]")
+                    cmd.Parameters.AddWithValue("@Product", GetProductCategoryCode(saleOrderLine.Product.ProductType.Id) & "-" &
+                        Format(saleOrderLine.Product.Id, "#00000") + " [" & saleStore.StoreId & "]")
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
                     'set the line id for the saleOrderLineStore
