@@ -1328,7 +1328,7 @@ Public Class DBManagerPrinting
         Cmd.Connection = Connection
 
         ' The lookup trims both values before matching.
-        SqlCode = " SELECT COUNT(*) FROM tblJalriNoLocalServicesEngine  WHERE RelayName = " + FormatSQLString(RelayName.ToString.Trim()) + " AND MacAddress = " + FormatSQLString(MacAddress.ToString.Trim())
+        SqlCode = " SELECT COUNT(*) FROM tblJalriNoLocalServicesEngine  WHERE RelayName = " + FormatSQLString(RelayName.Trim()) + " AND MacAddress = " + FormatSQLString(MacAddress.Trim())
 
         Cmd.CommandText = SqlCode
 
