@@ -185,7 +185,7 @@ Partial Public Class DBManagerSales
         ' One piece that does not parse makes the whole call return Nothing rather than a partial
         ' list. This includes the empty piece from an empty string or a trailing comma. Only the
         ' reparsed integers reach the SQL text.
-        For Each orderIdText As String In OrderIds.ToString.Split(","c)
+        For Each orderIdText As String In OrderIds.Split(","c)
             If Integer.TryParse(orderIdText.Trim, orderIdValue) Then
                 orderIdList.Add(orderIdValue.ToString)
             Else
