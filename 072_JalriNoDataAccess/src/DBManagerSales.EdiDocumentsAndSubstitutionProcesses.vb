@@ -99,7 +99,7 @@ Partial Public Class DBManagerSales
         Sql += "  AND CustomerId = " + CustomerId.ToString()
         Sql += "  AND CarrierId = " + CarrierId.ToString()
         If PONumber <> "" Then
-            Sql += " AND PONumber = '" + PONumber.ToString().Replace("'", "''") + "'"
+            Sql += " AND PONumber = '" + PONumber.Replace("'", "''") + "'"
         End If
 
         Dim DtData As DataTable = Me.GetDataTable(Sql)
@@ -113,7 +113,7 @@ Partial Public Class DBManagerSales
         Dim Sql As String
         Dim Table As DataTable
 
-        Sql = "SELECT * FROM tblEDIDocuments WHERE DocumentId = '" + DocumentId.ToString().Trim().Replace("'", "''") + "'"
+        Sql = "SELECT * FROM tblEDIDocuments WHERE DocumentId = '" + DocumentId.Trim().Replace("'", "''") + "'"
         Table = Me.GetDataTable(Sql)
 
         Return Table
@@ -123,7 +123,7 @@ Partial Public Class DBManagerSales
         Dim Sql As String
         Dim Table As DataTable
 
-        Sql = "SELECT * FROM tblEdiDocumentPurchaseOrders WHERE DocumentId = '" + DocumentId.ToString().Trim().Replace("'", "''") + "'"
+        Sql = "SELECT * FROM tblEdiDocumentPurchaseOrders WHERE DocumentId = '" + DocumentId.Trim().Replace("'", "''") + "'"
         Table = Me.GetDataTable(Sql)
 
         Return Table
@@ -135,7 +135,7 @@ Partial Public Class DBManagerSales
         Dim Exist As Boolean = False
 
         Sql = "SELECT ISNULL(COUNT(*),0) AS CountSubLines FROM tblEdiDocumentPurchaseOrders WHERE CAST(PONumber AS VARBINARY(1000)) = CAST('" + PONumber.ToString().Trim().Replace("'", "''") + "' AS VARBINARY(1000)) "
-        Sql += " AND CAST(DocumentId AS VARBINARY(1000)) = CAST('" + DocuemntId.ToString().Trim().Replace("'", "''") + "' AS VARBINARY(1000)) "
+        Sql += " AND CAST(DocumentId AS VARBINARY(1000)) = CAST('" + DocuemntId.Trim().Replace("'", "''") + "' AS VARBINARY(1000)) "
         Table = Me.GetDataTable(Sql)
 
         If CInt(Table.Rows(0)("CountSubLines").ToString()) > 0 Then
@@ -195,7 +195,7 @@ Partial Public Class DBManagerSales
 
             Sql = "UPDATE tblEDIDocuments SET ProcessedPurchaseOrders = "
             Sql += " (SELECT COUNT(*) FROM tblEDIDocumentPurchaseOrders "
-            Sql += " WHERE tblEDIDocumentPurchaseOrders.DocumentId = tblEDIDocuments.DocumentId) WHERE tblEDIDocuments.DocumentId = '" + DocumentId.ToString().Trim().Replace("'", "''") + "'"
+            Sql += " WHERE tblEDIDocumentPurchaseOrders.DocumentId = tblEDIDocuments.DocumentId) WHERE tblEDIDocuments.DocumentId = '" + DocumentId.Trim().Replace("'", "''") + "'"
 
             Command.CommandText = Sql
             Command.ExecuteNonQuery()
@@ -218,7 +218,7 @@ Partial Public Class DBManagerSales
         Dim ConcatPONumbers As String
 
         For Each PONumber As String In PONumbers
-            ConcatPONumbers += "'" + PONumber.ToString().Replace("'", "''") + "',"
+            ConcatPONumbers += "'" + PONumber.Replace("'", "''") + "',"
         Next
 
         ConcatPONumbers = ConcatPONumbers.Remove(ConcatPONumbers.Length - 1, 1)
