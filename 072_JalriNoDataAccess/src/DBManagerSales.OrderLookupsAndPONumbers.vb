@@ -525,7 +525,7 @@ Partial Public Class DBManagerSales
         ' PONumber is compared after every "OM" and every occurrence of the order's own id are
         ' removed. For OrderId 5123 and PONumber "OM5123ABC" the compared value is "ABC", which
         ' matches ShipmentName "ABC".
-        CommandText &= " AND REPLACE(REPLACE(PONumber,'OM',''),OrderId,'') = '" & ShipmentName.ToString.Trim.Replace("'", "''") & "'"
+        CommandText &= " AND REPLACE(REPLACE(PONumber,'OM',''),OrderId,'') = '" & ShipmentName.Trim.Replace("'", "''") & "'"
 
 
         Dim Orders As DataTable = GetDataTable(CommandText)
@@ -583,7 +583,7 @@ Partial Public Class DBManagerSales
 
         CommandText = " SELECT ISNULL(COUNT(*),0) AS CountInvoiced "
         CommandText &= " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId "
-        CommandText &= " WHERE tblOrders.Invoice IS NOT NULL AND tblOrderLines.RecipeId = '" + RecipeId.ToString.Trim.Replace("'", "''") + "'"
+        CommandText &= " WHERE tblOrders.Invoice IS NOT NULL AND tblOrderLines.RecipeId = '" + RecipeId.Trim.Replace("'", "''") + "'"
 
         Dim dt As DataTable = GetDataTable(CommandText)
 
@@ -603,7 +603,7 @@ Partial Public Class DBManagerSales
         ' Runs on the caller's command, so it joins whatever connection and transaction that
         ' command carries. Its CommandText and CommandType are replaced. The PO number is trimmed
         ' before it is stored.
-        Command.CommandText = "UPDATE tblOrders SET PONumber = '" & PONumber.ToString.Trim.Replace("'", "''") & "' WHERE OrderId = " & OrderId.ToString.Trim
+        Command.CommandText = "UPDATE tblOrders SET PONumber = '" & PONumber.Trim.Replace("'", "''") & "' WHERE OrderId = " & OrderId.ToString.Trim
         Command.CommandType = CommandType.Text
 
         Try
