@@ -12,7 +12,7 @@ Partial Public Class DBManagerSales
         Dim strSql As String = " EXEC [dbo].[Production_GenerateProductionPlanningOrderLineForOM] " & LineId.ToString & ", @RecalcModifiedBy"
         Command.CommandText = strSql
         ' A Nothing ModifiedBy throws here, before the procedure runs.
-        Dim modifiedByParameter As SqlParameter = Command.Parameters.AddWithValue("@RecalcModifiedBy", ModifiedBy.ToString.Trim)
+        Dim modifiedByParameter As SqlParameter = Command.Parameters.AddWithValue("@RecalcModifiedBy", ModifiedBy.Trim)
         Try
             Command.ExecuteNonQuery()
         Finally
