@@ -125,16 +125,16 @@ Partial Public Class DBManagerSales
     Public Function GetOrderId(ByVal PONumber As String, ByVal AccountNumber As String, ByVal DueDate As String, Optional ContextCommand As SqlCommand = Nothing) As Integer
         Dim Query As String = " SELECT tblOrders.OrderId, tblCustomers.AccountNumber, tblOrders.PONumber "
         Query = Query & " FROM tblCustomers INNER JOIN tblOrders ON tblCustomers.CustomerId = tblOrders.CustomerId "
-        Query = Query & " WHERE tblCustomers.AccountNumber = '" & AccountNumber.ToString.Trim().Replace("'", "''") & "'"
+        Query = Query & " WHERE tblCustomers.AccountNumber = '" & AccountNumber.Trim().Replace("'", "''") & "'"
         ' An empty PONumber or DueDate removes that filter, leaving the match to rest on the
         ' account alone.
         If PONumber <> "" Then
-            Query = Query & " AND PONumber = '" & PONumber.ToString.Trim().Replace("'", "''") & "'"
+            Query = Query & " AND PONumber = '" & PONumber.Trim().Replace("'", "''") & "'"
         End If
         If DueDate <> "" Then
             ' DueDate must be a date string. The range covers that whole day, from 00:00 to
             ' 23:59.
-            Query = Query & " AND DueDate>= '" & DueDate.ToString.Trim().Replace("'", "''") & " 00:00' AND tblOrders.DueDate <= '" & DueDate.ToString.Trim().Replace("'", "''") & " 23:59'"
+            Query = Query & " AND DueDate>= '" & DueDate.Trim().Replace("'", "''") & " 00:00' AND tblOrders.DueDate <= '" & DueDate.Trim().Replace("'", "''") & " 23:59'"
         End If
         ' Only orders in sales program 2 are searched.
         Query = Query & " AND tblOrders.SalesProgram = 2 "
