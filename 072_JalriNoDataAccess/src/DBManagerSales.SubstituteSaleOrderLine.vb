@@ -55,7 +55,7 @@ Partial Public Class DBManagerSales
             ' with that user's name and registers nothing. Otherwise a process row is registered
             ' under Product.CreatedBy. processId is kept so the outer Finally releases it on every
             ' exit, including the early Return Nothing.
-            If (User Is Nothing OrElse User.ToString().Trim() = "") Then
+            If (User Is Nothing OrElse User.Trim() = "") Then
 
                 'Registro de que el producto se esta sustituyendo
                 processId = InsertOrderLineProductsSustitutionProcesses(LineId, Product.CreatedBy.Trim())
@@ -412,17 +412,17 @@ Partial Public Class DBManagerSales
                                             If (recipePullDate IsNot Nothing) Then PullDate = recipePullDate("Value").ToString()
                                             If (recipeRetailPrice IsNot Nothing) Then Retailprice = recipeRetailPrice("Value").ToString()
 
-                                            strNameProductSO &= UpcName.ToString().Trim ' UPC
-                                            strdefaultManufacture &= PullDate.ToString().Trim 'Pull Date
-                                            PackOrderLineProduct &= Retailprice.ToString().Trim 'RetailPrice
-                                            intProductNumberProductSO &= ProductName.ToString().Trim ' Nombre del Producto 
+                                            strNameProductSO &= UpcName.Trim ' UPC
+                                            strdefaultManufacture &= PullDate.Trim 'Pull Date
+                                            PackOrderLineProduct &= Retailprice.Trim 'RetailPrice
+                                            intProductNumberProductSO &= ProductName.Trim ' Nombre del Producto 
                                             manufacture &= recipeComponent.Recipe.Name.ToString().Trim ' Manufacture
                                             ' Keeps the first non-empty component UPC for the box
                                             ' label; an empty UPC leaves it open for the next
                                             ' component.
                                             If manufactureUPCBox IsNot Nothing Then
                                                 If manufactureUPCBox = String.Empty Then
-                                                    manufactureUPCBox = UpcName.ToString().Trim
+                                                    manufactureUPCBox = UpcName.Trim
                                                 End If
                                             End If
 
@@ -430,7 +430,7 @@ Partial Public Class DBManagerSales
                                             ' retail price, which is written to RetailPriceBox.
                                             If manufactureUPCBoxPullDate IsNot Nothing Then
                                                 If manufactureUPCBoxPullDate = String.Empty Then
-                                                    manufactureUPCBoxPullDate = Retailprice.ToString().Trim
+                                                    manufactureUPCBoxPullDate = Retailprice.Trim
                                                 End If
                                             End If
 
@@ -442,20 +442,20 @@ Partial Public Class DBManagerSales
                                             internalUnitPrice = recipeComponent.Quantity
                                             TotalQuantity = saleOrderLine.Boxes * internalUnitPrice
                                         Else
-                                            strNameProductSO &= UpcName.ToString().Trim ' UPC
-                                            strdefaultManufacture &= PullDate.ToString().Trim 'Pull Date
-                                            PackOrderLineProduct &= Retailprice.ToString().Trim 'RetailPrice
-                                            intProductNumberProductSO &= ProductName.ToString().Trim ' Nombre del Producto 
+                                            strNameProductSO &= UpcName.Trim ' UPC
+                                            strdefaultManufacture &= PullDate.Trim 'Pull Date
+                                            PackOrderLineProduct &= Retailprice.Trim 'RetailPrice
+                                            intProductNumberProductSO &= ProductName.Trim ' Nombre del Producto 
                                             manufacture &= recipeComponent.Recipe.Name.ToString().Trim ' Manufacture
                                             If manufactureUPCBox IsNot Nothing Then
                                                 If manufactureUPCBox = String.Empty Then
-                                                    manufactureUPCBox = UpcName.ToString().Trim
+                                                    manufactureUPCBox = UpcName.Trim
                                                 End If
                                             End If
 
                                             If manufactureUPCBoxPullDate IsNot Nothing Then
                                                 If manufactureUPCBoxPullDate = String.Empty Then
-                                                    manufactureUPCBoxPullDate = Retailprice.ToString().Trim
+                                                    manufactureUPCBoxPullDate = Retailprice.Trim
                                                 End If
                                             End If
 
