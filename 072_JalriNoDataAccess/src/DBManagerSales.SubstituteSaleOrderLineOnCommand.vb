@@ -44,7 +44,7 @@ Partial Public Class DBManagerSales
                 Return Product
             End If
 
-            If ActualProcessId Is Nothing OrElse ActualProcessId.ToString().Trim() = "" Then
+            If ActualProcessId Is Nothing OrElse ActualProcessId.Trim() = "" Then
                 Dim OrderLine As SaleOrderLine = Nothing
                 ' From here on, the Finally block releases this process on every exit, including
                 ' the Return Nothing below. When the line was already held, ProcessId stays
@@ -334,9 +334,9 @@ Partial Public Class DBManagerSales
                                                 If PropertyValue.HardgoodRecipeProperty.Name = "Text-3" OrElse PropertyValue.HardgoodRecipeProperty.Name = "RetailPrice" Then RetailPrice2 = PropertyValue.Value
                                                 If PropertyValue.HardgoodRecipeProperty.Name = "Name" Then Name = PropertyValue.Value
                                             Next
-                                            UPC += Upc2.ToString.Trim()
-                                            PullDate += PullDate2.ToString.Trim()
-                                            RetailPrice += RetailPrice2.ToString.Trim()
+                                            UPC += Upc2.Trim()
+                                            PullDate += PullDate2.Trim()
+                                            RetailPrice += RetailPrice2.Trim()
                                             UPCName += Name.ToString.Trim()
                                             UPCNumber += RecipeComponent.Recipe.Name.ToString.Trim()
                                             UPC += "¦"
@@ -347,9 +347,9 @@ Partial Public Class DBManagerSales
                                             Pack2 = RecipeComponent.Quantity
                                             Box = OrderLine.Boxes * Pack2
                                         Else
-                                            UPC += Upc2.ToString.Trim()
-                                            PullDate += PullDate2.ToString.Trim()
-                                            RetailPrice += RetailPrice2.ToString.Trim()
+                                            UPC += Upc2.Trim()
+                                            PullDate += PullDate2.Trim()
+                                            RetailPrice += RetailPrice2.Trim()
                                             UPCName += Name.ToString.Trim()
                                             UPCNumber += RecipeComponent.Recipe.Name.ToString.Trim()
                                             UPC += "¦"
