@@ -352,8 +352,8 @@ Partial Public Class DBManagerShipping
                             Exit For
                         End If
                     Else
-                        ObservationError &= drShipmentLines("Customer").ToString.Trim & " PO#: " & drShipmentLines("PONumber").ToString.Trim & " Item: " & Item.ToString.Trim _
-                            & " Box Order: " & drsRealShipmentFiles(dr)("tipcaja").ToString & " Box Shipment: " & TamañoCaja.ToString.Trim & vbCrLf
+                        ObservationError &= drShipmentLines("Customer").ToString.Trim & " PO#: " & drShipmentLines("PONumber").ToString.Trim & " Item: " & Item.Trim _
+                            & " Box Order: " & drsRealShipmentFiles(dr)("tipcaja").ToString & " Box Shipment: " & TamañoCaja.Trim & vbCrLf
                     End If
                 Next
 
@@ -389,7 +389,7 @@ Partial Public Class DBManagerShipping
             If DtRealShipmentLines.Rows.Count > 0 Then
                 For Each drRealShipment As DataRow In DtRealShipmentLines.Rows
 
-                    If ObservationError.ToString.Trim = "" Then
+                    If ObservationError.Trim = "" Then
                         ObservationError = "Error Loading Serial Numbers:" & vbCrLf & vbCrLf
                     End If
 
@@ -572,9 +572,9 @@ Partial Public Class DBManagerShipping
         ' ShipmentDate must be date text SQL Server can parse after " 00:00" or " 23:59" is
         ' appended. The range covers that single day.
         Sql = " SELECT * FROM tblOrderShipments  " &
-              " WHERE Name='" & Microsoft.VisualBasic.Right(Name.ToString.Trim, 1).Replace("'", "''") & "' " &
-              "  AND ShipmentDate>= '" & ShipmentDate.ToString.Trim.Replace("'", "''") & " 00:00'  " &
-              " AND ShipmentDate<='" & ShipmentDate.ToString.Trim.Replace("'", "''") & " 23:59'"
+              " WHERE Name='" & Microsoft.VisualBasic.Right(Name.Trim, 1).Replace("'", "''") & "' " &
+              "  AND ShipmentDate>= '" & ShipmentDate.Trim.Replace("'", "''") & " 00:00'  " &
+              " AND ShipmentDate<='" & ShipmentDate.Trim.Replace("'", "''") & " 23:59'"
 
         If Not Command Is Nothing Then
             Dt = GetDataTable(Sql, Command)
