@@ -126,7 +126,7 @@ Partial Public Class DBManagerShipping
         ' The argument is a comma-separated id list. Each part is trimmed and blank parts are
         ' skipped: "12, 15,,20" gives @OrderShipmentId0..2. At least one non-blank id is needed,
         ' or the IN list is empty and SQL Server rejects the statement.
-        For Each idPart As String In OrderShipmentId.ToString.Split(","c)
+        For Each idPart As String In OrderShipmentId.Split(","c)
             If idPart.Trim <> "" Then
                 Dim parameterName As String = "@OrderShipmentId" & idParameters.Count.ToString
                 ' Ids are passed as strings and SQL Server converts them to the column type, so a
