@@ -57,16 +57,16 @@ Partial Public Class DBManagerShipping
                 End If
             End If
         End While
-        Dim da As Char() = Salida.ToString().ToCharArray()
+        Dim da As Char() = Salida.ToCharArray()
         Array.Reverse(da)
         Salida = ""
         For Each caracter In da
             Salida = Salida + caracter
         Next
         If trimStart Then
-            Return Salida.ToString.TrimStart(" 0".ToCharArray).TrimEnd()
+            Return Salida.TrimStart(" 0".ToCharArray).TrimEnd()
         Else
-            Return Salida.ToString.TrimEnd()
+            Return Salida.TrimEnd()
         End If
 
     End Function
@@ -151,7 +151,7 @@ Partial Public Class DBManagerShipping
                 Command = OwnConnection.CreateCommand()
                 Command.Transaction = OwnConnection.BeginTransaction()
             End If
-            Dim IdList As String = FormatIdList(OrderShipmentIds.ToString().Trim())
+            Dim IdList As String = FormatIdList(OrderShipmentIds.Trim())
             Command.CommandText = " DELETE tblOrderShipmentLinesSerialNumbers " _
                 & " WHERE OrderShipmentLineId in( SELECT OrderShipmentLineId FROM tblOrderShipmentLines " _
                 & " WHERE OrderShipmentId IN (" + IdList + "))"
@@ -218,7 +218,7 @@ Partial Public Class DBManagerShipping
         & " FROM qryOrderShipmentLinesSerialNumbers " _
         & " WHERE ShipmentDate >= '" + ShipmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 00:00' " _
         & " AND ShipmentDate <= '" + ShipmentDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59'" _
-        & " AND LTRIM(ShipmentName) = '" & ShipmentName.ToString().Trim().Replace("'", "''") + "' AND Boxes>0 AND Consecutive ='" + Consecutive.ToString().Trim().Replace("'", "''") + "'"
+        & " AND LTRIM(ShipmentName) = '" & ShipmentName.Trim().Replace("'", "''") + "' AND Boxes>0 AND Consecutive ='" + Consecutive.Trim().Replace("'", "''") + "'"
 
         Return GetDataTable(Query)
     End Function
@@ -377,7 +377,7 @@ Partial Public Class DBManagerShipping
                 & " FROM tblOrders " _
                     & " INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId" _
                     & " INNER JOIN  tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " _
-                & " WHERE " + WhereSqlString.ToString().Trim() _
+                & " WHERE " + WhereSqlString.Trim() _
                 & " AND tblOrderLines.Boxes > " _
                 & " (SELECT ISNULL(SUM(Boxes),0) FROM tblOrderShipmentLines " _
                 & "  WHERE OrderLineId = tblOrderLines.LineId AND OrderShipmentId NOT IN (" & FormatIdList(OrderShipmentIds.ToString()) & "))"
@@ -406,7 +406,7 @@ Partial Public Class DBManagerShipping
             Dim Query As String
             Query = " SELECT OrderLineId, CustomerCode, PONumber, OrderId, ExternalSequenceNumber, DueDate " _
                 & " FROM qryOrderShipmentLines " _
-                & " WHERE " + WhereSqlString.ToString().Trim() _
+                & " WHERE " + WhereSqlString.Trim() _
                 & " AND Boxes > 0 AND OrderShipmentId IN (" & IdList & ") " _
                 & " AND Boxes > (SELECT ISNULL(SUM(Boxes),0) FROM tblOrderShipmentLines " _
                             & " WHERE tblOrderShipmentLines.OrderLineId = qryOrderShipmentLines.OrderLineId " _
@@ -433,7 +433,7 @@ Partial Public Class DBManagerShipping
         Query = " SELECT TOP 1 tblCompanyProperties.CompanyPropertyId, tblCompanyProperties.Name, tblCompanyPropertiesValues.Value " _
               & " FROM tblCompanyProperties INNER JOIN " _
               & " tblCompanyPropertiesValues ON tblCompanyProperties.CompanyPropertyId = tblCompanyPropertiesValues.CompanyPropertyId" _
-              & " WHERE LTRIM(Name) = '" + Name.ToString().Trim().Replace("'", "''") + "'"
+              & " WHERE LTRIM(Name) = '" + Name.Trim().Replace("'", "''") + "'"
 
         Dim CompanyPropertyValLst As DataTable = GetDataTable(Query)
 
@@ -450,8 +450,8 @@ Partial Public Class DBManagerShipping
 
     Public Function GetOrderShipmentsByDate(ByVal DateFrom As String, ByRef DateTo As String) As DataTable
         Dim Query As String = "SELECT * FROM tblOrderShipments "
-        Query += " WHERE ShipmentDate>='" & DateFrom.ToString().Trim().Replace("'", "''") & " 00:00'" _
-            & " AND ShipmentDate<='" & DateTo.ToString().Trim().Replace("'", "''") & " 23:59'"
+        Query += " WHERE ShipmentDate>='" & DateFrom.Trim().Replace("'", "''") & " 00:00'" _
+            & " AND ShipmentDate<='" & DateTo.Trim().Replace("'", "''") & " 23:59'"
 
         Query += " AND Boxes > 0 "
 
@@ -480,7 +480,7 @@ Partial Public Class DBManagerShipping
 
     Public Function GetCountShipmentSerialized(ByVal DateFrom As String, ByVal DateTo As String) As Integer
         Dim Query As String = "  SELECT COUNT(*) FROM qryOrderShipmentLinesSerialNumbers "
-        Query += " WHERE ShipmentDate BETWEEN '" & DateFrom.ToString().Replace("'", "''") + " 00:00' AND '" + DateTo.ToString().Replace("'", "''") + " 23:59' "
+        Query += " WHERE ShipmentDate BETWEEN '" & DateFrom.Replace("'", "''") + " 00:00' AND '" + DateTo.Replace("'", "''") + " 23:59' "
 
         Query += " AND MasterAWBNumber IS NOT NULL "
 
@@ -489,7 +489,7 @@ Partial Public Class DBManagerShipping
 
     Public Function GetOrderShipmentsByDateAndName(ByVal DateFrom As String, ByRef DateTo As String, ByVal Name As String) As DataTable
         Dim Query As String = "SELECT * FROM tblOrderShipments "
-        Query += " WHERE Active = 1 AND Name = '" + Name.ToString().Replace("'", "''") + "' AND ShipmentDate>='" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" _
+        Query += " WHERE Active = 1 AND Name = '" + Name.Replace("'", "''") + "' AND ShipmentDate>='" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" _
             & " AND ShipmentDate<='" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
 
         Dim dt As DataTable = GetDataTable(Query)
@@ -504,7 +504,7 @@ Partial Public Class DBManagerShipping
         If Customer.ToString() = "" Then
             Query += " WHERE OrderShipmentId = " + orderShipment.ToString()
         Else
-            Query += " WHERE Customer = '" + Customer.ToString().Trim().Replace("'", "''") + "' AND OrderShipmentId = " + orderShipment.ToString()
+            Query += " WHERE Customer = '" + Customer.Trim().Replace("'", "''") + "' AND OrderShipmentId = " + orderShipment.ToString()
         End If
 
         Dim dt As DataTable = GetDataTable(Query)
@@ -557,7 +557,7 @@ Partial Public Class DBManagerShipping
             & " INNER JOIN tblOrders ON tblOrderLines.OrderId = tblOrders.OrderId " _
             & " INNER JOIN tblCustomers ON tblOrders.BillToId = tblCustomers.CustomerId AND tblOrders.CustomerId = tblCustomers.CustomerId " _
             & " INNER JOIN tblBoxes ON tblOrderLines.BoxCode = tblBoxes.BoxCode " _
-            & " WHERE LineId IN(" & FormatIdList(OrderLineIds.ToString().Trim()) & ") "
+            & " WHERE LineId IN(" & FormatIdList(OrderLineIds.Trim()) & ") "
 
         Dim dt As DataTable = GetDataTable(Query)
         Return dt
