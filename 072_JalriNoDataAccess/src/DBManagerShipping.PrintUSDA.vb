@@ -147,12 +147,12 @@ Partial Public Class DBManagerShipping
                     ' 7 gives "00007". Padding runs after SerialBox is taken, so the decimal
                     ' value is not affected.
                     If Prefix.Length <> 1 Then
-                        If Consecutive.ToString.Trim.Length < 4 Then
-                            Consecutive = StrDup(4 - Consecutive.Length, "0") & Consecutive.ToString.Trim
+                        If Consecutive.Trim.Length < 4 Then
+                            Consecutive = StrDup(4 - Consecutive.Length, "0") & Consecutive.Trim
                         End If
                     Else
-                        If Consecutive.ToString.Trim.Length < 5 Then
-                            Consecutive = StrDup(5 - Consecutive.Length, "0") & Consecutive.ToString.Trim
+                        If Consecutive.Trim.Length < 5 Then
+                            Consecutive = StrDup(5 - Consecutive.Length, "0") & Consecutive.Trim
                         End If
                     End If
                     VendorCodeCharacterFour = Left(drOrder("VendorCode"), 4)
@@ -165,10 +165,10 @@ Partial Public Class DBManagerShipping
                     ' gives an empty string here.
                     FinalCustomerCodeRigthTwo = Left(drOrder("FinalCustomerCode").ToString.Trim, 2)
 
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmCode>", BusinessId.ToString.Trim)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmName>", CompanyName.ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmCode>", BusinessId.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmName>", CompanyName.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<ProductCode>", USDACode)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CCOD>", drOrder("CCOD").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CustomerCode>", drOrder("CustomerCode").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).ToString.Trim)
@@ -192,8 +192,8 @@ Partial Public Class DBManagerShipping
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<RangeSerialNumber>", Format(drOrder("SerialNumber"), "#0000") & "/" & Format(SerialNumberTo, "#0000"))
                     ' ConvertBase10ToBase36 returns lowercase letters, so the serial is
                     ' upper-cased for printing.
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBox>", Prefix.ToString.Trim & Consecutive.ToString.Trim.ToUpper)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<BarCode>", Prefix.ToString.Trim & Consecutive.ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBox>", Prefix.Trim & Consecutive.Trim.ToUpper)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<BarCode>", Prefix.Trim & Consecutive.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBoxDecimal>", SerialBox.ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<BoxSizeCode>", drOrder("BoxSizeCode").ToString.Trim)
                     ' The air waybill is split so the last four characters go to the "Tall"
@@ -228,21 +228,21 @@ Partial Public Class DBManagerShipping
                                 ' range excludes. So every 60th built label closes a batch,
                                 ' and a filtered batch can hold fewer than 60 labels.
                                 If cantitems Mod 60 = 0 Then
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                     lista.Add(bulkCommand)
                                     bulkCommand = ""
                                 Else
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 End If
                             End If
                         Else
                             If CInt(ConvertBase36ToBase10(Consecutive)) >= CInt(ConvertBase36ToBase10(ConsecutiveFrom)) And CInt(ConvertBase36ToBase10(Consecutive)) <= CInt(ConvertBase36ToBase10(ConsecutiveTo)) Then
                                 If cantitems Mod 60 = 0 Then
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                     lista.Add(bulkCommand)
                                     bulkCommand = ""
                                 Else
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 End If
 
                             End If
@@ -250,11 +250,11 @@ Partial Public Class DBManagerShipping
                     Else
                         If LabelZPLUSDA <> "" Then
                             If cantitems Mod 60 = 0 Then
-                                bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 lista.Add(bulkCommand)
                                 bulkCommand = ""
                             Else
-                                bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                             End If
                         End If
                     End If
@@ -410,12 +410,12 @@ Partial Public Class DBManagerShipping
                     End If
 
                     If Prefix.Length <> 1 Then
-                        If Consecutive.ToString.Trim.Length < 4 Then
-                            Consecutive = StrDup(4 - Consecutive.Length, "0") & Consecutive.ToString.Trim
+                        If Consecutive.Trim.Length < 4 Then
+                            Consecutive = StrDup(4 - Consecutive.Length, "0") & Consecutive.Trim
                         End If
                     Else
-                        If Consecutive.ToString.Trim.Length < 5 Then
-                            Consecutive = StrDup(5 - Consecutive.Length, "0") & Consecutive.ToString.Trim
+                        If Consecutive.Trim.Length < 5 Then
+                            Consecutive = StrDup(5 - Consecutive.Length, "0") & Consecutive.Trim
                         End If
                     End If
                     VendorCodeCharacterFour = Left(drOrder("VendorCode"), 4)
@@ -426,10 +426,10 @@ Partial Public Class DBManagerShipping
                     End If
                     FinalCustomerCodeRigthTwo = Left(drOrder("FinalCustomerCode").ToString.Trim, 2)
 
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmCode>", BusinessId.ToString.Trim)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmName>", CompanyName.ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmCode>", BusinessId.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FarmName>", CompanyName.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<ProductCode>", USDACode)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CCOD>", drOrder("CCOD").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CustomerCode>", drOrder("CustomerCode").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).ToString.Trim)
@@ -449,8 +449,8 @@ Partial Public Class DBManagerShipping
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<RangeSerialNumber>", Format(drOrder("SerialNumber"), "#0000") & "/" & Format(SerialNumberTo, "#0000"))
                     ' ConvertBase10ToBase36 returns lowercase letters, so the printed serial
                     ' and barcode are upper-cased.
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBox>", Prefix.ToString.Trim & Consecutive.ToString.Trim.ToUpper)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<BarCode>", Prefix.ToString.Trim & Consecutive.ToString.Trim.ToUpper)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBox>", Prefix.Trim & Consecutive.Trim.ToUpper)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<BarCode>", Prefix.Trim & Consecutive.Trim.ToUpper)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<SerialBoxDecimal>", SerialBox.ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<BoxSizeCode>", drOrder("BoxSizeCode").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<HomeAWBNumber>", Left(drOrder("HomeAWBNumber").ToString.Trim, drOrder("HomeAWBNumber").ToString.Trim.Length - 4))
@@ -477,32 +477,32 @@ Partial Public Class DBManagerShipping
                         If StringBase = 10 Then
                             If CType(Consecutive, Integer) >= CType(ConsecutiveFrom.ToString, Integer) And CType(Consecutive, Integer) <= CType(ConsecutiveTo.ToString, Integer) Then
                                 If cantitems Mod 60 = 0 Then
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                     lista.Add(bulkCommand)
                                     bulkCommand = ""
                                 Else
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 End If
                             End If
                         Else
                             If CInt(ConvertBase36ToBase10(Consecutive)) >= CInt(ConvertBase36ToBase10(ConsecutiveFrom)) And CInt(ConvertBase36ToBase10(Consecutive)) <= CInt(ConvertBase36ToBase10(ConsecutiveTo)) Then
                                 If cantitems Mod 60 = 0 Then
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                     lista.Add(bulkCommand)
                                     bulkCommand = ""
                                 Else
-                                    bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                    bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 End If
                             End If
                         End If
                     Else
                         If LabelZPLUSDA <> "" Then
                             If cantitems Mod 60 = 0 Then
-                                bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                                 lista.Add(bulkCommand)
                                 bulkCommand = ""
                             Else
-                                bulkCommand = bulkCommand + LabelZPLUSDA.ToString.Trim
+                                bulkCommand = bulkCommand + LabelZPLUSDA.Trim
                             End If
                         End If
                     End If
@@ -641,9 +641,9 @@ Partial Public Class DBManagerShipping
         End Try
 
         Try
-            ' A USDACode still set to Nothing throws on ToString, which is caught and turned
+            ' A USDACode still set to Nothing throws on Trim, which is caught and turned
             ' into "-X-".
-            GetUSDACode = USDACode.ToString.Trim
+            GetUSDACode = USDACode.Trim
         Catch
             GetUSDACode = "-X-"
         End Try
