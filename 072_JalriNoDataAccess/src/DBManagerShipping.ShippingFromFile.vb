@@ -136,7 +136,7 @@ Partial Public Class DBManagerShipping
                             ThinOrderShipmentLine.Boxes = 0
                         End If
 
-                        ThinOrderShipmentLine.FullBoxes = GetEquivalentFullBoxes(BoxCode.ToString.Trim(), IntBoxes, Command)
+                        ThinOrderShipmentLine.FullBoxes = GetEquivalentFullBoxes(BoxCode.Trim(), IntBoxes, Command)
                         ThinOrderShipmentLine.LineNumber = counter
 
                         ThinOrderShipmentLines.Add(ThinOrderShipmentLine)
@@ -192,7 +192,7 @@ Partial Public Class DBManagerShipping
             Sqlstring = " SELECT tblOrderLines.LineId, tblCustomers.AccountNumber " & _
                         " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " & _
                         " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " & _
-                        " WHERE " + WhereSqlString.ToString().Trim
+                        " WHERE " + WhereSqlString.Trim
 
             dt = GetDataTable(Sqlstring, Command)
 
@@ -216,7 +216,7 @@ Partial Public Class DBManagerShipping
             Sqlstring = " SELECT tblOrderLines.LineId, tblCustomers.AccountNumber " & _
                         " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " & _
                         " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " & _
-                        " WHERE " + WhereSqlString.ToString().Trim
+                        " WHERE " + WhereSqlString.Trim
 
             dt = GetDataTable(Sqlstring, Command)
 
@@ -246,7 +246,7 @@ Partial Public Class DBManagerShipping
             Sqlstring = " SELECT tblOrderLines.LineId, tblCustomers.AccountNumber " & _
                         " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " & _
                         " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " & _
-                        " WHERE " + WhereSqlString.ToString().Trim
+                        " WHERE " + WhereSqlString.Trim
 
             dt = GetDataTable(Sqlstring)
 
@@ -272,7 +272,7 @@ Partial Public Class DBManagerShipping
             Sqlstring = " SELECT tblOrderLines.LineId, tblCustomers.AccountNumber " & _
                         " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " & _
                         " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " & _
-                        " WHERE " + WhereSqlString.ToString().Trim
+                        " WHERE " + WhereSqlString.Trim
 
             dt = GetDataTable(Sqlstring)
 
@@ -321,7 +321,7 @@ Partial Public Class DBManagerShipping
             Sqlstring = " SELECT tblOrderLines.LineId, tblCustomers.AccountNumber, tblOrders.OrderId " & _
                         " FROM tblOrders INNER JOIN tblOrderLines ON tblOrders.OrderId = tblOrderLines.OrderId INNER JOIN " & _
                         " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId " & _
-                        " WHERE " + WhereSqlString.ToString().Trim
+                        " WHERE " + WhereSqlString.Trim
 
             dt = GetDataTable(Sqlstring)
 
@@ -357,7 +357,7 @@ Partial Public Class DBManagerShipping
 
             SqlString = " SELECT ISNULL(tblOrderLines.Boxes - "
             SqlString &= " (SELECT ISNULL(SUM(Boxes),0) FROM tblOrderShipmentLines WHERE OrderLineId = " & OrderLineId.ToString().Trim() & " "
-            SqlString &= " AND NOT OrderShipmentId IN (" & ShippingIds.ToString().Trim() & ")),0) AS BoxesPending FROM tblOrderLines WHERE LineId = " & OrderLineId.ToString().Trim() & " "
+            SqlString &= " AND NOT OrderShipmentId IN (" & ShippingIds.Trim() & ")),0) AS BoxesPending FROM tblOrderLines WHERE LineId = " & OrderLineId.ToString().Trim() & " "
 
             Return GetScalar(SqlString)
 
@@ -374,7 +374,7 @@ Partial Public Class DBManagerShipping
 
             SqlString = " SELECT ISNULL(tblOrderLines.Boxes - "
             SqlString &= " (SELECT ISNULL(SUM(Boxes),0) FROM tblOrderShipmentLines WHERE OrderLineId = " & OrderLineId.ToString().Trim() & " "
-            SqlString &= " AND NOT OrderShipmentId IN (" & ShippingIds.ToString().Trim() & ")),0) AS BoxesPending FROM tblOrderLines WHERE LineId = " & OrderLineId.ToString().Trim() & " "
+            SqlString &= " AND NOT OrderShipmentId IN (" & ShippingIds.Trim() & ")),0) AS BoxesPending FROM tblOrderLines WHERE LineId = " & OrderLineId.ToString().Trim() & " "
 
             Return GetScalar(SqlString, Command)
 
@@ -404,7 +404,7 @@ Partial Public Class DBManagerShipping
         Try
             Dim SqlString As String
 
-            SqlString = " SELECT * FROM [dbo].[qryLinesShipmentByOrder] WHERE OrderId IN (" & OrderId.ToString.Trim & ")"
+            SqlString = " SELECT * FROM [dbo].[qryLinesShipmentByOrder] WHERE OrderId IN (" & OrderId.Trim & ")"
 
             dt = GetDataTable(SqlString)
 
@@ -477,19 +477,19 @@ Partial Public Class DBManagerShipping
 
 
         If Not Customer = "" Then
-            SqlString += " AND Customer = '" + Customer.ToString().Trim().Replace("'", "''") + "'"
+            SqlString += " AND Customer = '" + Customer.Trim().Replace("'", "''") + "'"
         End If
 
         If Not PONumber = "" Then
-            SqlString += " AND PONumber = '" + PONumber.ToString().Trim().Replace("'", "''") + "'"
+            SqlString += " AND PONumber = '" + PONumber.Trim().Replace("'", "''") + "'"
         End If
 
         If Not BoxCode = "" Then
-            SqlString += " AND BoxCode = '" + BoxCode.ToString().Trim().Replace("'", "''") + "'"
+            SqlString += " AND BoxCode = '" + BoxCode.Trim().Replace("'", "''") + "'"
         End If
 
         If Not Product = "" Then
-            SqlString += " AND VendorCode = '" + Product.ToString().Trim().Replace("'", "''") + "'"
+            SqlString += " AND VendorCode = '" + Product.Trim().Replace("'", "''") + "'"
         End If
 
         SqlString += " ORDER BY Consecutive"
