@@ -323,16 +323,16 @@ Public Class DBManagerPrinting
         Dim ob As Object = New DBManagerProduction(ConnString).UsePullDateCoded(New DBManagerSales(ConnString).GetThinSaleOrder(ProductionWorkOrderLine.SaleOrderLine.OrderId).Customer.Id)
 
         Dim lstUpc As String
-        UPCComments = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.ToString.Trim
-        UPC = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString.Trim
-        PullDat = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString.Trim
-        RetailPrice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString.Trim
+        UPCComments = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Comments.Trim
+        UPC = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim
+        PullDat = ProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim
+        RetailPrice = ProductionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim
         ProductId = ProductionWorkOrderLine.SaleOrderLine.Product.Id
         If ProductionWorkOrderLine.SaleOrderLine.Product.IsCombo = False Then
             ' Labels equal boxes times pack: 10 boxes of pack 12 give 120, which the halving
             ' layouts send as Q0060.
             Quantity = ProductionWorkOrderLine.BoxesToProduce * ProductionWorkOrderLine.SaleOrderLine.Pack
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.ToString.Trim
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.Trim
             ' A "-" means no value and is blanked here, for UPC, price and pull date. This happens
             ' only on this path; combo entries pass "-" through.
             If UPC = "-" Then
@@ -377,7 +377,7 @@ Public Class DBManagerPrinting
             ThinProduct1 = New JalriNo.Products.BusinessEntities.ThinProduct
             Product1 = New JalriNo.Products.BusinessEntities.Product
 
-            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.ToString.Trim
+            ProductName = ProductionWorkOrderLine.SaleOrderLine.UPCBox.Name.Trim
 
             X = 0
             For Each ProductSpecification In ProductionWorkOrderLine.SaleOrderLine.UPCProducts
