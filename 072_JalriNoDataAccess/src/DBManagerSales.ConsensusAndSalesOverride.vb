@@ -334,10 +334,10 @@ Partial Public Class DBManagerSales
                         For Each lstrSeparator As String In ArrayList.Repeat("¦", Product.RecipeComponents.Count)
 
                             If SaleOrderLine.UPCProducts IsNot Nothing AndAlso j < SaleOrderLine.UPCProducts.Count Then
-                                lstrUPC = lstrUPC & SaleOrderLine.UPCProducts(j).UPCLabel.Number.ToString.Trim
-                                lstrPullDate = lstrPullDate & SaleOrderLine.UPCProducts(j).UPCLabel.PullDate.ToString.Trim
-                                lstrRetailPrice = lstrRetailPrice & SaleOrderLine.UPCProducts(j).UPCLabel.RetailPrice.ToString.Trim
-                                lstrProduct = lstrProduct & SaleOrderLine.UPCProducts(j).Product.Name.ToString.Trim
+                                lstrUPC = lstrUPC & SaleOrderLine.UPCProducts(j).UPCLabel.Number.Trim
+                                lstrPullDate = lstrPullDate & SaleOrderLine.UPCProducts(j).UPCLabel.PullDate.Trim
+                                lstrRetailPrice = lstrRetailPrice & SaleOrderLine.UPCProducts(j).UPCLabel.RetailPrice.Trim
+                                lstrProduct = lstrProduct & SaleOrderLine.UPCProducts(j).Product.Name.Trim
                             End If
 
                             lstrUPC = lstrUPC & lstrSeparator
