@@ -507,7 +507,7 @@ Partial Public Class DBManagerSales
                 ' The text comparison ignores case, leading and trailing whitespace, and every
                 ' space character. "Red Rose" and "redrose " count as equal, while the report
                 ' keeps the trimmed originals.
-                If drline("Name").ToString().Trim().ToLower().Replace(" ", "") <> line.ProductName.ToString().Trim().ToLower().Replace(" ", "") Then
+                If drline("Name").ToString().Trim().ToLower().Replace(" ", "") <> line.ProductName.Trim().ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "Name"
@@ -518,7 +518,7 @@ Partial Public Class DBManagerSales
                 End If
 
 
-                If drline("BoxCode").ToString().Trim().ToLower().Replace(" ", "") <> line.BoxCode.ToString().Trim().ToLower().Replace(" ", "") Then
+                If drline("BoxCode").ToString().Trim().ToLower().Replace(" ", "") <> line.BoxCode.Trim().ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "BoxCode"
@@ -570,7 +570,7 @@ Partial Public Class DBManagerSales
                     drline("UPC") = ""
                 End If
 
-                If drline("UPC").ToString.Trim().ToLower().Replace(" ", "") <> upcLabel.Number.ToString.Trim.ToLower().Replace(" ", "") Then
+                If drline("UPC").ToString.Trim().ToLower().Replace(" ", "") <> upcLabel.Number.Trim.ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "UPC"
@@ -583,7 +583,7 @@ Partial Public Class DBManagerSales
                 If IsDBNull(drline("UPCBox")) Then
                     drline("UPCBox") = ""
                 End If
-                If drline("UPCBox").ToString.Trim.ToLower().Replace(" ", "") <> line.UPCBox.Number.ToString.Trim.ToLower().Replace(" ", "") Then
+                If drline("UPCBox").ToString.Trim.ToLower().Replace(" ", "") <> line.UPCBox.Number.Trim.ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
 
@@ -597,7 +597,7 @@ Partial Public Class DBManagerSales
                 If IsDBNull(drline("PullDate")) Then
                     drline("PullDate") = ""
                 End If
-                If drline("PullDate").ToString().Trim().ToLower().Replace(" ", "") <> upcLabel.PullDate.ToString().Trim().ToLower().Replace(" ", "") Then
+                If drline("PullDate").ToString().Trim().ToLower().Replace(" ", "") <> upcLabel.PullDate.Trim().ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "PullDate"
@@ -615,7 +615,7 @@ Partial Public Class DBManagerSales
                 If IsNothing(line.JulianDate) Then
                     line.JulianDate = ""
                 End If
-                If drline("JulianDate").ToString().Trim().ToLower().Replace(" ", "") <> line.JulianDate.ToString().Trim().ToLower().Replace(" ", "") Then
+                If drline("JulianDate").ToString().Trim().ToLower().Replace(" ", "") <> line.JulianDate.Trim().ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "JulianDate"
@@ -628,7 +628,7 @@ Partial Public Class DBManagerSales
                 If IsDBNull(drline("RetailPrice")) Then
                     drline("RetailPrice") = ""
                 End If
-                If drline("RetailPrice").ToString().Trim.ToLower().Replace(" ", "") <> upcLabel.RetailPrice.ToString.Trim.ToLower().Replace(" ", "") Then
+                If drline("RetailPrice").ToString().Trim.ToLower().Replace(" ", "") <> upcLabel.RetailPrice.Trim.ToLower().Replace(" ", "") Then
                     modificationReport = New ModificationReportItem()
                     modificationReport.Product = code
                     modificationReport.FieldName = "RetailPrice"
@@ -704,7 +704,7 @@ Partial Public Class DBManagerSales
                 ' Comments are compared only when the edited line has them. Nothing on the edited
                 ' side yields no item, even if stored text exists.
                 If line.Comments IsNot Nothing Then
-                    If drline("Comments").ToString().Trim().ToLower().Replace(" ", "") <> line.Comments.ToString().Trim().ToLower().Replace(" ", "") Then
+                    If drline("Comments").ToString().Trim().ToLower().Replace(" ", "") <> line.Comments.Trim().ToLower().Replace(" ", "") Then
                         modificationReport = New ModificationReportItem()
                         modificationReport.Product = code
                         modificationReport.FieldName = "Comments"
@@ -716,7 +716,7 @@ Partial Public Class DBManagerSales
                 End If
 
                 If line.CustomerComments IsNot Nothing Then
-                    If drline("CustomerComments").ToString().Trim().ToLower().Replace(" ", "") <> line.CustomerComments.ToString().Trim().ToLower().Replace(" ", "") Then
+                    If drline("CustomerComments").ToString().Trim().ToLower().Replace(" ", "") <> line.CustomerComments.Trim().ToLower().Replace(" ", "") Then
                         modificationReport = New ModificationReportItem()
                         modificationReport.Product = code
                         ' Customer comments are reported under the label "Farm Comments".
