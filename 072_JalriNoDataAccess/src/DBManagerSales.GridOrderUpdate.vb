@@ -65,7 +65,7 @@ Partial Public Class DBManagerSales
             If billToID.HasValue Then
                 SaleOrder.BillToId = billToID.Value
             Else
-                Throw New Exception("Customer " & SaleOrder.Customer.Name.ToString.Trim & " has not defined a Bill To.")
+                Throw New Exception("Customer " & SaleOrder.Customer.Name.Trim & " has not defined a Bill To.")
             End If
         Else
             SaleOrder.BillToId = SaleOrder.Customer.Id
