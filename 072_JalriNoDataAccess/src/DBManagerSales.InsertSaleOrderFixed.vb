@@ -101,7 +101,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
             If customerBillTo.HasValue Then
                 SaleOrder.BillToId = customerBillTo
             Else
-                Throw New Exception("Customer " & SaleOrder.Customer.Name.ToString.Trim & " has not defined a Bill To.")
+                Throw New Exception("Customer " & SaleOrder.Customer.Name.Trim & " has not defined a Bill To.")
             End If
         Else
             SaleOrder.BillToId = SaleOrder.Customer.Id
