@@ -104,7 +104,7 @@ Partial Public Class DBManagerSales
                 cmd.CommandText = "UPDATE tblOrders SET PONumber = @PONumber WHERE OrderId = @OrderId"
                 cmd.CommandType = CommandType.Text
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@PONumber", SaleOrder.PONumber.ToString().Trim())
+                cmd.Parameters.AddWithValue("@PONumber", SaleOrder.PONumber.Trim())
                 cmd.Parameters.AddWithValue("@OrderId", SaleOrder.Id)
                 cmd.ExecuteNonQuery()
             End If
