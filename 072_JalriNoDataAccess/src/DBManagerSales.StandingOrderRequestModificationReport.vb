@@ -181,7 +181,7 @@ Partial Public Class DBManagerSales
             ' Text fields match after trimming, lowercasing and removing every space, so "Red
             ' Rose " and "redrose" count as equal. The report still shows the trimmed original
             ' text.
-            If oRowModified("Name").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.ProductName.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("Name").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.ProductName.Trim.ToLower.Replace(" ", "") Then
 
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
@@ -192,7 +192,7 @@ Partial Public Class DBManagerSales
                 oItems.Add(oItem)
 
             End If
-            If oRowModified("BoxCode").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.BoxCode.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("BoxCode").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.BoxCode.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "BoxCode"
@@ -213,7 +213,7 @@ Partial Public Class DBManagerSales
             If oLineProcessing.Slot Is Nothing Then
                 oLineProcessing.Slot = String.Empty
             End If
-            If oRowModified("Slot").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.Slot.ToString.ToLower.Replace(" ", "") Then
+            If oRowModified("Slot").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.Slot.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "Slot/SKU"
@@ -239,7 +239,7 @@ Partial Public Class DBManagerSales
             If IsDBNull(oRowModified("UPC")) Then
                 oRowModified("UPC") = ""
             End If
-            If oRowModified("UPC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.Number.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("UPC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.Number.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "UPC"
@@ -251,7 +251,7 @@ Partial Public Class DBManagerSales
             If IsDBNull(oRowModified("PullDate")) Then
                 oRowModified("PullDate") = ""
             End If
-            If oRowModified("PullDate").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.PullDate.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("PullDate").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.PullDate.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "PullDate"
@@ -265,7 +265,7 @@ Partial Public Class DBManagerSales
             If IsDBNull(oRowModified("RetailPrice")) Then
                 oRowModified("RetailPrice") = ""
             End If
-            If oRowModified("RetailPrice").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.RetailPrice.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("RetailPrice").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.UPCBox.RetailPrice.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "RetailPrice"
@@ -314,7 +314,7 @@ Partial Public Class DBManagerSales
                 oLineProcessing.FarmComments = String.Empty
             End If
 
-            If oRowModified("FarmComments").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.FarmComments.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("FarmComments").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.FarmComments.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "FarmComments"
@@ -332,7 +332,7 @@ Partial Public Class DBManagerSales
                 oLineProcessing.LineComment = String.Empty
             End If
 
-            If oRowModified("Comments").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.LineComment.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("Comments").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.LineComment.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "Comments"
@@ -350,7 +350,7 @@ Partial Public Class DBManagerSales
                 oLineProcessing.CommentsUC = String.Empty
             End If
 
-            If oRowModified("CommentsUC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.CommentsUC.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("CommentsUC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.CommentsUC.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "CommentsUC"
@@ -368,7 +368,7 @@ Partial Public Class DBManagerSales
                 oLineProcessing.CommentsVC = String.Empty
             End If
 
-            If oRowModified("CommentsVC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.CommentsVC.ToString.Trim.ToLower.Replace(" ", "") Then
+            If oRowModified("CommentsVC").ToString.Trim.ToLower.Replace(" ", "") <> oLineProcessing.CommentsVC.Trim.ToLower.Replace(" ", "") Then
                 Dim oItem As New BusinessEntities.ModificationReportItem
                 oItem.Product = productNewIntegrationCodeEC
                 oItem.FieldName = "CommentsVC"
