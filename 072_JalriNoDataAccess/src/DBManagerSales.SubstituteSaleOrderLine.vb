@@ -327,17 +327,17 @@ Partial Public Class DBManagerSales
                                     For Each recipeComponent As String In ArrayList.Repeat("¦", Product.RecipeComponents.Count)
                                         If saleOrderLine.UPCProducts IsNot Nothing Then
                                             If CantProduct < saleOrderLine.UPCProducts.Count Then
-                                                strNameProductSO &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.Number.ToString().Trim
-                                                strdefaultManufacture &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.PullDate.ToString().Trim
-                                                PackOrderLineProduct &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.RetailPrice.ToString().Trim
+                                                strNameProductSO &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.Number.Trim
+                                                strdefaultManufacture &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.PullDate.Trim
+                                                PackOrderLineProduct &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.RetailPrice.Trim
                                                 ' Falls back to the label's own name when reading
                                                 ' the label's Product name throws.
                                                 Try
-                                                    intProductNumberProductSO &= saleOrderLine.UPCProducts(CantProduct).Product.Name.ToString().Trim
-                                                    upcLabelName = saleOrderLine.UPCProducts(CantProduct).Product.Name.ToString().Trim
+                                                    intProductNumberProductSO &= saleOrderLine.UPCProducts(CantProduct).Product.Name.Trim
+                                                    upcLabelName = saleOrderLine.UPCProducts(CantProduct).Product.Name.Trim
                                                 Catch ex As Exception
-                                                    intProductNumberProductSO &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.Name.ToString().Trim
-                                                    upcLabelName = saleOrderLine.UPCProducts(CantProduct).UPCLabel.Name.ToString().Trim
+                                                    intProductNumberProductSO &= saleOrderLine.UPCProducts(CantProduct).UPCLabel.Name.Trim
+                                                    upcLabelName = saleOrderLine.UPCProducts(CantProduct).UPCLabel.Name.Trim
                                                 End Try
                                                 ' The per-box quantity falls back to
                                                 ' Product.Quantity when reading Pack throws.
