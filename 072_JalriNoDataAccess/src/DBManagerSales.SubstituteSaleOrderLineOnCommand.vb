@@ -269,15 +269,15 @@ Partial Public Class DBManagerSales
                                 If CurrentProductModel = ActiveProductModel.UnitOnly Then
                                     For Each Item As String In ArrayList.Repeat("¦", Product.RecipeComponents.Count)
                                         If Not OrderLine.UPCProducts Is Nothing AndAlso IndexProduct < OrderLine.UPCProducts.Count Then
-                                            UPC += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Number.ToString.Trim()
-                                            PullDate += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.PullDate.ToString.Trim()
-                                            RetailPrice += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.RetailPrice.ToString.Trim()
+                                            UPC += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Number.Trim()
+                                            PullDate += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.PullDate.Trim()
+                                            RetailPrice += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.RetailPrice.Trim()
                                             Try
-                                                UPCName += OrderLine.UPCProducts.Item(IndexProduct).Product.Name.ToString.Trim()
-                                                ProductName = OrderLine.UPCProducts.Item(IndexProduct).Product.Name.ToString.Trim
+                                                UPCName += OrderLine.UPCProducts.Item(IndexProduct).Product.Name.Trim()
+                                                ProductName = OrderLine.UPCProducts.Item(IndexProduct).Product.Name.Trim
                                             Catch ex As Exception
-                                                UPCName += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Name.ToString.Trim()
-                                                ProductName = OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Name.ToString.Trim
+                                                UPCName += OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Name.Trim()
+                                                ProductName = OrderLine.UPCProducts.Item(IndexProduct).UPCLabel.Name.Trim
                                             End Try
                                             ' Pack falls back to Quantity, and the name falls back
                                             ' to the label name, when reading from the entry's
