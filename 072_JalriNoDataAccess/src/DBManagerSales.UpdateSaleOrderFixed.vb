@@ -84,7 +84,7 @@ Partial Public Class DBManagerSales
             If _billToId.HasValue Then
                 SaleOrder.BillToId = _billToId.Value
             Else
-                Throw New Exception("Customer " & SaleOrder.Customer.Name.ToString.Trim & " has not defined a Bill To.")
+                Throw New Exception("Customer " & SaleOrder.Customer.Name.Trim & " has not defined a Bill To.")
             End If
         Else
             SaleOrder.BillToId = SaleOrder.Customer.Id
