@@ -75,7 +75,7 @@ Partial Public Class DBManagerSales
             If BillToId.HasValue Then
                 SaleOrder.BillToId = BillToId.Value
             Else
-                Throw New Exception("Customer " + SaleOrder.Customer.Name.ToString().Trim + " has not defined a Bill To.")
+                Throw New Exception("Customer " + SaleOrder.Customer.Name.Trim + " has not defined a Bill To.")
             End If
         Else
             SaleOrder.BillToId = SaleOrder.Customer.Id
