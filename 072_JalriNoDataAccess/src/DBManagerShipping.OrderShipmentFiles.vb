@@ -272,7 +272,7 @@ Partial Public Class DBManagerShipping
                 ' dashes removed. "ROFR-12" gives "12". Codes of four characters or fewer
                 ' match an empty ccod.
                 If CCOD.Length > 4 Then
-                    CCOD = CCOD.Substring(4).Replace("-", "").ToString.Trim
+                    CCOD = CCOD.Substring(4).Replace("-", "").Trim
                 Else
                     CCOD = ""
                 End If
