@@ -36,9 +36,7 @@ Partial Public Class DBManagerSales
         Dim strSQL As String = $"EXEC GetSpecialOrdersByStoreOrder {StoreOrderId.ToString()}, '{DeliveryDateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)}', '{DeliveryDateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)}'"
 
 
-        Dim dtResul As DataTable = GetDataTable(strSQL)
-
-        Return dtResul
+        Return GetDataTable(strSQL)
 
     End Function
     ''' <summary>
@@ -121,8 +119,7 @@ Partial Public Class DBManagerSales
             da.SelectCommand = cmd
             da.Fill(ds)
             ' Only the first result table is mapped, one SaleOrder per row.
-            Dim result = CastDataRowsToSaleOrders(ds.Tables(0).Rows.Cast(Of DataRow)(), ds, dbProduct)
-            Return result
+            Return CastDataRowsToSaleOrders(ds.Tables(0).Rows.Cast(Of DataRow)(), ds, dbProduct)
         Catch ex As Exception
             Throw ex
         Finally
