@@ -487,8 +487,7 @@ Partial Public Class DBManagerSales
         Next
         CommandText = "SELECT OrderId, ISNULL(CustomerCode,'') AS CustomerCode FROM tblOrders WHERE OrderId IN(" & String.Join(",", Ids) & ")"
 
-        Dim Reader = GetDataTable(CommandText)
-        Return Reader
+        Return GetDataTable(CommandText)
 
     End Function
 
