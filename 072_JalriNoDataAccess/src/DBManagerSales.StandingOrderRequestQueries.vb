@@ -191,9 +191,7 @@ Partial Public Class DBManagerSales
     'Returns a datatable containing Request information according to the id specified.
     Protected Function GetSORequestById(ByVal RequestId As Integer) As DataTable
         Dim SQLQuery As String = String.Format(" SELECT * FROM tblStandingOrderRequest WHERE StandingOrderRequestId = {0}", RequestId)
-        Dim Request As DataTable = MyBase.GetDataTable(SQLQuery, 3600)
-
-        Return Request
+        Return MyBase.GetDataTable(SQLQuery, 3600)
     End Function
 
     ' ''' <summary>
@@ -203,9 +201,7 @@ Partial Public Class DBManagerSales
         ' This query has no ORDER BY, so row order is not guaranteed, unlike
         ' GetStandingOrderRequestLines.
         Dim SQLQuery As String = String.Format(" SELECT * FROM tblStandingOrderRequestLines WHERE StandingOrderRequestId = {0}", SORequestId)
-        Dim RequestLines As DataTable = MyBase.GetDataTable(SQLQuery, 3600)
-
-        Return RequestLines
+        Return MyBase.GetDataTable(SQLQuery, 3600)
     End Function
 
     ' ''' <summary>
