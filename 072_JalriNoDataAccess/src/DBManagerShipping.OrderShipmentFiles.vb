@@ -540,8 +540,7 @@ Partial Public Class DBManagerShipping
     End Function
 
     Public Function InsertShipmentLines() As Boolean
-        Dim sucess As Boolean = False
-        Return sucess
+        Return False
     End Function
 
     Public Function UpdateShipmentBoxSend(ByVal OrderShipmentLineId As Integer, ByVal BoxesSent As Integer, ByVal command As SqlCommand) As Boolean
