@@ -343,8 +343,7 @@ Partial Public Class DBManagerShipping
 
     Public Function GetReleaseShippingPickOrder(ByVal ShippingPickOrderId As Integer) As Boolean
         ' The scalar is parsed as text, so it must read as True or False.
-        Dim ReleaseValue As Boolean = Boolean.Parse(GetScalar("SELECT Release FROM tblShippingPickOrders WHERE ShippingPickOrderId = " & ShippingPickOrderId.ToString()))
-        Return ReleaseValue
+        Return Boolean.Parse(GetScalar("SELECT Release FROM tblShippingPickOrders WHERE ShippingPickOrderId = " & ShippingPickOrderId.ToString()))
     End Function
 
     Public Sub UnreleaseShippingPickOrder(ByVal ShippingPickOrderId As Integer)
