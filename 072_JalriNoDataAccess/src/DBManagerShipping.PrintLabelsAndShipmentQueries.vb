@@ -455,27 +455,21 @@ Partial Public Class DBManagerShipping
 
         Query += " AND Boxes > 0 "
 
-        Dim dt As DataTable = GetDataTable(Query)
-
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetRealShipmentFile(ByVal OrderShipmentId As Integer) As DataTable
         Dim Query As String = "SELECT KeyDes + RIGHT('000' + CAST(ROW_NUMBER() OVER (ORDER BY OrderShipmentId) as varchar), 3) AS Key_despacho,* FROM qryRealShipmentFiles "
         Query += " WHERE OrderShipmentId = " & OrderShipmentId.ToString() & " ORDER BY OrderShipmentId "
 
-        Dim dt As DataTable = GetDataTable(Query)
-
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetRealShipmentFileVariety(ByVal OrderShipmentId As Integer) As DataTable
         Dim Query As String = "SELECT KeyDes + RIGHT('000' + CAST(ROW_NUMBER() OVER (ORDER BY OrderShipmentId) as varchar), 3) AS Key_despacho,* FROM qryRealShipmentFilesExplosion "
         Query += " WHERE OrderShipmentId = " & OrderShipmentId.ToString() & " ORDER BY OrderShipmentId "
 
-        Dim dt As DataTable = GetDataTable(Query)
-
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetCountShipmentSerialized(ByVal DateFrom As String, ByVal DateTo As String) As Integer
@@ -492,8 +486,7 @@ Partial Public Class DBManagerShipping
         Query += " WHERE Active = 1 AND Name = '" + Name.Replace("'", "''") + "' AND ShipmentDate>='" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'" _
             & " AND ShipmentDate<='" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
 
-        Dim dt As DataTable = GetDataTable(Query)
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
 
@@ -532,8 +525,7 @@ Partial Public Class DBManagerShipping
         Dim Query As String = ""
         Query = "SELECT DISTINCT PONumber, FinalCustomer, SalesProgram FROM qryOrderShipmentLines WHERE OrderShipmentId = " & OrderShipmentId.ToString()
 
-        Dim dt As DataTable = GetDataTable(Query)
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetDTWFShipmentOrder(ByVal OrderShipmentId As Integer) As DataTable
@@ -542,8 +534,7 @@ Partial Public Class DBManagerShipping
             & " WHEN CustomerUnitOfMeasure = 'SM' THEN (StemsPerBunch * Bunches) ELSE Pack END AS UnidadesCaja, Boxes As Cajas" _
             & " FROM qryOrderShipmentLines WHERE Boxes > 0 AND OrderShipmentId = " & OrderShipmentId.ToString()
 
-        Dim dt As DataTable = GetDataTable(Query)
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetWFShipmentOrders(ByVal OrderLineIds As String) As DataTable
@@ -559,8 +550,7 @@ Partial Public Class DBManagerShipping
             & " INNER JOIN tblBoxes ON tblOrderLines.BoxCode = tblBoxes.BoxCode " _
             & " WHERE LineId IN(" & FormatIdList(OrderLineIds.Trim()) & ") "
 
-        Dim dt As DataTable = GetDataTable(Query)
-        Return dt
+        Return GetDataTable(Query)
     End Function
 
     Public Function GetShipmentSerialNumberOrderBySerialNumberItem(ByVal OrderLineId As Integer) As DataTable
