@@ -100,7 +100,7 @@ Partial Public Class DBManagerSales
         ' is not a change. The item still holds the full date-time strings. A due date change is
         ' reported only when SalesProgram is 0.
         If Date.Parse(dtOrder.Rows(0)("DueDate")).ToString("MM/dd/yyyy") <> SaleOrder.DueDate.ToString("MM/dd/yyyy") Then
-            If SaleOrder.SalesProgram = 0 Then
+            If SaleOrder.SalesProgram = SalesProgram.Prebook Then
                 modificationReport = New ModificationReportItem()
 
 
@@ -115,7 +115,7 @@ Partial Public Class DBManagerSales
         ' A NULL stored delivery date produces no item, even if the edited order has one.
         If Not dtOrder.Rows(0)("DeliveryDate") Is DBNull.Value Then
             If Date.Parse(dtOrder.Rows(0)("DeliveryDate")).ToString("MM/dd/yyyy") <> SaleOrder.DeliveryDate.ToString("MM/dd/yyyy") Then
-                If SaleOrder.SalesProgram = 0 Then
+                If SaleOrder.SalesProgram = SalesProgram.Prebook Then
                     modificationReport = New ModificationReportItem()
 
 
@@ -151,9 +151,9 @@ Partial Public Class DBManagerSales
 
 
             modificationReport = New ModificationReportItem()
-            If SaleOrder.SalesProgram = 0 OrElse SaleOrder.SalesProgram = 2 Then
+            If SaleOrder.SalesProgram = SalesProgram.Prebook OrElse SaleOrder.SalesProgram = SalesProgram.OpenMarket Then
                 modificationReport.FieldName = "P.O #"
-            ElseIf SaleOrder.SalesProgram = 1 Then
+            ElseIf SaleOrder.SalesProgram = SalesProgram.StandingOrder Then
                 modificationReport.FieldName = "Reference"
             End If
 
