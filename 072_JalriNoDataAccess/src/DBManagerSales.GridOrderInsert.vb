@@ -73,7 +73,7 @@ Partial Public Class DBManagerSales
         customerBillingMode = dbManagerCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
         ' Billing mode 2 bills the customer's configured Bill To account. A missing Bill To stops
         ' the order before anything is inserted. Any other mode bills the customer itself.
-        If customerBillingMode = 2 Then
+        If customerBillingMode = MultiStoreBillingMode.BillToPredefinedCustomer Then
 
             Dim billToId As Integer?
             billToId = dbManagerCustomers.GetCustomerBillToId(SaleOrder.Customer.Id, Command)
@@ -224,9 +224,9 @@ Partial Public Class DBManagerSales
                             saleOrderLine.CustomerUnitOfMeasure = customerUnitOfMeasureCombo
                         Else
                             If customerUnitOfMeasure Is Nothing Then
-                                If saleOrderLine.PackUnit = 0 Then
+                                If saleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                     saleOrderLine.CustomerUnitOfMeasure = "BU"
-                                ElseIf saleOrderLine.PackUnit = 1 Then
+                                ElseIf saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                     saleOrderLine.CustomerUnitOfMeasure = "SM"
                                 End If
                             Else
@@ -235,9 +235,9 @@ Partial Public Class DBManagerSales
                         End If
                     Else
                         If customerUnitOfMeasure Is Nothing Then
-                            If saleOrderLine.PackUnit = 0 Then
+                            If saleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                                 saleOrderLine.CustomerUnitOfMeasure = "BU"
-                            ElseIf saleOrderLine.PackUnit = 1 Then
+                            ElseIf saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                                 saleOrderLine.CustomerUnitOfMeasure = "SM"
                             End If
                         Else
@@ -246,9 +246,9 @@ Partial Public Class DBManagerSales
                     End If
                 Else
                     If customerUnitOfMeasure Is Nothing Then
-                        If saleOrderLine.PackUnit = 0 Then
+                        If saleOrderLine.PackUnit = EnumPackUnits.Bunches Then
                             saleOrderLine.CustomerUnitOfMeasure = "BU"
-                        ElseIf saleOrderLine.PackUnit = 1 Then
+                        ElseIf saleOrderLine.PackUnit = EnumPackUnits.Stems Then
                             saleOrderLine.CustomerUnitOfMeasure = "SM"
                         End If
                     Else
