@@ -60,7 +60,7 @@ Partial Public Class DBManagerSales
         ' Billing mode 2 bills a separate bill-to account. If it is missing, the method throws
         ' before anything is written.
         Dim CustomerBillMode As Integer = dbManagerCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
-        If CustomerBillMode = 2 Then
+        If CustomerBillMode = MultiStoreBillingMode.BillToPredefinedCustomer Then
             Dim billToID = dbManagerCustomers.GetCustomerBillToId(SaleOrder.Customer.Id, Command)
             If billToID.HasValue Then
                 SaleOrder.BillToId = billToID.Value
