@@ -251,7 +251,7 @@ Partial Public Class DBManagerSales
                     If UnitOfMeasure <> "" Then
                         OrderLine.UnitOfMeasure = UnitOfMeasure
                     Else
-                        If OrderLine.Product.DefaultPackUnit = 0 Then
+                        If OrderLine.Product.DefaultPackUnit = Enums.DefaultPackUnit.ProductBundle Then
                             OrderLine.UnitOfMeasure = "BU"
                         Else
                             OrderLine.UnitOfMeasure = "SM"
