@@ -160,7 +160,7 @@ Partial Public Class DBManagerSales
                     If UnitOfMeasure <> "" Then
                         tempSaleOrderLine.UnitOfMeasure = UnitOfMeasure
                     Else
-                        If tempSaleOrderLine.Product.DefaultPackUnit = 0 Then
+                        If tempSaleOrderLine.Product.DefaultPackUnit = Enums.DefaultPackUnit.ProductBundle Then
                             tempSaleOrderLine.UnitOfMeasure = "BU"
                         Else
                             tempSaleOrderLine.UnitOfMeasure = "SM"
