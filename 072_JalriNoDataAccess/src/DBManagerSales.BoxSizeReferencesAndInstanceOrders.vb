@@ -204,7 +204,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
         Try
             ' Only CompanyTypeId 1 deletes. Any other value throws, and the Catch rolls the
             ' transaction back.
-            If CInt(drSetting("CompanyTypeId")) = 1 Then ' Morph
+            If CInt(drSetting("CompanyTypeId")) = CompanyType.Comercializadora Then ' Morph
                 'delete the box to pack that are created by multistore
                 sqlSelect = "IF(EXISTS(SELECT * FROM tblOrderLinesBoxes WHERE lineid = " + OrderLineId.ToString + "))"
                 sqlSelect = sqlSelect + " BEGIN DELETE FROM tblOrderLinesBoxes WHERE lineid = " + OrderLineId.ToString + " END "
@@ -375,7 +375,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
 
         ' CompanyTypeId 0 makes copies, 1 gets a fixed message, and any other value returns
         ' Nothing.
-        If CInt(drSaleSetting("CompanyTypeId")) = 0 Then ' Commorph
+        If CInt(drSaleSetting("CompanyTypeId")) = CompanyType.Bouquetera Then ' Commorph
             oSaleOrder = DBMSalesTV.GetSaleOrder(NewInstanceOrderId, "")
             isMultiStores = DBMSalesTV.GetIsMultiStoreOrder(NewInstanceOrderId)
             If oSaleOrder Is Nothing Then
@@ -448,7 +448,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
                 strResponseError = strResponseError + "|Error, The Order " + NewInstanceOrderId.ToString() + " Cannot create a copy because is a multi-store order, please select another Order to copy."
             End If
 
-        ElseIf CInt(drSaleSetting("CompanyTypeId")) = 1 Then 'Morph: No operation for Morph
+        ElseIf CInt(drSaleSetting("CompanyTypeId")) = CompanyType.Comercializadora Then 'Morph: No operation for Morph
             strResponseError = "This action is not available"
         End If
 
