@@ -300,7 +300,7 @@ Partial Public Class DBManagerSales
                 Dim cmd As New SqlCommand
                 ' A CompanyTypeId of 1 selects the marketer procedure. Every other value uses the
                 ' default one.
-                cmd.CommandText = If(CompanyTypeId = 1, "SaveEcommerceOrderLinesApprovalStatusMarketer", "SaveEcommerseOrderLinesApprovalStatus")
+                cmd.CommandText = If(CompanyTypeId = CompanyType.Comercializadora, "SaveEcommerceOrderLinesApprovalStatusMarketer", "SaveEcommerseOrderLinesApprovalStatus")
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Connection = conn
                 Dim pXml = New SqlParameter
