@@ -82,7 +82,7 @@ Partial Public Class DBManagerShipping
     ''' returns True.
     ''' </summary>
     Public Function CreateShipmentsFromTV(ByVal ShipmentsDates As List(Of DateTime)) As Boolean
-        Dim ive As Boolean = True
+        Dim success As Boolean = True
         Dim order As New ThinOrderShipment
         Dim _connection As New SqlConnection(ConnString)
         Dim _trans As SqlTransaction
@@ -106,13 +106,13 @@ Partial Public Class DBManagerShipping
             _trans.Commit()
         Catch ex As Exception
             If _trans IsNot Nothing Then _trans.Rollback()
-            ive = False
+            success = False
         Finally
             _connection.Close()
             _connection.Dispose()
             _cmd.Dispose()
         End Try
-        Return ive
+        Return success
     End Function
 
 
@@ -122,7 +122,7 @@ Partial Public Class DBManagerShipping
     ''' A failure rolls back both the reset and the saves.
     ''' </summary>
     Public Function SynchronizeShipmentWFTV(ByVal OrderShipmentLines As List(Of ThinOrderShipmentLine)) As Boolean
-        Dim ive As Boolean = True
+        Dim success As Boolean = True
         Dim _connection As New SqlConnection(ConnString)
         Dim _trans As SqlTransaction
         Dim _cmd As New SqlCommand
@@ -153,13 +153,13 @@ Partial Public Class DBManagerShipping
             _trans.Commit()
         Catch ex As Exception
             If _trans IsNot Nothing Then _trans.Rollback()
-            ive = False
+            success = False
         Finally
             _connection.Close()
             _connection.Dispose()
             _cmd.Dispose()
         End Try
-        Return ive
+        Return success
     End Function
 
     ''' <summary>
