@@ -1,8 +1,7 @@
-' Members of DBManagerSales that the other pieces of the class call and no piece defines: the
-' order, line and store-order loaders, the line child savers (products, sublines, stores), the
-' order change log and the approval-status calls. Each follows the tables and columns that the
-' other pieces write (tblOrders, tblOrderLines, tblOrderLinesProducts, tblOrderSubLines,
-' tblOrderLinesAndCustomers, tblStoreOrders, tblOrdersAndChanges).
+' DBManagerSales: the order, line and store-order loaders, the line child savers (products,
+' sublines, stores), the order change log and the approval-status calls. They read and write
+' tblOrders, tblOrderLines, tblOrderLinesProducts, tblOrderSubLines, tblOrderLinesAndCustomers,
+' tblStoreOrders and tblOrdersAndChanges.
 Partial Public Class DBManagerSales
     Inherits DBManagerCommon
 
