@@ -171,7 +171,7 @@ Partial Public Class DBManagerShipping
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CCOD>", drOrder("CCOD").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CustomerCode>", drOrder("CustomerCode").ToString.Trim)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<AAO>", drOrder("AirwaybillArrivalOrder").ToString.Trim)
                     ' Sales program 2 prints no PO number. A SalesProgram that is not numeric
                     ' throws.
@@ -432,7 +432,7 @@ Partial Public Class DBManagerShipping
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<FlowerColor>", VendorCodeCharacterFour.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CCOD>", drOrder("CCOD").ToString.Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<CustomerCode>", drOrder("CustomerCode").ToString.Trim)
-                    LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).ToString.Trim)
+                    LabelZPLUSDA = LabelZPLUSDA.Replace("<Rack>", GetRack(SerialNumberFrom, Rack).Trim)
                     LabelZPLUSDA = LabelZPLUSDA.Replace("<AAO>", drOrder("AirwaybillArrivalOrder").ToString.Trim)
                     If CType(drOrder("SalesProgram").ToString, Integer) <> 2 Then
                         LabelZPLUSDA = LabelZPLUSDA.Replace("<PONumber>", drOrder("PoNumber").ToString.Trim)
