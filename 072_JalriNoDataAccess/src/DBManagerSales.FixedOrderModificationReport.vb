@@ -30,7 +30,7 @@ Partial Public Class DBManagerSales
     ''' also writes into the passed-in lines: a Nothing SKU or JulianDate becomes an empty string.
     ''' CompanyType only affects the facility lookup.
     ''' </summary>
-    Protected Function GetModificationReportItems_2(ByVal SaleOrder As SaleOrder, ByVal CompanyType As Integer) As List(Of ModificationReportItem)
+    Protected Function GetFixedOrderModificationReportItems(ByVal SaleOrder As SaleOrder, ByVal CompanyType As Integer) As List(Of ModificationReportItem)
 
 
         Dim modificationReportItems As New List(Of ModificationReportItem)

@@ -70,7 +70,7 @@ Partial Public Class DBManagerSales
 
         ' Collected before the dates are truncated and BillToId is reset. It is only saved at
         ' the end, after every other write on Command has run.
-        Dim listOrderMods = GetModificationReportItems_2(SaleOrder, CompanyType)
+        Dim listOrderMods = GetFixedOrderModificationReportItems(SaleOrder, CompanyType)
 
         ' Fix Time Zone
         SaleOrder.DueDate = SaleOrder.DueDate.Date
