@@ -182,7 +182,7 @@ Partial Public Class DBManagerAccounting
             StrSql += "  AND DAY(ClaimDate) = " + ThinInvoice.DueDate.Day.ToString
             StrSql += "  AND ClaimNumber = @ClaimNumber"
             StrSql += "  AND Invoice IS NULL "
-            Dim ClaimNumberParameter As SqlParameter = _Command.Parameters.AddWithValue("@ClaimNumber", ClaimNumber.ToString.Trim)
+            Dim ClaimNumberParameter As SqlParameter = _Command.Parameters.AddWithValue("@ClaimNumber", ClaimNumber.Trim)
             _Command.CommandText = StrSql
             _Command.ExecuteNonQuery()
             _Command.Parameters.Remove(ClaimNumberParameter)
