@@ -177,7 +177,7 @@ Partial Public Class DBManagerAccounting
                 Query = "INSERT INTO tblOrdersAndChanges (OrderId, ChangedBy, "
                 Query += "FieldName, OldValue, NewValue, Product, LogDate) VALUES ("
                 Query = Query & OrderId.ToString() & ","
-                Query = Query & "'" & InvoicedBy.ToString().Replace("'", "''") & "',"
+                Query = Query & "'" & InvoicedBy.Replace("'", "''") & "',"
                 Query += "'Invoice',"
                 Query += "'-',"
                 ' The log stores the number zero-padded to six digits, so 42 becomes "000042".
