@@ -32,11 +32,11 @@ Partial Public Class DBManagerAccounting
     Public Function GetInvoiceLinesCostAnalisys(ByVal DateFrom As String, ByVal DateTo As String, ByVal ShipToId As String, ByVal CustomerId As String, ByVal SortBy As String, ByVal sortMode As String) As DataTable
 
         Dim Sql As String = " SELECT * FROM qryInvoiceLines "
-        Sql &= " WHERE DueDate >= '" + DateFrom.ToString.Trim.Replace("'", "''") + " 00:00' AND DueDate <= '" + DateTo.ToString.Trim.Replace("'", "''") + " 23:59'"
+        Sql &= " WHERE DueDate >= '" + DateFrom.Trim.Replace("'", "''") + " 00:00' AND DueDate <= '" + DateTo.Trim.Replace("'", "''") + " 23:59'"
         ' IIf evaluates both branches, so ShipToId and CustomerId must not be Nothing even
         ' when blank.
-        Sql += IIf(ShipToId.ToString.Trim = "", "", " AND ShipToId = '" + ShipToId.ToString.Trim.Replace("'", "''") + "'")
-        Sql += IIf(CustomerId.ToString.Trim = "", "", " AND CustomerId = '" + CustomerId.ToString.Trim.Replace("'", "''") + "'")
+        Sql += IIf(ShipToId.Trim = "", "", " AND ShipToId = '" + ShipToId.Trim.Replace("'", "''") + "'")
+        Sql += IIf(CustomerId.Trim = "", "", " AND CustomerId = '" + CustomerId.Trim.Replace("'", "''") + "'")
         Sql &= BuildOrderByClause(SortBy, sortMode)
 
         Dim dt As DataTable = GetDataTable(Sql)
@@ -53,13 +53,13 @@ Partial Public Class DBManagerAccounting
     ''' </summary>
     Private Function BuildOrderByClause(ByVal SortBy As String, ByVal SortMode As String) As String
         If String.IsNullOrWhiteSpace(SortBy) Then Return ""
-        Dim Parts As String() = SortBy.ToString.Trim().Split("."c)
+        Dim Parts As String() = SortBy.Trim().Split("."c)
         For i As Integer = 0 To Parts.Length - 1
             ' Brackets already present are stripped first, so "[Name]" becomes "[Name]" and
             ' not "[[Name]]".
             Parts(i) = "[" & Parts(i).Trim().Trim("["c, "]"c).Replace("]", "]]") & "]"
         Next
-        Dim Mode As String = SortMode.ToString.Trim().ToUpperInvariant()
+        Dim Mode As String = SortMode.Trim().ToUpperInvariant()
         If Mode <> "ASC" AndAlso Mode <> "DESC" Then Mode = ""
         Return " ORDER BY " & String.Join(".", Parts) & " " & Mode
     End Function
@@ -88,8 +88,8 @@ Partial Public Class DBManagerAccounting
         Dim InvoiceTypeId As Integer
         Dim Sql As String = ""
 
-        Sql = " SELECT * FROM tblInvoices WHERE CustomerId = " + CustomerId.ToString() + " AND DueDate >= '" + ShipmentDate.ToString.Trim.Replace("'", "''") + " 00:00' " _
-            + " AND DueDate <= '" + ShipmentDate.ToString.Trim.Replace("'", "''") + " 23:59'"
+        Sql = " SELECT * FROM tblInvoices WHERE CustomerId = " + CustomerId.ToString() + " AND DueDate >= '" + ShipmentDate.Trim.Replace("'", "''") + " 00:00' " _
+            + " AND DueDate <= '" + ShipmentDate.Trim.Replace("'", "''") + " 23:59'"
         ds = GetDataTable(Sql)
         If Not ds Is Nothing AndAlso ds.Rows.Count > 0 Then
             InvoiceTypeId = CInt(ds.Rows(0)("InvoiceTypeId"))
@@ -110,8 +110,8 @@ Partial Public Class DBManagerAccounting
         Dim inv As Integer
         Dim InvoiceTypeId As Integer
         Dim Sql As String = ""
-        Sql = " SELECT * FROM tblInvoices WHERE DueDate >= '" + DueDate.ToString.Trim.Replace("'", "''") + " 00:00' " _
-            + " AND DueDate <= '" + DueDate.ToString.Trim.Replace("'", "''") + " 23:59' AND CustomerId = " + CustomerId.ToString.Trim
+        Sql = " SELECT * FROM tblInvoices WHERE DueDate >= '" + DueDate.Trim.Replace("'", "''") + " 00:00' " _
+            + " AND DueDate <= '" + DueDate.Trim.Replace("'", "''") + " 23:59' AND CustomerId = " + CustomerId.ToString.Trim
         ds = GetDataTable(Sql)
         If Not ds Is Nothing AndAlso ds.Rows.Count > 0 Then
             InvoiceTypeId = CInt(ds.Rows(0)("InvoiceTypeId"))
