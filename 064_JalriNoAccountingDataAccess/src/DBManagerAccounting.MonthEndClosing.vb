@@ -21,7 +21,7 @@ Partial Public Class DBManagerAccounting
         ' Each comma-separated year gets its own parameter because one parameter cannot hold a
         ' list for IN. For example, "2019, 2020" becomes "Year IN(@Year0,@Year1)", with the values
         ' trimmed.
-        For Each YearValue As String In Year.ToString.Split(","c)
+        For Each YearValue As String In Year.Split(","c)
             ' The number in the name comes from the list count, so names stay unique and in the
             ' same order as the SQL text.
             YearParameters.Add("@Year" & YearParameters.Count.ToString)
@@ -31,7 +31,7 @@ Partial Public Class DBManagerAccounting
         Dim MonthParameters As New List(Of String)
         ' An empty Month adds no month filter, so every month of the chosen years is returned.
         If Month <> "" Then
-            For Each MonthValue As String In Month.ToString.Split(","c)
+            For Each MonthValue As String In Month.Split(","c)
                 MonthParameters.Add("@Month" & MonthParameters.Count.ToString)
                 Command.Parameters.AddWithValue(MonthParameters(MonthParameters.Count - 1), MonthValue.Trim)
             Next
