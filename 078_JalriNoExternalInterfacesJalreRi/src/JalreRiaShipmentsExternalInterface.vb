@@ -148,7 +148,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
         If IsAzureEnvironment = False Then
             OrderShipmentFilePath = drSettings("OrderShipmentFilePath").ToString()
-            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.ToString.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.ToString.Trim
+            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.Trim
         Else
             OrderShipmentFilePath = path
         End If
@@ -157,12 +157,12 @@ Public Class JalreRiaShipmentsExternalInterface
         ' year while the folder above carries all four.
         year = year.Remove(0, 3)
         ' Name passed to the writer: <Company><Y><MM><DD>d_TO<ShipmentName>.dbf.
-        OrderShipmentFileName = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & OrderShipment.Name & ".dbf"
+        OrderShipmentFileName = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & OrderShipment.Name & ".dbf"
 
         Dim FileNameStandar As String
         ' The final name uses the same stem followed by "d.TO<ShipmentName>", so the shipment name
         ' ends up in the extension after "TO".
-        FileNameStandar = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & OrderShipment.Name
+        FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & OrderShipment.Name
         finalFileName = FileNameStandar
 
         If (Not Directory.Exists(OrderShipmentFilePath)) Then
@@ -242,16 +242,16 @@ Public Class JalreRiaShipmentsExternalInterface
 
         If IsAzureEnvironment = False Then
             OrderShipmentFilePath = drSettings("OrderShipmentFilePath").ToString()
-            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.ToString.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.ToString.Trim
+            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.Trim
         Else
             OrderShipmentFilePath = path
         End If
 
         year = year.Remove(0, 3)
-        OrderShipmentFileName = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
+        OrderShipmentFileName = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
 
         Dim FileNameStandar As String
-        FileNameStandar = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
+        FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
         finalFileName = FileNameStandar
 
         If (Not Directory.Exists(OrderShipmentFilePath)) Then
@@ -398,10 +398,10 @@ Public Class JalreRiaShipmentsExternalInterface
             ' Same naming rule as ExportOrderShipmentLines: a one-digit year, a two-digit month
             ' and a two-digit day.
             year = year.Remove(0, 3)
-            fileNameAssigned = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
+            fileNameAssigned = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
 
             Dim FileNameStandar As String
-            FileNameStandar = CompanyName.ToString.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
+            FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
             Dim FilePathAzure As String
             ' No separator follows TempFilesDBF, so the folder name is that prefix joined with the
             ' company and the final file name. This keeps different files in different folders.
@@ -902,7 +902,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
         For Each drRowLines As DataRow In dtOrderShipmentLines.Rows
             ' dimemp allows two characters in the export structure.
-            drRowLines("dimemp") = CompanyCode.ToString.Trim()
+            drRowLines("dimemp") = CompanyCode.Trim()
         Next
 
         ' The export structure limits comercia to two characters, so longer codes stop the export
@@ -1025,7 +1025,7 @@ Public Class JalreRiaShipmentsExternalInterface
                     quantity = drBoxSize("FullEquivalent").ToString
                     ' The sort keeps lines with the same vuelo, Cliente and Sopo together, so they
                     ' are split and moved in that sequence.
-                    fillingSearch = "comercia = '" & commodity.ToString() & "' AND tipcaja='" & tipoCaja.ToString().Trim() & "'"
+                    fillingSearch = "comercia = '" & commodity.ToString() & "' AND tipcaja='" & tipoCaja.Trim() & "'"
                     drRows = dtJalreRiaOrderShipmentFilesLines.Select(fillingSearch _
                             & "", "Comercia, vuelo, Cliente, Sopo, Tipcaja, Codcaja, Equ_full ASC")
 
@@ -1514,7 +1514,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
                     ' The array is re-selected because the moved row is now detached and the new
                     ' surplus row is not in the old array.
-                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
 
                 Else
 
@@ -1525,7 +1525,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
                         drOrderShipments(c).Delete()
                         drOrderShipments(c).AcceptChanges()
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                         pos = drOrderShipments.Length - 1
                         c = -1
 
@@ -1960,9 +1960,9 @@ Public Class JalreRiaShipmentsExternalInterface
                             drOrderShipments(j).AcceptChanges()
 
                             If BoxType.Length = 1 Then
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                             ElseIf BoxType.Length > 1 Then
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                             End If
 
                             pos = drOrderShipments.Length - 1
@@ -1983,9 +1983,9 @@ Public Class JalreRiaShipmentsExternalInterface
                     'ver si hay la misma flor antes de moverme hacia otros lados.
                     If BoxType.Length = 1 Then
 
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     ElseIf BoxType.Length > 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipments.Length - 1
@@ -2009,9 +2009,9 @@ Public Class JalreRiaShipmentsExternalInterface
                     drOrderShipments(c).AcceptChanges()
 
                     If BoxType.Length = 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     ElseIf BoxType.Length > 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipments.Length - 1
@@ -2038,9 +2038,9 @@ Public Class JalreRiaShipmentsExternalInterface
                             drOrderShipments(i).AcceptChanges()
 
                             If BoxType.Length = 1 Then
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                             ElseIf BoxType.Length > 1 Then
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                             End If
 
                             pos = drOrderShipments.Length - 1
@@ -2063,9 +2063,9 @@ Public Class JalreRiaShipmentsExternalInterface
                     drOrderShipments(c).AcceptChanges()
 
                     If BoxType.Length = 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     ElseIf BoxType.Length > 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipments.Length - 1
@@ -2151,9 +2151,9 @@ Public Class JalreRiaShipmentsExternalInterface
                                 ' is used as an IN list and also limited to the flor of the line
                                 ' just moved.
                                 If BoxType.Length = 1 Then
-                                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                                 Else
-                                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                    drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                                 End If
 
                                 pos = drOrderShipments.Length - 1
@@ -2176,9 +2176,9 @@ Public Class JalreRiaShipmentsExternalInterface
 
                     'ver si hay la misma flor antes de moverme hacia otros lados.
                     If BoxType.Length = 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     Else
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipments.Length - 1
@@ -2217,9 +2217,9 @@ Public Class JalreRiaShipmentsExternalInterface
                             Next
 
                             If BoxType.Length = 1 Then
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                             Else
-                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                             End If
 
                             pos = drOrderShipments.Length - 1
@@ -2242,9 +2242,9 @@ Public Class JalreRiaShipmentsExternalInterface
                     drOrderShipments(c).AcceptChanges()
 
                     If BoxType.Length = 1 Then
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     Else
-                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipments = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipments.Length - 1
@@ -2310,10 +2310,10 @@ Public Class JalreRiaShipmentsExternalInterface
                             flor = drOrderShipments("flor").ToString
 
                             If BoxType.Length = 1 Then
-                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                             ElseIf BoxType.Length > 1 Then
 
-                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                             End If
 
                             pos = drOrderShipmentsByFlor.Length - 1
@@ -2339,9 +2339,9 @@ Public Class JalreRiaShipmentsExternalInterface
                     drOrderShipments.AcceptChanges()
 
                     If BoxType.Length = 1 Then
-                        drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                        drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                     ElseIf BoxType.Length > 1 Then
-                        drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                        drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                     End If
 
                     pos = drOrderShipmentsByFlor.Length - 1
@@ -2369,10 +2369,10 @@ Public Class JalreRiaShipmentsExternalInterface
                             drOrderShipmentsByFlor(j).AcceptChanges()
 
                             If BoxType.Length = 1 Then
-                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.ToString().Trim() & "'")
+                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND tipcaja='" & BoxType.Trim() & "'")
                             ElseIf BoxType.Length > 1 Then
 
-                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.ToString().Trim() & ")")
+                                drOrderShipmentsByFlor = dtJalreRiaOrderShipmentFilesLines.Select("comercia = '" & Customer.ToString() & "' AND Flor = '" & flor.ToString() & "' AND tipcaja IN (" & BoxType.Trim() & ")")
                             End If
 
                             pos = drOrderShipmentsByFlor.Length - 1
