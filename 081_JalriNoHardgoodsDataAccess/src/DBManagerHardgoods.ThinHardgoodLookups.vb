@@ -230,7 +230,7 @@ Partial Public Class DBManagerHardgoods
         sTable1 = String.Empty
         sIdName1 = String.Empty
         sBaseName1 = String.Empty
-        HardgoodName = HardgoodName.ToString.ToUpper
+        HardgoodName = HardgoodName.ToUpper
 
         Select Case HardgoodType.ToLower
             Case "sleeve" : sTable1 = "tblSleeves"
