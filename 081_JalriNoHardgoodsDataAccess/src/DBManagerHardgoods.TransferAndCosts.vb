@@ -397,7 +397,7 @@ Partial Public Class DBManagerHardgoods
                 Dim MultiValueInstance As New MultiValue(Of String)
                 MultiValueInstance.Entity = "Boxes"
                 ' Only the returned code is trimmed. The query uses the code as given.
-                MultiValueInstance.Values.Add("BoxCode", BoxCode.ToString.Trim)
+                MultiValueInstance.Values.Add("BoxCode", BoxCode.Trim)
                 MultiValueInstance.Values.Add("DefaultCost", DefaultValue.ToString)
                 MultiValueList.Add(MultiValueInstance)
             Next
