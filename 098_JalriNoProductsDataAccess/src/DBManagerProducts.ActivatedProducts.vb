@@ -78,7 +78,7 @@ Partial Public Class DBManagerProducts
                 'TASK01998 Combo and Recipes no IsActive 
                 SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
                 SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-                SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.ToString.Trim() & ") "
+                SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.Trim() & ") "
                 SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId "
                 SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateSold, tblRecipes.LastDateBought, "
@@ -104,7 +104,7 @@ Partial Public Class DBManagerProducts
             SQLString &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
             SQLString &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
             SQLString &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-            SQLString &= " WHERE tblCombos.ComboId IN (" & strComboRecipeIds.ToString.Trim() & ")"
+            SQLString &= " WHERE tblCombos.ComboId IN (" & strComboRecipeIds.Trim() & ")"
             SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.IntegrationCode, tblCombos.ProductId "
             SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit,  tblCombos.LastDateSold, tblCombos.LastDateBought, "
@@ -267,7 +267,7 @@ Partial Public Class DBManagerProducts
         ' string, which may be empty.
         If GetActiveProductModel() = ActiveProductModel.Recipes Then
             'Get Activated ComboRecipes
-            SQLString = " SELECT RecipeId FROM tblRecipes WHERE (Name LIKE '%" & Name.ToString.Trim().Replace("'", "''") & "%')AND IsActive =  1 " & _
+            SQLString = " SELECT RecipeId FROM tblRecipes WHERE (Name LIKE '%" & Name.Trim().Replace("'", "''") & "%')AND IsActive =  1 " & _
                                " AND LifeCycle = 0 UNION "
         End If
 
@@ -275,7 +275,7 @@ Partial Public Class DBManagerProducts
                                   " FROM tblCombos INNER JOIN " & _
                                   " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN " & _
                                   " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId " & _
-                                  " WHERE (tblCombos.Name LIKE '%" & Name.ToString.Trim().Replace("'", "''") & "%') AND tblCombos.IsActive = 1 AND tblCombos.LifeCycle = 0 "
+                                  " WHERE (tblCombos.Name LIKE '%" & Name.Trim().Replace("'", "''") & "%') AND tblCombos.IsActive = 1 AND tblCombos.LifeCycle = 0 "
 
         ' The id lookup is built from Name, while the detail queries below filter only by the
         ' id list it returns.
@@ -299,7 +299,7 @@ Partial Public Class DBManagerProducts
                 'TASK00369
                 SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
                 'END TASK00369
-                SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.ToString.Trim() & ") "
+                SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.Trim() & ") "
                 SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId "
                 SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, tblRecipes.IntegrationCode, "
@@ -322,7 +322,7 @@ Partial Public Class DBManagerProducts
             SQLString &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
             SQLString &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
             'END TASK00369
-            SQLString &= " WHERE tblCombos.ComboId IN (" & strComboRecipeIds.ToString.Trim() & ")"
+            SQLString &= " WHERE tblCombos.ComboId IN (" & strComboRecipeIds.Trim() & ")"
             SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
             SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold, tblCombos.IntegrationCode, "
