@@ -278,9 +278,9 @@ Partial Public Class DBManagerProducts
                 ' A blank name is replaced by the sequence number padded to three digits: "7"
                 ' becomes "007" and "42" becomes "042". Three or more digits are kept unchanged.
                 Dim ceros As String = FormatLoadEntitieString(DataReader("SequenceNumber")).ToString.Trim
-                If (ceros.ToString.Length = 1) Then
+                If (ceros.Length = 1) Then
                     ceros = "00" + ceros
-                ElseIf (ceros.ToString.Length = 2) Then
+                ElseIf (ceros.Length = 2) Then
                     ceros = "0" + ceros
                 End If
                 oRecipeComponent.Recipe.Name = ceros.ToString
