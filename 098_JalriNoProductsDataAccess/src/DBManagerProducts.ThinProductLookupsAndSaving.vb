@@ -30,12 +30,12 @@ Partial Public Class DBManagerProducts
         If GetActiveProductModel() = 0 Then
             ' The match is a substring LIKE on the trimmed code, with quotes doubled so the
             ' value stays inside the literal.
-            SqlQuery = " SELECT RecipeId FROM tblRecipes WHERE (IntegrationCode LIKE '%" & IntegrationCode.ToString.Trim.Replace("'", "''") & "%')AND IsActive =  1  AND LifeCycle = 0 UNION "
+            SqlQuery = " SELECT RecipeId FROM tblRecipes WHERE (IntegrationCode LIKE '%" & IntegrationCode.Trim.Replace("'", "''") & "%')AND IsActive =  1  AND LifeCycle = 0 UNION "
         End If
 
         SqlQuery &= "SELECT tblCombos.ComboId AS RecipeId FROM tblCombos INNER JOIN " & _
                      " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN " & _
-                     " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId  WHERE (tblCombos.IntegrationCode LIKE '%" & IntegrationCode.ToString.Trim.Replace("'", "''") & "%') AND tblCombos.IsActive = 1 AND tblCombos.LifeCycle = 0 "
+                     " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId  WHERE (tblCombos.IntegrationCode LIKE '%" & IntegrationCode.Trim.Replace("'", "''") & "%') AND tblCombos.IsActive = 1 AND tblCombos.LifeCycle = 0 "
 
         ResultTable = GetDataTable(SqlQuery)
         If ResultTable IsNot Nothing AndAlso ResultTable.Rows.Count > 0 Then
@@ -54,7 +54,7 @@ Partial Public Class DBManagerProducts
                 SqlQuery &= " tblRecipes.OwnerCompanyId, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, "
                 SqlQuery &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
                 SqlQuery &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-                SqlQuery &= " WHERE tblRecipes.RecipeId IN (" & ThinProductIdentifier.ToString.Trim & ") "
+                SqlQuery &= " WHERE tblRecipes.RecipeId IN (" & ThinProductIdentifier.Trim & ") "
                 ' Every column selected without an aggregate must also be grouped here, so a
                 ' column added to the SELECT has to be added to this list too, in both halves
                 ' of the UNION.
@@ -78,7 +78,7 @@ Partial Public Class DBManagerProducts
             SqlQuery &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
             SqlQuery &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
             SqlQuery &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-            SqlQuery &= " WHERE tblCombos.ComboId IN (" & ThinProductIdentifier.ToString.Trim & ")"
+            SqlQuery &= " WHERE tblCombos.ComboId IN (" & ThinProductIdentifier.Trim & ")"
             SqlQuery &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
             SqlQuery &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SqlQuery &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold, tblCombos.IntegrationCode, "
