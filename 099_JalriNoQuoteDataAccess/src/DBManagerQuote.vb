@@ -297,8 +297,8 @@ Partial Public Class DBManagerQuote
 
 
             ' Procedemos a borrar las flores que no van
-            FlowerIds = FlowerIds.ToString.TrimEnd(",")
-            HardgoodIds = HardgoodIds.ToString.TrimEnd(",")
+            FlowerIds = FlowerIds.TrimEnd(",")
+            HardgoodIds = HardgoodIds.TrimEnd(",")
 
             ' Sin componentes la lista no puede quedar vacia
             If FlowerIds = "" Then FlowerIds = "-1"
@@ -319,7 +319,7 @@ Partial Public Class DBManagerQuote
 
     Public Function FindProductQuoteBoxId(ByVal ProductQuoteBoxes As List(Of ProductQuoteBox), ByVal BoxCode As String) As Integer
         For Each Box As ProductQuoteBox In ProductQuoteBoxes
-            If Box.ThinBox.BoxCode.ToString.Trim = BoxCode.ToString.Trim Then
+            If Box.ThinBox.BoxCode.Trim = BoxCode.Trim Then
                 FindProductQuoteBoxId = Box.Id
             End If
         Next
