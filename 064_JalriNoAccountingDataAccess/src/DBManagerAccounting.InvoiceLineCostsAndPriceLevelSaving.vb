@@ -39,9 +39,7 @@ Partial Public Class DBManagerAccounting
         Sql += IIf(CustomerId.Trim = "", "", " AND CustomerId = '" + CustomerId.Trim.Replace("'", "''") + "'")
         Sql &= BuildOrderByClause(SortBy, sortMode)
 
-        Dim dt As DataTable = GetDataTable(Sql)
-
-        Return dt
+        Return GetDataTable(Sql)
 
     End Function
 
