@@ -432,8 +432,7 @@ Partial Public Class DBManagerProducts
         SQL += " LEFT JOIN tblOrderLines On tblOrderlines.OriginalRecipeId = tblCombos.ComboId "
         SQL += " WHERE tblCombos.comboId IN(" & SanitizeIdList(ComboIds) & ")"
 
-        Dim Result As DataTable = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -579,8 +578,7 @@ Partial Public Class DBManagerProducts
         ' child. If more than one matches, SQL Server raises an error. Only direct children of
         ' that root at the given level are returned.
         Dim SQL As String = " SELECT ProductCategoryId,Code,Name,_ParentId,_Children,_Level FROM tblProductCategories where _ParentId = (SELECT ProductCategoryId FROM tblProductCategories WHERE _ParentId is null AND _Children > 0) AND _Level =  " & LevelId.ToString()
-        Dim Result As DataTable = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     Public Function SaveProductAndUpdateInstances(ByVal Product As Product, ByVal UserId As Integer, ByVal ProductInstances As String) As Product
