@@ -2618,14 +2618,12 @@ Public Class DBManagerGeneral
 
     Function GetCertifications() As DataTable
         Dim SqlQuery As String = " SELECT * FROM tblCertifications ORDER BY Name ASC"
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-        Return DataTable
+        Return GetDataTable(SqlQuery)
     End Function
 
     Function GetDocumentFormats() As DataTable
         Dim SqlQuery As String = " SELECT * FROM [tblDocumentFormats] ORDER BY DocumentFormatId ASC "
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-        Return DataTable
+        Return GetDataTable(SqlQuery)
     End Function
 
     Function GetDocumentFormatName(ByVal DocumentFormatId As Integer) As String
@@ -2702,8 +2700,7 @@ Public Class DBManagerGeneral
     Function GetCalendarCodes() As DataTable
 
         Dim SqlQuery As String = " SELECT Code FROM [tblCalendars] ORDER BY Code ASC "
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-        Return DataTable
+        Return GetDataTable(SqlQuery)
 
     End Function
 
@@ -2783,8 +2780,7 @@ Public Class DBManagerGeneral
 
     Function GetBusinessUnitStructure() As DataTable
         Dim SqlQuery As String = " SELECT * FROM [tblBusinessUnitStructure] ORDER BY BusinessUnitStructureId ASC"
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-        Return DataTable
+        Return GetDataTable(SqlQuery)
     End Function
 
     Function ValidateRuleOrder(ByVal CustumerId As Integer, ByVal NegotiationStageTypeId As Integer) As DataTable
@@ -2821,17 +2817,14 @@ Public Class DBManagerGeneral
     Function ValidateRuleOrderTime() As DataTable
 
         Dim SqlQuery As String = " EXEC GetWeekAvailableNewNegotiationMonthly "
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-
-        Return DataTable
+        Return GetDataTable(SqlQuery)
 
     End Function
 
     Function ValidateWeek(ByVal yearOnWeek As Integer, ByVal SumWeek As Integer) As DataTable
 
         Dim SqlQuery As String = "Select  TOP(" & SumWeek.ToString() & ")  WeeklyCalendarId FROM tblWeeklyCalendar WHERE WeeklyCalendarId > " & yearOnWeek.ToString() & ""
-        Dim DataTable As DataTable = GetDataTable(SqlQuery)
-        Return DataTable
+        Return GetDataTable(SqlQuery)
 
     End Function
 
@@ -2872,8 +2865,7 @@ Public Class DBManagerGeneral
     Public Function ConvertToHexa(ByVal input As String) As String
 
         Dim num2() As Byte = System.Text.Encoding.UTF8.GetBytes(input)
-        Dim hex As String = BitConverter.ToString(num2).Replace("-", "")
-        Return hex
+        Return BitConverter.ToString(num2).Replace("-", "")
 
 
     End Function
