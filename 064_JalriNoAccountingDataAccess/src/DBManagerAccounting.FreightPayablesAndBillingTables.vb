@@ -263,15 +263,15 @@ Partial Public Class DBManagerAccounting
                         adapter.Fill(table)
                         Command.Parameters.Clear()
                         Command.CommandText = ""
-                        If POType = 0 Then
+                        If POType = JalriNo.Enums.POTypes.Flowers Then
                             FlowerOrder = DBManagerProcurement.GetFlowerPurchaseOrder(OrderId)
                             For Each Line As FlowerPurchaseOrderLine In FlowerOrder.Lines
                                 DBManagerInventories.LoadBoxesInFlowersInventoryByFlowerPurchaseOrder(Line, ZoneId, CompanyId, CreatedBy, Command)
                             Next
                             DBManagerInventories.ReceiveFlowerOrderFromFlowerOrderShipment(FlowerOrder, Command)
-                        ElseIf POType = 1 Then
+                        ElseIf POType = JalriNo.Enums.POTypes.Products Then
                             DBManagerInventories.LoadAndSaveFlowersInventoryByProductPurchaseOrder(OrderId, ZoneId, CompanyId, CreatedBy, Command)
-                        ElseIf POType = 2 Then
+                        ElseIf POType = JalriNo.Enums.POTypes.Hardgoods Then
                             HardgoodOrder = DBManagerProcurement.GetHardgoodPurchaseOrder(OrderId)
                             For Each Line As HardgoodPurchaseOrderLine In HardgoodOrder.Lines
                                 DBManagerInventories.LoadBoxesInHardgoodsInventory(Line, ZoneId, CompanyId, CreatedBy, Command)
