@@ -199,7 +199,7 @@ Partial Public Class DBManagerAccounting
                         ' Besides the id, the loaded order must still show InvoicingMode 0 and
                         ' Invoice -1. If no loaded order matches, no invoice is saved for this
                         ' row.
-                        If CurOrder.Id = OrderId And CurOrder.InvoicingMode = 0 And CurOrder.Invoice = -1 Then
+                        If CurOrder.Id = OrderId And CurOrder.InvoicingMode = JalriNo.Enums.InvoicingMode.Single And CurOrder.Invoice = -1 Then
                             Invoice = New Invoice
                             Invoice.InvoiceTypeId = 0
                             Invoice.Invoice = InvoiceId
