@@ -179,7 +179,6 @@ Partial Public Class DBManagerAccounting
                                                           ByVal CustomerCodeType As String, ByVal Invoiced As Boolean?, ByVal Sort As String) As DataTable
 
         Dim SQLQuery As String
-        Dim Table As DataTable
 
         CustomerStandardCode = Replace(CustomerStandardCode, "'", "''")
         CustomerCodeType = Replace(CustomerCodeType, "'", "''")
@@ -205,8 +204,7 @@ Partial Public Class DBManagerAccounting
         SQLQuery = SQLQuery & " ORDER BY " & CheckedOrderByText(Sort)
 
         ' PART III - GET RETURN
-        Table = Me.GetDataTable(SQLQuery)
-        Return Table
+        Return Me.GetDataTable(SQLQuery)
     End Function
 
     Private Function CheckedOrderByText(ByVal Text As String) As String
