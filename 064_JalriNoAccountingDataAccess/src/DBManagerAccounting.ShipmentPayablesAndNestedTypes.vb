@@ -426,12 +426,9 @@ Partial Public Class DBManagerAccounting
     ''' Returns every row of tblInvoices, with no filter.
     ''' </summary>
     Public Function Getinvoices() As DataTable
-        Dim dtResults As DataTable
         Dim command As String = "SELECT * FROM tblInvoices "
 
-        dtResults = Me.GetDataTable(command)
-
-        Return dtResults
+        Return Me.GetDataTable(command)
     End Function
 
     Public Function GetInvoiceIdsByOrderShipmentId(ByVal OrderShipmentId As Integer) As DataTable
