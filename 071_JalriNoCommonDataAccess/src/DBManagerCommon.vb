@@ -27,9 +27,7 @@ Public Class DBManagerCommon
 #Region "Base Functions"
 
     Public Shared Function GetDateNullValue() As Date
-        Dim value As Date
-        value = #1/1/1800#
-        Return value
+        Return #1/1/1800#
     End Function
 
     Public Shared Function GetIntegerNullValue() As Integer
