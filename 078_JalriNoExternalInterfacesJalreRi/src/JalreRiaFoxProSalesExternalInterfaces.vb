@@ -807,7 +807,6 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
 
         Dim dbManagerCustomers As New DBManagerCustomers(Me._JalriNoConnString)
         Dim customer As BusinessEntities.Customer
-        Dim customerId As Integer
 
         customer = New BusinessEntities.Customer
         customer.AccountNumber = AccountNumber
@@ -818,9 +817,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
         customer.PaymentConditionId = 5
         customer.Type = CustomerType.Direct
 
-        customerId = dbManagerCustomers.InsertCustomer(customer)
-
-        Return customerId
+        Return dbManagerCustomers.InsertCustomer(customer)
 
     End Function
 
