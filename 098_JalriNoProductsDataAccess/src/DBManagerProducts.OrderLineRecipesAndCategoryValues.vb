@@ -68,12 +68,9 @@ Partial Public Class DBManagerProducts
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetRecipeComponentsFromProductionPlanningOrderLine(ByVal ProductionPlanningOrderLineId As Integer, ByVal Product As Product) As List(Of ThinRecipeComponent)
-        Dim RecipeComponents As List(Of ThinRecipeComponent)
 
 
-        RecipeComponents = GetComboRecipeFromProductionPlanningOrderLine(ProductionPlanningOrderLineId, Product)
-
-        Return RecipeComponents
+        Return GetComboRecipeFromProductionPlanningOrderLine(ProductionPlanningOrderLineId, Product)
 
     End Function
 
