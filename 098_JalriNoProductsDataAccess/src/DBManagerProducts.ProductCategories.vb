@@ -343,10 +343,8 @@ Partial Public Class DBManagerProducts
     End Function
 
     Public Function GetComboComponentUPCNewProductModel(ByVal ComponentId As Integer) As DataTable
-        Dim value As DataTable
         Dim SQL As String = "select UPC, Name, PullDateTitle, PullDate, RetailPrice, AdditionalText from dbo.GetPropertyOrders(" + ComponentId.ToString() + ")"
-        value = GetDataTable(SQL, 3600)
-        Return value
+        Return GetDataTable(SQL, 3600)
     End Function
 
     Public Function GetUpcProductInfo(ByVal ComboId As Integer, Optional ByVal Command As SqlClient.SqlCommand = Nothing) As DataTable
@@ -366,7 +364,6 @@ Partial Public Class DBManagerProducts
 
     Public Function GetCustomerProductCategoryDateValuesByFilters(ByVal CustomerId As Integer, ByVal ProductCategoryIds As String) As DataTable
         Dim SQL As String
-        Dim Result As DataTable
         Dim Result2 As String = ""
         Dim CompanyTypeId As Integer = Integer.Parse(ExecuteScalar("SELECT CompanyTypeId FROM [dbo].[Settings.General]").ToString())
 
@@ -417,8 +414,7 @@ Partial Public Class DBManagerProducts
                     AND CustomerId IS NULL"
         End If
 
-        Result = GetDataTable(SQL, 3600)
-        Return Result
+        Return GetDataTable(SQL, 3600)
     End Function
 
     Public Function GetBoxSizesbyComboIds(ByVal ComboIds As String) As DataTable
