@@ -26,14 +26,12 @@ Partial Public Class DBManagerProducts
     Public Function GetProductInfoById(ByVal ComboId As Integer) As DataRow
         Dim sql As String
         Dim dt As New DataTable
-        Dim row As DataRow
         ' Only combos with LifeCycle 0 and IsActive 1 are returned. An inactive combo gives
         ' Nothing, the same as an unknown id.
         sql = "SELECT ComboId, Name, BoxCode, PackUnit, BunchesPerBox FROM tblCombos WHERE LifeCycle= 0 AND IsActive = 1 AND ComboId = " & ComboId.ToString & ""
         dt = MyBase.GetDataTable(sql)
         If dt.Rows.Count > 0 Then
-            row = dt.Rows(0)
-            Return row
+            Return dt.Rows(0)
         Else
             Return Nothing
         End If
@@ -189,7 +187,6 @@ Partial Public Class DBManagerProducts
     End Function
     Public Function GetComboRecipeBoxSizesDataTable(ByVal ParentRecipeId As Integer) As DataTable
         Dim Query As String
-        Dim dt As DataTable
         Query = "SELECT SequenceNumber, BoxSizeCode, tblComboRecipeBoxSizes.BunchesPerBox, PackUnit "
         Query = Query & "FROM tblComboRecipeBoxSizes INNER JOIN tblComboRecipes ON "
         Query = Query & "tblComboRecipeBoxSizes.ComboRecipeId = tblComboRecipes.RecipeId "
@@ -197,20 +194,17 @@ Partial Public Class DBManagerProducts
         ' The parameter is compared with tblComboRecipes.ComboId. The tblCombos join supplies
         ' PackUnit, with one row per recipe box size.
         Query = Query & "WHERE tblComboRecipes.ComboId = " & ParentRecipeId.ToString()
-        dt = MyBase.GetDataTable(Query)
-        Return dt
+        Return MyBase.GetDataTable(Query)
     End Function
     Public Function GetDistinctComboRecipeBoxSizesDataTable(ByVal ParentRecipeId As Integer) As DataTable
         Dim Query As String
-        Dim dt As DataTable
         ' Each box size code appears once, however many recipes of the combo use it.
         Query = "SELECT DISTINCT(BoxSizeCode)"
         Query = Query & "FROM tblComboRecipeBoxSizes INNER JOIN tblComboRecipes ON "
         Query = Query & "tblComboRecipeBoxSizes.ComboRecipeId = tblComboRecipes.RecipeId "
         Query = Query & "INNER JOIN tblCombos ON tblComboRecipes.ComboId = tblCombos.ComboId "
         Query = Query & "WHERE tblComboRecipes.ComboId = " & ParentRecipeId.ToString()
-        dt = MyBase.GetDataTable(Query)
-        Return dt
+        Return MyBase.GetDataTable(Query)
     End Function
 
     ''' <summary>
