@@ -181,8 +181,8 @@ Partial Public Class DBManagerProducts
                     ' A FlowerRecipeId of -1 means the value belongs to a component saved just
                     ' above, so it takes that component's new Id.
                     If FRPVN.FlowerRecipeId = -1 Then FRPVN.FlowerRecipeId = FlowerComponent.Id
-                    Dim DT As DataRow = Me.FillFlowerRecipePropertyValueDataRow(FRPVN, dtFlowerRecipePropertyValues)
-                    dtFlowerRecipePropertyValues.Rows.Add(DT)
+                    Dim DR As DataRow = Me.FillFlowerRecipePropertyValueDataRow(FRPVN, dtFlowerRecipePropertyValues)
+                    dtFlowerRecipePropertyValues.Rows.Add(DR)
                     dtFlowerRecipePropertyValues.AcceptChanges()
                 End If
             Next
@@ -190,8 +190,8 @@ Partial Public Class DBManagerProducts
                 ' Substitutions with no flower type (-1) are left out.
                 If Not FlowerRecipeSubstitution.FlowerType.Id = -1 Then
                     If FlowerRecipeSubstitution.FlowerRecipeId = -1 Then FlowerRecipeSubstitution.FlowerRecipeId = FlowerComponent.Id
-                    Dim DT As DataRow = Me.FillFlowerRecipeSubstitutionDataRow(FlowerRecipeSubstitution, dtFlowerRecipeSubstitutions)
-                    dtFlowerRecipeSubstitutions.Rows.Add(DT)
+                    Dim DR As DataRow = Me.FillFlowerRecipeSubstitutionDataRow(FlowerRecipeSubstitution, dtFlowerRecipeSubstitutions)
+                    dtFlowerRecipeSubstitutions.Rows.Add(DR)
                     dtFlowerRecipeSubstitutions.AcceptChanges()
                 End If
             Next
@@ -202,8 +202,8 @@ Partial Public Class DBManagerProducts
                 If Not FlowerRecipeCondition.FlowerColor.Id = -1 Or Not FlowerRecipeCondition.FlowerVariety.Id = -1 Then
                     If Not FlowerRecipeCondition.ProductComponentConditionType.Id = -1 Then
                         If FlowerRecipeCondition.FlowerRecipeId = -1 Then FlowerRecipeCondition.FlowerRecipeId = FlowerComponent.Id
-                        Dim DT As DataRow = Me.FillFlowerRecipeConditionDataRow(FlowerRecipeCondition, dtFlowerRecipeConditions)
-                        dtFlowerRecipeConditions.Rows.Add(DT)
+                        Dim DR As DataRow = Me.FillFlowerRecipeConditionDataRow(FlowerRecipeCondition, dtFlowerRecipeConditions)
+                        dtFlowerRecipeConditions.Rows.Add(DR)
                         dtFlowerRecipeConditions.AcceptChanges()
                     End If
                 End If
@@ -361,8 +361,8 @@ Partial Public Class DBManagerProducts
                     ' A HardgoodRecipeId of -1 takes the component Id assigned by the first
                     ' procedure.
                     If HardgoodRecipePropertyValue.HardgoodRecipeId = -1 Then HardgoodRecipePropertyValue.HardgoodRecipeId = HardgoodComponent.Id
-                    Dim DT As DataRow = Me.FillHardgoodRecipePropertyValueDataRow(HardgoodRecipePropertyValue, dtHardGoodRecipePropertyValues)
-                    dtHardGoodRecipePropertyValues.Rows.Add(DT)
+                    Dim DR As DataRow = Me.FillHardgoodRecipePropertyValueDataRow(HardgoodRecipePropertyValue, dtHardGoodRecipePropertyValues)
+                    dtHardGoodRecipePropertyValues.Rows.Add(DR)
                     dtHardGoodRecipePropertyValues.AcceptChanges()
                 End If
             Next
