@@ -53,7 +53,7 @@ Partial Public Class DBManagerProducts
         Product.LifeCycle = ProductLifeCycle.Production
         Product.ParentId = -1
         Product.ParentIsCombo = CBool(Me.Cast(0, TypeCode.Boolean, False))
-        Product.DefaultManufacture = 0
+        Product.DefaultManufacture = DefaultManufacture.NotDefined
 
         ' The id comes from the reader's column, not the parameter, and the recipe loading below
         ' opens its own connections.
@@ -214,7 +214,7 @@ Partial Public Class DBManagerProducts
         Recipe.ParentIsCombo = False
         Recipe.UPC = ""
         Recipe.UPCPrice = 0
-        Recipe.DefaultManufacture = 0
+        Recipe.DefaultManufacture = DefaultManufacture.NotDefined
         Recipe.FlowerRecipe.FlowerComponents = Me.GetFlowerRecipeFromProductionPlanningOrderLine(ProductionPlanningOrderLineId, SequenceNumber, SubSequenceNumber, OrderLineProductId)
         Recipe.HardgoodRecipe.HardgoodComponents = Me.GetHardgoodRecipe(1)
         Return Recipe
