@@ -1023,19 +1023,19 @@ Public Class JalreRiaProductsExternalInterface
         Dim ProductType As New ProductType()
         If CodCaja.ToUpper().StartsWith("CB") Then
             ProductType.Code = "CB"
-            ProductType.Id = 3
+            ProductType.Id = ProductBaseType.ConsumerBunch
             ProductType.Name = "Consumer Bunch"
         ElseIf CodCaja.ToUpper().StartsWith("BQ") Then
             ProductType.Code = "BQ"
-            ProductType.Id = 0
+            ProductType.Id = ProductBaseType.MixBouquet
             ProductType.Name = "Mixed Bouquet"
         ElseIf CodCaja.ToUpper().StartsWith("BR") Or CodCaja.ToUpper().StartsWith("BS") Or CodCaja.ToUpper().StartsWith("BP") Then
             ProductType.Code = "BR"
-            ProductType.Id = 1
+            ProductType.Id = ProductBaseType.RoseBouquet
             ProductType.Name = "Rose Bouquet"
         Else
             ProductType.Code = "BK"
-            ProductType.Id = 4
+            ProductType.Id = ProductBaseType.Bulk
             ProductType.Name = "Bulk"
         End If
 
