@@ -814,7 +814,7 @@ Public Class JalreRiaFoxProSalesExternalInterfaces
         customer.ShipmentMethodOfPayment = "PP"
         ' New customers get the account number as their name, prepaid shipment and this fixed
         ' payment condition.
-        customer.PaymentConditionId = 5
+        customer.PaymentConditionId = JalriNo.DataAccess.Datasets.DataManagerSales.PaymentConditions.NET30
         customer.Type = CustomerType.Direct
 
         Return dbManagerCustomers.InsertCustomer(customer)
