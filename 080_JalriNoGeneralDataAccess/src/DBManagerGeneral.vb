@@ -2864,8 +2864,7 @@ Public Class DBManagerGeneral
 
     Public Function ConvertToHexa(ByVal input As String) As String
 
-        Dim num2() As Byte = System.Text.Encoding.UTF8.GetBytes(input)
-        Return BitConverter.ToString(num2).Replace("-", "")
+        Return BitConverter.ToString(System.Text.Encoding.UTF8.GetBytes(input)).Replace("-", "")
 
 
     End Function
