@@ -24,8 +24,7 @@ Partial Public Class DBManagerAccounting
         SQL &= " FROM [dbo].[tblCurrencies] INNER JOIN [dbo].[Settings.Accounting] "
         SQL &= " ON [dbo].[tblCurrencies].[Code] = [dbo].[Settings.Accounting].[CurrencyCode] "
         SQL &= " WHERE [dbo].[Settings.Accounting].[Id] = 0 "
-        Dim obj As Object = GetScalar(SQL)
-        Return obj.ToString.Trim
+        Return GetScalar(SQL).ToString.Trim
     End Function
     ''' <summary>
     ''' Same query as above, run through the caller's command.
@@ -36,8 +35,7 @@ Partial Public Class DBManagerAccounting
         SQL &= " FROM [dbo].[tblCurrencies] INNER JOIN [dbo].[Settings.Accounting] "
         SQL &= " ON [dbo].[tblCurrencies].[Code] = [dbo].[Settings.Accounting].[CurrencyCode] "
         SQL &= " WHERE [dbo].[Settings.Accounting].[Id] = 0 "
-        Dim obj As Object = GetScalar(SQL, Commnad)
-        Return obj.ToString.Trim
+        Return GetScalar(SQL, Commnad).ToString.Trim
     End Function
     ''' <summary>
     ''' Returns the number of the last check issued for the account, as stored by ApplyPayments.
