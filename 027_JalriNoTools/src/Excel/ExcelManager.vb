@@ -147,12 +147,12 @@ Public Class ExcelManager
 
     Public Shared Function CreateCSVFileString(ByVal dt As DataTable) As String
         Dim strTextForFile = New StringBuilder
-        Dim itmp As Integer = 0
+        Dim ColumnNumber As Integer = 0
         Dim columnValue As String = ""
         For Each column As DataColumn In dt.Columns
-            itmp += 1
+            ColumnNumber += 1
             strTextForFile.Append(column.ColumnName)
-            If itmp = dt.Columns.Count Then
+            If ColumnNumber = dt.Columns.Count Then
                 strTextForFile.Append(vbCrLf)
             Else
                 strTextForFile.Append(",")
@@ -160,10 +160,10 @@ Public Class ExcelManager
         Next
 
         For Each row As DataRow In dt.Rows
-            itmp = 0
+            ColumnNumber = 0
 
             For Each column As DataColumn In dt.Columns
-                itmp += 1
+                ColumnNumber += 1
                 If row(column.ColumnName) Is Nothing Then
                     strTextForFile.Append("")
                 ElseIf row(column.ColumnName) Is DBNull.Value Then
@@ -175,7 +175,7 @@ Public Class ExcelManager
                         strTextForFile.Append(row(column.ColumnName).ToString().Trim().Replace(",", ";"))
                     End If
                 End If
-                If itmp = dt.Columns.Count Then
+                If ColumnNumber = dt.Columns.Count Then
                     strTextForFile.Append(vbCrLf)
                 Else
                     strTextForFile.Append(",")
