@@ -64,8 +64,8 @@ Public Class FoxproTools
         End If
 
         If FileNameReplaced IsNot Nothing Then
-            If System.IO.File.Exists(Directory.ToString & "\" & FileNameReplaced.ToString) Then
-                System.IO.File.Delete(Directory.ToString & "\" & FileNameReplaced.ToString)
+            If System.IO.File.Exists(Directory & "\" & FileNameReplaced) Then
+                System.IO.File.Delete(Directory & "\" & FileNameReplaced)
             End If
         End If
 
