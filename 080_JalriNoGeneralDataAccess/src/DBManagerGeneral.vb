@@ -1061,7 +1061,7 @@ Public Class DBManagerGeneral
             If AdjustmentType.Id = -1 Then
                 IsDefinedName = IsAdjustmentNameDefined(AdjustmentType, SqlCommand)
                 If IsDefinedName Then
-                    Throw New ArgumentException("'" & AdjustmentType.Name.ToString.Trim & "' Monetary Adjustment Type is already define ")
+                    Throw New ArgumentException("'" & AdjustmentType.Name.Trim & "' Monetary Adjustment Type is already define ")
                 End If
                 SqlQuery = " INSERT INTO tblMonetaryAdjustmentTypes (Name,ApplicationMode,Value,Comments,Code)" & _
                                  " VALUES " & _
@@ -1080,12 +1080,12 @@ Public Class DBManagerGeneral
 
                 'Verificar nombre
                 'si son iguales no hay que cmbiar el nombre
-                If (MonetaryAdjustmentTypeName.ToUpper = AdjustmentType.Name.ToString.Trim.ToUpper) Then
+                If (MonetaryAdjustmentTypeName.ToUpper = AdjustmentType.Name.Trim.ToUpper) Then
 
                 Else
                     IsDefinedName = IsAdjustmentNameDefined(AdjustmentType, SqlCommand)
                     If IsDefinedName Then
-                        Throw New ArgumentException("Name: '" & AdjustmentType.Name.ToString.Trim & "' is defined in other Monetary Adjustment Type ")
+                        Throw New ArgumentException("Name: '" & AdjustmentType.Name.Trim & "' is defined in other Monetary Adjustment Type ")
                     End If
                 End If
 
@@ -1129,7 +1129,7 @@ Public Class DBManagerGeneral
             If AdjustmentType.Id = -1 Then
                 IsDefinedName = IsAdjustmentNameDefined(AdjustmentType, SqlCommand)
                 If IsDefinedName Then
-                    Throw New ArgumentException("'" & AdjustmentType.Name.ToString.Trim & "' Monetary Adjustment Type is already define ")
+                    Throw New ArgumentException("'" & AdjustmentType.Name.Trim & "' Monetary Adjustment Type is already define ")
                 End If
                 SqlQuery = " INSERT INTO tblMonetaryAdjustmentTypes (Name,ApplicationMode,Value,Comments,Code,MonetaryAdjustmentCategoryId)" & _
                                  " VALUES " & _
@@ -1154,12 +1154,12 @@ Public Class DBManagerGeneral
 
                 'Verificar nombre
                 'si son iguales no hay que cmbiar el nombre
-                If (MonetaryAdjustmentTypeName.ToUpper = AdjustmentType.Name.ToString.Trim.ToUpper) Then
+                If (MonetaryAdjustmentTypeName.ToUpper = AdjustmentType.Name.Trim.ToUpper) Then
 
                 Else
                     IsDefinedName = IsAdjustmentNameDefined(AdjustmentType, SqlCommand)
                     If IsDefinedName Then
-                        Throw New ArgumentException("Name: '" & AdjustmentType.Name.ToString.Trim & "' is defined in other Monetary Adjustment Type ")
+                        Throw New ArgumentException("Name: '" & AdjustmentType.Name.Trim & "' is defined in other Monetary Adjustment Type ")
                     End If
                 End If
 
@@ -2518,7 +2518,7 @@ Public Class DBManagerGeneral
             If AdjustmentCategory.Id = -1 Then
                 IsDefinedName = IsAdjustmentCategoryNameDefined(AdjustmentCategory, SqlCommand)
                 If IsDefinedName Then
-                    Throw New ArgumentException("'" & AdjustmentCategory.Name.ToString.Trim & "' Monetary Adjustment Category is already define ")
+                    Throw New ArgumentException("'" & AdjustmentCategory.Name.Trim & "' Monetary Adjustment Category is already define ")
                 End If
                 SqlQuery = " INSERT INTO tblMonetaryAdjustmentCategories (Name,DateCreated,CreatedBy)" & _
                            " VALUES " & _
@@ -2534,11 +2534,11 @@ Public Class DBManagerGeneral
                 AdjustmentCategoryName = GetMonetaryAdjustmentCategoryName(AdjustmentCategory, SqlCommand)
                 'Verificar nombre
                 'si son iguales no hay que cmbiar el nombre
-                If (AdjustmentCategoryName.ToUpper = AdjustmentCategory.Name.ToString.Trim.ToUpper) Then
+                If (AdjustmentCategoryName.ToUpper = AdjustmentCategory.Name.Trim.ToUpper) Then
                 Else
                     IsDefinedName = IsAdjustmentCategoryNameDefined(AdjustmentCategory, SqlCommand)
                     If IsDefinedName Then
-                        Throw New ArgumentException("Name: '" & AdjustmentCategory.Name.ToString.Trim & "' is defined in other Monetary Adjustment Category ")
+                        Throw New ArgumentException("Name: '" & AdjustmentCategory.Name.Trim & "' is defined in other Monetary Adjustment Category ")
                     End If
                 End If
                 SqlQuery = " UPDATE tblMonetaryAdjustmentCategories SET " & _
