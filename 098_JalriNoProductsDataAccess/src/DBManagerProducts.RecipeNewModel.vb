@@ -274,16 +274,16 @@ Partial Public Class DBManagerProducts
             ' If GetRecipeNewModel found no row, Recipe is Nothing here and the Name access
             ' throws. The empty Catch swallows that, and also a result set with no SequenceNumber
             ' column, so SequenceNumber and Name are left as they were.
-            If oRecipeComponent.Recipe.Name.ToString.Trim = "" Then
+            If oRecipeComponent.Recipe.Name.Trim = "" Then
                 ' A blank name is replaced by the sequence number padded to three digits: "7"
                 ' becomes "007" and "42" becomes "042". Three or more digits are kept unchanged.
-                Dim ceros As String = FormatLoadEntitieString(DataReader("SequenceNumber")).ToString.Trim
+                Dim ceros As String = FormatLoadEntitieString(DataReader("SequenceNumber")).Trim
                 If (ceros.Length = 1) Then
                     ceros = "00" + ceros
                 ElseIf (ceros.Length = 2) Then
                     ceros = "0" + ceros
                 End If
-                oRecipeComponent.Recipe.Name = ceros.ToString
+                oRecipeComponent.Recipe.Name = ceros
             End If
         Catch ex As Exception
 
