@@ -216,12 +216,12 @@ Partial Public Class DBManagerProducts
 
         If SearchParams.Code <> "" Then
             query += " AND LTRIM(Code) = @Code"
-            command.Parameters.AddWithValue("@Code", SearchParams.Code.ToString.Trim)
+            command.Parameters.AddWithValue("@Code", SearchParams.Code.Trim)
         End If
 
         If SearchParams.Name <> "" Then
             query += " AND LTRIM(Name) = @Name"
-            command.Parameters.AddWithValue("@Name", SearchParams.Name.ToString.Trim)
+            command.Parameters.AddWithValue("@Name", SearchParams.Name.Trim)
         End If
 
         If SearchParams._ParentId.HasValue Then
