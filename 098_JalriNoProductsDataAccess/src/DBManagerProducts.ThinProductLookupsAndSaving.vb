@@ -543,9 +543,9 @@ Partial Public Class DBManagerProducts
         If CompanyCode.ToString.Trim = "RQ" Or CompanyCode.ToString.Trim = "IB" Then
             ' A completed product is queued only when its integration code is longer than 4
             ' characters. A product that is not completed is always queued.
-            If DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).LifeCycle = CInt(ProductLifeCycle.Completed) Then
+            If Product.LifeCycle = CInt(ProductLifeCycle.Completed) Then
 
-                If DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).IntegrationCode.ToString.Length > 4 Then
+                If Product.IntegrationCode.Length > 4 Then
 
                     Dim IntegrationCode As String = String.Empty
                     Dim IntegrationCodePrefix As String = String.Empty
@@ -586,9 +586,9 @@ Partial Public Class DBManagerProducts
 
         ''Se a integração contínua com a CylaFen estiver habilitada, deve enviar o sku à fila
         If CylaFenContinuousIntegrationEnabled Then
-            If DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).LifeCycle = CInt(ProductLifeCycle.Completed) Then
+            If Product.LifeCycle = CInt(ProductLifeCycle.Completed) Then
 
-                If DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).IntegrationCode.ToString.Length > 4 Then
+                If Product.IntegrationCode.Length > 4 Then
 
                     SqlConn.Open()
                     Try
@@ -596,7 +596,7 @@ Partial Public Class DBManagerProducts
 
 
                     Dim IntegrationCode As String = String.Empty
-                    IntegrationCode = DirectCast(Product, JalriNo.Products.BusinessEntities.ThinProduct).IntegrationCode
+                    IntegrationCode = Product.IntegrationCode
 
                     Dim IntegrationCodePart() As String
                     Dim IntegrationCodePrefix As String = String.Empty
