@@ -176,7 +176,7 @@ Partial Public Class DBManagerProducts
                 strSQL += ", ProductId = " & UpdatedRecipe.ProductType.Id.ToString
                 strSQL += ", Name = '" & UpdatedRecipe.Name.Replace("'", "`") & "'"
 
-                strSQL = strSQL & ", IntegrationCode = " & IIf(Not UpdatedRecipe.IntegrationCode.ToString.Trim = "", "'" & UpdatedRecipe.IntegrationCode.Replace("'", "`") & "'", "NULL")
+                strSQL = strSQL & ", IntegrationCode = " & IIf(Not UpdatedRecipe.IntegrationCode.Trim = "", "'" & UpdatedRecipe.IntegrationCode.Replace("'", "`") & "'", "NULL")
                 strSQL += ", BoxCode = " & IIf(Not UpdatedRecipe.Box.BoxCode = "-1", "'" & Replace(UpdatedRecipe.Box.BoxCode, "'", "''") & "'", "NULL")
                 strSQL += ", Pack = " & IIf(Not UpdatedRecipe.Pack = -1, UpdatedRecipe.Pack.ToString, "NULL")
                 strSQL += ", DateModified = GETDATE() "
