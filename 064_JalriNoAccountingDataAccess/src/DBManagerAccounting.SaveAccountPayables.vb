@@ -116,7 +116,7 @@ Partial Public Class DBManagerAccounting
                     oAccountPayable.Id = GetNextID("tblAccountsPayables", "AccountPayableId", Command)
                     NewAccountPayables.Add(oAccountPayable)
 
-                    Command.CommandText = " SELECT COUNT(*) from tblAccountsPayables WHERE POId = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POId) + " AND POType = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POType)
+                    Command.CommandText = " SELECT COUNT(*) from tblAccountsPayables WHERE POId = " + FormatSQLString(oAccountPayable.POId) + " AND POType = " + FormatSQLString(oAccountPayable.POType)
                     If Command.ExecuteScalar = 0 Then
                         Command.CommandText = _
                        " INSERT INTO tblAccountsPayables ( " + _
@@ -138,21 +138,21 @@ Partial Public Class DBManagerAccounting
                        " BusinessType " + _
                        ") VALUES ( " + _
                        FormatSQLString(oAccountPayable.Id) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POType) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POId) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).VendorId) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Reference) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).DueDate) + "," + _
+                       FormatSQLString(oAccountPayable.POType) + "," + _
+                       FormatSQLString(oAccountPayable.POId) + "," + _
+                       FormatSQLString(oAccountPayable.VendorId) + "," + _
+                       FormatSQLString(oAccountPayable.Reference) + "," + _
+                       FormatSQLString(oAccountPayable.DueDate) + "," + _
                        " GETDATE()," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).DateReceived) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).DateClosed) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).BoxesReceived) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).AmountToPay) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Comments) + "," + _
+                       FormatSQLString(oAccountPayable.DateReceived) + "," + _
+                       FormatSQLString(oAccountPayable.DateClosed) + "," + _
+                       FormatSQLString(oAccountPayable.BoxesReceived) + "," + _
+                       FormatSQLString(oAccountPayable.AmountToPay) + "," + _
+                       FormatSQLString(oAccountPayable.Comments) + "," + _
                        FormatSQLString(oAccountPayable.CreatedBy) + "," + _
                        " GETDATE()," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Invoice) + "," + _
-                       FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).BusinessType) + " ) "
+                       FormatSQLString(oAccountPayable.Invoice) + "," + _
+                       FormatSQLString(oAccountPayable.BusinessType) + " ) "
 
                         Command.ExecuteNonQuery()
 
@@ -162,24 +162,24 @@ Partial Public Class DBManagerAccounting
                             oAccountPayableLine = SaveAccountPayableLines(oAccountPayableLine, Command)
                         Next
                     Else
-                        Throw New Exception("Error: There is a Account Payable related to this PO." + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).POId))
+                        Throw New Exception("Error: There is a Account Payable related to this PO." + FormatSQLString(oAccountPayable.POId))
                     End If
 
                 Else
                     Command.CommandText = _
                         " UPDATE tblAccountsPayables SET  " + _
-                        " VendorId = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).VendorId) + _
-                        ", Reference = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Reference) + _
-                        ", DueDate = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).DueDate) + _
-                        ", InvoiceDate = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).InvoiceDate) + _
-                        ", DateReceived = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).DateReceived) + _
-                        ", BoxesReceived = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).BoxesReceived) + _
-                        ", AmountToPay = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).AmountToPay) + _
-                        ", Comments = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Comments) + _
+                        " VendorId = " + FormatSQLString(oAccountPayable.VendorId) + _
+                        ", Reference = " + FormatSQLString(oAccountPayable.Reference) + _
+                        ", DueDate = " + FormatSQLString(oAccountPayable.DueDate) + _
+                        ", InvoiceDate = " + FormatSQLString(oAccountPayable.InvoiceDate) + _
+                        ", DateReceived = " + FormatSQLString(oAccountPayable.DateReceived) + _
+                        ", BoxesReceived = " + FormatSQLString(oAccountPayable.BoxesReceived) + _
+                        ", AmountToPay = " + FormatSQLString(oAccountPayable.AmountToPay) + _
+                        ", Comments = " + FormatSQLString(oAccountPayable.Comments) + _
                         ", ModifiedBy = " + FormatSQLString(oAccountPayable.ModifiedBy) + _
                         ", DateModified = GETDATE() " + _
-                        ", Invoice = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).Invoice) + _
-                        ", BusinessType = " + FormatSQLString(DirectCast(oAccountPayable, ThinAccountPayable).BusinessType) + _
+                        ", Invoice = " + FormatSQLString(oAccountPayable.Invoice) + _
+                        ", BusinessType = " + FormatSQLString(oAccountPayable.BusinessType) + _
                         " WHERE AccountPayableId = " + FormatSQLString(oAccountPayable.Id)
 
                     Command.ExecuteNonQuery()
