@@ -21,24 +21,24 @@ Partial Public Class DBManagerHardgoods
         Dim sSQL As String
 
         sSQL = "UPDATE tblPicks SET"
-        sSQL += " Name = " + FormatSQLString(CType(Pick, ThinHardgood).Name)
-        sSQL += ", VendorId = " + FormatSQLString(CType(Pick, ThinHardgood).VendorId)
-        sSQL += ", VendorCode = " + FormatSQLString(CType(Pick, ThinHardgood).VendorCode)
-        sSQL += ", Cost = " + FormatSQLString(CType(Pick, ThinHardgood).Cost)
+        sSQL += " Name = " + FormatSQLString(Pick.Name)
+        sSQL += ", VendorId = " + FormatSQLString(Pick.VendorId)
+        sSQL += ", VendorCode = " + FormatSQLString(Pick.VendorCode)
+        sSQL += ", Cost = " + FormatSQLString(Pick.Cost)
         sSQL += ", Length = " + FormatSQLString(Pick.Length)
         ' Description is compared with DBNull so that an absent description is stored as SQL
         ' NULL rather than as formatted text.
-        If CType(Pick, ThinHardgood).Description Is DBNull.Value Then
+        If Pick.Description Is DBNull.Value Then
             sSQL += ", Description = NULL"
         Else
-            sSQL += ", Description = " + FormatSQLString(CType(Pick, ThinHardgood).Description)
+            sSQL += ", Description = " + FormatSQLString(Pick.Description)
         End If
         sSQL += ", DateModified = GETDATE()"
         ' Matches on ForeignId and the owner company together, so rows belonging to other
         ' owners are never touched. A pick with no matching row updates nothing and raises no
         ' error.
-        sSQL += " WHERE ForeignId = " + FormatSQLString(CType(Pick, BusinessEntity).Id)
-        sSQL += " AND OwnerCompanyId = " + FormatSQLString(CType(Pick, GlobalBusinessEntity).OwnerId)
+        sSQL += " WHERE ForeignId = " + FormatSQLString(Pick.Id)
+        sSQL += " AND OwnerCompanyId = " + FormatSQLString(Pick.OwnerId)
 
         Try
 
