@@ -102,7 +102,7 @@ Public Class BusinessEntity : Implements IBaseEntity
     Public Function DeepClone() As Object
         Dim memStream As New System.IO.MemoryStream()
         Dim binFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-        binFormatter.Serialize(memStream, CType(Me, BusinessEntity))
+        binFormatter.Serialize(memStream, Me)
         ' Rewind so Deserialize reads from the start of what was just written.
         memStream.Position = 0
         Return binFormatter.Deserialize(memStream)
