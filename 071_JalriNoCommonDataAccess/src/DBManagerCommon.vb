@@ -348,9 +348,7 @@ Public Class DBManagerCommon
             Value = ""
         End If
 
-        Dim str As Object = CType(Value, String).Trim
-
-        Return CType(str, String)
+        Return CType(Value, String).Trim
     End Function
 
     Public Function FormatLoadEntitieBoolean(ByVal Value As Object) As Integer
