@@ -332,9 +332,9 @@ Public Class DBManagerCommon
     End Function
 
     Public Shared Function TestDataBaseConnection(ByVal ConnectionString As String) As Boolean
-        Dim ConnString As SqlConnection = New SqlConnection(ConnectionString)
+        Dim Connection As SqlConnection = New SqlConnection(ConnectionString)
         Try
-            ConnString.Open()
+            Connection.Open()
             Return True
 
         Catch ex As Exception
