@@ -46,11 +46,11 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderBankChecks As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinBankCheckValue As ThinBankCheck = Nothing
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblBankChecks WHERE CheckId = " + CheckId.ToString
         Try
             DataReaderBankChecks = SQLCmd.ExecuteReader
@@ -65,8 +65,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderBankChecks.Close()
                 DataReaderBankChecks.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
         Return ThinBankCheckValue
@@ -79,13 +79,13 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderBankChecks As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinBankChecksList As New List(Of ThinBankCheck)
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
 
 
         SQLCmd.CommandText = " SELECT * FROM tblBankChecks WHERE "
@@ -137,8 +137,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderBankChecks.Close()
                 DataReaderBankChecks.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -153,13 +153,13 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderBankChecks As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinBankChecksList As New List(Of ThinBankCheck)
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblBankChecks"
         Try
             DataReaderBankChecks = SQLCmd.ExecuteReader
@@ -182,8 +182,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderBankChecks.Close()
                 DataReaderBankChecks.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -229,12 +229,12 @@ Partial Public Class DBManagerAccounting
     Public Function GetThinAccountsPayable(ByVal AccountPayableId As Integer) As ThinAccountPayable
 
         Dim DataReaderAccountsPayables As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinAccountsPayableValue As ThinAccountPayable = Nothing
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblAccountsPayables WHERE AccountPayableId = " + AccountPayableId.ToString
 
         Try
@@ -255,8 +255,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderAccountsPayables.Close()
                 DataReaderAccountsPayables.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -270,13 +270,13 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderAccountsPayables As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinAccountsPayablesList As New List(Of ThinAccountPayable)
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblAccountsPayables"
         Try
             DataReaderAccountsPayables = SQLCmd.ExecuteReader
@@ -299,8 +299,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderAccountsPayables.Close()
                 DataReaderAccountsPayables.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -345,16 +345,16 @@ Partial Public Class DBManagerAccounting
     Public Sub DeleteBankChecks(ByVal BankChecks As List(Of ThinBankCheck))
 
 
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim SQLTrans As SqlTransaction
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
 
 
-        SQLTrans = SQLConnString.BeginTransaction
+        SQLTrans = SQLConn.BeginTransaction
         SQLCmd.Transaction = SQLTrans
 
 
@@ -392,8 +392,8 @@ Partial Public Class DBManagerAccounting
             SQLTrans.Rollback()
             Throw ex
         Finally
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLTrans.Dispose()
             SQLCmd.Dispose()
         End Try
@@ -429,13 +429,13 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderCheckTemaplte As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinCheckTempalteValue As ThinCheckTemplate = Nothing
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblCheckTemplates WHERE CheckTemplateId = " + CheckTemplateId.ToString
         Try
             DataReaderCheckTemaplte = SQLCmd.ExecuteReader
@@ -450,8 +450,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderCheckTemaplte.Close()
                 DataReaderCheckTemaplte.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
         Return ThinCheckTempalteValue
@@ -464,13 +464,13 @@ Partial Public Class DBManagerAccounting
 
 
         Dim DataReaderCheckTemaplte As SqlDataReader = Nothing
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim ThinCheckTemplatesList As New List(Of ThinCheckTemplate)
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT * FROM tblCheckTemplates WHERE BankAccountId = " + BankAccountId.ToString
         Try
             DataReaderCheckTemaplte = SQLCmd.ExecuteReader
@@ -493,8 +493,8 @@ Partial Public Class DBManagerAccounting
                 DataReaderCheckTemaplte.Close()
                 DataReaderCheckTemaplte.Dispose()
             End If
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -522,12 +522,12 @@ Partial Public Class DBManagerAccounting
     Public Sub SetPrintedScript(ByVal CheckId As Integer, ByVal PrintedScript As String)
 
 
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
 
 
         Try
@@ -539,8 +539,8 @@ Partial Public Class DBManagerAccounting
         Catch ex As Exception
             Throw ex
         Finally
-            SQLConnString.Close()
-            SQLConnString.Dispose()
+            SQLConn.Close()
+            SQLConn.Dispose()
             SQLCmd.Dispose()
         End Try
 
@@ -584,13 +584,13 @@ Partial Public Class DBManagerAccounting
     Public Function ExistsCheckID(ByVal CheckNumber As Integer) As Boolean
 
 
-        Dim SQLConnString As New SqlConnection(Me.ConnString)
+        Dim SQLConn As New SqlConnection(Me.ConnString)
         Dim SQLCmd As New SqlCommand
         Dim Res As Boolean = False
 
 
-        SQLConnString.Open()
-        SQLCmd.Connection = SQLConnString
+        SQLConn.Open()
+        SQLCmd.Connection = SQLConn
         SQLCmd.CommandText = "SELECT CheckNumber " + _
                              "FROM tblBankChecks " + _
                              "WHERE CheckNumber = " + CheckNumber.ToString + ""
@@ -604,9 +604,9 @@ Partial Public Class DBManagerAccounting
         Catch ex As Exception
             Res = False ' In doubt, return false
         Finally
-            SQLConnString.Close()
+            SQLConn.Close()
             SQLCmd.Dispose()
-            SQLConnString.Dispose()
+            SQLConn.Dispose()
         End Try
 
 
