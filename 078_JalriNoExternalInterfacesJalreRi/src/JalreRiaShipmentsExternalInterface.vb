@@ -148,7 +148,7 @@ Public Class JalreRiaShipmentsExternalInterface
 
         If IsAzureEnvironment = False Then
             OrderShipmentFilePath = drSettings("OrderShipmentFilePath").ToString()
-            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.Trim
+            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day & "\" & OrderShipment.Name.Trim
         Else
             OrderShipmentFilePath = path
         End If
@@ -157,12 +157,12 @@ Public Class JalreRiaShipmentsExternalInterface
         ' year while the folder above carries all four.
         year = year.Remove(0, 3)
         ' Name passed to the writer: <Company><Y><MM><DD>d_TO<ShipmentName>.dbf.
-        OrderShipmentFileName = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & OrderShipment.Name & ".dbf"
+        OrderShipmentFileName = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d_TO" & OrderShipment.Name & ".dbf"
 
         Dim FileNameStandar As String
         ' The final name uses the same stem followed by "d.TO<ShipmentName>", so the shipment name
         ' ends up in the extension after "TO".
-        FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & OrderShipment.Name
+        FileNameStandar = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d.TO" & OrderShipment.Name
         finalFileName = FileNameStandar
 
         If (Not Directory.Exists(OrderShipmentFilePath)) Then
@@ -242,16 +242,16 @@ Public Class JalreRiaShipmentsExternalInterface
 
         If IsAzureEnvironment = False Then
             OrderShipmentFilePath = drSettings("OrderShipmentFilePath").ToString()
-            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day.ToString & "\" & OrderShipment.Name.Trim
+            OrderShipmentFilePath = OrderShipmentFilePath & "\" & CompanyName.Trim & fechaEntrega.Year.ToString & Format(fechaEntrega.Month, "#00") & day & "\" & OrderShipment.Name.Trim
         Else
             OrderShipmentFilePath = path
         End If
 
         year = year.Remove(0, 3)
-        OrderShipmentFileName = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
+        OrderShipmentFileName = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
 
         Dim FileNameStandar As String
-        FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
+        FileNameStandar = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d.TO" & PartialFileName.ToString
         finalFileName = FileNameStandar
 
         If (Not Directory.Exists(OrderShipmentFilePath)) Then
@@ -398,10 +398,10 @@ Public Class JalreRiaShipmentsExternalInterface
             ' Same naming rule as ExportOrderShipmentLines: a one-digit year, a two-digit month
             ' and a two-digit day.
             year = year.Remove(0, 3)
-            fileNameAssigned = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
+            fileNameAssigned = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d_TO" & PartialFileName.ToString & ".dbf"
 
             Dim FileNameStandar As String
-            FileNameStandar = CompanyName.Trim & year.ToString & Format(CInt(month.ToString), "#00") & Format(CInt(day.ToString), "#00") & "d.TO" & PartialFileName.ToString
+            FileNameStandar = CompanyName.Trim & year & Format(CInt(month), "#00") & Format(CInt(day), "#00") & "d.TO" & PartialFileName.ToString
             Dim FilePathAzure As String
             ' No separator follows TempFilesDBF, so the folder name is that prefix joined with the
             ' company and the final file name. This keeps different files in different folders.
