@@ -127,7 +127,6 @@ Partial Public Class DBManagerAccounting
     ''' </summary>
     Public Function GetPriceLevelsDataTable(ByVal SearchText As String, ByVal SortBy As String, ByVal SortMode As String)
 
-        Dim dt As New DataTable
         Dim Sql As String
 
 
@@ -143,10 +142,7 @@ Partial Public Class DBManagerAccounting
         End If
 
 
-        dt = GetDataTable(Sql)
-
-
-        Return dt
+        Return GetDataTable(Sql)
 
     End Function
 
