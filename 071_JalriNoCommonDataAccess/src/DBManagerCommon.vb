@@ -1695,15 +1695,12 @@ Public Class DBManagerCommon
     End Function
     Public Function GetIntegratorConnectionsParametersDataTable(ByVal IntegratorConnectionId As Integer) As DataTable
         Dim sql As String
-        Dim dtb As New DataTable
 
         sql = " SELECT * FROM tblIntegratorConnectionsParameters " & _
                 " WHERE IntegratorConnectionId = " & IntegratorConnectionId.ToString
 
 
-        dtb = GetDataTable(sql)
-
-        Return dtb
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetIntegratorTypesDataRow(ByVal IntegratorTypeId As String) As DataRow
