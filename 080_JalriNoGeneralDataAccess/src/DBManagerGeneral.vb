@@ -1225,21 +1225,17 @@ Public Class DBManagerGeneral
     End Function
 
     Public Function GetMonetaryAdjustmentTypeName(ByVal MonetaryAdjustmentType As AdjustmentType, ByRef Command As SqlCommand) As String
-        Dim Result As String = ""
         Dim SqlQuery As String = ""
         SqlQuery = "SELECT NAME FROM tblMonetaryAdjustmentTypes WHERE MonetaryAdjustmentTypeId = " & FormatSQLString(MonetaryAdjustmentType.Id)
         Command.CommandText = SqlQuery
-        Result = Command.ExecuteScalar.ToString
-        Return Result
+        Return Command.ExecuteScalar.ToString
     End Function
 
     Public Function GetMonetaryAdjustmentCategoryName(ByVal MonetaryAdjustmentCategory As AdjustmentCategory, ByRef Command As SqlCommand) As String
-        Dim Result As String = ""
         Dim SqlQuery As String = ""
         SqlQuery = "SELECT NAME FROM tblMonetaryAdjustmentCategories WHERE MonetaryAdjustmentCategoryId = " & FormatSQLString(MonetaryAdjustmentCategory.Id)
         Command.CommandText = SqlQuery
-        Result = Command.ExecuteScalar.ToString
-        Return Result
+        Return Command.ExecuteScalar.ToString
     End Function
 
     Public Function LoadAdjustmentType(ByVal DataReader As IDataReader) As AdjustmentType
@@ -2270,10 +2266,8 @@ Public Class DBManagerGeneral
     End Function
 
     Function GetCitiesDateTable() As DataTable
-        Dim Cities As New DataTable
         Dim SqlQuery As String = "SELECT * FROM tblCities"
-        Cities = Me.GetDataTable(SqlQuery)
-        Return Cities
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetEstimatedFullBoxesChargeByCity(ByVal CityId As Integer) As Nullable(Of Decimal)
@@ -2361,10 +2355,8 @@ Public Class DBManagerGeneral
 
     Function GetScenariosDataTable() As DataTable
         Dim SqlQuery As String
-        Dim Dt As New DataTable
         SqlQuery = " SELECT * FROM tblScenarios"
-        Dt = Me.GetDataTable(SqlQuery)
-        Return Dt
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
 
