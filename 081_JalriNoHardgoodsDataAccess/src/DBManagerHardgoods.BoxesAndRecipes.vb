@@ -84,12 +84,10 @@ Partial Public Class DBManagerHardgoods
     ''' </summary>
     Public Function GetBoxesDataTable() As DataTable
 
-        Dim DT As New DataTable
         Dim CommandText As String = ""
 
         CommandText &= " SELECT * FROM tblBoxes"
-        DT = GetDataTable(CommandText)
-        Return DT
+        Return GetDataTable(CommandText)
 
     End Function
 
@@ -98,7 +96,6 @@ Partial Public Class DBManagerHardgoods
     ''' </summary>
     Public Function GetBoxesDataTableByComboId(ByVal ComboId As Integer) As DataTable
 
-        Dim DT As New DataTable
         Dim CommandText As String = ""
 
         ' DISTINCT because one box size can be linked to several recipes of the same combo.
@@ -108,8 +105,7 @@ Partial Public Class DBManagerHardgoods
         CommandText &= " INNER JOIN tblComboRecipes On tblComboRecipes.RecipeId = tblComboRecipeBoxSizes.ComboRecipeId "
         CommandText &= " WHERE tblComboRecipes.ComboId = " & ComboId.ToString
 
-        DT = GetDataTable(CommandText)
-        Return DT
+        Return GetDataTable(CommandText)
 
     End Function
 
