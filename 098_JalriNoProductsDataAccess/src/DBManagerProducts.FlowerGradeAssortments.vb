@@ -405,24 +405,18 @@ Partial Public Class DBManagerProducts
     ''' </summary>
     Public Function GetAssortedProductColorGroupsFlowerGradesDataTable(ByVal AssortedProductColorGroupId As Integer, ByRef Command As sqlClient.SqlCommand) As DataTable
 
-        Dim Result As New DataTable
         Dim sqlString As String = ""
         sqlString = " SELECT * FROM tblAssortedProductColorGroupsFlowerGrades WHERE AssortedProductColorGroupId = " + AssortedProductColorGroupId.ToString
-        Result = Me.GetDataTable(sqlString, Command)
-
-        Return Result
+        Return Me.GetDataTable(sqlString, Command)
     End Function
     ''' <summary>
     ''' Returns all colour-group rows of a product, using the given command and its transaction.
     ''' </summary>
     Public Function GetAssortedProductColorGroupsDataTable(ByVal AssortedProductId As Integer, ByRef Command As sqlClient.SqlCommand) As DataTable
 
-        Dim Result As New DataTable
         Dim sqlString As String = ""
         sqlString = " SELECT * FROM tblAssortedProductColorGroups WHERE AssortedProductId = " + AssortedProductId.ToString
-        Result = Me.GetDataTable(sqlString, Command)
-
-        Return Result
+        Return Me.GetDataTable(sqlString, Command)
     End Function
     ''' <summary>
     ''' Builds a Product from the order line behind a production-planning line. Returns Nothing when
