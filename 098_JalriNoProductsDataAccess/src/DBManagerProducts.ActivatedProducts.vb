@@ -75,14 +75,12 @@ Partial Public Class DBManagerProducts
                 SQLString = " SELECT tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo,"
                 SQLString &= " tblRecipes.BoxCode, tblRecipes.SeasonId, tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy,tblRecipes.PackUnit, tblRecipes.LastDateSold, tblRecipes.LastDateBought, "
-                'TASK01998 Combo and Recipes no IsActive 
                 SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
                 SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
                 SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.Trim() & ") "
                 SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId "
                 SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateSold, tblRecipes.LastDateBought, "
-                'TASK01998 Combo and Recipes no IsActive 
                 SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
 
                 SQLString &= " UNION "
@@ -98,7 +96,6 @@ Partial Public Class DBManagerProducts
             SQLString &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
             SQLString &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateSold, tblCombos.LastDateBought, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.LifeCycle, tblCombos.IsActive "
             SQLString &= " FROM tblCombos INNER JOIN "
             SQLString &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
@@ -108,7 +105,6 @@ Partial Public Class DBManagerProducts
             SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.IntegrationCode, tblCombos.ProductId "
             SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit,  tblCombos.LastDateSold, tblCombos.LastDateBought, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblCombos.LifeCycle, tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.IsActive "
 
             ' VB's = operator treats Nothing as equal to "", so a null sort string gets the
@@ -175,16 +171,12 @@ Partial Public Class DBManagerProducts
             SQLString = " SELECT tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo,"
             SQLString &= " tblRecipes.BoxCode, tblRecipes.SeasonId, tblRecipes.CollectionId, tblRecipes.Specifications, "
             SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive  "
-            'TASK00369
             SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-            'END TASK00369
             SQLString &= " WHERE tblRecipes.Name LIKE '%' + @Name + '%' AND tblRecipes.LifeCycle = 0 AND tblRecipes.IsActive = " & Math.Abs(CInt(IsActive)).ToString
             SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId "
             SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
             SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, tblRecipes.IntegrationCode, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
 
             SQLString &= " UNION "
@@ -197,19 +189,15 @@ Partial Public Class DBManagerProducts
         SQLString &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
         SQLString &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
         SQLString &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold,  "
-        'TASK01998 Combo and Recipes no IsActive 
         SQLString &= " tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.LifeCycle, tblCombos.IsActive "
-        'TASK00369
         SQLString &= " FROM tblCombos INNER JOIN "
         SQLString &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
         SQLString &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
         SQLString &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-        'END TASK00369
         SQLString &= " WHERE tblCombos.Name LIKE '%' + @Name + '%' AND tblCombos.LifeCycle = 0 AND tblCombos.IsActive = " & Math.Abs(CInt(IsActive)).ToString
         SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
         SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
         SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold, tblCombos.IntegrationCode, "
-        'TASK01998 Combo and Recipes no IsActive 
         SQLString &= " tblCombos.LifeCycle, tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.IsActive "
 
         ' ORDER BY after a UNION sorts the combined result. It must name output columns of the
@@ -247,7 +235,6 @@ Partial Public Class DBManagerProducts
 
     End Function
 
-    'TASK01998 Combo and Recipes no IsActive
     'Get Thin Products By Name
     Public Function GetActivatedThinProductsByName(ByVal Name As String, ByVal IsActive As Boolean, ByVal SortParemetersString As String) As List(Of ThinProduct)
 
@@ -294,16 +281,12 @@ Partial Public Class DBManagerProducts
                 SQLString = " SELECT tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo,"
                 SQLString &= " tblRecipes.BoxCode, tblRecipes.SeasonId, tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, "
-                'TASK01998 Combo and Recipes no IsActive 
                 SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive  "
-                'TASK00369
                 SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-                'END TASK00369
                 SQLString &= " WHERE tblRecipes.RecipeId IN (" & strComboRecipeIds.Trim() & ") "
                 SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId "
                 SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
                 SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, tblRecipes.IntegrationCode, "
-                'TASK01998 Combo and Recipes no IsActive 
                 SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
 
                 SQLString &= " UNION "
@@ -314,19 +297,15 @@ Partial Public Class DBManagerProducts
             SQLString &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
             SQLString &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold,  "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.LifeCycle, tblCombos.IsActive "
-            'TASK00369
             SQLString &= " FROM tblCombos INNER JOIN "
             SQLString &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
             SQLString &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
             SQLString &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-            'END TASK00369
             SQLString &= " WHERE tblCombos.ComboId IN (" & strComboRecipeIds.Trim() & ")"
             SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
             SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
             SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold, tblCombos.IntegrationCode, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblCombos.LifeCycle, tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.IsActive "
 
             If SortParemetersString = "" Then
@@ -383,16 +362,12 @@ Partial Public Class DBManagerProducts
             SQLString = " SELECT tblRecipes.ProductId, tblRecipes.Name, tblRecipes.IntegrationCode, tblRecipes.Pack, tblRecipes.RecipeId, SUM(tblFlowerRecipes.Stems) AS Stems, 0 AS IsCombo,"
             SQLString &= " tblRecipes.BoxCode, tblRecipes.SeasonId, tblRecipes.CollectionId, tblRecipes.Specifications, "
             SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
-            'TASK00369
             SQLString &= " FROM tblRecipes INNER JOIN tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-            'END TASK00369
             SQLString &= " WHERE tblRecipes.IntegrationCode LIKE '%' + @IntegrationCode + '%' AND tblRecipes.LifeCycle = 0 AND tblRecipes.IsActive = " & Math.Abs(CInt(IsActive)).ToString
             SQLString &= " GROUP BY tblRecipes.ProductId, tblRecipes.Name, tblRecipes.Pack, tblRecipes.RecipeId "
             SQLString &= " , tblRecipes.SeasonId,tblRecipes.CollectionId, tblRecipes.Specifications, "
             SQLString &= " tblRecipes.OwnerCompanyId, tblRecipes.BoxCode, tblRecipes.ForeignId, tblRecipes.DateModified, tblRecipes.ModifiedBy, tblRecipes.PackUnit, tblRecipes.LastDateBought, tblRecipes.LastDateSold, tblRecipes.IntegrationCode, "
-            'TASK01998 Combo and Recipes no IsActive 
             SQLString &= " tblRecipes.ParentRecipeId, tblRecipes.ParentIsCombo, tblRecipes.LifeCycle, tblRecipes.IsActive "
 
             SQLString &= " UNION "
@@ -403,19 +378,15 @@ Partial Public Class DBManagerProducts
         SQLString &= " SUM(tblComboRecipes.Quantity * tblFlowerRecipes.Stems) AS Stems, 1 AS IsCombo, "
         SQLString &= " tblCombos.BoxCode, tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
         SQLString &= " tblCombos.OwnerCompanyId, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold,  "
-        'TASK01998 Combo and Recipes no IsActive 
         SQLString &= " tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.LifeCycle, tblCombos.IsActive "
-        'TASK00369
         SQLString &= " FROM tblCombos INNER JOIN "
         SQLString &= " tblComboRecipes ON tblCombos.ComboId = tblComboRecipes.ComboId INNER JOIN "
         SQLString &= " tblRecipes ON tblComboRecipes.RecipeId = tblRecipes.RecipeId INNER JOIN "
         SQLString &= " tblFlowerRecipes ON tblRecipes.FlowerRecipeId = tblFlowerRecipes.FlowerRecipeId "
-        'END TASK00369
         SQLString &= " WHERE tblCombos.IntegrationCode LIKE '%' + @IntegrationCode + '%' AND tblCombos.LifeCycle = 0 AND tblCombos.IsActive = " & Math.Abs(CInt(IsActive)).ToString
         SQLString &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
         SQLString &= " ,tblCombos.SeasonId, tblCombos.CollectionId, tblCombos.Specifications, "
         SQLString &= " tblCombos.OwnerCompanyId, tblCombos.BoxCode, tblCombos.ForeignId, tblCombos.DateModified, tblCombos.ModifiedBy, tblCombos.PackUnit, tblCombos.LastDateBought, tblCombos.LastDateSold, tblCombos.IntegrationCode, "
-        'TASK01998 Combo and Recipes no IsActive 
         SQLString &= " tblCombos.LifeCycle, tblCombos.ParentRecipeId, tblCombos.ParentIsCombo, tblCombos.IsActive "
 
         If SortParemetersString = "" Then
@@ -452,7 +423,6 @@ Partial Public Class DBManagerProducts
     End Function
 #End Region
 
-    'END TASK01998 Combo and Recipes no IsActive
 
 #End Region
 
