@@ -22,7 +22,6 @@ Partial Public Class DBManagerSales
     ''' </summary>
     ''' <param name="OrderLineChangeDateAttrs"></param>
     ''' <returns> A list of order line change date object attributes updated </returns>
-    ''' <remarks> New method added to fix Bug 2137 </remarks>
     Public Function ChangeFarmOrderLinesDatesByLineId(ByVal OrderLineChangeDateAttrs As System.Collections.Generic.List(Of JalriNo.BusinessEntities.OrderLineChangeDateAttribute)) As System.Collections.Generic.List(Of JalriNo.BusinessEntities.OrderLineChangeDateAttribute)
         Dim Command As New SqlClient.SqlCommand
         Command.Connection = New SqlClient.SqlConnection(ConnString)
