@@ -504,7 +504,6 @@ Partial Public Class DBManagerSales
                         ' rewritten. Quotes in CreatedBy are doubled for the SQL literal.
                         If oDBManagerSettings.GetGeneralSettings().Item("CompanyTypeId").ToString = 2 Then
 
-                            ''Prm 159704
                             Dim QuerySP As New Text.StringBuilder()
                             QuerySP.Append(" EXEC [dbo].[Production_GenerateProductionPlanningOrderLine] ")
                             QuerySP.Append(LineId.ToString() + _
