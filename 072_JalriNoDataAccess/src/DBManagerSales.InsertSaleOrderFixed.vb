@@ -95,7 +95,7 @@ Partial Public Class DBManagerSales : Inherits DBManagerCommon
 
         customerMultiStoreBillingMode = dbManagerCustomers.GetCustomerMultiStoreBillingMode(SaleOrder.Customer.Id, Command)
 
-        'CET-648 to validate multistorebilling set a bill to customer
+        'to validate multistorebilling set a bill to customer
         If customerMultiStoreBillingMode = MultiStoreBillingMode.BillToPredefinedCustomer Then
             customerBillTo = dbManagerCustomers.GetCustomerBillToId(SaleOrder.Customer.Id, Command)
             If customerBillTo.HasValue Then
