@@ -1,4 +1,4 @@
-' Members that the other DBManagerFlowers pieces call and no piece held: the flower-type
+' The flower-type
 ' copy/delete and the variety row writer follow the colour versions in DBManagerFlowers.ThinFlowerColors.vb,
 ' the grade-code writer follows SaveFlowerColorCode in DBManagerFlowers.SaveFlowerColorAndGrades.vb.
 Partial Public Class DBManagerFlowers
