@@ -1,4 +1,4 @@
-// Members that DBManagerPostHarvest's own files call and no file holds: the harvest zones of a block whose
+// The harvest zones of a block whose
 // variety is active (tblFlowers.Active), and the name of an output order type.
 using System.Collections.Generic;
 using System.Data;
