@@ -1,4 +1,4 @@
-// The SMTP client factory that DBManagerPostHarvest's mail sending (.13) calls: an SmtpClient for the account's
+// The SMTP client factory that DBManagerPostHarvest's mail sending (PlantingPlanLogAndMail) calls: an SmtpClient for the account's
 // host and port, signed in with its credentials.
 using System.Net;
 using System.Net.Mail;
