@@ -595,9 +595,7 @@ Partial Public Class DBManagerFlowers
             End If
 
             ' GetFlower takes its ids in the order type, variety, grade, colour.
-            Dim objFlower As Flower = GetFlower(typeId.Value, varietyId.Value, gradeId.Value, colorId.Value)
-
-            Return objFlower
+            Return GetFlower(typeId.Value, varietyId.Value, gradeId.Value, colorId.Value)
         Catch ex As Exception
             Throw ex
         Finally
