@@ -130,7 +130,7 @@ Partial Public Class DBManagerFlowers
 
                 If FlowerVarietyCode Is Nothing Then
                     Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -138,7 +138,7 @@ Partial Public Class DBManagerFlowers
                 If Response.Done Then
                     ThinFlowerComponent.Flower.Variety.Id = ExternalFlowerVarietyId
                 Else
-                    Response.EventLog = "Error: Destination database does not contain a integration code for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.ToString.Trim & "'"
+                    Response.EventLog = "Error: Destination database does not contain a integration code for flower variety = '" & ThinFlowerComponent.Flower.Variety.Name.Trim & "'"
                     Exit For
                 End If
 
@@ -151,7 +151,7 @@ Partial Public Class DBManagerFlowers
 
                 If FlowerColorCode Is Nothing Then
                     Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower color = '" & ThinFlowerComponent.Flower.Color.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower color = '" & ThinFlowerComponent.Flower.Color.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -159,7 +159,7 @@ Partial Public Class DBManagerFlowers
                 If Response.Done Then
                     ThinFlowerComponent.Flower.Color.Id = ExternalFlowerColorId
                 Else
-                    Response.EventLog = "Error: Destination database does not contain a integration code for flower color = '" & ThinFlowerComponent.Flower.Color.Name.ToString.Trim & "'"
+                    Response.EventLog = "Error: Destination database does not contain a integration code for flower color = '" & ThinFlowerComponent.Flower.Color.Name.Trim & "'"
                     Exit For
                 End If
 
@@ -172,7 +172,7 @@ Partial Public Class DBManagerFlowers
 
                 If FlowerTypeCode Is Nothing Then
                     Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower type = '" & ThinFlowerComponent.Flower.Type.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower type = '" & ThinFlowerComponent.Flower.Type.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -180,7 +180,7 @@ Partial Public Class DBManagerFlowers
                 If Response.Done Then
                     ThinFlowerComponent.Flower.Type.Id = ExternalFlowerTypeId
                 Else
-                    Response.EventLog = "Error: Destination database does not contain a integration code for flower type = '" & ThinFlowerComponent.Flower.Type.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Destination database does not contain a integration code for flower type = '" & ThinFlowerComponent.Flower.Type.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -193,7 +193,7 @@ Partial Public Class DBManagerFlowers
 
                 If FlowerGradeCode Is Nothing Then
                     Response.Done = False
-                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower grade = '" & ThinFlowerComponent.Flower.Grade.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Local database does not contain integration code for code type '" & FlowerCodeType.ToString & "' for flower grade = '" & ThinFlowerComponent.Flower.Grade.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
 
@@ -201,7 +201,7 @@ Partial Public Class DBManagerFlowers
                 If Response.Done Then
                     ThinFlowerComponent.Flower.Grade.Id = ExternalFlowerGradeId
                 Else
-                    Response.EventLog = "Error: Destination database does not contain a integration code for flower grade = " & ThinFlowerComponent.Flower.Grade.Name.ToString.Trim & "'" & vbNewLine
+                    Response.EventLog = "Error: Destination database does not contain a integration code for flower grade = " & ThinFlowerComponent.Flower.Grade.Name.Trim & "'" & vbNewLine
                     Exit For
                 End If
             Next
