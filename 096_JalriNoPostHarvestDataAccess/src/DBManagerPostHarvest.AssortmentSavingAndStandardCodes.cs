@@ -304,7 +304,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
             if (searchText != null && searchText != "")
             {
-                string search = searchText.ToString().Trim().Replace("'", "''");
+                string search = searchText.Trim().Replace("'", "''");
                 sqlStr = sqlStr + " AND (OutputOrderId LIKE '%" + search + "%'";
                 sqlStr = sqlStr + " OR CustomerName LIKE '%" + search + "%'";
                 sqlStr = sqlStr + " OR Reference LIKE '%" + search + "%'";
@@ -315,7 +315,7 @@ namespace JalriNo.PostHarvest.DataAccess
             string sortColumns = BuildOrderByColumns(sortBy.ToString());
             // Any sort mode other than "DESC" (compared trimmed and case-insensitively) sorts
             // ascending.
-            string sortDirection = sortMode.ToString().Trim().ToUpper() == "DESC" ? "DESC" : "ASC";
+            string sortDirection = sortMode.Trim().ToUpper() == "DESC" ? "DESC" : "ASC";
             sqlStr = sqlStr + " ORDER BY " + sortColumns + " " + sortDirection;
 
             DataTable table = GetDataTable(sqlStr);
@@ -510,7 +510,7 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                 flowerSpecification = fc.GetFlowerComercialSpecificationByComercialCode(sqlStr);
                 if (flowerSpecification!=null)
-                    return flowerSpecification.Code.ToString().Trim();
+                    return flowerSpecification.Code.Trim();
                 else
                     return "";
             }
