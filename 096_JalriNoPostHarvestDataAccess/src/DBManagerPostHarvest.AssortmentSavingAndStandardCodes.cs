@@ -318,8 +318,7 @@ namespace JalriNo.PostHarvest.DataAccess
             string sortDirection = sortMode.Trim().ToUpper() == "DESC" ? "DESC" : "ASC";
             sqlStr = sqlStr + " ORDER BY " + sortColumns + " " + sortDirection;
 
-            DataTable table = GetDataTable(sqlStr);
-            return table;
+            return GetDataTable(sqlStr);
         }
 
         private static string BuildOrderByColumns(string sortBy)
