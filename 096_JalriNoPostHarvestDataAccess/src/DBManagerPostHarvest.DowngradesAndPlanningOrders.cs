@@ -567,7 +567,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 string strComposition = drComposition["Composition"].ToString().Trim();
                 // The composition is a colon-separated list of secondary flowers. Trailing colons
                 // are removed before the split. For example, "A:B:" becomes ["A","B"].
-                strComposition = strComposition.ToString().TrimEnd(':');
+                strComposition = strComposition.TrimEnd(':');
                 string[] arrayComposition;
                 bool foundSameComposition = false;
                 arrayComposition = strComposition.Split(':');
@@ -578,7 +578,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 foreach (DataRow drComposition1 in allDataTable.Rows)
                 {
                     string strSecondaryComposition = drComposition1["SecondaryFlowers"].ToString().Trim();
-                    strSecondaryComposition = strSecondaryComposition.ToString().TrimEnd(':');
+                    strSecondaryComposition = strSecondaryComposition.TrimEnd(':');
                     foundSameComposition = false;
 
                     string[] arraySecondaryFlowerTypes = strSecondaryComposition.Split(':');
