@@ -320,7 +320,7 @@ namespace JalriNo.PostHarvest.DataAccess
             detailHTML.Append("<tr style='height:15px'>");
             // Flower names are HTML-encoded before they are placed in the markup. A null Type,
             // Color or name throws here.
-            detailHTML.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(outputOrderLine.Flower.Type.Name.ToString().Trim()) + " " + WebUtility.HtmlEncode(outputOrderLine.Flower.Color.Name.ToString().Trim()) + "</td>");
+            detailHTML.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(outputOrderLine.Flower.Type.Name.Trim()) + " " + WebUtility.HtmlEncode(outputOrderLine.Flower.Color.Name.Trim()) + "</td>");
             detailHTML.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(outputOrderLine.Flower.CompleteName.ToString()) + "</td>");
             // The piece columns are always printed as a dash for these documents.
             detailHTML.Append("<td style='text-align:right; background-color:white; width:040px;'>-</td>");
