@@ -345,7 +345,7 @@ namespace JalriNo.PostHarvest.DataAccess
             if (flowerPurchaseOrderLine.StemsReturned > 0)
             {
                 sb.Append("<tr style='height:15px'>");
-                sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.Type.Name.ToString().Trim() + " " + flowerPurchaseOrderLine.Flower.Color.Name.ToString().Trim()) + "</td>");
+                sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.Type.Name.Trim() + " " + flowerPurchaseOrderLine.Flower.Color.Name.Trim()) + "</td>");
                 sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.CompleteName.ToString()) + "</td>");
                 sb.Append("<td style='text-align:right; background-color:white; width:040px;'>" + flowerPurchaseOrderLine.Boxes.ToString() + "</td>");
                 sb.Append("<td style='text-align:center; background-color:white; width:040px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.BoxCode.ToString()) + "</td>");
@@ -625,7 +625,7 @@ namespace JalriNo.PostHarvest.DataAccess
             var dataManager = new JalriNo.DataAccess.Datasets.DataManagerProducts(this.connectionString);
 
             sb.Append("<tr style='height:15px'>");
-            sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.Type.Name.ToString().Trim() + " " + flowerPurchaseOrderLine.Flower.Color.Name.ToString().Trim()) + "</td>");
+            sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.Type.Name.Trim() + " " + flowerPurchaseOrderLine.Flower.Color.Name.Trim()) + "</td>");
             sb.Append("<td style='text-align:left; background-color:white; width:095px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.Flower.CompleteName.ToString()) + "</td>");
             sb.Append("<td style='text-align:right; background-color:white; width:040px;'>" + flowerPurchaseOrderLine.Boxes.ToString() + "</td>");
             sb.Append("<td style='text-align:center; background-color:white; width:040px;'>" + WebUtility.HtmlEncode(flowerPurchaseOrderLine.BoxCode.ToString()) + "</td>");
