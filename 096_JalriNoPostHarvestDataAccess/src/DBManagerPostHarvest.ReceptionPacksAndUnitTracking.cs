@@ -582,7 +582,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     command.CommandText += postHarvestFlowerDowngrade.FarmHarvestBlockId + ",";
                     if (postHarvestFlowerDowngrade.BlockCode != "")
                     {
-                        command.CommandText += "'" + postHarvestFlowerDowngrade.BlockCode.ToString().Replace("'", "''") + "', ";
+                        command.CommandText += "'" + postHarvestFlowerDowngrade.BlockCode.Replace("'", "''") + "', ";
                     }
                     else
                     {
@@ -610,7 +610,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 command.CommandText = "  UPDATE tblPostHarvestFlowersDowngrade " +
                     " SET 	" +
                     " FlowerVarietyId = " + postHarvestFlowerDowngrade.FlowerVariety.Id.ToString() +
-                    ", BlockCode=" + ((postHarvestFlowerDowngrade.FarmHarvestBlockId == -1 || postHarvestFlowerDowngrade.BlockCode == "") ? "NULL" : "'" + postHarvestFlowerDowngrade.BlockCode.ToString().Replace("'", "''") + "'") +
+                    ", BlockCode=" + ((postHarvestFlowerDowngrade.FarmHarvestBlockId == -1 || postHarvestFlowerDowngrade.BlockCode == "") ? "NULL" : "'" + postHarvestFlowerDowngrade.BlockCode.Replace("'", "''") + "'") +
                     ", FarmHarvestBlockId=" + (postHarvestFlowerDowngrade.FarmHarvestBlockId == -1 ? "NULL" : postHarvestFlowerDowngrade.FarmHarvestBlockId.ToString()) +
                     ", Stems=" + postHarvestFlowerDowngrade.Stems.ToString() +
                     ", SampleStems= " + postHarvestFlowerDowngrade.SampleStems +
