@@ -193,7 +193,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     foreach (JalriNo.BusinessEntities.FlowerPurchaseOrderLine item in flowerPurchaseOrder.Lines)
                     {
-                        totalBoxes += Convert.ToInt32(item.Boxes); // Conteo de Piezas
+                        totalBoxes += item.Boxes; // Conteo de Piezas
                     }
 
                     remainderDivision = Convert.ToDecimal(totalLines / 7);//Total de Lineas
@@ -202,7 +202,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     // z is the number of page blocks rendered for this order: the whole-number
                     // quotient of lines over 7, plus one. For example, 15 lines give 15/7 = 2,
                     // then 3 blocks.
-                    z = Convert.ToInt32(totalLines / 7); //Total de Lineas
+                    z = totalLines / 7; //Total de Lineas
                     if((z - (totalLines / 7) <= 0))
                     {
                         z++;
@@ -485,13 +485,13 @@ namespace JalriNo.PostHarvest.DataAccess
 
 					foreach (JalriNo.BusinessEntities.FlowerPurchaseOrderLine item in flowerPurchaseOrder.Lines)
                     {
-						totalBoxes += Convert.ToInt32(item.Boxes);
+						totalBoxes += item.Boxes;
                     }
 
 					remainderDivision = Convert.ToDecimal(totalLines / 7);//Total de Lineas
 					remainderDivision = Math.Truncate(decimal.Round((remainderDivision - Math.Truncate(remainderDivision)) * 100, 2));// Sacar el restanto del ciclo
 
-					z = Convert.ToInt32(totalLines / 7); //Total de Lineas
+					z = totalLines / 7; //Total de Lineas
 					// Same page count as the return documents: lines over 7, plus one. For
 					// example, 6 lines give 0 + 1 = 1 block.
 					if (!((z - (totalLines / 7)) > 0))
