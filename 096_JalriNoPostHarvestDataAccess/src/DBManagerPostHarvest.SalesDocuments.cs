@@ -124,7 +124,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     totalStemsRetorned = SO.Lines.Select(item => item.StemsReturned).Sum();
 
                     // Calculates the needed pages for the remission.
-                    PagesNeeded = Convert.ToInt32(SaleOrderLines / 7);
+                    PagesNeeded = SaleOrderLines / 7;
 
                     // Adds an extra page for the remining lines.
                     if ((PagesNeeded - (SaleOrderLines / 7)) <= 0)
@@ -444,7 +444,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     totalBoxes = SO.Lines.Select(item => item.Boxes).Sum();
 
                     // Calculates the needed pages for the remission.
-                    PagesNeeded = Convert.ToInt32(SaleOrderLines / 7);
+                    PagesNeeded = SaleOrderLines / 7;
 
                     // Adds an extra page for the remining lines.
                     if ((PagesNeeded - (SaleOrderLines / 7)) <= 0)
