@@ -294,9 +294,9 @@ namespace JalriNo.PostHarvest.DataAccess
             // dateFrom is taken from midnight and dateTo up to 23:59, so both end days are
             // included. An empty dateTo leaves the upper end open.
             string sqlStr = sqlStr = "SELECT * FROM qryOutputOrders " +
-                            "WHERE  OutputDate >= '" + dateFrom.ToString().Replace("'", "''") + " 00:00' ";
+                            "WHERE  OutputDate >= '" + dateFrom.Replace("'", "''") + " 00:00' ";
 
-            if (dateTo.ToString() != "") sqlStr = sqlStr + " AND OutputDate <= '" + dateTo.ToString().Replace("'", "''") + " 23:59'";
+            if (dateTo.ToString() != "") sqlStr = sqlStr + " AND OutputDate <= '" + dateTo.Replace("'", "''") + " 23:59'";
 
             // A non-empty typeId that is not numeric makes Convert.ToInt32 throw before any query
             // runs.
