@@ -473,7 +473,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     // never be found.
                     if (hardgoodSleeves.Contains(","))
                     {
-                        hardgoodSleeves = hardgoodSleeves.ToString().TrimEnd(',');
+                        hardgoodSleeves = hardgoodSleeves.TrimEnd(',');
 
                     }
                     else
@@ -483,7 +483,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     if (hardgoodNonSleeves.Contains(","))
                     {
-                        hardgoodNonSleeves = hardgoodNonSleeves.ToString().TrimEnd(',');
+                        hardgoodNonSleeves = hardgoodNonSleeves.TrimEnd(',');
 
                     }
                     else
@@ -623,7 +623,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                             if (hardgoodSleeves.Contains(","))
                             {
-                                hardgoodSleeves = hardgoodSleeves.ToString().TrimEnd(',');
+                                hardgoodSleeves = hardgoodSleeves.TrimEnd(',');
 
                             }
                             else
@@ -633,7 +633,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                             if (hardgoodNonSleeves.Contains(","))
                             {
-                                hardgoodNonSleeves = hardgoodNonSleeves.ToString().TrimEnd(',');
+                                hardgoodNonSleeves = hardgoodNonSleeves.TrimEnd(',');
 
                             }
                             else 
@@ -705,7 +705,7 @@ namespace JalriNo.PostHarvest.DataAccess
             // same way, so the lengths line up.
             if (sleeves.Contains(","))
             {
-                sleeves = sleeves.ToString().TrimEnd(',');
+                sleeves = sleeves.TrimEnd(',');
 
             }
             else
@@ -753,7 +753,7 @@ namespace JalriNo.PostHarvest.DataAccess
         	bool foundEqualComposition = false;
             if (nonSleeves.Contains(","))
             {
-                nonSleeves = nonSleeves.ToString().TrimEnd(',');
+                nonSleeves = nonSleeves.TrimEnd(',');
 
             }
             else
