@@ -419,7 +419,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 city = employee.City;
                 // For an employee, the NIT cell shows the social security number. For a customer,
                 // it shows the account number.
-                nitCC = employee.SocialSecurity.ToString().Trim();
+                nitCC = employee.SocialSecurity.Trim();
 
                 headerTableHTML.Append("<td style='width:120px; background-color: white;'>" + WebUtility.HtmlEncode(employee.Name.ToString()) + "</td>");
             }
@@ -427,8 +427,8 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                 customer = dbManagerCustomer.GetCustomer(outputOrder.CustomerId.Value);
 
-                nitCC = customer.AccountNumber.ToString().Trim();
-                city = customer.Location.City.ToString().Trim();
+                nitCC = customer.AccountNumber.Trim();
+                city = customer.Location.City.Trim();
 
                 headerTableHTML.Append("<td style='width:120px; background-color: white;'>" + WebUtility.HtmlEncode(customer.Name.ToString()) + "</td>");
             }
@@ -444,9 +444,9 @@ namespace JalriNo.PostHarvest.DataAccess
             headerTableHTML.Append("</tr>");
             headerTableHTML.Append("<tr style='height:015px'>");
             headerTableHTML.Append("<td style='width:045px;background-color: white;'><b>Ciudad</b></td>");
-            headerTableHTML.Append("<td style='width:120px;background-color: white;'>" + WebUtility.HtmlEncode(city.ToString().Trim()) + "</td>");
+            headerTableHTML.Append("<td style='width:120px;background-color: white;'>" + WebUtility.HtmlEncode(city.Trim()) + "</td>");
             headerTableHTML.Append("<td style='width:045px;background-color: white;'><b>NIT</b></td>");
-            headerTableHTML.Append("<td style='width:208px;background-color: white;'>" + WebUtility.HtmlEncode(nitCC.ToString().Trim()) + "</td>");
+            headerTableHTML.Append("<td style='width:208px;background-color: white;'>" + WebUtility.HtmlEncode(nitCC.Trim()) + "</td>");
             headerTableHTML.Append("<td style='background-color: white'></td>");
             headerTableHTML.Append("<td style='background-color: white'></td>");
             headerTableHTML.Append("</tr>");
