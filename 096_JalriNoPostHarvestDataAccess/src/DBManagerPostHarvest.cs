@@ -308,7 +308,7 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                 flowerVarietyTypeIds += intFlowerTypeId + ",";
             }
-            if (flowerVarietyTypeIds.ToString().Trim() != "")
+            if (flowerVarietyTypeIds.Trim() != "")
             {
                 flowerVarietyTypeIds = flowerVarietyTypeIds.Substring(0, flowerVarietyTypeIds.Length - 1);
                 flowerVarietyList = dbManagerFlowers.GetFlowerVarietiesByTypeIds(flowerVarietyTypeIds);
