@@ -649,7 +649,7 @@ namespace JalriNo.PostHarvest.DataAccess
         /// <returns></returns>
         public System.Collections.Generic.List<FlowerAssortmentsDefinition> GetFlowerAssortmentsDefinition(int flowerId, int colorId)
         {
-            var one = new System.Collections.Generic.List<FlowerAssortmentsDefinition>();
+            var flowerAssortmentsDefinitions = new System.Collections.Generic.List<FlowerAssortmentsDefinition>();
             var _FlowerAssortmentsDefinition = new FlowerAssortmentsDefinition();
             System.Data.SqlClient.SqlCommand myCommand = new System.Data.SqlClient.SqlCommand();
             System.Data.SqlClient.SqlDataReader dr = null;
@@ -671,7 +671,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 {
                     _FlowerAssortmentsDefinition = new FlowerAssortmentsDefinition();
                     _FlowerAssortmentsDefinition = LoadFlowerAssortmentsDefinition(dr);
-                    one.Add(_FlowerAssortmentsDefinition);
+                    flowerAssortmentsDefinitions.Add(_FlowerAssortmentsDefinition);
                 }
 
             }
@@ -690,7 +690,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 myCommand.Dispose();
             }
 
-            return one;
+            return flowerAssortmentsDefinitions;
         }
 
         /// <summary>
