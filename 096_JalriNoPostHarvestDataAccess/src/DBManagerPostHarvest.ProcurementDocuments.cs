@@ -140,10 +140,10 @@ namespace JalriNo.PostHarvest.DataAccess
         public string RenderReturnDocumenteProcurement(string returnDocumentFlowerOrderIds, string companyCode, string companyName, JalriNo.Enums.DocumentType documentType)
         {
             int decimalNumber = 0;
-            int r = 0;
+            int lineIndex = 0;
             int x = 0;
             int y = 0;
-            int z = 0;
+            int PagesNeeded = 0;
             int totalLines = 0;
             int totalBoxes = 0;
             decimal remainderDivision = 0;
@@ -188,8 +188,8 @@ namespace JalriNo.PostHarvest.DataAccess
 
                     totalLines = flowerPurchaseOrder.Lines.Count; //Fila dependiendo del documento
                     totalBoxes = 0;
-                    z = 0;
-                    r = 0;
+                    PagesNeeded = 0;
+                    lineIndex = 0;
 
                     foreach (JalriNo.BusinessEntities.FlowerPurchaseOrderLine item in flowerPurchaseOrder.Lines)
                     {
@@ -199,27 +199,27 @@ namespace JalriNo.PostHarvest.DataAccess
                     remainderDivision = Convert.ToDecimal(totalLines / 7);//Total de Lineas
                     remainderDivision = Math.Truncate(decimal.Round((remainderDivision - Math.Truncate(remainderDivision)) * 100, 2));// Sacar el restanto del ciclo
 
-                    // z is the number of page blocks rendered for this order: the whole-number
+                    // PagesNeeded is the number of page blocks rendered for this order: the whole-number
                     // quotient of lines over 7, plus one. For example, 15 lines give 15/7 = 2,
                     // then 3 blocks.
-                    z = totalLines / 7; //Total de Lineas
-                    if((z - (totalLines / 7) <= 0))
+                    PagesNeeded = totalLines / 7; //Total de Lineas
+                    if((PagesNeeded - (totalLines / 7) <= 0))
                     {
-                        z++;
+                        PagesNeeded++;
                     }
 
-                    for (y = 0; y <= z - 1; y++)
+                    for (y = 0; y <= PagesNeeded - 1; y++)
                     {
-                        // r is the running line index shared with the page builder. It is passed
+                        // lineIndex is the line cursor shared with the page builder. It is passed
                         // by ref, so every call moves it forward past the lines that call
                         // consumed.
-                        if (r <= (flowerPurchaseOrder.Lines.Count))
+                        if (lineIndex <= (flowerPurchaseOrder.Lines.Count))
                         {
-                            // Each call walks x from 0 through 7 inclusive. That visits eight line
-                            // slots and leaves r eight higher than before.
-                            stringBuilder.Append(GetReturnDocumentProcurement(flowerPurchaseOrder, ref r, totalBoxes, companyCode, companyName, documentType));
+                            // Each call walks lineCount from 0 through 7 inclusive. That visits eight line
+                            // slots and leaves lineIndex eight higher than before.
+                            stringBuilder.Append(GetReturnDocumentProcurement(flowerPurchaseOrder, ref lineIndex, totalBoxes, companyCode, companyName, documentType));
 
-                            if (r != z - 1)
+                            if (lineIndex != PagesNeeded - 1)
                                 stringBuilder.Append("<br style='page-break-after:always'>");
                         }
                     }
@@ -238,12 +238,12 @@ namespace JalriNo.PostHarvest.DataAccess
         //Trae los Datos para las Devoluciones de las compras
         public string GetReturnDocumentProcurement(JalriNo.BusinessEntities.FlowerPurchaseOrder flowerPurchaseOrder, ref int index, int totalBoxes, string companyCode, string companyName, JalriNo.Enums.DocumentType documentType)
         {
-            // r is the upper bound of the inclusive while loop. Slots 0 through 7 are visited,
+            // LinesPerDocument is the upper bound of the inclusive while loop. Slots 0 through 7 are visited,
             // which is eight per call.
-            int r = 7;
-            int x = 0;
-            int y = 0;
-            string reference = null;
+            int LinesPerDocument = 7;
+            int lineCount = 0;
+            int SubTotalBoxes = 0;
+            string htmlTables = null;
             string stringSecondAux = null;
 
             StringBuilder stringBuilder = new StringBuilder("");
@@ -262,7 +262,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
             // The signature and observation boxes are built once here and appended twice further
             // down.
-            reference = GetHTMLStandardTables();
+            htmlTables = GetHTMLStandardTables();
 
             //Metodo Retornar Tabla
             stringBuilder.Append(GetReturnHeaderDocumentProcurement(flowerPurchaseOrder, companyCode, companyName));
@@ -281,8 +281,8 @@ namespace JalriNo.PostHarvest.DataAccess
             stringBuilder.Append("<td style='text-align:center; background-color: rgb(245,245,245); width:070px;'>Verificacion<br>UP Recibe</td>");
             stringBuilder.Append("</tr>");
 
-            // The loop runs while x is at most r, so it makes r + 1 passes.
-            while (!(x > r))
+            // The loop runs while lineCount is at most LinesPerDocument, so it makes LinesPerDocument + 1 passes.
+            while (!(lineCount > LinesPerDocument))
             {
                 JalriNo.BusinessEntities.FlowerPurchaseOrderLine dataLines = new JalriNo.BusinessEntities.FlowerPurchaseOrderLine();
 
@@ -291,24 +291,24 @@ namespace JalriNo.PostHarvest.DataAccess
                     // Once index passes the end of Lines, the indexer throws
                     // ArgumentOutOfRangeException. The exception is caught, so those trailing
                     // slots add no row, and the loop still advances.
-                    stringBuilder.Append(this.GetHTMLReturnDocumentProcurement(flowerPurchaseOrder.Lines[index], ref y));
+                    stringBuilder.Append(this.GetHTMLReturnDocumentProcurement(flowerPurchaseOrder.Lines[index], ref SubTotalBoxes));
                 }
                 catch (Exception Exception)
                 {
                 }
 
-                // x and index both advance on every pass, whether or not a row was written, so a
+                // lineCount and index both advance on every pass, whether or not a row was written, so a
                 // skipped line still uses up a slot.
-                x++;
+                lineCount++;
                 index = index + 1;
             }
 
             //Totales
             stringBuilder.Append("<tr style='height:15px'>");
-            // y only sums the boxes of rows written on this page. totalBoxes covers every line of
+            // SubTotalBoxes only sums the boxes of rows written on this page. totalBoxes covers every line of
             // the order. For example, a page showing lines of 3 and 5 boxes from a 20-box order
             // prints 8 and 20.
-            stringBuilder.Append("<td colspan='6' style='text-align:center; background-color:white;'>SUBTOTAL DE PIEZAS: " + y.ToString() + "</td>");
+            stringBuilder.Append("<td colspan='6' style='text-align:center; background-color:white;'>SUBTOTAL DE PIEZAS: " + SubTotalBoxes.ToString() + "</td>");
             stringBuilder.Append("<td colspan='4' style='text-align:center; background-color:white;'>TOTAL PIEZAS: " + totalBoxes.ToString() + "</td>");
             stringBuilder.Append("</tr>");
 
@@ -320,9 +320,9 @@ namespace JalriNo.PostHarvest.DataAccess
 
             // The final page layout is page, boxes, page again, boxes again. Each sheet therefore
             // carries two identical copies, each followed by its own signature area.
-            stringBuilder.Append(reference);
+            stringBuilder.Append(htmlTables);
             stringBuilder.Append(stringSecondAux);
-            stringBuilder.Append(reference);
+            stringBuilder.Append(htmlTables);
 
             return stringBuilder.ToString();
         }
@@ -434,10 +434,10 @@ namespace JalriNo.PostHarvest.DataAccess
         public string RenderRemisionDocumenteProcurement(string remissionDocumentFlowerOrderIds, string companyCode, string companyName, JalriNo.Enums.DocumentType documentType)
         {
             int decimalNumber = 0;
-            int r = 0;
+            int lineIndex = 0;
             int x = 0;
             int y = 0;
-            int z = 0;
+            int PagesNeeded = 0;
             int totalLines = 0;
             int totalBoxes = 0;
             decimal remainderDivision = 0;
@@ -480,8 +480,8 @@ namespace JalriNo.PostHarvest.DataAccess
 
 					totalLines = flowerPurchaseOrder.Lines.Count; //Fila dependiendo del documento
 					totalBoxes = 0;
-					z = 0;
-					r = 0;
+					PagesNeeded = 0;
+					lineIndex = 0;
 
 					foreach (JalriNo.BusinessEntities.FlowerPurchaseOrderLine item in flowerPurchaseOrder.Lines)
                     {
@@ -491,22 +491,22 @@ namespace JalriNo.PostHarvest.DataAccess
 					remainderDivision = Convert.ToDecimal(totalLines / 7);//Total de Lineas
 					remainderDivision = Math.Truncate(decimal.Round((remainderDivision - Math.Truncate(remainderDivision)) * 100, 2));// Sacar el restanto del ciclo
 
-					z = totalLines / 7; //Total de Lineas
+					PagesNeeded = totalLines / 7; //Total de Lineas
 					// Same page count as the return documents: lines over 7, plus one. For
 					// example, 6 lines give 0 + 1 = 1 block.
-					if (!((z - (totalLines / 7)) > 0))
+					if (!((PagesNeeded - (totalLines / 7)) > 0))
 					{
-						z++;
+						PagesNeeded++;
 					}
 
-					for (y = 0; y <= z - 1; y++)
+					for (y = 0; y <= PagesNeeded - 1; y++)
 					{
-						if (r <= (flowerPurchaseOrder.Lines.Count))
+						if (lineIndex <= (flowerPurchaseOrder.Lines.Count))
 						{
-							// r is advanced by the page builder through ref, by eight per call.
-							stringBuilder.Append(GetRemissionDocumentProcurement(flowerPurchaseOrder, ref r, totalBoxes, companyCode, companyName, documentType));
+							// lineIndex is advanced by the page builder through ref, by eight per call.
+							stringBuilder.Append(GetRemissionDocumentProcurement(flowerPurchaseOrder, ref lineIndex, totalBoxes, companyCode, companyName, documentType));
 
-							if (r != z - 1)
+							if (lineIndex != PagesNeeded - 1)
 							{
 								stringBuilder.Append("<br style='page-break-after:always'>");
 								// A div break goes into the combined output ahead of this order's
@@ -529,10 +529,10 @@ namespace JalriNo.PostHarvest.DataAccess
        // Trae los datos de las lineas y la cabecera de las Remisiones de las Compras
         public string GetRemissionDocumentProcurement(JalriNo.BusinessEntities.FlowerPurchaseOrder flowerPurchaseOrder, ref int index, int totalBoxes, string companyCode, string companyName, JalriNo.Enums.DocumentType documentType)
         {
-            int r = 7;
-            int x = 0;
-            int y = 0;
-            string html = null;
+            int LinesPerDocument = 7;
+            int lineCount = 0;
+            int SubTotalBoxes = 0;
+            string htmlTables = null;
             string stringSecondAux = null;
 
             StringBuilder stringBuilder = new StringBuilder("");
@@ -549,7 +549,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 stringBuilder.Append("</table>");
             }
 
-            html = GetHTMLStandardTables();
+            htmlTables = GetHTMLStandardTables();
 
             //Metodo Retornar Tabla
             stringBuilder.Append(GetRemissionHeaderDocumentProcurement(flowerPurchaseOrder, companyCode, companyName));
@@ -569,7 +569,7 @@ namespace JalriNo.PostHarvest.DataAccess
             stringBuilder.Append("</tr>");
 
             // Same inclusive loop as the return pages: slots 0 through 7, eight per call.
-            while (!(x > r))
+            while (!(lineCount > LinesPerDocument))
             {
                 JalriNo.BusinessEntities.FlowerPurchaseOrderLine dataLines = new JalriNo.BusinessEntities.FlowerPurchaseOrderLine();
 
@@ -578,9 +578,9 @@ namespace JalriNo.PostHarvest.DataAccess
                     // Voided documents print every line. Other documents only print lines that
                     // have at least one box.
                     if (documentType == JalriNo.Enums.DocumentType.VoidInvoice)
-                        stringBuilder.Append(this.GetHTMLRemissionDocumentProcurement(flowerPurchaseOrder.Lines[index], ref y));
+                        stringBuilder.Append(this.GetHTMLRemissionDocumentProcurement(flowerPurchaseOrder.Lines[index], ref SubTotalBoxes));
                     else if (flowerPurchaseOrder.Lines[index].Boxes > 0)
-                        stringBuilder.Append(this.GetHTMLRemissionDocumentProcurement(flowerPurchaseOrder.Lines[index], ref y));
+                        stringBuilder.Append(this.GetHTMLRemissionDocumentProcurement(flowerPurchaseOrder.Lines[index], ref SubTotalBoxes));
                 }
                 catch (Exception Exception)
                 {
@@ -588,7 +588,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                 // index advances even when a line was filtered out, so filtered lines still use up
                 // a slot on the page.
-                x++;
+                lineCount++;
                 index = index + 1;
             }
 
@@ -596,7 +596,7 @@ namespace JalriNo.PostHarvest.DataAccess
             stringBuilder.Append("<tr style='height:15px'>");
             // The subtotal counts only boxes of rows printed on this page. The total counts boxes
             // of every line in the order, filtered or not.
-            stringBuilder.Append("<td colspan='6' style='text-align:center; background-color:white;'>SUBTOTAL DE PIEZAS: " + y.ToString() + "</td>");
+            stringBuilder.Append("<td colspan='6' style='text-align:center; background-color:white;'>SUBTOTAL DE PIEZAS: " + SubTotalBoxes.ToString() + "</td>");
             stringBuilder.Append("<td colspan='4' style='text-align:center; background-color:white;'>TOTAL PIEZAS: " + totalBoxes.ToString() + "</td>");
             stringBuilder.Append("</tr>");
 
@@ -607,9 +607,9 @@ namespace JalriNo.PostHarvest.DataAccess
             // boxes.
             stringSecondAux = stringBuilder.ToString();
 
-            stringBuilder.Append(html);
+            stringBuilder.Append(htmlTables);
             stringBuilder.Append(stringSecondAux);
-            stringBuilder.Append(html);
+            stringBuilder.Append(htmlTables);
 
             return stringBuilder.ToString();
         }
