@@ -738,7 +738,7 @@ namespace JalriNo.PostHarvest.DataAccess
         /// <returns></returns>
         public System.Collections.Generic.List<FlowerAssortmentsDefinitionItems> GetFlowerAssortmentsDefinitionItems(int flowerAssortmentsDefinitionId)
         {
-            var dd = new FlowerAssortmentsDefinitionItems();
+            var flowerAssortmentsDefinitionItem = new FlowerAssortmentsDefinitionItems();
             System.Collections.Generic.List<FlowerAssortmentsDefinitionItems> _FlowerAssortmentsDefinitionsItems = new System.Collections.Generic.List<FlowerAssortmentsDefinitionItems>();
             System.Data.SqlClient.SqlCommand myCommand = new System.Data.SqlClient.SqlCommand();
             System.Data.SqlClient.SqlDataReader dr = null;
@@ -757,10 +757,10 @@ namespace JalriNo.PostHarvest.DataAccess
                 dr = myCommand.ExecuteReader();
                 while (dr.Read())
                 {
-                    dd = new FlowerAssortmentsDefinitionItems();
-                    dd = LoadFlowerAssortmentsDefinitionItems(dr);
+                    flowerAssortmentsDefinitionItem = new FlowerAssortmentsDefinitionItems();
+                    flowerAssortmentsDefinitionItem = LoadFlowerAssortmentsDefinitionItems(dr);
 
-                    _FlowerAssortmentsDefinitionsItems.Add(dd);
+                    _FlowerAssortmentsDefinitionsItems.Add(flowerAssortmentsDefinitionItem);
                 }
 
             }
