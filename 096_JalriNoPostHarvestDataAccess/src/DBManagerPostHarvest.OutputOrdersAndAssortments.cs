@@ -795,10 +795,10 @@ namespace JalriNo.PostHarvest.DataAccess
             JalriNo.Flowers.DataAccess.DBManagerFlowers DMF = new JalriNo.Flowers.DataAccess.DBManagerFlowers(this.ConnString);
 
             var _FlowerAssortmentsDefinitionItems = new FlowerAssortmentsDefinitionItems();
-            var varietyname = "";
-            var gradename = "";
-            var clsnam = "";
-            var typename = "";
+            var varietyId = "";
+            var gradeId = "";
+            var colorId = "";
+            var typeId = "";
             
 
             _FlowerAssortmentsDefinitionItems.Flower = new JalriNo.Flowers.BusinessEntities.Flower();
@@ -819,13 +819,13 @@ namespace JalriNo.PostHarvest.DataAccess
                 _FlowerAssortmentsDefinitionItems.Flower.Variety = DMF.GetFlowerVariety((int)reader["FlowerVarietyId"]);
                 // The ids are kept as strings, and an empty string means the column was NULL. The
                 // check below depends on that.
-                varietyname = _FlowerAssortmentsDefinitionItems.FlowerVarietyId.Value.ToString();
+                varietyId = _FlowerAssortmentsDefinitionItems.FlowerVarietyId.Value.ToString();
             }
             if (reader["FlowerGradeId"] != DBNull.Value)
             {
                 _FlowerAssortmentsDefinitionItems.FlowerGradeId = (int)reader["FlowerGradeId"];
                 _FlowerAssortmentsDefinitionItems.Flower.Grade = DMF.GetFlowerGrade((int)reader["FlowerGradeId"]);
-                gradename = _FlowerAssortmentsDefinitionItems.FlowerGradeId.Value.ToString();
+                gradeId = _FlowerAssortmentsDefinitionItems.FlowerGradeId.Value.ToString();
             }
             if (reader["DateFrom"] != DBNull.Value)
                 _FlowerAssortmentsDefinitionItems.DateFrom = (DateTime)reader["DateFrom"];
@@ -834,15 +834,15 @@ namespace JalriNo.PostHarvest.DataAccess
 
             // Colour and type are non-nullable ints, so these two strings are never empty. Only
             // variety and grade can leave the code name unset.
-            clsnam = _FlowerAssortmentsDefinitionItems.FlowerColorId.ToString();
-            typename = _FlowerAssortmentsDefinitionItems.FlowerTypeId.ToString();
+            colorId = _FlowerAssortmentsDefinitionItems.FlowerColorId.ToString();
+            typeId = _FlowerAssortmentsDefinitionItems.FlowerTypeId.ToString();
 
             // A commercial code name is looked up only when type, grade, variety and colour are
             // all present. The arguments go in the order type, grade, variety, colour. For
             // example, type 3, colour 7, variety 12 and grade 2 are passed as (3, 2, 12, 7). If
             // any of them is missing, CodeName is "-".
-            if (clsnam.ToString() != "" && gradename.ToString() != "" && typename.ToString() != "" && varietyname.ToString() != "")
-                _FlowerAssortmentsDefinitionItems.CodeName = GetFlowerComercialSpecificationsByComercialCodes(Convert.ToInt32(typename.ToString()), Convert.ToInt32(gradename.ToString()), Convert.ToInt32(varietyname.ToString()), Convert.ToInt32(clsnam.ToString()));
+            if (colorId.ToString() != "" && gradeId.ToString() != "" && typeId.ToString() != "" && varietyId.ToString() != "")
+                _FlowerAssortmentsDefinitionItems.CodeName = GetFlowerComercialSpecificationsByComercialCodes(Convert.ToInt32(typeId.ToString()), Convert.ToInt32(gradeId.ToString()), Convert.ToInt32(varietyId.ToString()), Convert.ToInt32(colorId.ToString()));
             else
                 _FlowerAssortmentsDefinitionItems.CodeName = "-";
 
