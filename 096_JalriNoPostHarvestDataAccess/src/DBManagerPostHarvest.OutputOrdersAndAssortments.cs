@@ -841,8 +841,8 @@ namespace JalriNo.PostHarvest.DataAccess
             // all present. The arguments go in the order type, grade, variety, colour. For
             // example, type 3, colour 7, variety 12 and grade 2 are passed as (3, 2, 12, 7). If
             // any of them is missing, CodeName is "-".
-            if (colorId.ToString() != "" && gradeId.ToString() != "" && typeId.ToString() != "" && varietyId.ToString() != "")
-                _FlowerAssortmentsDefinitionItems.CodeName = GetFlowerComercialSpecificationsByComercialCodes(Convert.ToInt32(typeId.ToString()), Convert.ToInt32(gradeId.ToString()), Convert.ToInt32(varietyId.ToString()), Convert.ToInt32(colorId.ToString()));
+            if (colorId != "" && gradeId != "" && typeId != "" && varietyId != "")
+                _FlowerAssortmentsDefinitionItems.CodeName = GetFlowerComercialSpecificationsByComercialCodes(Convert.ToInt32(typeId), Convert.ToInt32(gradeId), Convert.ToInt32(varietyId), Convert.ToInt32(colorId));
             else
                 _FlowerAssortmentsDefinitionItems.CodeName = "-";
 
