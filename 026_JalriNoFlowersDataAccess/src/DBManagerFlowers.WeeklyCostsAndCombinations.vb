@@ -238,7 +238,6 @@ Partial Public Class DBManagerFlowers
 #Region "Get Post Harvest workgroup variations"
 
     Public Function GetPostHarvestWorkGroupsDataTable(ByVal FlowerTypeId As Integer, ByVal DatePlanned As DateTime, ByVal Columns As String) As DataTable
-        Dim dt As New DataTable
         Dim strSQL As String = ""
 
         strSQL = " SELECT SUM(qryProductionPlanningOrderLineProductsFlowers.TotaStems) AS TotalStems, (1) AS NationalPercentage, " & Columns.ToString
@@ -253,8 +252,7 @@ Partial Public Class DBManagerFlowers
 
         strSQL &= " GROUP BY " & Columns.ToString
 
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
 #End Region
@@ -372,11 +370,9 @@ Partial Public Class DBManagerFlowers
 
     Public Function GetFlowerTypeAndColorsActiveVarietyLevel() As DataTable
         Dim strSQL As String
-        Dim dt As New DataTable
 
         strSQL = " SELECT * FROM tblFlowerTypesAndColors WHERE VarietyLevel = 1"
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetFlowerTypeAndColorVarietyLevel(ByVal TypeId As Integer, ByVal ColorId As Nullable(Of Integer)) As Boolean
