@@ -220,7 +220,6 @@ Partial Public Class DBManagerFlowers
     ''' </summary>
     Function GetStandardCodeType(ByVal CodeType As String, ByVal StandardCode As String) As DataTable
         Dim SQL As String = ""
-        Dim dtb As New DataTable
 
         SQL = " SELECT tblCodeTypes.*, tblStandards.Code As StandardCode, tblStandards.StandardId"
         SQL &= " FROM tblStandards INNER JOIN tblCodeTypes "
@@ -228,8 +227,7 @@ Partial Public Class DBManagerFlowers
         SQL += " WHERE tblCodeTypes.Code = " + DBManagerCommon.FormatSQLString(CodeType)
         SQL += " AND tblStandards.Code = " + DBManagerCommon.FormatSQLString(StandardCode)
 
-        dtb = Me.GetDataTable(SQL)
-        Return dtb
+        Return Me.GetDataTable(SQL)
     End Function
 
 #Region "Code methods"
