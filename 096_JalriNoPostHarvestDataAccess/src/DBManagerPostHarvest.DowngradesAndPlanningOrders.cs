@@ -200,7 +200,6 @@ namespace JalriNo.PostHarvest.DataAccess
         {            
             string strQuery = "";
 
-            DataTable oDataTable = new DataTable();
 
             strQuery = " SELECT SUM(qryProductionPlanningOrderLineProductsPrimaryFlowers.TotalStems) AS TotalStems, ";
             strQuery += " PrimaryFlowerTypeId, PrimaryFlowerColorId, FlowerType, PrimaryFlowerColor, NULL AS FlowerVarietyId, NULL AS FlowerVariety ";
@@ -224,8 +223,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " AND VarietyLevel = 1";
             strQuery += " GROUP BY PrimaryFlowerTypeId, PrimaryFlowerColorId, FlowerType, PrimaryFlowerColor, FlowerVarietyId, FlowerVariety ";
 
-            oDataTable = GetDataTable(strQuery);
-            return oDataTable;
+            return GetDataTable(strQuery);
 
         }
 
@@ -235,12 +233,10 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             string strQuery = "";
 
-            DataTable oDataTable = new DataTable();
 
             strQuery = " SELECT * FROM tblProductionPlanningOrderLinesFlowers WHERE ProductionPlanningOrderLineId = " + productionPlanningOrderLineId.ToString();
             
-            oDataTable = GetDataTable(strQuery);
-            return oDataTable;
+            return GetDataTable(strQuery);
 
         }
 
@@ -290,7 +286,6 @@ namespace JalriNo.PostHarvest.DataAccess
         public DataTable GetBunchesNotAssociatedWithOrder(int flowerTypeId, DateTime manufectureDate)
         {
             string strQuery;
-            DataTable unbundledDataTable = new DataTable();
 
            
             
@@ -325,9 +320,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " AND tblProductionUnitsTracking.PrimaryFlowerColorId IS NULL ";
             strQuery += " GROUP BY  tblFlowerTypes.Name, tblProductionUnitsTracking.PrimaryStemsPerBunch, tblProductionUnitsTracking.PrimaryFlowerTypeId ";
            
-            unbundledDataTable = GetDataTable(strQuery);
-
-            return unbundledDataTable;
+            return GetDataTable(strQuery);
 
         }
 
@@ -338,7 +331,6 @@ namespace JalriNo.PostHarvest.DataAccess
         /// </summary>
         public DataTable GetPlanningOrdersByProgrammedDate(int flowerTypeId, int? flowerColorId, int? flowerVarietyId, string ProgrammedDate, int? stemsPerBunch)
         {
-            DataTable resultDataTable = new DataTable();
             string strQuery = "";
             // ProgrammedDate is placed into the SQL as text, so it must be a date string SQL
             // Server can read, followed by a time.
@@ -371,8 +363,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
             strQuery += " AND QuantityPlannedToProduce > 0";
 
-            resultDataTable = GetDataTable(strQuery);
-            return resultDataTable;
+            return GetDataTable(strQuery);
         }
 
 
