@@ -400,10 +400,8 @@ namespace JalriNo.PostHarvest.DataAccess
         /// <returns>Tabla con la generacion a obtener</returns>
         public DataTable GetGenerations()
         {
-            DataTable dtData = new DataTable();
             string sqlQuery = "SELECT GenerationId,Sequence,GenerationTypeId FROM tblGenerations";
-            dtData = base.GetDataTable(sqlQuery);
-            return dtData;
+            return base.GetDataTable(sqlQuery);
         }
 
         /// <summary>
@@ -412,10 +410,8 @@ namespace JalriNo.PostHarvest.DataAccess
         /// <returns>Tabla con la facilidad</returns>
         public DataTable GetFacilitiesFarm()
         {
-            DataTable dtData = new DataTable();
             string sqlQuery = "SELECT FacilityId,Code,Name FROM tblFacilities";
-            dtData = base.GetDataTable(sqlQuery);
-            return dtData;
+            return base.GetDataTable(sqlQuery);
         }
 
         /// <summary>
