@@ -263,9 +263,7 @@ namespace JalriNo.PostHarvest.DataAccess
         /// </returns>
         public List<FarmHarvestZone> GetFarmHarvestZonesByBlockId(string BlockId)
         {
-            List<FarmHarvestZone> farmHarvesZoneList = new List<FarmHarvestZone>();
-            farmHarvesZoneList = GetFarmHarvestZonesByFarmHarvestBlockId(BlockId);
-            return farmHarvesZoneList;
+            return GetFarmHarvestZonesByFarmHarvestBlockId(BlockId);
         }
 
         /// <summary>
@@ -279,9 +277,7 @@ namespace JalriNo.PostHarvest.DataAccess
         /// </returns>
         public List<FarmHarvestZone> GetFarmHarvestZonesByBlockIdAndActiveVarieties(string BlockId)
         {
-            List<FarmHarvestZone> farmHarvesZoneList = new List<FarmHarvestZone>();
-            farmHarvesZoneList = GetFarmHarvestZonesByFarmHarvestBlockIdAndActiveVarieties(BlockId);
-            return farmHarvesZoneList;
+            return GetFarmHarvestZonesByFarmHarvestBlockIdAndActiveVarieties(BlockId);
         }
 
         /// <summary>
@@ -417,7 +413,6 @@ namespace JalriNo.PostHarvest.DataAccess
             string SQLString = "SELECT * FROM [Settings.Inventory] WHERE Id = 0";
             DataTable dtInventory = new DataTable();
             DataRow drInventory;
-            int intDefaultStatusId;
 
             dtInventory = base.GetDataTable(SQLString);
 
@@ -426,9 +421,7 @@ namespace JalriNo.PostHarvest.DataAccess
             else
                 drInventory = null;
 
-            intDefaultStatusId = (int)drInventory["DefaultStatusId"];
-
-            return intDefaultStatusId;
+            return (int)drInventory["DefaultStatusId"];
         }
 
         /// <summary>
