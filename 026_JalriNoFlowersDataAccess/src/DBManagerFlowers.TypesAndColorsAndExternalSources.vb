@@ -22,53 +22,53 @@ Partial Public Class DBManagerFlowers
     strQuery &= " TypeId = " & FlowerTypeId.ToString
     ' Apostrophes are stored as backticks, so a name read back can differ from the one passed
     ' in. Breeder, Description and SellingPoints are stored the same way.
-    strQuery &= ", Variety = '" & CType(FlowerVariety, ThinFlowerVariety).Name.Replace("'", "`") & "'"
-    strQuery &= ", PrimaryColorId = " & CType(FlowerVariety, ThinFlowerVariety).PrimaryColor.ToString
+    strQuery &= ", Variety = '" & FlowerVariety.Name.Replace("'", "`") & "'"
+    strQuery &= ", PrimaryColorId = " & FlowerVariety.PrimaryColor.ToString
     ' Only -1 means "no secondary color" and is stored as NULL. Any other value, including other
     ' negative numbers, is written as given.
-    If CType(FlowerVariety, ThinFlowerVariety).SecondaryColor <> -1 Then
-      strQuery &= ", SecondaryColorId = " & CType(FlowerVariety, ThinFlowerVariety).SecondaryColor.ToString
+    If FlowerVariety.SecondaryColor <> -1 Then
+      strQuery &= ", SecondaryColorId = " & FlowerVariety.SecondaryColor.ToString
     Else
       strQuery &= ", SecondaryColorId = NULL"
     End If
     ' In Visual Basic a Nothing string compares equal to "", so Nothing and empty both store
     ' NULL. The same holds for Description and SellingPoints.
-    If CType(FlowerVariety, ThinFlowerVariety).Breeder <> "" Then
-      strQuery &= ", Breeder = '" & CType(FlowerVariety, ThinFlowerVariety).Breeder.Replace("'", "`") & "'"
+    If FlowerVariety.Breeder <> "" Then
+      strQuery &= ", Breeder = '" & FlowerVariety.Breeder.Replace("'", "`") & "'"
     Else
       strQuery &= ", Breeder = NULL"
     End If
-    If CType(FlowerVariety, ThinFlowerVariety).Description <> "" Then
-      strQuery &= ", Description = '" & CType(FlowerVariety, ThinFlowerVariety).Description.Replace("'", "`") & "'"
+    If FlowerVariety.Description <> "" Then
+      strQuery &= ", Description = '" & FlowerVariety.Description.Replace("'", "`") & "'"
     Else
       strQuery &= ", Description = NULL"
     End If
-    If CType(FlowerVariety, ThinFlowerVariety).SellingPoints <> "" Then
-      strQuery &= ", SellingPoints = '" & CType(FlowerVariety, ThinFlowerVariety).SellingPoints.Replace("'", "`") & "'"
+    If FlowerVariety.SellingPoints <> "" Then
+      strQuery &= ", SellingPoints = '" & FlowerVariety.SellingPoints.Replace("'", "`") & "'"
     Else
       strQuery &= ", SellingPoints = NULL"
     End If
 
     ' Substitutes
-    If CType(FlowerVariety, ThinFlowerVariety).SubstituteId1 >= 0 Then
+    If FlowerVariety.SubstituteId1 >= 0 Then
       ' For substitutes, any negative id clears the column to NULL, while 0 is stored as a real
       ' id. This test differs from the -1 check used for SecondaryColor.
-      strQuery &= ", SubstituteId1 = " & CType(FlowerVariety, ThinFlowerVariety).SubstituteId1.ToString
+      strQuery &= ", SubstituteId1 = " & FlowerVariety.SubstituteId1.ToString
     Else
       strQuery &= ", SubstituteId1 = NULL"
     End If
-    If CType(FlowerVariety, ThinFlowerVariety).SubstituteId2 >= 0 Then
-      strQuery &= ", SubstituteId2 = " & CType(FlowerVariety, ThinFlowerVariety).SubstituteId2.ToString
+    If FlowerVariety.SubstituteId2 >= 0 Then
+      strQuery &= ", SubstituteId2 = " & FlowerVariety.SubstituteId2.ToString
     Else
       strQuery &= ", SubstituteId2 = NULL"
     End If
-    If CType(FlowerVariety, ThinFlowerVariety).SubstituteId3 >= 0 Then
-      strQuery &= ", SubstituteId3 = " & CType(FlowerVariety, ThinFlowerVariety).SubstituteId3.ToString
+    If FlowerVariety.SubstituteId3 >= 0 Then
+      strQuery &= ", SubstituteId3 = " & FlowerVariety.SubstituteId3.ToString
     Else
       strQuery &= ", SubstituteId3 = NULL"
     End If
-    If CType(FlowerVariety, ThinFlowerVariety).SubstituteId4 >= 0 Then
-      strQuery &= ", SubstituteId4 = " & CType(FlowerVariety, ThinFlowerVariety).SubstituteId4.ToString
+    If FlowerVariety.SubstituteId4 >= 0 Then
+      strQuery &= ", SubstituteId4 = " & FlowerVariety.SubstituteId4.ToString
     Else
       strQuery &= ", SubstituteId4 = NULL"
     End If
