@@ -482,10 +482,10 @@ Partial Public Class DBManagerFlowers
                 SqlStatement.Append("WHERE FlowerVarietyCloneId=" + FlowerVarietyClone.Id.ToString())
 
                 Command.CommandText = SqlStatement.ToString
-                Command.Parameters.AddWithValue("@Name", FlowerVarietyClone.Name.ToString().Trim())
+                Command.Parameters.AddWithValue("@Name", FlowerVarietyClone.Name.Trim())
                 ' ModifiedBy must be set on update; Nothing here throws, and that surfaces as
                 ' the same "nameCloneRepeat" error.
-                Command.Parameters.AddWithValue("@ModifiedBy", FlowerVarietyClone.ModifiedBy.ToString().Trim())
+                Command.Parameters.AddWithValue("@ModifiedBy", FlowerVarietyClone.ModifiedBy.Trim())
                 Command.ExecuteNonQuery()
             End If
 
