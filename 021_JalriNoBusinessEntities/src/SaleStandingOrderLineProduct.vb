@@ -118,11 +118,11 @@ Public Class SaleStandingOrderLineProduct : Inherits BusinessEntity
         End Set
     End Property
 
+    Public Property ProductIntegrationCode As String
+
     ''' <summary>
     ''' This class does not check SequenceNumber for uniqueness or gaps.
     ''' </summary>
-    Public Property ProductIntegrationCode As String
-
     Protected _SequenceNumber As Integer
     Public Property SequenceNumber As Integer
         Get
