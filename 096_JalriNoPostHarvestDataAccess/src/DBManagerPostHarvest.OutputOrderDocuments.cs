@@ -770,7 +770,7 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
             int quantityProduced = 0;
             int totalQuantityProduced = 0;
             DataTable dt;
-            // The tracking rows are written by 055's data access, on this method's command.
+            // The tracking rows are written by PostHarvestDataAccess (JalriNo.PostHarvest.SLDataAccess), on this method's command.
             var tracking = new JalriNo.PostHarvest.SLDataAccess.PostHarvestDataAccess("dbo", connectionString);
 
             List<int> returnValues = new List<int>();
