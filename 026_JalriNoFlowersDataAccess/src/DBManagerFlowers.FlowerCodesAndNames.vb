@@ -503,12 +503,6 @@ Partial Public Class DBManagerFlowers
 
     End Function
 
-    ''' <summary>
-    ''' Wraps the name in brackets and doubles any "]". One pair of brackets already present is
-    ''' removed first, with its "]]" undone, so quoting twice gives the same result. For example,
-    ''' "[Name]" stays "[Name]" and "a]b" becomes "[a]]b]".
-    ''' </summary>
-
     Private Shared Function SortDirectionKeyword(ByVal mode As String) As String
         Dim m As String = If(mode, "").Trim()
         ' No direction keyword leaves SQL Server's default ascending order in place.
