@@ -223,12 +223,6 @@ Partial Public Class DBManagerFlowers
     End Function
 
     ''' <summary>
-    ''' The sort column is bracket-quoted part by part, and a "]" inside a name is doubled, so
-    ''' the text stays one identifier. For example, "c.Name" becomes "[c].[Name]", "[Name]"
-    ''' stays "[Name]", and "Na]me" becomes "[Na]]me]".
-    ''' </summary>
-
-    ''' <summary>
     ''' Only "DESC" (after trimming, in any case) gives a descending sort. Everything else,
     ''' including Nothing or an empty string, gives "ASC", so only these two keywords reach the
     ''' ORDER BY.
