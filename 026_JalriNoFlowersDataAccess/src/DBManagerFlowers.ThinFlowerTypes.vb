@@ -375,11 +375,6 @@ Partial Public Class DBManagerFlowers
     End Function
 
     ''' <summary>
-    ''' Every entry must parse as an Integer. Example: " 3, 7,12" gives "3,7,12". An empty
-    ''' entry, as in "3,,7" or a trailing comma, throws FormatException.
-    ''' </summary>
-
-    ''' <summary>
     ''' An empty list returns an empty list without querying.
     ''' </summary>
     Public Function GetThinGenericFlowerTypesByIds(ByVal ListFlowerTypeIds As List(Of Integer)) As List(Of ThinFlowerType)
