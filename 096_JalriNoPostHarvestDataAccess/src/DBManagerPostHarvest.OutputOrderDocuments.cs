@@ -342,7 +342,7 @@ namespace JalriNo.PostHarvest.DataAccess
             detailHTML.Append("<td style='text-align:right; background-color:white; width:045px;'>" + outputOrderLine.StemsPerBunch.ToString() + "</td>");
             detailHTML.Append("<td style='text-align:right; background-color:white; width:045px;'>" + totalUnits.ToString() + "</td>");
 
-            detailHTML.Append("<td style='text-align:left; background-color:white; width:045px;'>" + packUnit.ToString() + "</td>");
+            detailHTML.Append("<td style='text-align:left; background-color:white; width:045px;'>" + packUnit + "</td>");
 
             // The price is shown only for output order types 0 and 12. Every other type prints a
             // dash. The sheet total still sums TotalAmount for all rendered lines.
@@ -402,7 +402,7 @@ namespace JalriNo.PostHarvest.DataAccess
             headerTableHTML.Append("<td style='width:080px; background-color: white; font-size:25'><b>" + WebUtility.HtmlEncode(companyCode) + "</b></td>");
             headerTableHTML.Append("<td colspan='2' style='font-size:25; background-color: white;'><b>" + WebUtility.HtmlEncode(companyName) + "</b></td>");
             headerTableHTML.Append("<td style='width:080px; background-color: white; font-size:25'><b>Tipo</b></td>");
-            headerTableHTML.Append("<td colspan='2' style='font-size:25; background-color: white;'>" + WebUtility.HtmlEncode(outputType.ToString()) + "</td>");
+            headerTableHTML.Append("<td colspan='2' style='font-size:25; background-color: white;'>" + WebUtility.HtmlEncode(outputType) + "</td>");
             headerTableHTML.Append("</tr>");
             headerTableHTML.Append("<tr style='height:015px'>");
             headerTableHTML.Append("<td style='width:045px; background-color: white;'><b>Fecha</b></td>");
@@ -515,15 +515,15 @@ namespace JalriNo.PostHarvest.DataAccess
             headerTableHTML.Append("<td style='text-align:left; background-color: white; width:075px;'><b>Firma:</b></td>");
             // The dispatched-by block inserts the drawer texts into its Firma, Nombre and Cedula
             // cells. These texts are inserted without encoding.
-            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + authorizedByDrawer.ToString() + "</td>");
+            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + authorizedByDrawer + "</td>");
             headerTableHTML.Append("</tr>");
             headerTableHTML.Append("<tr style='height:015px'>");
             headerTableHTML.Append("<td style='text-align:left; background-color: white; width:075px;'><b>Nombre:</b></td>");
-            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + deliveredByDrawer.ToString() + "</td>");
+            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + deliveredByDrawer + "</td>");
             headerTableHTML.Append("</tr>");
             headerTableHTML.Append("<tr style='height:015px'>");
             headerTableHTML.Append("<td style='text-align:left; background-color: white; width:075px;'><b>Cedula:</b></td>");
-            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + receivedByDrawer.ToString() + "</td>");
+            headerTableHTML.Append("<td style='text-align:center; background-color: white; width:150px;'>" + receivedByDrawer + "</td>");
             headerTableHTML.Append("</tr>");
             headerTableHTML.Append("</table>");
             headerTableHTML.Append("</td>");
