@@ -364,7 +364,7 @@ namespace JalriNo.PostHarvest.DataAccess
 
                 sb.Append("<td style='text-align:right; background-color:white; width:045px;'>" + flowerPurchaseOrderLine.Stems.ToString() + "</td>");
                 sb.Append("<td style='text-align:right; background-color:white; width:045px;'>" + stems.ToString() + "</td>");
-                sb.Append("<td style='text-align:left; background-color:white; width:045px;'>" + type.ToString() + "</td>");
+                sb.Append("<td style='text-align:left; background-color:white; width:045px;'>" + type + "</td>");
                 sb.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
                 sb.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
 
@@ -639,7 +639,7 @@ namespace JalriNo.PostHarvest.DataAccess
             stems = flowerPurchaseOrderLine.Pack * flowerPurchaseOrderLine.Boxes * flowerPurchaseOrderLine.Stems;
             sb.Append("<td style='text-align:right; background-color:white; width:045px;'>" + flowerPurchaseOrderLine.Stems.ToString() + "</td>");
             sb.Append("<td style='text-align:right; background-color:white; width:045px;'>" + stems.ToString() + "</td>");
-            sb.Append("<td style='text-align:left; background-color:white; width:045px;'>" + type.ToString() + "</td>");
+            sb.Append("<td style='text-align:left; background-color:white; width:045px;'>" + type + "</td>");
             sb.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
             sb.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
 
