@@ -319,7 +319,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 HeaderPackUnitValue = saleOrderLine.StemsReturned;
                 htmlDocuments.Append("<td style='text-align:right; background-color:white; width:045px;'>" + saleOrderLine.StemsPerBunch.ToString() + "</td>");
                 htmlDocuments.Append("<td style='text-align:right; background-color:white; width:045px;'>" + HeaderPackUnitValue.ToString() + "</td>");
-                htmlDocuments.Append("<td style='text-align:left; background-color:white; width:045px;'>" + headerPackUnits.ToString() + "</td>");
+                htmlDocuments.Append("<td style='text-align:left; background-color:white; width:045px;'>" + headerPackUnits + "</td>");
                 htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
                 htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
                 htmlDocuments.Append("</tr>");
@@ -746,7 +746,7 @@ namespace JalriNo.PostHarvest.DataAccess
             }
             htmlDocuments.Append("<td style='text-align:right; background-color:white; width:045px;'>" + saleOrderLine.StemsPerBunch.ToString() + "</td>"); //Tallos por ramo
             htmlDocuments.Append("<td style='text-align:right; background-color:white; width:045px;'>" + HeaderPackUnitValue.ToString() + "</td>");
-            htmlDocuments.Append("<td style='text-align:left; background-color:white; width:045px;'>" + headerPackUnits.ToString() + "</td>");
+            htmlDocuments.Append("<td style='text-align:left; background-color:white; width:045px;'>" + headerPackUnits + "</td>");
             htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
             htmlDocuments.Append("<td style='text-align:center; background-color:white; width:070px;'></td>");
             htmlDocuments.Append("</tr>");
