@@ -202,7 +202,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 if (idIn != "")
                 {
                     idIn = idIn.Substring(0, idIn.Length - 1);
-                    sqlStr = sqlStr + " AND FlowerAssortmentDefinitionItemId NOT IN (" + idIn.ToString() + ")";
+                    sqlStr = sqlStr + " AND FlowerAssortmentDefinitionItemId NOT IN (" + idIn + ")";
                 }
                 command.CommandText = sqlStr;
                 command.ExecuteNonQuery();
