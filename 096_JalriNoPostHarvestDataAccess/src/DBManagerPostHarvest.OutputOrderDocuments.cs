@@ -628,7 +628,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 scriptByRegister = scriptByRegister.Replace("<BOXID3>", row["BarCode3"].ToString());
                 scriptByRegister = scriptByRegister.Replace("<BOXCODETEXT3>", row["BOXCODETEXT3"].ToString());
                 // Copies are joined with no separator, so the template itself must end each label.
-                scriptFinal = scriptFinal + scriptByRegister.ToString();
+                scriptFinal = scriptFinal + scriptByRegister;
             }
             return scriptFinal;
         }
