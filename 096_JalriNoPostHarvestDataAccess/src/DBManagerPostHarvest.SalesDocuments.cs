@@ -174,7 +174,7 @@ namespace JalriNo.PostHarvest.DataAccess
             int SubTotalStems = 0;
 
             string htmlTables = null;
-            string headerPackUnits = null;
+            string pageBody = null;
             StringBuilder htmlDocuments = new StringBuilder("");
 
 
@@ -241,11 +241,11 @@ namespace JalriNo.PostHarvest.DataAccess
             htmlDocuments.Append("</br>");
             // Everything built so far is copied here, then appended again between two copies of
             // the standard table markup. The returned string therefore holds the page body twice.
-            headerPackUnits = htmlDocuments.ToString();
+            pageBody = htmlDocuments.ToString();
 
 
             htmlDocuments.Append(htmlTables);
-            htmlDocuments.Append(headerPackUnits);
+            htmlDocuments.Append(pageBody);
             htmlDocuments.Append(htmlTables);
 
             return htmlDocuments.ToString();
@@ -497,7 +497,7 @@ namespace JalriNo.PostHarvest.DataAccess
             int headerPackUnitStems = 0;
             int headerPackUnitStemBunch = 0;
 
-            string headerPackUnits = "";
+            string pageBody = "";
             string htmlTables = null;
             string headerPackUnitName = null;
 
@@ -624,11 +624,11 @@ namespace JalriNo.PostHarvest.DataAccess
             htmlDocuments.Append("</br>");
             // Same duplication as the return page: the body is appended again between two standard
             // table blocks.
-            headerPackUnits = htmlDocuments.ToString();
+            pageBody = htmlDocuments.ToString();
 
 
             htmlDocuments.Append(htmlTables);
-            htmlDocuments.Append(headerPackUnits);
+            htmlDocuments.Append(pageBody);
             htmlDocuments.Append(htmlTables);
 
             return htmlDocuments.ToString();
