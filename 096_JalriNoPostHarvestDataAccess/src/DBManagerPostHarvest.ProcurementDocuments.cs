@@ -244,7 +244,7 @@ namespace JalriNo.PostHarvest.DataAccess
             int lineCount = 0;
             int SubTotalBoxes = 0;
             string htmlTables = null;
-            string stringSecondAux = null;
+            string pageBody = null;
 
             StringBuilder stringBuilder = new StringBuilder("");
 
@@ -316,12 +316,12 @@ namespace JalriNo.PostHarvest.DataAccess
             stringBuilder.Append("</br>");
 
             // Snapshot of the page so far: cancel mark, header, lines and totals.
-            stringSecondAux = stringBuilder.ToString();
+            pageBody = stringBuilder.ToString();
 
             // The final page layout is page, boxes, page again, boxes again. Each sheet therefore
             // carries two identical copies, each followed by its own signature area.
             stringBuilder.Append(htmlTables);
-            stringBuilder.Append(stringSecondAux);
+            stringBuilder.Append(pageBody);
             stringBuilder.Append(htmlTables);
 
             return stringBuilder.ToString();
@@ -533,7 +533,7 @@ namespace JalriNo.PostHarvest.DataAccess
             int lineCount = 0;
             int SubTotalBoxes = 0;
             string htmlTables = null;
-            string stringSecondAux = null;
+            string pageBody = null;
 
             StringBuilder stringBuilder = new StringBuilder("");
 
@@ -605,10 +605,10 @@ namespace JalriNo.PostHarvest.DataAccess
 
             // The page is duplicated the same way as the return documents: page, boxes, page,
             // boxes.
-            stringSecondAux = stringBuilder.ToString();
+            pageBody = stringBuilder.ToString();
 
             stringBuilder.Append(htmlTables);
-            stringBuilder.Append(stringSecondAux);
+            stringBuilder.Append(pageBody);
             stringBuilder.Append(htmlTables);
 
             return stringBuilder.ToString();
