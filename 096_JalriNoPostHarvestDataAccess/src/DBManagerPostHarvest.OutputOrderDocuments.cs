@@ -168,8 +168,8 @@ namespace JalriNo.PostHarvest.DataAccess
 
             decimal subTotal = 0;
 
-            string header = null;
-            string detailHTMLFooter = null;
+            string htmlTables = null;
+            string pageBody = null;
 
             StringBuilder documentHTML =
                 new StringBuilder("");
@@ -187,7 +187,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 documentHTML.Append("</table>");
             }
 
-            header =
+            htmlTables =
                 GetHTMLStandardTablesOutputOrders(outputOrder.OutputOrderTypeId);
 
             documentHTML.Append(GetRemissionHeaderDocumentOutputOrders(outputOrder, companyCode, companyName));
@@ -279,18 +279,18 @@ namespace JalriNo.PostHarvest.DataAccess
 
             documentHTML.Append("</table>");
             documentHTML.Append("</br>");
-            // The footer text is captured here, so it holds everything rendered so far on this
+            // The page body is captured here, so it holds everything rendered so far on this
             // sheet.
-            detailHTMLFooter = documentHTML.ToString();
+            pageBody = documentHTML.ToString();
 
             // The order of appends is: signature and observation blocks, then the captured text,
             // then the blocks again.
             documentHTML.Append(
-                header);
+                htmlTables);
             documentHTML.Append(
-                detailHTMLFooter);
+                pageBody);
             documentHTML.Append(
-                header);
+                htmlTables);
 
             #endregion
 
