@@ -187,9 +187,9 @@ namespace IxbeRa.JalreRia.Flowers.DataAccess
             foreach (string flowerCode in flowerCodes)
             {
                 // Both parts are trimmed before joining. For example, "AB " and " 12" give "AB12".
-                valCodEmpaque = flowerCode.ToString().Trim() + flowerColorCodes[i].ToString().Trim();
+                valCodEmpaque = flowerCode.Trim() + flowerColorCodes[i].Trim();
                 i++;
-                SqlQuery = " SELECT * FROM vwCodigosDeProductos WHERE CodigoProducto = '" + EscapeSqlLiteral(valCodEmpaque.ToString().Trim()) + "'";
+                SqlQuery = " SELECT * FROM vwCodigosDeProductos WHERE CodigoProducto = '" + EscapeSqlLiteral(valCodEmpaque.Trim()) + "'";
 
                 dt = GetDataTable(SqlQuery);
                 // Codes with no match are skipped. The result can therefore be shorter than the
@@ -202,7 +202,7 @@ namespace IxbeRa.JalreRia.Flowers.DataAccess
                     flowerSpec.FlowerColor = dt.Rows[0]["CodigoColorCompuesto"].ToString();
                     flowerSpec.FlowerGrade = dt.Rows[0]["CodigoGrado"].ToString();
                     flowerSpec.FlowerVariety = dt.Rows[0]["SerialVariedad"].ToString();
-                    flowerSpec.FlowerColorCode = valCodEmpaque.ToString().Trim();
+                    flowerSpec.FlowerColorCode = valCodEmpaque.Trim();
                     flowerSpecList.Add(flowerSpec);
                 }
             }
