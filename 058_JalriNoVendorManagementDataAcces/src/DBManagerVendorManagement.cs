@@ -800,8 +800,8 @@ namespace JalriNo.VendorManagement.DataAccess
                     // their parameters to the same collection. Without the clear, the second item
                     // would hit duplicate parameter names.
                     cmd.Parameters.Clear();
-                    cmd.Parameters.AddWithValue("@Code", item.Code.Trim().ToString());
-                    cmd.Parameters.AddWithValue("@Identifier", item.Identifier.Trim().ToString());
+                    cmd.Parameters.AddWithValue("@Code", item.Code.Trim());
+                    cmd.Parameters.AddWithValue("@Identifier", item.Identifier.Trim());
                     cmd.Parameters.AddWithValue("@FoundSnapshotDate", item.SnapshotDate);
                     object obj = cmd.ExecuteScalar();
 
