@@ -856,9 +856,9 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                         // example, 500 g over 25 stems gives 20 g per stem. An ordered weight of
                         // 250 g then gives 250 / 20 = 12.5, which Convert.ToInt32 rounds to 12
                         // using banker's rounding; 13.5 would round to 14.
-                        decimal weightPerStem = Convert.ToDecimal((decimal)flowerGrams / flowerStems);
+                        decimal weightPerStem = Convert.ToDecimal(flowerGrams / flowerStems);
                         if (weightPerStem > 0)
-                            flowerStems = Convert.ToInt32(grams / (decimal)weightPerStem);
+                            flowerStems = Convert.ToInt32(grams / weightPerStem);
                         else
                             flowerStems = null;
                     }
