@@ -600,7 +600,7 @@ namespace JalriNo.Integration.CylaFen
                 // StoredProcedure, so the command is still Text, which this SELECT needs.
                 command.CommandText = spName;
                 command.Parameters.Clear();
-                command.Parameters.Add(new SqlParameter("@UserName", companyCode.ToString().Trim()));
+                command.Parameters.Add(new SqlParameter("@UserName", companyCode.Trim()));
                 // The query runs twice, once to test for null and once to read the value. A DBNull
                 // UserId passes this check and becomes an empty string.
                 if (command.ExecuteScalar() != null)
@@ -609,7 +609,7 @@ namespace JalriNo.Integration.CylaFen
                 }
                 else
                 {
-                    throw new Exception("El Usuario " +companyCode.ToString().Trim()+ " no esta registrado.");
+                    throw new Exception("El Usuario " +companyCode.Trim()+ " no esta registrado.");
                 }
             }
             catch (Exception ex)
