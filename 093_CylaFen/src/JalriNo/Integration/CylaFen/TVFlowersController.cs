@@ -118,7 +118,7 @@ namespace JalriNo.Integration.CylaFen
             sql += " BusinessCore.BusinessUnits ON Products.FlowersBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId"; 
             // The company code is trimmed before comparison, so surrounding spaces in the argument
             // do not prevent a match.
-            sql += " WHERE BusinessCore.BusinessUnits.Code = '"+ EscapeSqlLiteral(companyCode.ToString().Trim())+"')";        
+            sql += " WHERE BusinessCore.BusinessUnits.Code = '"+ EscapeSqlLiteral(companyCode.Trim())+"')";        
             sql += " SELECT Products.FlowerTypes.FlowerTypeId, Products.FlowerTypes.Code, Products.FlowerTypes.Name, Products.FlowerTypes.IsSpecific, ";
             sql += " Products.FlowerFamilies.Code AS FlowerFamilyCode, Products.FlowerTypes.HarvestEstimateLevel,FlowerTypes.IsAssorted,FlowerTypes.PlantLyfeCicleDuration  ";
             sql += " FROM T INNER JOIN ";
@@ -141,7 +141,7 @@ namespace JalriNo.Integration.CylaFen
             DBManagerCommon dbManagerCommon  = new DBManagerCommon (this.tvConnectionString);
 
             string sql = "WITH T AS(  SELECT DISTINCT(Products.FlowersBusinessUnits.FlowerColorId)  FROM   Products.FlowersBusinessUnits ";
-            sql += "INNER JOIN  BusinessCore.BusinessUnits ON Products.FlowersBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId WHERE BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.ToString().Trim()) + "') ";
+            sql += "INNER JOIN  BusinessCore.BusinessUnits ON Products.FlowersBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId WHERE BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.Trim()) + "') ";
 
             sql += "SELECT  Products.FlowerColors.FlowerColorId, Products.FlowerColors.Code, Products.FlowerColors.Name,  Products.FlowerColors.IsSpecific, Products.FlowerColorCategories.Code AS FlowerColorCategoryCode, Products.FlowerColors.IsAssorted ";
             sql += "FROM Products.FlowerColors  INNER JOIN T ON Products.FlowerColors.FlowerColorId = T.FlowerColorId ";
@@ -164,7 +164,7 @@ namespace JalriNo.Integration.CylaFen
             string sql = "WITH T AS(  SELECT DISTINCT(Products.FlowerGrades.FlowerGradeId)  FROM   Products.FlowerGrades ";
             sql += "INNER JOIN Products.FlowerTypesGrades ON Products.FlowerGrades.FlowerGradeId = Products.FlowerTypesGrades.FlowerGradeId ";
             sql += "INNER JOIN Products.FlowerTypeGradesBusinessUnits ON Products.FlowerTypesGrades.FlowerTypeGradeId = Products.FlowerTypeGradesBusinessUnits.FlowerTypeGradeId ";
-            sql += "INNER JOIN  BusinessCore.BusinessUnits ON Products.FlowerTypeGradesBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId WHERE BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.ToString().Trim()) + "') ";
+            sql += "INNER JOIN  BusinessCore.BusinessUnits ON Products.FlowerTypeGradesBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId WHERE BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.Trim()) + "') ";
 
             sql += "SELECT Products.FlowerGrades.FlowerGradeId, Products.FlowerGrades.Code, Products.FlowerGrades.Name, Products.FlowerGrades.FlowerGradeCategoryId,  Products.FlowerGradeCategories.Code AS FloweGradeCategoryCode ";
             sql += "FROM Products.FlowerGrades INNER JOIN T ON Products.FlowerGrades.FlowerGradeId = T.FlowerGradeId ";
@@ -236,7 +236,7 @@ namespace JalriNo.Integration.CylaFen
             sql += " FROM Products.FlowersBusinessUnits INNER JOIN";
             sql += " Products.FlowerVarieties ON Products.FlowersBusinessUnits.FlowerVarietyId = Products.FlowerVarieties.FlowerVarietyId INNER JOIN ";
             sql += " BusinessCore.BusinessUnits ON Products.FlowersBusinessUnits.BusinessUnitId = BusinessCore.BusinessUnits.BusinessUnitId ";
-            sql += " WHERE  BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.ToString().Trim()) + "'";
+            sql += " WHERE  BusinessCore.BusinessUnits.Code = '" + EscapeSqlLiteral(companyCode.Trim()) + "'";
 
 
              dataTable = dbManagerCommon.GetDataTable(sql);
@@ -274,7 +274,7 @@ namespace JalriNo.Integration.CylaFen
             // The unqualified CODE column resolves to BusinessUnits.Code only while
             // FlowersBusinessUnits has no column of that name. Adding one would make the query
             // fail as ambiguous.
-            sql += " WHERE CODE = '" + EscapeSqlLiteral(companyCode.ToString().Trim()) + "'";
+            sql += " WHERE CODE = '" + EscapeSqlLiteral(companyCode.Trim()) + "'";
 
             dataTable = dbManagerCommon.GetDataTable(sql);
             string condition;
@@ -577,7 +577,7 @@ namespace JalriNo.Integration.CylaFen
             // failed) yields an empty table.
             if (companyCode != "GR")
             {
-                sql += " WHERE BusinessUnitId = '" + EscapeSqlLiteral(businessUnitId.ToString().Trim()) + "'"; 
+                sql += " WHERE BusinessUnitId = '" + EscapeSqlLiteral(businessUnitId.Trim()) + "'"; 
             }
             
             dataTable = dbManagerCommon.GetDataTable(sql);
@@ -597,7 +597,7 @@ namespace JalriNo.Integration.CylaFen
 
             if (companyCode != "GR")
             {
-                sql += " WHERE BusinessUnitId = '" + EscapeSqlLiteral(businessUnitId.ToString().Trim()) + "'";
+                sql += " WHERE BusinessUnitId = '" + EscapeSqlLiteral(businessUnitId.Trim()) + "'";
             }
 
             dataTable = dbManagerCommon.GetDataTable(sql);
