@@ -217,7 +217,7 @@ namespace JalriNo.Integration.CylaFen
                         // Progress is reported in 25% steps. For example, 40 orders give a step of
                         // 10, so reports happen at indexes 10, 20 and 30. With fewer than 4 orders
                         // the step is 0, and no progress is reported.
-                        int progressStep = (int)totalOrders / 4;
+                        int progressStep = totalOrders / 4;
                         int progress=0;
 
 
@@ -1078,7 +1078,7 @@ namespace JalriNo.Integration.CylaFen
                     // A product code ending in "-" is completed with the trimmed customer CCOD.
                     if (!string.IsNullOrEmpty(ProductName) && ProductName.Trim().EndsWith("-"))
                     {
-                        ProductName = ProductName + ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.ComCcod, TypeCode.String)).ToString().Trim();
+                        ProductName = ProductName + ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.ComCcod, TypeCode.String)).Trim();
                     }
 
                     // A line with zero boxes is marked valid, so product problems on it are
@@ -1353,9 +1353,9 @@ namespace JalriNo.Integration.CylaFen
                         soli.MiscCode = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.MisCode, TypeCode.String)).ToString();
                         soli.UPCLabelType = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.LabelCode, TypeCode.String)).ToString();
 
-                        soli.Comments = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Comments, TypeCode.String)).ToString().Trim();
-                        soli.CustomerReference = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.ComCcod, TypeCode.String)).ToString().Trim();
-                        soli.CustomerComments = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Comments, TypeCode.String)).ToString().Trim();
+                        soli.Comments = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Comments, TypeCode.String)).Trim();
+                        soli.CustomerReference = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.ComCcod, TypeCode.String)).Trim();
+                        soli.CustomerComments = ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Comments, TypeCode.String)).Trim();
 
                         // A pack of 0 is stored as 1.
                         if (soli.Pack == 0)
@@ -1365,7 +1365,7 @@ namespace JalriNo.Integration.CylaFen
 
                         if (jalreRiaOrderLine.Product != null)
                         {
-                            soli.Comments += ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Product.Comments, TypeCode.String)).ToString().Trim();
+                            soli.Comments += ((string)DBManagerCommon.TryParse(jalreRiaOrderLine.Product.Comments, TypeCode.String)).Trim();
                         }
 
 
@@ -1784,17 +1784,17 @@ namespace JalriNo.Integration.CylaFen
 
                                                 if (!string.IsNullOrWhiteSpace(jalreRiaFlower.Comments))
                                                 {
-                                                    soli.Comments += ((string)DBManagerCommon.Cast(jalreRiaFlower.Comments, TypeCode.String)).ToString().Trim() + "\r\n";
+                                                    soli.Comments += ((string)DBManagerCommon.Cast(jalreRiaFlower.Comments, TypeCode.String)).Trim() + "\r\n";
                                                 }
 
                                                 if (!string.IsNullOrWhiteSpace(flowerComment))
                                                 {
-                                                    soli.Comments += ((string)DBManagerCommon.Cast(flowerComment, TypeCode.String)).ToString().Trim() + "\r\n";
+                                                    soli.Comments += ((string)DBManagerCommon.Cast(flowerComment, TypeCode.String)).Trim() + "\r\n";
                                                 }
 
                                                 if (!string.IsNullOrWhiteSpace(varietyComment))
                                                 {
-                                                    soli.Comments += ((string)DBManagerCommon.Cast(varietyComment, TypeCode.String)).ToString().Trim() + "\r\n";
+                                                    soli.Comments += ((string)DBManagerCommon.Cast(varietyComment, TypeCode.String)).Trim() + "\r\n";
                                                 }
                                             }
 
