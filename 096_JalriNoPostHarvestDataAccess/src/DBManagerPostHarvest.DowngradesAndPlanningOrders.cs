@@ -134,7 +134,7 @@ namespace JalriNo.PostHarvest.DataAccess
             strQuery += " AND Stems =" + PostHarvestFlowerDownGrade.Stems.ToString();
             // The date is compared as a short date string, which has no time part, so it matches
             // rows stored at midnight of that day.
-            strQuery += " AND DowngradeDate ='" + downGradeDate.ToShortDateString().ToString() + "'";
+            strQuery += " AND DowngradeDate ='" + downGradeDate.ToShortDateString() + "'";
 
             return GetDataTable(strQuery);
         }
