@@ -206,7 +206,7 @@ namespace JalriNo.Production.Controller
                 // counter is set to 50 and page 2 begins.
                 if (bl)
                 {
-                    lineNumber = (int)(currentPage * CountLinesPerPage);
+                    lineNumber = (currentPage * CountLinesPerPage);
 
                     currentPage++;
                     sb.Append("<div style='page-break-after:always'>&nbsp;</div>");
@@ -238,7 +238,7 @@ namespace JalriNo.Production.Controller
                 sb.Append("<td style='width:129px' class='title'>Name</td>");
                 sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()) + "</b></td>");
                 sb.Append("<td style='width:129px' class='title'>Product</td>");
-                sb.Append("<td style='width:200px'>" + WebUtility.HtmlEncode(productName.ToString().Trim()) + "</td>");
+                sb.Append("<td style='width:200px'>" + WebUtility.HtmlEncode(productName.Trim()) + "</td>");
                 sb.Append("</tr>");
                 sb.Append("<tr>");
                 sb.Append("<td class='title'>Order</td>");
@@ -591,7 +591,7 @@ namespace JalriNo.Production.Controller
                         sb.Append("<table class='tableClass' cellspacing='1px'>");
                         sb.Append("<tr>");
                         sb.Append("<td style='width:070px;'>" + "<b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.Product.ProductType.Code.ToString()) + "-" + recipeComponent.Recipe.Id.ToString("#00000") + "</b>" + "</td>");
-                        sb.Append("<td style='width:218px;'>" + "<b>" + WebUtility.HtmlEncode(upcLabelNumber.ToString().Trim()) + "</b>" + "</td>");
+                        sb.Append("<td style='width:218px;'>" + "<b>" + WebUtility.HtmlEncode(upcLabelNumber.Trim()) + "</b>" + "</td>");
                         sb.Append("<td style='width:102px;'>" + "<b>Bunches = " + recipeComponent.Quantity.ToString().Trim() + "</b>" + "</td>");
                         // Units to produce for a component equal bunches times boxes, so 3 bunches
                         // over 4 boxes gives 12.
@@ -776,7 +776,7 @@ namespace JalriNo.Production.Controller
             if (lineNumber % CountLinesPerPage == 0)
                 countPages = (int)(lineNumber / CountLinesPerPage);
             else
-                countPages = ((int)lineNumber / CountLinesPerPage) + 1;
+                countPages = (lineNumber / CountLinesPerPage) + 1;
 
             // Fills every "<CountPages>" placeholder, from the head blocks and the continuation
             // headers, with the same total.
