@@ -195,7 +195,7 @@ namespace JalriNo.Production.Controller
                 productionWorkOrderDocument.Append("<td style='width:129px' class='title'>Name</td>");
                 productionWorkOrderDocument.Append("<td style='width:200px'><b>" + HtmlText(workOrderDetail.SaleOrderLine.Product.Name.ToString().Trim()) + "</b></td>");
                 productionWorkOrderDocument.Append("<td style='width:129px' class='title'>Product</td>");
-                productionWorkOrderDocument.Append("<td style='width:200px'>" + productCode.ToString().Trim() + "</td>");
+                productionWorkOrderDocument.Append("<td style='width:200px'>" + productCode.Trim() + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
 
                 productionWorkOrderDocument.Append("<tr>");
