@@ -238,7 +238,7 @@ namespace JalriNo.Production.Controller
 
                 strFormat.Append("<tr align='center'>");
                 strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objSaleOrder.Customer.Name.ToString().Trim()) + "</td>");
-                strFormat.Append("<td width='80'>" + WebUtility.HtmlEncode(strSKU.ToString().Trim()) + "</td>");
+                strFormat.Append("<td width='80'>" + WebUtility.HtmlEncode(strSKU.Trim()) + "</td>");
                 strFormat.Append("<td width='150'><b>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()) + "</b></td>");
                 strFormat.Append("<td width='75'>" + objProductionWorkOrderLine.BoxesToProduce + "</td>");
                 strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()) + "</td>");
