@@ -164,7 +164,7 @@ namespace JalriNo.Production.Controller
                             strFormat.Append("<td width='068px' align='center' style='font-size:20px;font-family:Verdana'>" + myFlowerComponent.Quantity.ToString() + "</td>");
                             // The integration code is shown in parentheses only when one exists.
                             if (strFlower.Trim() != "" && strFlowerIntegrationCode != null)
-                                strFormat.Append("<td width='494px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + " (" + WebUtility.HtmlEncode(strFlowerIntegrationCode.ToString().Trim()) + ") </td>");
+                                strFormat.Append("<td width='494px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + " (" + WebUtility.HtmlEncode(strFlowerIntegrationCode.Trim()) + ") </td>");
                             else
                                 strFormat.Append("<td width='494px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + "</td>");
                             strFormat.Append("</tr>");
@@ -200,7 +200,7 @@ namespace JalriNo.Production.Controller
 
                         strFormat.Append("<table class='tableClass' cellspacing='1'>");
                         strFormat.Append("<tr>");
-                        strFormat.Append("<td width='516px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' style='font-size:20px' class='items' colspan=2><b> Receta: " + WebUtility.HtmlEncode(strRecipe.ToString().Trim()) + " (" + iBunches + " Ramos )</b></td>");
+                        strFormat.Append("<td width='516px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' style='font-size:20px' class='items' colspan=2><b> Receta: " + WebUtility.HtmlEncode(strRecipe.Trim()) + " (" + iBunches + " Ramos )</b></td>");
                         strFormat.Append("</tr>");
                         strFormat.Append("<tr>");
                         strFormat.Append("<td width='060px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' class='items' align='center'>Tallos</td>");
@@ -229,7 +229,7 @@ namespace JalriNo.Production.Controller
                             strFormat.Append("<tr class='title'>");
                             strFormat.Append("<td width='064px' align='center' style='font-size:20px;font-family:Verdana'>" + myFlowerComponent.Quantity.ToString() + "</td>");
                             if (strFlower.Trim() != "" && strFlowerIntegrationCode != null)
-                                strFormat.Append("<td width='496px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + " (" + WebUtility.HtmlEncode(strFlowerIntegrationCode.ToString().Trim()) + ") </td>");
+                                strFormat.Append("<td width='496px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + " (" + WebUtility.HtmlEncode(strFlowerIntegrationCode.Trim()) + ") </td>");
                             else
                                 strFormat.Append("<td width='496px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strFlower) + "</td>");
 
@@ -266,7 +266,7 @@ namespace JalriNo.Production.Controller
             // The same sheet is printed twice side by side, each taking half the page width.
             strHTML += "<tr><td style='width:50%'>" + strDocument.ToString() + "</td><td style='width:50%'>" + strDocument.ToString() + "</td></tr>";
             strHTML += "</table>";
-            return (strHTML.ToString());
+            return strHTML;
         }
 
 
