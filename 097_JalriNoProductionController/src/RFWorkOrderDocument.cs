@@ -288,7 +288,7 @@ namespace JalriNo.Production.Controller
                                 // exists and the description is not blank.
                                 if (strItem.Trim() != "" && strIntegrationCode != null)
                                 {
-                                    stringBuilderTemp.Append("<td width='494px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strItem) + " (" + WebUtility.HtmlEncode(strIntegrationCode.ToString().Trim()) + ") </td>");
+                                    stringBuilderTemp.Append("<td width='494px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strItem) + " (" + WebUtility.HtmlEncode(strIntegrationCode.Trim()) + ") </td>");
                                 }
                                 else
                                 {
@@ -366,7 +366,7 @@ namespace JalriNo.Production.Controller
                                 stringBuilderTemp.Append("<td width='064px' align='center' style='font-size:20px;font-family:Verdana'>" + flowerComponent.Quantity.ToString() + "</td>");
                                 if (strItem.Trim() != "" && strIntegrationCode != null)
                                 {
-                                    stringBuilderTemp.Append("<td width='496px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strItem) + " (" + WebUtility.HtmlEncode(strIntegrationCode.ToString().Trim()) + ") </td>");
+                                    stringBuilderTemp.Append("<td width='496px' style='font-size:20px;font-family:Verdana'>" + WebUtility.HtmlEncode(strItem) + " (" + WebUtility.HtmlEncode(strIntegrationCode.Trim()) + ") </td>");
                                 }
                                 else
                                 {
