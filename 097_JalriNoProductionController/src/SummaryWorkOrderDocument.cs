@@ -204,7 +204,7 @@ namespace JalriNo.Production.Controller
 			sb.Append("<td style='width:129px' class='title'>Name</td>");
 			sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.Product.Name.ToString().Trim()) + "</b></td>");
 			sb.Append("<td style='width:129px' class='title'>Product</td>");
-			sb.Append("<td style='width:200px'>" + productName.ToString().Trim() + "</td>");
+			sb.Append("<td style='width:200px'>" + productName.Trim() + "</td>");
 			sb.Append("</tr>");
 			lines = lines + 1;
 			sb.Append("<tr>");
@@ -533,7 +533,7 @@ namespace JalriNo.Production.Controller
                     sb.Append("<td style='width:070px;'><b>" + productionWorkOrderLine.SaleOrderLine.Product.ProductType.Code.ToString()
                     + "-"
                     + recipeComponent.Recipe.Id.ToString("#00000") + "</b></td>");
-                    sb.Append("<td style='width:218px;'><b>" + WebUtility.HtmlEncode(productName.ToString().Trim()) + "</b></td>");
+                    sb.Append("<td style='width:218px;'><b>" + WebUtility.HtmlEncode(productName.Trim()) + "</b></td>");
                     sb.Append("<td style='width:102px;'><b>Bunches = " + recipeComponent.Quantity.ToString().Trim() + "</b></td>");
                     // Units for a combo part are its bunch quantity times the boxes. Example: 3
                     // bunches and 20 boxes give 60.
