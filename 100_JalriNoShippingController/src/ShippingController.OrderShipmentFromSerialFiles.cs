@@ -135,7 +135,7 @@ namespace JalriNo.Shipping.Controller
                                     // values.
                                     innerText = "tblOrders.SalesProgram=0 AND tblOrders.PONumber = '" + sopo.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = "
                                        + vueloInnerText + " AND tblCustomers.AccountNumber = '" + cliente.Replace("'", "''")
-                                       + "' AND Year(tblOrders.DueDate) = '" + vueloString.ToString().Trim() + "'";
+                                       + "' AND Year(tblOrders.DueDate) = '" + vueloString.Trim() + "'";
                                     SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.ToString().Trim(),command);
 
 
@@ -178,7 +178,7 @@ namespace JalriNo.Shipping.Controller
                                     // Weekly orders are matched on a due date inside the flight's
                                     // Sunday-to-Saturday week rather than on the year.
                                     innerText = "tblOrders.PONumber = '" + sopo.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + vueloInnerText + "  AND tblOrders.DueDate >= '" + dateInitWeek.ToShortDateString() + " 00:00'";
-                                    innerText += " AND tblOrders.DueDate <= '" + dateEndWeek.ToShortDateString().ToString() + " 23:59' AND tblCustomers.AccountNumber = '" + cliente.Replace("'", "''") + "'";
+                                    innerText += " AND tblOrders.DueDate <= '" + dateEndWeek.ToShortDateString() + " 23:59' AND tblCustomers.AccountNumber = '" + cliente.Replace("'", "''") + "'";
 
                                     SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.ToString().Trim(), command);
 
@@ -223,13 +223,13 @@ namespace JalriNo.Shipping.Controller
                                                 // equal the line's pack in stems. A flor or vendor
                                                 // code shorter than four characters throws here.
                                                 if (vueloInnerText == line.ExternalSequenceNumber.ToString() && Convert.ToInt32(order.SalesProgram) == 2 &&
-                                                    order.Customer.AccountNumber == cliente && flor.ToString().Trim().Substring(0, 4) == line.VendorCode.ToString().Trim().Substring(0, 4))
+                                                    order.Customer.AccountNumber == cliente && flor.Trim().Substring(0, 4) == line.VendorCode.Trim().Substring(0, 4))
                                                     listOrdersLine.Add(line);
                                             }
                                             else
                                             {
                                                 if (unit == stems && Convert.ToInt32(order.SalesProgram) == 2 &&
-                                                    order.Customer.AccountNumber == cliente && flor.ToString().Trim().Substring(0, 4) == line.VendorCode.ToString().Trim().Substring(0, 4))
+                                                    order.Customer.AccountNumber == cliente && flor.Trim().Substring(0, 4) == line.VendorCode.Trim().Substring(0, 4))
                                                     listOrdersLine.Add(line);
                                             }
                                         }
@@ -240,7 +240,7 @@ namespace JalriNo.Shipping.Controller
                                                 // Only lines whose box size code equals the record's
                                                 // box type are kept, so the same variety in another
                                                 // box size is not matched.
-                                                if (caja.ToString().Trim() == dbProds.GetBoxSizeCode(listOrdersLine[indexForFilter].BoxCode, command).ToString().Trim())
+                                                if (caja.Trim() == dbProds.GetBoxSizeCode(listOrdersLine[indexForFilter].BoxCode, command).Trim())
                                                     listOrdersLinesId.Add(listOrdersLine[indexForFilter].Id);
                                             }
                                         }
@@ -341,7 +341,7 @@ namespace JalriNo.Shipping.Controller
                                     // Full boxes are recomputed from the new total rather than
                                     // added up, because the equivalence is asked for by box code
                                     // and count.
-                                    lines[0].FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), lines[0].Boxes, command);
+                                    lines[0].FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.Trim(), lines[0].Boxes, command);
                                     lines[0].OrderShipmentSerialNumbers.Add(CreateNewShipmentSerialNumbers(drSerialFile));
                                 }
                                 else
@@ -540,7 +540,7 @@ namespace JalriNo.Shipping.Controller
             ThinOrderShipment orderShipment = new ThinOrderShipment();
             orderShipment.Name = drSerialFile["vuelo"].ToString().Trim();
             orderShipment.ShipmentDate = DateTime.Parse(drSerialFile["fechadesp"].ToString().Trim());
-            orderShipment.PartialClosedBy = userFullName.ToString().Trim();
+            orderShipment.PartialClosedBy = userFullName.Trim();
             // The partial close time is the local clock at the moment the batch is processed, not
             // a time read from the files.
             orderShipment.PartialDateClosed = DateTime.Now;
@@ -583,7 +583,7 @@ namespace JalriNo.Shipping.Controller
                 orderShipmentLine.OrderLineId = saleOrderLineId;
             }
 
-            orderShipmentLine.FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.ToString().Trim(), boxes, command);
+            orderShipmentLine.FullBoxes = (decimal)dbShipping.GetEquivalentFullBoxes(code.Trim(), boxes, command);
             orderShipmentLine.LineNumber = lineNumber;
             orderShipmentLine.OrderShipmentSerialNumbers = new List<ThinOrderShipmentLinesSerialNumber>();
             orderShipmentLine.OrderShipmentSerialNumbers.Add(CreateNewShipmentSerialNumbers(drSerialFile));
