@@ -197,7 +197,7 @@ namespace JalriNo.Shipping.Controller
                                         "AND tblOrders.PONumber = '" + whereStr.Replace("'", "''") +
                                         "' AND tblOrderLines.ExternalSequenceNumber = " + lineInOrder +
                                         " AND tblCustomers.AccountNumber = '" + customer.Replace("'", "''") +
-                                        "' AND Year(tblOrders.DueDate) = '" + operation.ToString().Trim() + "'";
+                                        "' AND Year(tblOrders.DueDate) = '" + operation.Trim() + "'";
 
                         updated = managerShipping.GetSaleOrderLine(whereSqlString.ToString().Trim());
                         break;
@@ -214,7 +214,7 @@ namespace JalriNo.Shipping.Controller
                         whereSqlString = "tblOrders.PONumber = '" + whereStr.Replace("'", "''") + 
                                         "' AND tblOrderLines.ExternalSequenceNumber = " + lineInOrder + "  AND tblOrders.DueDate >= '" +
                                         dateFrom.ToShortDateString() + " 00:00'";
-                        whereSqlString = whereSqlString + " AND tblOrders.DueDate <= '" + dateTo.ToShortDateString().ToString() + " 23:59'" + 
+                        whereSqlString = whereSqlString + " AND tblOrders.DueDate <= '" + dateTo.ToShortDateString() + " 23:59'" + 
                                         " AND tblCustomers.AccountNumber = '" + customer.Replace("'", "''") + "'";
                         
                         updated = managerShipping.GetSaleOrderLine(whereSqlString.ToString().Trim());
@@ -241,7 +241,7 @@ namespace JalriNo.Shipping.Controller
                                 {
                                     // Each candidate line triggers one box-size lookup, and the
                                     // result is compared to tipcaja after trimming.
-                                    if (boxType.ToString().Trim() == managerProduct.GetBoxSizeCode(lines[l].BoxCode).ToString().Trim())
+                                    if (boxType.Trim() == managerProduct.GetBoxSizeCode(lines[l].BoxCode).Trim())
                                         saleOrderIds.Add(lines[l].Id);              
                                 }
                             }  
