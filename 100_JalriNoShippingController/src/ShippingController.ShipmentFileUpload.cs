@@ -209,7 +209,7 @@ namespace JalriNo.Shipping.Controller
                                             sunday = sunday.AddDays(-7);
                                             monday = monday.AddDays(7);
                                             whereStatement = @"tblOrders.SalesProgram=0 AND tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber);
-                                            whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString().ToString() + " 23:59'";
+                                            whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString() + " 23:59'";
                                             // Only collects candidate lines into
                                             // lstOpcionalSolutions. orderLineId stays -1 here, so
                                             // the row still gets the "Not exist PO" error.
@@ -247,7 +247,7 @@ namespace JalriNo.Shipping.Controller
                                         DateTime monday = DueDate.AddDays(6 - currentDayOfWeek);                                        
                                         whereStatement = @"tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber);
 
-                                        whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString().ToString() + " 23:59'";
+                                        whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString() + " 23:59'";
                                         orderLineId = dbmShipping.GetSaleOrderLine(whereStatement.ToString().Trim());
                                         // A line with no available boxes is handled the same as a
                                         // missing line and sent to the resolved or alternative
@@ -280,7 +280,7 @@ namespace JalriNo.Shipping.Controller
                                                            sunday = sunday.AddDays(-7);
                                                            monday = monday.AddDays(7);
                                                            whereStatement = @"tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber);
-                                                           whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString().ToString() + " 23:59'";
+                                                           whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString() + " 23:59'";
                                                            GetOpcionalOrderLineIds(whereStatement, ref lstOpcionalSolutions, orderShipmentIds);
                                                        }
                                             }
@@ -297,7 +297,7 @@ namespace JalriNo.Shipping.Controller
                             if (orderLineId == -1 && salesProgram != SalesProgram.Others)
                             {
                                 drErrorsList = dtErrorsList.NewRow();
-                                messageError = "Not exist PO #: " + poNumber.ToString().Trim() + " item: " + externalSequenceNumber.ToString() + " Due Date: " + DueDate.ToShortDateString();
+                                messageError = "Not exist PO #: " + poNumber.Trim() + " item: " + externalSequenceNumber.ToString() + " Due Date: " + DueDate.ToShortDateString();
                                 dtErrorsList.Rows.Add(GetError(drRealShipmentFiles, drErrorsList, messageError, null, null));
                             }
                             else if (orderLineId != -1)
@@ -323,7 +323,7 @@ namespace JalriNo.Shipping.Controller
                                     if (orderLineId != -1)
                                         messageError = "The total amount of boxes surpasses the total amount of available boxes";
                                     else
-                                        messageError =  "Not exist PO #:" + poNumber.ToString().Trim() + " item: " + externalSequenceNumber.ToString();
+                                        messageError =  "Not exist PO #:" + poNumber.Trim() + " item: " + externalSequenceNumber.ToString();
                                     dtErrorsList.Rows.Add(GetError(drRealShipmentFiles, drErrorsList, messageError, cBoxesShip, cBoxesDB));
                                 }
                             }
@@ -412,9 +412,9 @@ namespace JalriNo.Shipping.Controller
             // pad, so single-digit months stay one character.
             drError["FileName"] = realFileName + yearfile + duemonth + dates[1].ToString() + "N.TO" + lot;
             drError["Customer"] = accountNumber;
-            drError["PONumber"] = poNumber.ToString().Trim();
-            drError["ExternalSequencesNumber"] = externalSequenceNumber.ToString().Trim();
-            drError["MessageError"] = messageError.ToString().Trim();
+            drError["PONumber"] = poNumber.Trim();
+            drError["ExternalSequencesNumber"] = externalSequenceNumber.Trim();
+            drError["MessageError"] = messageError.Trim();
             // A dash is written only when both counts are null. Otherwise both values are stored
             // as given.
             if (!boxesPendig.HasValue && !realBoxes.HasValue)
