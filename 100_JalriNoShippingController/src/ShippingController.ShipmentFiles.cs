@@ -349,7 +349,7 @@ namespace JalriNo.Shipping.Controller
                 orderShipmentLine.OrderLineId = SaleOrderLineId;
             }
 
-            orderShipmentLine.FullBoxes = (decimal)ds.GetEquivalentFullBoxes(strBoxCode.ToString().Trim(), iPendingBoxes, null);
+            orderShipmentLine.FullBoxes = (decimal)ds.GetEquivalentFullBoxes(strBoxCode.Trim(), iPendingBoxes, null);
             orderShipmentLine.LineNumber = Index;
 
             return orderShipmentLine;
@@ -421,7 +421,7 @@ namespace JalriNo.Shipping.Controller
                     {
                         // A second lookup adds the row's due date as a whole-day range, written
                         // with ToShortDateString, so the literal depends on the current culture.
-                        Condition = Condition + " AND tblOrders.DueDate >= '" + DueDate.ToShortDateString().ToString() + " 00:00' AND tblOrders.DueDate <= '"+DueDate.ToShortDateString().ToString()+ " 23:59'";
+                        Condition = Condition + " AND tblOrders.DueDate >= '" + DueDate.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '"+DueDate.ToShortDateString()+ " 23:59'";
                         iOrderLineId = dbManagerShipping.GetSaleOrderLine(Condition.ToString().Trim());
                         if (iOrderLineId == -1)
                         {
@@ -440,7 +440,7 @@ namespace JalriNo.Shipping.Controller
                             dr = dt.NewRow();
                             dr["FileName"] = NameCustomer + Year + DayMonthYear[0].ToString() + DayMonthYear[1].ToString() + "N.TO" + Flight;
                             dr["PONumber"] = PONumber.ToString().Trim();
-                            dr["ExternalSequencesNumber"] = ExternalSequenceNumber.ToString().Trim();
+                            dr["ExternalSequencesNumber"] = ExternalSequenceNumber.Trim();
                             dr["Boxes"] = "-";
                             dr["RealBoxes"] = "-";
                             dr["MessageError"] = "Not exist PO #: " + PONumber.ToString().Trim() +
@@ -477,7 +477,7 @@ namespace JalriNo.Shipping.Controller
                             dr = dt.NewRow();
                             dr["FileName"] = NameCustomer + Year + DayMonthYear[0].ToString() + DayMonthYear[1].ToString() + "N.TO" + Flight;
                             dr["PONumber"] = PONumber.ToString().Trim();
-                            dr["ExternalSequencesNumber"] = ExternalSequenceNumber.ToString().Trim();
+                            dr["ExternalSequencesNumber"] = ExternalSequenceNumber.Trim();
                             dr["Boxes"] = iTotalBoxes;
                             dr["RealBoxes"] = iNumOfBoxes;
                             dr["MessageError"] = iTotalBoxes < iNumOfBoxes ? "The total amount of boxes surpasses the total amount of available boxes" : "Not exist PO #:" + PONumber.ToString().Trim() +
@@ -528,7 +528,7 @@ namespace JalriNo.Shipping.Controller
         {
             int iItem = 0;
             DataRow[] dr = DtRealShipmentLinesSerialNumbers.Select("sopo='" + DrRealShipmentLine["sopo"].ToString().Trim() + "' AND item='' AND comercia='" +
-                                                                   Customer.ToString().Trim() + "'");
+                                                                   Customer.Trim() + "'");
             if (dr.Length > 0)
             {
                     foreach (DataRow dr1 in DtRealShipmentLine.Rows)
