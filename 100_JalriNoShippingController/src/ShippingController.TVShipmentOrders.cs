@@ -96,7 +96,7 @@ namespace JalriNo.Shipping.Controller
             {
                 // The date literal uses the current culture's short date format, so the server has
                 // to read that format the same way. Only rows with Estatus 2 are returned.
-                string commandText = "SELECT DISTINCT IdOrdenDespacho  FROM SI_GS_DESPACHO_DEV  WHERE fechavue = '" + shipmentDate.ToShortDateString() + "' AND LTRIM(comercia) = '" + customer.ToString().Trim().Replace("'", "''") + "' AND Estatus = 2 AND LTRIM(vuelo) = '" + shipmentName.ToString().Replace("'", "''") + "'";
+                string commandText = "SELECT DISTINCT IdOrdenDespacho  FROM SI_GS_DESPACHO_DEV  WHERE fechavue = '" + shipmentDate.ToShortDateString() + "' AND LTRIM(comercia) = '" + customer.Trim().Replace("'", "''") + "' AND Estatus = 2 AND LTRIM(vuelo) = '" + shipmentName.Replace("'", "''") + "'";
                 dtIdOrdenDespacho = GetDataTable(commandText, sqlComando);
             }
             catch (Exception ex)
@@ -133,7 +133,7 @@ namespace JalriNo.Shipping.Controller
                 // 2021 becomes '3/3/2021'. Flight and marketer names are joined with a hyphen into
                 // vuelo.
                 string commandText = "SELECT DISTINCT IdOrdenDespacho, (vuelo + '-' + Comercia) as vuelo  FROM SI_GS_DESPACHO_DEV  WHERE fechavue = '" + shipmentDate.Month + "/" + shipmentDate.Day + "/" 
-                        + shipmentDate.Year + "' AND LTRIM(dimemp) = '" + CompanyCode.ToString().Trim().Replace("'", "''") + "' AND Estatus = 2";
+                        + shipmentDate.Year + "' AND LTRIM(dimemp) = '" + CompanyCode.Trim().Replace("'", "''") + "' AND Estatus = 2";
 
                 dtIdOrdenDespacho = GetDataTable(commandText, sqlComando);
                 dtIdOrdenDespacho.TableName = "dtIdOrdenDespacho";
@@ -176,9 +176,9 @@ namespace JalriNo.Shipping.Controller
                 // FlorColor must hold at least four characters. Its first two are matched to flor
                 // and its next two to variedad, and a shorter value makes Substring throw.
                 // UnidadesCaja must parse as an integer.
-                string commandText = "SELECT Id  FROM SI_GS_DESPACHO_DEV  WHERE fechavue = '" + shipmentDate.ToShortDateString() + "' AND LTRIM(comercia) = '" + customer.ToString().Trim().Replace("'", "''") + "' AND " +
-                                     "LTRIM(dimemp) = '" + farm.ToString().Replace("'", "''") + "' AND LTRIM(flor) = '" + color.Substring(0, 2).ToString().Replace("'", "''") + "' AND LTRIM(variedad) = '" + color.Substring(2, 2).ToString().Replace("'", "''") + "' AND " +
-                                     "LTRIM(tipcaja) = '" + sizeCode.ToString().Trim().Replace("'", "''") + "' AND LTRIM(unitporcaj) = '" + quantity.ToString().Trim() + "'";
+                string commandText = "SELECT Id  FROM SI_GS_DESPACHO_DEV  WHERE fechavue = '" + shipmentDate.ToShortDateString() + "' AND LTRIM(comercia) = '" + customer.Trim().Replace("'", "''") + "' AND " +
+                                     "LTRIM(dimemp) = '" + farm.Replace("'", "''") + "' AND LTRIM(flor) = '" + color.Substring(0, 2).Replace("'", "''") + "' AND LTRIM(variedad) = '" + color.Substring(2, 2).Replace("'", "''") + "' AND " +
+                                     "LTRIM(tipcaja) = '" + sizeCode.Trim().Replace("'", "''") + "' AND LTRIM(unitporcaj) = '" + quantity.ToString().Trim() + "'";
                 
                 dtIdOrdenDespacho = GetDataTable(commandText, sqlComando);
 
@@ -219,7 +219,7 @@ namespace JalriNo.Shipping.Controller
             {
                 // A blank xmlParameters skips the procedure, and an empty DataSet is returned. A
                 // null value throws inside the try.
-                if (xmlParameters.ToString().Trim() != "")
+                if (xmlParameters.Trim() != "")
                 {
 
                     sqlComando.Parameters.Clear();
@@ -287,7 +287,7 @@ namespace JalriNo.Shipping.Controller
             {
                 // When the parameters are blank, the method returns an empty string rather than
                 // XML.
-                if (xmlParameters.ToString().Trim() != "")
+                if (xmlParameters.Trim() != "")
                 {
 
                     sqlComando.Parameters.Clear();
