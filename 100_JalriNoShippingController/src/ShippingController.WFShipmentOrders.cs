@@ -692,7 +692,7 @@ namespace JalriNo.Shipping.Controller
                 // spaces are trimmed first.
                 string commandText = "SELECT UserId FROM System.Users where UserName = @UserName";
                 cmd.CommandText = commandText;
-                cmd.Parameters.Add(new SqlParameter("@UserName", companyCode.ToString().Trim()));
+                cmd.Parameters.Add(new SqlParameter("@UserName", companyCode.Trim()));
                 // ExecuteScalar runs the query twice, once for the test and once for the value. It
                 // returns null when no row matches, and that case raises the "not registered"
                 // error.
@@ -701,7 +701,7 @@ namespace JalriNo.Shipping.Controller
                   userTV = cmd.ExecuteScalar().ToString();
                 }else
                 {
-                  throw new Exception("El Usuario " + companyCode.ToString().Trim() + " no esta registrado.");
+                  throw new Exception("El Usuario " + companyCode.Trim() + " no esta registrado.");
                 }
                 return userTV;
             }
