@@ -222,13 +222,13 @@ namespace JalriNo.Shipping.Controller
                                                 // vendor code. Without one, the stems per box must
                                                 // equal the line's pack in stems. A flor or vendor
                                                 // code shorter than four characters throws here.
-                                                if (vueloInnerText == line.ExternalSequenceNumber.ToString() && Convert.ToInt32(order.SalesProgram) == 2 &&
+                                                if (vueloInnerText == line.ExternalSequenceNumber.ToString() && Convert.ToInt32(order.SalesProgram) == (int)SalesProgram.OpenMarket &&
                                                     order.Customer.AccountNumber == cliente && flor.Trim().Substring(0, 4) == line.VendorCode.Trim().Substring(0, 4))
                                                     listOrdersLine.Add(line);
                                             }
                                             else
                                             {
-                                                if (unit == stems && Convert.ToInt32(order.SalesProgram) == 2 &&
+                                                if (unit == stems && Convert.ToInt32(order.SalesProgram) == (int)SalesProgram.OpenMarket &&
                                                     order.Customer.AccountNumber == cliente && flor.Trim().Substring(0, 4) == line.VendorCode.Trim().Substring(0, 4))
                                                     listOrdersLine.Add(line);
                                             }
