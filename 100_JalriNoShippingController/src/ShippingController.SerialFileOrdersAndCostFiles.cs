@@ -230,7 +230,7 @@ namespace JalriNo.Shipping.Controller
                             // match on pack, customer and a DueDate within the same calendar day
                             // as dueDate.
                             List<SaleOrderLine> lines = saleOrderOM.Lines.Where(orderline => orderline.Pack == pack
-                                                                                        && Convert.ToInt32(saleOrderOM.SalesProgram) == 2
+                                                                                        && Convert.ToInt32(saleOrderOM.SalesProgram) == (int)SalesProgram.OpenMarket
                                                                                         && saleOrderOM.Customer.AccountNumber == customer
                                                                                         && saleOrderOM.DueDate >= Convert.ToDateTime(dueDate.ToShortDateString () + " 00:00") 
                                                                                         && saleOrderOM.DueDate <= Convert.ToDateTime(dueDate.ToShortDateString () + " 23:59")).ToList();
