@@ -302,7 +302,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 {
                     // Under the new product model (1), a CostUnit of 0 means the unit is bunches.
                     // Under the legacy model, the line's PackUnit decides.
-                    if (saleOrderLine.CostUnit == 0)
+                    if (saleOrderLine.CostUnit == (int)EnumPackUnits.Bunches)
                         headerPackUnits = "Ramos";
                     else
                         headerPackUnits = "Tallos";
@@ -592,7 +592,7 @@ namespace JalriNo.PostHarvest.DataAccess
                     }
                     else
                     {
-                        if (saleOrder.Lines[index].CostUnit == 0)
+                        if (saleOrder.Lines[index].CostUnit == (int)EnumPackUnits.Bunches)
                         {
                             headerPackUnitName = "RAMOS";
                             headerPackUnitStems = headerPackUnitStems + (saleOrder.Lines[index].Pack * saleOrder.Lines[index].Boxes);
@@ -733,7 +733,7 @@ namespace JalriNo.PostHarvest.DataAccess
             else
             {
 
-                if (saleOrderLine.CostUnit == 0)
+                if (saleOrderLine.CostUnit == (int)EnumPackUnits.Bunches)
                 {
                     headerPackUnits = "Ramos";
                     HeaderPackUnitValue = saleOrderLine.Pack * saleOrderLine.Boxes;
