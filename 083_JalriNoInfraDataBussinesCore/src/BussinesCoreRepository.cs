@@ -156,7 +156,7 @@ namespace JalriNo.Infra.Data.BussinesCore
                         bu.AllowEditChildren = drRow.Field<bool>("AllowEditChildren");
                         // Marks loaded rows as Unchanged (1), so passing them back to Save
                         // unedited runs no stored procedure.
-                        bu.ObjectState = 1;
+                        bu.ObjectState = (int)ObjectState.Unchanged;
                         return bu;
                     }).ToList<BussinesUnitStructure>();
                 }
