@@ -46,8 +46,7 @@ namespace JalriNo.Infra.Common
                     // default encoding.
                     using (var sr = new StreamReader(gz))
                     {
-                        string result = sr.ReadToEnd();
-                        return result;
+                        return sr.ReadToEnd();
                     }
                 }
             }
