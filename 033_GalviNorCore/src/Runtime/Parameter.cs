@@ -173,9 +173,7 @@ namespace GalviNor.Core.Runtime
         /// </summary>
         public static System.Type BuildType(Parameter param)
         {
-            System.Type paramType = System.Type.GetType(param.Type);
-
-            return paramType;
+            return System.Type.GetType(param.Type);
         }
 
         public static List<System.Type> BuildTypes(List<Parameter> parameters)
