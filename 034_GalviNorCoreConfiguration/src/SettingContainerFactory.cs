@@ -22,9 +22,7 @@ namespace GalviNor.Core.Configuration
             // The section must implement IClassProvider, or this cast throws.
             IClass cl = ((IClassProvider)settingsConfigurationSection).GetObjectContainer().GetFirst();
             // The created object must implement ISettingContainerFactory, or this cast throws.
-            ISettingContainerFactory scf = (ISettingContainerFactory)new RuntimeObject(cl).Object;
-
-            return scf;
+            return (ISettingContainerFactory)new RuntimeObject(cl).Object;
         }
 
         /// <summary>
