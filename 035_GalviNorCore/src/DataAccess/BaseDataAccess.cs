@@ -921,9 +921,7 @@ namespace GalviNor.Core.DataAccess
             string sqlCommandText = this.BuildSqlCommandText(args);
 
             //Execute Scalar sql command and return the result.
-            object scalar = this.ExecuteScalar(sqlCommandText);
-
-            return scalar;
+            return this.ExecuteScalar(sqlCommandText);
         }
 
         public void UpdateDataTable(UpdateDataTableArgs args)
