@@ -96,8 +96,7 @@ namespace GalviNor.Core.Text
             }
             // ASCII encoding turns every character outside the ASCII range into '?', so text with
             // accents or symbols does not come back as it went in.
-            var result = System.Text.Encoding.ASCII.GetBytes(builder.ToString());
-            return result;          
+            return System.Text.Encoding.ASCII.GetBytes(builder.ToString());
         }
 
         public byte[] BuldTextFile(string SectionName)
@@ -115,8 +114,7 @@ namespace GalviNor.Core.Text
                     builder.Append(section.BuildTextFileSection(this));
                 }          
             }
-            var result = System.Text.Encoding.ASCII.GetBytes(builder.ToString());
-            return result;
+            return System.Text.Encoding.ASCII.GetBytes(builder.ToString());
         }
 
 
