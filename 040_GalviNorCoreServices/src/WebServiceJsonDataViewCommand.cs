@@ -87,8 +87,7 @@ namespace GalviNor.Core.Services {
                     getDataViewArgs
                 }
             };
-            ServiceResult result = serviceBus.ExecuteCommand(request);
-            return result;
+            return serviceBus.ExecuteCommand(request);
         }
     }
 }
