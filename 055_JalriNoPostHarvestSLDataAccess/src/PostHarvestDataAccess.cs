@@ -822,8 +822,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
             command.CommandText = "SaveProductionUnitTrackingHandwork";
             command.ExecuteNonQuery();
 
-            int ProductionUnitTrackingIdResult = int.Parse(returnVal.Value.ToString());
-            return ProductionUnitTrackingIdResult;
+            return int.Parse(returnVal.Value.ToString());
         } //SaveProductionUnitTrackingHandwork(*)
 
 
@@ -1382,8 +1381,7 @@ namespace JalriNo.PostHarvest.SLDataAccess
             command.CommandText = "SaveProductionUnitTracking";
             command.ExecuteNonQuery();
 
-            int ProductionUnitTrackingIdResult = int.Parse(returnVal.Value.ToString());
-            return ProductionUnitTrackingIdResult;
+            return int.Parse(returnVal.Value.ToString());
         } //SaveProductionUnitTracking(*)
 
         public void SaveProductionUnitsTrackingFlowers(
