@@ -408,8 +408,7 @@ namespace JalriNo.Farming.OptimizationModel
                 result = neos.getJobStatus(Convert.ToInt32(resultSubmit.GetValue(0).ToString()), resultSubmit.GetValue(1).ToString());
             }
             byte[] rawOutputData = neos.getFinalResults(Convert.ToInt32(resultSubmit.GetValue(0).ToString()), resultSubmit.GetValue(1).ToString());
-            var solution = System.Text.Encoding.UTF8.GetString(rawOutputData);
-            return solution;
+            return System.Text.Encoding.UTF8.GetString(rawOutputData);
         }
         /// <summary>
         /// Builds the restore plan from the planting plan and stores it in this.RestorePlan. Rows
