@@ -257,8 +257,7 @@ namespace JalriNo.Farming.OptimizationModel
 
         internal Dictionary<Tuple<int, int, int, int, int, int, int, Tuple<int, int>>, double> ListToDicTransactions(List<FlowerItemTransactionExplicit> List)
         {
-            var d = new Dictionary<Tuple<int, int, int, int, int, int, int, Tuple<int, int>>, double>();
-            return d;
+            return new Dictionary<Tuple<int, int, int, int, int, int, int, Tuple<int, int>>, double>();
         }
 
         internal Dictionary<Tuple<int, int, int>, Tuple<int, int, int, int, int, int, int>> ListToDicSettings(List<FlowerPropagationSettings> List)
