@@ -102,8 +102,7 @@ namespace JalriNo.Infra.AzureStorage
         {
             TableOperation insertOrReplaceOperation = TableOperation.InsertOrReplace(entity);
 
-            TableResult result = table.Execute(insertOrReplaceOperation);
-            return result;
+            return table.Execute(insertOrReplaceOperation);
         }
 
         /// <summary>
