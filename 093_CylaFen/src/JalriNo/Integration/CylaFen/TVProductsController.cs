@@ -736,8 +736,7 @@ namespace JalriNo.Integration.CylaFen
     /// </summary>
     protected List<FlowerRecipeCondition> BuildFlowerRecipeConditions(IxbeRa.JalreRia.Products.BusinessEntities.FlowerComponent jalreRiaFlowerComponent)
     {
-      List<FlowerRecipeCondition> flowerRecipeConditions = new List<FlowerRecipeCondition>();
-      return flowerRecipeConditions;
+      return new List<FlowerRecipeCondition>();
     }
     /// <summary>
     /// Function that builds flower recipe substitution
