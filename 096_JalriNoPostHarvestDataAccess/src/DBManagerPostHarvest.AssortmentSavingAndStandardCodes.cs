@@ -293,7 +293,7 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             // dateFrom is taken from midnight and dateTo up to 23:59, so both end days are
             // included. An empty dateTo leaves the upper end open.
-            string sqlStr = sqlStr = "SELECT * FROM qryOutputOrders " +
+            string sqlStr = "SELECT * FROM qryOutputOrders " +
                             "WHERE  OutputDate >= '" + dateFrom.Replace("'", "''") + " 00:00' ";
 
             if (dateTo.ToString() != "") sqlStr = sqlStr + " AND OutputDate <= '" + dateTo.Replace("'", "''") + " 23:59'";
