@@ -367,7 +367,7 @@ namespace JalriNo.Production.Controller
                     {
                         // Blank lines are skipped and not numbered. Numbering counts only printed
                         // lines: "01", "02", and so on.
-                        if (line.ToString().Trim().Length > 0)
+                        if (line.Trim().Length > 0)
                         {
                             // A long specification list can cross pages. The cell, row and table
                             // are closed and reopened so the HTML stays well formed on each page.
