@@ -299,7 +299,7 @@ namespace JalriNo.Production.Controller
 			{
 				foreach (string specification in specifications)
 				{
-					if (specification.ToString().Trim().Length > 0)
+					if (specification.Trim().Length > 0)
 					{
 						// A break inside the list closes the cell, row and table, then reopens
 						// them after the banner so the HTML stays well formed.
