@@ -428,7 +428,7 @@ namespace JalriNo.Shipping.Controller
                     string errors = "";
                     foreach (string error in ErrorList)
                     {
-                        errors = errors + error.ToString().Trim() + "\r";
+                        errors = errors + error.Trim() + "\r";
                     }
                     throw new Exception(errors);
                 }
