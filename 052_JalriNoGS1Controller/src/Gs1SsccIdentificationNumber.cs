@@ -95,7 +95,7 @@ namespace JalriNo.GS1.Controller
 
             int multiplierTotal = 0;
             string multiplierTotalStr = "";
-            int checkDigitTemp = 0;
+            int checkDigit = 0;
 
             // Positions count from 1 on the left. Odd positions are weighted 3 and even positions
             // 1.
@@ -122,15 +122,15 @@ namespace JalriNo.GS1.Controller
             // digit is 3.
             multiplierTotalStr = multiplierTotalStr.Substring(multiplierTotalStr.Length - 1);
 
-            int temp = int.Parse(multiplierTotalStr);
+            int lastDigit = int.Parse(multiplierTotalStr);
 
             // A sum ending in 0 gives check digit 0, not 10.
-            if (temp != 0)
-                checkDigitTemp = 10 - int.Parse(multiplierTotalStr);
-            else checkDigitTemp = 0;
+            if (lastDigit != 0)
+                checkDigit = 10 - int.Parse(multiplierTotalStr);
+            else checkDigit = 0;
 
 
-            return tempNumber.Trim() + checkDigitTemp.ToString();
+            return tempNumber.Trim() + checkDigit.ToString();
         }
     }
 }
