@@ -47,7 +47,7 @@ namespace JalriNo.Shipping.Controller
             int PosiionDetailFile = 1;
             DateTime dateInitWeek, dateEndWeek, vuelo, fechaFin;
             DayOfWeek diaSemana;
-            int aux2 = 0;
+            int resolvedOrderLineId = 0;
             string vueloString, vueloInnerText, caja, cliente, sopo, flor, codCaja, innerText, code;
             int stems, cajas, iteminner, boxes;
             int cajasRestantes = 0;
@@ -145,16 +145,16 @@ namespace JalriNo.Shipping.Controller
                                         // column must hold a row for every comercia, sopo and item
                                         // reaching this point. Otherwise Select returns no rows
                                         // and indexing [0] throws, which aborts the whole batch.
-                                        aux2 = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
+                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
                                         // In the resolution table, -1 keeps the line found by the
                                         // query, 0 sends the record to the domestic path, and any
                                         // other value is a sale order line id that overrides the
                                         // query result.
-                                        if ((aux2 != -1) && (aux2 != 0))
+                                        if ((resolvedOrderLineId != -1) && (resolvedOrderLineId != 0))
                                         {
-                                            SaleOrderLineId = aux2;
+                                            SaleOrderLineId = resolvedOrderLineId;
                                         }
-                                        else if (aux2 == 0)
+                                        else if (resolvedOrderLineId == 0)
                                         {
                                             flagSalesProgram = SalesProgram.OrderMain;
                                             dtSerialFiles.Rows[index]["sopo"] = "";
@@ -185,12 +185,12 @@ namespace JalriNo.Shipping.Controller
 
                                     if (dtOpcionalSolution.Columns.IndexOf("OrderLineIdResolved") != -1)
                                     {
-                                        aux2 = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
+                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
                                         // Weekly orders have no 0 option, so a resolved value of 0
                                         // is taken as a line id like any other value except -1.
-                                        if (aux2 != -1)
+                                        if (resolvedOrderLineId != -1)
                                         {
-                                            SaleOrderLineId = aux2;
+                                            SaleOrderLineId = resolvedOrderLineId;
                                         }
                                     }
                                     break;
