@@ -332,7 +332,7 @@ namespace JalriNo.Production.Controller
 
                             stringBuilderTemp.Append("<table class='tableClass' cellspacing='1'>");
                             stringBuilderTemp.Append("<tr>");
-                            stringBuilderTemp.Append("<td width='516px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' style='font-size:20px' class='items' colspan=2><b> Receta: " + WebUtility.HtmlEncode(strRecipeName.ToString().Trim()) + " (" + quantityBunchesToProduce.ToString() + " Ramos )</b></td>");
+                            stringBuilderTemp.Append("<td width='516px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' style='font-size:20px' class='items' colspan=2><b> Receta: " + WebUtility.HtmlEncode(strRecipeName.Trim()) + " (" + quantityBunchesToProduce.ToString() + " Ramos )</b></td>");
                             stringBuilderTemp.Append("</tr>");
                             stringBuilderTemp.Append("<tr>");
                             stringBuilderTemp.Append("<td width='060px' style='font-size:20px;background-color:rgb(235,235,235);font-family:Verdana' class='items' align='center'>Tallos</td>");
