@@ -136,7 +136,7 @@ namespace JalriNo.Shipping.Controller
                                     innerText = "tblOrders.SalesProgram=0 AND tblOrders.PONumber = '" + sopo.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = "
                                        + vueloInnerText + " AND tblCustomers.AccountNumber = '" + cliente.Replace("'", "''")
                                        + "' AND Year(tblOrders.DueDate) = '" + vueloString.Trim() + "'";
-                                    SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.ToString().Trim(),command);
+                                    SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.Trim(),command);
 
 
                                     if (dtOpcionalSolution.Columns.IndexOf("OrderLineIdResolved") != -1)
@@ -145,7 +145,7 @@ namespace JalriNo.Shipping.Controller
                                         // column must hold a row for every comercia, sopo and item
                                         // reaching this point. Otherwise Select returns no rows
                                         // and indexing [0] throws, which aborts the whole batch.
-                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
+                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.Trim() + "' AND sopo = '" + sopo.Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
                                         // In the resolution table, -1 keeps the line found by the
                                         // query, 0 sends the record to the domestic path, and any
                                         // other value is a sale order line id that overrides the
@@ -180,12 +180,12 @@ namespace JalriNo.Shipping.Controller
                                     innerText = "tblOrders.PONumber = '" + sopo.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + vueloInnerText + "  AND tblOrders.DueDate >= '" + dateInitWeek.ToShortDateString() + " 00:00'";
                                     innerText += " AND tblOrders.DueDate <= '" + dateEndWeek.ToShortDateString() + " 23:59' AND tblCustomers.AccountNumber = '" + cliente.Replace("'", "''") + "'";
 
-                                    SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.ToString().Trim(), command);
+                                    SaleOrderLineId = dbShipping.GetSaleOrderLine(innerText.Trim(), command);
 
 
                                     if (dtOpcionalSolution.Columns.IndexOf("OrderLineIdResolved") != -1)
                                     {
-                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.ToString().Trim() + "' AND sopo = '" + sopo.ToString().Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
+                                        resolvedOrderLineId = Convert.ToInt32(dtOpcionalSolution.Select("comercia = '" + cliente.Trim() + "' AND sopo = '" + sopo.Trim() + "' AND item = '" + drSerialFile["Item"].ToString().Trim() + "'")[0]["OrderLineIdResolved"].ToString());
                                         // Weekly orders have no 0 option, so a resolved value of 0
                                         // is taken as a line id like any other value except -1.
                                         if (resolvedOrderLineId != -1)
