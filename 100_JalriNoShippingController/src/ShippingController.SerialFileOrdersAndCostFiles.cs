@@ -199,7 +199,7 @@ namespace JalriNo.Shipping.Controller
                                         " AND tblCustomers.AccountNumber = '" + customer.Replace("'", "''") +
                                         "' AND Year(tblOrders.DueDate) = '" + operation.Trim() + "'";
 
-                        updated = managerShipping.GetSaleOrderLine(whereSqlString.ToString().Trim());
+                        updated = managerShipping.GetSaleOrderLine(whereSqlString.Trim());
                         break;
 
                     case SalesProgram.WeekProgram:
@@ -217,7 +217,7 @@ namespace JalriNo.Shipping.Controller
                         whereSqlString = whereSqlString + " AND tblOrders.DueDate <= '" + dateTo.ToShortDateString() + " 23:59'" + 
                                         " AND tblCustomers.AccountNumber = '" + customer.Replace("'", "''") + "'";
                         
-                        updated = managerShipping.GetSaleOrderLine(whereSqlString.ToString().Trim());
+                        updated = managerShipping.GetSaleOrderLine(whereSqlString.Trim());
                         break;
 
                     case SalesProgram.StandingOrder:
@@ -356,7 +356,7 @@ namespace JalriNo.Shipping.Controller
             JalriNo.Common.BusinessEntities.MultiValue<string> possibleOrderLine = new JalriNo.Common.BusinessEntities.MultiValue<string>();
             bool added = false;
 
-            possibleOrderLine = managerShipping.GetOpcionalOrderLineIdsValidatShipments(whereSqlString.ToString().Trim(), shipmentIds);
+            possibleOrderLine = managerShipping.GetOpcionalOrderLineIdsValidatShipments(whereSqlString.Trim(), shipmentIds);
                        
             // Candidates with the same Entity are merged by adding only the keys not already
             // present. A new Entity is appended.
@@ -392,7 +392,7 @@ namespace JalriNo.Shipping.Controller
             JalriNo.Common.BusinessEntities.MultiValue<string> possibleOrderLine = new JalriNo.Common.BusinessEntities.MultiValue<string>();
             bool added = false;
 
-            possibleOrderLine = managerShipping.GetOrderLineIdsValidatShipments(whereSqlString.ToString().Trim(), shipmentIds);
+            possibleOrderLine = managerShipping.GetOrderLineIdsValidatShipments(whereSqlString.Trim(), shipmentIds);
             
             if (possibleOrderLine != null)
             {
