@@ -129,7 +129,7 @@ namespace JalriNo.Shipping.Controller
                             // below. The full date is used for the week windows.
                             DueDate = Convert.ToDateTime(drRealShipmentFiles["FechaVue"].ToString().Trim());
                             year = DueDate.Year.ToString();
-                            year = year.ToString().Trim();
+                            year = year.Trim();
                             // The first letter of the PO picks the program: empty means Others, S
                             // or D means standing orders, P means stock orders. Any other first
                             // letter gets the initial value of salesProgram on every row.
@@ -163,8 +163,8 @@ namespace JalriNo.Shipping.Controller
                                 // Exact match on stock program, account, PO, item and due-date
                                 // year. Convert.ToInt32 throws if item is not numeric. EscapeSql
                                 // doubles quotes in the string values.
-                                whereStatement = @"tblOrders.SalesProgram=0 AND tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber) + " AND Year(tblOrders.DueDate) = '" + year.ToString().Trim() + "'";
-                                orderLineId = dbmShipping.GetSaleOrderLine(whereStatement.ToString().Trim());
+                                whereStatement = @"tblOrders.SalesProgram=0 AND tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber) + " AND Year(tblOrders.DueDate) = '" + year.Trim() + "'";
+                                orderLineId = dbmShipping.GetSaleOrderLine(whereStatement.Trim());
                                 // Only when the exact match fails (-1) does the code look for a
                                 // resolved id or alternatives. A found line goes straight to the
                                 // box check below.
@@ -248,7 +248,7 @@ namespace JalriNo.Shipping.Controller
                                         whereStatement = @"tblCustomers.AccountNumber = '" + EscapeSql(accountNumber) + "' AND tblOrders.PONumber = '" + EscapeSql(poNumber) + "' AND tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(externalSequenceNumber);
 
                                         whereStatement = whereStatement + " AND tblOrders.DueDate >= '" + sunday.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '" + monday.ToShortDateString() + " 23:59'";
-                                        orderLineId = dbmShipping.GetSaleOrderLine(whereStatement.ToString().Trim());
+                                        orderLineId = dbmShipping.GetSaleOrderLine(whereStatement.Trim());
                                         // A line with no available boxes is handled the same as a
                                         // missing line and sent to the resolved or alternative
                                         // search.
@@ -337,7 +337,7 @@ namespace JalriNo.Shipping.Controller
                                 if (ProductDB ==null  )
                             {
                                 flowerCreate = false;
-                                lstsaleOrderIdOpenMarket = dbmShipping.GetSaleOrderIdOpenMarket(orderShipmentIds.ToString().Trim());
+                                lstsaleOrderIdOpenMarket = dbmShipping.GetSaleOrderIdOpenMarket(orderShipmentIds.Trim());
                                 saleOrder = new SaleOrder();
                                 if (lstsaleOrderIdOpenMarket != null)
                                 {
@@ -476,7 +476,7 @@ namespace JalriNo.Shipping.Controller
                 SaleOrder saleOrder = new SaleOrder();
                 List<ThinOrderShipment> lstShipments = new List<ThinOrderShipment>();
 
-                lstsaleOrderIdOpenMarket = dbmShipping.GetSaleOrderIdOpenMarket(orderShipmentIds.ToString().Trim());
+                lstsaleOrderIdOpenMarket = dbmShipping.GetSaleOrderIdOpenMarket(orderShipmentIds.Trim());
                 if (lstsaleOrderIdOpenMarket != null)
                 {
                     foreach (int saleOrderId in lstsaleOrderIdOpenMarket)
