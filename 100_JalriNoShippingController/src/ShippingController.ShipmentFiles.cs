@@ -416,13 +416,13 @@ namespace JalriNo.Shipping.Controller
                 {
                     Condition = "tblCustomers.AccountNumber = '" + CustomerAccount.Replace("'", "''") + "' AND tblOrders.PONumber = '" + PONumber.Replace("'", "''") + "' AND " +
                         "tblOrderLines.ExternalSequenceNumber = " + Convert.ToInt32(ExternalSequenceNumber);
-                    iOrderLineId = dbManagerShipping.GetSaleOrderLine(Condition.ToString().Trim());
+                    iOrderLineId = dbManagerShipping.GetSaleOrderLine(Condition.Trim());
                     if (iOrderLineId == -1)
                     {
                         // A second lookup adds the row's due date as a whole-day range, written
                         // with ToShortDateString, so the literal depends on the current culture.
                         Condition = Condition + " AND tblOrders.DueDate >= '" + DueDate.ToShortDateString() + " 00:00' AND tblOrders.DueDate <= '"+DueDate.ToShortDateString()+ " 23:59'";
-                        iOrderLineId = dbManagerShipping.GetSaleOrderLine(Condition.ToString().Trim());
+                        iOrderLineId = dbManagerShipping.GetSaleOrderLine(Condition.Trim());
                         if (iOrderLineId == -1)
                         {
                             NameCustomer = drRealShipmentFile["dimemp"].ToString().Trim();
@@ -439,11 +439,11 @@ namespace JalriNo.Shipping.Controller
                             Flight = drRealShipmentFile["vuelo"].ToString().Trim();
                             dr = dt.NewRow();
                             dr["FileName"] = NameCustomer + Year + DayMonthYear[0].ToString() + DayMonthYear[1].ToString() + "N.TO" + Flight;
-                            dr["PONumber"] = PONumber.ToString().Trim();
+                            dr["PONumber"] = PONumber.Trim();
                             dr["ExternalSequencesNumber"] = ExternalSequenceNumber.Trim();
                             dr["Boxes"] = "-";
                             dr["RealBoxes"] = "-";
-                            dr["MessageError"] = "Not exist PO #: " + PONumber.ToString().Trim() +
+                            dr["MessageError"] = "Not exist PO #: " + PONumber.Trim() +
                                                  " item: " + ExternalSequenceNumber.ToString() + " Due Date: "+DueDate.ToShortDateString() ;
                             dt.Rows.Add(dr);
                         }
@@ -476,11 +476,11 @@ namespace JalriNo.Shipping.Controller
                             Flight = drRealShipmentFile["vuelo"].ToString().Trim();
                             dr = dt.NewRow();
                             dr["FileName"] = NameCustomer + Year + DayMonthYear[0].ToString() + DayMonthYear[1].ToString() + "N.TO" + Flight;
-                            dr["PONumber"] = PONumber.ToString().Trim();
+                            dr["PONumber"] = PONumber.Trim();
                             dr["ExternalSequencesNumber"] = ExternalSequenceNumber.Trim();
                             dr["Boxes"] = iTotalBoxes;
                             dr["RealBoxes"] = iNumOfBoxes;
-                            dr["MessageError"] = iTotalBoxes < iNumOfBoxes ? "The total amount of boxes surpasses the total amount of available boxes" : "Not exist PO #:" + PONumber.ToString().Trim() +
+                            dr["MessageError"] = iTotalBoxes < iNumOfBoxes ? "The total amount of boxes surpasses the total amount of available boxes" : "Not exist PO #:" + PONumber.Trim() +
                                                  " item: " + ExternalSequenceNumber.ToString();
                             dt.Rows.Add(dr);
                         }
