@@ -86,7 +86,7 @@ Public Class ProductionShippingReportsTests
         Assert.Null(CallPrivate(general, GetType(DataManagerGeneral), "TransformServiceResult", New ServiceResult With {.Value = "{}"}, "GetBoxes"))
     End Sub
 
-    ' A short column such as "Slot " no longer makes the flowers-shipped report throw.
+    ' A short column such as "Slot " does not make the flowers-shipped report throw.
     <Fact>
     Public Sub CreateTempTableFromFlowersShippedReportTakesColumnsShorterThanNineCharacters()
         Dim reports As New DataManagerShippingReports(ConnectionString)
