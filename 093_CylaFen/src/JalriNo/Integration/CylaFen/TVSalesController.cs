@@ -1854,12 +1854,12 @@ namespace JalriNo.Integration.CylaFen
                                 // box price and spread over the pack. For example, 0.50 × 200
                                 // units per box = 100, and 100 / 20 pack gives 5.00. A pack of 0
                                 // or less gives a price of 0 instead of dividing.
-                                decimal a = jalreRiaOrderLine.PricePerUnit.Value * (decimal)jalreRiaOrderLine.UnitsPerBox.Value;
-                                double b = Convert.ToDouble(a);
+                                decimal boxPrice = jalreRiaOrderLine.PricePerUnit.Value * (decimal)jalreRiaOrderLine.UnitsPerBox.Value;
+                                double boxPriceAsDouble = Convert.ToDouble(boxPrice);
 
                                 if (soli.Pack > 0)
                                 {
-                                    Price = Convert.ToDouble(b / soli.Pack);
+                                    Price = Convert.ToDouble(boxPriceAsDouble / soli.Pack);
                                 }
                                 else
                                 {
