@@ -1859,7 +1859,7 @@ namespace JalriNo.Integration.CylaFen
 
                                 if (soli.Pack > 0)
                                 {
-                                    Price = Convert.ToDouble(boxPriceAsDouble / soli.Pack);
+                                    Price = boxPriceAsDouble / soli.Pack;
                                 }
                                 else
                                 {
