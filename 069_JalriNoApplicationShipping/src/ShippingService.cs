@@ -53,10 +53,10 @@ namespace JalriNo.Application.Shipping
             foreach (var order in ordersRequest)
             {
                 Guid globalId;
-                var ponumberLength = order.Item.ToString();
-                if (ponumberLength.Length == 1) { ponumberLength = "00" + ponumberLength; }
-                if (ponumberLength.Length == 2) { ponumberLength = "0" + ponumberLength; }
-                var ps = ListProposalLE.FirstOrDefault(p => p.PONumber == order.OrderNumber && p.Item == ponumberLength && p.UC.Trim() == order.UC.Trim());
+                var paddedItem = order.Item.ToString();
+                if (paddedItem.Length == 1) { paddedItem = "00" + paddedItem; }
+                if (paddedItem.Length == 2) { paddedItem = "0" + paddedItem; }
+                var ps = ListProposalLE.FirstOrDefault(p => p.PONumber == order.OrderNumber && p.Item == paddedItem && p.UC.Trim() == order.UC.Trim());
                     globalId = shippingRepository.Save(order, banner_database);
                 if (globalId != Guid.Empty && !string.IsNullOrEmpty(order.SendTo))
                 {
@@ -537,11 +537,11 @@ namespace JalriNo.Application.Shipping
 
 
 
-                var ponumberLength = sp.Item.ToString();
-                if (ponumberLength.Length == 1) { ponumberLength = "00" + ponumberLength; }
-                if (ponumberLength.Length == 2) { ponumberLength = "0" + ponumberLength; }
+                var paddedItem = sp.Item.ToString();
+                if (paddedItem.Length == 1) { paddedItem = "00" + paddedItem; }
+                if (paddedItem.Length == 2) { paddedItem = "0" + paddedItem; }
 
-                pLE.Item = ponumberLength;
+                pLE.Item = paddedItem;
                 ListProposalLE.Add(pLE);
             }
             return ListProposalLE;
