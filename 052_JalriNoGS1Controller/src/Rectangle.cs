@@ -87,22 +87,22 @@ namespace JalriNo.GS1.Controller
             {
                 float stringHeight = graphics.MeasureString(Code, font).Height;
                 float stringWidth = graphics.MeasureString(Code, font).Width;
-                int tempwidth;
+                int textLeft;
                 // Centres the text horizontally. With Width 200 and text 150 wide, x is ceil(25)+1
                 // = 26. Text wider than the box starts 2 pixels in.
                 if (Width > stringWidth)
-                    tempwidth = (int)Math.Ceiling((Width - stringWidth) / 2) + 1;
+                    textLeft = (int)Math.Ceiling((Width - stringWidth) / 2) + 1;
                 else
-                    tempwidth = 2;
+                    textLeft = 2;
 
 
-                int tempheight;
+                int textTop;
                 if (Height > stringHeight)
-                    tempheight = (int)Math.Ceiling((Height - stringHeight) / 2);
+                    textTop = (int)Math.Ceiling((Height - stringHeight) / 2);
                 else
-                    tempheight = 2;
+                    textTop = 2;
 
-                graphics.DrawString(Code, font, foreBrush, new PointF(tempwidth, tempheight));
+                graphics.DrawString(Code, font, foreBrush, new PointF(textLeft, textTop));
             }
 
             //Restore the graphics state
