@@ -1090,7 +1090,7 @@ namespace JalriNo.Infra.Data.Farming
                         DiseaseMonitoringTypeId = DiseaseMonitoringTypeId,
                         Position = Position,
                         WeekType = WeekType,
-                        ObjectState = 1
+                        ObjectState = (int)ObjectState.Unchanged
                     });
                 }
                 reader.Close();
@@ -1128,7 +1128,7 @@ namespace JalriNo.Infra.Data.Farming
                         DiseaseMonitoringTypeId = DiseaseMonitoringTypeId,
                         Position = Position,
                         WeekType = WeekType,
-                        ObjectState = 1
+                        ObjectState = (int)ObjectState.Unchanged
                     });
                 }
                 reader.Close();
@@ -1163,7 +1163,7 @@ namespace JalriNo.Infra.Data.Farming
                 DateTime? Deleted = null;
                 DateTime? DeletionUtcDate = null;
                 // Every loaded disease is given ObjectState 1.
-                int state = 1;
+                int state = (int)ObjectState.Unchanged;
 
                 while (reader.Read())
                 {
@@ -1288,7 +1288,7 @@ namespace JalriNo.Infra.Data.Farming
                             ModificationUser = dr.Field<string>("ModificationUser"),
                             Deleted = dr.Field<DateTime?>("_Deleted"),
                             DeletionUtcDate = dr.Field<DateTime?>("DeletionUtcDate"),
-                            ObjectState = 1,
+                            ObjectState = (int)ObjectState.Unchanged,
                             GlobalId = dr.Field<Guid>("GlobalId")
                         }).ToList();
 
@@ -1370,7 +1370,7 @@ namespace JalriNo.Infra.Data.Farming
                             SampleDataMode = dr.Field<int?>("SampleDataMode"),
                             SampleSize = dr.Field<decimal?>("SampleSize"),
                             DiseaseMonitoringGrades = GetDiseaseMonitoringGrades(dr.Field<int>("DiseaseMonitoringId"), objDB),
-                            ObjectState = 1,
+                            ObjectState = (int)ObjectState.Unchanged,
                             GlobalId = dr.Field<Guid>("GlobalId")
                         }).ToList();
                 }
@@ -1649,7 +1649,7 @@ namespace JalriNo.Infra.Data.Farming
                             ModificationUser = dr.Field<string>("ModificationUser"),
                             Deleted = dr.Field<DateTime?>("_Deleted"),
                             DeletionUtcDate = dr.Field<DateTime?>("DeletionUtcDate"),
-                            ObjectState = 1,
+                            ObjectState = (int)ObjectState.Unchanged,
                             GlobalId = dr.Field<Guid>("GlobalId")
                         }).ToList();
 
