@@ -188,8 +188,8 @@ namespace JalriNo.Printing.Controller
 
                 serviceRequest.Args = new List<object>();
 
-                ((List<object>)serviceRequest.Args).Add(PrinterName);
-                ((List<object>)serviceRequest.Args).Add(printText);
+                serviceRequest.Args.Add(PrinterName);
+                serviceRequest.Args.Add(printText);
 
                 serviceRequest.MethodName = "Print";
                 serviceRequest.ServiceName = "PrintServices";
