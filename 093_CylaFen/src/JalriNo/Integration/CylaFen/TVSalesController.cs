@@ -1569,12 +1569,12 @@ namespace JalriNo.Integration.CylaFen
                                                     // position. For example, the third component gets 3,
                                                     // except for structures other than
                                                     // CorporateOutputFormat, which leave it null.
-                                                    p.SequenceNumber = (int)(index + 1);
+                                                    p.SequenceNumber = index + 1;
                                                 }
                                             }
                                             else
                                             {
-                                                p.SequenceNumber = (int)(index + 1);
+                                                p.SequenceNumber = index + 1;
                                             }
 
 
