@@ -640,10 +640,10 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             FarmHarvestZone zone = new FarmHarvestZone();
             zone.Id = (int)reader["FarmHarvestZoneId"];
-            zone.Code = (string)reader["Code"].ToString();
-            zone.Name = (string)reader["Name"].ToString();
+            zone.Code = reader["Code"].ToString();
+            zone.Name = reader["Name"].ToString();
             zone.CreationDate = (DateTime)reader["DateCreated"];
-            zone.CreatedBy = (string)reader["CreatedBy"].ToString();
+            zone.CreatedBy = reader["CreatedBy"].ToString();
             if (reader["FlowerVarietyId"] != DBNull.Value)
             {
                 zone.FlowerVarietyId = (int?)Convert.ToInt32(reader["FlowerVarietyId"]);
@@ -659,7 +659,7 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                 zone.FarmHarvestBlockId = (int?)reader["FarmHarvestBlockId"];
             }
-            zone.ShipCode = (string)reader["ShipCode"].ToString();
+            zone.ShipCode = reader["ShipCode"].ToString();
             if (reader["DateHarvested"] != DBNull.Value)
             {
                 zone.DateHarvested = (DateTime?)reader["DateHarvested"];
@@ -673,8 +673,8 @@ namespace JalriNo.PostHarvest.DataAccess
             {
                 zone.DateModified = (DateTime)reader["DateModified"];
             }
-            zone.BlockSide = (string)reader["BlockSide"].ToString();
-            zone.IntegrationCode = (string)reader["IntegrationCode"].ToString();
+            zone.BlockSide = reader["BlockSide"].ToString();
+            zone.IntegrationCode = reader["IntegrationCode"].ToString();
             if (reader["FarmHarvestBlockId"] != DBNull.Value)
             {
                 zone.FarmHarvestBlock.Code = GetBlockName(reader["FarmHarvestBlockId"].ToString());
