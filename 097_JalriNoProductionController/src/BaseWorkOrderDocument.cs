@@ -774,7 +774,7 @@ namespace JalriNo.Production.Controller
             // example 100 lines gives 2 pages and 101 gives 3. The last page's budget may end
             // partly empty, since breaks snap the counter to page boundaries.
             if (lineNumber % CountLinesPerPage == 0)
-                countPages = (int)(lineNumber / CountLinesPerPage);
+                countPages = (lineNumber / CountLinesPerPage);
             else
                 countPages = (lineNumber / CountLinesPerPage) + 1;
 
@@ -798,7 +798,7 @@ namespace JalriNo.Production.Controller
             {
                 // Snapping to the boundary discards any overflow, so rows that passed the limit
                 // are not counted twice on the new page.
-                lines = (int)(CountLinesPerPage * currentPage);
+                lines = (CountLinesPerPage * currentPage);
                 currentPage++;
                 sb.Append("<div style='page-break-after:always'>&nbsp;</div>");
                 sb.Append("<br>");
