@@ -400,8 +400,8 @@ namespace JalriNo.Integration
                 throw new Exception("Requested order does not exists.");
             }
 
-            order.Customer.Code = customer.AccountNumber.ToString().Trim();
-            order.Customer.Name = customer.Name.ToString().Trim();
+            order.Customer.Code = customer.AccountNumber.Trim();
+            order.Customer.Name = customer.Name.Trim();
             order.OrderNumber = saleOrder.PONumber;
             order.Vendor.Code = "QU";
 
@@ -452,12 +452,12 @@ namespace JalriNo.Integration
 
                 productIdentifier = new ProductIdentifier();
                 productIdentifier.Type = ProductIdentifierType.IntegrationCode;
-                productIdentifier.Value = saleOrderLine.IntegrationCode.ToString().Trim();
+                productIdentifier.Value = saleOrderLine.IntegrationCode.Trim();
                 orderLine.Identifiers.Add(productIdentifier);
 
                 productIdentifier = new ProductIdentifier();
                 productIdentifier.Type = ProductIdentifierType.Sku;
-                productIdentifier.Value = saleOrderLine.SKU.ToString().Trim();
+                productIdentifier.Value = saleOrderLine.SKU.Trim();
                 orderLine.Identifiers.Add(productIdentifier);
 
                 productIdentifier = new ProductIdentifier();
@@ -467,10 +467,10 @@ namespace JalriNo.Integration
 
                 productIdentifier = new ProductIdentifier();
                 productIdentifier.Type = ProductIdentifierType.VendorCode;
-                productIdentifier.Value = saleOrderLine.VendorCode.ToString().Trim();
+                productIdentifier.Value = saleOrderLine.VendorCode.Trim();
                 orderLine.Identifiers.Add(productIdentifier);
 
-                orderLine.Product.Description = saleOrderLine.ProductName.ToString().Trim();
+                orderLine.Product.Description = saleOrderLine.ProductName.Trim();
                 
                 orderLine.Product.Code = dbManagerProducts.GetItemNumberByProduct(orderCustomer.CustomerGroupId, orderCustomer.Id, ((BusinessEntity)saleOrderLine.Product).Id.ToString());
 
