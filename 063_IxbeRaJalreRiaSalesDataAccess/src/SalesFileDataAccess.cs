@@ -346,7 +346,7 @@ namespace IxbeRa.JalreRia.Sales.DataAccess
                         // When StandingOrdersFarmCode is set, only lines from that grower are
                         // kept. The comparison ignores case and surrounding spaces. An empty or
                         // whitespace code keeps every grower.
-                        if (string.IsNullOrWhiteSpace(this.StandingOrdersFarmCode) || this.StandingOrdersFarmCode.ToString().ToUpper().Trim() == row["GrowerCode"].ToString().ToUpper().Trim())
+                        if (string.IsNullOrWhiteSpace(this.StandingOrdersFarmCode) || this.StandingOrdersFarmCode.ToUpper().Trim() == row["GrowerCode"].ToString().ToUpper().Trim())
                         {
                             line = new OrderLine();
                             line.LineNumber = row["ItemNumber"].ToString();
