@@ -846,7 +846,7 @@ namespace JalriNo.Integration.CylaFen
                 // here.
                 if (companyType == 1 && !string.IsNullOrWhiteSpace(companyCode))
                 {
-                    jalreRiaOrder.CustomerCode = jalreRiaOrder.CustomerCode.ToString().Trim() + jalreRiaOrder.FinalCustomerCode.ToString().Trim();
+                    jalreRiaOrder.CustomerCode = jalreRiaOrder.CustomerCode.Trim() + jalreRiaOrder.FinalCustomerCode.Trim();
                 }
 
                 // Customer code "FO" is rewritten to "FN", and the same replacement is applied
@@ -1684,7 +1684,7 @@ namespace JalriNo.Integration.CylaFen
                                 // Special comments are collected under a "<ProductName>" marker.
                                 // The marker is replaced with the product name once a non-empty
                                 // comment is written, and is then cleared.
-                                List<SpecialComment> comments = jalreRiaProduct.SpecialComments.Where(comment => comment.Value.ToString().Trim().Length > 0).ToList();
+                                List<SpecialComment> comments = jalreRiaProduct.SpecialComments.Where(comment => comment.Value.Trim().Length > 0).ToList();
 
                                 if (comments.Count > 0)
                                 {
@@ -1823,7 +1823,7 @@ namespace JalriNo.Integration.CylaFen
                         // CostUnit 1). This reads AsStems on jalreRiaOrderLine.Product, so a line
                         // reaching here with a null Product or a null AsStems throws and aborts
                         // the whole order's line import.
-                        if (jalreRiaOrderLine.Product.AsStems.ToString().Trim().ToUpper() == "N" || jalreRiaOrderLine.Product.AsStems.ToString().Trim().ToUpper() == "")
+                        if (jalreRiaOrderLine.Product.AsStems.Trim().ToUpper() == "N" || jalreRiaOrderLine.Product.AsStems.Trim().ToUpper() == "")
                         {
                             soli.CostUnit = 0;
                             soli.CustomerUnitOfMeasure = "BU";
