@@ -795,7 +795,7 @@ namespace JalriNo.PostHarvest.DataAccess
             string itemArray = "";
             for (length = 0; length < lengthArray; length++)
             {
-                itemArray = Array[length].ToString().Trim();
+                itemArray = Array[length].Trim();
                 if (itemArray == element)
                 {
                     found = found + 1;
