@@ -68,11 +68,11 @@ namespace JalriNo.Production.Controller
                 // instead of the employee.
                 if (productionWorkOrder.EmployeeId != -1)
                 {
-                    sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.ToString().Trim()) + "</td>");
+                    sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.Trim()) + "</td>");
                 }
                 else
                 {
-                    sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.ToString().Trim()) + "</td>");
+                    sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.Trim()) + "</td>");
                 }
             }
             else
@@ -83,7 +83,7 @@ namespace JalriNo.Production.Controller
             sb.Append("<td width='122'>" + productionWorkOrder.EstimatedDateAssignment.Value.ToString("MM/dd/yyyy HH:mm") + "</td>");
             if (productionWorkOrder.MainTask != null)
             {
-                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrder.MainTask.Name.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrder.MainTask.Name.Trim()) + "</td>");
             }
             else
             {
@@ -104,7 +104,7 @@ namespace JalriNo.Production.Controller
             sb.Append("<tr>");
             if (productionWorkOrder.Comments != null)
             {
-                sb.Append("<td colspan='7' height='040px'>" + WebUtility.HtmlEncode(productionWorkOrder.Comments.ToString().Trim()) + "</td>");
+                sb.Append("<td colspan='7' height='040px'>" + WebUtility.HtmlEncode(productionWorkOrder.Comments.Trim()) + "</td>");
             }
             else
             {
@@ -236,7 +236,7 @@ namespace JalriNo.Production.Controller
                 sb.Append("<table class='tableClass' cellspacing='1'>");
                 sb.Append("<tr>");
                 sb.Append("<td style='width:129px' class='title'>Name</td>");
-                sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()) + "</b></td>");
+                sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.ProductName.Trim()) + "</b></td>");
                 sb.Append("<td style='width:129px' class='title'>Product</td>");
                 sb.Append("<td style='width:200px'>" + WebUtility.HtmlEncode(productName.Trim()) + "</td>");
                 sb.Append("</tr>");
@@ -245,7 +245,7 @@ namespace JalriNo.Production.Controller
                 // Order id is padded to ten digits.
                 sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.OrderId.ToString("#0000000000") + "</td>");
                 sb.Append("<td class='title'>PO #</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(order.PONumber.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(order.PONumber.Trim()) + "</td>");
                 sb.Append("</tr>");
 
                 // After each group of rows the counter is advanced and checked. When the limit is
@@ -260,7 +260,7 @@ namespace JalriNo.Production.Controller
                 }
                 sb.Append("<tr>");
                 sb.Append("<td class='title'>Customer</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(order.Customer.Name.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(order.Customer.Name.Trim()) + "</td>");
                 sb.Append("<td class='title'>Pack</td>");
                 sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.Pack.ToString().Trim() + "</td>");
                 sb.Append("</tr>");
@@ -284,18 +284,18 @@ namespace JalriNo.Production.Controller
                 sb.Append("<td class='title'>Length</td>");
                 if (productionWorkOrderLine.Length != null)
                 {
-                    sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.Length.ToString().Trim()) + "</td>");
+                    sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.Length.Trim()) + "</td>");
                 }
                 else
                 {
                     sb.Append("<td>" + "-" + "</td>");
                 }
                 sb.Append("<td class='title'>Slot</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.SKU.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.SKU.Trim()) + "</td>");
                 sb.Append("</tr>");
                 sb.Append("<tr>");
                 sb.Append("<td class='title'>Box</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.BoxCode.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.BoxCode.Trim()) + "</td>");
                 sb.Append("<td class='title'>Boxes To Produce</td>");
                 sb.Append("<td>" + productionWorkOrderLine.BoxesToProduce + "</td>");
                 sb.Append("</tr>");
@@ -315,9 +315,9 @@ namespace JalriNo.Production.Controller
                 sb.Append("</tr>");
                 sb.Append("<tr>");
                 sb.Append("<td class='title'>Pull Date</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()) + "</td>");
                 sb.Append("<td class='title'>UPC</td>");
-                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()) + "</td>");
+                sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()) + "</td>");
                 sb.Append("</tr>");
 
                 lineNumber += 2;
@@ -350,14 +350,14 @@ namespace JalriNo.Production.Controller
                 // Specifications are split on newline only. Blank or whitespace-only entries are
                 // skipped and do not use up a number, and a stray carriage return stays inside the
                 // encoded text.
-                lines = productionWorkOrderLine.SaleOrderLine.Product.Specifications.ToString().Split(delimiters);
+                lines = productionWorkOrderLine.SaleOrderLine.Product.Specifications.Split(delimiters);
                 int index = 0;
 
                 if (lines.Length > 0)
                 {
                     foreach (var fl in lines)
                     {
-                        if (fl.ToString().Trim().Length > 0)
+                        if (fl.Trim().Length > 0)
                         {
                             // The check runs before each specification line is written. On a break
                             // the open cell, row and table are closed and then reopened, so one
@@ -408,11 +408,11 @@ namespace JalriNo.Production.Controller
                     sb.Append("</tr>");
                     sb.Append("<tr>");
                     sb.Append("<td width='040px' class='title'><b>No.</b></td>");
-                    sb.Append("<td width='095px' >" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()) + "</td>");
+                    sb.Append("<td width='095px' >" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()) + "</td>");
                     sb.Append("<td width='040px' class='title'><b>Date</b></td>");
-                    sb.Append("<td width='080px'>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()) + "</td>");
+                    sb.Append("<td width='080px'>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()) + "</td>");
                     sb.Append("<td width='037px' class='title'><b>Price</b></td>");
-                    sb.Append("<td width='116px'>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim()) + "</td>");
+                    sb.Append("<td width='116px'>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim()) + "</td>");
                     sb.Append("</tr>");
                     sb.Append("</table>");
                     lineNumber += 3;
@@ -480,7 +480,7 @@ namespace JalriNo.Production.Controller
 
                             sb.Append("<table class='tableClass' width='412px' cellspacing='1'>");
                             sb.Append("<tr>");
-                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Flower.CompleteName.ToString().Trim()) + "</td>");
+                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Flower.CompleteName.Trim()) + "</td>");
                             sb.Append("<td align='center'>" + component.Quantity.ToString().Trim() + "</td>");
                             sb.Append("</tr>");
                             sb.Append("</table>");
@@ -546,7 +546,7 @@ namespace JalriNo.Production.Controller
 
                             sb.Append("<table class='tableClass' width='412px' cellspacing='1px'>");
                             sb.Append("<tr>");
-                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Hardgood.Name.ToString().Trim()) + "</td>");
+                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Hardgood.Name.Trim()) + "</td>");
                             sb.Append("<td align='center'>" + component.Quantity.ToString().Trim() + "</td>");
                             sb.Append("</tr>");
                             sb.Append("</table>");
@@ -684,7 +684,7 @@ namespace JalriNo.Production.Controller
 
                             sb.Append("<table class='tableClass' width='412px' cellspacing='1px' >");
                             sb.Append("<tr>");
-                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Flower.CompleteName.ToString().Trim()) + "</td>");
+                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Flower.CompleteName.Trim()) + "</td>");
                             sb.Append("<td align='center'>" + component.Quantity.ToString().Trim() + "</td>");
                             sb.Append("</tr>");
                             sb.Append("</table>");
@@ -747,7 +747,7 @@ namespace JalriNo.Production.Controller
 
                             sb.Append("<table class='tableClass' width='412px' cellspacing='1px'>");
                             sb.Append("<tr>");
-                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Hardgood.Name.ToString().Trim()) + "</td>");
+                            sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(component.Hardgood.Name.Trim()) + "</td>");
                             sb.Append("<td align='center'>" + component.Quantity.ToString().Trim() + "</td>");
                             sb.Append("</tr>");
                             sb.Append("</table>");
