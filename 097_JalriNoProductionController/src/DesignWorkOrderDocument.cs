@@ -193,7 +193,7 @@ namespace JalriNo.Production.Controller
                 productionWorkOrderDocument.Append("<table class='tableClass' cellspacing='1' style='width:745px'>");
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td style='width:129px' class='title'>Name</td>");
-                productionWorkOrderDocument.Append("<td style='width:200px'><b>" + HtmlText(workOrderDetail.SaleOrderLine.Product.Name.ToString().Trim()) + "</b></td>");
+                productionWorkOrderDocument.Append("<td style='width:200px'><b>" + HtmlText(workOrderDetail.SaleOrderLine.Product.Name.Trim()) + "</b></td>");
                 productionWorkOrderDocument.Append("<td style='width:129px' class='title'>Product</td>");
                 productionWorkOrderDocument.Append("<td style='width:200px'>" + productCode.Trim() + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
@@ -202,7 +202,7 @@ namespace JalriNo.Production.Controller
                 productionWorkOrderDocument.Append("<td class='title'>Order</td>");
                 productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.OrderId.ToString("#0000000000") + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>PO #</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(thinSaleOrder.PONumber.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(thinSaleOrder.PONumber.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
 
                 countLines += 3;
@@ -219,7 +219,7 @@ namespace JalriNo.Production.Controller
 
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td class='title'>Customer</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(thinSaleOrder.Customer.Name.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(thinSaleOrder.Customer.Name.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>Final Customer</td>");
 
                 // -1 means no final customer. Any other value costs a controller lookup per line.
@@ -256,7 +256,7 @@ namespace JalriNo.Production.Controller
                 // Length is compared with null, so it is a reference or nullable type. A missing
                 // length prints "-".
                 if (workOrderDetail.Length != null)
-                    productionWorkOrderDocument.Append("<td>" + workOrderDetail.Length.ToString().Trim() + "</td>");
+                    productionWorkOrderDocument.Append("<td>" + workOrderDetail.Length.Trim() + "</td>");
                 else
                     productionWorkOrderDocument.Append("<td>-</td>");
 
@@ -264,9 +264,9 @@ namespace JalriNo.Production.Controller
 
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td class='title'>Slot</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.SKU.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.SKU.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>Box</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.BoxCode.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.BoxCode.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
 
                 countLines += 2;
@@ -295,7 +295,7 @@ namespace JalriNo.Production.Controller
                     productionWorkOrderDocument.Append("<td>-</td>");
 
                 productionWorkOrderDocument.Append("<td class='title'>Pull Date</td>");
-                productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.UPCBox.PullDate.ToString().Trim() + "</td>");
+                productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.UPCBox.PullDate.Trim() + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
 
                 countLines += 2;
@@ -309,7 +309,7 @@ namespace JalriNo.Production.Controller
 
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td class='title'>UPC</td>");
-                productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.UPCBox.Number.ToString().Trim() + "</td>");
+                productionWorkOrderDocument.Append("<td>" + workOrderDetail.SaleOrderLine.UPCBox.Number.Trim() + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>Units To Produce</td>");
                 // Units to produce is pack times boxes, for example pack 12 and 5 boxes give 60.
                 productionWorkOrderDocument.Append("<td>" + (workOrderDetail.SaleOrderLine.Pack * workOrderDetail.BoxesToProduce).ToString() + "</td>");
@@ -333,9 +333,9 @@ namespace JalriNo.Production.Controller
 
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td class='title'>Upc Name</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.UPCBox.Name.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.UPCBox.Name.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("<td class='title'>Upc Text</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.UPCText1.ToString().Trim()) + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderDetail.SaleOrderLine.UPCText1.Trim()) + "</td>");
                 productionWorkOrderDocument.Append("</tr>");
                 
                 productionWorkOrderDocument.Append("<tr>");
@@ -358,7 +358,7 @@ namespace JalriNo.Production.Controller
                 char[] delimiterChars = { '\n' };
                 // Specifications are split on '\n' only. A trailing '\r' from CRLF text is cut by
                 // the Trim used in the emptiness test, but HtmlText(line) still receives it.
-                lines = workOrderDetail.SaleOrderLine.Product.Specifications.ToString().Split(delimiterChars);
+                lines = workOrderDetail.SaleOrderLine.Product.Specifications.Split(delimiterChars);
                 int countSpecifications = 0;
 
                 if (lines.Length > 0)
@@ -396,7 +396,7 @@ namespace JalriNo.Production.Controller
 
                 if (!string.IsNullOrEmpty(thinSaleOrder.Comments.ToString()))
                 {
-                    productionWorkOrderDocument.Append(HtmlText(thinSaleOrder.Comments.ToString().Trim()) + "<br/>");
+                    productionWorkOrderDocument.Append(HtmlText(thinSaleOrder.Comments.Trim()) + "<br/>");
                     countLines += 1;
                 }
 
@@ -427,11 +427,11 @@ namespace JalriNo.Production.Controller
                     productionWorkOrderDocument.Append("<tr>");
 
                     productionWorkOrderDocument.Append("<td width='040px' class='title'><b>No.</b></td>");
-                    productionWorkOrderDocument.Append("<td width='095px' >" + workOrderDetail.SaleOrderLine.UPCBox.Number.ToString().Trim() + "</td>");
+                    productionWorkOrderDocument.Append("<td width='095px' >" + workOrderDetail.SaleOrderLine.UPCBox.Number.Trim() + "</td>");
                     productionWorkOrderDocument.Append("<td width='040px' class='title'><b>Date</b></td>");
-                    productionWorkOrderDocument.Append("<td width='080px'>" + workOrderDetail.SaleOrderLine.UPCBox.PullDate.ToString().Trim() + "</td>");
+                    productionWorkOrderDocument.Append("<td width='080px'>" + workOrderDetail.SaleOrderLine.UPCBox.PullDate.Trim() + "</td>");
                     productionWorkOrderDocument.Append("<td width='037px' class='title'><b>Price</b></td>");
-                    productionWorkOrderDocument.Append("<td width='116px'>" + workOrderDetail.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim() + "</td>");
+                    productionWorkOrderDocument.Append("<td width='116px'>" + workOrderDetail.SaleOrderLine.UPCBox.RetailPrice.Trim() + "</td>");
                     productionWorkOrderDocument.Append("</tr>");
                     productionWorkOrderDocument.Append("</table>");
 
@@ -603,7 +603,7 @@ namespace JalriNo.Production.Controller
                         // The component code uses the parent's product-type code with the
                         // component RecipeId, for example "XX-00017".
                         productionWorkOrderDocument.Append("<td style='width:070px;'><b>" + workOrderDetail.SaleOrderLine.Product.ProductType.Code.ToString() + "-" + Convert.ToInt32(recipeComponent["RecipeId"]).ToString("#00000") + "</b></td>");
-                        productionWorkOrderDocument.Append("<td style='width:218px;'><b>" + HtmlText(recipeName.ToString().Trim()) + "</b></td>");
+                        productionWorkOrderDocument.Append("<td style='width:218px;'><b>" + HtmlText(recipeName.Trim()) + "</b></td>");
                         productionWorkOrderDocument.Append("<td style='width:102px;'><b>Bunches = " + Convert.ToInt32(recipeComponent["BunchesPerBox"]).ToString() + "</b></td>");
                         // Component units are its bunches per box times boxes to produce, for
                         // example 4 bunches and 10 boxes give 40.
@@ -832,11 +832,11 @@ namespace JalriNo.Production.Controller
             {
                 if (productionWorkOrder.EmployeeId != -1)
                 {
-                    productionWorkOrderHeadDocument.Append("<td width='077'>" + HtmlText(productionWorkOrder.Employee.ToString().Trim()) + "</td>");
+                    productionWorkOrderHeadDocument.Append("<td width='077'>" + HtmlText(productionWorkOrder.Employee.Trim()) + "</td>");
                 }
                 else
                 {
-                    productionWorkOrderHeadDocument.Append("<td width='077'>" + HtmlText(productionWorkOrder.ProductionGroup.ToString().Trim()) + "</td>");
+                    productionWorkOrderHeadDocument.Append("<td width='077'>" + HtmlText(productionWorkOrder.ProductionGroup.Trim()) + "</td>");
                 }
             }
             else
@@ -846,7 +846,7 @@ namespace JalriNo.Production.Controller
             productionWorkOrderHeadDocument.Append("<td width='100' class='title'>Date</td>");
             productionWorkOrderHeadDocument.Append("<td width='106'>" + productionWorkOrder.EstimatedDateAssignment.Value.ToString("MM/dd/yyyy HH:mm") + "</td>");
             if (productionWorkOrder.MainTask != null)
-                productionWorkOrderHeadDocument.Append("<td>" + HtmlText(productionWorkOrder.MainTask.Name.ToString().Trim()) + "</td>");
+                productionWorkOrderHeadDocument.Append("<td>" + HtmlText(productionWorkOrder.MainTask.Name.Trim()) + "</td>");
             else
                 productionWorkOrderHeadDocument.Append("<td>-</td>");
 
@@ -868,7 +868,7 @@ namespace JalriNo.Production.Controller
 
             productionWorkOrderHeadDocument.Append("<tr>");
             if (productionWorkOrder.Comments != null)
-                productionWorkOrderHeadDocument.Append("<td colspan='7' height='040px'>" + HtmlText(productionWorkOrder.Comments.ToString().Trim()) + "</td>");
+                productionWorkOrderHeadDocument.Append("<td colspan='7' height='040px'>" + HtmlText(productionWorkOrder.Comments.Trim()) + "</td>");
             else
                 productionWorkOrderHeadDocument.Append("<td colspan='7' height='040px'></td>");
 
@@ -1058,7 +1058,7 @@ namespace JalriNo.Production.Controller
             {
                 productionWorkOrderDocument.Append("<tr>");
                 productionWorkOrderDocument.Append("<td>" + workOrderLine.SaleOrderLine.Product.ProductType.Code.ToString() + "</td>");
-                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderLine.SaleOrderLine.Product.Name.ToString().Trim()) + "-" + workOrderLine.SaleOrderLine.Product.Id.ToString("#00000") + "</td>");
+                productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderLine.SaleOrderLine.Product.Name.Trim()) + "-" + workOrderLine.SaleOrderLine.Product.Id.ToString("#00000") + "</td>");
                 productionWorkOrderDocument.Append("<td style='text-align:center'>" + workOrderLine.SaleOrderLine.UPCBox.Number.ToString() + "</td>");
                 productionWorkOrderDocument.Append("<td>" + workOrderLine.SaleOrderLine.UPCBox.PullDate.ToString() + "</td>");
                 productionWorkOrderDocument.Append("<td style='text-align:right'>" + workOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString() + "</td>");
@@ -1069,7 +1069,7 @@ namespace JalriNo.Production.Controller
                     // for a non-empty name. The catch covers any other failure by printing "-".
                     try
                     {
-                        description = workOrderLine.SaleOrderLine.UPCBox.Name.ToString().Trim().Split(delimiterChars);
+                        description = workOrderLine.SaleOrderLine.UPCBox.Name.Trim().Split(delimiterChars);
                         productionWorkOrderDocument.Append("<td>" + HtmlText(description[0].ToString().Trim()) + "</td>");
                     }
                     catch
@@ -1081,7 +1081,7 @@ namespace JalriNo.Production.Controller
                     productionWorkOrderDocument.Append("<td>-</td>");
 
                 if (!string.IsNullOrEmpty(workOrderLine.SaleOrderLine.UPCText1.ToString()))
-                    productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderLine.SaleOrderLine.UPCText1.ToString().Trim()) + "</td>");
+                    productionWorkOrderDocument.Append("<td>" + HtmlText(workOrderLine.SaleOrderLine.UPCText1.Trim()) + "</td>");
                 else
                     productionWorkOrderDocument.Append("<td>-</td>");
 
