@@ -105,9 +105,9 @@ namespace JalriNo.Production.Controller
                 // EmployeeId of -1 selects the production group instead; this branch assumes the
                 // matching object is non-null, since the outer test passes if either one is set.
                 if (productionWorkOrder.EmployeeId != -1)
-                    strHeader.Append("<td width='100px' class='Not'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.ToString().Trim()) + "</td>");
+                    strHeader.Append("<td width='100px' class='Not'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.Trim()) + "</td>");
                 else
-                    strHeader.Append("<td width='100px' class='Not'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.ToString().Trim()) + "</td>");
+                    strHeader.Append("<td width='100px' class='Not'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.Trim()) + "</td>");
             }
             else strHeader.Append("<td width='100px' class='Not'>-</td>");
             strHeader.Append("</tr>");
@@ -237,17 +237,17 @@ namespace JalriNo.Production.Controller
 
 
                 strFormat.Append("<tr align='center'>");
-                strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objSaleOrder.Customer.Name.ToString().Trim()) + "</td>");
+                strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objSaleOrder.Customer.Name.Trim()) + "</td>");
                 strFormat.Append("<td width='80'>" + WebUtility.HtmlEncode(strSKU.Trim()) + "</td>");
-                strFormat.Append("<td width='150'><b>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.ProductName.ToString().Trim()) + "</b></td>");
+                strFormat.Append("<td width='150'><b>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.ProductName.Trim()) + "</b></td>");
                 strFormat.Append("<td width='75'>" + objProductionWorkOrderLine.BoxesToProduce + "</td>");
-                strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim()) + "</td>");
-                strFormat.Append("<td width='140'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim()) + "</td>");
+                strFormat.Append("<td width='110'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim()) + "</td>");
+                strFormat.Append("<td width='140'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim()) + "</td>");
                 strFormat.Append("<td width='40'>" + objProductionWorkOrderLine.SaleOrderLine.Pack.ToString().Trim() + "</td>");
-                strFormat.Append("<td width='60'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.BoxCode.ToString().Trim()) + "</td>");
+                strFormat.Append("<td width='60'>" + WebUtility.HtmlEncode(objProductionWorkOrderLine.SaleOrderLine.BoxCode.Trim()) + "</td>");
                 // Order id is zero-padded to 10 digits, e.g. 4521 prints as "0000004521".
                 strFormat.Append("<td width='90'>" + objProductionWorkOrderLine.SaleOrderLine.OrderId.ToString("#0000000000") + "</td>");
-                strFormat.Append("<td width='90'>" + WebUtility.HtmlEncode(objSaleOrder.PONumber.ToString().Trim()) + "</td>");
+                strFormat.Append("<td width='90'>" + WebUtility.HtmlEncode(objSaleOrder.PONumber.Trim()) + "</td>");
                 strFormat.Append("<td width='80'>" + objSaleOrder.DueDate.ToShortDateString().Trim() + "</td>");
                 if (blViewPayment)
                     strFormat.Append("<td width='60'>" + objProductionWorkOrderLine.PaymentAmount.ToString("$#,###,###,###0.00") + "</td>");
