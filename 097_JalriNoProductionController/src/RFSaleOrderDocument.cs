@@ -150,10 +150,10 @@ namespace JalriNo.Production.Controller
                             strFlower = myFlowerComponent.Flower.Type.Name;
                             // A grade or variety of "-" means none and is left out of the flower
                             // description; color is always included.
-                            if (myFlowerComponent.Flower.Grade.Name.ToString().Trim() != "-")
+                            if (myFlowerComponent.Flower.Grade.Name.Trim() != "-")
                                 strFlower = strFlower + " " + myFlowerComponent.Flower.Grade.Name.Trim();
                             strFlower = strFlower + " " + myFlowerComponent.Flower.Color.Name.Trim();
-                            if (myFlowerComponent.Flower.Variety.Name.ToString().Trim() != "-")
+                            if (myFlowerComponent.Flower.Variety.Name.Trim() != "-")
                                 strFlower = strFlower + " " + myFlowerComponent.Flower.Variety.Name.Trim();
 
 
@@ -217,10 +217,10 @@ namespace JalriNo.Production.Controller
                             strFlower = myFlowerComponent.Flower.Type.Name;
 
                             strFlowerIntegrationCode = myFlowerComponent.Flower.IntegrationCode;
-                            if (myFlowerComponent.Flower.Grade.Name.ToString().Trim() != "-")
+                            if (myFlowerComponent.Flower.Grade.Name.Trim() != "-")
                                 strFlower = strFlower + " " + myFlowerComponent.Flower.Grade.Name.Trim();
                             strFlower = strFlower + " " + myFlowerComponent.Flower.Color.Name.Trim();
-                            if (myFlowerComponent.Flower.Variety.Name.ToString().Trim() != "-")
+                            if (myFlowerComponent.Flower.Variety.Name.Trim() != "-")
                                 strFlower = strFlower + " " + myFlowerComponent.Flower.Variety.Name.Trim();
 
 
