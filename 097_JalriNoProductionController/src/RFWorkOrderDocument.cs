@@ -271,12 +271,12 @@ namespace JalriNo.Production.Controller
                                 strItem = flowerComponent.Flower.Type.Name;
                                 // A grade or variety named "-" counts as "none" and is left out of
                                 // the description. Type and color are always included.
-                                if (flowerComponent.Flower.Grade.Name.ToString().Trim() != "-")
+                                if (flowerComponent.Flower.Grade.Name.Trim() != "-")
                                 {
                                     strItem = strItem + " " + flowerComponent.Flower.Grade.Name.Trim();
                                 }
                                 strItem = strItem + " " + flowerComponent.Flower.Color.Name.Trim();
-                                if (flowerComponent.Flower.Variety.Name.ToString().Trim() != "-")
+                                if (flowerComponent.Flower.Variety.Name.Trim() != "-")
                                 {
                                     strItem = strItem + " " + flowerComponent.Flower.Variety.Name.Trim();
                                 }
@@ -351,12 +351,12 @@ namespace JalriNo.Production.Controller
                                 int varietyId = flowerComponent.Flower.Variety.Id;
                                 quantityStems = quantityStems + flowerComponent.Quantity;
                                 strIntegrationCode = flowerComponent.Flower.IntegrationCode;
-                                if (flowerComponent.Flower.Grade.Name.ToString().Trim() != "-")
+                                if (flowerComponent.Flower.Grade.Name.Trim() != "-")
                                 {
                                     strItem = strItem + " " + flowerComponent.Flower.Grade.Name.Trim();
                                 }
                                 strItem = strItem + " " + flowerComponent.Flower.Color.Name.Trim();
-                                if (flowerComponent.Flower.Variety.Name.ToString().Trim() != "-")
+                                if (flowerComponent.Flower.Variety.Name.Trim() != "-")
                                 {
                                     strItem = strItem + " " + flowerComponent.Flower.Variety.Name.Trim();
                                 }
