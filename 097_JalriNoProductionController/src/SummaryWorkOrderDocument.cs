@@ -202,7 +202,7 @@ namespace JalriNo.Production.Controller
 			sb.Append("<table class='tableClass' cellspacing='1px' style='width:745px'>");
 			sb.Append("<tr>");
 			sb.Append("<td style='width:129px' class='title'>Name</td>");
-			sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.Product.Name.ToString().Trim()) + "</b></td>");
+			sb.Append("<td style='width:200px'><b>" + WebUtility.HtmlEncode(productionWorkOrderLine.SaleOrderLine.Product.Name.Trim()) + "</b></td>");
 			sb.Append("<td style='width:129px' class='title'>Product</td>");
 			sb.Append("<td style='width:200px'>" + productName.Trim() + "</td>");
 			sb.Append("</tr>");
@@ -226,9 +226,9 @@ namespace JalriNo.Production.Controller
 
 			sb.Append("<tr>");
 			sb.Append("<td class='title'>Slot</td>");
-			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.SKU.ToString().Trim() + "</td>");
+			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.SKU.Trim() + "</td>");
 			sb.Append("<td class='title'>Box</td>");
-			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.BoxCode.ToString().Trim() + "</td>");
+			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.BoxCode.Trim() + "</td>");
 			sb.Append("</tr>");
 			lines = lines + 1;
 			sb.Append("<tr>");
@@ -256,9 +256,9 @@ namespace JalriNo.Production.Controller
 
 			sb.Append("<tr>");
 			sb.Append("<td class='title'>Pull Date</td>");
-			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim() + "</td>");
+			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim() + "</td>");
 			sb.Append("<td class='title'>UPC</td>");
-			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim() + "</td>");
+			sb.Append("<td>" + productionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim() + "</td>");
             sb.Append("</tr>");
             lines = lines + 1;
             sb.Append("<tr>");
@@ -292,7 +292,7 @@ namespace JalriNo.Production.Controller
 			lines = lines + 1;
 			// Splitting on '\n' alone leaves any '\r' on the parts; blank parts are skipped below
 			// and are not numbered.
-			specifications = productionWorkOrderLine.SaleOrderLine.Product.Specifications.ToString().Split("\n".ToCharArray());
+			specifications = productionWorkOrderLine.SaleOrderLine.Product.Specifications.Split("\n".ToCharArray());
 			index = 0;
 		
 			if(specifications.Length > 0)
@@ -333,7 +333,7 @@ namespace JalriNo.Production.Controller
 			}
 			if (!String.IsNullOrEmpty(thinSaleOrder.Comments.ToString()))
 			{
-				sb.Append(WebUtility.HtmlEncode(thinSaleOrder.Comments.ToString().Trim()) + "<br/>");
+				sb.Append(WebUtility.HtmlEncode(thinSaleOrder.Comments.Trim()) + "<br/>");
 				lines = lines + 1;
 			}
 			// A dash is shown only when no specification was written, even if comments were.
@@ -378,11 +378,11 @@ namespace JalriNo.Production.Controller
                 sb.Append("</tr>");
                 sb.Append("<tr>");
                 sb.Append("<td width='040px' class='title'><b>No.</b></td>");
-                sb.Append("<td width='095px' >" + productionWorkOrderLine.SaleOrderLine.UPCBox.Number.ToString().Trim() + "</td>");
+                sb.Append("<td width='095px' >" + productionWorkOrderLine.SaleOrderLine.UPCBox.Number.Trim() + "</td>");
                 sb.Append("<td width='040px' class='title'><b>Date</b></td>");
-                sb.Append("<td width='080px'>" + productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.ToString().Trim() + "</td>");
+                sb.Append("<td width='080px'>" + productionWorkOrderLine.SaleOrderLine.UPCBox.PullDate.Trim() + "</td>");
                 sb.Append("<td width='037px' class='title'><b>Price</b></td>");
-                sb.Append("<td width='116px'>" + productionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.ToString().Trim() + "</td>");
+                sb.Append("<td width='116px'>" + productionWorkOrderLine.SaleOrderLine.UPCBox.RetailPrice.Trim() + "</td>");
                 sb.Append("</tr>");
                 sb.Append("</table>");
                 lines = lines + 2;
@@ -430,7 +430,7 @@ namespace JalriNo.Production.Controller
 
                         sb.Append("<table class='tableClass' width='412px' cellspacing='1px'>");
                         sb.Append("<tr>");
-                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(flowerComponent.Flower.CompleteName.ToString().Trim()) + "</td>");
+                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(flowerComponent.Flower.CompleteName.Trim()) + "</td>");
                         sb.Append("<td align='center'>" + flowerComponent.Quantity.ToString().Trim() + "</td>");
                         sb.Append("</tr>");
                         sb.Append("</table>");
@@ -491,8 +491,8 @@ namespace JalriNo.Production.Controller
                         }
                         sb.Append("<table class='tableClass' cellspacing='1px'>");
                         sb.Append("<tr>");
-                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.Name.ToString().Trim()) + "</td>");
-                        sb.Append("<td style='width:060px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.HardgoodType.Code.ToString().Trim()) + "</td>");
+                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.Name.Trim()) + "</td>");
+                        sb.Append("<td style='width:060px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.HardgoodType.Code.Trim()) + "</td>");
                         sb.Append("<td style='width:035px;text-align:center'>" + hardgoodComponent.Quantity.ToString().Trim() + "</td>");
                         sb.Append("</tr>");
                         sb.Append("</table>");
@@ -610,7 +610,7 @@ namespace JalriNo.Production.Controller
                         totalItems = totalItems + flowerComponent.Quantity;
                         sb.Append("<table class='tableClass' width='412px' cellspacing='1px' >");
                         sb.Append("<tr>");
-                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(flowerComponent.Flower.CompleteName.ToString().Trim()) + "</td>");
+                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(flowerComponent.Flower.CompleteName.Trim()) + "</td>");
                         sb.Append("<td align='center'>" + flowerComponent.Quantity.ToString().Trim() + "</td>");
                         sb.Append("</tr>");
                         lines = lines + 1;
@@ -658,8 +658,8 @@ namespace JalriNo.Production.Controller
                         }
                         sb.Append("<table class='tableClass' cellspacing='1px'>");
                         sb.Append("<tr>");
-                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.Name.ToString().Trim()) + "</td>");
-                        sb.Append("<td style='width:060px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.HardgoodType.Code.ToString().Trim()) + "</td>");
+                        sb.Append("<td style='width:295px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.Name.Trim()) + "</td>");
+                        sb.Append("<td style='width:060px;'>" + WebUtility.HtmlEncode(hardgoodComponent.Hardgood.HardgoodType.Code.Trim()) + "</td>");
                         sb.Append("<td style='width:035px;text-align:center'>" + hardgoodComponent.Quantity.ToString().Trim() + "</td>");
                         sb.Append("</tr>");
                         lines = lines + 1;
@@ -711,11 +711,11 @@ namespace JalriNo.Production.Controller
 			{
 				if (productionWorkOrder.EmployeeId != -1)
 				{
-					sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.ToString().Trim()) + "</td>");
+					sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.Employee.Trim()) + "</td>");
 				}
 				else
 				{
-					sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.ToString().Trim()) + "</td>");
+					sb.Append("<td width='077'>" + WebUtility.HtmlEncode(productionWorkOrder.ProductionGroup.Trim()) + "</td>");
 				}
 			}
 			else
@@ -726,7 +726,7 @@ namespace JalriNo.Production.Controller
 			sb.Append("<td width='106'>" + productionWorkOrder.EstimatedDateAssignment.Value.ToString("MM/dd/yyyy HH:mm") + "</td>");
 			if (productionWorkOrder.MainTask != null)
 			{
-				sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrder.MainTask.Name.ToString().Trim()) + "</td>");
+				sb.Append("<td>" + WebUtility.HtmlEncode(productionWorkOrder.MainTask.Name.Trim()) + "</td>");
 			}
 			else
 			{
@@ -747,7 +747,7 @@ namespace JalriNo.Production.Controller
 			sb.Append("<tr>");
 			if(productionWorkOrder.Comments != null)
 			{
-				sb.Append("<td colspan='7' height='040px'>" + WebUtility.HtmlEncode(productionWorkOrder.Comments.ToString().Trim()) + "</td>");
+				sb.Append("<td colspan='7' height='040px'>" + WebUtility.HtmlEncode(productionWorkOrder.Comments.Trim()) + "</td>");
 			}
 			else
 			{
@@ -931,7 +931,7 @@ namespace JalriNo.Production.Controller
 			{
 				sb.Append("<tr>");
 				sb.Append("<td>" + item.SaleOrderLine.Product.ProductType.Code.ToString() + "</td>");
-				sb.Append("<td>" + WebUtility.HtmlEncode(item.SaleOrderLine.Product.Name.ToString().Trim()) + "-" + item.SaleOrderLine.Product.Id.ToString("#00000") + "</td>");
+				sb.Append("<td>" + WebUtility.HtmlEncode(item.SaleOrderLine.Product.Name.Trim()) + "-" + item.SaleOrderLine.Product.Id.ToString("#00000") + "</td>");
 				sb.Append("<td style='text-align:center'>" + item.SaleOrderLine.UPCBox.Number.ToString() + "</td>");
 				sb.Append("<td>" + item.SaleOrderLine.UPCBox.PullDate.ToString() + "</td>");
 				sb.Append("<td style='text-align:right'>" + item.SaleOrderLine.UPCBox.RetailPrice.ToString() + "</td>");
@@ -941,7 +941,7 @@ namespace JalriNo.Production.Controller
 					try
 					{
 						// Only the text before the first '¦' is shown as the UPC name.
-						UPCBoxName = item.SaleOrderLine.UPCBox.Name.ToString().Trim().Split(delimiterChars);
+						UPCBoxName = item.SaleOrderLine.UPCBox.Name.Trim().Split(delimiterChars);
 						sb.Append("<td>" + WebUtility.HtmlEncode(UPCBoxName[0].ToString().Trim()) + "</td>");
 					}
 					catch
@@ -956,7 +956,7 @@ namespace JalriNo.Production.Controller
 
 				if (!String.IsNullOrEmpty(item.SaleOrderLine.UPCText1.ToString()))
 				{
-					sb.Append("<td>" + WebUtility.HtmlEncode(item.SaleOrderLine.UPCText1.ToString().Trim()) + "</td>");
+					sb.Append("<td>" + WebUtility.HtmlEncode(item.SaleOrderLine.UPCText1.Trim()) + "</td>");
 				}
 				else
 				{
@@ -1013,15 +1013,15 @@ namespace JalriNo.Production.Controller
                         
                         foreach (ThinFlowerComponent flowerComponent in recipeComponent.Recipe.FlowerRecipe.FlowerComponents)
                         {
-                            if (dicFlowersSummary.ContainsKey(flowerComponent.Flower.CompleteName.ToString().Trim()))
+                            if (dicFlowersSummary.ContainsKey(flowerComponent.Flower.CompleteName.Trim()))
                             {
                                 // Example: 5 stems per unit, pack 12 and 10 boxes add 600 stems.
-                                dicFlowersSummary[flowerComponent.Flower.CompleteName.ToString().Trim()] = dicFlowersSummary[flowerComponent.Flower.CompleteName.ToString().Trim()] + flowerComponent.Quantity * item.SaleOrderLine.Pack * item.BoxesToProduce;
+                                dicFlowersSummary[flowerComponent.Flower.CompleteName.Trim()] = dicFlowersSummary[flowerComponent.Flower.CompleteName.Trim()] + flowerComponent.Quantity * item.SaleOrderLine.Pack * item.BoxesToProduce;
                             }
                             else
                             {
-                                FlowerNames.Add(flowerComponent.Flower.CompleteName.ToString().Trim());
-                                dicFlowersSummary.Add(flowerComponent.Flower.CompleteName.ToString().Trim(), flowerComponent.Quantity * item.SaleOrderLine.Pack * item.BoxesToProduce);
+                                FlowerNames.Add(flowerComponent.Flower.CompleteName.Trim());
+                                dicFlowersSummary.Add(flowerComponent.Flower.CompleteName.Trim(), flowerComponent.Quantity * item.SaleOrderLine.Pack * item.BoxesToProduce);
                             }
                         }
                     }
@@ -1044,14 +1044,14 @@ namespace JalriNo.Production.Controller
                                 dicHargoodsSummary.Add(hargoodComponent.Hardgood.Id.ToString(), new List<MultiValue<string>>());
                                 hardgods = new MultiValue<string>();
                                 hardgods.Entity = "Info";
-                                hardgods.Values.Add("Name", hargoodComponent.Hardgood.Name.ToString().Trim());
-                                hardgods.Values.Add("Code", hargoodComponent.Hardgood.HardgoodType.Code.ToString().Trim());
+                                hardgods.Values.Add("Name", hargoodComponent.Hardgood.Name.Trim());
+                                hardgods.Values.Add("Code", hargoodComponent.Hardgood.HardgoodType.Code.Trim());
 
                                 // A missing integration code is stored as "-" so the summary never
                                 // reads a null.
                                 if (hargoodComponent.Hardgood.IntegrationCode != null)
                                 {
-                                    hardgods.Values.Add("IntegrationCode", hargoodComponent.Hardgood.IntegrationCode.ToString().Trim());
+                                    hardgods.Values.Add("IntegrationCode", hargoodComponent.Hardgood.IntegrationCode.Trim());
                                 }
                                 else 
                                 {
@@ -1060,7 +1060,7 @@ namespace JalriNo.Production.Controller
                                 
                                 hardgods.Values.Add("Count", hargoodComponent.Quantity * item.SaleOrderLine.Pack * item.BoxesToProduce);
                                 dicHargoodsSummary[hargoodComponent.Hardgood.Id.ToString()].Add(hardgods);
-                                HargoodNames.Add(hargoodComponent.Hardgood.Name.ToString().Trim());
+                                HargoodNames.Add(hargoodComponent.Hardgood.Name.Trim());
                             }
                         }
                     }
@@ -1073,17 +1073,17 @@ namespace JalriNo.Production.Controller
                     {
                         foreach (ThinFlowerComponent flowerComponent in recipeComponent.Recipe.FlowerRecipe.FlowerComponents)
                         {
-                            if (dicFlowersSummary.ContainsKey(flowerComponent.Flower.CompleteName.ToString().Trim()))
+                            if (dicFlowersSummary.ContainsKey(flowerComponent.Flower.CompleteName.Trim()))
                             {
                                 // Combo recipes are scaled by the component's quantity rather than
                                 // the line's pack. Example: 6 stems, 2 bunches and 10 boxes add
                                 // 120.
-                                dicFlowersSummary[flowerComponent.Flower.CompleteName.ToString().Trim()] = dicFlowersSummary[flowerComponent.Flower.CompleteName.ToString().Trim()] + flowerComponent.Quantity * recipeComponent.Quantity * item.BoxesToProduce;
+                                dicFlowersSummary[flowerComponent.Flower.CompleteName.Trim()] = dicFlowersSummary[flowerComponent.Flower.CompleteName.Trim()] + flowerComponent.Quantity * recipeComponent.Quantity * item.BoxesToProduce;
                             }
                             else
                             {
-                                FlowerNames.Add(flowerComponent.Flower.CompleteName.ToString().Trim());
-                                dicFlowersSummary.Add(flowerComponent.Flower.CompleteName.ToString().Trim(), flowerComponent.Quantity * recipeComponent.Quantity * item.BoxesToProduce);
+                                FlowerNames.Add(flowerComponent.Flower.CompleteName.Trim());
+                                dicFlowersSummary.Add(flowerComponent.Flower.CompleteName.Trim(), flowerComponent.Quantity * recipeComponent.Quantity * item.BoxesToProduce);
                             }
                         }
                         //Hargoods
@@ -1099,12 +1099,12 @@ namespace JalriNo.Production.Controller
                                 dicHargoodsSummary.Add(hargoodComponent.Hardgood.Id.ToString(), new List<MultiValue<string>>());
                                 hardgods = new MultiValue<string>();
                                 hardgods.Entity = "Info";
-                                hardgods.Values.Add("Name", hargoodComponent.Hardgood.Name.ToString().Trim());
-                                hardgods.Values.Add("Code", hargoodComponent.Hardgood.HardgoodType.Code.ToString().Trim());
+                                hardgods.Values.Add("Name", hargoodComponent.Hardgood.Name.Trim());
+                                hardgods.Values.Add("Code", hargoodComponent.Hardgood.HardgoodType.Code.Trim());
 
                                 if (hargoodComponent.Hardgood.IntegrationCode != null)
                                 {
-                                    hardgods.Values.Add("IntegrationCode", hargoodComponent.Hardgood.IntegrationCode.ToString().Trim());
+                                    hardgods.Values.Add("IntegrationCode", hargoodComponent.Hardgood.IntegrationCode.Trim());
                                 }
                                 else
                                 {
@@ -1114,7 +1114,7 @@ namespace JalriNo.Production.Controller
 
                                 hardgods.Values.Add("Count", hargoodComponent.Quantity * recipeComponent.Quantity * item.BoxesToProduce);
                                 dicHargoodsSummary[hargoodComponent.Hardgood.Id.ToString()].Add(hardgods);
-                                HargoodNames.Add(hargoodComponent.Hardgood.Name.ToString().Trim());
+                                HargoodNames.Add(hargoodComponent.Hardgood.Name.Trim());
                             }
                         }
                     }
