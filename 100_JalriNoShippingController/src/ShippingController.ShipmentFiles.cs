@@ -275,10 +275,10 @@ namespace JalriNo.Shipping.Controller
                     // IndexOf returns the first equal element, so duplicate components would all
                     // read the same position.
                     iRecipeComponentIndex = product.RecipeComponents.IndexOf(recipeComponent);
-                    Name = Names[iRecipeComponentIndex].ToString().Trim();
-                    ComponentPullDate = PullDates[iRecipeComponentIndex].ToString().Trim();
-                    ComponentUpcNumber = UpcNumbers[iRecipeComponentIndex].ToString().Trim();
-                    ComponentRetailPrice = RetailPrices[iRecipeComponentIndex].ToString().Trim();
+                    Name = Names[iRecipeComponentIndex].Trim();
+                    ComponentPullDate = PullDates[iRecipeComponentIndex].Trim();
+                    ComponentUpcNumber = UpcNumbers[iRecipeComponentIndex].Trim();
+                    ComponentRetailPrice = RetailPrices[iRecipeComponentIndex].Trim();
                     // The cast throws if a component's Recipe is not a ThinProduct. Pack is then
                     // set on that shared object.
                     UPCProductSpecification.Product = (ThinProduct)recipeComponent.Recipe;
