@@ -95,7 +95,7 @@ namespace JalriNo.Shipping.Controller
                             chainprodlist = string.Format("{0:MM/dd/yyyy}", DtRealShipmentLines.Rows[i]["fechafin"]);
                             chainprodlist = FormatShipmentDueDate(DtRealShipmentLines.Rows[i]["fechafin"]);
                             sql = "tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "' AND tblOrders.PONumber = '" + sopo.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + itmcode;
-                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.ToString().Trim());
+                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.Trim());
                         }
                         else if (string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["sopo"].ToString().Trim()) & !string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["Item"].ToString().Trim()))
                         {
@@ -103,16 +103,16 @@ namespace JalriNo.Shipping.Controller
                             itmcode = Convert.ToInt32(DtRealShipmentLines.Rows[i]["Item"].ToString().Trim()).ToString().Trim();
                             chainprodlist = string.Format("{0:MM/dd/yyyy}", DtRealShipmentLines.Rows[i]["fechafin"]);
                             chainprodlist = FormatShipmentDueDate(DtRealShipmentLines.Rows[i]["fechafin"]);
-                            sql = " (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + itmcode;
-                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.ToString().Trim());
+                            sql = " (tblOrders.DueDate >= '" + chainprodlist.Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "' AND tblOrderLines.ExternalSequenceNumber = " + itmcode;
+                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.Trim());
                         }
                         else if (string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["sopo"].ToString().Trim()) & string.IsNullOrEmpty(DtRealShipmentLines.Rows[i]["Item"].ToString().Trim()))
                         {
                             comercia = DtRealShipmentLines.Rows[i]["comercia"].ToString().Trim();
                             chainprodlist = string.Format("{0:MM/dd/yyyy}", DtRealShipmentLines.Rows[i]["fechafin"]);
                             chainprodlist = FormatShipmentDueDate(DtRealShipmentLines.Rows[i]["fechafin"]);
-                            sql = " (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "'";
-                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.ToString().Trim());
+                            sql = " (tblOrders.DueDate >= '" + chainprodlist.Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.Trim() + " 23:59') AND tblOrders.SalesProgram = 2 AND tblCustomers.AccountNumber = '" + comercia.Replace("'", "''") + "'";
+                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.Trim());
                         }
                         else
                         {
@@ -139,14 +139,14 @@ namespace JalriNo.Shipping.Controller
 
                             if (product == null)
                             {                                    
-                                sql = sql + " AND (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59')";
+                                sql = sql + " AND (tblOrders.DueDate >= '" + chainprodlist.Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.Trim() + " 23:59')";
                             }
                             else
                             {
-                                sql = sql + " AND tblOrderLines.RecipeId= " + product.Id + " AND (tblOrders.DueDate >= '" + chainprodlist.ToString().Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.ToString().Trim() + " 23:59')";
+                                sql = sql + " AND tblOrderLines.RecipeId= " + product.Id + " AND (tblOrders.DueDate >= '" + chainprodlist.Trim() + " 00:00' AND tblOrders.DueDate <= '" + chainprodlist.Trim() + " 23:59')";
                             }
 
-                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.ToString().Trim());
+                            SaleOrderLineId = dbOrderShipment.GetSaleOrderLine(sql.Trim());
                         }
 
                         if (SaleOrderLineId != -1)
@@ -156,7 +156,7 @@ namespace JalriNo.Shipping.Controller
                             {
                                 tipbox = DtRealShipmentLines.Rows[i]["tipcaja"].ToString().Trim();
                                 DtFilter[0].Boxes = DtFilter[0].Boxes + Convert.ToInt32(DtRealShipmentLines.Rows[i]["ncajas"].ToString().Trim());
-                                DtFilter[0].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(tipbox.ToString().Trim(), DtFilter[0].Boxes, null);
+                                DtFilter[0].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(tipbox.Trim(), DtFilter[0].Boxes, null);
                             }
                             else
                             {
@@ -239,8 +239,8 @@ namespace JalriNo.Shipping.Controller
                                 saleOrder.Lines = new List<SaleOrderLine>();
 
                                 sopo = "";
-                                if (DtRealShipmentLines.Select("sopo <> '' AND comercia = '" + comercia.ToString().Trim() + "'").Count() > 0)
-                                    sopo = DtRealShipmentLines.Select("sopo <> '' AND comercia = '" + comercia.ToString().Trim() + "'")[0]["sopo"].ToString().Trim();
+                                if (DtRealShipmentLines.Select("sopo <> '' AND comercia = '" + comercia.Trim() + "'").Count() > 0)
+                                    sopo = DtRealShipmentLines.Select("sopo <> '' AND comercia = '" + comercia.Trim() + "'")[0]["sopo"].ToString().Trim();
                                 if (sopo == "")
                                     sopo = "P" + customer.AccountNumber + string.Format("{0:#00}", DateTime.Now.Day) + string.Format("{0:#00}", DateTime.Now.Month) + string.Format("{0:#00}", DateTime.Now.Year).ToString().Substring(2, 2);
 
@@ -324,7 +324,7 @@ namespace JalriNo.Shipping.Controller
                                 }
                                 else
                                 {
-                                    filterDrLine = dtOrderShipLn.Select("sopo='" + DrRealShipmentLine["sopo"].ToString().Trim() + "' AND item='" + DrRealShipmentLine["item"].ToString().Trim() + "' AND comercia='" + comercia.ToString().Trim() + "'");
+                                    filterDrLine = dtOrderShipLn.Select("sopo='" + DrRealShipmentLine["sopo"].ToString().Trim() + "' AND item='" + DrRealShipmentLine["item"].ToString().Trim() + "' AND comercia='" + comercia.Trim() + "'");
                                     if (filterDrLine.Length > 0)
                                     {
                                         if (filterDrLine[0]["sopo"].ToString().Trim() == "")
@@ -332,7 +332,7 @@ namespace JalriNo.Shipping.Controller
                                     }
                                 }
 
-                                List<SaleOrderLine> orderline = saleOrder.Lines.Where(line => line.ExternalSequenceNumber == Convert.ToInt32(DrRealShipmentLine["item"].ToString().Trim()) && saleOrder.Customer.AccountNumber.ToString().Trim() == DrRealShipmentLine["comercia"].ToString().Trim()).ToList();
+                                List<SaleOrderLine> orderline = saleOrder.Lines.Where(line => line.ExternalSequenceNumber == Convert.ToInt32(DrRealShipmentLine["item"].ToString().Trim()) && saleOrder.Customer.AccountNumber.Trim() == DrRealShipmentLine["comercia"].ToString().Trim()).ToList();
                                 if (orderline.Count > 0)
                                 {
                                     ExternalInterfaces.JalreRia.JalreRiaProductsExternalInterface extrProdsInt = new ExternalInterfaces.JalreRia.JalreRiaProductsExternalInterface(UserFullName, ConnectionString, filePath, filePath);
@@ -448,7 +448,7 @@ namespace JalriNo.Shipping.Controller
                             {
                                 linefiltered[rowIndex].OrderLineId = line.Id;
                                 linefiltered[rowIndex].Boxes = line.Boxes;
-                                linefiltered[rowIndex].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(line.BoxCode.ToString().Trim(), linefiltered[rowIndex].Boxes, cmd);
+                                linefiltered[rowIndex].FullBoxes = (decimal)dbOrderShipment.GetEquivalentFullBoxes(line.BoxCode.Trim(), linefiltered[rowIndex].Boxes, cmd);
                                 rowIndex++;
                             }
                         }
