@@ -72,7 +72,7 @@ namespace JalriNo.Shipping.Controller
             {
                 // Rethrowing keeps only the trimmed message. The original exception type and stack
                 // trace are lost.
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -101,7 +101,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -146,7 +146,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -186,7 +186,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -254,7 +254,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -342,7 +342,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -409,7 +409,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -490,7 +490,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -565,7 +565,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -620,7 +620,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -675,7 +675,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -812,7 +812,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -873,7 +873,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
