@@ -188,7 +188,7 @@ namespace JalriNo.Shipping.Controller
             {
                 // Any failure is rethrown as a plain Exception carrying only the message, so the
                 // original exception type and stack trace are lost to callers.
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -420,7 +420,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -556,7 +556,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
@@ -707,7 +707,7 @@ namespace JalriNo.Shipping.Controller
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString().Trim());
+                throw new Exception(ex.Message.Trim());
             }
             finally
             {
