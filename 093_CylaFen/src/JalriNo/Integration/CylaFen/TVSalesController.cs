@@ -844,7 +844,7 @@ namespace JalriNo.Integration.CylaFen
                 // trimmed customer code followed by the trimmed final customer code. That combined
                 // code is what the customer lookup below uses. FinalCustomerCode must not be null
                 // here.
-                if (companyType == 1 && !string.IsNullOrWhiteSpace(companyCode))
+                if (companyType == (int)CompanyType.Trader && !string.IsNullOrWhiteSpace(companyCode))
                 {
                     jalreRiaOrder.CustomerCode = jalreRiaOrder.CustomerCode.Trim() + jalreRiaOrder.FinalCustomerCode.Trim();
                 }
