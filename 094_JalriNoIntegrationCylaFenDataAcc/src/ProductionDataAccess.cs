@@ -105,19 +105,19 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             }
             catch (Exception ex)
             {
-                DataSyncEventArgs objEssproperties = new DataSyncEventArgs();
-                EventLogRecipient objEile = new EventLogRecipient();
-                objEssproperties.eventLog.Source = "EstimatesTransfer";
-                objEssproperties.eventLog.LogDateTime = System.DateTime.Now;
-                objEssproperties.eventLog.EventLogRecipient = objEile;
+                DataSyncEventArgs errorEventArgs = new DataSyncEventArgs();
+                EventLogRecipient errorLogRecipient = new EventLogRecipient();
+                errorEventArgs.eventLog.Source = "EstimatesTransfer";
+                errorEventArgs.eventLog.LogDateTime = System.DateTime.Now;
+                errorEventArgs.eventLog.EventLogRecipient = errorLogRecipient;
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
                 strMessageError = ex.Message.ToString().Replace(p, q);
-                objEssproperties.eventLog.Message = "Error Obtaining Estimates " + strMessageError;
-                objEssproperties.eventLog.EventType = EventLogType.Error;
-                objEssproperties.eventLog.User = "Sync";
-                ProcessStateChanged(objEssproperties);
+                errorEventArgs.eventLog.Message = "Error Obtaining Estimates " + strMessageError;
+                errorEventArgs.eventLog.EventType = EventLogType.Error;
+                errorEventArgs.eventLog.User = "Sync";
+                ProcessStateChanged(errorEventArgs);
             }
             processStateChanged = new DataSyncEventArgs();
             recipient = new EventLogRecipient();
@@ -239,8 +239,8 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             DataTable dtVendorFlowerFarmDailyEstimates = new DataTable("VendorFlowerFarmDailyEstimates");
             SqlConnection sqlConnection1 = new SqlConnection(tvConnectionString);
             SqlCommand cmd = new SqlCommand();
-            Guid gu;
-            gu = new Guid();
+            Guid sessionGuid;
+            sessionGuid = new Guid();
 
             // Both tables are looked up by name and get new columns added to them. The caller's
             // DataSet is changed in place, and a missing table gives null and then a
@@ -253,7 +253,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             string Company_Code = parameters[0];
             // One Guid tags every row of both tables and is also passed as @SessionId. It links
             // the staged rows to this single procedure call.
-            gu = Guid.NewGuid();
+            sessionGuid = Guid.NewGuid();
 
             DataColumn dcSessionId = new DataColumn();
             dcSessionId.ColumnName = "SessionId";
@@ -261,7 +261,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             dcSessionId.AllowDBNull = true;
             // Setting DefaultValue fills the new column on all existing rows as well as on rows
             // added later. That is how every staged row gets this session's Guid.
-            dcSessionId.DefaultValue = gu;
+            dcSessionId.DefaultValue = sessionGuid;
             dtVendorFlowerFarmEstimates.Columns.Add(dcSessionId);
 
             DataColumn dcCompanyyCode = new DataColumn();
@@ -282,7 +282,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             dcSessionIdDaily.ColumnName = "SessionId";
             dcSessionIdDaily.DataType = System.Type.GetType("System.Guid");
             dcSessionIdDaily.AllowDBNull = true;
-            dcSessionIdDaily.DefaultValue = gu;
+            dcSessionIdDaily.DefaultValue = sessionGuid;
             dtVendorFlowerFarmDailyEstimates.Columns.Add(dcSessionIdDaily);
 
             DataColumn dcCompanyyCodeDaily = new DataColumn();
@@ -361,32 +361,32 @@ namespace JalriNo.Integration.CylaFen.DataAccess
 
             sqlConnection1.Open();
             cmd.Connection = sqlConnection1;
-            DataSyncEventArgs objConbusinessunit = new DataSyncEventArgs();
-            EventLogRecipient objConfile = new EventLogRecipient();
-            objConbusinessunit.eventLog.Source = "Copy Estimates Transfer";
-            objConbusinessunit.eventLog.EventLogRecipient = objConfile;
-            objConbusinessunit.eventLog.LogDateTime = System.DateTime.Now;
+            DataSyncEventArgs rowCountEventArgs = new DataSyncEventArgs();
+            EventLogRecipient transferLogRecipient = new EventLogRecipient();
+            rowCountEventArgs.eventLog.Source = "Copy Estimates Transfer";
+            rowCountEventArgs.eventLog.EventLogRecipient = transferLogRecipient;
+            rowCountEventArgs.eventLog.LogDateTime = System.DateTime.Now;
             // This event is raised as Error although it carries only a row count. Listeners that
             // filter on EventType will see it among real failures.
-            objConbusinessunit.eventLog.Message = "123 - " + dtVendorFlowerFarmEstimates.Rows.Count.ToString();
-            objConbusinessunit.eventLog.EventType = EventLogType.Error;
-            objConbusinessunit.eventLog.User = "Sync";
-            ProcessStateChanged(objConbusinessunit);
+            rowCountEventArgs.eventLog.Message = "123 - " + dtVendorFlowerFarmEstimates.Rows.Count.ToString();
+            rowCountEventArgs.eventLog.EventType = EventLogType.Error;
+            rowCountEventArgs.eventLog.User = "Sync";
+            ProcessStateChanged(rowCountEventArgs);
 
             // The bulk copy raises an Error event and rethrows on failure, so a failed copy
             // skips the call to the stored procedure below.
             try
             {
                 BulkCopyTableTemporal(dtVendorFlowerFarmEstimates, dtVendorFlowerFarmDailyEstimates, cmd);
-                DataSyncEventArgs db = new DataSyncEventArgs();
-                EventLogRecipient er = new EventLogRecipient();
-                db.eventLog.Source = "Estimates Transfer";
-                db.eventLog.EventLogRecipient = er;
-                db.eventLog.Message = "Starting Saving Estimates";
-                db.eventLog.EventType = EventLogType.Information;
-                db.eventLog.LogDateTime = System.DateTime.Now;
-                db.eventLog.User = "Sync";
-                ProcessStateChanged(db);
+                DataSyncEventArgs startEventArgs = new DataSyncEventArgs();
+                EventLogRecipient startLogRecipient = new EventLogRecipient();
+                startEventArgs.eventLog.Source = "Estimates Transfer";
+                startEventArgs.eventLog.EventLogRecipient = startLogRecipient;
+                startEventArgs.eventLog.Message = "Starting Saving Estimates";
+                startEventArgs.eventLog.EventType = EventLogType.Information;
+                startEventArgs.eventLog.LogDateTime = System.DateTime.Now;
+                startEventArgs.eventLog.User = "Sync";
+                ProcessStateChanged(startEventArgs);
 
                 // Only the rows are cleared here, after the bulk copy, so the table-valued
                 // parameters below go to the procedure empty. The estimates themselves reach the
@@ -404,25 +404,25 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 // bulk copy timeout.
                 cmd.CommandTimeout = 3600;
                 cmd.CommandText = "[Products].[SyncFlowersDailyAndWeeklyEstimatedProductionFromWFToTV]";
-                cmd.Parameters.AddWithValue("@SessionId", gu);
+                cmd.Parameters.AddWithValue("@SessionId", sessionGuid);
                 cmd.Parameters.AddWithValue("@VendorFlowerFarmEstimates", dtVendorFlowerFarmEstimates);
                 cmd.Parameters.AddWithValue("@VendorFlowerFarmDailyEstimates", dtVendorFlowerFarmDailyEstimates);
                 cmd.ExecuteNonQuery();
             }
             catch (Exception ex)
             {
-                DataSyncEventArgs objEssproperties = new DataSyncEventArgs();
-                objEssproperties.eventLog.Source = "Estimates Transfer";
-                objEssproperties.eventLog.EventLogRecipient = objConfile;
-                objEssproperties.eventLog.LogDateTime = System.DateTime.Now;
+                DataSyncEventArgs errorEventArgs = new DataSyncEventArgs();
+                errorEventArgs.eventLog.Source = "Estimates Transfer";
+                errorEventArgs.eventLog.EventLogRecipient = transferLogRecipient;
+                errorEventArgs.eventLog.LogDateTime = System.DateTime.Now;
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
                 strMessageError = ex.Message.ToString().Replace(p, q);
-                objEssproperties.eventLog.Message = "Error Saving Estimates " + strMessageError;
-                objEssproperties.eventLog.EventType = EventLogType.Error;
-                objEssproperties.eventLog.User = "Sync";
-                ProcessStateChanged(objEssproperties);
+                errorEventArgs.eventLog.Message = "Error Saving Estimates " + strMessageError;
+                errorEventArgs.eventLog.EventType = EventLogType.Error;
+                errorEventArgs.eventLog.User = "Sync";
+                ProcessStateChanged(errorEventArgs);
             }
             finally
             {
@@ -430,15 +430,15 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 cmd.Dispose();
             }
 
-            DataSyncEventArgs objConproperties = new DataSyncEventArgs();
-            EventLogRecipient objConile = new EventLogRecipient();
-            objConproperties.eventLog.Source = "Estimates Transfer";
-            objConproperties.eventLog.EventLogRecipient = objConile;
-            objConproperties.eventLog.LogDateTime = System.DateTime.Now;
-            objConproperties.eventLog.Message = "Saving Estimates Finished ";
-            objConproperties.eventLog.EventType = EventLogType.Information;
-            objConproperties.eventLog.User = "Sync";
-            ProcessStateChanged(objConproperties);
+            DataSyncEventArgs finishedEventArgs = new DataSyncEventArgs();
+            EventLogRecipient finishedLogRecipient = new EventLogRecipient();
+            finishedEventArgs.eventLog.Source = "Estimates Transfer";
+            finishedEventArgs.eventLog.EventLogRecipient = finishedLogRecipient;
+            finishedEventArgs.eventLog.LogDateTime = System.DateTime.Now;
+            finishedEventArgs.eventLog.Message = "Saving Estimates Finished ";
+            finishedEventArgs.eventLog.EventType = EventLogType.Information;
+            finishedEventArgs.eventLog.User = "Sync";
+            ProcessStateChanged(finishedEventArgs);
         }
 
         //Data Table Temporal
@@ -512,19 +512,19 @@ namespace JalriNo.Integration.CylaFen.DataAccess
             }
             catch (Exception ex)
             {
-                DataSyncEventArgs objEssproperties = new DataSyncEventArgs();
-                EventLogRecipient objEile = new EventLogRecipient();
-                objEssproperties.eventLog.Source = "Estimates Transfer";
-                objEssproperties.eventLog.EventLogRecipient = objEile;
-                objEssproperties.eventLog.LogDateTime = System.DateTime.Now;
+                DataSyncEventArgs errorEventArgs = new DataSyncEventArgs();
+                EventLogRecipient errorLogRecipient = new EventLogRecipient();
+                errorEventArgs.eventLog.Source = "Estimates Transfer";
+                errorEventArgs.eventLog.EventLogRecipient = errorLogRecipient;
+                errorEventArgs.eventLog.LogDateTime = System.DateTime.Now;
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
                 strMessageError = ex.Message.ToString().Replace(p, q);
-                objEssproperties.eventLog.Message = "Error Saving Estimates temp table " + strMessageError;
-                objEssproperties.eventLog.EventType = EventLogType.Error;
-                objEssproperties.eventLog.User = "Sync";
-                ProcessStateChanged(objEssproperties);
+                errorEventArgs.eventLog.Message = "Error Saving Estimates temp table " + strMessageError;
+                errorEventArgs.eventLog.EventType = EventLogType.Error;
+                errorEventArgs.eventLog.User = "Sync";
+                ProcessStateChanged(errorEventArgs);
                 throw;
             }
         }
