@@ -266,9 +266,9 @@ namespace GalviNor.Core.Services
         private static Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>> GetDataSourcesAndDataDestinationsWithParameters(Dictionary<DataSyncProcess, List<string>> dccDataSyncProcess,
                                                                         string periodId)
         {
-            Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>> dccFinalesIndo = new Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>>();
-            Dictionary<IDataSource, IDataDestination> dataSourceDataDestinatio = new Dictionary<IDataSource, IDataDestination>();
-            Dictionary<string[], string[]> argumentsSourceDestinfoSice = new Dictionary<string[], string[]>();
+            Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>> sourcesAndDestinationsWithParameters = new Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>>();
+            Dictionary<IDataSource, IDataDestination> sourceAndDestination = new Dictionary<IDataSource, IDataDestination>();
+            Dictionary<string[], string[]> sourceAndDestinationParameters = new Dictionary<string[], string[]>();
             if (dccDataSyncProcess != null)
             {
                 foreach (DataSyncProcess dataSyncProcess in dccDataSyncProcess.Keys)
@@ -360,17 +360,17 @@ namespace GalviNor.Core.Services
                         eventArgs = eventLogConstructorParameterValues;
 
                         //Add items in dictionary.
-                        dataSourceDataDestinatio = new Dictionary<IDataSource, IDataDestination>();
-                        argumentsSourceDestinfoSice = new Dictionary<string[], string[]>();
-                        dataSourceDataDestinatio.Add(dataSourceInstance, dataDestinationInstance);
-                        argumentsSourceDestinfoSice.Add(dataSourceparameters, dataDestinationparameters);
-                        dccFinalesIndo.Add(dataSourceDataDestinatio, argumentsSourceDestinfoSice);
+                        sourceAndDestination = new Dictionary<IDataSource, IDataDestination>();
+                        sourceAndDestinationParameters = new Dictionary<string[], string[]>();
+                        sourceAndDestination.Add(dataSourceInstance, dataDestinationInstance);
+                        sourceAndDestinationParameters.Add(dataSourceparameters, dataDestinationparameters);
+                        sourcesAndDestinationsWithParameters.Add(sourceAndDestination, sourceAndDestinationParameters);
 
                     }
                 }
             }
 
-            return dccFinalesIndo;
+            return sourcesAndDestinationsWithParameters;
 
         }
         private static void ProcessStateChanged(object sender, DataSyncEventArgs dataSyncEventArgs)
