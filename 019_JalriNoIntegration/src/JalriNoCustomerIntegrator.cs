@@ -68,7 +68,7 @@ namespace JalriNo.Integration
                 string emptyString = "";
                 // Single quotes are stripped from the exception text before it is reported; any
                 // failure in the call ends here, so the caller never sees an exception.
-                message = "Error Saving Allocation SubGroups in " + AllocationId + " " + ex.Message.ToString().Replace(modified, emptyString);
+                message = "Error Saving Allocation SubGroups in " + AllocationId + " " + ex.Message.Replace(modified, emptyString);
                 ProcessStateChanged(message);
             }
             finally
