@@ -177,7 +177,7 @@ namespace JalriNo.Integration
                         {
                             
                         },
-                        Message = "Error Obtaining Estimates "+ex.Message.ToString().Replace("'",""),
+                        Message = "Error Obtaining Estimates "+ex.Message.Replace("'",""),
                         LogDateTime = DateTime.Now,
                         EventType = EventLogType.Error,
                         User = "Sync"
@@ -301,7 +301,7 @@ namespace JalriNo.Integration
                         {
                             
                         },
-                        Message = "Error Saving Estimates "+ex.Message.ToString().Replace("'",""),
+                        Message = "Error Saving Estimates "+ex.Message.Replace("'",""),
                         EventType = EventLogType.Error,
                         LogDateTime = DateTime.Now,
                         User = "Sync"
