@@ -291,7 +291,7 @@ namespace JalriNo.Integration
                 string errorMessage = "";
                 // Single quotes are removed from the message, so it cannot break a quoted string
                 // wherever it is stored later.
-                errorMessage = e.Message.ToString().Replace("'", "");
+                errorMessage = e.Message.Replace("'", "");
                 evtSyncOrders.eventLog.Message = "Error extracting data from source, the details are: " + errorMessage;
                 evtSyncOrders.eventLog.EventType = EventLogType.Error;
                 evtSyncOrders.eventLog.User = currentUserProcess;
