@@ -113,7 +113,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
-                strMessageError = ex.Message.ToString().Replace(p, q);
+                strMessageError = ex.Message.Replace(p, q);
                 errorEventArgs.eventLog.Message = "Error Obtaining Estimates " + strMessageError;
                 errorEventArgs.eventLog.EventType = EventLogType.Error;
                 errorEventArgs.eventLog.User = "Sync";
@@ -418,7 +418,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
-                strMessageError = ex.Message.ToString().Replace(p, q);
+                strMessageError = ex.Message.Replace(p, q);
                 errorEventArgs.eventLog.Message = "Error Saving Estimates " + strMessageError;
                 errorEventArgs.eventLog.EventType = EventLogType.Error;
                 errorEventArgs.eventLog.User = "Sync";
@@ -520,7 +520,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 string strMessageError = "";
                 string p = "'";
                 string q = "";
-                strMessageError = ex.Message.ToString().Replace(p, q);
+                strMessageError = ex.Message.Replace(p, q);
                 errorEventArgs.eventLog.Message = "Error Saving Estimates temp table " + strMessageError;
                 errorEventArgs.eventLog.EventType = EventLogType.Error;
                 errorEventArgs.eventLog.User = "Sync";
