@@ -210,7 +210,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 eventLogRecipient.Name = logRecipientName;
                 // Apostrophes are removed from the exception text before it goes into the log
                 // message.
-                string ErrorMessage = ex.Message.ToString().Replace("'", "");
+                string ErrorMessage = ex.Message.Replace("'", "");
                 eArgs.eventLog.Source = logRecipientName;
                 eArgs.eventLog.User = currentUserProcess;
                 eArgs.eventLog.EventLogRecipient = eventLogRecipient;
