@@ -194,7 +194,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 eventLogRecipient.Name = logRecipientName;
                 // Single quotes are removed from the message, presumably because some logger
                 // writes it into SQL text.
-                string details = ex.Message.ToString().Replace("'", "");
+                string details = ex.Message.Replace("'", "");
 
                 dataSyncEventArgs.eventLog.Source = logRecipientName;
                 dataSyncEventArgs.eventLog.User = currentUserProcess;
