@@ -349,7 +349,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
 
                 // Single quotes are stripped from the error text before it is placed in the log
                 // message.
-                string sourceException = ex.Message.ToString().Replace("'", "");
+                string sourceException = ex.Message.Replace("'", "");
                 dataSyncEventArgs.eventLog.Source = logRecipientName;
                 dataSyncEventArgs.eventLog.User = currentUserProcess;
                 dataSyncEventArgs.eventLog.EventLogRecipient = logRecipient;
@@ -580,7 +580,7 @@ namespace JalriNo.Integration.CylaFen.DataAccess
                 dataSyncEventArgs.eventLog.LogDateTime = DateTime.Now;
                 dataSyncEventArgs.eventLog.EventLogRecipient = logRecipient;
                 exceptionMessage = "";
-                exceptionMessage = ex.Message.ToString().Replace("'", "");
+                exceptionMessage = ex.Message.Replace("'", "");
                 dataSyncEventArgs.eventLog.Message = 
                     "There was an error updating tblOrders on Source System, the details are: " + 
                     exceptionMessage;
