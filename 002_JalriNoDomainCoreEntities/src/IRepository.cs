@@ -1,4 +1,4 @@
-// Written for the build: the repository interface that the Infra.Data repositories (083, 084, 086, 087)
+// The repository interface that the Infra.Data repositories (083, 084, 086, 087)
 // implement as JalriNo.Domain.Core.IRepository<TEntity>; members are the three they implement.
 using System.Collections.Generic;
 
