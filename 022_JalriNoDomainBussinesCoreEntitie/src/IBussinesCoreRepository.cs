@@ -1,4 +1,4 @@
-// Written for the build: the repository interface that 083's BussinesCoreRepository implements
+// The repository interface that 083's BussinesCoreRepository implements
 // (its IRepository members are implemented explicitly).
 namespace JalriNo.Domain.BussinesCore
 {
