@@ -1,4 +1,4 @@
-// Written for the build: the storage-provider contracts that BlobsManager implements and that
+// The storage-provider contracts that BlobsManager implements and that
 // 068's QualityService and 072's DBManagerSales call (Upload, Download, Delete, GetBlobUri). Every caller
 // passes false as the fifth argument of Upload, and BlobsManager reads none.
 namespace GalviNor.Azure.CrossCutting
