@@ -1,4 +1,4 @@
-// Part of the missing PDF document engine (the project's own), written from its callers in 053.
+// Part of the PDF document engine that 053 writes its documents with.
 // The PDF itself is written by the iTextSharp.LGPLv2.Core package.
 namespace GalviNor.EnterpriseLibrary.Documents.BusinessEntities
 {

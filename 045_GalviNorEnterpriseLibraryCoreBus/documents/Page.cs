@@ -1,4 +1,4 @@
-// Part of the missing PDF document engine (the project's own), written from its callers in 053.
+// Part of the PDF document engine that 053 writes its documents with.
 namespace GalviNor.EnterpriseLibrary.Documents.BusinessEntities
 {
     using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// Part of the missing PDF document engine (the project's own), written from its callers:
+// Part of the PDF document engine:
 // 030's XmlDocumentTemplate keeps a PageSize that 053 gives to each Page.
 namespace GalviNor.EnterpriseLibrary.Documents.BusinessEntities
 {

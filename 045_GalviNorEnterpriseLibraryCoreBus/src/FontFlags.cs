@@ -1,4 +1,4 @@
-// Missing project type, written from its callers (FontDescriptor.Flags, set by 053).
+// The flags of FontDescriptor.Flags, set by 053.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     using System;

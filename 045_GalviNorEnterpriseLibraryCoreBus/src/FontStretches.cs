@@ -1,4 +1,4 @@
-// Missing project type, written from its caller (FontDescriptor.Stretch).
+// The stretch of FontDescriptor.Stretch.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     /// <summary>

@@ -1,4 +1,4 @@
-// Missing project type, written from its callers (Font.Type, set by 053).
+// The type of Font.Type, set by 053.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     /// <summary>

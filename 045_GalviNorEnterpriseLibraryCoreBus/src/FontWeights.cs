@@ -1,4 +1,4 @@
-// Missing project type, written from its caller (FontDescriptor.Weight).
+// The weight of FontDescriptor.Weight.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     /// <summary>

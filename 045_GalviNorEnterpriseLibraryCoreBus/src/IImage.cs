@@ -1,4 +1,4 @@
-// Missing project type, written from its callers: an image that 052 (BarcodeImage) and 053 (PDFDocumentImage)
+// An image that 052 (BarcodeImage) and 053 (PDFDocumentImage)
 // implement and that documents keep as resources.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {

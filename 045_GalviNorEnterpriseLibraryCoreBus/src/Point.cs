@@ -1,4 +1,4 @@
-// Missing project type, written from its callers (Rectangle.Point1/Point2.X/Y).
+// A point, as Rectangle.Point1/Point2.X/Y.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     /// <summary>

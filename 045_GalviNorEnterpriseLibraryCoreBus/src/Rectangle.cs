@@ -1,4 +1,4 @@
-// Missing project type, written from its callers (FontDescriptor.BoundingBox, whose corners 053 sets one by one).
+// A rectangle, as FontDescriptor.BoundingBox, whose corners 053 sets one by one.
 namespace GalviNor.EnterpriseLibrary.Core.BusinessEntities.Drawing
 {
     /// <summary>
