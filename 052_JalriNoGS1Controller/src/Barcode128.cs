@@ -1,4 +1,4 @@
-// Missing project class, written from its caller (053 InventoryLabelBuilder): draws a Code 128 barcode.
+// Draws a Code 128 barcode for 053's InventoryLabelBuilder.
 // The bar pattern comes from the ZXing.Net package.
 using System;
 using System.Drawing;
