@@ -1,4 +1,4 @@
-// Written for the build: the repository interface that 084's FarmingRepository implements;
+// The repository interface that 084's FarmingRepository implements;
 // nothing calls through it, so it declares no members.
 namespace JalriNo.Domain.Farming
 {
