@@ -1,4 +1,4 @@
-// Written for the build: the repository interface that 086's QualityRepository implements;
+// The repository interface that 086's QualityRepository implements;
 // nothing calls through it, so it declares no members.
 namespace JalriNo.Domain.Quality
 {
