@@ -1,4 +1,4 @@
-// Written for the build: the repository interface that 087's ShippingRepository implements
+// The repository interface that 087's ShippingRepository implements
 // (its IRepository members are implemented explicitly).
 namespace JalriNo.Domain.Shipping
 {
