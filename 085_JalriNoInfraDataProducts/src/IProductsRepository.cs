@@ -1,4 +1,4 @@
-// Written for the build: the products repository contract that 085's three repositories implement
+// The products repository contract that 085's three repositories implement
 // and 067's ProductsService calls; its members are the ones they share.
 using System;
 using System.Collections.Generic;
