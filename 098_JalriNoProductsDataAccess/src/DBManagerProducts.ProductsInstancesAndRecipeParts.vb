@@ -1,5 +1,5 @@
 ' Members that the other DBManagerProducts pieces and the managers above them (072, 073, 078,
-' 093, 099) call and that no piece held. They read and write the same tables, procedures and
+' 093, 099) call. They read and write the same tables, procedures and
 ' queues as the pieces beside them.
 Partial Public Class DBManagerProducts
     Inherits DBManagerCommon
