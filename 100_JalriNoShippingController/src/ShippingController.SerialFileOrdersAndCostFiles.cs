@@ -226,7 +226,7 @@ namespace JalriNo.Shipping.Controller
 
                         foreach (SaleOrder saleOrderOM in saleOrdersOM) 
                         {
-                            // A standing order is one whose SalesProgram converts to 2. Lines
+                            // Only open-market orders (SalesProgram 2) are matched. Lines
                             // match on pack, customer and a DueDate within the same calendar day
                             // as dueDate.
                             List<SaleOrderLine> lines = saleOrderOM.Lines.Where(orderline => orderline.Pack == pack
