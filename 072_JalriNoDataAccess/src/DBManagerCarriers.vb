@@ -911,11 +911,9 @@ Public Class DBManagerCarriers
     End Function
 
     Public Function GetCarriers() As DataTable
-        Dim DT As DataTable
         Dim SQLQuery As String
         SQLQuery = "SELECT CarrierId, ShortName, Name FROM tblCarriers ORDER BY ShortName ASC"
-        DT = GetDataTable(SQLQuery)
-        Return DT
+        Return GetDataTable(SQLQuery)
     End Function
 
 
