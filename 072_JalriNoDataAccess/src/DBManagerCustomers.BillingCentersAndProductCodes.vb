@@ -543,7 +543,6 @@ Partial Public Class DBManagerCustomers
 
     Public Function GetCustomerRecipeIdentifiers(ByVal CustomerGroupId As Integer, ByVal CustomerIds As String, ByVal SortBy As String, ByVal SortMode As String, ByVal SearchText As String) As DataTable
 
-        Dim dt As DataTable
         Dim sqlString As String
         Dim isNull As String = ""
 
@@ -599,9 +598,7 @@ Partial Public Class DBManagerCustomers
         'Sorting
         sqlString += " ORDER BY " & QuoteSortColumn(SortBy) & " " & FormatSortDirection(SortMode)
 
-        dt = GetDataTable(sqlString)
-
-        Return dt
+        Return GetDataTable(sqlString)
     End Function
 
     Private Shared Function FormatCustomerIdList(ByVal ids As String) As String
