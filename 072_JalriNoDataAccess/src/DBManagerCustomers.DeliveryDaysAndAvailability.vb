@@ -405,9 +405,7 @@ Exit_Function:
     ''' </summary>
     Protected Function GetDayOfWeekNumber(DayOfWeek As DayOfWeek) As Integer
 
-        Dim oResult As Integer
-        oResult = IIf(DayOfWeek = 0, 7, DayOfWeek)
-        Return oResult
+        Return IIf(DayOfWeek = 0, 7, DayOfWeek)
 
     End Function
 
