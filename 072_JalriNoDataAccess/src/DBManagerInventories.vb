@@ -1801,7 +1801,6 @@ Public Class DBManagerInventories
     End Function
 
     Public Function GetPruchaseOrderInventoryItemsByIdentifier(ByVal Identifier As String) As DataTable
-        Dim dtPOInventoryItems As DataTable
         Dim strSQLString As String
 
         strSQLString = " SELECT TOP 1 tblPurchaseOrderInventoryItems.*, tblInventoryItems.Identifier, tblInventoryItems.Pack"
@@ -1811,9 +1810,7 @@ Public Class DBManagerInventories
         strSQLString &= " WHERE tblInventoryItems.Identifier = " & Me.FormatSQLString(Identifier)
         strSQLString &= " ORDER BY tblInventoryItems.DateCreated DESC"
 
-        dtPOInventoryItems = Me.GetDataTable(strSQLString)
-
-        Return dtPOInventoryItems
+        Return Me.GetDataTable(strSQLString)
     End Function
 
     Protected Function BoxExistInInventory(ByVal POLineId As Integer, ByVal InventoryItem As String, ByRef Command As SqlCommand) As Boolean
