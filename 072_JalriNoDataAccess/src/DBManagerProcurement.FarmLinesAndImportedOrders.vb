@@ -17,7 +17,6 @@ Partial Public Class DBManagerProcurement
     ''' with their State left unchanged.
     ''' </summary>
     Public Function SaveFarmOrderLinesProcurement(ByVal FarmOrderLines As List(Of FarmOrderLine)) As List(Of FarmOrderLine)
-        Dim lstFarmOrderLinesReturn As List(Of FarmOrderLine)
         Dim DBMgrProd As New DBManagerProducts(ConnString)
         Dim DBMgrFlowers As New DBManagerFlowers(ConnString)
         Dim Conn As New SqlConnection(ConnString)
@@ -67,8 +66,7 @@ Partial Public Class DBManagerProcurement
             Command.Dispose()
             Conn.Dispose()
         End Try
-        lstFarmOrderLinesReturn = FarmOrderLines.Where(Function(x) x.State <> ObjectState.Deleted).ToList
-        Return lstFarmOrderLinesReturn
+        Return FarmOrderLines.Where(Function(x) x.State <> ObjectState.Deleted).ToList
 
     End Function
 
@@ -322,7 +320,6 @@ Partial Public Class DBManagerProcurement
     ''' </summary>
     Public Function GetBoxesOrderedToFarmNewModel(ByVal OrderId As Integer) As DataTable
         Dim SQLcmd As String
-        Dim dsExist As DataTable
 
         SQLcmd = "WITH OrderLinesBoxes AS( "
         SQLcmd &= "Select tblOrderLines.OrderId, SUM(tblorderLines.Boxes) As TotalBoxes "
@@ -342,8 +339,7 @@ Partial Public Class DBManagerProcurement
         SQLcmd &= "ISNULL( FarmLineBoxes.FarmBoxes - OrderLinesBoxes.TotalBoxes,0) AS OverBoxes "
         SQLcmd &= "FROM OrderLinesBoxes LEFT OUTER JOIN FarmLineBoxes "
         SQLcmd &= "ON OrderLinesBoxes.OrderId = FarmLineBoxes.OrderId"
-        dsExist = GetDataTable(SQLcmd)
-        Return dsExist
+        Return GetDataTable(SQLcmd)
     End Function
 
     ''' <summary>
