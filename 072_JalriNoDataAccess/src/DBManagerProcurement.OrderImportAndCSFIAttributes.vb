@@ -299,7 +299,6 @@ Partial Public Class DBManagerProcurement
     End Function
 
     Public Function GetReceptionToImportFromPosco(filters As ReceptionToImportFilters) As DataTable
-        Dim dt As DataTable
         Dim whereCondition = String.Empty
         Dim command As New SqlCommand
         command.Connection = New SqlConnection(Me.ConnString)
@@ -365,9 +364,7 @@ Partial Public Class DBManagerProcurement
                 ORDER BY FechaRecepcion ASC
                 OFFSET {0} ROWS FETCH NEXT {1} ROWS ONLY ", skipRowsCount, filters.ItemsPage)
 
-        dt = GetDataTable(sql, command)
-
-        Return dt
+        Return GetDataTable(sql, command)
     End Function
 
 End Class
