@@ -613,12 +613,9 @@ Partial Public Class DBManagerProcurement
     End Function
 
     Public Function GetPOLinesReference(ByVal POLineIds As String) As DataTable
-        Dim dtPOLinesReference As New DataTable
         Dim SQL As String = "SELECT Reference, POLineId FROM tblProductOrderLines WHERE PoLineId IN(" & FormatIdList(POLineIds) & ")"
 
-        dtPOLinesReference = GetDataTable(SQL)
-
-        Return dtPOLinesReference
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetFarmLinesPendingBoxes(ByVal SubLineIds As String) As List(Of KeyValuePair(Of Integer, Integer))
@@ -655,13 +652,11 @@ Partial Public Class DBManagerProcurement
     End Function
 
     Public Function GetApprovedFarmOrderLinesBoxes(ByVal OrderLineIds As String) As DataTable
-        Dim dtApprovedFarmLines As New DataTable
         Dim SQL As String
         ' Only farm lines whose farm order has LastUtcDateQueued NULL are returned.
         SQL = " SELECT LineId, Boxes, OrderId FROM tblFarmLines INNER JOIN tblFarmOrders on tblFarmLines.FarmOrderId = tblFarmOrders.FarmOrderId  WHERE LineId IN(" + FormatIdList(OrderLineIds) + ") AND LastUtcDateQueued IS NULL"
 
-        dtApprovedFarmLines = GetDataTable(SQL)
-        Return dtApprovedFarmLines
+        Return GetDataTable(SQL)
     End Function
 
 
