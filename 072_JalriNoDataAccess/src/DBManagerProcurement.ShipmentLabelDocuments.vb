@@ -419,7 +419,6 @@ Partial Public Class DBManagerProcurement
     End Function
 
     Function GetProductOrderLinesByPOLineId(POLineId As Integer, POTypeId As Integer) As DataTable
-        Dim dtProductOrdersLines As DataTable
         Dim strSQL As String
 
         ' A POTypeId of 0 reads flower lines. Every other value reads product lines.
@@ -429,12 +428,10 @@ Partial Public Class DBManagerProcurement
             strSQL = " SELECT * FROM qryProductOrderLines WHERE POLineId = " & POLineId.ToString()
         End If
 
-        dtProductOrdersLines = GetDataTable(strSQL)
-        Return dtProductOrdersLines
+        Return GetDataTable(strSQL)
     End Function
 
     Function GetOrdersforProductsThatCanBeOnAFlight(POLineId As Integer, POTypeId As Integer) As DataTable
-        Dim dtProductOrdersLines As DataTable
         Dim strSQL As New StringBuilder
 
         If (POTypeId = POTypes.Flowers) Then
@@ -451,14 +448,12 @@ Partial Public Class DBManagerProcurement
             strSQL.AppendFormat(" FROM qryFlowerOrderShipmentProductOrderLines  WHERE  POLineId = {0}", POLineId.ToString())
         End If
 
-        dtProductOrdersLines = GetDataTable(strSQL.ToString)
-        Return dtProductOrdersLines
+        Return GetDataTable(strSQL.ToString)
     End Function
 
 
     Function GetProductOrderLinesByPOLineIds(POLineIds As String) As DataTable
 
-        Dim dtProductOrdersLines As DataTable
         Dim strSQL As String
 
         ' Only parts that parse as integers are kept and rejoined, so "12, 7,x,,3" becomes
@@ -466,13 +461,11 @@ Partial Public Class DBManagerProcurement
         POLineIds = String.Join(",", If(POLineIds, "").Split(","c).Where(Function(part) Integer.TryParse(part, New Integer())).Select(Function(part) CInt(part.Trim())))
         strSQL = " SELECT * FROM qryProductOrderLines WHERE POLineId IN(" & POLineIds & ")"
 
-        dtProductOrdersLines = GetDataTable(strSQL)
-        Return dtProductOrdersLines
+        Return GetDataTable(strSQL)
     End Function
 
     Function GetIntegrationProductOrderLines(POLineIds As String) As DataTable
 
-        Dim dtProductOrdersLines As DataTable
         Dim strSQL As String
 
         ' Same id filtering as GetProductOrderLinesByPOLineIds. At least one valid id must remain
@@ -480,8 +473,7 @@ Partial Public Class DBManagerProcurement
         POLineIds = String.Join(",", If(POLineIds, "").Split(","c).Where(Function(part) Integer.TryParse(part, New Integer())).Select(Function(part) CInt(part.Trim())))
         strSQL = " SELECT IntegrationCode, RecipeId FROM qryProductOrderLines WHERE POLineId IN(" & POLineIds & ")"
 
-        dtProductOrdersLines = GetDataTable(strSQL)
-        Return dtProductOrdersLines
+        Return GetDataTable(strSQL)
     End Function
 
 
