@@ -167,7 +167,6 @@ Partial Public Class DBManagerProcurement
         End If
     End Function
     Public Function GetProductOrderLinesByFlowerOrderIds(ByVal FlowerOrderIds As String, ByRef Command As SqlClient.SqlCommand) As DataTable
-        Dim dt As DataTable
         Dim sql As String = " SELECT tblProductOrderLines.POLineId, tblProductOrderLines.FlowerOrderId, tblProductOrderLines.BoxCode, dbo.tblProductOrderLines.Boxes, "
         ' FullBoxes is Boxes divided by FullEquivalent, rounded to 3 decimals. For example, 3
         ' boxes with FullEquivalent 4 give 0.750. A FullEquivalent of 0, or no matching
@@ -179,28 +178,23 @@ Partial Public Class DBManagerProcurement
         sql += " FROM tblProductOrderLines LEFT OUTER JOIN tblBoxes ON tblProductOrderLines.BoxCode = tblBoxes.BoxCode"
         sql = sql + " WHERE FlowerOrderId IN (" + ToIdList(FlowerOrderIds) + ")"
         sql += " ORDER BY FlowerOrderId ASC "
-        dt = MyBase.GetDataTable(sql, Command)
-        Return dt
+        Return MyBase.GetDataTable(sql, Command)
     End Function
     Public Function GetFlowerOrderLinesByFlowerOrderIds(ByVal FlowerOrderIds As String, ByRef Command As SqlClient.SqlCommand) As DataTable
-        Dim dt As DataTable
         Dim sql As String = " SELECT tblFlowerOrderLines.POLineId, tblFlowerOrderLines.FlowerOrderId, tblFlowerOrderLines.BoxCode, dbo.tblFlowerOrderLines.Boxes, "
         sql += " tblBoxes.FullEquivalent, CONVERT(decimal(28, 3), CASE WHEN tblBoxes.FullEquivalent > 0 THEN CONVERT(float, "
         sql += " tblFlowerOrderLines.Boxes) / CONVERT(float, tblBoxes.FullEquivalent) ELSE NULL END) AS FullBoxes "
         sql += " FROM tblFlowerOrderLines LEFT OUTER JOIN tblBoxes ON tblFlowerOrderLines.BoxCode = tblBoxes.BoxCode"
         sql = sql + " WHERE FlowerOrderId IN (" + ToIdList(FlowerOrderIds) + ")"
         sql += " ORDER BY FlowerOrderId ASC "
-        dt = MyBase.GetDataTable(sql, Command)
-        Return dt
+        Return MyBase.GetDataTable(sql, Command)
     End Function
     Public Function GetProductAndFlowerOrderLinesByFlowerOrderIds(ByVal FlowerOrderIds As String, ByRef Command As SqlClient.SqlCommand) As DataTable
-        Dim dt As DataTable
         Dim sql As String = "SELECT  POLineId, FlowerOrderId, BoxCode, Boxes, FullEquivalent, FullBoxes"
         sql += " FROM qryFlowerOrderProductAndFlowerOrderLines"
         sql = sql + " WHERE FlowerOrderId IN (" + ToIdList(FlowerOrderIds) + ")"
         sql += " ORDER BY FlowerOrderId"
-        dt = MyBase.GetDataTable(sql, Command)
-        Return dt
+        Return MyBase.GetDataTable(sql, Command)
     End Function
     ''' <summary>
     ''' Every comma-separated part must parse as a Long after trimming, and each is rewritten in
