@@ -593,7 +593,6 @@ Partial Public Class DBManagerProcurement
 
     Public Function GetPOInvoiceNumbers(ByVal POIds As String) As DataTable
         Dim SPName As String = ""
-        Dim Table As DataTable
 
         Dim SafeIds As New List(Of String)
         Dim IdValue As Integer
@@ -605,8 +604,6 @@ Partial Public Class DBManagerProcurement
 
         ' One row per matching order, so a POId with several orders appears several times.
         SPName = "SELECT InvoiceNumber, POId FROM tblFlowerOrders WHERE POId IN( " & String.Join(",", SafeIds) & ")"
-        Table = GetDataTable(SPName)
-
-        Return Table
+        Return GetDataTable(SPName)
     End Function
 End Class
