@@ -463,23 +463,19 @@ Partial Public Class DBManagerProduction
     Public Function GetSaleOrderSubLinesDataTable(ByVal OrderSubLineIds As String) As DataTable
 
         Dim SQL As String
-        Dim DataTable As DataTable
 
         ' Keeps only the parts that parse as integers, so the IN list holds only numbers, for
         ' example "5,x,7" becomes "5,7". At least one valid id is needed, because an empty IN ( )
         ' is rejected by SQL Server.
         OrderSubLineIds = String.Join(",", OrderSubLineIds.Split(","c).Where(Function(id) Integer.TryParse(id, Nothing)))
         SQL = "Select * FROM [qryOrderSubLines] WHERE OrderSubLineId In ( " & OrderSubLineIds & ") ORDER BY Customer ASC, OrderId ASC, LineId ASC "
-        DataTable = GetDataTable(SQL, 900)
-
-        Return DataTable
+        Return GetDataTable(SQL, 900)
 
     End Function
 
     Public Function GetSaleOrderSubLinesDataTable(ByVal OrderSubLineId As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim SQL As String
-        Dim DataTable As DataTable
 
         If SortBy = "" Then
             SortBy = "PONumber"
@@ -504,15 +500,12 @@ Partial Public Class DBManagerProduction
         End If
 
         SQL &= " ORDER BY " & SortBy.Trim & " " & SortMode.Trim()
-        DataTable = GetDataTable(SQL, 900)
-
-        Return DataTable
+        Return GetDataTable(SQL, 900)
 
     End Function
     Public Function GetSaleOrderSubLinesNotFileSend(ByVal OrderSubLineIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim SQL As String
-        Dim DataTable As DataTable
 
         OrderSubLineIds = String.Join(",", OrderSubLineIds.Split(","c).Where(Function(id) Integer.TryParse(id, Nothing)))
         SQL = "  SELECT NULL  AS BoxId,  qryOrderSubLines.* "
@@ -526,9 +519,7 @@ Partial Public Class DBManagerProduction
             SortBy = SortBy.Replace("ShipMethodCode", "IIF(LEN(SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode))) > 0, SUBSTRING(ShipMethodCode, 0, CHARINDEX('_', ShipMethodCode)), ShipMethodCode)")
         End If
         SQL &= " ORDER BY " & SortBy.ToString() & " " & SortMode.Trim()
-        DataTable = GetDataTable(SQL, 900)
-
-        Return DataTable
+        Return GetDataTable(SQL, 900)
 
     End Function
 
@@ -571,7 +562,6 @@ Partial Public Class DBManagerProduction
         Dim digit As Integer
         Dim weight As Integer
         Dim sum As Integer = 0
-        Dim validationCode As Integer
         sum = 0
         digit = 0
         weight = 1
@@ -589,9 +579,7 @@ Partial Public Class DBManagerProduction
             weight += 1
         Next
         ' Calculate check digit value.
-        validationCode = (1000 - sum) Mod 10
-
-        Return validationCode
+        Return (1000 - sum) Mod 10
 
     End Function
 
