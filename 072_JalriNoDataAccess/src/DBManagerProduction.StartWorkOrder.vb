@@ -100,10 +100,8 @@ Partial Public Class DBManagerProduction
 #End Region
 
     Public Function GetWorkGroups() As DataTable
-        Dim dt As DataTable
         Dim strSQL As String = "Select * FROM tblProductionGroups Order by Name"
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function StartProductionWorkOrder(ProductionWorkOrderId As Integer, Resource As Integer, TypeId As ResourceType) As Boolean
