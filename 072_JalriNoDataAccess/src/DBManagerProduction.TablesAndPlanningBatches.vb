@@ -65,11 +65,9 @@ Partial Public Class DBManagerProduction
     End Sub
 
     Public Function GetProductionTableDt() As DataTable
-        Dim dt As New DataTable
         Dim sql As String = "SELECT * FROM tblProductionTables "
         sql &= " ORDER BY Name"
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
     ''' <summary>
     ''' The row with this id is excluded, so renaming a table to its own name is not a clash.
