@@ -493,17 +493,14 @@ Partial Public Class DBManagerProduction
 
     Public Function GetTrackingNumbersSublines(ByVal OrderSubLineId As Integer) As DataTable
         Dim SQLStmt As String
-        Dim dt As New DataTable
 
         SQLStmt = "SELECT * FROM [tblTrackingNumbersSublines] Where OrderSubLineId = " + OrderSubLineId.ToString()
-        dt = MyBase.GetDataTable(SQLStmt, 900)
-        Return dt
+        Return MyBase.GetDataTable(SQLStmt, 900)
 
     End Function
 
     Public Function GetTrackingNumbersSublinesByIds(ByVal OrderSubLineIds As String) As DataTable
         Dim SQLStmt As String
-        Dim dt As New DataTable
 
         Dim Ids As New List(Of String)
         For Each Id As String In OrderSubLineIds.Split(New [Char]() {","c})
@@ -514,8 +511,7 @@ Partial Public Class DBManagerProduction
         Next
 
         SQLStmt = "SELECT * FROM [tblTrackingNumbersSublines] Where OrderSubLineId IN (" + String.Join(",", Ids) + ")"
-        dt = MyBase.GetDataTable(SQLStmt, 900)
-        Return dt
+        Return MyBase.GetDataTable(SQLStmt, 900)
 
     End Function
 
