@@ -111,22 +111,16 @@ Partial Public Class DBManagerSales
 
     Public Function GetEDIDocument(DocumentId As String) As DataTable
         Dim Sql As String
-        Dim Table As DataTable
 
         Sql = "SELECT * FROM tblEDIDocuments WHERE DocumentId = '" + DocumentId.Trim().Replace("'", "''") + "'"
-        Table = Me.GetDataTable(Sql)
-
-        Return Table
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function GetEDIDocumentPurchaseOrders(DocumentId As String) As DataTable
         Dim Sql As String
-        Dim Table As DataTable
 
         Sql = "SELECT * FROM tblEdiDocumentPurchaseOrders WHERE DocumentId = '" + DocumentId.Trim().Replace("'", "''") + "'"
-        Table = Me.GetDataTable(Sql)
-
-        Return Table
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function ExistEDIPONumber(PONumber As String, DocuemntId As String) As Boolean
@@ -214,7 +208,6 @@ Partial Public Class DBManagerSales
 
     Public Function GetSaleOrderSubLinesByPONumbersForEDI856(PONumbers As System.Collections.Generic.List(Of String), OrderId As Integer) As DataTable
         Dim SqlSelect As String
-        Dim DtResult As DataTable
         Dim ConcatPONumbers As String
 
         For Each PONumber As String In PONumbers
@@ -225,9 +218,7 @@ Partial Public Class DBManagerSales
 
         SqlSelect = " SELECT CAST(ponumber as varbinary(1000)),PONumber, Duedate, WareHouse, DeliveryDate, OrderId FROM [qryOrderSubLines] WHERE PONumber IN (" + ConcatPONumbers + ") " + " AND OrderId = " + OrderId.ToString() + " AND Boxes > 0"
         SqlSelect += " GROUP BY CAST(ponumber as varbinary(1000)),PONumber, Duedate, WareHouse, DeliveryDate, OrderId "
-        DtResult = Me.GetDataTable(SqlSelect, 900)
-
-        Return DtResult
+        Return Me.GetDataTable(SqlSelect, 900)
     End Function
 
     Public Function UpdateCustomerGroupOrderLineVendorsSpecificFlowers(CustomerId As Integer, CustomerGroupId As Integer) As Boolean
@@ -301,12 +292,9 @@ Partial Public Class DBManagerSales
 
     Public Function GetProductExplosion(ProductBoxId As Integer) As DataTable
         Dim Sql As String
-        Dim Table As DataTable
 
         Sql = "SELECT * FROM [dbo].[qryProductBoxesExplosion] WHERE ProductBoxId = " + ProductBoxId.ToString()
-        Table = Me.GetDataTable(Sql)
-
-        Return Table
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function GetFlowerCost(FlowerTypeId As Integer, FlowerGradeId As Integer, FlowerColorId As Integer, FlowerVarietyId As Integer, DueDate As String) As Decimal?
