@@ -348,39 +348,31 @@ Partial Public Class DBManagerSales
 
     Public Function GetqrySalesLinesShipmentLines(ByVal OrderLineId As Integer) As DataTable
         Dim SQL As String
-        Dim dt As DataTable
         ' A NULL subgroup, label type, UPC box or UPC name comes back as '-'. The raw columns
         ' from * follow these.
         SQL = "  SELECT ISNULL(CustomerSubGroup,'-') AS CustomerSubGroup ,FinalCustomer,PONumber,ISNULL(UPCLabelType,'-') AS UPCLabelType, ISNULL(UPCBox,'-') AS UPCBox,ISNULL(UPCName,'-') AS UPCName,* FROM qrySalesLinesShipmentLines WHERE OrderLineId = " & OrderLineId.ToString
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetBoxesFull() As DataTable
         Dim SQL As String
-        Dim dt As DataTable
         SQL = "  select * from tblBoxes "
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
     Public Function GetConvertBulk() As DataTable
         Dim SQL As String
-        Dim dt As DataTable
 
         SQL = "  select * from TblFlowerStemsStandTypes "
 
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetSaleOrderLineBOM(ByVal OrderLineId As Integer) As DataTable
         Dim SQL As String
-        Dim dt As DataTable
         ' Only planning rows tied to a production batch or created from a BOM are returned.
         SQL = " SELECT * FROM TblproductionPlanningOrderLines where  OrderLineId IN(" & OrderLineId.ToString & ") AND (ProductionPlanningOrderBatchId IS NOT NULL OR Origin='BOM') "
 
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function SaveSaleOrderFixedCompressedBulkFlower(ByVal SaleOrder As String, ByVal bulkFlowerConsecutive As Integer) As String
