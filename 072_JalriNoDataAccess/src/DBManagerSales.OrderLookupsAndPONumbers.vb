@@ -177,36 +177,29 @@ Partial Public Class DBManagerSales
     Public Function GetSalesProgram() As DataTable
 
         Dim CommandText As String
-        Dim dt As New DataTable
 
         CommandText = " SELECT * FROM tblSalesPrograms"
-        dt = GetDataTable(CommandText)
-        Return dt
+        Return GetDataTable(CommandText)
     End Function
 
     Public Function GetSalesProgramBalance() As DataTable
 
         Dim CommandText As String
-        Dim dt As New DataTable
         Dim SalesPrograms As String = "Sale"
 
         ' Every program except the one named "Sale" is returned.
         CommandText = " SELECT * FROM tblSalesPrograms WHERE Name != '" & SalesPrograms & "'"
-        dt = GetDataTable(CommandText)
-        Return dt
+        Return GetDataTable(CommandText)
 
     End Function
 
     Public Function GetSaleTypes() As DataTable
 
         Dim CommandText As String
-        Dim dt As New DataTable
 
         CommandText = " SELECT * FROM tblSaleTypes"
 
-        dt = GetDataTable(CommandText)
-
-        Return dt
+        Return GetDataTable(CommandText)
 
 
     End Function
@@ -373,12 +366,10 @@ Partial Public Class DBManagerSales
     End Function
 
     Public Function GetTermOfSalesDataTable() As DataTable
-        Dim dtTermOfSales As New DataTable
         Dim CommandText As String
 
         CommandText = " SELECT * FROM tblTermsOfSale"
-        dtTermOfSales = GetDataTable(CommandText)
-        Return dtTermOfSales
+        Return GetDataTable(CommandText)
     End Function
 
     Public Function GetSalesCustomerVendorAccountId(ByVal OrderId As Integer) As Integer?
