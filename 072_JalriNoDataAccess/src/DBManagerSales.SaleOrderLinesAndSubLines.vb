@@ -293,7 +293,6 @@ Partial Public Class DBManagerSales
 	Public Function GetSaleOrderSubLinesDataTable(ByVal LineIds As List(Of Integer), sortBy As String, sortMode As String) As DataTable
 		Dim Command As String
 		Dim ListOfIds As String
-		Dim DataTable As DataTable
 
 		For Each LineId In LineIds
 			ListOfIds += LineId.ToString() + ","
@@ -317,9 +316,7 @@ Partial Public Class DBManagerSales
 			Command += " ORDER BY " + sortBy + " " + sortMode
 		End If
 
-		DataTable = GetDataTable(Command, 900)
-
-		Return DataTable
+		Return GetDataTable(Command, 900)
 	End Function
 
 End Class
