@@ -489,17 +489,13 @@ Partial Public Class DBManagerSales
     ''' <returns>The table with the lines</returns>
     Public Function GetOrderLinesDataTable(OrderId As Integer) As DataTable
         Dim strQuery As String = "SELECT * FROM qryOrderLines WHERE OrderId = " & OrderId.ToString
-        Dim dtOrderLineCategories As DataTable
         strQuery += " ORDER BY LineId "
-        dtOrderLineCategories = GetDataTable(strQuery, 900)
-        Return dtOrderLineCategories
+        Return GetDataTable(strQuery, 900)
     End Function
 
     Public Function GetSORequestLinesDataTable(ByVal RequestId As Integer) As DataTable
         Dim strQuery As String = String.Format(" SELECT * FROM qryStandingOrderRequestLines WHERE StandingOrderRequestId = {0} ORDER BY StandingOrderRequestLineId", RequestId)
-        Dim dtSORLines As DataTable
-        dtSORLines = GetDataTable(strQuery)
-        Return dtSORLines
+        Return GetDataTable(strQuery)
     End Function
 
     ''' <summary>
