@@ -209,14 +209,11 @@ Partial Public Class DBManagerSales
 		Dim _Command As New System.Data.SqlClient.SqlCommand
 		Dim _Query As String
 		Dim _DBDataReader As System.Data.SqlClient.SqlDataReader
-		Dim _DataTable As DataTable
 
 		_Query = "SELECT * FROM tblOrders "
 		_Query = _Query & " WHERE OrderId = " & OrderId.ToString
 
-		_DataTable = GetDataTable(_Query, 3600)
-
-		Return _DataTable
+		Return GetDataTable(_Query, 3600)
 
 	End Function
 
@@ -230,7 +227,6 @@ Partial Public Class DBManagerSales
 		Dim _Conn As New System.Data.SqlClient.SqlConnection(ConnString)
 		Dim _Command As New System.Data.SqlClient.SqlCommand
 		Dim _Query As String
-		Dim _DataTable As DataTable
 
 		_Query = " SELECT tblOrderLinesAndCustomers.LineId, tblStoreOrders.StoreId AS CustomerId, tblOrderLinesAndCustomers.Boxes, tblOrderLinesAndCustomers.Price, tblOrderLinesAndCustomers.ExternalSequenceNumber, tblOrderLinesAndCustomers.GoalUnits,tblOrderLinesAndCustomers.BoxesInvoiced "
 		_Query = _Query & " FROM  tblStoreOrders INNER JOIN "
@@ -242,9 +238,7 @@ Partial Public Class DBManagerSales
 
 		_Query = _Query & " ORDER BY tblStoreOrders.IsTemporary DESC, tblStoreOrders.StoreOrderId ASC "
 
-		_DataTable = GetDataTable(_Query, 3600)
-
-		Return _DataTable
+		Return GetDataTable(_Query, 3600)
 
 	End Function
 
@@ -254,14 +248,11 @@ Partial Public Class DBManagerSales
 		Dim _Command As New System.Data.SqlClient.SqlCommand
 		Dim _Query As String
 		Dim _DBDataReader As System.Data.SqlClient.SqlDataReader
-		Dim _DataTable As DataTable
 
 		_Query = "SELECT * FROM tblOrderLines "
 		_Query = _Query & " WHERE OrderId = " & OrderId.ToString
 
-		_DataTable = GetDataTable(_Query, 3600)
-
-		Return _DataTable
+		Return GetDataTable(_Query, 3600)
 
 	End Function
 
