@@ -19,9 +19,7 @@ Partial Public Class DBManagerSales
             strQuery = "SELECT ISNULL(UPCComments, '') AS UPCComments from tblOrderLines WHERE LineId = @LineId"
             dbCommand.Parameters.Add("@LineId", CObj(LineId))
             dbCommand.CommandText = strQuery
-            Dim result As String
-            result = CStr(dbCommand.ExecuteScalar())
-            Return result
+            Return CStr(dbCommand.ExecuteScalar())
         Catch ex As Exception
             Throw ex
         Finally
