@@ -177,14 +177,12 @@ Partial Public Class DBManagerShipping
     End Function
     Public Function GetOrderShipmenteOrdersByCustomerGroup(ByVal OrderIds As String) As DataTable
         Dim GetQueryCustomerGroupId As String = String.Empty
-        Dim dt As New DataTable
 
         GetQueryCustomerGroupId = " SELECT DISTINCT Tv2.CustomerGroupId " &
             " FROM [dbo].[qryLinesShipmentByOrder] Tv1 " &
             " INNER JOIN tblCustomers Tv2 ON Tv1.CustomerId = Tv2.CustomerId " &
             " WHERE Tv1.OrderId IN(" & ToIdList(OrderIds) & ")"
-        dt = GetDataTable(GetQueryCustomerGroupId)
-        Return dt
+        Return GetDataTable(GetQueryCustomerGroupId)
     End Function
 
     ''' <summary>
