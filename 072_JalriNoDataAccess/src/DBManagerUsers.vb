@@ -1070,7 +1070,6 @@ Public Class DBManagerUsers
     Function GetEmailsRepeats(ByVal Email As String) As DataTable
 
         Dim SQLCOmmand As String
-        Dim dt As DataTable
 
         SQLCOmmand = String.Empty
 
@@ -1079,9 +1078,7 @@ Public Class DBManagerUsers
         SQLCOmmand &= " FROM qryUSers"
         SQLCOmmand &= " WHERE Email = '" & Email.Replace("'", "''") & "'"
 
-        dt = GetDataTable(SQLCOmmand)
-
-        Return dt
+        Return GetDataTable(SQLCOmmand)
 
     End Function
 
@@ -1258,24 +1255,18 @@ Public Class DBManagerUsers
     End Function
     Public Function GetUserSettings(UserId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim SQLCOmmand As String
 
         SQLCOmmand = "SELECT * FROM tblUserSettings WHERE UserId = " & UserId.ToString
-        dt = GetDataTable(SQLCOmmand)
-
-        Return dt
+        Return GetDataTable(SQLCOmmand)
 
     End Function
     Public Function GetUserSettings(UserId As Integer, keyName As String) As DataTable
 
-        Dim dt As New DataTable
         Dim SQLCOmmand As String
 
         SQLCOmmand = "SELECT * FROM tblUserSettings WHERE UserId = " & UserId.ToString & " AND [Key] = '" & If(keyName, String.Empty).Replace("'", "''") & "'"
-        dt = GetDataTable(SQLCOmmand)
-
-        Return dt
+        Return GetDataTable(SQLCOmmand)
 
     End Function
 
