@@ -742,12 +742,9 @@ Public Class DataManagerGeneral
 #Region "Get Picture Azure"
     Public Function GetPicture(ByVal TableName As String, ByVal EntityId As Integer, ByVal ConnectionString As String) As DataTable
         Dim strSQl As String = ""
-        Dim dt As DataTable
         strSQl = " SELECT * FROM tblPictures WHERE TableName = " & FormatSQLString(TableName)
         strSQl &= " AND EntityId = " & EntityId.ToString
-        dt = GetDataTable(strSQl)
-
-        Return dt
+        Return GetDataTable(strSQl)
     End Function
 
     Public Function GetPictureId(ByVal EntityId As Integer, ByVal TableName As String, ByVal ConnectionString As String) As String
@@ -845,10 +842,8 @@ Public Class DataManagerGeneral
 
     Public Function GetCalendarWeeks() As DataTable
         Dim strSql As String
-        Dim dtWeeks As DataTable
         strSql = " SELECT * FROM tblWeeklyCalendar ORDER BY WeeklyCalendarId ASC"
-        dtWeeks = GetDataTable(strSql)
-        Return dtWeeks
+        Return GetDataTable(strSql)
     End Function
 
     Public Function GetPictureRelativePathByTags(ByVal EntityId As Integer, ByVal TableName As String, ByVal ConnectionString As String, ByVal Tags As String) As String
@@ -924,9 +919,7 @@ Public Class DataManagerGeneral
             Return Nothing
         End If
         rpse = TransformServiceResult(rpse, nameProcedure)
-        Dim dtResult As DataTable
-        dtResult = DirectCast((rpse.Value), DataTable)
-        Return dtResult
+        Return DirectCast((rpse.Value), DataTable)
 
     End Function
 
