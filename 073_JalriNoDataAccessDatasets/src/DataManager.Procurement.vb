@@ -21,7 +21,6 @@ Partial Public Class DataManagerProcurement
 
     Public Function GetFlowerOrdersByPOReceiving(ByVal PONumber As Integer, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal ExcludeRequests As Boolean = False) As DataTable
 
-        Dim VarReturn As DataTable
         Dim SQLText As String = "SELECT  POId,FlowerOrderId, Vendor,Country,Reference,InvoiceNumber,Carrier,DueDate,TimeRequired,CreatedBy,DateCreated,DateReceived,DateClosed, POType, CostingSystemAcceptanceDate FROM qryFlowerOrders"
         SQLText &= " WHERE POId = " & PONumber.ToString()
         ' Requests are kept unless the caller asks to drop them; the default is False.
@@ -34,8 +33,7 @@ Partial Public Class DataManagerProcurement
         ' identifier. For example, "Due]Date" becomes [Due]]Date]. It must name a column of
         ' qryFlowerOrders.
         SQLText &= " ORDER BY [" & If(SortBy, String.Empty).Trim().Replace("]", "]]") & "] " & sortDirection
-        VarReturn = Me.GetDataTable(SQLText)
-        Return VarReturn
+        Return Me.GetDataTable(SQLText)
     End Function
 
     ''' <summary>
@@ -589,15 +587,12 @@ Partial Public Class DataManagerProcurement
     ''' </summary>
     Public Function GetOrdersReturn(ByVal StartDate As Date, ByVal EndDate As Date, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
 
-        Dim VarReturn As New DataTable
         Dim SQLText As String
 
         SQLText = " SELECT * FROM qryFlowerOrderLines WHERE DueDate >= '" & StartDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
         SQLText &= " AND DueDate <= '" & EndDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND StemsReturned > 0 "
         SQLText &= " AND DateReturned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "' AND DateReturned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'"
-        VarReturn = GetDataTable(SQLText)
-
-        Return VarReturn
+        Return GetDataTable(SQLText)
     End Function
 
     ''' <summary>
@@ -656,7 +651,6 @@ Partial Public Class DataManagerProcurement
     ''' </summary>
     Public Function GetFlowerOrderShipments(ByVal FlowerOrderId As Integer) As DataTable
 
-        Dim VarReturn As DataTable
         ' ISNULL turns missing waybill numbers into empty strings, so callers get "" rather
         ' than DBNull.
         Dim SQLText As String = "SELECT DISTINCT ISNULL(tblFlowerOrderShipments.AWBNumber, '') AS AWBNumber, ISNULL(tblFlowerOrderShipmentsVendors.HomeAWB,'') AS HomeAWB, tblCarriers.Name As Carrier FROM"
@@ -673,9 +667,7 @@ Partial Public Class DataManagerProcurement
         SQLText &= " tblFlowerorderShipments.CarrierId = tblCarriers.CarrierId"
         SQLText &= " WHERE(tblFlowerOrders.FlowerOrderId = " & FlowerOrderId.ToString() & ")"
 
-        VarReturn = GetDataTable(SQLText)
-
-        Return VarReturn
+        Return GetDataTable(SQLText)
     End Function
 
 #End Region
