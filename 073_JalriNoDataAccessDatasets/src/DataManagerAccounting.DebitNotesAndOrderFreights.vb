@@ -167,15 +167,13 @@ Partial Public Class DataManagerAccounting
 
 	Public Function GetDebitNote(CreditId As Integer) As DataTable
 		Dim str_SQL As String
-		Dim dtbTemporal As New DataTable
 
 		str_SQL = "SELECT * "
 		str_SQL &= " FROM tblAccountsPayables "
 		str_SQL &= " WHERE AccountPayableId = " & CreditId.ToString
 		str_SQL &= " AND POType = 3"
 
-		dtbTemporal = GetDataTable(str_SQL)
-		Return dtbTemporal
+		Return GetDataTable(str_SQL)
 
 	End Function
 
