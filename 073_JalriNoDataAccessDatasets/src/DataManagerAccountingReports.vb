@@ -365,9 +365,7 @@ Public Class DataManagerAccountingReports
             query = query + " AND DeliveryDate >= '" + dateFrom.Trim.Replace("'", "''") + "' AND DeliveryDate <= '" + dateTo.Trim.Replace("'", "''") + "'"
         End If
         query = query + " ORDER BY Center"
-        Dim dt As DataTable
-        dt = GetDataTable(query)
-        Return dt
+        Return GetDataTable(query)
     End Function
     Public Function GetOrderLinesOfTheoricalInvoiceLines(ImporterId As Integer, productIds As String, salesProgram As Integer, dateFilter As String, Search As String, dateFrom As String, dateTo As String) As DataTable
         Dim query As String
@@ -389,9 +387,7 @@ Public Class DataManagerAccountingReports
         End If
         query += " ) SELECT ProductCode, CustomerId, CustomerName, Center, CenterIdentifier, SUM(FullBoxes) AS FullBoxes, SUM(Stems) AS Stems, SUM(Bunches) AS Bunches, SUM(NominalAmount) AS NominalAmount FROM T"
         query += " GROUP BY  ProductCode, CustomerId, CustomerName, Center, CenterIdentifier"
-        Dim dt As DataTable
-        dt = GetDataTable(query)
-        Return dt
+        Return GetDataTable(query)
     End Function
     Public Function GetTheoricalInvoiceLines(ImporterId As Integer, productIds As String, salesProgram As Integer, dateFilter As String, Search As String, dateFrom As String, dateTo As String) As DataTable
         Dim query, whereQuery As String
@@ -419,9 +415,7 @@ Public Class DataManagerAccountingReports
         query += " ) SELECT ISNULL(Unsubstituted.ProductCode, Substituted.ProductCode) AS ProductCode, ISNULL(Unsubstituted.CenterIdentifier, Substituted.CenterIdentifier) AS CenterIdentifier"
         query += ", ISNULL(Unsubstituted.FOBCost, 0) AS UnsubstitutedFOB,  ISNULL(ISNULL(Substituted.FOBCost, Unsubstituted.FOBCost), 0)  AS SubstitutedFOB, CASE WHEN Substituted.FOBCost IS NULL THEN 0 ELSE 1 END  AS IsSubstitution"
         query += " FROM Unsubstituted FULL OUTER JOIN Substituted ON ISNULL(Unsubstituted.CenterIdentifier, '-1') = ISNULL(Substituted.CenterIdentifier, '-1') AND ISNULL(Unsubstituted.ProductCode, '-1') = ISNULL(Substituted.ProductCode, '-1')"
-        Dim dt As DataTable
-        dt = GetDataTable(query)
-        Return dt
+        Return GetDataTable(query)
     End Function
     Public Function GetFixedPriceDetail(ImporterId As Integer, salesProgram As Integer, dateFilter As String, dateFrom As String, dateTo As String, productCode As String, centerIdentifier As String, isSubstitution As Short) As DataTable
         Dim query As String
@@ -442,8 +436,6 @@ Public Class DataManagerAccountingReports
             query = query + " AND ProductCode = '" + productCode.Trim.Replace("'", "''") + "'"
         End If
         query = query + " AND CenterIdentifier = '" + Replace(centerIdentifier, "'", "''") + "' AND IsSubstitution = " + isSubstitution.ToString
-        Dim dt As DataTable
-        dt = GetDataTable(query)
-        Return dt
+        Return GetDataTable(query)
     End Function
 End Class
