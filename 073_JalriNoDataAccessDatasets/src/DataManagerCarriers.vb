@@ -86,7 +86,6 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     ''' <param name="SortMode"></param>
     ''' <returns> Return One DataTable</returns>
     Public Function GetCarriers(ByVal CompanyId As Int32, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim SQL As String
 
         ' FormatSortMode(SortMode) is appended after the whole list, so it applies to the last
@@ -94,9 +93,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         ' [ShortName], [Name] DESC.
         SQL = "SELECT * FROM tblCarriers WHERE CompanyId = " & CompanyId.ToString & _
                 " ORDER BY " & FormatOrderBy(SortBy) & " " & FormatSortMode(SortMode)
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -108,7 +105,6 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     ''' <param name="SortMode"></param>
     ''' <returns> Return One DataTable</returns>
     Public Function GetCarriers(ByVal CompanyId As Int32, ByVal Name As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim SQL As String
         SQL = " SELECT * FROM tblCarriers WHERE CompanyId = " & CompanyId.ToString
         If Not Name = "" Then
@@ -116,9 +112,7 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
             SQL = SQL & " AND Name LIKE '%" & Name.Replace("'", "''") & "%' "
         End If
         SQL = SQL & " ORDER BY " & FormatOrderBy(SortBy) & " " & FormatSortMode(SortMode)
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -1018,7 +1012,6 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     ''' <param name="SortMode"></param>
     ''' <returns>Return One DataTable</returns>
     Public Function GetGroupsAndCarriers(ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim SQL As String
         ' The RIGHT JOIN keeps groups that have no carriers. Their tblCarriers columns,
         ' including CarrierGroupId, are NULL, which is why the group id is also returned as
@@ -1030,24 +1023,18 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
         ' each group. SortBy is a single column of tblCarriers; "Name" gives
         ' tblCarriers.[Name].
         SQL = SQL & " ORDER BY tblCarrierGroups.Name, tblCarrierGroups.CarrierGroupId, tblCarriers." & FormatSortColumn(SortBy) & " " & FormatSortMode(SortMode)
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetCarrierGroup(ByVal Id As Int32) As DataTable
-        Dim dt As DataTable
         Dim SQL As String
         SQL = "SELECT * FROM tblCarrierGroups WHERE CarrierGroupId = " & Id.ToString
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
     Public Function GetCarrierGroups() As DataTable
-        Dim Dt As DataTable
         Dim SQL As String
         SQL = "SELECT * FROM tblCarrierGroups "
-        Dt = GetDataTable(SQL)
-
-        Return Dt
+        Return GetDataTable(SQL)
     End Function
     ''' <summary>
     '''   Gets the carriers extended
@@ -1063,12 +1050,9 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     End Function
 
     Public Function GetCustomersAndCarriers() As DataTable
-        Dim dt As DataTable
         Dim SQL As String
         SQL = "SELECT * FROM tblCustomersAndCarriers"
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
 
@@ -1102,15 +1086,12 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     ''' <returns> Return One DataTable</returns>
     Public Function GetCarrierGroupsNotInCustomerGroup(ByVal CustomerGroupId As Int32) As DataTable
         Dim SQL As String
-        Dim Dt As DataTable
         ' NOT IN returns no rows at all if the subquery yields a NULL CarrierGroupId.
         SQL = " SELECT * FROM tblCarrierGroups WHERE CarrierGroupId NOT IN "
         SQL = SQL & "(SELECT CarrierGroupId FROM tblCustomerGroupsAndCarrierGroups WHERE CustomerGroupId = " & _
             CustomerGroupId.ToString & ")"
 
-        Dt = GetDataTable(SQL)
-
-        Return Dt
+        Return GetDataTable(SQL)
     End Function
     ''' <summary>
     ''' Get the carrier groups extended associated with a customer group
@@ -1119,13 +1100,11 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     ''' <returns></returns>
     Public Function GetCarriesGroups(ByVal CustomerGroupId As Int32) As DataTable
         Dim SQL As String
-        Dim Dt As DataTable
 
         SQL = "SELECT * FROM qryCustomerGroupsAndCarrierGroups WHERE CustomerGroupId = " & CustomerGroupId.ToString
         SQL = SQL & " ORDER BY PreferenceOrder ASC"
 
-        Dt = GetDataTable(SQL)
-        Return Dt
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -1289,12 +1268,10 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     Public Function GetCarriesGroupPickups(ByVal CarrierGroupId As Int32) As DataTable
         Dim SQL As String
 
-        Dim Dt As DataTable
         SQL = " SELECT * FROM tblCarrierGroupPickups WHERE CarrierGroupId = " & CarrierGroupId.ToString
         SQL = SQL & " ORDER BY Time ASC"
 
-        Dt = GetDataTable(SQL)
-        Return Dt
+        Return GetDataTable(SQL)
 
     End Function
     ''' <summary>
@@ -1384,19 +1361,15 @@ Public Class DataManagerCarriers : Inherits DataManagerCommon
     End Function
 
     Public Function GetCarriersAndTransportService(ByRef Id As Int32) As DataTable
-        Dim dt As DataTable
         Dim SQL As String
         SQL = "SELECT * FROM tblCarriersAndTransportServices WHERE CarrierId = " & Id.ToString
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetCarriersByTransportService(ByVal TransportServiceId As Int32) As DataTable
-        Dim Dt As DataTable
         Dim SQL As String
         SQL = "SELECT CarrierId, ShortName, Name FROM tblCarriers WHERE CarrierId IN (SELECT CarrierId FROM tblCarriersAndTransportServices WHERE TransportServiceId = " & TransportServiceId.ToString & ")"
-        Dt = GetDataTable(SQL)
-        Return Dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetTransportServices() As DataTable
