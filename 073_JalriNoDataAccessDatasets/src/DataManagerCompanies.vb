@@ -83,11 +83,9 @@ Public Class DataManagerCompanies
     Public Function GetCompanies() As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblCompanies ORDER BY Name"
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -115,11 +113,9 @@ Public Class DataManagerCompanies
     Public Function GetCompanyInfo(ByVal CompanyId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblCompanies WHERE CompanyId = " & CompanyId.ToString()
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -248,7 +244,6 @@ Public Class DataManagerCompanies
     Public Function GetPlantCompanyInfo(ByVal CompanyId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         If CompanyId = 0 Then
             sqlQuery = "SELECT * FROM tblCompanies "
@@ -256,8 +251,7 @@ Public Class DataManagerCompanies
             sqlQuery = "SELECT * FROM qryExternalCompanies WHERE GlobalCompanyId = " & CompanyId.ToString()
         End If
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
 
     End Function
@@ -265,7 +259,6 @@ Public Class DataManagerCompanies
     Public Function GetGlobalCompanyInfo(ByVal GlobalCompanyId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         If GlobalCompanyId = 0 Then
             sqlQuery = "SELECT * FROM tblGlobalCompanies "
@@ -273,8 +266,7 @@ Public Class DataManagerCompanies
             sqlQuery = "SELECT * FROM tblGlobalCompanies WHERE GlobalCompanyId = " & GlobalCompanyId.ToString()
         End If
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
 
     End Function
@@ -286,7 +278,6 @@ Public Class DataManagerCompanies
     Public Function GetSeasons(ByVal OnlyNames As Boolean) As DataTable
 
         Dim sqlQuery As Object
-        Dim dt As New DataTable
 
         If OnlyNames Then
             sqlQuery = "SELECT SeasonId, Name FROM tblSeasons ORDER BY Name"
@@ -295,8 +286,7 @@ Public Class DataManagerCompanies
                     "	SeasonTransferCostId, GeneralColorId, IsUsedInPlantingAreas, ISNULL(Abbreviation,'') AS Abbreviation FROM tblSeasons ORDER BY Name"
         End If
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -341,7 +331,6 @@ Public Class DataManagerCompanies
     Public Function GetSeasonIntervals(ByVal Year As Integer) As DataTable
 
         Dim sqlQuery As Object
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM qrySeasonsAndIntervals"
 
@@ -349,8 +338,7 @@ Public Class DataManagerCompanies
 
         sqlQuery += " ORDER BY FirstMonth, FirstDay, LastMonth, LastDay, Name"
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -646,26 +634,22 @@ Public Class DataManagerCompanies
     Public Function GetDepartments(ByVal CompanyId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblDepartments "
         sqlQuery += " WHERE CompanyId = " & CompanyId.ToString()
         sqlQuery += " OR CompanyId = -1"
         sqlQuery += " ORDER BY Name"
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
     Public Function GetDepartmentAreas() As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblDepartmentAreas "
         sqlQuery += " ORDER BY Name"
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -1333,14 +1317,12 @@ ByVal CompConnString As String) As Boolean
     Public Function GetMailAlerts(ByVal AlertId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblMailAlerts "
         sqlQuery += " WHERE AlertId = " & AlertId.ToString()
         sqlQuery += " OR AlertId = -1"
         sqlQuery += " ORDER BY FirstName"
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -1431,22 +1413,18 @@ ByVal LastName As String) As Boolean
     Public Function GetExternalCompanies() As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM qryExternalCompanies"
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
     Public Function GetExternalCompanyInfo(ByVal CompanyId As Integer) As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM qryExternalCompanies WHERE GlobalCompanyId = " & CompanyId.ToString()
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -1557,11 +1535,9 @@ ByVal LastName As String) As Boolean
     Public Function GetEDITradingPartners() As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = "SELECT * FROM tblEDITradingPartners ORDER BY Name ASC "
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
 
     End Function
 
@@ -1571,21 +1547,18 @@ ByVal LastName As String) As Boolean
 
     Public Function GetCylaFenCompanies() As DataTable
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = " SELECT System.SystemClients.Name, System.SystemClients.Code, System.SystemConnections.Address, System.SystemConnections.ConnectionMode"
         sqlQuery += " FROM  System.SystemClients INNER JOIN"
         sqlQuery += " System.SystemClientsConnections ON System.SystemClients.SystemClientId = System.SystemClientsConnections.SystemClientId INNER JOIN"
         sqlQuery += " System.SystemConnections ON System.SystemClientsConnections.SystemConnectionId = System.SystemConnections.SystemConnectionId"
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
     End Function
 
     Public Function GetCylaFenDataBaseCompanies() As DataTable
 
         Dim sqlQuery As String
-        Dim dt As New DataTable
 
         sqlQuery = " SELECT System.SystemClients.Name, System.SystemClients.Code, System.SystemConnections.Address, System.SystemConnections.ConnectionMode, "
         sqlQuery += " System.SystemProviders.Name AS SystemProvider, System.SystemProviders.Type"
@@ -1595,8 +1568,7 @@ ByVal LastName As String) As Boolean
         sqlQuery += " System.SystemProviders ON System.SystemConnections.SystemProviderId = System.SystemProviders.SystemProviderId"
         sqlQuery += " WHERE System.SystemProviders.Type = 'JalriNoDataBase'"
 
-        dt = Me.GetDataTable(sqlQuery)
-        Return dt
+        Return Me.GetDataTable(sqlQuery)
     End Function
 
     Public Function GetCylaFenCompanyCodeByName(ByVal CompanyName As String) As DataRow
@@ -1762,19 +1734,15 @@ ByVal LastName As String) As Boolean
     End Function
 
     Public Function GetCountries() As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String = " SELECT * FROM qryCountries"
 
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetCountryDivisionTypes() As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String = " SELECT CountryDivisionTypeId, Name FROM tblCountryDivisionTypes "
 
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
 #End Region
@@ -1782,23 +1750,19 @@ ByVal LastName As String) As Boolean
 #Region "States"
 
     Public Function GetStates(ByVal CountryId As Integer) As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String = " SELECT * FROM qryStates"
 
         If Not CountryId = -1 Then
             sqlQuery += " WHERE CountryId = " & CountryId.ToString
         End If
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetStates() As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String = " SELECT * FROM qryStates"
 
 
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
 #End Region
@@ -1806,14 +1770,12 @@ ByVal LastName As String) As Boolean
 #Region "Cities"
 
     Public Function GetCities(ByVal StateId As Integer) As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String = " SELECT * FROM qryCities"
 
         If Not StateId = -1 Then
             sqlQuery += " WHERE StateId = " & StateId.ToString
         End If
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetCity(ByVal CityId As String) As String
