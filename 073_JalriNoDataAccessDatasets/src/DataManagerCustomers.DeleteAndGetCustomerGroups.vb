@@ -248,7 +248,6 @@ Partial Public Class DataManagerCustomers
     ''' are excluded, along with the comma-separated ids in strCustomersAdded.
     ''' </summary>
     Public Function GetCustomersNotInGroup(ByVal CompanyId As Integer, ByVal strCustomersAdded As String, ByVal strCustomerRemoved As String) As DataTable
-        Dim dtCenteAndtStores As DataTable
         Dim CenterRow As DataRow
         Dim strSql As String = ""
         Dim strWhere As String = ""
@@ -273,19 +272,15 @@ Partial Public Class DataManagerCustomers
         End If
         strSql &= " ORDER BY Name"
 
-        dtCenteAndtStores = GetDataTable(strSql)
-
-        Return dtCenteAndtStores
+        Return GetDataTable(strSql)
 
     End Function
     Public Function GetCustomerGroup(ByVal GroupId As Integer) As DataTable
-        Dim dtCustomerGroup As DataTable
         Dim strSql As String
 
         strSql = "Select * FROM tblCustomerGroups WHERE GroupId = " & GroupId.ToString
 
-        dtCustomerGroup = GetDataTable(strSql)
-        Return dtCustomerGroup
+        Return GetDataTable(strSql)
 
     End Function
     ''' <summary>
@@ -327,7 +322,6 @@ Partial Public Class DataManagerCustomers
     End Function
 
     Public Function GetCustomerGroups(ByVal CustomerGroupIds As String) As DataTable
-        Dim dtCustomerGroups As DataTable
         Dim strSql As String
 
         ' Any occurrence of "-1" in the text returns all groups of every company. This
@@ -339,13 +333,11 @@ Partial Public Class DataManagerCustomers
             strSql = "Select * FROM tblCustomerGroups WHERE GroupId In(" & String.Join(",", CustomerGroupIds.Split(","c).Select(Function(id) CInt(id).ToString)) & ")"
         End If
 
-        dtCustomerGroups = GetDataTable(strSql)
-        Return dtCustomerGroups
+        Return GetDataTable(strSql)
 
     End Function
 
     Public Function GetCustomerGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dtCustomerGroups As DataTable
         Dim strSql As String
 
         ' TOP 0 returns only the column schema, which is used to accept SortBy only when it
@@ -366,59 +358,47 @@ Partial Public Class DataManagerCustomers
         strSql &= " ORDER BY [" & dtColumns.Columns(strSortBy).ColumnName.Replace("]", "]]") & "] " & strSortMode
 
 
-        dtCustomerGroups = GetDataTable(strSql)
-        Return dtCustomerGroups
+        Return GetDataTable(strSql)
 
     End Function
 
     Public Function GetCustomerGroups() As DataTable
-        Dim dtCustomerGroups As DataTable
         Dim strSql As String
 
 
         strSql = " Select * FROM tblCustomerGroups ORDER BY Name "
 
-        dtCustomerGroups = GetDataTable(strSql)
-        Return dtCustomerGroups
+        Return GetDataTable(strSql)
 
     End Function
 
     Public Function GetDistributionCenters(ByVal GroupId As Integer) As DataTable
-        Dim dtCenteAndtStores As DataTable
         Dim strSql As String
 
         strSql = "Select CenterId, DistributionCenter, ShippingMode, InvoicingMode, HasVendorManagement "
         strSql &= "FROM qryCustomerGroupsAndCenters WHERE GroupId = " & GroupId.ToString
         strSql &= " ORDER BY DistributionCenter ASC"
 
-        dtCenteAndtStores = GetDataTable(strSql)
-
-        Return dtCenteAndtStores
+        Return GetDataTable(strSql)
     End Function
     Public Function GetStoresByGroup(ByVal GroupId As Integer) As DataTable
-        Dim dtCenteAndtStores As DataTable
         Dim strSql As String
 
         strSql = "Select CenterId, DistributionCenter, StoreId, Store "
         strSql &= " FROM qryCustomerCentersAndStores WHERE GroupId = " & GroupId.ToString
         strSql &= " ORDER BY GroupId, Store ASC"
 
-        dtCenteAndtStores = GetDataTable(strSql)
-
-        Return dtCenteAndtStores
+        Return GetDataTable(strSql)
 
     End Function
     Public Function GetStoresByCenter(ByVal CenterId As Integer) As DataTable
-        Dim dtCenteAndtStores As DataTable
         Dim strSql As String
 
         strSql = "Select CenterId, DistributionCenter, StoreId, Store, InvoicingMode, ShippingMode, HasVendorManagement "
         strSql &= " FROM qryCustomerCentersAndStores WHERE CenterId = " & CenterId.ToString
         strSql &= " ORDER BY GroupId, Store, InvoicingMode, ShippingMode, HasVendorManagement ASC"
 
-        dtCenteAndtStores = GetDataTable(strSql)
-
-        Return dtCenteAndtStores
+        Return GetDataTable(strSql)
 
     End Function
     ''' <summary>
