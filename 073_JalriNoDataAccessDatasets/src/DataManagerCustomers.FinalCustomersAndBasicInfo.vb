@@ -82,14 +82,11 @@ Partial Public Class DataManagerCustomers
     Public Function GetRegularCustomerGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT * FROM tblCustomerGroups WHERE CompanyId = " & CompanyId.ToString & " AND GroupType = 0"
         strSQL &= SqlOrderBy(SortBy, SortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -102,14 +99,11 @@ Partial Public Class DataManagerCustomers
     Public Function GetFinalCustomerGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT * FROM tblCustomerGroups WHERE CompanyId = " & CompanyId.ToString & " AND GroupType = 1"
         strSQL &= SqlOrderBy(SortBy, SortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -117,7 +111,6 @@ Partial Public Class DataManagerCustomers
     ''' Gets the customers that are assigned to a regular customer group
     ''' </summary>
     Public Function GetCustomersInRegularCustomerGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
 
         Dim strSQL As String
 
@@ -128,9 +121,7 @@ Partial Public Class DataManagerCustomers
         strSQL &= " GroupType = 0) "
         strSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -138,7 +129,6 @@ Partial Public Class DataManagerCustomers
     ''' Gets the customers that are assigned to a final customer group
     ''' </summary>
     Public Function GetCustomersInFinalCustomerGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
 
         Dim strSQL As String
 
@@ -147,14 +137,11 @@ Partial Public Class DataManagerCustomers
         strSQL &= " GroupType = 1) "
         strSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetCustomersInFinalCustomerGroups(ByVal CustomerSubGroupId As String, ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
 
         Dim strSQL As String
 
@@ -177,15 +164,12 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetCustomerByParentCustomerId(ByVal CustomersId As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT TblCustomers.* FROM TblCustomers INNER JOIN  TblCustomerGroupsAndCenters ON tblCustomers.CustomerId = TblCustomerGroupsAndCenters.CenterId "
 
@@ -199,13 +183,11 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY Name ASC"
 
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetFinalCustomersSubGroups(ByVal ParentCustomerGroupId As Integer, ByVal ParentCustomerIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT tblCustomers.* FROM tblCustomers INNER JOIN  tblCustomerGroupsAndCenters ON tblCustomers.CustomerId = tblCustomerGroupsAndCenters.CenterId "
         strSQL &= " WHERE 1=1 "
@@ -224,12 +206,10 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY Name ASC"
 
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetFinalCustomersFiltered(ByVal CustomerGroupId As Integer, ByVal ParentCustomerIds As String, ByVal CustomerSubGroupId As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = "  SELECT tblCustomers.* FROM tblCustomers LEFT OUTER JOIN tblCustomerCentersAndStores ON tblCustomers.CustomerId = tblCustomerCentersAndStores.StoreId "
@@ -257,14 +237,11 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetCustomersInFinalCustomerGroups(ByVal CustomerGroupId As Integer, ByVal ParentCustomerIds As String, ByVal CustomerSubGroupId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
 
         Dim strSQL As String
 
@@ -289,15 +266,12 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetCustomerStores(ByVal GroupIds As String, ByVal CustomersIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT * FROM TblCustomers INNER JOIN  TblCustomerCentersAndStores on TblCustomers.CustomerId = StoreId "
         ' Joining on both GroupId and CenterId counts a store only under the exact group and
@@ -310,21 +284,17 @@ Partial Public Class DataManagerCustomers
 
         strSQL &= " ORDER BY TblCustomers.Name ASC"
 
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetEDIVendorAccounts() As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT * FROM tblEDIInternalVendorAccounts"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -370,14 +340,11 @@ Partial Public Class DataManagerCustomers
     Public Function GetCustomersBasicInfo(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT CustomerId, AccountNumber, Name, CustomerGroupId, OwnerCompanyId FROM tblCustomers WHERE CompanyId = " & CompanyId.ToString
         strSQL &= SqlOrderBy(SortBy, SortMode)
 
-        dt = GetDataTable(strSQL, 1000)
-
-        Return dt
+        Return GetDataTable(strSQL, 1000)
 
     End Function
 
@@ -388,7 +355,6 @@ Partial Public Class DataManagerCustomers
     ''' <param name="CompanyId">The id of the parent company</param>
     Public Function GetSalePersonCustomersBasicInfo(ByVal CompanyId As Integer, ByVal SalesPersonId As Integer) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "  SELECT CustomerId, AccountNumber, Name, CustomerGroupId, OwnerCompanyId FROM tblCustomers "
         strSQL &= " WHERE CompanyId = " & CompanyId.ToString
@@ -400,9 +366,7 @@ Partial Public Class DataManagerCustomers
         End If
         strSQL &= " ORDER BY Name"
 
-        dt = GetDataTable(strSQL, 1000)
-
-        Return dt
+        Return GetDataTable(strSQL, 1000)
 
     End Function
 
@@ -502,7 +466,6 @@ Partial Public Class DataManagerCustomers
 
     Private Function GetStateNameById(ByVal StateId As Integer) As String
 
-        Dim StateName As String
         Dim strSQL As String
         Dim dt As DataTable
 
@@ -510,9 +473,7 @@ Partial Public Class DataManagerCustomers
         ' string.
         strSQL = "SELECT ISNULL(Name,'') AS NAME FROM tblStates WHERE StateId = " + StateId.ToString.Trim
 
-        StateName = GetDataTable(strSQL).Rows(0)("NAME").ToString.Trim
-
-        Return StateName
+        Return GetDataTable(strSQL).Rows(0)("NAME").ToString.Trim
     End Function
 
     ''' <summary>Gets only the basic info of the Customers</summary>
@@ -695,7 +656,6 @@ Partial Public Class DataManagerCustomers
 
     Public Function GetActiveCustomers(ByVal CompanyId As Integer, ByVal SalesPersonId As Integer) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "  SELECT * FROM qryCustomers "
         strSQL &= " WHERE CompanyId = " & CompanyId.ToString & " AND StatusId = 1"
@@ -707,28 +667,22 @@ Partial Public Class DataManagerCustomers
         End If
         strSQL &= " ORDER BY Name"
 
-        dt = GetDataTable(strSQL, 1000)
-
-        Return dt
+        Return GetDataTable(strSQL, 1000)
 
     End Function
 
     Public Function GetActiveCustomers(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT * FROM qryCustomers WHERE CompanyId = " + CompanyId.ToString() + " AND StatusId = 1 "
         strSQL &= SqlOrderBy(SortBy, SortMode)
 
-        dt = GetDataTable(strSQL, 1000)
-
-        Return dt
+        Return GetDataTable(strSQL, 1000)
 
     End Function
 
     Public Function GetActiveCustomersByGroupIds(ByVal CompanyId As Integer, ByVal CustomerGroupIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "SELECT DISTINCT * FROM qryCustomers WHERE CompanyId = " + CompanyId.ToString() + " AND StatusId = 1 "
         ' Nothing compares equal to "" in Visual Basic, so Nothing, empty and "-1" all skip
@@ -737,8 +691,7 @@ Partial Public Class DataManagerCustomers
             strSQL &= " AND GroupId IN (" & SqlValueList(CustomerGroupIds) & ")"
         End If
         strSQL &= SqlOrderBy(SortBy, SortMode)
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetInvoicingUnitOfMeasure(ByVal CustomerId As Integer) As String
