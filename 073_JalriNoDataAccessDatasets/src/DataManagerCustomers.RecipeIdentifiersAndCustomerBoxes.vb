@@ -492,15 +492,11 @@ Partial Public Class DataManagerCustomers
 
 
         Dim sqlToGetBoxes As String
-        Dim dtToGetBoxes As DataTable
 
         sqlToGetBoxes = " SELECT * FROM tblCustomersBoxes WHERE CustomerId = " + CustomerId.ToString
 
 
-        dtToGetBoxes = GetDataTable(sqlToGetBoxes)
-
-
-        Return dtToGetBoxes
+        Return GetDataTable(sqlToGetBoxes)
 
     End Function
     Function GetBoxesSize() As DataTable
@@ -746,14 +742,10 @@ Partial Public Class DataManagerCustomers
 
 
         Dim sqlToGetBoxes As String
-        Dim dtToGetBoxes As DataTable
 
         sqlToGetBoxes = " SELECT * FROM tblCustomersBoxes WHERE CustomerId = " + CustomerId.ToString + " AND " + " BoxSizeCode=" + DataManagerCommon.FormatSQLString(BoxSizeCode)
 
-        dtToGetBoxes = GetDataTable(sqlToGetBoxes)
-
-
-        Return dtToGetBoxes
+        Return GetDataTable(sqlToGetBoxes)
 
     End Function
 
