@@ -5,11 +5,9 @@ Partial Public Class DataManagerCustomers
     Inherits DataManagerCommon
 
 	Public Function GetConsolidationPoint(ConsolidationPointId As Int32) As DataTable
-		Dim dt As New DataTable
 		Dim sql As String
 		sql = "SELECT * FROM tblConsolidationPoints WHERE ConsolidationPointId = " & ConsolidationPointId.ToString
-		dt = GetDataTable(sql)
-		Return dt
+		Return GetDataTable(sql)
 	End Function
 	Public Function GetConsolidationPoints(ByVal CompanyId As Integer,
 										 ByVal SortBy As String,
@@ -454,10 +452,8 @@ Partial Public Class DataManagerCustomers
 
 	End Function
 	Public Function GetOrganizations() As DataTable
-		Dim result As DataTable
 		Dim sql = "SELECT * FROM tblOrganizations"
-		result = GetDataTable(sql)
-		Return result
+		Return GetDataTable(sql)
 	End Function
 	''' <summary>
 	''' Returns False on any error instead of throwing.
