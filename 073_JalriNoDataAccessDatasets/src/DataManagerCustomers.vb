@@ -596,7 +596,6 @@ Partial Public Class DataManagerCustomers
     Public Function GetSalesPersons(ByVal CustomerIds As String) As DataTable
 
         Dim strSQL As String = ""
-        Dim dt As New DataTable
 
         strSQL = "SELECT DISTINCT SalesPersonId, SalesPerson  FROM qryCustomers WHERE SalesPerson IS NOT NULL AND StatusId = 1 "
         ' Only "-1" lists all customers; Nothing or "" reaches FormatIdList and throws.
@@ -604,8 +603,7 @@ Partial Public Class DataManagerCustomers
             strSQL &= " AND CustomerId IN (" & FormatIdList(CustomerIds) & ") "
         End If
         strSQL &= " ORDER By SalesPerson "
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
     Public Function GetSalesPersonsByUserDefinition(ByVal UserId As Integer) As DataTable
 
@@ -626,7 +624,6 @@ Partial Public Class DataManagerCustomers
     Public Function GetSalesPeople(ByVal CompanyId As Integer) As DataTable
 
         Dim strSQL As String
-        Dim dt As New DataTable
 
         strSQL = "Select SalesPerson, SalespersonId FROM qryCustomers"
         ' Negative salesperson ids and customers without a salesperson are left out, and GROUP BY
@@ -635,9 +632,7 @@ Partial Public Class DataManagerCustomers
         strSQL &= " And CompanyId = " & CompanyId.ToString
         strSQL &= " GROUP BY SalesPerson, SalespersonId"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
