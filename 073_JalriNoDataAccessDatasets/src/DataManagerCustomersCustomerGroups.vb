@@ -26,9 +26,7 @@ Partial Public Class DataManagerCustomers
         sqlComm &= " AND DateFrom <= @DateTo"
         sqlComm &= " ORDER BY " & ToCalendarSortColumn(SortBy) & " " & ToSortDirection(SortMode)
 
-        Dim dt As DataTable
-        dt = FillDataTable(sqlComm, New SqlParameter("@DateFrom", DateFrom.Date), New SqlParameter("@DateTo", DateTo.Date.AddMinutes(23 * 60 + 59)))
-        Return dt
+        Return FillDataTable(sqlComm, New SqlParameter("@DateFrom", DateFrom.Date), New SqlParameter("@DateTo", DateTo.Date.AddMinutes(23 * 60 + 59)))
     End Function
 
     ''' <summary>
@@ -38,9 +36,7 @@ Partial Public Class DataManagerCustomers
         Dim sqlComm As String = "  SELECT * FROM tblCustomerGroupsCalendar"
         sqlComm &= " WHERE CustomerGroupCalendarId IN (" & ToIntegerList(SelectedCustomerGroupCalendarIds) & ")"
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -101,9 +97,7 @@ Partial Public Class DataManagerCustomers
         sqlComm &= " AND DateTo < @DateTo "
         sqlComm &= " ORDER BY PeriodId DESC "
 
-        Dim dt As DataTable
-        dt = FillDataTable(sqlComm, New SqlParameter("@DateTo", DateTo.Date))
-        Return dt
+        Return FillDataTable(sqlComm, New SqlParameter("@DateTo", DateTo.Date))
     End Function
 
     Public Function GetCustomerGroupsCalendarByYear(ByVal CustomerGroupId As Integer, ByVal Year As Integer) As System.Data.DataTable
@@ -120,9 +114,7 @@ Partial Public Class DataManagerCustomers
         End If
         sqlComm &= " ORDER BY [Year] ASC, Period ASC, PeriodWeek ASC "
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
     ''' <summary>
     ''' Caption pads Period and PeriodWeek to two digits and appends DateTo as M/D/YYYY without
@@ -155,16 +147,12 @@ Partial Public Class DataManagerCustomers
         ' Descending period and week put the latest week of the year first.
         sqlComm &= " ORDER BY [Year] ASC, Period DESC, PeriodWeek DESC "
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     Public Function GetCustomerGroupsCalendarYears() As System.Data.DataTable
         Dim sqlComm As String = "SELECT DISTINCT Year FROM tblCustomerGroupsCalendar"
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -173,9 +161,7 @@ Partial Public Class DataManagerCustomers
     Public Function GetCustomerGroupsCalendarYears(ByVal CustomerGroupId As Integer) As System.Data.DataTable
         Dim sqlComm As String = "SELECT DISTINCT Year FROM tblCustomerGroupsCalendar WHERE CustomerGroupId = " & CustomerGroupId.ToString
         sqlComm &= " ORDER BY Year DESC "
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -188,9 +174,7 @@ Partial Public Class DataManagerCustomers
         sqlComm &= " WHERE tblCustomerGroupProductCategoryCalendarData.CustomerGroupId = " & CustomerGroupId.ToString
         sqlComm &= " AND tblCustomerGroupProductCategoryCalendarData.CustomerGroupProductCategoryId = " & ProductCategoryId.ToString
         sqlComm &= " AND tblCustomerGroupProductCategoryCalendarData.CustomerGroupCalendarId IN (SELECT CustomerGroupCalendarId FROM tblCustomerGroupsCalendar WHERE tblCustomerGroupsCalendar.Year=" & GroupCalendarId.ToString & ")"
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -207,9 +191,7 @@ Partial Public Class DataManagerCustomers
         sqlComm &= " AND tblCustomerGroupProductCategoryCalendarData.CustomerGroupProductCategoryItemId = " & CustomerGroupProductCategoryId.ToString
         sqlComm &= " AND tblCustomerGroupProductCategoryCalendarData.BuyerItemCode = " & DataManagerCommon.FormatSQLString(BuyerItemCode.ToString)
         sqlComm &= " AND tblCustomerGroupProductCategoryCalendarData.CustomerGroupCalendarId IN (SELECT CustomerGroupCalendarId FROM tblCustomerGroupsCalendar WHERE tblCustomerGroupsCalendar.Year=" & GroupCalendarId.ToString & ")"
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -287,17 +269,13 @@ Partial Public Class DataManagerCustomers
         Dim sqlComm As String = "SELECT DISTINCT Period, (REPLICATE('0', 2 - LEN(Period)) + CONVERT(varchar,Period)) AS PeriodCaption "
         sqlComm &= " FROM tblCustomerGroupsCalendar WHERE Year = " & Year.ToString
         sqlComm &= " ORDER BY Period DESC "
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     Public Function GetCustomerGroupsCalendarWeeks(ByVal Year As Integer) As System.Data.DataTable
         Dim sqlComm As String = "SELECT DISTINCT YearWeek, (REPLICATE('0', 2 - LEN(YearWeek)) + CONVERT(varchar,YearWeek)) AS WeekCaption "
         sqlComm &= " FROM tblCustomerGroupsCalendar WHERE Year = " & Year.ToString
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     ''' <summary>
@@ -341,9 +319,7 @@ Partial Public Class DataManagerCustomers
         ' Retrieve all weeks according to the specified criteria
         '
         Dim sqlComm As String = "SELECT * FROM tblCustomerGroupsCalendar WHERE " & sqlCriteria
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm, 900)
-        Return dt
+        Return GetDataTable(sqlComm, 900)
     End Function
 
     ''' <summary>
@@ -512,17 +488,13 @@ Partial Public Class DataManagerCustomers
         sqlComm = " SELECT * FROM tblCustomerGroupsCalendar WHERE CustomerGroupId = " & CustomerGroupId.ToString & " AND PeriodId >= " & PeriodFrom.ToString & " AND PeriodId <= " & PeriodTo.ToString
         sqlComm &= " ORDER BY PeriodId ASC "
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     Public Function GetStoresByDistrict(ByVal DistrictId As Integer) As System.Data.DataTable
         Dim sqlComm As String = "SELECT CustomerId "
         sqlComm &= " FROM tblDistrictsAndStores WHERE DistrictId = " & DistrictId.ToString
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
     ''' <summary>
     ''' Returns Nothing when no customer matches. Returns "" on error or a NULL Name, since
@@ -661,24 +633,18 @@ Partial Public Class DataManagerCustomers
         Dim sqlComm As String = ""
         sqlComm = "SELECT * FROM tblCustomerGroupProductCategoryItems WHERE CustomerGroupId = " & CustomerGroupId.ToString
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
     Public Function GetCustomerGroupProductCategoryItemsByCustomerGroupByBuyerItemCode(ByVal CustomerGroupId As Integer, ByVal BuyerItemCode As String) As System.Data.DataTable
         Dim sqlComm As String = ""
         sqlComm = "SELECT * FROM tblCustomerGroupProductCategoryItems WHERE CustomerGroupId = " & CustomerGroupId.ToString
         sqlComm &= " AND BuyerItemCode = " & DataManagerCommon.FormatSQLString(BuyerItemCode)
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
     Public Function GetThinCustomerGroupUPCProductsByCategoryItem(ByVal CustomerGroupProductCategoryItemId As Integer) As System.Data.DataTable
         Dim sqlComm As String = "SELECT * FROM tblCustomerGroupUPCProducts WHERE CustomerGroupProductCategoryItemId = " & CustomerGroupProductCategoryItemId.ToString
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
     Public Function GetCustomerGroupsProductCategoryItems() As System.Data.DataTable
         ' ItemCode trims both parts, e.g. Code "R12  " and BuyerItemCode "A7" give "R12 - A7".
@@ -723,9 +689,7 @@ Partial Public Class DataManagerCustomers
         sqlComm &= " GROUP BY tblCustomerGroupStoreDailySalesProjections.StoreId, tblCustomerGroupProductCategoryItems.Code, tblOrderLines.Slot, tblCustomers.AccountNumber, tblCustomers.Name, tblDistricts.Name, tblDistricts.DistrictId"
         sqlComm &= " ORDER BY tblDistricts.Name, tblCustomers.Name ASC "
 
-        Dim dt As DataTable
-        dt = GetDataTable(sqlComm)
-        Return dt
+        Return GetDataTable(sqlComm)
     End Function
 
 End Class
