@@ -143,62 +143,47 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowers() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerTypes ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetFlowerTypes() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT Name as FlowerName, TypeId FROM tblFlowerTypes ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetSpecificFlowerTypes() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT Name, TypeId FROM tblFlowerTypes WHERE IsGenericType = 0 AND IsAssorted = 0 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetNonGenericFlowerTypes() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT Name as FlowerName, TypeId FROM tblFlowerTypes WHERE IsGenericType = 0 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetGenericFlowerTypes() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT Name as FlowerName, TypeId FROM tblFlowerTypes WHERE IsGenericType = 1 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -209,7 +194,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetActivatedFlowerTypes(Active As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
         strSQL = ""
 
@@ -222,15 +206,12 @@ Public Class DataManagerFlowers
 
         strSQL = strSQL & " ORDER BY Name "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetSpecificAndActiveFlowerTypes() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
         strSQL = ""
 
@@ -238,9 +219,7 @@ Public Class DataManagerFlowers
         strSQL = strSQL & " WHERE Active = 1 AND IsGenericType = 0 AND IsAssorted = 0"
         strSQL = strSQL & " ORDER BY Name "
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -464,14 +443,11 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowerColors(ByVal FlowerId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM qryFlowerTypesAndColors WHERE TypeId = " & FlowerId.ToString
         strSQL = strSQL + " ORDER BY Color"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -482,51 +458,39 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetFlowerTypesAndColors(ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM qryFlowerTypesAndColors"
         strSQL = strSQL + " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetFlowerColors() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerColors ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
 
     Public Function GetFlowerColorGenerics() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerColors WHERE IsGenericColor = 1 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetFlowerNotColorGenerics() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerColors WHERE IsGenericColor = 0 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -911,15 +875,12 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowerCost(ByVal CompanyId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM qryFlowerCost"
         strSQL = strSQL & " WHERE CompanyId = " & CompanyId.ToString
         strSQL = strSQL & " ORDER BY Flower, Grade, Color, Season"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1406,7 +1367,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetVarieties(ByVal TypeId As Integer, ByVal ColorId As Integer, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         If TypeId <> -1 Then
@@ -1424,8 +1384,7 @@ Public Class DataManagerFlowers
         ' sortBy must be a bare column name of qryFlowers, because it is bracketed as a single
         ' identifier.
         strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1464,7 +1423,6 @@ Public Class DataManagerFlowers
 
     Public Function GetVarieties(ByVal TypeId As Integer, ByVal SearchText As String, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = " SELECT * FROM qryFlowers WHERE "
@@ -1475,15 +1433,12 @@ Public Class DataManagerFlowers
         ' QuoteColumnName accepts a qualified sort column such as "qryFlowers.Variety".
         strSQL = strSQL & " ORDER BY " & QuoteColumnName(sortBy) & " " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetActivatedFlowerVarieties(ByVal TypeId As Integer, ByVal ColorId As Integer, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         ' The same -1 and -100 meanings as GetVarieties apply, with Active = 1 added to every
@@ -1506,14 +1461,12 @@ Public Class DataManagerFlowers
         End If
 
         strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetActivatedFlowerVarietiesJALRIREN(ByVal TypeId As Integer, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         ' TypeId -1 lists the varieties of every type.
@@ -1525,14 +1478,11 @@ Public Class DataManagerFlowers
             strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
         End If
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetActivatedFlowers(ByVal TypeId As Integer, ByVal FlowerSearchText As String, ByVal Active As Boolean, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         If TypeId <> -1 Then
@@ -1564,9 +1514,7 @@ Public Class DataManagerFlowers
 
         strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1576,7 +1524,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetActivatedFlowers(ByVal TypeId As Integer, ByVal PrimaryColorId As Integer, ByVal VarietyId As Integer, ByVal Active As Boolean, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String = "  SELECT qryFlowers.*, "
         strSQL += " dbo.GetEntityCode('FlowerVariety', qryFlowers.FlowerId, 'GR', 'UK') AS FlowerVariety_GR_UK,  "
         strSQL += " dbo.GetEntityCode('FlowerType', qryFlowers.TypeId, 'GR', 'UK') AS FlowerType_GR_UK  "
@@ -1598,9 +1545,7 @@ Public Class DataManagerFlowers
 
         strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1611,7 +1556,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetFlowersByStatus(ByVal TypeId As Integer, ByVal PrimaryColorId As Integer, ByVal VarietyIds As String, ByVal Active? As Boolean, ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String = "  SELECT qryFlowers.*, "
         strSQL += " dbo.GetEntityCode('FlowerVariety', qryFlowers.FlowerId, 'GR', 'UK') AS FlowerVariety_GR_UK,  "
         strSQL += " dbo.GetEntityCode('FlowerType', qryFlowers.TypeId, 'GR', 'UK') AS FlowerType_GR_UK  "
@@ -1637,25 +1581,20 @@ Public Class DataManagerFlowers
 
         strSQL = strSQL & " ORDER BY [" & EscapeBracketed(sortBy) & "] " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
 
     Public Function GetActivatedFlowerGrades(ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = " SELECT * FROM tblFlowerGrades WHERE "
         strSQL = strSQL + " Active = 1 "
         strSQL = strSQL + " ORDER BY " & QuoteColumnName(sortBy) & " " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1664,31 +1603,25 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetGradesByType(ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = " SELECT * FROM tblFlowerGrades WHERE "
         strSQL = strSQL + " Active = 1 "
         strSQL = strSQL + " ORDER BY " & QuoteColumnName(sortBy) & " " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetGrades(ByVal sortBy As String, ByVal sortMode As String) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = " SELECT GradeId, Name FROM tblFlowerGrades WHERE "
         strSQL = strSQL + " Active = 1 "
         strSQL = strSQL + " ORDER BY " & QuoteColumnName(sortBy) & " " & ToSortMode(sortMode)
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1699,7 +1632,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetGradesFlowers(ByVal flowerTypeId As String) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
         Dim strWhere As String = ""
         If flowerTypeId <> "-1" Then
@@ -1711,33 +1643,25 @@ Public Class DataManagerFlowers
         strSQL = strSQL + " INNER JOIN tblFlowerTypes ON tblFlowerTypesAndGrades.TypeId = tblFlowerTypes.TypeId"
         strSQL = strSQL + strWhere + " ORDER BY tblFlowerGrades.Name"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetVariety(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = "Select * FROM qryFlowers WHERE FlowerId = " & Id.ToString
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetVarietys(ByVal Ids As String) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = "Select * FROM qryFlowers WHERE FlowerId In (" & ToIdList(Ids) & ")"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1748,7 +1672,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetVarietyColors(ByVal FlowerId As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = "Select DISTINCT ColorId, Color FROM qryFlowerTypesAndColors WHERE ColorId >= 0"
@@ -1756,9 +1679,7 @@ Public Class DataManagerFlowers
             strSQL = strSQL + " And TypeId = " & FlowerId.ToString
         End If
         strSQL = strSQL + " ORDER BY Color"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -1785,15 +1706,12 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowersUseTypes(ByVal CompanyId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "Select * FROM tblFlowerUseTypes WHERE CompanyId=" & CompanyId.ToString
         strSQL = strSQL & " ORDER BY Name"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -2128,7 +2046,6 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowerColorsAdded(ByVal FlowerId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT tblFlowerColors.ColorId, tblFlowerColors.Name "
@@ -2136,9 +2053,7 @@ Public Class DataManagerFlowers
         strSQL = strSQL & "tblFlowerTypesAndColors.TypeId = " & FlowerId.ToString
         strSQL = strSQL & " AND tblFlowerColors.ColorId = tblFlowerTypesAndColors.ColorId"
         strSQL = strSQL & " ORDER BY tblFlowerColors.Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -2448,7 +2363,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetFlowerColors(ByVal TypeId As Integer, ByVal ColorIds As String) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "Select * FROM qryFlowerTypesAndColors WHERE TypeId = " & TypeId.ToString
@@ -2456,9 +2370,7 @@ Public Class DataManagerFlowers
             strSQL = strSQL + " And ColorId In (" & ToIdList(ColorIds) & ")"
         End If
         strSQL = strSQL + " ORDER BY Color"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
 
     End Function
@@ -2886,7 +2798,6 @@ Public Class DataManagerFlowers
     Public Function GetFlowersAndColorsDataTable() As DataTable
 
         Dim strSQL As String
-        Dim dt As DataTable
 
         ' Name is "Variety [PrimaryColor]" with trailing spaces trimmed. Example: "Freedom   " and
         ' "Red" give "Freedom [Red]". Under default SQL Server settings, a NULL in either part
@@ -2894,16 +2805,13 @@ Public Class DataManagerFlowers
         strSQL = "Select *, RTRIM(Variety) + ' [' + RTRIM(PrimaryColor) + ']' AS Name " & _
                   " FROM dbo.qryFlowers ORDER BY Variety ASC"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetFlowersAndColorsDataTable(ByVal Active As Boolean) As DataTable
 
         Dim strSQL As String
-        Dim dt As DataTable
         Dim strWhere As String
 
         If Active = True Then
@@ -2916,9 +2824,7 @@ Public Class DataManagerFlowers
         strSQL = "SELECT *, RTRIM(Variety) + ' [' + RTRIM(PrimaryColor) + ']' AS Name " & _
                   " FROM dbo.qryFlowers" + strWhere + "ORDER BY Variety ASC"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -2926,13 +2832,10 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowerTypesByTypeId(ByVal TypeId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerTypes WHERE TypeId = " & TypeId.ToString
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -3224,28 +3127,22 @@ Public Class DataManagerFlowers
 
     Public Function GetFlowersNotGenerics() As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblFlowerTypes WHERE IsGenericType=0 ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetFlowerNotColorGenerics(ByVal FlowerId As Integer) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM qryFlowerTypesAndColors WHERE TypeId = " & FlowerId.ToString
 
         strSQL = strSQL + " AND IsGenericColor = 0"
         strSQL = strSQL + " ORDER BY Color"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -3274,7 +3171,6 @@ Public Class DataManagerFlowers
     ''' </summary>
     Public Function GetFlowerColorGenerics(ByVal typeIds As String, ByVal IsGenericColor As Boolean) As DataTable
 
-        Dim dt As New DataTable
         Dim strSQL As String
         Dim strWhere As String = ""
 
@@ -3286,9 +3182,7 @@ Public Class DataManagerFlowers
         strSQL &= strWhere
         strSQL = strSQL & " ORDER BY Color"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
