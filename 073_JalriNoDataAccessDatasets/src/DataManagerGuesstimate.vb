@@ -127,7 +127,6 @@ Public Class DataManagerGuesstimate
     ''' ids instead.
     ''' </summary>
     Public Function GetGuesstimateLines(ByVal GuesstimateId As Integer) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
 
         ' PackUnitName maps 0 to Bunches and 1 to Stems; any other value yields NULL. TotalAmount
@@ -148,9 +147,7 @@ Public Class DataManagerGuesstimate
         Sql = Sql + " WHERE tblGuesstimateLines.GuesstimateId = " + GuesstimateId.ToString()
         Sql = Sql + " ORDER BY tblGuesstimateLines.GuesstimateId"
 
-        dtResults = GetDataTable(Sql)
-
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
@@ -622,7 +619,6 @@ Public Class DataManagerGuesstimate
     ''' </summary>
     ''' <param name="GuesstimateId">Id of the guesstimate to get</param>
     Public Function GetGuesstimate(ByVal GuesstimateId As Integer) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
         ' Sql starts as Nothing, so concatenating onto it yields just this text. Every column that
         ' tblGuesstimates.* returns must appear in the GROUP BY, so a new column in that table has
@@ -638,9 +634,7 @@ Public Class DataManagerGuesstimate
                   + " tblGuesstimates.CreatedBy,tblGuesstimates.DateModified, tblGuesstimates.CustomerGroupId, tblGuesstimates.DateCreated," _
                   + "tblGuesstimates.Comments, tblGuesstimates.DueDate, tblGuesstimates.CustomerId, tblGuesstimates.FinalCustomerId, tblGuesstimates.ShippingDate, tblCustomers.Name "
 
-        dtResults = GetDataTable(Sql)
-
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
@@ -712,15 +706,12 @@ Public Class DataManagerGuesstimate
     ''' <param name="GuesstimateId">Id of the guesstimate</param>
     ''' <returns>Datatable with the changes</returns>
     Public Function GetGuesstimateHistory(ByVal GuesstimateId As Integer) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
 
         ' Entries are ordered by LogDate; entries written by one update share the same LogDate.
         Sql = "SELECT * FROM tblGuesstimatesAndChanges WHERE GuesstimateId = " + GuesstimateId.ToString
         Sql = Sql + " ORDER BY LogDate"
-        dtResults = GetDataTable(Sql)
-
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
@@ -775,7 +766,6 @@ Public Class DataManagerGuesstimate
     ''' <param name="GuesstimateLineIds">Guesstimate Line id</param>
     ''' <returns>Datatable with the guesstimates lines flower needs</returns>
     Public Function GetGuesstimateList(ByVal GuesstimateLineIds As String) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
 
         Sql = "SELECT     tblGuesstimates.GuesstimateId as GuesstimateId, tblGuesstimates.CustomerGroupId, tblGuesstimates.CustomerId, tblGuesstimates.DueDate, "
@@ -800,9 +790,7 @@ Public Class DataManagerGuesstimate
                   + " tblGuesstimateLines.Name, tblGuesstimateLines.BoxCode, tblGuesstimateLines.Boxes, " _
                   + " tblGuesstimateLines.GuesstimateLineId, tblGuesstimateLines.Pack, tblGuesstimateLines.Stems"
         Sql = Sql + " ORDER BY tblGuesstimateLines.Name, GuesstimateId"
-        dtResults = GetDataTable(Sql)
-
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
@@ -814,7 +802,6 @@ Public Class DataManagerGuesstimate
     ''' <param name="SortMode">Sort mode</param>
     ''' <returns>Flower needs</returns>
     Public Function GetGuesstimateFlowerNeeds(ByVal Columns As String, ByVal GuesstimateLineIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         ' The same column list is selected and grouped by, so every selected column is a grouping
         ' key. SortBy must name one of these columns or TotalStems, or SQL Server rejects the
@@ -828,9 +815,7 @@ Public Class DataManagerGuesstimate
         sql = sql + "  GuesstimateLineId IN (" + FormatIdList(GuesstimateLineIds) + ")"
         sql = sql + " GROUP BY " + GroupBy
         sql = sql + " ORDER BY " + FormatIdentifierList(SortBy) + " " + FormatSortMode(SortMode)
-        dt = GetDataTable(sql)
-
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     ''' <summary>
@@ -842,7 +827,6 @@ Public Class DataManagerGuesstimate
     ''' <param name="SortMode">Sort mode</param>
     ''' <returns>Datatable with the hardgood need report</returns>
     Public Function GetGuesstimateHardgoodNeeds(ByVal Columns As String, ByVal GuesstimateLineIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         ' As with flower needs, the column list is both selected and grouped by, and SortBy must
         ' be one of those columns or TotalQuantity.
@@ -855,9 +839,7 @@ Public Class DataManagerGuesstimate
         sql = sql + " GuesstimateLineId IN (" + FormatIdList(GuesstimateLineIds) + ")"
         sql = sql + " GROUP BY " + GroupBy
         sql = sql + " ORDER BY " + FormatIdentifierList(SortBy) + " " + FormatSortMode(SortMode)
-        dt = GetDataTable(sql)
-
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     ''' <summary>
@@ -868,13 +850,11 @@ Public Class DataManagerGuesstimate
     Public Function GetProductInGuesstimate(ByVal GuesstimateLine As String) As DataTable
         ' Returns the stored rows of the given line ids, the same query as the String overload of
         ' GetGuesstimateLines.
-        Dim dtResults As DataTable
         Dim Sql As String
 
         Sql = " SELECT * from tblGuesstimateLines"
         Sql = Sql + " WHERE GuesstimateLineId In (" + FormatIdList(GuesstimateLine) + ")"
-        dtResults = GetDataTable(Sql)
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     ''' <summary>
@@ -882,17 +862,14 @@ Public Class DataManagerGuesstimate
     ''' selects this overload and is matched against line ids.
     ''' </summary>
     Public Function GetGuesstimateLines(ByVal GuesstimateLineIds As String) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
 
         Sql = " SELECT * from tblGuesstimateLines"
         Sql = Sql + " WHERE GuesstimateLineId IN (" + FormatIdList(GuesstimateLineIds) + ")"
-        dtResults = GetDataTable(Sql)
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
     Public Function GetGuesstimateBunchesAndBoxes(ByVal GuesstimateLineId As Integer) As DataTable
-        Dim dtResults As DataTable
         Dim Sql As String
 
         ' The right join repeats the guesstimate line once for each linked order line, so SUM of
@@ -912,9 +889,7 @@ Public Class DataManagerGuesstimate
         Sql = Sql + " tblGuesstimateLinesAndOrderLines ON tblOrderLines.LineId = tblGuesstimateLinesAndOrderLines.OrderLineId RIGHT OUTER JOIN"
         Sql = Sql + " tblGuesstimateLines ON tblGuesstimateLinesAndOrderLines.GuesstimateLineId = tblGuesstimateLines.GuesstimateLineId"
         Sql = Sql + " WHERE(tblGuesstimateLines.GuesstimateLineId = " + GuesstimateLineId.ToString + ")"
-        dtResults = GetDataTable(Sql)
-
-        Return dtResults
+        Return GetDataTable(Sql)
     End Function
 
 End Class
