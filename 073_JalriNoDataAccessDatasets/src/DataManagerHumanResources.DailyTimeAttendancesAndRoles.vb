@@ -301,7 +301,6 @@ Partial Public Class DataManagerHumanResources
     Public Function GetWorkGroupWork(ByVal WorkGroupIds As String, ByVal TaskIds As String, ByVal ProductTypes As String, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
 
         Dim sSQL As String
-        Dim dt As DataTable
 
         sSQL = "SELECT tblWorkOrders.WorkOrderId, tblWorkOrders.DateAssigned, tblWorkOrders.DateFinished, tblWorkOrders.LineId, tblWorkOrders.TaskId, "
         ' DATEDIFF returns whole minutes as an integer, so it is cast to FLOAT before dividing
@@ -334,8 +333,7 @@ Partial Public Class DataManagerHumanResources
 
         sSQL &= " ORDER BY tblWorkOrders.DateAssigned ASC "
 
-        dt = Me.GetDataTable(sSQL, 3600)
-        Return dt
+        Return Me.GetDataTable(sSQL, 3600)
 
     End Function
 
@@ -521,16 +519,13 @@ Partial Public Class DataManagerHumanResources
 
     Public Function GetEmployeesRolesByRoleTypeIdDataTable(ByVal RoleTypeId As Double) As DataTable
         Dim sSQL As String
-        Dim dt As DataTable
 
         sSQL = "SELECT * FROM tblEmployeeRoleTypes WHERE " _
             & " EmployeeRoleTypeId=" & DataManagerCommon.FormatSQLString(RoleTypeId)
 
         sSQL &= " ORDER BY Name ASC"
 
-        dt = Me.GetDataTable(sSQL)
-
-        Return dt
+        Return Me.GetDataTable(sSQL)
 
     End Function
 
@@ -540,14 +535,11 @@ Partial Public Class DataManagerHumanResources
     Public Function GetEmployeesRolesDataTable() As DataTable
 
         Dim sSQL As String
-        Dim dt As DataTable
 
         ' Both overloads read role type 1 only.
         sSQL = " SELECT *  FROM tblEmployees INNER JOIN tblEmployeesRoles ON tblEmployees.EmployeeId = tblEmployeesRoles.EmployeeId WHERE EmployeeRoleTypeId = 1"
 
-        dt = Me.GetDataTable(sSQL)
-
-        Return dt
+        Return Me.GetDataTable(sSQL)
 
     End Function
 
@@ -557,7 +549,6 @@ Partial Public Class DataManagerHumanResources
     Public Function GetEmployeesRolesDataTable(ByVal EmployeesActive As Boolean) As DataTable
 
         Dim sSQL As String
-        Dim dt As DataTable
 
         sSQL = " SELECT *  FROM tblEmployees INNER JOIN tblEmployeesRoles ON tblEmployees.EmployeeId = tblEmployeesRoles.EmployeeId WHERE EmployeeRoleTypeId = 1"
         If EmployeesActive Then
@@ -566,9 +557,7 @@ Partial Public Class DataManagerHumanResources
             sSQL &= " AND tblEmployeesRoles.IsActive = 0"
         End If
 
-        dt = Me.GetDataTable(sSQL)
-
-        Return dt
+        Return Me.GetDataTable(sSQL)
 
     End Function
 
