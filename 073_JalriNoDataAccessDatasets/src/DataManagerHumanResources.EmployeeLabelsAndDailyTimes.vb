@@ -415,7 +415,6 @@ Partial Public Class DataManagerHumanResources
     End Function
 #End Region
     Public Function GetActiveEmployees(ByVal CompanyId As Integer, ByVal WorkDate As Date, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim query As String
         query = ""
         query = query & "SELECT * FROM qryEmployees WHERE CompanyId = " + CompanyId.ToString()
@@ -423,12 +422,9 @@ Partial Public Class DataManagerHumanResources
         query = query & " AND (WorkEndDate IS NULL"
         query = query & " OR WorkEndDate > = '" & WorkDate.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "')"
         query = query & " ORDER BY " + SafeSortColumn(SortBy) + " " + SafeSortMode(SortMode)
-        dt = GetDataTable(query)
-
-        Return dt
+        Return GetDataTable(query)
     End Function
     Public Function GetEmployeeDailyTimesAttendances(ByVal WorkDate As Date, ByVal SortBy As String, ByVal SortMode As String, ByVal EmploymentStatusId As Integer, ByVal DepartmentIds As String, ByVal WorkGroupsIds As String) As DataTable
-        Dim dt As DataTable
         Dim query As String
         ' DISTINCT is needed because the outer join to production groups repeats an employee once
         ' per group.
@@ -453,9 +449,7 @@ Partial Public Class DataManagerHumanResources
         If EmploymentStatusId <> -1 Then query = query + " AND (tblEmployees.EmploymentStatusId = " + EmploymentStatusId.ToString() + ") "
         If WorkGroupsIds <> "-1" Then query = query + " AND (qryProductionGroupsAndEmployees.GroupId IN (" + SafeIdList(WorkGroupsIds) + ")) "
         query = query + " ORDER BY Name " + SafeSortMode(SortMode)
-        dt = GetDataTable(query)
-
-        Return dt
+        Return GetDataTable(query)
     End Function
 
     'Deja solo los numeros enteros de una lista separada por comas
