@@ -10,26 +10,22 @@ Partial Public Class DataManagerHumanResources
 #Region "Payroll"
     Public Function GetYears(ByVal CompanyId As Integer) As DataTable
         Dim strSQL As String
-        Dim dtb As DataTable
 
         strSQL = "SELECT DISTINCT YEAR(DateFrom) as Year"
         strSQL &= " FROM tblPayrolls"
         strSQL &= " WHERE CompanyId = " & CompanyId.ToString
         strSQL &= " ORDER BY Year ASC"
 
-        dtb = GetDataTable(strSQL)
-        Return dtb
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetPayroll(ByVal PayrollId As Integer) As DataTable
-        Dim dtb As DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM tblPayrolls"
         strSQL &= " WHERE PayrollId = " & PayrollId.ToString
 
-        dtb = GetDataTable(strSQL)
-        Return dtb
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function InitializePayroll(ByVal CompanyId As Integer, ByRef PayrollId As Integer, ByVal DateFrom As String) As Boolean
@@ -277,14 +273,11 @@ Partial Public Class DataManagerHumanResources
 
     Public Function GetPayrollHourly(ByVal PayrollId As Integer, ByVal EmployeeId As Integer) As DataTable
         Dim strSQL As String
-        Dim dtb As DataTable
 
         strSQL = "SELECT * FROM tblPayrollsHourly "
         strSQL &= " WHERE PayrollId = " & PayrollId.ToString
         strSQL &= " AND EmployeeId = " & EmployeeId.ToString
-        dtb = GetDataTable(strSQL)
-
-        Return dtb
+        Return GetDataTable(strSQL)
     End Function
 
     Public Function GetPayrollsHourly(ByVal CompanyId As Integer, ByVal PayrollId As Integer, ByVal DateFrom As String, ByVal EmploymentStatusId As Integer, ByVal Departments As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
