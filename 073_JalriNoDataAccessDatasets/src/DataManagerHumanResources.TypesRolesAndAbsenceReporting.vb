@@ -163,7 +163,6 @@ Partial Public Class DataManagerHumanResources
     End Function
 
     Public Function GetEmployeesRoleCodes(ByVal EmployeeRoleTypeId As Integer) As DataTable
-        Dim dt As DataTable
         Dim SQL As String = ""
 
         ' Rows inactivated through SwitchEmployeeRoleStatus have Code NULL and drop out here.
@@ -174,13 +173,10 @@ Partial Public Class DataManagerHumanResources
         SQL += " AND EmployeeRoleTypeId = " & EmployeeRoleTypeId.ToString & " "
         SQL += " ORDER BY Code ASC "
 
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
     Public Function GetEmployeesRoleCodesActive(ByVal EmployeeRoleTypeId As Integer) As DataTable
-        Dim dt As DataTable
         Dim SQL As String = ""
 
         SQL += " SELECT * FROM tblEmployeesRoles "
@@ -190,13 +186,10 @@ Partial Public Class DataManagerHumanResources
         SQL += " AND EmployeeRoleTypeId = " & EmployeeRoleTypeId.ToString & " "
         SQL += " ORDER BY Code ASC "
 
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
     Public Function GetActivatedEmployeeRoles(ByVal EmployeeRoleTypeId As Integer, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal EmployeeRoleCodeNotNull As Boolean = False) As DataTable
-        Dim dt As DataTable
         Dim SQL As String = ""
         Dim SQLWhere As String = ""
         SQL = " SELECT * FROM qryEmployeesAndRoles WHERE EmployeeRoleTypeId = " & EmployeeRoleTypeId.ToString
@@ -205,9 +198,7 @@ Partial Public Class DataManagerHumanResources
         SQL += SQLWhere
         SQL += " ORDER BY " & OrderByClause(SortBy, SortMode)
 
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -516,7 +507,6 @@ Partial Public Class DataManagerHumanResources
 #End Region
 #Region "GetEmployeeToScan"
     Public Function GetScanningEmployees(ByVal CompanyId As Integer) As DataTable
-        Dim dt As DataTable
         Dim SQL As String = ""
         SQL += " SELECT Tv1.EmployeeId,Tv1.FullName "
         SQL += " FROM  tblEmployees Tv1"
@@ -526,9 +516,7 @@ Partial Public Class DataManagerHumanResources
         SQL += " GROUP BY Tv1.EmployeeId ,Tv1.FullName"
         SQL += " ORDER BY FullName"
 
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
 #End Region
@@ -536,13 +524,10 @@ Partial Public Class DataManagerHumanResources
 #Region "Get Global Company"
     Public Function GetCompanyGlobalCompany() As DataTable
         Dim SQL As String
-        Dim dt As New DataTable
 
 
         SQL = "SELECT TOP 1 GlobalCompanyId FROM tblCompanies"
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
     Public Function ValidateCompanyEmployee() As Boolean
         Dim dt As DataTable
