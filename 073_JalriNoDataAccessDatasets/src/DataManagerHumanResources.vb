@@ -60,8 +60,6 @@ Partial Public Class DataManagerHumanResources
 #Region "Employee"
     Public Function GetEmployees(ByVal CompanyId As Integer, ByVal SearchText As String, ByVal SearchBy As String, ByVal Department As String) As DataTable
 
-        Dim dt As DataTable
-
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name,EmployeeCode as Code, Department " & _
                    " FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -81,15 +79,11 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetEmployees(ByVal CompanyId As Integer) As DataTable
-
-        Dim dt As DataTable
 
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -97,15 +91,11 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetBlocksEmployees(ByVal CompanyId As Integer) As DataTable
-
-        Dim dt As DataTable
 
 
         Dim strSQL As String = "select qryEmployees.EmployeeId, RTRIM(qryEmployees.FirstName) + ' ' + RTRIM(qryEmployees.LastName) AS Name, employeeBlock.FarmHarvestBlockId,employeeBlock.FlowerVarietyId from qryEmployees INNER JOIN (select EmployeeId, FarmHarvestBlockId,FlowerVarietyId from tblFarmHarvestZones GROUP BY EmployeeId, FarmHarvestBlockId,FlowerVarietyId) as employeeBlock ON employeeBlock.EmployeeId = qryEmployees.EmployeeId"
@@ -115,29 +105,21 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetAllEmployees(ByVal CompanyId As Integer) As DataTable
 
-        Dim dt As DataTable
-
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name, EmployeeCode FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetPackingEmployees(ByVal CompanyId As Integer) As DataTable
-
-        Dim dt As DataTable
 
 
         Dim strSQL As String = " SELECT Tv1.EmployeeId,Tv1.FullName "
@@ -146,14 +128,10 @@ Partial Public Class DataManagerHumanResources
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
         strSQL += " GROUP BY Tv1.EmployeeId ,Tv1.FullName"
         strSQL += " ORDER BY FullName"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetPackingEmployeesGuarde(ByVal CompanyId As Integer) As DataTable
-
-        Dim dt As DataTable
 
 
         Dim strSQL As String = " SELECT Tv1.EmployeeId,Tv1.FullName "
@@ -162,15 +140,11 @@ Partial Public Class DataManagerHumanResources
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
         strSQL += " GROUP BY Tv1.EmployeeId ,Tv1.FullName"
         strSQL += " ORDER BY FullName"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetEmployees(ByVal CompanyId As Integer, ByVal DepartmentId As Integer) As DataTable
-
-        Dim dt As DataTable
 
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -182,15 +156,11 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetEmployeesCurrentlyWorking(ByVal CompanyId As Integer, ByVal DepartmentId As Integer) As DataTable
-
-        Dim dt As DataTable
 
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -204,15 +174,11 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetEmployees(ByVal CompanyId As Integer, ByVal DepartmentId As Integer, ByVal EmployeesExcluded As String) As DataTable
-
-        Dim dt As DataTable
 
         Dim strSQL As String = "SELECT EmployeeId, RTRIM(FirstName) + ' ' + RTRIM(LastName) AS Name FROM qryEmployees"
         strSQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -225,9 +191,7 @@ Partial Public Class DataManagerHumanResources
         strSQL += " AND WorkEndDate IS NULL"
 
         strSQL += " ORDER BY Name"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -292,55 +256,40 @@ Partial Public Class DataManagerHumanResources
 
     Public Function GetEmployee(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String = "SELECT * FROM qryEmployees WHERE EmployeeId = " & Id.ToString
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetEmployeeDependents(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String = "SELECT * FROM tblEmployeesAndDependents WHERE EmployeeId = " & Id.ToString
         strSQL += " ORDER BY Id"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetEmployeeContacts(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String = "SELECT * FROM tblEmployeesAndContacts WHERE EmployeeId = " & Id.ToString
         strSQL += " ORDER BY Id"
 
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetEmployeeInsurances(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String = "SELECT * FROM qryEmployeesAndInsurances WHERE EmployeeId = " & Id.ToString
         strSQL += " ORDER BY InsuranceId"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetEmployeeRetirements(ByVal Id As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim strSQL As String = "SELECT * FROM qryEmployeesAndRetirements WHERE EmployeeId = " & Id.ToString
         strSQL += " ORDER BY RetirementId"
-        dt = GetDataTable(strSQL)
-
-        Return dt
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetEmployeesByStatus _
