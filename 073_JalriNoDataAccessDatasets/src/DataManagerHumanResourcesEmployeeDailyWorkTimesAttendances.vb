@@ -298,12 +298,10 @@ Partial Public Class DataManagerHumanResources
     ''' <returns>DataTable</returns>
     ''' <remarks></remarks>
     Public Function GetEmployeeBreak(ByVal EmployeeId As Integer, ByVal WorkDate As DateTime) As DataTable
-        Dim dt As DataTable
         Dim SQLQuery As String
         ' Type 1 rows are the breaks, ordered by Start.
         SQLQuery = " SELECT * FROM tblEmployeesDailyTimeAttendances WHERE EmployeeId = " & EmployeeId.ToString() & " AND WorkDate = '" & WorkDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Type = 1 ORDER BY Start"
-        dt = GetDataTable(SQLQuery)
-        Return dt
+        Return GetDataTable(SQLQuery)
     End Function
 
 
