@@ -72,7 +72,6 @@ Public Class DataManagerHumanResourcesReports
     ''' <remarks></remarks>
     Public Function GetAbsences(ByVal CompanyId As Integer, ByVal Columns As String, ByVal Departments As String, ByVal Absences As String, ByVal EmploymentStatus As String, ByVal EmployeeStatus As DataManagerHumanResources.EmployeeStatus, ByVal AbsenceStatus As DataManagerHumanResources.AbsenceStatus, ByVal DateFrom As String, ByVal DateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQLString As String
-        Dim ds As DataTable
         Dim SelectedColumns As String = SafeColumnList(Columns)
         Dim GroupedColumns As String = Columns
         'Generate query
@@ -111,8 +110,7 @@ Public Class DataManagerHumanResourcesReports
         'Add order
         SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         'Return data
-        ds = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 
 #End Region
@@ -122,19 +120,16 @@ Public Class DataManagerHumanResourcesReports
 
     Public Function GetPayrollDates(ByVal CompanyId As Integer) As DataTable
         Dim SQLString As String
-        Dim ds As DataTable
         'Generate query
         SQLString = "SELECT DISTINCT DateFrom FROM qryPayrollsHourly "
         SQLString &= " WHERE CompanyId = " & CompanyId.ToString
         SQLString &= " ORDER BY DateFrom DESC"
         'Return data
-        ds = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 
     Public Function GetEmployeesInPayroll(ByVal CompanyId As Integer, ByVal Departments As String, ByVal EmploymentStatus As String, ByVal Sex As String, ByVal WeekFrom As String, ByVal WeekTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim SQLString As String
-        Dim ds As DataTable
         'Generate query
         SQLString = "SELECT Department, ISNULL(JobTitle, '-') AS JobTitle, EmployeeId, FirstName, LastName, Sex FROM qryPayrollsHourly "
         SQLString &= " WHERE CompanyId = " & CompanyId.ToString
@@ -146,8 +141,7 @@ Public Class DataManagerHumanResourcesReports
         SQLString &= " GROUP BY Department, JobTitle, EmployeeId, FirstName, LastName, Sex"
         SQLString &= " ORDER BY " & SafeColumnList(SortBy) & " " & SafeSortMode(SortMode)
         'Return data
-        ds = Me.GetDataTable(SQLString)
-        Return ds
+        Return Me.GetDataTable(SQLString)
     End Function
 
     Public Sub GetEmployeePayroll(ByVal EmployeeId As Integer, ByVal WeekFrom As String, ByVal WeekTo As String, ByRef HoursWorked As Single, ByRef VacationHours As Single, ByRef RegularTime As Single, ByRef Overtime As Single, ByRef BonusTime As Single, ByRef Payment As Single, ByRef Salary As Single)
