@@ -222,13 +222,10 @@ Partial Public Class DataManagerInventory
     End Function
 
     Public Function GetPurchaseOrderInventoryItemsByPolineId(POLineId As String, POTypeId As Integer, ByRef Command As SqlClient.SqlCommand) As DataTable
-        Dim DT As New DataTable
         Dim SQL As String
         SQL = "SELECT * FROM tblPurchaseOrderInventoryItems WHERE POLineId IN (" & ToIdList(POLineId) & ") AND POTypeId = " & POTypeId.ToString()
 
-        DT = GetDataTable(SQL, Command)
-
-        Return DT
+        Return GetDataTable(SQL, Command)
     End Function
 
 
