@@ -138,9 +138,6 @@ Partial Public Class DataManagerProcurement
     End Function
 
     Public Function GetPurchaseOrderAdjustments(ByVal PurchaseOrderId As Integer, ByVal POType As Integer) As DataTable
-        '// Output
-        Dim oResponse As New DataTable
-
         '// Local vars
         Dim sSql As String
 
@@ -148,9 +145,7 @@ Partial Public Class DataManagerProcurement
         sSql &= "PurchaseOrderId = " & PurchaseOrderId.ToString
         sSql &= " AND POType = " & POType.ToString
 
-        oResponse = Me.GetDataTable(sSql)
-
-        Return oResponse
+        Return Me.GetDataTable(sSql)
     End Function
 
     Private Sub SaveCostToPay(ByVal HardgoodOrderId As Integer, ByRef objCommand As SqlClient.SqlCommand)
