@@ -724,7 +724,6 @@ Partial Public Class DataManagerProcurement
     End Function
     'Get List VendorIds By PODileveryIds
     Public Function GetListVendorIdsByPOIds(ByVal POIds As String) As DataTable
-        Dim dt As New DataTable
         Dim strSQL As String
         Dim strLabelType As String = ""
 
@@ -736,8 +735,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " LEFT JOIN tblDocumentFormats ON tblVendors.PODocumentFormatId = tblDocumentFormats.DocumentFormatId"
         strSQL &= " WHERE FlowerOrderId IN (" & SqlIdList(POIds) & ")"
 
-        dt = GetDataTable(strSQL)
-        Return dt
+        Return GetDataTable(strSQL)
     End Function
 
     'Get last vendor FoodType of a given product
