@@ -461,8 +461,6 @@ Partial Public Class DataManagerProcurement
         Dim p_Componentfields As String
         Dim p_groups As String
 
-        Dim dt As New DataTable
-
         sSQL = ""
         p_Componentfields = ""
         p_groups = ""
@@ -482,9 +480,7 @@ Partial Public Class DataManagerProcurement
                " GROUP BY " & p_groups & _
                " ORDER BY ComponentProductId, ComponentRecipeId ASC "
 
-        dt = GetDataTable(sSQL, 3600)
-
-        Return dt
+        Return GetDataTable(sSQL, 3600)
 
     End Function
 
