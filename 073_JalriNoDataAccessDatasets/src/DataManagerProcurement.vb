@@ -376,12 +376,10 @@ Partial Public Class DataManagerProcurement
 
 
     Public Overloads Function GetFarmOrderLines(ByVal LineId As Integer) As DataTable
-        Dim dt As DataTable
         Dim sql As String
         sql = "SELECT *  FROM qryFarmOrderLines WHERE LineId = " + LineId.ToString
 
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
 
