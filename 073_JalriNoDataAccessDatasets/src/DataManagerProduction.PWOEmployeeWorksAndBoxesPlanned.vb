@@ -486,7 +486,6 @@ Partial Public Class DataManagerProduction
 
     'Obtiene los empleados que no tienen grupo
     Public Function GetUngroupedEmployees(ByVal DepartmentId As Integer) As DataTable
-        Dim dt As New DataTable
         Dim Sql As String
         Sql = "SELECT qryEmployees.EmployeeId, RTRIM(qryEmployees.FirstName) + ' ' + RTRIM(qryEmployees.LastName) AS Name"
         Sql &= " FROM tblProductionGroupsAndEmployees RIGHT OUTER JOIN"
@@ -497,8 +496,7 @@ Partial Public Class DataManagerProduction
             Sql &= "AND (qryEmployees.DepartmentId = " & DepartmentId.ToString & ")"
         End If
         Sql &= " ORDER BY qryEmployees.FirstName"
-        dt = GetDataTable(Sql)
-        Return dt
+        Return GetDataTable(Sql)
     End Function
 
     'Elimina las relaciones de un grupo con los empleados
@@ -569,7 +567,6 @@ Partial Public Class DataManagerProduction
     End Function
     Public Function GetWorkGroupsIds(ByVal DateFrom As Date, ByVal DateTo As Date, ByVal WorkGroupIds As String) As DataTable
         Dim Sql As String
-        Dim dt As New DataTable
         Sql = "SELECT DISTINCT WorkGroupId, Employee AS WorkGroup  FROM tblWorkOrders "
         Sql &= " WHERE (DateAssigned >= '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
         Sql &= " AND DateAssigned <= '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59') AND (WorkGroupId IS NOT NULL) "
@@ -577,8 +574,7 @@ Partial Public Class DataManagerProduction
         If WorkGroupIds <> "-1" Then
             Sql &= " AND WorkGroupId IN (" & ToIdList(WorkGroupIds) & ")"
         End If
-        dt = GetDataTable(Sql)
-        Return dt
+        Return GetDataTable(Sql)
     End Function
 
     'Normaliza una lista de ids separados por comas
