@@ -544,15 +544,12 @@ Partial Public Class DataManagerProduction
     End Function
 
     Public Function GetWorkGroups(ByVal CompanyId As Integer) As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
         sSQL = "SELECT * FROM tblProductionGroups WHERE CompanyId = " & CompanyId.ToString
         sSQL &= " ORDER BY Name ASC "
 
-        dt = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
     ''' <summary>
@@ -560,7 +557,6 @@ Partial Public Class DataManagerProduction
     ''' returned as DBNull. Rows are not limited to any company.
     ''' </summary>
     Public Function GetProductionCentersAndWorkGroups() As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
         sSQL = "SELECT  tblProductionCenters.CenterId "
@@ -573,8 +569,7 @@ Partial Public Class DataManagerProduction
         sSQL &= " ORDER BY tblProductionCenters.Name ASC "
 
 
-        dt = GetDataTable(sSQL)
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
     Public Function InsertProductionCenter(ByVal Name As String) As Boolean
@@ -680,7 +675,6 @@ Partial Public Class DataManagerProduction
 
     End Function
     Public Function GetWorkGroups(ByVal CompanyId As Integer, ByVal OnlyWithPeople As Boolean) As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
         ' DISTINCT keeps one row per group when the view returns several rows for it.
@@ -693,14 +687,11 @@ Partial Public Class DataManagerProduction
         sSQL &= " ORDER BY [Group]"
 
 
-        dt = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
     Public Function GetWorkGroups(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
         sSQL = "SELECT * FROM qryProductionGroupsAndEmployees WHERE CompanyId = " & CompanyId.ToString
@@ -708,34 +699,26 @@ Partial Public Class DataManagerProduction
         ' orders rows within a group, e.g. "ORDER BY GroupId,[Name] DESC".
         sSQL &= " ORDER BY GroupId," & ToOrderBy(SortBy, SortMode)
 
-        dt = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
     Public Function GetProductionMainTask() As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
 
         ' Only active main tasks are returned, and RTRIM drops trailing spaces from Name.
         sSQL = "SELECT ProductionMainTaskId, RTRIM(Name) AS Name FROM tblProductionMainTasks WHERE Active = 1 "
         sSQL &= " ORDER BY Name ASC"
-        dt = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
     Public Function GetProductionTasks(ByVal CompanyId As Integer) As DataTable
-        Dim dt As New DataTable
         Dim sSQL As String
 
         sSQL = "SELECT TaskId, CompanyId, RTRIM(Name) AS Name, Labor  FROM tblProductionTasks WHERE CompanyId = " & CompanyId.ToString
         sSQL &= " ORDER BY Name"
-        dt = GetDataTable(sSQL)
-
-        Return dt
+        Return GetDataTable(sSQL)
 
     End Function
 
