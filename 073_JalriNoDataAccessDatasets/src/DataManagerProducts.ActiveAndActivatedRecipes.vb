@@ -313,7 +313,6 @@ Partial Public Class DataManagerProducts
     ''' </summary>
     Function GetRecipe(ByVal CompanyId As Integer, ByVal RecipeId As Integer, ByVal LifeCycle As Nullable(Of DataManagerProducts.ProductLifeCycle)) As DataTable
         Dim strSQLstatement As String
-        Dim dt As DataTable
         Dim dbManagerSettings As New DBManagerSettings(Me.strConnectionStringOLEDB)
 
         strSQLstatement = ""
@@ -368,9 +367,7 @@ Partial Public Class DataManagerProducts
         strSQLstatement &= " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.IntegrationCode, qryCombos.Pack, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         strSQLstatement &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive"
 
-        dt = GetDataTable(strSQLstatement)
-
-        Return dt
+        Return GetDataTable(strSQLstatement)
     End Function
 
     ''' <summary>
@@ -454,7 +451,6 @@ Partial Public Class DataManagerProducts
     ''' </summary>
     Function GetNewModelActivatedRecipe(ByVal CompanyId As Integer, ByVal RecipeId As Integer, ByVal LifeCycle As Nullable(Of DataManagerProducts.ProductLifeCycle), ByVal IsActive As Nullable(Of Boolean), ByVal ItemsPerPage As Integer, ByVal PageNumber As Integer, Optional ByVal IsRainbow As Boolean = False) As DataTable
         Dim strSQLstatement As StringBuilder
-        Dim dt As DataTable
 
         strSQLstatement = New StringBuilder()
         ' The semicolon is required because a WITH clause must follow a terminated statement
@@ -492,9 +488,7 @@ Partial Public Class DataManagerProducts
         ' page.
         strSQLstatement.AppendLine(" SELECT (SELECT COUNT(*) FROM temp) AS TotalItems, * FROM temp WHERE IndexId>= " & ((PageNumber - 1) * ItemsPerPage + 1) & " AND IndexId <= " & ((PageNumber - 1) * ItemsPerPage + ItemsPerPage))
 
-        dt = GetDataTable(strSQLstatement.ToString())
-
-        Return dt
+        Return GetDataTable(strSQLstatement.ToString())
     End Function
 
     ''' <summary>
@@ -503,7 +497,6 @@ Partial Public Class DataManagerProducts
     ''' </summary>
     Function GetNewModelActivatedRecipe(ByVal CompanyId As Integer, ByVal RecipeId As Integer, ByVal LifeCycle As Nullable(Of DataManagerProducts.ProductLifeCycle), ByVal IsActive As Nullable(Of Boolean), ByVal DefaultManufacture As Nullable(Of Integer)) As DataTable
         Dim strSQLstatement, strSelect As String
-        Dim dt As DataTable
 
         ' strSelect starts as Nothing. VB concatenates Nothing as an empty string, so the
         ' first &= gives just this text.
@@ -531,9 +524,7 @@ Partial Public Class DataManagerProducts
         strSQLstatement &= " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.IntegrationCode, qryCombos.Pack, qryCombos.Stems, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         strSQLstatement &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive, qryCombos.PackUnit, qryCombos.DefaultManufacture, qryCombos.ParentRecipeId "
 
-        dt = GetDataTable(strSQLstatement)
-
-        Return dt
+        Return GetDataTable(strSQLstatement)
     End Function
 
 #End Region
