@@ -773,7 +773,6 @@ Partial Public Class DataManagerProducts
 #Region "Flower Costs per production"
 
     Public Function UpdateFlowerProductCosts(ByVal CompanyId As Integer, ByVal FlowerId As Integer, ByVal GradeId As Integer, ByVal ColorId As Integer, ByVal SeasonId As Integer) As Boolean
-        Dim retVal As Boolean
         Dim manFlower As New DataManagerFlowers(Me.DBConnectionString)
         Dim strSQL As String
         Dim dtbProducts As DataTable
@@ -831,8 +830,7 @@ Partial Public Class DataManagerProducts
         If dtbBoxes IsNot Nothing Then dtbBoxes.Dispose()
         If dtbFlowerItems IsNot Nothing Then dtbFlowerItems.Dispose()
 
-        retVal = True
-        Return retVal
+        Return True
 
     End Function
 
