@@ -229,7 +229,6 @@ Partial Public Class DataManagerProducts
 
     Public Function GetNewModelRecipeForViewProduct(ByVal CompanyId As Integer, ByVal RecipeId As Integer) As DataTable
         Dim sqlQuery As String
-        Dim dt As DataTable
         sqlQuery = " SELECT 1 AS IsCombo, qryCombos.DateModified AS DateModified, qryCombos.ProductId AS ProductId, qryCombos.RecipeId AS RecipeId,"
         sqlQuery &= " qryCombos.Name AS Name, qryCombos.IntegrationCode AS IntegrationCode, ISNULL(qryCombos.Pack, 0) AS Pack, -1 AS Stems, qryCombos.Collection AS Collection,"
         sqlQuery &= " -1 AS FlowerRecipeId, -1 AS HardgoodRecipeId, qryCombos.ModifiedBy,"
@@ -241,9 +240,7 @@ Partial Public Class DataManagerProducts
         sqlQuery = sqlQuery & " AND qryCombos.RecipeId = " & RecipeId.ToString()
         sqlQuery &= " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.IntegrationCode, qryCombos.Pack, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         sqlQuery &= " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought"
-        dt = GetDataTable(sqlQuery)
-
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetNewModelProducts(ByVal CompanyId As Integer, ByVal ProductId As Nullable(Of ProductTypes), ByVal Name As String, ByVal Stems As Integer, ByVal dtFlowers As DataTable, ByVal dtHardgoods As DataTable, ByVal ItemsPerPage As Integer, ByVal PageNumber As Integer, ByVal IsActive As Nullable(Of Boolean), ByVal sortBy As String, ByVal sortMode As String, Optional IsRainbow As Boolean = False) As DataTable
@@ -440,21 +437,16 @@ Partial Public Class DataManagerProducts
     End Function
 
     Public Function GetCustomerProduct(ComboId As Integer) As DataTable
-        Dim dt As DataTable
         Dim sqlQuery As String
         sqlQuery = "Select TOP 1 * FROM tblCustomersProducts WHERE ComboId = " & ComboId.ToString
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetProductLine(ByVal LineId As Integer) As DataTable
         Dim sqlQuery As String
         sqlQuery = "Select Name,Comments FROM tblorderlines WHERE lineid = " & LineId.ToString
-        Dim dt As DataTable
 
-        dt = GetDataTable(sqlQuery)
-
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetUsersByCreatedProducts() As DataTable
@@ -468,9 +460,7 @@ Partial Public Class DataManagerProducts
 
     Public Function GetDefaultManufactureOptions(ByVal ComboPropertyName As String) As DataTable
         Dim sqlQuery As String = "SELECT CPO.* FROM tblComboPropertyOptions AS CPO INNER JOIN tblComboProperties AS CP ON (CP.ComboPropertyId=CPO.ComboPropertyId) WHERE CP.Name='" & Replace(ComboPropertyName, "'", "''") & "' Order BY CPO.ComboPropertyOptionId ASC"
-        Dim dt As DataTable
-        dt = GetDataTable(sqlQuery)
-        Return dt
+        Return GetDataTable(sqlQuery)
     End Function
 
     Public Function GetUsersByModifiedProducts() As DataTable
