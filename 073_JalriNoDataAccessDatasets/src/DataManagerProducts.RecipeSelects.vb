@@ -21,7 +21,6 @@ Partial Public Class DataManagerProducts
 #Region "Selects"
     Public Function GetRecipeForViewProduct(ByVal CompanyId As Integer, ByVal RecipeId As Integer) As DataTable
         Dim s As String
-        Dim Dt As DataTable
         Dim ActiveProduct As JalriNo.Enums.ActiveProductModel
 
         ActiveProduct = GetActiveProductModel()
@@ -67,12 +66,10 @@ Partial Public Class DataManagerProducts
         ' the recipe half.
         s += " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.IntegrationCode, qryCombos.Pack, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         s += " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought"
-        Dt = Me.GetDataTable(s)
-        Return Dt
+        Return Me.GetDataTable(s)
     End Function
     Public Function GetRecipeByVendorCode(ByVal CompanyId As Integer, ByVal VendorCode As String, ByVal IsActive As Nullable(Of Boolean)) As DataTable
         Dim s As String
-        Dim Dt As DataTable
         Dim RecipesIds As String
 
         ' This returns a comma-separated id list ready to drop inside IN (...), or an empty
@@ -128,8 +125,7 @@ Partial Public Class DataManagerProducts
         s += " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.Pack, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         s += " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IsActive"
 
-        Dt = Me.GetDataTable(s)
-        Return Dt
+        Return Me.GetDataTable(s)
     End Function
     Private Function GetRecipeIdsByVendorCode(ByVal VendorCode As String) As String
         Dim cn As New SqlConnection(GetCnInsite)
@@ -194,7 +190,6 @@ Partial Public Class DataManagerProducts
     End Function
     Public Function GetRecipeIds(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes, ByVal GetCombos As Boolean) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 "
@@ -209,12 +204,10 @@ Partial Public Class DataManagerProducts
 
 
         s += " ORDER BY RecipeId"
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetActivatedRecipeIds(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes, ByVal GetCombos As Boolean, ByVal IsActive As Boolean) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         ' CInt(True) is -1 in VB, so Math.Abs is needed to compare against a 1/0 bit. The same
@@ -229,12 +222,10 @@ Partial Public Class DataManagerProducts
 
 
         s += " ORDER BY RecipeId"
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetRecipeNames(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, Name FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 "
@@ -248,12 +239,10 @@ Partial Public Class DataManagerProducts
         ' ORDER BY after a UNION sorts the whole combined result by the first SELECT's column
         ' name.
         s += " ORDER BY Name"
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetActivatedRecipeNames(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes, ByVal IsActive As Boolean) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, Name FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 AND IsActive = " & (Math.Abs(CInt(IsActive))).ToString
@@ -261,8 +250,7 @@ Partial Public Class DataManagerProducts
         s += "SELECT ComboId AS RecipeId, Name FROM tblCombos WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 AND IsActive = " & (Math.Abs(CInt(IsActive))).ToString
         s += " ORDER BY Name"
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
 
     Public Function GetIntegrationCode(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes) As DataTable
@@ -388,7 +376,6 @@ Partial Public Class DataManagerProducts
 
     Public Function GetActivatedRecipePacks(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes, ByVal IsActive As Boolean) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, Pack FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 AND IsActive = " & (Math.Abs(CInt(IsActive))).ToString
@@ -397,25 +384,21 @@ Partial Public Class DataManagerProducts
         ' No ORDER BY is applied, so row order is not fixed.
         s += "SELECT RecipeId, Pack FROM qryCombos WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 AND IsActive = " & (Math.Abs(CInt(IsActive))).ToString
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetRecipePacks(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, Pack FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 "
         s += " UNION ALL "
         s += "SELECT RecipeId, Pack FROM qryCombos WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND LifeCycle = 0 "
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
 
     Public Function GetRecipeBoxCodes(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, BoxCode FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         ' No LifeCycle filter is applied here, so box codes come back for rows of every
@@ -424,12 +407,10 @@ Partial Public Class DataManagerProducts
         s += " UNION ALL "
         s += "SELECT RecipeId, BoxCode FROM qryCombos WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetActivatedRecipeBoxCodes(ByVal CompanyId As Integer, ByVal ProductType As ProductTypes, ByVal IsActive As Boolean) As DataTable
         Dim s As String
-        Dim Dt As DataTable
 
         s = "SELECT RecipeId, BoxCode FROM tblRecipes WHERE ProductId = " & CInt(ProductType).ToString
         ' As in GetRecipeBoxCodes, there is no LifeCycle filter. Only IsActive narrows the
@@ -438,44 +419,36 @@ Partial Public Class DataManagerProducts
         s += " UNION ALL "
         s += "SELECT RecipeId, BoxCode FROM qryCombos WHERE ProductId = " & CInt(ProductType).ToString
         s += " AND CompanyId = " & CompanyId.ToString & " AND IsActive = " & (Math.Abs(CInt(IsActive))).ToString
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
 
     Public Function GetFlowersSubstitutionRecipeMRP(ByVal PlanningId As Integer) As DataTable
         Dim s As String
-        Dim _Dt As DataTable
         Dim _SqlParameters As New List(Of SqlParameter)
         _SqlParameters.Add(New SqlParameter("@PlanningId", PlanningId))
         ' PlanningId is passed as a SqlParameter to the stored procedure rather than
         ' concatenated into the text.
         s = "EXEC MRPGetFlowersSubstitutionRecipe @PlanningId"
-        _Dt = GetDataTableReader(s, _SqlParameters)
-        Return _Dt
+        Return GetDataTableReader(s, _SqlParameters)
     End Function
 
 
     Public Function GetFlowerRecipe(ByVal FlowerRecipeId As Integer) As DataTable
         Dim s As String
-        Dim Dt As New DataTable
         s = "SELECT * FROM qryFlowerRecipes WHERE FlowerRecipeId = " & FlowerRecipeId.ToString
         s += " ORDER BY Name"
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetProductionPlanningFlowerRecipe(ByVal ProductionPlanningOrderLineId As Integer) As DataTable
         Dim s As String
-        Dim Dt As New DataTable
         s = "SELECT * FROM qryProductionPlanningOrderLineProductsFlowers WHERE ProductionPlanningOrderLineId = " & ProductionPlanningOrderLineId.ToString
         ' IsPrimary DESC puts primary flower lines ahead of the others.
         s += " ORDER BY IsPrimary DESC "
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
 
     Public Function GetHardgoodRecipe(ByVal HardgoodRecipeId As Integer) As DataTable
         Dim s As String
-        Dim Dt As New DataTable
         s = "SELECT tblHardgoodRecipes.HardgoodRecipeId, tblHardgoodRecipes.Type, tblHardgoodRecipes.HardgoodId, tblHardgoodRecipes.Quantity,"
         s += " qryHardgoodItems.Code, qryHardgoodItems.Name, qryHardgoodItems.IntegrationCode, qryHardgoodItems.VendorCode "
         s += " FROM tblHardgoodRecipes INNER JOIN"
@@ -484,25 +457,20 @@ Partial Public Class DataManagerProducts
         s += " qryHardgoodItems ON tblHardgoodRecipes.Type = qryHardgoodItems.Type AND"
         s += " tblHardgoodRecipes.HardgoodId = qryHardgoodItems.HardgoodId"
         s += " WHERE HardgoodRecipeId = " & HardgoodRecipeId.ToString
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
     Public Function GetHardgoodSubstitutionRecipeMRP(ByVal PlanningId As Integer) As DataTable
         Dim s As String
-        Dim _Dt As DataTable
         Dim _SqlParameters As New List(Of SqlParameter)
         _SqlParameters.Add(New SqlParameter("@PlanningId", PlanningId))
         s = "EXEC MRPGetHardgoodSubstitutionRecipe @PlanningId"
-        _Dt = GetDataTableReader(s, _SqlParameters)
-        Return _Dt
+        Return GetDataTableReader(s, _SqlParameters)
     End Function
     Public Function GetProductionPlanningHardgoodRecipe(ByVal ProductionPlanningOrderId As Integer) As DataTable
         Dim s As String
-        Dim Dt As New DataTable
         s = "  SELECT * FROM qryProductionPlanningOrderLineProductsHardgoods"
         s += " WHERE ProductionPlanningOrderLineid=" & FormatSQLString(ProductionPlanningOrderId)
-        Dt = GetDataTable(s)
-        Return Dt
+        Return GetDataTable(s)
     End Function
 
     Public Function GetStems(ByVal RecipeId As Integer) As Integer
