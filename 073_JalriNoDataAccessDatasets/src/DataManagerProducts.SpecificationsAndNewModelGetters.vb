@@ -245,15 +245,12 @@ Partial Public Class DataManagerProducts
 
         sSQL += " GROUP BY qryCombos.DateModified, qryCombos.ProductId, qryCombos.RecipeId, qryCombos.Name, qryCombos.Pack,qryCombos.Stems, qryCombos.Collection, qryCombos.ModifiedBy, qryCombos.CollectionId, qryCombos.SeasonId, qryCombos.Season, "
         sSQL += " qryCombos.BoxCode, qryCombos.BoxLength, qryCombos.BoxWidth, qryCombos.BoxHeight, qryCombos.Specifications, qryCombos.LastDateSold, qryCombos.LastDateBought, qryCombos.IntegrationCode, qryCombos.IsActive, qryCombos.DefaultManufacture,qryCombos.IsRainbow"
-        Dim dt As DataTable
-        dt = GetDataTable(sSQL)
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
     Public Function GetNewModelRecipeByIntegrationCode(ByVal CompanyId As Integer, ByVal IntegrationCode As String, ByVal IsActive As Nullable(Of Boolean), ByVal ItemsPerPage As Integer, ByVal PageNumber As Integer, Optional IsRainbow As Boolean = False) As DataTable
         Dim dbm2 As New DBManagerSettings(ConnectionString)
         Dim sSQL As String = String.Empty
-        Dim dt As DataTable
         Dim ActiveProductModel As Object = CInt(dbm2.GetProductsSettings()("ActiveProductModel"))
 
         sSQL = " DECLARE @CompanyCode CHAR(5) =( SELECT TOP 1 CODE FROM tblCompanies); "
@@ -317,9 +314,7 @@ Partial Public Class DataManagerProducts
         ' example, page 2 at 50 per page covers IndexId 51 to 100.
         sSQL += " SELECT (SELECT COUNT(*) FROM temp) AS TotalItems,* FROM temp2 WHERE IndexId>= " + CType(((PageNumber - 1) * ItemsPerPage) + 1, String) + " AND IndexId <= " + CType(((PageNumber - 1) * ItemsPerPage) + ItemsPerPage, String)
 
-        dt = GetDataTable(sSQL, 60)
-
-        Return dt
+        Return GetDataTable(sSQL, 60)
     End Function
 
     Public Function GetProductFlowersExplosion(ByVal RecipeId As Integer) As DataTable
@@ -327,18 +322,14 @@ Partial Public Class DataManagerProducts
         sSQL = ""
         sSQL += "SELECT * "
         sSQL += "FROM qryProductFlowersExplosion WHERE RecipeId = " + RecipeId.ToString
-        Dim dt As DataTable
-        dt = GetDataTable(sSQL)
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
     Public Function GetHardgoodItemsByIntegrationCode(ByVal IntegrationCode As String) As DataTable
-        Dim dtHardgoodItems As New DataTable
         Dim sSQL As String = "SELECT * FROM qryHardgoodItems "
         sSQL += " WHERE IntegrationCode = " + FormatSQLString(IntegrationCode)
 
-        dtHardgoodItems = GetDataTable(sSQL)
-        Return dtHardgoodItems
+        Return GetDataTable(sSQL)
     End Function
 
     Public Function GetActiveSingleProducts(ByVal CompanyId As Integer, ByVal ProductId As ProductTypes, ByVal Name As String, ByVal CollectionId As Integer,
