@@ -181,7 +181,6 @@ Partial Public Class DataManagerProducts
 #Region "Get Recipes"
     Public Function GetRecipes(RecipeIds As String, SortBy As String, SortMode As String) As DataTable
         Dim sql As String
-        Dim dataTable As DataTable
 
         ValidateIdList(RecipeIds)
         RecipeIds = ToIntegerList(RecipeIds)
@@ -205,13 +204,11 @@ Partial Public Class DataManagerProducts
         ' list.
         sql &= " ORDER BY " & SortBy & " " & SortMode
 
-        dataTable = GetDataTable(sql)
-        Return dataTable
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetRecipes(ProductName As String, CollectionId As Integer, SeasonId As Integer, Pack As Integer, Stems As Integer, DateCreatedFrom As DateTime, DateCreatedTo As DateTime, SortBy As String, SortMode As String) As DataTable
         Dim sql As String
-        Dim dataTable As DataTable
 
         ValidateColumnList(SortBy)
         ValidateSortMode(SortMode)
@@ -268,15 +265,13 @@ Partial Public Class DataManagerProducts
         End If
         sql &= " ORDER BY " & SortBy & " " & SortMode
 
-        dataTable = GetDataTable(sql)
-        Return dataTable
+        Return GetDataTable(sql)
     End Function
 #End Region
 
 #Region "Get All Products"
 
     Public Function GetAllProducts(CompanyId As Integer) As DataTable
-        Dim datatable As DataTable
         Dim sql As String
         ' The CASE maps ProductId 0-4 to a two-letter prefix. For example ProductId 3 with
         ' RecipeId 57 gives "CB-57". Any other ProductId yields NULL for the whole
@@ -305,11 +300,9 @@ Partial Public Class DataManagerProducts
         sql &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
         ' RecipeId holds ComboId for combos, so the sort interleaves recipe and combo ids.
         sql &= " ORDER BY RecipeId"
-        datatable = GetDataTable(sql)
-        Return datatable
+        Return GetDataTable(sql)
     End Function
     Public Function GetAllProductsForCustomerIdentifiers(CompanyId As Integer) As DataTable
-        Dim datatable As DataTable
         Dim sql As String
 
         sql &= " SELECT CASE dbo.tblCombos.ProductId WHEN 0 THEN 'BQ' WHEN 1 THEN 'BR' WHEN 2 THEN 'AR' WHEN 3 THEN 'CB' WHEN 4 THEN 'BK' END + '-' + CAST(tblCombos.ComboId AS varchar) AS ProductType, tblCombos.ProductId, tblCombos.Name, (SELECT SUM (Quantity) FROM tblComboRecipes WHERE ComboId = tblCombos.ComboId) AS Pack , tblCombos.ComboId AS RecipeId,   "
@@ -323,11 +316,9 @@ Partial Public Class DataManagerProducts
         sql &= " WHERE tblCombos.LifeCycle = 0"
         sql &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
         sql &= " ORDER BY RecipeId"
-        datatable = GetDataTable(sql)
-        Return datatable
+        Return GetDataTable(sql)
     End Function
     Public Function GetAllProducts(CompanyId As Integer, SortBy As String, SortMode As String) As DataTable
-        Dim datatable As DataTable
         Dim sql As String
         ValidateColumnList(SortBy)
         ValidateSortMode(SortMode)
@@ -347,8 +338,7 @@ Partial Public Class DataManagerProducts
         sql &= " WHERE tblCombos.CompanyId = " & CompanyId.ToString
         sql &= " GROUP BY tblCombos.ComboId, tblCombos.Name, tblCombos.ProductId "
         sql &= " ORDER BY " & SortBy & " " & SortMode
-        datatable = GetDataTable(sql)
-        Return datatable
+        Return GetDataTable(sql)
     End Function
 #End Region
 
@@ -443,7 +433,6 @@ Partial Public Class DataManagerProducts
     ''' </summary>
     Public Function GetProductKits(ProductKitIds As String, ItemsPerPage As Integer, PageNumber As Integer, sortBy As String, sortMode As String) As DataTable
 
-        Dim dataTable As DataTable
         Dim sql As String
 
         ValidateIdList(ProductKitIds)
@@ -502,8 +491,7 @@ Partial Public Class DataManagerProducts
         ' Create, fill, page and drop are sent as one batch, so every statement sees the same
         ' session-scoped #tempProducts.
         sql &= " DROP TABLE #tempProducts "
-        dataTable = GetDataTable(sql)
-        Return dataTable
+        Return GetDataTable(sql)
     End Function
 
     ''' <summary>
@@ -511,7 +499,6 @@ Partial Public Class DataManagerProducts
     ''' quantity.
     ''' </summary>
     Public Function GetProductKits(ProductType As Integer, Name As String, CollectionId As Integer, Boxes As Integer, SeasonIds As String, ItemsPerPage As Integer, PageNumber As Integer, sortBy As String, sortMode As String) As DataTable
-        Dim dataTable As DataTable
         Dim sql As String
         Dim flagfilter As Boolean = False
         Dim elements() As String
@@ -612,8 +599,7 @@ Partial Public Class DataManagerProducts
         sql &= " SELECT * FROM #tempProducts "
         sql &= " WHERE IndexId >= " & CStr(((PageNumber - 1) * ItemsPerPage + 1)) & " AND IndexId <= " & CStr((((PageNumber - 1) * ItemsPerPage) + ItemsPerPage))
         sql &= " DROP TABLE #tempProducts "
-        dataTable = GetDataTable(sql)
-        Return dataTable
+        Return GetDataTable(sql)
     End Function
 #End Region
 
