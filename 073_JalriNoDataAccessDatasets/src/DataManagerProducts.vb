@@ -38,7 +38,6 @@ Partial Public Class DataManagerProducts
   ''' Lists code, name and size of the boxes flagged for the product type, ordered by name.
   ''' </summary>
   Public Function GetBoxes(CompanyId As Integer, ProductId As ProductTypes, BoxTypeId As Integer) As DataTable
-    Dim dtBoxes As DataTable
     Dim strSql As String
 
     strSql = "SELECT BoxCode, Name, Length, Width, Height "
@@ -64,12 +63,9 @@ Partial Public Class DataManagerProducts
     End If
 
     strSql = strSql & " ORDER BY Name"
-    dtBoxes = GetDataTable(strSql)
-
-    Return dtBoxes
+    Return GetDataTable(strSql)
   End Function
   Public Function GetBoxes(CompanyId As Integer, ProductId As ProductTypes) As DataTable
-    Dim dtBoxes As DataTable
     Dim strSql As String
 
     strSql = "SELECT BoxCode, Name, BoxCode, Length, Width, Height "
@@ -89,48 +85,37 @@ Partial Public Class DataManagerProducts
     End Select
 
     strSql = strSql & " ORDER BY Name"
-    dtBoxes = GetDataTable(strSql)
-
-    Return dtBoxes
+    Return GetDataTable(strSql)
   End Function
 
   ' Retrieves boxes
   Public Function GetBoxCodes(CompanyId As Integer) As DataTable
-    Dim dtBoxes As DataTable
     Dim strSql As String
 
     ' RTRIM drops trailing spaces so the codes come back without padding.
     strSql = "SELECT RTRIM(BoxCode) AS BoxCode FROM tblBoxes"
     strSql = strSql & " WHERE CompanyId = " & CompanyId.ToString
     strSql = strSql & " ORDER BY BoxCode"
-    dtBoxes = GetDataTable(strSql)
-
-    Return dtBoxes
+    Return GetDataTable(strSql)
   End Function
 
   Public Function GetBox(CompanyId As Integer, BoxCode As String) As DataTable
-    Dim dtBoxes As DataTable
     Dim strSql As String
 
     strSql = "SELECT * FROM tblBoxes WHERE BoxCode = '" & Replace(BoxCode, "'", "''") & "'"
     strSql = strSql & " AND CompanyId = " & CompanyId.ToString
-    dtBoxes = GetDataTable(strSql)
-
-    Return dtBoxes
+    Return GetDataTable(strSql)
   End Function
 
   ' Retrieve Boxes BoxCode with their Sizes.
   Public Function GetBoxSizes(CompanyId As Integer) As DataTable
-    Dim dtBoxes As DataTable
     Dim strSql As String
 
     strSql = "SELECT BoxCode, Length, Width, Height FROM tblBoxes"
     strSql = strSql & " WHERE CompanyId = " & CompanyId.ToString
     ' Smallest boxes come first, ordered by length, then width, then height.
     strSql = strSql & " ORDER BY [Length], [Width], [Height]"
-    dtBoxes = GetDataTable(strSql)
-
-    Return dtBoxes
+    Return GetDataTable(strSql)
   End Function
 
   Public Sub SetOverhead(CompanyId As Integer, BoxCode As String, ProductId As Integer,
