@@ -519,11 +519,9 @@ Public Class DataManagerQuality
 
     Function GetQualityIssueTypes(ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sql As String
-        Dim dtResult As New DataTable
         sql = "SELECT * FROM tblQualityIssueTypes "
         sql = sql + " ORDER BY " + QuoteSortColumns(SortBy) + " " + SortDirection(SortMode)
-        dtResult = GetDataTable(sql)
-        Return dtResult
+        Return GetDataTable(sql)
     End Function
 
     Function InsertQualityIssueType(ByRef Id As Integer, ByVal Name As String) As Boolean
@@ -668,21 +666,17 @@ Public Class DataManagerQuality
 
     Function GetQualityIssues(ByVal IssueTypeId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sql As String
-        Dim dtOut As DataTable
         sql = "SELECT * FROM tblQualityIssues "
         sql = sql + " WHERE IssueTypeId=" + IssueTypeId.ToString
         sql = sql + " ORDER BY " + QuoteSortColumns(SortBy) + " " + SortDirection(SortMode)
-        dtOut = GetDataTable(sql)
-        Return dtOut
+        Return GetDataTable(sql)
     End Function
 
     Function GetQualityIssues(ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sql As String
-        Dim dtOut As DataTable
         sql = "SELECT * FROM tblQualityIssues "
         sql = sql + " ORDER BY " + QuoteSortColumns(SortBy) + " " + SortDirection(SortMode)
-        dtOut = GetDataTable(sql)
-        Return dtOut
+        Return GetDataTable(sql)
     End Function
 
     Public Function GetQualityIssuesOutputType(ByVal GetNameTypeIssue As String, ByVal OutputOrderTypeId As String) As DataTable
@@ -741,12 +735,10 @@ Public Class DataManagerQuality
 
     Function GetFlowerQualityCreditsAndQualityIssues(ByVal QualityCreditId As Integer, ByVal sortBy As String, ByVal sortMode As String) As DataTable
         Dim sql As String
-        Dim dtOut As DataTable
         sql = "SELECT * FROM qryFlowerQualityCreditsAndQualityIssues"
         sql = sql + " WHERE QualityCreditId = " + QualityCreditId.ToString
         sql = sql + " ORDER BY " + QuoteSortColumns(sortBy) + " " + SortDirection(sortMode)
-        dtOut = GetDataTable(sql)
-        Return dtOut
+        Return GetDataTable(sql)
     End Function
 
     Function UpdateBoxesToInspect(ByVal POType As POTypes, ByRef POLineId As Integer, ByVal Boxes As Integer) As Boolean
@@ -2555,29 +2547,24 @@ Public Class DataManagerQuality
     End Function
 
     Function GetPurchaseOrdersToInspect(ByVal POIds As List(Of Integer)) As DataTable
-        Dim dtList As New DataTable
         Dim result As New StringBuilder("")
-        dtList = GetPurchaseOrdersHeaderToInspect(POIds)
-        Return dtList
+        Return GetPurchaseOrdersHeaderToInspect(POIds)
     End Function
 
     Function GetPurchaseOrdersLinesToInspect(ByVal POId As Integer, ByVal POTypeId As Integer) As DataTable
         Dim SQL As String
-        Dim dtData As DataTable
         If POTypeId = POTypes.Flowers Then
             SQL = " SELECT OrderId, customer, Name,  BoxCode, Pack, boxes, Stems, OrderDueDatetime, NULL AS RetailPrice, null as PullDate, BoxesToInspect, 0 as IsCombo, 0  AS POTypeId, DateReceived, DATEDIFF(hour, DateReceived, GETDATE()) AS AgeReceived FROM qryFlowerOrderLines WHERE poid = " + FormatSQLString(POId) + " AND Boxes > 0"
         Else
             SQL = " SELECT OrderId, Customer, Name, BoxCode, Pack, Boxes, stems , OrderDueDatetime, recipeId,"
             SQL = SQL + " RetailPrice, PullDate, BoxesToInspect, IsCombo, 1 AS POTypeId, DateReceived, DATEDIFF(hour, DateReceived, GETDATE()) AS AgeReceived FROM qryProductOrderLines WHERE POId = " + FormatSQLString(POId) + " AND Boxes > 0"
         End If
-        dtData = GetDataTable(SQL)
-        Return dtData
+        Return GetDataTable(SQL)
     End Function
 
     Function GetPurchaseOrdersHeaderToInspect(ByVal POIds As List(Of Integer)) As DataTable
 
         Dim sqlHead, StrPOIds As String
-        Dim dtHead As DataTable
         For Each POIdValue In POIds
             StrPOIds = StrPOIds + POIdValue.ToString + ","
         Next
@@ -2587,8 +2574,7 @@ Public Class DataManagerQuality
         sqlHead += "  FROM qryFlowerOrders "
         sqlHead = sqlHead + " WHERE POId IN (" + StrPOIds + ")"
         sqlHead += " ORDER BY POID ASC "
-        dtHead = GetDataTable(sqlHead)
-        Return dtHead
+        Return GetDataTable(sqlHead)
     End Function
 
     Function HeadInsertNewPage(ByVal dtPurchaseOrderInspectionLines) As DataTable
