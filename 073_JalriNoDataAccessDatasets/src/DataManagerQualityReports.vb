@@ -8,7 +8,6 @@ Public Class DataManagerQualityReports
     End Sub
 
     Public Function GetFlowerQualityCredits(ByVal Columns As String, ByVal POType As POTypes, ByVal Vendors As String, ByVal CreditTypes As String, ByVal CreditStatuses As String, ByVal ControlNumber As Integer, ByVal CreditResponses As String, ByVal DateCreatedFrom As Date, ByVal DateCreatedTo As Date, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim query As New System.Text.StringBuilder
 
         query.AppendLine("SELECT " & Columns)
@@ -83,13 +82,10 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" ORDER BY " & SortBy & " " & SortMode)
 
-        dt = GetDataTable(query.ToString)
-
-        Return dt
+        Return GetDataTable(query.ToString)
     End Function
 
     Public Function GetFlowerQualityCreditsByDueDate(ByVal Columns As String, ByVal POType As POTypes, ByVal Vendors As String, ByVal CreditTypes As String, ByVal CreditStatuses As String, ByVal ControlNumber As Integer, ByVal CreditResponses As String, ByVal DateCreatedFrom As Date, ByVal DateCreatedTo As Date, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim query As New System.Text.StringBuilder
 
         query.AppendLine("SELECT " & Columns)
@@ -164,9 +160,7 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" ORDER BY " & SortBy & " " & SortMode)
 
-        dt = GetDataTable(query.ToString)
-
-        Return dt
+        Return GetDataTable(query.ToString)
     End Function
 
     Public Function GetFlowerQualityCreditIssues(ByVal Vendors As String, ByVal Flowers As String, ByVal DateType As String, ByVal DateFrom As Date,
