@@ -154,14 +154,11 @@ Partial Public Class DataManagerSales
     ''' </summary>
     '''<returns>Datatable object with the information retrieved from the database</returns>
     Public Function GetDiscountTypes() As DataTable
-        Dim dt As New DataTable
         Dim sSql As String
 
         sSql = "SELECT * FROM tblDiscountTypes ORDER BY Name ASC"
 
-        dt = Me.GetDataTable(sSql)
-
-        Return dt
+        Return Me.GetDataTable(sSql)
     End Function
 #End Region
 
