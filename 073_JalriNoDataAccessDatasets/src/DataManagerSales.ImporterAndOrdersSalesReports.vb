@@ -13,7 +13,6 @@ Partial Public Class DataManagerSales
     Public Function GetProductsSold(ByVal CompanyId As Integer, ByVal FinalCustomerId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SearchText As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim str As String
-        Dim dt As DataTable
 
         str = "SELECT MAX(LineId) AS LineId, ProductId, ISNULL(OriginalRecipeId, RecipeId) AS RecipeId , Name, BoxCode, Slot, UPCName, UPC, RetailPrice,VendorCode, IntegrationCode,"
         str &= "Pack, Price, Stems, ISNULL(OriginalRecipeIsCombo, IsCombo) AS IsCombo, FinalCustomer, PackUnit, CostUnit, UPCBox, RetailPriceBox, SUM(Boxes) AS Boxes FROM qryOrderLines WHERE "
@@ -24,8 +23,7 @@ Partial Public Class DataManagerSales
         str &= " AND (Slot LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR UPC LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR Name LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%' OR IntegrationCode LIKE '%" & Replace(SearchText.ToString, "'", "''") & "%')"
         str &= " GROUP BY ProductId, ISNULL(OriginalRecipeId, RecipeId) , Name, BoxCode, Slot, UPCName, UPC, RetailPrice,VendorCode, IntegrationCode, Pack, Price, Stems, ISNULL(OriginalRecipeIsCombo, IsCombo), FinalCustomer, PackUnit, CostUnit, UPCBox, RetailPriceBox "
         str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
-        dt = GetDataTable(str, 360)
-        Return dt
+        Return GetDataTable(str, 360)
     End Function
 
 
@@ -229,7 +227,6 @@ Partial Public Class DataManagerSales
         Dim fullCount As Boolean = True
         Dim colsFixed As Object = Columns.Split(",")
         Dim sp As Integer
-        Dim dt As DataTable
 
         Columns = ""
         For Each col As String In colsFixed
@@ -302,9 +299,7 @@ Partial Public Class DataManagerSales
 
         str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
 
-        dt = GetDataTable(str, 360)
-
-        Return dt
+        Return GetDataTable(str, 360)
     End Function
 
     Public Function GetImporterDetailOrdersSalesReport(ByVal CompanyId As Integer, ByVal hasTotalStems As Boolean, ByVal Columns As String, ByVal GroupColumns As String, ByVal GroupId As String, ByVal SalesPeople As String, ByVal Customers As String, ByVal ProductTypes As String, ByVal OrderTypeId As Integer, ByVal GrowerVal As Integer, ByVal DateColumn As String, ByVal DateFrom As String, ByVal DateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -436,7 +431,6 @@ Partial Public Class DataManagerSales
     Public Function GetOrdersSalesWithAptdeaReport(ByVal CompanyId As Integer, ByVal Columns As String, ByVal SalesPeople As String, ByVal Customers As String, ByVal FinalCustomer As String, ByVal ProductTypes As String, ByVal SaleTypeId As Integer, ByVal DateColumn As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim str As String
         Dim sp As Integer
-        Dim dt As DataTable
 
         Dim DBGeneral As New DBManagerGeneral(ConnectionString)
         Dim adjusmentType As AdjustmentType = DBGeneral.GetAdjustmentTypes("APTDEA", "MonetaryAdjustmentTypeId", "ASC").ToList().FirstOrDefault()
@@ -478,9 +472,7 @@ Partial Public Class DataManagerSales
 
         str &= " ORDER BY " & SalesSqlIdentifiers(SortBy) & " " & SalesSqlSortMode(SortMode)
 
-        dt = GetDataTable(str)
-
-        Return dt
+        Return GetDataTable(str)
     End Function
 
 
