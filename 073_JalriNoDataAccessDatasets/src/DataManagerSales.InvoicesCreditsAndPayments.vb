@@ -27,7 +27,6 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetInvoiceHeader(OrderIds As String, StoreOrderIds As String) As DataTable
 
-        Dim rView As New DataTable
         Dim sQuery As String
 
         sQuery = " SELECT tblOrders.OrderId, NULL AS StoreOrderId, tblOrders.Invoice, tblOrders.CustomerId, tblOrders.CustomerId AS ShipToId, tblCustomers.SalespersonId, tblOrders.SalesPerson, tblCustomers.AccountNumber, tblOrders.PONumber, "
@@ -66,9 +65,7 @@ Partial Public Class DataManagerSales
         sQuery += " ORDER BY OrderId"
 
 
-        rView = Me.GetDataTable(sQuery)
-
-        Return rView
+        Return Me.GetDataTable(sQuery)
 
     End Function
 
