@@ -10,7 +10,6 @@ Partial Public Class DataManagerSales
     ''' release state.
     ''' </summary>
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal CustomerId As Integer, ByVal SalesPersonId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal LocalProduction As Integer, ByVal LocalPurchasing As Integer, ByVal LocalInvoicing As Integer, ByVal Released As Integer, ByVal SortBy As String, ByVal SortMode As String, ByVal CustomerGroupId As Integer) As DataTable
-        Dim Result As DataTable = Nothing
         Dim SQL As String
         SQL = "SELECT tblOrders.AllowLastTimeChanges, tblOrders.SaleTypeId, tblOrders.OrderId, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"
         SQL += " tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.SalesPerson, tblOrders.DateCreated, tblOrders.CreatedBy,"
@@ -89,8 +88,7 @@ Partial Public Class DataManagerSales
         ' applies only to the last column. For example, SortBy "DueDate, Customer" with "DESC"
         ' sorts Customer descending within ascending DueDate.
         SQL += OrderByClause(SortBy, SortMode)
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -98,7 +96,6 @@ Partial Public Class DataManagerSales
     ''' least one number, or IdList throws.
     ''' </summary>
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal InvoiceIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As DataTable = Nothing
         Dim SQL As String
         SQL = "SELECT tblOrders.AllowLastTimeChanges, tblOrders.SaleTypeId, tblOrders.OrderId, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"
         SQL += " tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.SalesPerson, tblOrders.DateCreated, tblOrders.CreatedBy,"
@@ -123,8 +120,7 @@ Partial Public Class DataManagerSales
         SQL += " tblSaleTypes.LocalProduction, qryCustomers.ProductionPlant, qryCustomers.ProductionPlantAlias, qryCustomers.ProductionPlantId,"
         SQL += " tblOrders.IsMultiStoreOrder"
         SQL += OrderByClause(SortBy, SortMode)
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -132,7 +128,6 @@ Partial Public Class DataManagerSales
     ''' date range.
     ''' </summary>
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal InvoiceIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As DataTable = Nothing
         Dim SQL As String
         SQL = "SELECT tblOrders.AllowLastTimeChanges, tblOrders.SaleTypeId, tblOrders.OrderId, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"
         SQL += " tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.SalesPerson, tblOrders.DateCreated, tblOrders.CreatedBy,"
@@ -166,8 +161,7 @@ Partial Public Class DataManagerSales
         SQL += " tblSaleTypes.LocalProduction, qryCustomers.ProductionPlant, qryCustomers.ProductionPlantAlias, qryCustomers.ProductionPlantId,"
         SQL += " tblOrders.IsMultiStoreOrder"
         SQL += OrderByClause(SortBy, SortMode)
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -175,7 +169,6 @@ Partial Public Class DataManagerSales
     ''' sale type, date, group, customer and carrier filters.
     ''' </summary>
     Public Function GetOrdersAndFreight(ByVal CompanyId As Integer, ByVal CustomerGroupId As Integer, ByVal CustomerIds As String, ByVal SaleTypeId As Integer, ByVal CarrierId As String, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal BOLPendingOnly As Boolean, ByVal ViewWarnings As Boolean, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As DataTable = Nothing
         Dim SQL As String
         SQL = "SELECT * FROM qryOrdersAndFreightsByCarrier"
         SQL += " WHERE CompanyId = " & CompanyId.ToString
@@ -213,8 +206,7 @@ Partial Public Class DataManagerSales
             SQL += " OR Freight = 0)"
         End If
         SQL += OrderByClause(SortBy, SortMode)
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -243,15 +235,13 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetOrdersList(ByVal CompanyId As Integer) As DataTable
         Dim SQL As String
-        Dim dt As DataTable
         Dim Today As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
         SQL = "SELECT OrderId, InvoiceId, CustomerId FROM tblOrders"
         SQL += " WHERE DueDate >= '" & Today & "'"
         SQL += " AND CompanyId = " & CompanyId.ToString
         SQL += " ORDER BY InvoiceId"
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -260,7 +250,6 @@ Partial Public Class DataManagerSales
     ''' guaranteed.
     ''' </summary>
     Public Function GetOrders(ByVal OrderIds As String, ByVal CustomerIds As String, ByVal ProductionPlantIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String) As DataTable
-        Dim Result As DataTable
         Dim SQL As String
         SQL = "SELECT tblOrders.AllowLastTimeChanges, tblOrders.SaleTypeId, tblOrders.OrderId, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"
         SQL += " tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.SalesPerson, tblOrders.DateCreated, tblOrders.CreatedBy,"
@@ -301,8 +290,7 @@ Partial Public Class DataManagerSales
         SQL += " tblSaleTypes.LocalProduction, qryCustomers.ProductionPlant, qryCustomers.ProductionPlantAlias, qryCustomers.ProductionPlantId,"
         SQL += " tblOrders.IsMultiStoreOrder, tblOrders.RelatedOrderId, tblOrders.SenttoCompanyId, tblOrders.SentByCompanyId, tblOrders.DateTransferred , tblOrders.SentBy, tblOrders.SentTo "
 
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
@@ -310,7 +298,6 @@ Partial Public Class DataManagerSales
     ''' listing above. Rows come in no guaranteed order.
     ''' </summary>
     Public Function GetOrdersTransferred(ByVal OrderIds As String, ByVal CustomerIds As String, ByVal ProductionPlantIds As String, ByVal DueDateFrom As String, ByVal DueDateTo As String) As DataTable
-        Dim Result As DataTable
         Dim SQL As String
         SQL = "SELECT tblOrders.AllowLastTimeChanges, tblOrders.SaleTypeId, tblOrders.OrderId, tblOrders.InvoiceId, tblOrders.CompanyId, tblOrders.CustomerId, tblOrders.PONumber, tblOrders.DueDate,"
         SQL += " tblOrders.CarrierId, tblOrders.Comments, tblOrders.CutoffTime, tblOrders.SalesPerson, tblOrders.DateCreated, tblOrders.CreatedBy,"
@@ -353,8 +340,7 @@ Partial Public Class DataManagerSales
         SQL += " tblOrders.IsMultiStoreOrder, tblOrders.RelatedOrderId, tblOrders.SenttoCompanyId, tblOrders.SentByCompanyId, tblOrders.DateTransferred , tblOrders.SentBy, tblOrders.SentTo, tblOrders.Delivery, "
         SQL += " tblOrders.RacksShipped, tblOrders.RacksExchange "
 
-        Result = GetDataTable(SQL)
-        Return Result
+        Return GetDataTable(SQL)
     End Function
 
 
@@ -364,12 +350,9 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetOrderByRelatedOrderId(ByVal RelatedOrderId As Integer, ByVal SentByCompanyId As Integer) As DataTable
         Dim Query As String
-        Dim result As DataTable
         Query = " SELECT * FROM tblOrders WHERE RelatedOrderId = " & RelatedOrderId.ToString
         Query += " AND SentByCompanyId = " & SentByCompanyId.ToString
-        result = GetDataTable(Query)
-
-        Return result
+        Return GetDataTable(Query)
     End Function
 
     ''' <summary>
