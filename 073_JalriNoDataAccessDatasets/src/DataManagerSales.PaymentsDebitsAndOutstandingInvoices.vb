@@ -14,7 +14,6 @@ Partial Public Class DataManagerSales
     Inherits DataManagerCommon
 
     Public Function GetPaymentsAndLog(ByVal CustomerId As Integer, ByVal AccountTypeId As Integer, ByVal InvoiceTypeId As DataManagerSales.InvoiceType, ByVal DateFrom As Date, ByVal DateTo As Date, ByVal FilterBy As String, ByVal SortBy As String, ByVal SortMode As String) As System.Data.DataTable
-        Dim ReturnDataTable As System.Data.DataTable
         Dim SqlStr As New StringBuilder("")
         SqlStr.Append("
                 ;WITH InvoiceAndPaymentsAndLogs AS (
@@ -42,12 +41,10 @@ Partial Public Class DataManagerSales
         If AccountTypeId <> -1 Then SqlStr.Append(" AND AccountType = " & AccountTypeId.ToString)
 
         SqlStr.Append(" ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode))
-        ReturnDataTable = GetDataTable(SqlStr.ToString)
-        Return ReturnDataTable
+        Return GetDataTable(SqlStr.ToString)
     End Function
 
     Public Function GetPaymentsAndLog(ByVal PONumber As String, ByVal SortBy As String, ByVal SortMode As String) As System.Data.DataTable
-        Dim ReturnDataTable As System.Data.DataTable
         Dim SqlStr As New StringBuilder("")
         SqlStr.Append("
                 ;WITH InvoiceAndPaymentsAndLogs AS (
@@ -64,12 +61,10 @@ Partial Public Class DataManagerSales
         SqlStr.Append(" WHERE PONumber LIKE '" & Replace(PONumber, "'", "''") & "%'")
         SqlStr.Append(" ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode))
 
-        ReturnDataTable = GetDataTable(SqlStr.ToString)
-        Return ReturnDataTable
+        Return GetDataTable(SqlStr.ToString)
     End Function
 
     Public Function GetTodayPayments(ByVal CompanyId As Integer) As DataTable
-        Dim ReturnDataTable As System.Data.DataTable
         Dim SqlStr As String = ""
         Dim DateFrom As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
 
@@ -78,8 +73,7 @@ Partial Public Class DataManagerSales
         SqlStr &= " FROM qryInvoicesAndPayments"
         SqlStr &= " WHERE CompanyId=" & CompanyId.ToString & " AND PaymentDate >= " & DateFrom & " AND PaymentDate < DATEADD(day, 1, " & DateFrom & ")"
         SqlStr &= " ORDER BY ReferenceNumber,Customer,PaymentId,Invoice ASC"
-        ReturnDataTable = GetDataTable(SqlStr)
-        Return ReturnDataTable
+        Return GetDataTable(SqlStr)
     End Function
 
     Public Function DeletePayments(ByVal InvoiceTypeIds() As Integer, ByVal PaymentIds() As Integer, Optional ByVal UserTransaction As String = Nothing) As Boolean
@@ -383,7 +377,6 @@ Partial Public Class DataManagerSales
     End Function
 
     Public Function GetDebit(ByVal DebitId As Integer) As DataTable
-        Dim Result As New DataTable
         Dim SqlStr As String
 
         SqlStr = "SELECT * "
@@ -391,13 +384,10 @@ Partial Public Class DataManagerSales
         SqlStr &= " WHERE Invoice = " & DebitId.ToString
         SqlStr &= " AND InvoiceTypeId = 1"
 
-        Result = GetDataTable(SqlStr)
-
-        Return Result
+        Return GetDataTable(SqlStr)
     End Function
 
     Public Function GetDebits(ByVal CustomerId As Integer, ByVal DateFrom As DateTime, ByVal DateTo As DateTime, ByVal GetPending As Boolean, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As New DataTable
         Dim SqlStr As String
 
         SqlStr = "SELECT * "
@@ -412,12 +402,10 @@ Partial Public Class DataManagerSales
 
         If CustomerId <> -1 Then SqlStr &= " AND CustomerId = " & CustomerId.ToString
         SqlStr &= " ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
-        Result = GetDataTable(SqlStr)
-        Return Result
+        Return GetDataTable(SqlStr)
     End Function
 
     Public Function GetDebits(ByVal DateFrom As DateTime, ByVal DateTo As DateTime, ByVal GetPending As Boolean, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As New DataTable
         Dim SqlStr As String
 
         SqlStr = "SELECT * "
@@ -431,12 +419,10 @@ Partial Public Class DataManagerSales
         End If
 
         SqlStr &= " ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
-        Result = GetDataTable(SqlStr)
-        Return Result
+        Return GetDataTable(SqlStr)
     End Function
 
     Public Function GetDebits(ByVal Reference As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim Result As New DataTable
         Dim SqlStr As String
 
         SqlStr = "SELECT * "
@@ -445,8 +431,7 @@ Partial Public Class DataManagerSales
         SqlStr &= " AND PONumber LIKE '%" & Replace(Reference.Trim, "'", "''") & "%'"
 
         SqlStr &= " ORDER BY " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
-        Result = GetDataTable(SqlStr)
-        Return Result
+        Return GetDataTable(SqlStr)
     End Function
 
     Public Function InsertDebit(ByRef DebitId As Integer, ByVal Reference As String, ByVal CustomerId As Integer, ByVal Amount As Single, ByVal CreatedBy As String, ByVal Comments As String) As Boolean
@@ -579,7 +564,6 @@ Partial Public Class DataManagerSales
     End Function
 
     Public Function GetOutstandingInvoices(ByVal CustomerId As Integer, ByVal InvoiceType As InvoiceType, ByVal SortBy As String, ByVal SortMode As String, ByVal GroupId As Integer, Optional ByVal InvoiceNumber As Integer = -1) As DataTable
-        Dim ReturnTable As DataTable
         Dim SqlStr As String = "SELECT * "
         SqlStr &= " FROM qryInvoices"
         SqlStr &= " WHERE Balance > 0"
@@ -601,12 +585,10 @@ Partial Public Class DataManagerSales
 
         End If
         SqlStr &= " ORDER BY InvoiceTypeId, " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
-        ReturnTable = GetDataTable(SqlStr, 900)
-        Return ReturnTable
+        Return GetDataTable(SqlStr, 900)
     End Function
 
     Public Function GetOutstandingInvoicesByPONumber(ByVal PONumber As String, ByVal InvoiceType As InvoiceType, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim ReturnTable As DataTable
         Dim SqlStr As String = "Select * "
         SqlStr &= " FROM qryInvoices"
         SqlStr &= " WHERE PONumber = '" & Replace(PONumber, "'", "''") & "'"
@@ -617,13 +599,11 @@ Partial Public Class DataManagerSales
         End If
         SqlStr &= " ORDER BY InvoiceTypeId, " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
 
-        ReturnTable = GetDataTable(SqlStr, 900)
-        Return ReturnTable
+        Return GetDataTable(SqlStr, 900)
     End Function
 
     Public Function GetOutstandingInvoicesByCustomerIdAndPONumber(ByVal CustomerId As Integer, ByVal PONumber As String, ByVal InvoiceType As InvoiceType, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim ReturnTable As DataTable
         Dim SqlStr As String = "SELECT * "
         SqlStr &= " FROM qryInvoices"
         SqlStr &= " WHERE CustomerId = " & CustomerId.ToString
@@ -636,8 +616,7 @@ Partial Public Class DataManagerSales
         End If
         SqlStr &= " ORDER BY InvoiceTypeId, " & SqlColumnName(SortBy) & " " & SqlSortDirection(SortMode)
 
-        ReturnTable = GetDataTable(SqlStr, 900)
-        Return ReturnTable
+        Return GetDataTable(SqlStr, 900)
     End Function
 
 End Class
