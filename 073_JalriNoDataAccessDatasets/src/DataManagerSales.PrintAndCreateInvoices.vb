@@ -527,12 +527,10 @@ Partial Public Class DataManagerSales
 
     Public Function GetInvoiceTextTable(ByVal CompanyCode As String) As DataTable
         Dim sSQL As String
-        Dim dtInvoiceText As DataTable
 
         sSQL = "SELECT * FROM tblInvoiceText"
         sSQL &= " WHERE CompanyCode = '" & Replace(CompanyCode, "'", "''") & "'"
-        dtInvoiceText = GetDataTable(sSQL)
-        Return dtInvoiceText
+        Return GetDataTable(sSQL)
 
     End Function
 
