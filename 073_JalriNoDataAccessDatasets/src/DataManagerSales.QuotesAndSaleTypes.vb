@@ -411,7 +411,6 @@ Partial Public Class DataManagerSales
     ''' <returns></returns>
     ''' <remarks>El parametro FreightPendingOnly solo puede ser -1 o 0 pues siempre quiere decir que el flete no ha sido pagado</remarks>
     Public Function GetOrdersAndFreightToPay(ByVal CompanyId As Integer, ByVal CustomerId As Integer, ByVal CarrierId As Integer, ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal FreightPendingOnly As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strSQL As String
 
         strSQL = "SELECT * FROM qryOrders"
@@ -435,9 +434,7 @@ Partial Public Class DataManagerSales
         End If
 
         strSQL &= OrderByClause(SortBy, SortMode)
-        dt = Me.GetDataTable(strSQL)
-
-        Return dt
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
@@ -644,11 +641,9 @@ Partial Public Class DataManagerSales
     ''' <remarks></remarks>
     Public Function GetSaleTypes() As DataTable
         Dim strSQL As String
-        Dim dt As New DataTable
 
         strSQL = "SELECT * FROM tblSaleTypes"
-        dt = Me.GetDataTable(strSQL)
-        Return dt
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
@@ -659,7 +654,6 @@ Partial Public Class DataManagerSales
     ''' <remarks></remarks>
     Public Function GetSaleTypes(ByVal LocalProduction As Integer, ByVal LocalPurchasing As Integer, ByVal LocalInvoicing As Integer) As DataTable
         Dim strSQL As String
-        Dim dt As New DataTable
         Dim bCond As Boolean = False
 
         strSQL = "SELECT * FROM tblSaleTypes"
@@ -718,8 +712,7 @@ Partial Public Class DataManagerSales
             End If
         End If
 
-        dt = Me.GetDataTable(strSQL)
-        Return dt
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
@@ -786,11 +779,9 @@ Partial Public Class DataManagerSales
     ''' <remarks></remarks>
     Public Function GetCreditTypes() As DataTable
         Dim strSQL As String
-        Dim dt As New DataTable
 
         strSQL = "SELECT * FROM tblCreditTypes ORDER BY Name ASC"
-        dt = Me.GetDataTable(strSQL)
-        Return dt
+        Return Me.GetDataTable(strSQL)
     End Function
 
 
