@@ -413,7 +413,6 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
     End Function
 
     Public Function GetProductPricePerStem(ByVal RecipeId As Integer, ByVal CustomerIds As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim Result As DataTable
         Dim Query As String = "SELECT Customer, CustomerId, SUM(Boxes) AS Boxes, SUM(Price) AS Price,   " &
                                   " SUM(Pack) AS Packs, COUNT(*) AS Lines, MAX(Pack) AS maxPack, " &
                                   " MIN(pack) AS minPack, avgCostProduct = SUM(Price)/COUNT(*)," &
@@ -427,12 +426,9 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
 
         Query &= " GROUP BY Customer, CustomerId  Order by avgCostProduct ASC"
 
-        Result = GetDataTable(Query)
-
-        Return Result
+        Return GetDataTable(Query)
     End Function
     Public Function GetTheLastNProductOrders(ByVal NumberOfOrders As Integer, ByVal RecipeId As Integer, ByVal CustomerIds As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim Result As DataTable
         Dim Query As String = " SELECT TOP " & NumberOfOrders.ToString() & "* "
         Query &= " FROM qryOrderLines WHERE Price <> 0.0 AND DueDate >= '" & DateFrom.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         Query &= " AND DueDate <= '" & DateTo.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
@@ -442,12 +438,9 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
         End If
 
         Query &= " ORDER BY DueDate DESC"
-        Result = GetDataTable(Query)
-
-        Return Result
+        Return GetDataTable(Query)
     End Function
     Public Function GetProductPricePerStemAVG(ByVal RecipeId As Integer, ByVal CustomerIds As Integer, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim Result As DataTable
         Dim Query As String = "SELECT SUM(Boxes) AS Boxes, SUM(Price) AS Price, " &
                                 " SUM(Pack) AS Packs, COUNT(*) AS Lines, MAX(Pack) AS maxPack, " &
                                 " MIN(pack) AS minPack, avgCostProduct = SUM(Price)/COUNT(*), " &
@@ -461,9 +454,7 @@ Partial Public Class DataManagerSales : Inherits DataManagerCommon
 
         Query &= "Order by avgCostProduct ASC"
 
-        Result = GetDataTable(Query)
-
-        Return Result
+        Return GetDataTable(Query)
     End Function
 
     Public Function UpdateFulfillmentDate(ByVal DicOrders As Dictionary(Of Integer, String)) As Boolean
