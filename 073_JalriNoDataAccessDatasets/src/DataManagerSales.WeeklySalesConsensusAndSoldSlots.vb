@@ -441,28 +441,22 @@ Partial Public Class DataManagerSales
     Public Function GetInformationOrderLine(ByVal LineId As Integer) As DataTable
 
         Dim SQL As String
-        Dim DT As DataTable
 
         ' Rows come back ordered by InvoiceId, then Name.
         SQL = "SELECT * FROM qryOrderLines WHERE LineId = " & LineId.ToString & ""
         SQL &= " ORDER BY InvoiceId, Name"
 
-        DT = GetDataTable(SQL)
-
-        Return DT
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetInformationOrderLines(ByVal LineIds As String) As DataTable
 
         Dim SQL As String
-        Dim DT As DataTable
 
         SQL = "SELECT * FROM qryOrderLines WHERE LineId IN ( " & ToSQLIntegerList(LineIds) & ")"
         SQL &= " ORDER BY InvoiceId, Name"
 
-        DT = GetDataTable(SQL)
-
-        Return DT
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
