@@ -284,13 +284,10 @@ Public Class DataManagerSales
     Public Function GetQuote(ByVal QuoteId As Integer) As DataTable
 
         Dim query As String
-        Dim table As DataTable
 
         query = "SELECT * FROM tblQuotes WHERE QuoteId = " & QuoteId.ToString
 
-        table = GetDataTable(query)
-
-        Return table
+        Return GetDataTable(query)
 
     End Function
 
@@ -334,7 +331,6 @@ Public Class DataManagerSales
     Public Function GetQuoteLines(ByVal QuoteId As Integer) As DataTable
 
         Dim query As String
-        Dim table As DataTable
 
         query = "SELECT tblQuoteLines.*, tblSeasons.Name AS Season,"
         query &= " (tblQuoteLines.FlowersCost + tblQuoteLines.Shrinkage + tblQuoteLines.HardgoodsCost"
@@ -342,9 +338,7 @@ Public Class DataManagerSales
         query &= " FROM tblQuoteLines INNER JOIN tblSeasons ON tblQuoteLines.SeasonId = tblSeasons.SeasonId"
         query &= " WHERE QuoteId = " & QuoteId.ToString
         query &= " ORDER BY LineId"
-        table = GetDataTable(query)
-
-        Return table
+        Return GetDataTable(query)
 
     End Function
 
@@ -697,14 +691,11 @@ Public Class DataManagerSales
     Public Function GetInvoice(ByVal InvoiceTypeId As Integer, ByVal Invoice As Integer) As DataTable
 
         Dim query As String
-        Dim table As DataTable
 
         query = "SELECT * FROM qryInvoices WHERE InvoiceTypeId = " & InvoiceTypeId.ToString
         query = query & " AND Invoice = " & Invoice.ToString
 
-        table = MyBase.GetDataTable(query)
-
-        Return table
+        Return MyBase.GetDataTable(query)
 
     End Function
 
@@ -761,7 +752,6 @@ Public Class DataManagerSales
 
         Dim today As String = DateTime.Today.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         Dim query As String
-        Dim table As DataTable
 
         query = "SELECT OrderId, InvoiceId FROM tblOrders"
         query &= " WHERE DueDate >= '" & today & "'"
@@ -769,9 +759,7 @@ Public Class DataManagerSales
         query &= " AND CompanyId = " & CompanyId.ToString
         query &= " ORDER BY InvoiceId"
 
-        table = GetDataTable(query)
-
-        Return table
+        Return GetDataTable(query)
 
     End Function
 
