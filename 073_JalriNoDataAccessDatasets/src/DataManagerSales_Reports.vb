@@ -41,7 +41,6 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetAllInvoices(CustomerId As Integer, SalesPersonId As Integer, DueDateFrom As String, DueDateTo As String, SaleTypeId As Integer, SortBy As String, SortMode As String, GroupId As Integer) As DataTable
         Dim sqlSelect As String
-        Dim dtInvoices As DataTable
         ' BIllName is a scalar subquery, so it must find at most one customer per BillToId or
         ' SQL Server raises an error.
         sqlSelect = "SELECT *, (SELECT Name FROM qryCustomers WHERE CustomerId=qryInvoices.BillToId) AS BIllName FROM qryInvoices"
@@ -72,21 +71,18 @@ Partial Public Class DataManagerSales
         sqlSelect += " And InvoiceTypeId = 0 "
         ' ToOrderBy throws before any query runs when the sort text is rejected.
         sqlSelect = sqlSelect & " ORDER BY " & ToOrderBy(SortBy, SortMode)
-        dtInvoices = GetDataTable(sqlSelect)
-        Return dtInvoices
+        Return GetDataTable(sqlSelect)
     End Function
 
     Public Function GetInvoices(InvoiceIds As String) As DataTable
         Dim sqlSelect As String
-        Dim dtInvoices As DataTable
         sqlSelect = "SELECT * FROM qryInvoicesPrintInvoice"
         ' ToIdList throws on an empty list, so an empty "IN ()" is never sent.
         sqlSelect = sqlSelect & " WHERE Invoice In (" & ToIdList(InvoiceIds) & ")"
 
         sqlSelect += " AND InvoiceTypeId = 0 "
 
-        dtInvoices = GetDataTable(sqlSelect)
-        Return dtInvoices
+        Return GetDataTable(sqlSelect)
     End Function
 
     ''' <summary>
@@ -95,7 +91,6 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetOrderLinesAdjustments(OrderId As Integer) As DataTable
         Dim sqlSelect As String
-        Dim dtAdjustments As DataTable
         sqlSelect = "  Select tblOrdersAdjustments.OrderAdjustmentId, tblOrdersAdjustments.OrderId, tblOrdersAdjustments.AdjustmentTypeId, "
         sqlSelect &= " tblOrdersAdjustments.AdjustmentName, tblOrdersAdjustments.AdjustmentApplicationModeId, tblOrdersAdjustments.Value, "
         sqlSelect &= " tblOrdersAdjustments.Amount, tblOrdersAdjustments.SupplyChainRouteId, tblMonetaryAdjustmentTypes.Name"
@@ -103,8 +98,7 @@ Partial Public Class DataManagerSales
         sqlSelect &= " tblMonetaryAdjustmentTypes On tblOrdersAdjustments.AdjustmentTypeId = tblMonetaryAdjustmentTypes.MonetaryAdjustmentTypeId"
         sqlSelect &= " WHERE(OrderId = " & OrderId.ToString & " )"
 
-        dtAdjustments = GetDataTable(sqlSelect)
-        Return dtAdjustments
+        Return GetDataTable(sqlSelect)
     End Function
 
     ''' <summary>
@@ -112,7 +106,6 @@ Partial Public Class DataManagerSales
     ''' </summary>
     Public Function GetInvoicesLines(InvoiceId As Integer) As DataTable
         Dim sqlSelect As String
-        Dim dtInvoices As DataTable
         sqlSelect = " SELECT "
         sqlSelect &= " tblOrderLines.ExternalSequenceNumber,"
         sqlSelect &= " tblInvoiceLines.* "
@@ -123,9 +116,7 @@ Partial Public Class DataManagerSales
         sqlSelect &= " INNER JOIN tblInvoices ON tblInvoiceLines.Invoice = tblInvoices.Invoice"
         sqlSelect &= " INNER JOIN tblOrderLines On tblInvoiceLines.OrderLineId = tblOrderLines.LineId"
         sqlSelect = sqlSelect & " WHERE tblInvoices.Invoice = " & InvoiceId.ToString
-        dtInvoices = GetDataTable(sqlSelect)
-
-        Return dtInvoices
+        Return GetDataTable(sqlSelect)
     End Function
 
     ''' <summary>
@@ -166,7 +157,6 @@ Partial Public Class DataManagerSales
     ''' INNER.
     ''' </summary>
     Public Function GetSaleOrderLineStatus(LineId As Integer) As DataTable
-        Dim dtStatus As New DataTable
         Dim sqlSelect As String
 
         sqlSelect = " Select tblFarmLines.LineId, tblFlowerOrders.POId, tblFlowerOrders.RequestedToVendor, tblFlowerOrders.VendorStatusId, tblFlowerOrders.VendorStatus, "
@@ -189,8 +179,7 @@ Partial Public Class DataManagerSales
         sqlSelect = sqlSelect & " WHERE tblFarmLines.LineId = " & LineId.ToString
         sqlSelect &= " ORDER BY tblFlowerOrders.POId ASC"
 
-        dtStatus = GetDataTable(sqlSelect)
-        Return dtStatus
+        Return GetDataTable(sqlSelect)
     End Function
 
     ''' <summary>
@@ -199,7 +188,6 @@ Partial Public Class DataManagerSales
     ''' "-1".
     ''' </summary>
     Public Function SearchPostHarvestPlanningOrders(CompanyId As Integer, CustomerIds As String, SalesPersonId As Integer, DueDateFrom As String, DueDateTo As String, SortBy As String, SortMode As String, SearchText As String, CustomerGroupId As Integer, salesProgramId As Integer) As DataTable
-        Dim dtOrders As DataTable
         Dim sqlSelect As String
 
         sqlSelect = " Select   Distinct  tblOrders.CustomerId, tblOrders.FinalCustomerId, tblOrders.PONumber, tblProductionPlanningOrderLines.Priority,tblProductionPlanningOrderLines.Units, "
@@ -261,9 +249,7 @@ Partial Public Class DataManagerSales
             sqlSelect &= " ) "
         End If
         sqlSelect = sqlSelect & " ORDER BY " & ToOrderBy(SortBy, SortMode)
-        dtOrders = GetDataTable(sqlSelect)
-
-        Return dtOrders
+        Return GetDataTable(sqlSelect)
     End Function
 
     Public Function GetSalesPersonsFromOrders() As List(Of String)
