@@ -316,10 +316,8 @@ Partial Public Class DataManagerShipping: Inherits DataManagerCommon
 
     Public Function GetBoxesInFinalProductInventoryReserving() As DataTable
         Dim sql As String
-        Dim dt As New DataTable
         sql = " SELECT * FROM tblFinalProductInventoryBoxesReserving"
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     Public Function CountOrderShipmentLines() As Integer
