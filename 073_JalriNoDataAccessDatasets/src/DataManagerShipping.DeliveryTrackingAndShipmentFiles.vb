@@ -375,9 +375,7 @@ Partial Public Class DataManagerShipping
                             " INNER JOIN tblProductionWorkOrders Tv3 ON Tv2.ProductionWorkOrderId = Tv3.ProductionWorkOrderId  " & _
                             " WHERE BoxId = " & BoxId.ToString
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     ''' <summary>
