@@ -279,19 +279,15 @@ Partial Public Class DataManagerShipping
     End Function
 
     Public Function GetStoreInventoryZones(ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim CommandText As String = "SELECT * FROM tblStoreInventoryZones "
         CommandText += " ORDER BY " & QuoteSortColumn(SortBy) & " " & FormatSortMode(SortMode)
-        dt = GetDataTable(CommandText)
-        Return dt
+        Return GetDataTable(CommandText)
     End Function
 
     Public Function GetStoreInventoryZone(ByVal StoreInventoryZoneId As Integer) As DataTable
-        Dim dt As DataTable
         Dim CommandText As String = "SELECT * FROM tblStoreInventoryZones "
         If StoreInventoryZoneId <> -1 Then CommandText += " WHERE StoreInventoryZoneId = " & StoreInventoryZoneId.ToString
-        dt = GetDataTable(CommandText)
-        Return dt
+        Return GetDataTable(CommandText)
     End Function
 
     Public Function DeleteStoreInventoryZone(ByVal StoreInventoryZoneId As Integer) As Boolean
@@ -356,7 +352,6 @@ Partial Public Class DataManagerShipping
 
     Public Function GetPalletBoxStatus(ByVal CompanyId As Integer, ByVal BoxId As Integer, ByVal sessionPalletId As String) As DataTable
         Dim CommandText As String
-        Dim dt As DataTable
         CommandText = "SELECT BoxId, Status, PalletId, StoreOrderId = (SELECT StoreOrderId FROM tblStoreOrders WHERE "
         CommandText += " (tblStoreOrders.OrderId = (SELECT OrderId FROM tblOrderLines WHERE LineId = tblFinalProductInventory.LineId) AND "
         CommandText += " (tblStoreOrders.StoreId = tblFinalProductInventory.CustomerId))) "
@@ -368,9 +363,7 @@ Partial Public Class DataManagerShipping
         ElseIf sessionPalletId <> "" And BoxId = -1 Then
             CommandText += " AND PalletId = " & Long.Parse(sessionPalletId.Trim).ToString
         End If
-        dt = GetDataTable(CommandText)
-
-        Return dt
+        Return GetDataTable(CommandText)
     End Function
 
 #Region "Packing Summary"
