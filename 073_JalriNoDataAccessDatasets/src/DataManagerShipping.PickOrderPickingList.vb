@@ -6,7 +6,6 @@ Partial Public Class DataManagerShipping
     Inherits DataManagerCommon
 
     Public Function GetShippingPickOrderPickingList(ShippingPickOrderId As Integer, ShippingProductGroupingMode As JalriNo.Enums.ShippingProductGroupingMode) As DataTable
-        Dim dt As DataTable
         Dim sSQL As String
         ' Each grouping mode builds its own complete query, so a change to the shared product
         ' columns, sums or joins has to be repeated in all three branches to keep them
@@ -84,8 +83,7 @@ Partial Public Class DataManagerShipping
             sSQL &= ", dbo.tblShippingPickOrderLinesBoxesPicked.ShippingPickOrderLineBoxesPickedId "
             sSQL &= "ORDER BY dbo.tblShippingPickOrderLines.CustomerId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence, dbo.tblShippingPickOrderLinesBoxesPicked.ShippingPickOrderLineBoxesPickedId "
         End If
-        dt = GetDataTable(sSQL, 900)
-        Return dt
+        Return GetDataTable(sSQL, 900)
     End Function
 
     ''' <summary>
@@ -94,7 +92,6 @@ Partial Public Class DataManagerShipping
     ''' weight and pack type for the pick order's carrier group.
     ''' </summary>
     Public Function GetShippingPickOrderLabels_Old(ShippingPickOrderId As Integer, ShippingProductGroupingMode As JalriNo.Enums.ShippingProductGroupingMode) As DataTable
-        Dim dt As DataTable
         Dim sSQL As String
         If ShippingProductGroupingMode = JalriNo.Enums.ShippingProductGroupingMode.None Then
             sSQL = "SELECT dbo.tblOrders.DueDate, dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
@@ -216,8 +213,7 @@ Partial Public Class DataManagerShipping
             sSQL &= "dbo.tblStoreOrders.StoreOrderId, dbo.tblShippingPickOrderLines.CustomerId "
             sSQL &= "ORDER BY dbo.tblShippingPickOrderLines.CustomerId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
         End If
-        dt = GetDataTable(sSQL)
-        Return dt
+        Return GetDataTable(sSQL)
     End Function
 
 
