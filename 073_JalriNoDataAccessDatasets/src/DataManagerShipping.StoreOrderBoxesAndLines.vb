@@ -291,7 +291,6 @@ Partial Public Class DataManagerShipping
     Public Function GetShippingStoreOrderLines(CarrierGroups As String, SalesPrograms As String, VendorCode As String, CustomerAccount As String, Status As String, DueDateFrom As String, DueDateTo As String, SortBy As String, SortMode As String) As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         Sql = "SELECT dbo.tblOrders.OrderId, ISNULL(dbo.tblStoreOrders.PONumber, '-') AS PONumber, dbo.tblOrders.DueDate, tblCarrierGroups.CarrierGroupId, dbo.tblOrderLinesAndCustomers.CustomerId, "
         Sql &= "dbo.tblOrderLines.LineId, dbo.tblOrderLinesAndCustomers.Boxes, dbo.tblOrderLines.ProductId, ISNULL(dbo.tblOrderLines.VendorCode, '-') AS ProductVendorCode, "
@@ -360,9 +359,7 @@ Partial Public Class DataManagerShipping
 
         Sql &= " ORDER BY " + ToSqlOrderBy(SortBy, SortMode)
 
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
 
     End Function
 
@@ -370,7 +367,6 @@ Partial Public Class DataManagerShipping
     Public Function GetShippingStoreOrderLinesSummary(SearchParam As SearchPickingOrderLinesSummaryParam) As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         Sql = " SELECT AccountNumberOrder, VendorCode, BoxCode, Pack, Stems, CustomerPackUnit, FOBPrice, "
         Sql &= "        SUM(Boxes) AS Boxes, SUM(FullBoxes) AS FullBoxes, SUM(BoxesPicked) AS BoxesPicked, SUM(FullBoxesPicked) AS FullBoxesPicked " _
@@ -400,9 +396,7 @@ Partial Public Class DataManagerShipping
         Sql &= " GROUP BY AccountNumberOrder, VendorCode, BoxCode, Pack, Stems, CustomerPackUnit, FOBPrice "
 
         Sql &= " ORDER BY " + ToSqlOrderBy(SearchParam.SortBy, SearchParam.SortMode)
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
 
     End Function
 
@@ -438,7 +432,6 @@ Partial Public Class DataManagerShipping
     Public Function GetShippingStoreOrderLine(OrderLineId As Integer, CustomerId As Integer) As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         Sql = "SELECT dbo.tblOrders.OrderId, ISNULL(dbo.tblStoreOrders.PONumber, '-') AS PONumber, dbo.tblOrders.DueDate, tblCarrierGroups.CarrierGroupId, dbo.tblOrderLinesAndCustomers.CustomerId, "
         Sql &= "dbo.tblOrderLines.LineId, dbo.tblOrderLinesAndCustomers.Boxes, dbo.tblOrderLines.ProductId, ISNULL(dbo.tblOrderLines.VendorCode, '-') AS ProductVendorCode, "
@@ -458,16 +451,13 @@ Partial Public Class DataManagerShipping
         Sql &= "WHERE dbo.tblOrderLines.LineId = " + OrderLineId.ToString() + " "
         Sql &= "AND dbo.tblStoreOrders.StoreId = " + CustomerId.ToString()
 
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
 
     End Function
 
     Public Function GetShippingPickOrderLineBoxesPicked(OrderLineId As Integer, CustomerId As Integer) As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         Sql = "SELECT dbo.tblShippingPickOrderLinesBoxesPicked.ShippingPickOrderLineBoxesPickedId, dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.CustomerAccount, "
         Sql &= "dbo.tblInvoicedPOLines.LineId, dbo.tblInvoicedPOLines.FlowerColorCCOD, dbo.tblInvoicedPOLines.Grower, "
@@ -488,9 +478,7 @@ Partial Public Class DataManagerShipping
         Sql &= "dbo.tblInvoicedPOLines.UnitsPerBox, dbo.tblInvoicedPOLines.SlotName, dbo.tblInvoicedPOLines.UnitPrice, dbo.tblShippingPickOrderLinesBoxesPicked.Boxes, dbo.tblInvoicedPOLines.TotalInvAmount "
         Sql &= "ORDER BY dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.AWB"
 
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
 
     End Function
 
