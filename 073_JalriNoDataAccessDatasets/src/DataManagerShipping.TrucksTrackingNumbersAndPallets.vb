@@ -468,7 +468,6 @@ Partial Public Class DataManagerShipping
 
     Public Function GetOrderSubLinesInfo(OrderId As Integer, ZoneId As Integer, CustomerId As Integer) As DataTable
 
-        Dim dt As DataTable
         Dim sql As String
         sql = " SELECT tblBoxesTrackingNumbers.*,tblOrdersubLines.* "
         sql &= " FROM "
@@ -487,8 +486,7 @@ Partial Public Class DataManagerShipping
             sql &= " AND tblFinalProductInventory.CustomerID = " + CustomerId.ToString
         End If
 
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
 
     End Function
 
