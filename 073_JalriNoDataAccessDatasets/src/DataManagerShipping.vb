@@ -82,30 +82,23 @@ Partial Public Class DataManagerShipping
     End Function
 
     Public Function GetOrderLines(ByVal OrderId As Integer) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT * FROM qryShippingOrderLines WHERE OrderId = " + OrderId.ToString()
         Sql += " ORDER BY LineId"
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
 #Region "Storage Zones"
     Public Function GetStorageZones(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT * FROM tblStorageZones WHERE CompanyId = " + CompanyId.ToString()
         Sql += " ORDER BY " + ToOrderBy(SortBy, SortMode)
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function GetStorageZone(ByVal CompanyId As Integer, ByVal ZoneId As Integer) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT * FROM tblStorageZones WHERE CompanyId = " + CompanyId.ToString()
@@ -113,13 +106,10 @@ Partial Public Class DataManagerShipping
         If ZoneId <> -1 Then
             Sql += " AND ZoneId = " + ZoneId.ToString()
         End If
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function GetStorageZones(ByVal CompanyId As Integer, ByVal Zones As String) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT * FROM tblStorageZones WHERE CompanyId = " + CompanyId.ToString()
@@ -128,13 +118,10 @@ Partial Public Class DataManagerShipping
         If Zones <> "-1" Then
             Sql += " AND ZoneId IN (" + ToIdList(Zones) + ")"
         End If
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function GetZoneBoxesByOrders(ByVal CompanyId As Integer, ByVal Zones As String, ByVal OrderIds As String) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         ' In qryBoxesTracking the Status column holds the zone id. Only order and zone pairs with
@@ -143,9 +130,7 @@ Partial Public Class DataManagerShipping
         Sql += " WHERE OrderId IN(" + ToIdList(OrderIds) + ") AND Status IN(" + ToIdList(Zones) + ")"
         Sql += " GROUP BY OrderId, Status"
 
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function InsertStorageZone(ByVal CompanyId As Integer, ByRef ZoneId As Integer, ByVal Name As String, ByVal Capacity As Single, ByVal IsPackingZone As Boolean, ByVal Comments As String) As Boolean
@@ -286,7 +271,6 @@ Partial Public Class DataManagerShipping
 #Region "Bill of Lading"
 
     Public Function GetBoxesStored(ByVal OrderId As Integer, ByVal ZoneId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT tblFinalProductInventory.BoxId, tblFinalProductInventory.CompanyId, tblFinalProductInventory.WorkOrderId,"
@@ -299,9 +283,7 @@ Partial Public Class DataManagerShipping
         ' A box's Status holds its storage zone id, so this lists the order's boxes in one zone.
         Sql += " AND tblFinalProductInventory.Status = " + ZoneId.ToString()
         Sql += " ORDER BY " + ToOrderBy(SortBy, SortMode)
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function PWOGetBoxesStored(ByVal OrderId As Integer, ByVal ZoneId As Integer, ByVal CustomerId As Integer, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal LineId As Integer = -1) As DataTable
@@ -364,7 +346,6 @@ Partial Public Class DataManagerShipping
     End Function
 
     Public Function PWOGetBoxesStoredByLineId(ByVal LineId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim Sql As String = ""
 
         Sql = "SELECT tblFinalProductInventory.BoxId, tblFinalProductInventory.CompanyId, tblFinalProductInventory.WorkOrderId, "
@@ -378,13 +359,10 @@ Partial Public Class DataManagerShipping
         Sql += " tblOrderLines.LineId = tblProductionWorkOrderLines.OrderLineId"
         Sql += " WHERE tblOrderLines.LineId = " + LineId.ToString()
         Sql += " ORDER BY " + ToOrderBy(SortBy, SortMode)
-        dt = Me.GetDataTable(Sql)
-
-        Return dt
+        Return Me.GetDataTable(Sql)
     End Function
 
     Public Function PWOGetBoxesStoredByStoreOrderId(ByVal StoreOrderId As Integer, ByVal CustomerId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim sb As New StringBuilder
 
         sb.AppendLine("SELECT TOP 1 ISNULL(AllowPrintBatchShippingLabel, 0) FROM tblCustomers")
@@ -409,9 +387,7 @@ Partial Public Class DataManagerShipping
         If CBool(AllowPrintPalletShippingLabel) Then sb.AppendLine("AND tblFinalProductInventory.PalletId IS NOT NULL")
         sb.AppendLine(String.Format("ORDER BY {0}", ToOrderBy(SortBy, SortMode)))
 
-        dt = GetDataTable(sb.ToString)
-
-        Return dt
+        Return GetDataTable(sb.ToString)
     End Function
 
     Public Function UpdateBillOfLading(ByVal OrderId As Integer, ByVal PalletsShipped As Integer, ByVal PalletExchange As Boolean, ByVal Comments As String) As Boolean
