@@ -75,7 +75,6 @@ Partial Public Class DataManagerShipping
     ''' carrier.
     ''' </summary>
     Public Function GetShippingPickOrderIxrovelLabels(ByVal ShippingPickOrderId As Integer, ByVal ShippingProductGroupingMode As ShippingProductGroupingMode) As DataTable
-        Dim dtShippingPickOrderLine As DataTable
         Dim sqlQuery As String
         If (ShippingProductGroupingMode = ShippingProductGroupingMode.BoxSize Or ShippingProductGroupingMode = ShippingProductGroupingMode.SkuProduct) Then
             sqlQuery = "SELECT dbo.tblOrders.OrderId, dbo.tblOrders.DueDate, dbo.tblInvoicedPOLines.InvoiceId, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.Grower, dbo.tblInvoicedPOLines.Flower, dbo.tblInvoicedPOLines.Color, "
@@ -148,8 +147,7 @@ Partial Public Class DataManagerShipping
             ' together.
             sqlQuery &= "ORDER BY Carrier, dbo.tblCarriers.ShippingPickOrderMode, dbo.tblInvoicedPOLines.AWB, dbo.tblInvoicedPOLines.StartSequence"
         End If
-        dtShippingPickOrderLine = GetDataTable(sqlQuery)
-        Return dtShippingPickOrderLine
+        Return GetDataTable(sqlQuery)
     End Function
 #End Region
 #Region "Save Label Number"
@@ -208,7 +206,6 @@ Partial Public Class DataManagerShipping
     ''' </summary>
     Public Function GetPossibleFreeBoxes(ByVal ShippingPickOrderId As Integer, WorkOrderNumber As Integer) As DataTable
         Dim sqlQuery As String
-        Dim dtShippingPickOrderLineBox As DataTable
 
         sqlQuery = " SELECT     PieceId, CoolerWorkOrderLineId, AWB, AWBYear, AWBMonth, AWBDay, StartSequence, EndSequence, CharSequence,  "
         ' Serial joins the fields with no separator and no zero padding, so different boxes
@@ -229,8 +226,7 @@ Partial Public Class DataManagerShipping
         sqlQuery &= "            AND ISNULL(qryCoolerWorkOrderLines.CharSequence,'') = ISNULL(tblInvoicedPOLineBoxes.CharSequence,'')"
         sqlQuery &= "            AND qryCoolerWorkOrderLines.ShippingPickOrderId = " & ShippingPickOrderId.ToString
         sqlQuery &= "            AND qryCoolerWorkOrderLines.WorkOrderNumber = " & WorkOrderNumber.ToString & ")"
-        dtShippingPickOrderLineBox = GetDataTable(sqlQuery)
-        Return dtShippingPickOrderLineBox
+        Return GetDataTable(sqlQuery)
     End Function
     ''' <summary>
     ''' No return type is declared, so the function returns Object. The value it holds is the
