@@ -6,7 +6,6 @@ Public Class DataManagerShippingReports
     End Sub
 
     Public Function GetShippingOrdersReport(ByVal Columns As String, ByVal CustomerIds As String, ByVal SaleTypeIds As String, ByVal CarrierIds As String, ByVal ConsolidationPointIds As String, ByVal WorkTypeId As Integer, ByVal DateFrom As String, ByVal DateTo As String, ByVal SortBy As String, ByVal SortMode As String, Optional ByVal IsMultiStoreOrder As String = "-1") As DataTable
-        Dim dt As DataTable
         Dim sql As String
         Dim DateColumn As String
         Dim TrailerNumberCol As String = Nothing
@@ -71,8 +70,7 @@ Public Class DataManagerShippingReports
             sql += " Group BY " + Columns.Substring(0, Columns.Length - 1)
         End If
         sql += " ORDER BY " & SortBy & " " & SortMode
-        dt = GetDataTable(sql)
-        Return dt
+        Return GetDataTable(sql)
     End Function
 
     Private Function CreateTempTableFromFlowersShippedReport(ByVal Columns As String) As String
