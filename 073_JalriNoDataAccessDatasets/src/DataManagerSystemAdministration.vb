@@ -1268,12 +1268,10 @@ Public Class DataManagerSystemAdministration
     ''' </summary>
     Private Function GetOrderLinesProducts(ByVal ProductId As Integer, ByRef Command As SqlCommand) As DataTable
 
-        Dim dt As New DataTable
         Dim strQuery As String = " SELECT * FROM tblorderlinesproducts WHERE ComboId = " & _
                DataManagerCommon.FormatSQLString(ProductId)
 
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     ''' <summary>
