@@ -88,14 +88,11 @@ Public Class DataManagerSystemMaintenance
 
     Public Function GetMaintenanceActions() As DataTable
         'Get maintenance actions
-        Dim dt As New DataTable
         Dim SQL As String
 
         ' Sort decides display order, and Description breaks ties.
         SQL = "SELECT * FROM tblMaintenanceActions ORDER BY Sort, Description ASC"
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
