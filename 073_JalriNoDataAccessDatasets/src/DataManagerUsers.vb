@@ -401,15 +401,12 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetUserGroups(ByVal CompanyId As Integer, Optional ByVal AllowAddUsers As Boolean = False) As DataTable
-        Dim dt As New DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM tblUserGroups"
         strQuery &= " WHERE CompanyId = " & CompanyId.ToString
         strQuery &= If(AllowAddUsers, " AND AllowAddUsers = 1 ", String.Empty)
         strQuery &= " ORDER BY Name"
-        dt = GetDataTable(strQuery)
-
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
 
@@ -668,12 +665,10 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetEmployees(ByVal CompanyId As Integer) As DataTable
-        Dim dt As New DataTable
         Dim strQuery As String
         strQuery = "SELECT EmployeeId, FirstName + ' ' + LastName AS FullName FROM tblEmployees"
         strQuery &= " WHERE CompanyId = " & CompanyId.ToString & " ORDER BY FullName"
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetPermissionExistence(ByVal CompanyId As Integer, ByVal GroupId As Integer, ByVal MenuId As String)
@@ -714,13 +709,11 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetUserGroupPermission(ByVal CompanyId As Integer, ByVal GroupId As Integer) As DataTable
-        Dim dt As New DataTable
         Dim strQuery As String
         strQuery = "SELECT UserGroupId,CompanyId,MenuId,PermissionId,SpecialPermissions FROM tblUserGroupPermissions"
         strQuery &= " WHERE UserGroupId = " & GroupId.ToString
         strQuery &= " AND CompanyId = " & CompanyId.ToString
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function HaveSpecialPermissions(ByVal CompanyId As Integer, ByVal GroupId As Integer, ByVal MenuId As String) As Boolean
@@ -744,31 +737,25 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetUsers(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE CompanyId = " & CompanyId.ToString
         strQuery &= " ORDER BY UserGroup, " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetManagerUsers(ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE CompanyId <> -1 "
         strQuery &= " ORDER BY UserGroup, " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
     Public Function GetUser(ByVal CompanyId As Integer, ByVal UserId As Integer) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers WHERE UserId = " & UserId.ToString
         strQuery &= " AND CompanyId = " & CompanyId.ToString
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     ''' <summary>
@@ -807,50 +794,40 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetUserGroup(ByVal CompanyId As Integer, ByVal GroupId As Integer) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM tblUserGroups WHERE UserGroupId = " & GroupId.ToString
         strQuery &= " And CompanyId = " & CompanyId.ToString
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetExternalUsers(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE  EmployeeId = -1 And CompanyId = " & CompanyId.ToString
         strQuery &= " ORDER BY UserGroup, " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
     Public Function GetUsersByUserGroupRole(ByVal UserGroupRole As String, ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE UserGroupRole='" & If(UserGroupRole, String.Empty).Replace("'", "''") & "' AND CompanyId = " & CompanyId.ToString
         strQuery &= " ORDER BY UserGroup, " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
     Public Function GetUsersByUserGroupId(ByVal UserGroupId As Integer, ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE UserGroupId= " & UserGroupId.ToString & " AND CompanyId = " & CompanyId.ToString
         strQuery &= " ORDER BY " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetGroupsAndUsers(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryGroupsAndUsers"
         strQuery &= " WHERE CompanyId = " & CompanyId.ToString
         strQuery &= " ORDER BY UserGroup, UserGroupId, " & BuildSortClause(SortBy, SortMode)
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function HasSpecialPermissions(ByVal UserGroupId As Integer) As Boolean
@@ -881,15 +858,13 @@ Public Class DataManagerUsers
     End Function
 
     Public Function GetUserMenuTemplates(ByVal UserId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM tblUserMenuTemplates"
         strQuery &= " WHERE UserId = " & UserId.ToString
         If Not String.IsNullOrEmpty(SortBy) Then
             strQuery &= " ORDER BY " & BuildSortClause(SortBy, SortMode)
         End If
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetUserMenuTemplatesBySearchText(ByVal SearchText As String, ByVal UserId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
@@ -1009,24 +984,20 @@ Public Class DataManagerUsers
     End Sub
 
     Public Function GetUserMenuTemplateOptions(ByVal UserMenuTemplateId As Integer) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = " SELECT tblUserMenuTemplates.Name, tblUserMenuTemplates.IsActive, tblUserMenuTemplates.IsDefault, "
         strQuery &= " tblUserMenuTemplateOptions.UserMenuTemplateOptionId, tblUserMenuTemplateOptions.UserMenuTemplateId, tblUserMenuTemplateOptions.MenuId "
         strQuery &= " FROM tblUserMenuTemplates INNER JOIN tblUserMenuTemplateOptions ON "
         strQuery &= " tblUserMenuTemplates.UserMenuTemplateId = tblUserMenuTemplateOptions.UserMenuTemplateId"
         strQuery &= " WHERE tblUserMenuTemplateOptions.UserMenuTemplateId = " & UserMenuTemplateId.ToString
-        dt = GetDataTable(strQuery)
-        Return dt
+        Return GetDataTable(strQuery)
     End Function
 
     Public Function GetUsers(ByVal UserIds As String, ByRef Command As SqlCommand) As DataTable
-        Dim dt As DataTable
         Dim strQuery As String
         strQuery = "SELECT * FROM qryUsers"
         strQuery &= " WHERE UserId IN (" & UserIds & ")"
-        dt = GetDataTable(strQuery, Command)
-        Return dt
+        Return GetDataTable(strQuery, Command)
     End Function
 
     Public Function GetPermissionUser(ByVal UserId As Integer, ByVal MenuId As String) As Permissions
