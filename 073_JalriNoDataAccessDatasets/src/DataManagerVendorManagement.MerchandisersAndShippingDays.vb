@@ -203,15 +203,12 @@ Partial Public Class DataManagerVendorManagement
     Public Function GetMerchandiser(ByVal MerchandiserId As Integer) As DataTable
 
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         strSQL = "SELECT tblMerchandisers.*, tblStates.Name AS State, tblStates.CountryId  FROM tblMerchandisers LEFT OUTER JOIN "
         strSQL &= "tblStates ON  tblStates.StateId = tblMerchandisers.StateId "
         strSQL &= " WHERE MerchandiserId = " & MerchandiserId.ToString
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -219,7 +216,6 @@ Partial Public Class DataManagerVendorManagement
     Public Function GetMerchandisers(ByVal StortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         strSQL = "SELECT tblMerchandisers.*, tblStates.Name AS State "
         strSQL &= " FROM tblMerchandisers LEFT OUTER JOIN "
@@ -230,16 +226,13 @@ Partial Public Class DataManagerVendorManagement
         End If
 
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetMerchandisers(ByVal DistrictIds As String, ByVal StoreIds As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         strSQL = "SELECT tblMerchandisers.MerchandiserId, tblMerchandisers.FirstName, tblMerchandisers.LastName, tblStates.Name AS State,tblMerchandisers. City, 
                   tblMerchandisers.HomePhone, tblMerchandisers.MobilePhone, tblMerchandisers.Salary, tblMerchandisers.Comments "
@@ -271,15 +264,12 @@ Partial Public Class DataManagerVendorManagement
         End If
 
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
 
     End Function
 
     Public Function GetMerchandisersBySingleSearchParameter(ByVal SearchParameter As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         SearchParameter = Replace(SearchParameter, "'", "''")
 
@@ -300,9 +290,7 @@ Partial Public Class DataManagerVendorManagement
         End If
 
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
     End Function
     Public Function GetMerchandiserNameByStore(ByVal CustomerId As Integer) As String
         Dim MerchandiserName As String = Nothing
@@ -333,7 +321,6 @@ Partial Public Class DataManagerVendorManagement
     Public Function GetMerchandisersByStores(ByVal DistrictId As Integer, ByVal CustomerId As Integer) As DataTable
 
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         strSQL = "SELECT t1.MerchandiserId, t1.FullName, IIF(t2.MerchandiserId IS NULL, 0, 1) AS Selected, t3.MerchandiserId AS Principal, ISNULL(t2.IsAreaManager, 0) AS IsAreaManager "
         strSQL &= " FROM tblMerchandisers t1 "
@@ -342,21 +329,16 @@ Partial Public Class DataManagerVendorManagement
         strSQL &= " GROUP BY t1.MerchandiserId, t1.FullName, t2.MerchandiserId, t3.MerchandiserId, t2.IsAreaManager "
         strSQL &= " ORDER BY  IIF(t2.MerchandiserId IS NULL, 0, 1) DESC, t1.FullName ASC "
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
 
     End Function
     Public Function GetMerchandisersByUserId(ByVal UserId As Integer) As DataTable
 
         Dim strSQL As String
-        Dim Datatable As DataTable
 
         strSQL = "SELECT * FROM tblMerchandisers WHERE UserId = " & UserId.ToString
 
-        Datatable = GetDataTable(strSQL)
-
-        Return Datatable
+        Return GetDataTable(strSQL)
 
     End Function
 
@@ -454,10 +436,7 @@ Partial Public Class DataManagerVendorManagement
         SQL &= " qryCustomersAndShippingDays "
         SQL &= " WHERE CustomerId = " & CustomerId.ToString
 
-        Dim DataTable As DataTable
-        DataTable = GetDataTable(SQL)
-
-        Return DataTable
+        Return GetDataTable(SQL)
 
     End Function
 
