@@ -587,15 +587,12 @@ Partial Public Class DataManagerVendorManagement
     End Function
 
     Public Function GetCustomersNotInDistrictsByDistrict() As DataTable
-        Dim dtCustomersNotInDistricts As DataTable
         Dim SQL As String
         SQL = " SELECT qryCustomersAndGroups.CustomerId, qryCustomersAndGroups.Name, qryCustomersAndGroups.Alias, qryCustomersAndGroups.GroupId, tblDistrictsAndStores.DistrictId "
         SQL += " FROM tblDistrictsAndStores RIGHT OUTER JOIN "
         SQL += " qryCustomersAndGroups ON tblDistrictsAndStores.CustomerId = qryCustomersAndGroups.CustomerId "
 
-        dtCustomersNotInDistricts = GetDataTable(SQL)
-
-        Return dtCustomersNotInDistricts
+        Return GetDataTable(SQL)
 
     End Function
 
