@@ -337,10 +337,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += " tblUsers ON dbo.tblDistricts.ManagerId = tblUsers.UserId "
         SQL += " WHERE DistrictId = " & DistrictId.ToString
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -364,10 +361,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += ToOrderBy(StortBy, SortMode)
         End If
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -390,10 +384,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += ToOrderBy(StortBy, SortMode)
         End If
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetDistricts(ByVal StortBy As String, ByVal SortMode As String) As DataTable
@@ -410,10 +401,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += ToOrderBy(StortBy, SortMode)
         End If
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -435,10 +423,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
             SQL += ToOrderBy(StortBy, SortMode)
         End If
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
 
     End Function
 
@@ -448,10 +433,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += " qryCustomersAndGroups ON tblDistrictsAndStores.CustomerId = qryCustomersAndGroups.CustomerId "
         SQL += " WHERE tblDistrictsAndStores.DistrictId IS NULL "
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetDistrictsAndStoresDataTable() As DataTable
@@ -481,10 +463,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += " tblMerchandisers ON tblDistrictsAndStores.MerchandiserId = tblMerchandisers.MerchandiserId"
         SQL += " WHERE tblDistricts.DistrictId = " & DistrictId.ToString
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL)
-
-        Return dt
+        Return GetDataTable(SQL)
     End Function
 
     Public Function GetWeeklyVendorSalesByDistrict(ByVal ProductTypeId As String, ByVal BuyerItemCode As String, ByVal GroupId As Integer, ByVal DistrictId As Integer, ByVal PeriodIds As String, ByVal lastPeriodIds As String) As DataTable
@@ -559,10 +538,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += "WHERE  PeriodId IN(" & ToIdList(PeriodIds) & ") "
         SQL += "GROUP BY Name, Districtid, Periodid"
 
-        Dim dt As DataTable
-        dt = GetDataTable(SQL, 100)
-
-        Return dt
+        Return GetDataTable(SQL, 100)
     End Function
 
     Public Function GetWeeklyVendorQuantityByDistrict(ByVal ProductTypeId As String, ByVal BuyerItemCode As String, ByVal GroupId As Integer, ByVal DistrictId As Integer, ByVal PeriodIds As String) As DataTable
@@ -590,10 +566,7 @@ Partial Public Class DataManagerVendorManagement : Inherits DataManagerCommon
         SQL += "FROM T "
         SQL += "WHERE  PeriodId IN(" & ToIdList(PeriodIds) & ") "
         SQL += "GROUP BY District, Districtid, Periodid "
-        Dim dt As DataTable
-        dt = GetDataTable(SQL, 100)
-
-        Return dt
+        Return GetDataTable(SQL, 100)
     End Function
 
     Private Function ToIdList(ByVal Ids As String) As String
