@@ -1810,27 +1810,23 @@ Public Class DataManagerVendors
     Public Function GetVendorsAssignedToUser(ByVal UserId As String, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim strSQL As String
-        Dim dt As New DataTable
         strSQL = " SELECT DISTINCT TblVendors.VendorId,TblVendors.Name, tblVendors.cityId FROM TblVendors "
         strSQL &= " INNER JOIN TblVendorsUsers ON TblVendors.Vendorid = TblVendorsUsers.VendorId "
         strSQL = strSQL & " WHERE  TblVendorsUsers.UserId=" & Integer.Parse(UserId).ToString()
         If SortBy <> "" Then
             strSQL = strSQL & OrderByClause(SortBy, SortMode)
         End If
-        dt = Me.GetDataTable(strSQL)
-        Return dt
+        Return Me.GetDataTable(strSQL)
 
     End Function
 
     Public Function GetVendorCertifications(ByVal VendorId As Integer) As DataTable
         Dim strSQL As String
-        Dim dt As New DataTable
         strSQL = " SELECT tblVendorsCertifications.VendorCertificationId, tblCertifications.CertificationId, tblCertifications.Name, tblCertifications.Alias "
         strSQL &= " FROM tblVendorsCertifications INNER JOIN"
         strSQL &= " tblCertifications ON tblVendorsCertifications.CertificationId = tblCertifications.CertificationId"
         strSQL = strSQL & " WHERE tblVendorsCertifications.VendorId = " & VendorId.ToString
-        dt = Me.GetDataTable(strSQL)
-        Return dt
+        Return Me.GetDataTable(strSQL)
     End Function
     ''' <summary>
     ''' Validate the uniqueness of BusinessUnitId in all Vendors
@@ -1853,7 +1849,6 @@ Public Class DataManagerVendors
 
     Public Function GetVendorProductCategories(ByVal productCategoryId As Integer, ByVal searchText As String) As DataTable
 
-        Dim dtVendorCategories As New DataTable
         Dim strSQL As String
 
         If Not productCategoryId = -1 Then
@@ -1869,8 +1864,7 @@ Public Class DataManagerVendors
         End If
 
 
-        dtVendorCategories = Me.GetDataTable(strSQL)
-        Return dtVendorCategories
+        Return Me.GetDataTable(strSQL)
 
     End Function
 
