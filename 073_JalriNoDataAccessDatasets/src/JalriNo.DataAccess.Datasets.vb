@@ -875,7 +875,6 @@ Partial Public Class DataManagerProducts
     Public Function GetBoxes(ByVal CompanyId As Integer, ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         ' The RTRIM copies come first, and * still returns the padded originals, so both forms
         ' appear in each row.
@@ -886,22 +885,17 @@ Partial Public Class DataManagerProducts
         ' ascending.
         Sql &= " ORDER BY [" & Replace(SortBy, "]", "]]") & "] " & If(UCase(Trim(SortMode)) = "DESC", "DESC", "ASC")
 
-        dt = GetDataTable(Sql)
-
-        Return dt
+        Return GetDataTable(Sql)
 
     End Function
 
     Public Function GetBoxes() As DataTable
 
         Dim Sql As String
-        Dim dt As DataTable
 
         ' There is no CompanyId filter, so this returns the boxes of every company.
         Sql = "SELECT * FROM tblBoxes"
-        dt = GetDataTable(Sql)
-
-        Return dt
+        Return GetDataTable(Sql)
 
     End Function
 
