@@ -212,12 +212,10 @@ Public Class JalreRiaAccountingExternalInterface
     End Sub
 
     Protected Function GetFileData(ByVal FilePath As String) As DataTable
-        Dim dt As DataTable
         Dim excelMng As New Excel.ExcelManager
         Dim fInfo As New System.IO.FileInfo(FilePath)
 
-        dt = Excel.ExcelManager.ReadCSVFile(FilePath, "SELECT * FROM [" + fInfo.Name + "]")
-        Return dt
+        Return Excel.ExcelManager.ReadCSVFile(FilePath, "SELECT * FROM [" + fInfo.Name + "]")
     End Function
 
     Public Function GetDataTableStructure() As DataTable
