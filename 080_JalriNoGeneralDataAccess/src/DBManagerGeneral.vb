@@ -1680,14 +1680,11 @@ Public Class DBManagerGeneral
 
     Function GetSupplyChainRoutesDataTable() As DataTable
         Dim SqlQuery As String
-        Dim DataTable As DataTable
 
         SqlQuery = " SELECT * FROM tblSupplyChainRoutes"
 
 
-        DataTable = Me.GetDataTable(SqlQuery)
-
-        Return DataTable
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetAdjustmentType(ByVal Id As Integer) As AdjustmentType
@@ -1921,7 +1918,6 @@ Public Class DBManagerGeneral
 
     Function GetMonetaryAdjustmentTypesDataTable(ByVal SupplyChainRouteId As Nullable(Of Integer)) As DataTable
         Dim SqlQuery As String
-        Dim DataTable As DataTable
 
         SqlQuery = "SELECT tblMonetaryAdjustmentTypes.*, tblSupplyChainRoutesAdjustments.SupplyChainRouteId, "
         SqlQuery &= " tblSupplyChainRoutes.Name AS SupplyChainRouteName "
@@ -1936,18 +1932,15 @@ Public Class DBManagerGeneral
             SqlQuery &= " WHERE tblSupplyChainRoutesAdjustments.SupplyChainRouteId IS NULL"
         End If
 
-        DataTable = Me.GetDataTable(SqlQuery)
-        Return DataTable
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetMonetaryAdjustmentTypesDataTable() As DataTable
         Dim SqlQuery As String
-        Dim DataTable As DataTable
 
         SqlQuery = "SELECT * From tblMonetaryAdjustmentTypes "
 
-        DataTable = Me.GetDataTable(SqlQuery)
-        Return DataTable
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetSupplyChainRoutesMonetaryAdjustmentDataTable(ByVal SupplyChainRouteId As Nullable(Of Integer), _
@@ -2318,10 +2311,8 @@ Public Class DBManagerGeneral
 
     Function GetSeasonsDataTable() As DataTable
         Dim SqlQuery As String
-        Dim DataTable As New DataTable
         SqlQuery = " SELECT * FROM tblSeasons ORDER By Name ASC "
-        DataTable = Me.GetDataTable(SqlQuery)
-        Return DataTable
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetMonetaryAdjustmentTypesCodesDataTable(ByVal MonetaryAdjustmentTypeId As Integer) As DataTable
@@ -2404,11 +2395,9 @@ Public Class DBManagerGeneral
     End Function
 
     Function GetMonetaryAdjustmentCategoriesDataTable() As DataTable
-        Dim DataTable As New DataTable
         Dim SqlQuery As String = ""
         SqlQuery = " SELECT * FROM tblMonetaryAdjustmentCategories"
-        DataTable = Me.GetDataTable(SqlQuery)
-        Return DataTable
+        Return Me.GetDataTable(SqlQuery)
     End Function
 
     Function GetMonetaryAdjustmentCategoriesDataTable(ByVal SearchText As String,
