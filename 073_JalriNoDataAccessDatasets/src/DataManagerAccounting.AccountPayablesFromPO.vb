@@ -173,7 +173,7 @@ Partial Public Class DataManagerAccounting
 
         If CInt(drLine("BoxesReceived")) > 0 Then
             '--Get UOM for Flowers and Products
-            If intPOTypeId = 0 Then '--Flowers
+            If intPOTypeId = Enums.POTypes.Flowers Then
 
                 intCostUnit = CInt(drLine("CostUnit"))
                 If intCostUnit = 0 Then
