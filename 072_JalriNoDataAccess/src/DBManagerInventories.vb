@@ -640,11 +640,11 @@ Public Class DBManagerInventories
             Dim lBoxId = GetNextFlowerBoxID()
 
             'GetPack and BoxType
-            If POType = POTypes.Flowers Then  'Flowers
+            If POType = POTypes.Flowers Then
                 iPack = Integer.Parse(Me.GetScalar("SELECT Pack FROM tblFlowerOrderLines WHERE POLineId = " + POLineId.ToString()))
                 iBoxList = Integer.Parse(Me.GetScalar("SELECT (Boxes - BoxesReceived) FROM tblFlowerOrderLines WHERE POLineId = " + POLineId.ToString()))
 
-            ElseIf POType = POTypes.Products Then  'Products
+            ElseIf POType = POTypes.Products Then
                 iPack = Integer.Parse(Me.GetScalar("SELECT Pack FROM tblProductOrderLines WHERE POLineId = " + POLineId.ToString()))
                 iBoxList = Integer.Parse(Me.GetScalar("SELECT (Boxes - BoxesReceived) FROM tblProductOrderLines WHERE POLineId = " + POLineId.ToString()))
 
@@ -655,11 +655,11 @@ Public Class DBManagerInventories
                 Throw New Exception("Error: There are no boxes to be received.")
             End If
 
-            If POType = POTypes.Flowers Then  'Flowers
+            If POType = POTypes.Flowers Then
 
                 strSQLString = "UPDATE tblFlowerOrderLines SET "
 
-            ElseIf POType = POTypes.Products Then  'Products
+            ElseIf POType = POTypes.Products Then
                 strSQLString = "UPDATE tblProductOrderLines SET "
             End If
 
