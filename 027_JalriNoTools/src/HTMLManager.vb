@@ -9,7 +9,7 @@ Public Class HTMLManager
 
         sbTable.Append("<tr bgColor='silver'>")
         For Each column As DataColumn In dt.Columns
-            sbTable.Append("<td>" & column.ColumnName & "</td>")
+            sbTable.Append("<td>" & System.Net.WebUtility.HtmlEncode(column.ColumnName) & "</td>")
         Next
         sbTable.Append("</tr>")
         For Each row As DataRow In dt.Rows
@@ -17,7 +17,7 @@ Public Class HTMLManager
 
             For Each column As DataColumn In dt.Columns
                 If Not row(column.ColumnName) Is DBNull.Value Then
-                    sbTable.Append("<td>" & row(column.ColumnName).ToString & "</td>")
+                    sbTable.Append("<td>" & System.Net.WebUtility.HtmlEncode(row(column.ColumnName).ToString) & "</td>")
                 Else
                     sbTable.Append("<td>" & "-" & "</td>")
                 End If
