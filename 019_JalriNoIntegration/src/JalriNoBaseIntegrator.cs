@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Configuration;
 using JalriNo.Integration.BusinessEntities;
 using JalriNo.Common.BusinessEntities;
 namespace JalriNo.Integration
@@ -11,16 +12,19 @@ namespace JalriNo.Integration
     {
         #region Protected Functions
         /// <summary>
-        /// Returns false for a null user; otherwise both name and password must match the fixed
-        /// pair exactly.
+        /// Returns false for a null user; otherwise both name and password must match the pair in
+        /// appSettings syncUserName and syncUserPassword exactly, and no user matches while no
+        /// name or password is set there.
         /// </summary>
         protected bool ValidateUserCredentials(SystemUser user)
         {
-            if (user == null)
+            string name = ConfigurationManager.AppSettings["syncUserName"];
+            string password = ConfigurationManager.AppSettings["syncUserPassword"];
+            if (user == null || string.IsNullOrEmpty(name) || string.IsNullOrEmpty(password))
             {
                 return false;
             }
-            else if (user.UserName == "sync_user" && user.Password == "<PASSWORD>")
+            else if (user.UserName == name && user.Password == password)
             {
                 return true;
             }
