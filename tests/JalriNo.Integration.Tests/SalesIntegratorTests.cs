@@ -8,7 +8,7 @@ namespace JalriNo.Integration.Tests
     public class SalesIntegratorTests
     {
         [Fact]
-        public void OrderApi_RejectsUnknownCredentialsBeforeReachingTheDatabase()
+        public void OrderApi_RejectsAllButTheConfiguredCredentialsBeforeReachingTheDatabase()
         {
             var integrator = new JalriNoSalesIntegrator("Data Source=127.0.0.1,1;Initial Catalog=JalriNo;Connect Timeout=1");
             var stranger = new SystemUser { UserName = "sync_user", Password = "guess" };
@@ -26,6 +26,10 @@ namespace JalriNo.Integration.Tests
                     Assert.Equal("Invalid User Credentials.", item.Message);
                 }
             }
+
+            // The pair in App.config's syncUserName and syncUserPassword gets past the check.
+            Response accepted = integrator.CreateSaleOrder(new Request { User = new SystemUser { UserName = "sync_user", Password = "rotated" } });
+            Assert.Equal("Content type is not valid for this action.", Assert.Single(accepted.EventItems).Message);
         }
     }
 }

@@ -27,11 +27,16 @@ Public Class TableExportTests
     End Function
 
     <Fact>
-    Public Sub GetHTMLTableClosesTheHeaderRowAndShowsNullsAsDash()
+    Public Sub GetHTMLTableClosesTheHeaderRowShowsNullsAsDashAndEncodesMarkup()
         Dim html = HTMLManager.GetHTMLTable(SampleTable())
         Assert.Equal("<table border='0' cellsapcing='1' bgColor='gray'><tr bgColor='silver'><td>Name</td><td>Price</td></tr>" &
                      "<tr bgColor='white'><td>Rose, red</td><td>1.5</td></tr><tr bgColor='white'><td>-</td><td>-</td></tr></table>",
                      html.Replace("1,5", "1.5"))
+
+        Dim marked As New DataTable()
+        marked.Columns.Add("<Name>", GetType(String))
+        marked.Rows.Add("Roses & <b>Lilies</b>")
+        Assert.Contains("<td>&lt;Name&gt;</td></tr><tr bgColor='white'><td>Roses &amp; &lt;b&gt;Lilies&lt;/b&gt;</td>", HTMLManager.GetHTMLTable(marked))
     End Sub
 
     <Fact>
