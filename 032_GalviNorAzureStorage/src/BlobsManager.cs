@@ -34,7 +34,7 @@ namespace GalviNor.Azure.Storage
             try
             {
                 container.CreateIfNotExists();
-                container.SetPermissions(new BlobContainerPermissions { PublicAccess = BlobContainerPublicAccessType.Container });
+                container.SetPermissions(new BlobContainerPermissions { PublicAccess = BlobContainerPublicAccessType.Blob });
 
                 var blob = container.GetBlockBlobReference(fileName);
                 var memoryStream = new MemoryStream(content);
