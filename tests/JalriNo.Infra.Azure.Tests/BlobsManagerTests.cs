@@ -1,7 +1,10 @@
+using System;
+using System.Linq;
 using System.Text;
 using GalviNor.Azure.CrossCutting;
 using GalviNor.Azure.Storage;
 using Microsoft.WindowsAzure.Storage;
+using Microsoft.WindowsAzure.Storage.Blob;
 using Xunit;
 
 namespace JalriNo.Infra.Azure.Tests
@@ -25,7 +28,11 @@ namespace JalriNo.Infra.Azure.Tests
             provider.Upload("QualityReports/A1.jpg", content, "image/jpeg", "jalrinocontainer", false);
 
             Assert.Equal(content, provider.Download("QualityReports/A1.jpg", "jalrinocontainer"));
-            Assert.EndsWith("/devstoreaccount1/jalrinocontainer", ((IStorageBlobProvider)provider).GetBlobUri("jalrinocontainer"));
+            string containerUri = ((IStorageBlobProvider)provider).GetBlobUri("jalrinocontainer");
+            Assert.EndsWith("/devstoreaccount1/jalrinocontainer", containerUri);
+            // A blob's own link reads it without a key; the container's list does not.
+            Assert.Equal("quality report image", new CloudBlockBlob(new Uri(containerUri + "/QualityReports/A1.jpg")).DownloadText());
+            Assert.Throws<StorageException>(() => new CloudBlobContainer(new Uri(containerUri)).ListBlobs().ToList());
             Assert.True(provider.Delete("QualityReports/A1.jpg", "jalrinocontainer"));
             Assert.False(provider.Delete("QualityReports/A1.jpg", "jalrinocontainer"));
             Assert.Throws<StorageException>(() => provider.Download("QualityReports/A1.jpg", "jalrinocontainer"));
