@@ -251,7 +251,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
     Return GetDataTable(strSQL)
 
@@ -308,7 +308,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " AND CompanyId = " & CompanyId.ToString()
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL)
     End Function
@@ -353,7 +353,7 @@ Partial Public Class DataManagerProcurement
 
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
 
 
@@ -395,7 +395,7 @@ Partial Public Class DataManagerProcurement
 
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL)
     End Function
@@ -431,7 +431,7 @@ Partial Public Class DataManagerProcurement
 
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL)
     End Function
@@ -499,7 +499,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL, 60)
     End Function
@@ -535,7 +535,7 @@ Partial Public Class DataManagerProcurement
         End If
 
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL)
     End Function
@@ -586,7 +586,7 @@ Partial Public Class DataManagerProcurement
             strSQL &= " AND VendorId IN (SELECT VendorId FROM TblVendorsUsers where UserId='" & UserID.Replace("'", "''") & "') "
         End If
         'Sort
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL, 60)
     End Function
@@ -796,7 +796,7 @@ Partial Public Class DataManagerProcurement
         strSQL &= " AND DueDate <= '" & DueDateTo & "'"
         strSQL &= " AND TotalStems > 0"
 
-        strSQL &= " ORDER BY " & SortBy & " " & SortMode
+        strSQL &= OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(strSQL)
     End Function
