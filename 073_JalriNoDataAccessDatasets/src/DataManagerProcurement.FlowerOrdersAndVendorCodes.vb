@@ -206,7 +206,7 @@ Partial Public Class DataManagerProcurement
   End Function
 
   Private Function SqlIdentifier(ByVal Value As String) As String
-    If Value Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(Value, "^[A-Za-z0-9_\.\[\]]+$") Then
+    If Value Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(Value, "^(\[[A-Za-z0-9_]+\]|[A-Za-z0-9_]+)(\.(\[[A-Za-z0-9_]+\]|[A-Za-z0-9_]+))*$") Then
       Throw New ArgumentException("Invalid column name.")
     End If
     Return Value
