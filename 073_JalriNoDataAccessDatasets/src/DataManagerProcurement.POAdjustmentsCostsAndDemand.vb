@@ -489,6 +489,7 @@ Partial Public Class DataManagerProcurement
                              ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim sSQL As String
         Dim HasNull As Boolean = False
+        DateColumn = SqlIdentifier(DateColumn)
 
         sSQL = " SELECT CASE ProductId WHEN 0 THEN 'BQ' WHEN 1 THEN 'BR' WHEN 2 THEN 'AR' WHEN 3 THEN 'CB' WHEN 4 THEN 'BK' END + '-' + REPLICATE('0', 5 - LEN(RecipeId)) + CAST(RecipeId AS varchar) AS Code, "
         sSQL &= " ProductId, RecipeId, Name, SUM(Bunches) AS Bunches, SUM(BunchesPending) AS BunchesPending, MIN(" + DateColumn + ") AS MinDueDate "
@@ -499,17 +500,19 @@ Partial Public Class DataManagerProcurement
             sSQL &= ", CustomerId, Customer "
         End If
         sSQL &= " FROM qrySingleProductSold "
-        sSQL += " WHERE (" + DateColumn + " >= '" + DateFrom + " 00:00') AND (" + DateColumn + " <= '" + DateTo + " 23:59') "
+        sSQL += " WHERE (" + DateColumn + " >= '" + SqlText(DateFrom) + " 00:00') AND (" + DateColumn + " <= '" + SqlText(DateTo) + " 23:59') "
 
         If Not SaleOrderTypes = "-1" Then
-            sSQL += " AND SaleTypeId IN(" + SaleOrderTypes + ") "
+            sSQL += " AND SaleTypeId IN(" + IdList(SaleOrderTypes) + ") "
         End If
 
         If Not ProductTypeIds = "-1" Then
-            sSQL += " AND ProductId IN(" + ProductTypeIds + ") "
+            sSQL += " AND ProductId IN(" + IdList(ProductTypeIds) + ") "
         End If
 
         If Not CustomerGroupIds = "-1" Then
+            ' NULL entries stay in the list; every other entry must be an integer id.
+            IdList(CustomerGroupIds.Replace("NULL", ""))
             If Not CustomerGroupIds.IndexOf("NULL") = -1 Then
                 HasNull = True
             End If
@@ -525,7 +528,7 @@ Partial Public Class DataManagerProcurement
 
         Else
             If Not CustomerIds = "-1" Then
-                sSQL += " AND CustomerId IN(" + CustomerIds + ") "
+                sSQL += " AND CustomerId IN(" + IdList(CustomerIds) + ") "
             End If
         End If
 
@@ -536,7 +539,7 @@ Partial Public Class DataManagerProcurement
         If IncludeCustomer Then
             sSQL &= ", CustomerId, Customer "
         End If
-        sSQL += " ORDER BY " + SortBy + " " + SortMode
+        sSQL += OrderByClause(SortBy, SortMode)
 
         Return GetDataTable(sSQL, 3600)
     End Function
