@@ -549,6 +549,8 @@ Partial Public Class DataManagerProcurement
 
     Public Function GetZALRINOInvoicedPOLinesFilterValues(Filter As String, ByVal SQLAlias As String) As DataTable
         Dim strSQL As String
+        Filter = SqlIdentifier(Filter)
+        SQLAlias = SqlIdentifier(SQLAlias)
 
         strSQL = "SELECT DISTINCT ISNULL(" & Filter.ToString & ", '-') AS " & SQLAlias
         strSQL &= " FROM tblInvoicedPOLines"
