@@ -29,4 +29,28 @@ Public Class ProcurementOrderSavingTests
         Assert.ThrowsAny(Of InvalidOperationException)(Function() New DataManagerVendors(ConnectionString).DeleteVendorsUsers(7, {"3"}, command))
         Assert.Contains("WHERE VendorId = 7 AND UserId IN", command.CommandText)
     End Sub
+
+    ' Flower order lookups refuse a sort mode other than ASC/DESC and a date column that is not one name, before any connection.
+    <Fact>
+    Public Sub FlowerOrderLookupsRejectABadSortModeOrDateColumn()
+        Dim manager As New DataManagerProcurement(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerOrders(1, "POId", "DESC x"))
+        Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerOrdersSpecifyingDateColumn(0, -1, -1, "[DueDate][x]", "01/01/2024", "", JalriNo.Enums.POTypes.Request, "-1", "POId", "ASC"))
+    End Sub
+
+    ' GetNeeds checks its date column, id lists and sort before any connection.
+    <Fact>
+    Public Sub GetNeedsRejectsABadDateColumnIdListOrSortMode()
+        Dim manager As New DataManagerProcurement(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Function() manager.GetNeeds("-1", "-1", "-1", "-1", "Due Date", "01/01/2024", "01/31/2024", False, False, "Name", "ASC"))
+        Assert.Throws(Of FormatException)(Function() manager.GetNeeds("1) OR (1=1", "-1", "-1", "-1", "DueDate", "01/01/2024", "01/31/2024", False, False, "Name", "ASC"))
+        Assert.Throws(Of FormatException)(Function() manager.GetNeeds("-1", "-1", "-1", "1) OR (1=1", "DueDate", "01/01/2024", "01/31/2024", False, False, "Name", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() manager.GetNeeds("-1", "-1", "-1", "-1", "DueDate", "01/01/2024", "01/31/2024", False, False, "Name", "ASC x"))
+    End Sub
+
+    ' The filter-values lookup with an alias takes only column names.
+    <Fact>
+    Public Sub InvoicedPOLinesFilterValuesRejectABadAlias()
+        Assert.Throws(Of ArgumentException)(Function() New DataManagerProcurement(ConnectionString & ";Connect Timeout=1").GetZALRINOInvoicedPOLinesFilterValues("Vendor", "Vendor x"))
+    End Sub
 End Class
