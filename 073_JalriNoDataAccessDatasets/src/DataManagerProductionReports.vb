@@ -6,6 +6,19 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         MyBase.New(ConnectionString, "")
     End Sub
 
+    ' Returns Value unchanged once each of its comma-separated items is blank or, trimmed, matches
+    ' ItemPattern in full: by default a column name, plain or in brackets, with optional dotted
+    ' qualifiers and an optional ASC or DESC. Any other item throws ArgumentException, so it never
+    ' reaches the SQL text.
+    Private Shared Function CheckedList(ByVal Value As String, Optional ByVal ItemPattern As String = "(\[[^\]]+\]|\w+)(\.(\[[^\]]+\]|\w+))*(\s+(ASC|DESC))?") As String
+        For Each Item As String In If(Value, "").Split(","c)
+            If Not System.Text.RegularExpressions.Regex.IsMatch(Item, "^\s*(" & ItemPattern & ")?\s*\z", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                Throw New ArgumentException("Invalid list item: " & Item.Trim)
+            End If
+        Next
+        Return Value
+    End Function
+
 
     Public Function GetOrders(ByVal CompanyId As Integer, ByVal Columns As String,
                         ByVal SalesPeople As String, ByVal Customers As String,
@@ -13,7 +26,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
                         ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal OnlyProductsPending As Boolean,
                         ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim Query As String = "SELECT " & Columns
+        Dim Query As String = "SELECT " & CheckedList(Columns)
         Query &= ", SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned, SUM(BoxesProduced) AS BoxesProduced "
         Query &= ", SUM(Boxes - BoxesAssigned) AS BoxesPending, SUM(Boxes - BoxesProduced) AS PendingToProduced "
         Query &= ", SUM(TotalAmount) AS TotalAmount   "
@@ -25,14 +38,14 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " AND SaleTypeId = 0 "
 
-        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & SalesPeople & ")"
-        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & Customers & ")"
-        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & FinalCustomers & ")"
-        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & ProductTypes & ")"
+        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & CheckedList(FinalCustomers, "-?\d+") & ")"
+        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
         If OnlyProductsPending Then Query &= " AND BoxesAssigned < Boxes"
 
         Query &= " GROUP BY " & Columns
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
         Return GetDataTable(Query)
     End Function
@@ -43,7 +56,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
                         ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal OnlyProductsPending As Boolean,
                         ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim Query As String = "SELECT " & Columns
+        Dim Query As String = "SELECT " & CheckedList(Columns)
         Query &= ", SUM(TotalPicks) AS TotalPicks, SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned, SUM(BoxesProduced) AS BoxesProduced "
         Query &= ", SUM(Boxes - BoxesAssigned) AS BoxesPending, SUM(Boxes - BoxesProduced) AS PendingToProduced "
         Query &= ", SUM(TotalAmount) AS TotalAmount   "
@@ -55,14 +68,14 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " AND SaleTypeId = 0 "
 
-        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & SalesPeople & ")"
-        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & Customers & ")"
-        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & FinalCustomers & ")"
-        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & ProductTypes & ")"
+        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & CheckedList(FinalCustomers, "-?\d+") & ")"
+        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
         If OnlyProductsPending Then Query &= " AND BoxesAssigned < Boxes"
 
         Query &= " GROUP BY " & Columns
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
         Return GetDataTable(Query)
     End Function
@@ -73,7 +86,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
                         ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal OnlyProductsPending As Boolean,
                         ByVal SortBy As String, ByVal SortMode As String) As DataTable
 
-        Dim Query As String = "SELECT " & Columns
+        Dim Query As String = "SELECT " & CheckedList(Columns)
         Query &= ", SUM(TotalPicks) AS TotalPicks, SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned, SUM(BoxesProduced) AS BoxesProduced "
         Query &= ", SUM(Boxes - BoxesAssigned) AS BoxesPending, SUM(Boxes - BoxesProduced) AS PendingToProduced "
         Query &= ", SUM(TotalAmount) AS TotalAmount   "
@@ -85,14 +98,14 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " AND SaleTypeId = 0 "
 
-        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & SalesPeople & ")"
-        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & Customers & ")"
-        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & FinalCustomers & ")"
-        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & ProductTypes & ")"
+        If SalesPeople <> "-1" Then Query &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+        If Customers <> "-1" Then Query &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+        If FinalCustomers <> "-1" Then Query &= " AND FinalCustomerId IN (" & CheckedList(FinalCustomers, "-?\d+") & ")"
+        If ProductTypes <> "-1" Then Query &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
         If OnlyProductsPending Then Query &= " AND BoxesAssigned < Boxes"
 
         Query &= " GROUP BY " & Columns
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
         Return GetDataTable(Query)
     End Function
@@ -205,7 +218,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryFlowersDumped"
         Query &= " WHERE CompanyId = " & CompanyId.ToString
         Query &= " AND DateOut BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
-        If OutReasons <> "-1" Then Query &= " AND DumpingReasonId IN (" & OutReasons & ")"
+        If OutReasons <> "-1" Then Query &= " AND DumpingReasonId IN (" & CheckedList(OutReasons, "-?\d+") & ")"
 
         Query &= " UNION ALL "
 
@@ -323,7 +336,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryDetailedFlowersDumped "
         Query &= " WHERE "
         Query &= " ( (qryDetailedFlowersDumped.YearOut * 10000 + qryDetailedFlowersDumped.MonthOut * 100 + qryDetailedFlowersDumped.DayOut) BETWEEN " & (DateFrom.Year * 10000 + DateFrom.Month * 100 + DateFrom.Day).ToString & " AND " & (DateTo.Year * 10000 + DateTo.Month * 100 + DateTo.Day).ToString & ") "
-        Query &= " AND ( qryDetailedFlowersDumped.DumpingReasonId IN ( " & DumpingReasonIds.ToString & ") )"
+        Query &= " AND ( qryDetailedFlowersDumped.DumpingReasonId IN ( " & CheckedList(DumpingReasonIds, "-?\d+") & ") )"
 
         If FlowerTypeId <> -1 Then
             Query &= " AND (qryDetailedFlowersDumped.TypeId = " & FlowerTypeId.ToString & ") "
@@ -412,7 +425,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
                 ByVal CustomerIds As String, ByVal WorkTypeId As Integer, ByVal DateFrom As String, ByVal DateTo As String,
                 ByVal SortBy As String, ByVal SortMode As String, ByVal DateId As Integer) As DataTable
 
-        Dim Query As String = "SELECT " & Columns
+        Dim Query As String = "SELECT " & CheckedList(Columns)
 
         Query &= " SUM(HoursWorked) AS HoursWorked, SUM(Boxes) AS Boxes, SUM(Units) AS Units, SUM(TotalStems) AS Stems, "
         Query &= " SUM(TotalPayment) AS TotalPayment, SUM(TotalSold) AS TotalSold, SUM(Employees) AS Employees "
@@ -424,9 +437,9 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
             Query &= " WHERE (DueDate >= '" & DateFrom & " 00:00') AND (DueDate <= '" & DateTo & " 23:59') "
         End If
 
-        If TaskIds <> "-1" Then Query &= " AND TaskId IN (" & TaskIds & ") "
-        If ProductIds <> "-1" Then Query &= " AND ProductId IN (" & ProductIds & ") "
-        If CustomerIds <> "-1" Then Query &= " AND CustomerId IN (" & CustomerIds & ") "
+        If TaskIds <> "-1" Then Query &= " AND TaskId IN (" & CheckedList(TaskIds, "-?\d+") & ") "
+        If ProductIds <> "-1" Then Query &= " AND ProductId IN (" & CheckedList(ProductIds, "-?\d+") & ") "
+        If CustomerIds <> "-1" Then Query &= " AND CustomerId IN (" & CheckedList(CustomerIds, "-?\d+") & ") "
         If WorkTypeId <> -1 Then
             If WorkTypeId = 0 Then
                 Query &= " AND WorkGroupId IS NULL "
@@ -436,7 +449,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         End If
 
         If Columns.Length > 0 Then Query &= " GROUP BY " & Columns.Substring(0, Columns.Length - 1)
-        Query &= " ORDER BY " & SortBy & " " & SortMode
+        Query &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
         Return GetDataTable(Query, 15 * 60)
     End Function
@@ -537,7 +550,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         " FROM qryHardgoodUnitsTracking  " &
         " WHERE DateOut BETWEEN '" & DateFrom.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' AND " &
         "'" & DateTo.ToString("yyyyMMdd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "' ") +
-        IIf(DumpingReasonIds.IndexOf("-1") = -1, "AND DumpingReasonId IN(" & DumpingReasonIds & ") ", "") +
+        IIf(DumpingReasonIds.IndexOf("-1") = -1, "AND DumpingReasonId IN(" & CheckedList(DumpingReasonIds, "-?\d+") & ") ", "") +
         " GROUP BY ShortDateOut "
 
         Return GetDataTable(Query)
