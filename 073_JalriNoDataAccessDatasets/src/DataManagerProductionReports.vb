@@ -556,9 +556,9 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Return GetDataTable(Query)
     End Function
     Public Function GetProductionOrderLinesReport(ByVal CustomerIds As String, ByVal FinalCustomerIds As String, ByVal DateColumn As String, ByVal DateFrom As Date, ByVal DateTo As Date) As DataTable
-        Dim Query As String = ("SELECT * FROM qryProductionOrderLines WHERE " & DateColumn & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' ") +
-            IIf(CustomerIds.IndexOf("-1") = -1, " AND CustomerId IN(" & CustomerIds & ")", "") +
-        IIf(FinalCustomerIds.IndexOf("-1") = -1, " AND FinalCustomerId IN(" & FinalCustomerIds & ")", "")
+        Dim Query As String = ("SELECT * FROM qryProductionOrderLines WHERE " & CheckedList(DateColumn) & " BETWEEN '" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' AND '" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' ") +
+            IIf(CustomerIds.IndexOf("-1") = -1, " AND CustomerId IN(" & CheckedList(CustomerIds, "-?\d+") & ")", "") +
+        IIf(FinalCustomerIds.IndexOf("-1") = -1, " AND FinalCustomerId IN(" & CheckedList(FinalCustomerIds, "-?\d+") & ")", "")
         Return GetDataTable(Query, 60 * 60)
     End Function
     Public Function GetProductionWorkOrderReport(ByVal DateFrom As String, ByVal DateTo As String) As DataTable
