@@ -93,7 +93,7 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" GROUP BY " & Columns)
 
-        query.AppendLine(" ORDER BY " & SortBy & " " & SortMode)
+        query.AppendLine(" ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC"))
 
         Return GetDataTable(query.ToString)
     End Function
@@ -171,7 +171,7 @@ Public Class DataManagerQualityReports
 
         query.AppendLine(" GROUP BY " & Columns)
 
-        query.AppendLine(" ORDER BY " & SortBy & " " & SortMode)
+        query.AppendLine(" ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC"))
 
         Return GetDataTable(query.ToString)
     End Function
@@ -184,7 +184,7 @@ Public Class DataManagerQualityReports
             " BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59.997' as DateTime) " &
             IIf(Vendors <> "-1", " AND VendorId IN (" & Vendors & ") ", "") &
             IIf(Flowers <> "-1", " AND FlowerTyPeId IN (" & Flowers & ") ", "") &
-            " ORDER BY " & SortBy & " " & sortmode
+            " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(sortmode, "ASC|DESC")
 
         Return GetDataTable(sql)
 
