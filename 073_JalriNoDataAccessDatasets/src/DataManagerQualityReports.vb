@@ -31,13 +31,13 @@ Public Class DataManagerQualityReports
         query.AppendLine(" WHERE DateCreated >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         query.AppendLine(" AND DateCreated < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
-        If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
+        If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & CheckedList(Vendors, "-?\d+") & ")")
 
         If CreditTypes <> "-1" Then
-            query.AppendLine(" AND QualityCreditTypeId IN (" & CreditTypes & ")")
+            query.AppendLine(" AND QualityCreditTypeId IN (" & CheckedList(CreditTypes, "-?\d+") & ")")
         End If
         If CreditStatuses <> "-1" Then
-            query.AppendLine(" AND StatusId IN (" & CreditStatuses & ")")
+            query.AppendLine(" AND StatusId IN (" & CheckedList(CreditStatuses, "-?\d+") & ")")
         End If
 
         If ControlNumber <> -1 Then
@@ -50,9 +50,9 @@ Public Class DataManagerQualityReports
 
         If CreditResponses <> "-1" Then
             If CreditResponses.IndexOf("NULL") <> -1 Then
-                query.AppendLine(" AND (SourceAccepted IN (" & CreditResponses & ") OR SourceAccepted IS NULL)")
+                query.AppendLine(" AND (SourceAccepted IN (" & CheckedList(CreditResponses, "-?\d+|NULL") & ") OR SourceAccepted IS NULL)")
             Else
-                query.AppendLine(" AND SourceAccepted IN (" & CreditResponses & ")")
+                query.AppendLine(" AND SourceAccepted IN (" & CheckedList(CreditResponses, "-?\d+|NULL") & ")")
             End If
         End If
 
@@ -109,13 +109,13 @@ Public Class DataManagerQualityReports
         query.AppendLine(" WHERE PODueDate >= '" & DateCreatedFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         query.AppendLine(" AND PODueDate < '" & DateCreatedTo.Date.AddDays(1).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "'")
         If POType <> POTypes.All Then query.AppendLine(" AND POType = " & CInt(POType).ToString)
-        If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & Vendors & ")")
+        If Vendors <> "-1" Then query.AppendLine(" AND VendorId IN (" & CheckedList(Vendors, "-?\d+") & ")")
 
         If CreditTypes <> "-1" Then
-            query.AppendLine(" AND QualityCreditTypeId IN (" & CreditTypes & ")")
+            query.AppendLine(" AND QualityCreditTypeId IN (" & CheckedList(CreditTypes, "-?\d+") & ")")
         End If
         If CreditStatuses <> "-1" Then
-            query.AppendLine(" AND StatusId IN (" & CreditStatuses & ")")
+            query.AppendLine(" AND StatusId IN (" & CheckedList(CreditStatuses, "-?\d+") & ")")
         End If
 
         If ControlNumber <> -1 Then
@@ -128,9 +128,9 @@ Public Class DataManagerQualityReports
 
         If CreditResponses <> "-1" Then
             If CreditResponses.IndexOf("NULL") <> -1 Then
-                query.AppendLine(" AND (SourceAccepted IN (" & CreditResponses & ") OR SourceAccepted IS NULL)")
+                query.AppendLine(" AND (SourceAccepted IN (" & CheckedList(CreditResponses, "-?\d+|NULL") & ") OR SourceAccepted IS NULL)")
             Else
-                query.AppendLine(" AND SourceAccepted IN (" & CreditResponses & ")")
+                query.AppendLine(" AND SourceAccepted IN (" & CheckedList(CreditResponses, "-?\d+|NULL") & ")")
             End If
         End If
 
@@ -182,8 +182,8 @@ Public Class DataManagerQualityReports
         sql = "SELECT * FROM qryFlowerQualityCreditIssues " &
             IIf(DateType = "DueDate", " WHERE PODueDate ", " WHERE DateReported ") &
             " BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59.997' as DateTime) " &
-            IIf(Vendors <> "-1", " AND VendorId IN (" & Vendors & ") ", "") &
-            IIf(Flowers <> "-1", " AND FlowerTyPeId IN (" & Flowers & ") ", "") &
+            IIf(Vendors <> "-1", " AND VendorId IN (" & CheckedList(Vendors, "-?\d+") & ") ", "") &
+            IIf(Flowers <> "-1", " AND FlowerTyPeId IN (" & CheckedList(Flowers, "-?\d+") & ") ", "") &
             " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(sortmode, "ASC|DESC")
 
         Return GetDataTable(sql)
