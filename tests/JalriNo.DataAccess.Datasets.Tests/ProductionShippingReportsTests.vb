@@ -136,4 +136,27 @@ Public Class ProductionShippingReportsTests
         Assert.False(shipping.AutoBillOfLading(1, "user"))
     End Sub
 
+    ' The production reports throw ArgumentException for a column, sort or date column that is not
+    ' a column name and for an id that is not an integer, before the SQL goes to the server; a
+    ' good column list passes unchanged.
+    <Fact>
+    Public Sub ProductionReportsTakeOnlyColumnNamesAndIntegerIds()
+        Dim reports As New DataManagerProductionReports(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, "Customer; x", "-1", "-1", "-1", "-1", "20240101", "20240131", False, "Customer", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, "Customer", "1) OR (1=1", "-1", "-1", "-1", "20240101", "20240131", False, "Customer", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, "Customer", "-1", "-1", "-1", "-1", "20240101", "20240131", False, "Customer; x", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetProductionOrderLinesReport("-1", "-1", "DueDate; x", Date.Today, Date.Today))
+        Assert.Equal("tblOrders.DueDate, [Final Customer] DESC,", CallPrivate(Nothing, GetType(DataManagerProductionReports), "CheckedList", "tblOrders.DueDate, [Final Customer] DESC,", Type.Missing))
+    End Sub
+
+    ' The quality credit reports throw ArgumentException for a column or sort that is not a
+    ' column name and for a vendor id that is not an integer, before the SQL goes to the server.
+    <Fact>
+    Public Sub QualityReportsTakeOnlyColumnNamesAndIntegerIds()
+        Dim reports As New DataManagerQualityReports(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCredits("Vendor; x", JalriNo.Enums.POTypes.All, "-1", "-1", "-1", -1, "-1", Date.Today, Date.Today, "Vendor", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCredits("Vendor", JalriNo.Enums.POTypes.All, "1) OR (1=1", "-1", "-1", -1, "-1", Date.Today, Date.Today, "Vendor", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCreditIssues("-1", "-1", "DueDate", Date.Today, Date.Today, "Vendor; x", "ASC"))
+    End Sub
+
 End Class
