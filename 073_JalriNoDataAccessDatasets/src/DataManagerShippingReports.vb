@@ -35,7 +35,7 @@ Public Class DataManagerShippingReports
         End If
 
 
-        sql = "SELECT " & Columns
+        sql = "SELECT " & CheckedList(Columns, SqlName, "Columns")
 
         sql += " SUM(Boxes) AS Boxes, SUM(Pallets) AS Pallets, SUM(Cube) AS Cube "
         If isTrailerNumber Then
@@ -45,23 +45,23 @@ Public Class DataManagerShippingReports
             sql += LoadNumberCol
         End If
         sql += " FROM qryShippingOrders "
-        sql += " WHERE (" & DateColumn & " >= '" & DateFrom & " 00:00') AND (" & DateColumn & " <= '" & DateTo & " 23:59') "
+        sql += " WHERE (" & DateColumn & " >= '" & Replace(DateFrom, "'", "''") & " 00:00') AND (" & DateColumn & " <= '" & Replace(DateTo, "'", "''") & " 23:59') "
 
         If CustomerIds <> "-1" Then
-            sql += " AND CustomerId IN (" & CustomerIds & ") "
+            sql += " AND CustomerId IN (" & CheckedList(CustomerIds, "-?\d+", "CustomerIds") & ") "
         End If
         If SaleTypeIds <> "-1" Then
-            sql += " AND SaleTypeId IN (" & SaleTypeIds & ") "
+            sql += " AND SaleTypeId IN (" & CheckedList(SaleTypeIds, "-?\d+", "SaleTypeIds") & ") "
         End If
         If CarrierIds <> "-1" Then
-            sql += " AND CarrierId IN (" & CarrierIds & ") "
+            sql += " AND CarrierId IN (" & CheckedList(CarrierIds, "-?\d+", "CarrierIds") & ") "
         End If
         If ConsolidationPointIds <> "-1" Then
-            sql += " AND ConsolidationPointId IN (" & ConsolidationPointIds & ") "
+            sql += " AND ConsolidationPointId IN (" & CheckedList(ConsolidationPointIds, "-?\d+", "ConsolidationPointIds") & ") "
         End If
 
         If IsMultiStoreOrder <> "-1" AndAlso IsMultiStoreOrder <> String.Empty Then
-            sql += " AND IsMultiStoreOrder IN (" & IsMultiStoreOrder & ") "
+            sql += " AND IsMultiStoreOrder IN (" & CheckedList(IsMultiStoreOrder, "-?\d+", "IsMultiStoreOrder") & ") "
         End If
         If TrailerNumberCol <> String.Empty OrElse (LoadNumberCol <> String.Empty AndAlso Not Columns.Contains("OrderNumber")) Then
             Columns += "OrderNumber,"
@@ -69,7 +69,7 @@ Public Class DataManagerShippingReports
         If Columns.Length > 0 Then
             sql += " Group BY " + Columns.Substring(0, Columns.Length - 1)
         End If
-        sql += " ORDER BY " & SortBy & " " & SortMode
+        sql += " ORDER BY " & CheckedList(SortBy, SqlName & "(\s+(ASC|DESC))?", "SortBy") & " " & CheckedList(SortMode, "ASC|DESC", "SortMode")
         Return GetDataTable(sql)
     End Function
 
@@ -333,5 +333,22 @@ Public Class DataManagerShippingReports
 
     End Function
 
+    ' A column name, plain or bracketed, optionally dotted.
+    Private Const SqlName As String = "(\[[^\]]+\]|\w+)(\.(\[[^\]]+\]|\w+))*"
+
+    ''' <summary>
+    ''' Gives Value back unchanged when each comma-separated part of it, trimmed, is empty or
+    ''' matches ItemPattern in full, case ignored; anything else throws ArgumentException naming
+    ''' ParamName. So only ids, column names and ASC or DESC reach the report SQL: for example
+    ''' CheckedList("3, 7", "-?\d+", "CustomerIds") gives "3, 7", and "1) OR (1=1" throws.
+    ''' </summary>
+    Private Shared Function CheckedList(ByVal Value As String, ByVal ItemPattern As String, ByVal ParamName As String) As String
+        For Each Part As String In If(Value, "").Split(","c)
+            If Part.Trim() <> "" AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(Part.Trim(), "^(" & ItemPattern & ")$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                Throw New ArgumentException("Invalid list.", ParamName)
+            End If
+        Next
+        Return Value
+    End Function
 
 End Class
