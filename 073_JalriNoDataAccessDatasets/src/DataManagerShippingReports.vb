@@ -199,76 +199,76 @@ Public Class DataManagerShippingReports
         Dim dt As DataTable
         Dim sColumns As String
 
-        sColumns = Columns
+        sColumns = CheckedList(Columns, "(\w+\(\s*" & SqlName & "\s*\)|" & SqlName & ")(\s+(AS\s+)?" & SqlName & ")?", "Columns")
         sql = CreateTempTableFromFlowersShippedReport(sColumns)
 
         sql = sql & " INSERT INTO #temp SELECT " & sColumns & " FROM qrySingleProductFlowersShipped WHERE CompanyId = " & CompanyId.ToString()
 
-        sql = sql & " AND ShipmentDate >= '" & DateFrom & " 00:00'"
+        sql = sql & " AND ShipmentDate >= '" & Replace(DateFrom, "'", "''") & " 00:00'"
         If DateTo <> "" Then
-            sql = sql & " AND ShipmentDate <= '" & DateTo & " 23:59'"
+            sql = sql & " AND ShipmentDate <= '" & Replace(DateTo, "'", "''") & " 23:59'"
         End If
         If CDbl(CustomerGroupIds) <> -1 Then
-            sql = sql & " AND GroupId IN ( " & CustomerGroupIds.ToString() & " ) "
+            sql = sql & " AND GroupId IN ( " & CheckedList(CustomerGroupIds, "-?\d+", "CustomerGroupIds") & " ) "
         End If
         If Customers <> "-1" Then
-            sql = sql & " AND CustomerId IN (" & Customers & ")"
+            sql = sql & " AND CustomerId IN (" & CheckedList(Customers, "-?\d+", "Customers") & ")"
         End If
         If ProductTypes <> "-1" Then
-            sql = sql & " AND ProductId IN (" & ProductTypes & ")"
+            sql = sql & " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+", "ProductTypes") & ")"
         End If
         If FlowerTypes <> "-1" Then
-            sql = sql & " AND TypeId IN (" & FlowerTypes & ")"
+            sql = sql & " AND TypeId IN (" & CheckedList(FlowerTypes, "-?\d+", "FlowerTypes") & ")"
         End If
         If SaleTypes <> "-1" Then
-            sql = sql & " AND SaleTypeId IN (" & SaleTypes & ")"
+            sql = sql & " AND SaleTypeId IN (" & CheckedList(SaleTypes, "-?\d+", "SaleTypes") & ")"
         End If
         If FinalCustomerSubGroupIds <> "-1" Then
-            sql = sql & " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupIds & ")"
+            sql = sql & " AND CustomerSubGroupId IN (" & CheckedList(FinalCustomerSubGroupIds, "-?\d+", "FinalCustomerSubGroupIds") & ")"
         End If
         If FinalCustomerIds <> "-1" Then
-            sql = sql & " AND FinalCustomerId IN (" & FinalCustomerIds & ")"
+            sql = sql & " AND FinalCustomerId IN (" & CheckedList(FinalCustomerIds, "-?\d+", "FinalCustomerIds") & ")"
         End If
 
-        sql = sql & " GROUP BY " & GroupByColumns
+        sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
 
         sql = sql & " INSERT INTO #temp SELECT " & sColumns
 
         sql = sql & " FROM qryComboProductFlowersShipped WHERE CompanyId = " & CompanyId.ToString()
 
-        sql = sql & " AND ShipmentDate >= '" & DateFrom & " 00:00'"
+        sql = sql & " AND ShipmentDate >= '" & Replace(DateFrom, "'", "''") & " 00:00'"
         If DateTo <> "" Then
-            sql = sql & " AND ShipmentDate <= '" & DateTo & " 23:59'"
+            sql = sql & " AND ShipmentDate <= '" & Replace(DateTo, "'", "''") & " 23:59'"
         End If
         If CDbl(CustomerGroupIds) <> -1 Then
-            sql = sql & " AND GroupId IN ( " & CustomerGroupIds.ToString() & " ) "
+            sql = sql & " AND GroupId IN ( " & CheckedList(CustomerGroupIds, "-?\d+", "CustomerGroupIds") & " ) "
         End If
         If Customers <> "-1" Then
-            sql = sql & " AND CustomerId IN (" & Customers & ")"
+            sql = sql & " AND CustomerId IN (" & CheckedList(Customers, "-?\d+", "Customers") & ")"
         End If
         If ProductTypes <> "-1" Then
-            sql = sql & " AND ProductId IN (" & ProductTypes & ")"
+            sql = sql & " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+", "ProductTypes") & ")"
         End If
         If FlowerTypes <> "-1" Then
-            sql = sql & " AND TypeId IN (" & FlowerTypes & ")"
+            sql = sql & " AND TypeId IN (" & CheckedList(FlowerTypes, "-?\d+", "FlowerTypes") & ")"
         End If
         If SaleTypes <> "-1" Then
-            sql = sql & " AND SaleTypeId IN (" & SaleTypes & ")"
+            sql = sql & " AND SaleTypeId IN (" & CheckedList(SaleTypes, "-?\d+", "SaleTypes") & ")"
         End If
 
         If FinalCustomerSubGroupIds <> "-1" Then
-            sql = sql & " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupIds & ")"
+            sql = sql & " AND CustomerSubGroupId IN (" & CheckedList(FinalCustomerSubGroupIds, "-?\d+", "FinalCustomerSubGroupIds") & ")"
         End If
         If FinalCustomerIds <> "-1" Then
-            sql = sql & " AND FinalCustomerId IN (" & FinalCustomerIds & ")"
+            sql = sql & " AND FinalCustomerId IN (" & CheckedList(FinalCustomerIds, "-?\d+", "FinalCustomerIds") & ")"
         End If
 
-        sql = sql & " GROUP BY " & GroupByColumns
-        sql = sql & " ORDER BY " & SortBy & " " & SortMode
+        sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
+        sql = sql & " ORDER BY " & CheckedList(SortBy, SqlName & "(\s+(ASC|DESC))?", "SortBy") & " " & CheckedList(SortMode, "ASC|DESC", "SortMode")
 
         sql = sql & " SELECT " & sColumns & " FROM #temp "
-        sql = sql & " GROUP BY " & GroupByColumns
-        sql = sql & " ORDER BY " & SortBy & " " & SortMode
+        sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
+        sql = sql & " ORDER BY " & CheckedList(SortBy, SqlName & "(\s+(ASC|DESC))?", "SortBy") & " " & CheckedList(SortMode, "ASC|DESC", "SortMode")
         sql = sql & " DROP TABLE #temp "
 
         dt = GetDataTable(sql, 900)
@@ -339,8 +339,9 @@ Public Class DataManagerShippingReports
     ''' <summary>
     ''' Gives Value back unchanged when each comma-separated part of it, trimmed, is empty or
     ''' matches ItemPattern in full, case ignored; anything else throws ArgumentException naming
-    ''' ParamName. So only ids, column names and ASC or DESC reach the report SQL: for example
-    ''' CheckedList("3, 7", "-?\d+", "CustomerIds") gives "3, 7", and "1) OR (1=1" throws.
+    ''' ParamName. So only ids, column names, ASC or DESC and, in a select list, a function of a
+    ''' column and an alias reach the report SQL: for example CheckedList("3, 7", "-?\d+",
+    ''' "CustomerIds") gives "3, 7", and "1) OR (1=1" throws.
     ''' </summary>
     Private Shared Function CheckedList(ByVal Value As String, ByVal ItemPattern As String, ByVal ParamName As String) As String
         For Each Part As String In If(Value, "").Split(","c)
