@@ -436,7 +436,7 @@ Public Class JalreRiaProductsExternalInterface
 
         Command = "SELECT variedad, florvaried, ccod, codigo, SUM(cantidad) as cantidad, rccod, SUM(gramos) as gramos, SUM(tallos) AS tallos, SUM(bunches) as bunches, SUM(porcentaje) as porcentaje, (codigo + variedad) AS FlowerCode " + _
                  " FROM Bridezo " & _
-                 " WHERE (florvaried = '" + FlowerVariety + "') AND (ccod = '" + CCOD + "') " + _
+                 " WHERE (florvaried = '" + FlowerVariety.Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + CCOD.Replace("'", "' + CHR(39) + '") + "') " + _
                  " GROUP BY  variedad, florvaried, ccod, codigo, rccod"
 
 
@@ -967,7 +967,7 @@ Public Class JalreRiaProductsExternalInterface
             StrSQLCommand = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                             " (codigo + variedad) AS FlowerCode " + _
                             " FROM Bridezo " & _
-                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim() + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim() + "') "
+                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') "
 
             dtProductComponents2 = FoxproTools.GetFoxproDBFreeTable(StrSQLCommand, Me._BouquelliFilePath, "Bridezo.dbf")
 
@@ -990,7 +990,7 @@ Public Class JalreRiaProductsExternalInterface
             StrSQLCommand = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                             " (codigo + variedad) AS FlowerCode " + _
                             " FROM Bridezo " & _
-                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim() + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim() + "') "
+                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') "
 
             dtProductComponents2 = FoxproTools.GetFoxproDBFreeTable(StrSQLCommand, Me._BouquelliFilePath, "Bridezo.dbf")
 
