@@ -94,6 +94,16 @@ Public Class ProductionShippingReportsTests
                      CallPrivate(reports, GetType(DataManagerShippingReports), "CreateTempTableFromFlowersShippedReport", "Slot ,Customer AS Customer"))
     End Sub
 
+    ' The shipping reports check their sort terms and id lists before any connection is opened;
+    ' ordinary report input passes the check and only fails on the unreachable server.
+    <Fact>
+    Public Sub ShippingReportsRejectABadSortTermOrIdListBeforeConnecting()
+        Dim reports As New DataManagerShippingReports(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Function() reports.GetShippingOrdersReport("Customer,", "-1", "-1", "-1", "-1", 0, "2024-01-01", "2024-01-31", "Name; x", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowersShippedReport(1, "Customer AS Customer", "Customer", "-1", "1) OR (1=1", "-1", "-1", "-1", "-1", "-1", "2024-01-01", "2024-01-31", "Customer", "ASC"))
+        Assert.IsNotType(Of ArgumentException)(Record.Exception(Function() reports.GetFlowersShippedReport(1, "Customer AS Customer,SUM(StemsShipped) AS StemsShipped", "Customer", "-1", "3,7", "-1", "-1", "-1", "-1", "-1", "2024-01-01", "2024-01-31", "Customer", "DESC")))
+    End Sub
+
     ' A server that cannot be reached makes the production saves give False, as their summaries
     ' promise, rather than a NullReferenceException from the cleanup of an unset transaction or command.
     <Fact>
