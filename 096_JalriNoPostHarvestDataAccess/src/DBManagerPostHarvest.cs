@@ -400,7 +400,7 @@ namespace JalriNo.PostHarvest.DataAccess
                 " INNER JOIN  qryFlowers ON tblFarmHarvestReceptions2.FlowerVarietyId = qryFlowers.FlowerId" +
                 " INNER JOIN  tblFarmHarvestBlocks ON tblFarmHarvestReceptions2.FarmHarvestBlockId = tblFarmHarvestBlocks.FarmHarvestBlockId " +
                 " WHERE ReceptionDate = '" + EscapeQuotes(receptionDate.ToString()) + " 00:00:00'" +
-                " ORDER BY " + sortBy + " " + sortMode; 
+                " ORDER BY " + BuildOrderByColumns(sortBy + " " + sortMode); 
             return base.GetDataTable(SQLString); 
         }
 
