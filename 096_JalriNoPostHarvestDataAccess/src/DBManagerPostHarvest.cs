@@ -11,6 +11,7 @@ using JalriNo.Enums;
 using JalriNo.Flowers.BusinessEntities;
 using JalriNo.Flowers.DataAccess;
 using System.Linq;
+using System.Text.RegularExpressions;
 
 namespace JalriNo.PostHarvest.DataAccess
 {
@@ -29,6 +30,27 @@ namespace JalriNo.PostHarvest.DataAccess
         private static string EscapeQuotes(string value)
         {
             return value == null ? null : value.Replace("'", "''");
+        }
+
+        /// <summary>
+        /// Returns a comma list unchanged when each item is, for columns, a plain, dotted or bracketed
+        /// column name or SUM, COUNT, MIN, MAX or AVG of one (or of *), with an optional AS alias, and
+        /// otherwise a whole number or a quoted code such as 'QB'. Any other item throws ArgumentException.
+        /// </summary>
+        private static string CheckSqlList(string list, bool columns, string paramName)
+        {
+            const string name = @"(\[[A-Za-z0-9_ ]+\]|[A-Za-z_][A-Za-z0-9_]*)";
+            const string column = name + @"(\." + name + @")*";
+            string itemPattern = columns
+                ? "^(" + column + @"|(SUM|COUNT|MIN|MAX|AVG)\s*\(\s*(" + column + @"|\*)\s*\))(\s+AS\s+" + name + ")?$"
+                : @"^(-?\d+|'([^']|'')*')$";
+
+            foreach (string item in list.Split(','))
+            {
+                if (!Regex.IsMatch(item.Trim(), itemPattern, RegexOptions.IgnoreCase))
+                    throw new ArgumentException("Invalid list item: " + item.Trim(), paramName);
+            }
+            return list;
         }
 
         /// <summary>
@@ -470,33 +492,33 @@ namespace JalriNo.PostHarvest.DataAccess
         public DataTable GetPostHarvestInventoryDataTable(string inventoryZone, string DateFrom, string DateTo, string flowerTypes, string flowers
              , string colors, string boxType, string farmZones, string groupByColumns, string columns, string sortBy, string sortMode)
          {
-	        groupByColumns = groupByColumns.Replace("Age", "DATEDIFF(day, DateCreated, ISNULL(DateOut,getDate()))");
-            columns = columns.Replace("Age", "DATEDIFF(day, DateCreated, ISNULL(DateOut,getDate())) AS Age");
+	        groupByColumns = CheckSqlList(groupByColumns, true, "groupByColumns").Replace("Age", "DATEDIFF(day, DateCreated, ISNULL(DateOut,getDate()))");
+            columns = CheckSqlList(columns, true, "columns").Replace("Age", "DATEDIFF(day, DateCreated, ISNULL(DateOut,getDate())) AS Age");
 
 	         string SQLString = " SELECT "+ columns + " FROM qryPostHarvestInventory WHERE BoxType = 2 AND TypesActive=1 "; 
 	         if (inventoryZone != "-1")
 	         {
-		         SQLString = SQLString + " AND InventoryZone IN ("+ inventoryZone +")";
+		         SQLString = SQLString + " AND InventoryZone IN ("+ CheckSqlList(inventoryZone, false, "inventoryZone") +")";
 	         }
 	         if (flowers != "-1")
 	         {
-		         SQLString = SQLString + " AND FlowerId IN ("+ flowers +")";
+		         SQLString = SQLString + " AND FlowerId IN ("+ CheckSqlList(flowers, false, "flowers") +")";
 	         }
 	         if (flowerTypes != "-1")
 	         {
-		         SQLString = SQLString + " AND TypeId IN ("+ flowerTypes +")";
+		         SQLString = SQLString + " AND TypeId IN ("+ CheckSqlList(flowerTypes, false, "flowerTypes") +")";
 	         }
 	         if (colors != "-1")
 	         {
-		         SQLString = SQLString + " AND PrimaryColorId IN ("+ colors +")";
+		         SQLString = SQLString + " AND PrimaryColorId IN ("+ CheckSqlList(colors, false, "colors") +")";
 	         }
 	         if (boxType != "-1")
 	         {
-		         SQLString = SQLString + " AND FarmHarvestReceptionPackCode IN ("+ boxType +")";
+		         SQLString = SQLString + " AND FarmHarvestReceptionPackCode IN ("+ CheckSqlList(boxType, false, "boxType") +")";
 	         }
 	         if (farmZones != "-1")
 	         {
-		        SQLString = SQLString + " AND FarmHarvestZoneId IN ("+ farmZones +")";
+		        SQLString = SQLString + " AND FarmHarvestZoneId IN ("+ CheckSqlList(farmZones, false, "farmZones") +")";
 	         }
              if (DateFrom != "")
              {
@@ -507,7 +529,7 @@ namespace JalriNo.PostHarvest.DataAccess
                  SQLString = SQLString + " AND DateCreated <= '" + EscapeQuotes(DateTo) + " 11:59 PM'";
              }
             
-             SQLString = SQLString + " GROUP BY "+ groupByColumns + " ORDER BY " + sortBy + " " + sortMode;
+             SQLString = SQLString + " GROUP BY "+ groupByColumns + " ORDER BY " + BuildOrderByColumns(sortBy + " " + sortMode);
 
 	        return  base.GetDataTable(SQLString);
         }
