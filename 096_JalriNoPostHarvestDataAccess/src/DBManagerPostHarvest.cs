@@ -560,6 +560,11 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             string SQLString = "";
             bool addAnd = false;
+            BoxTypeId = CheckSqlList(BoxTypeId, false, "BoxTypeId");
+            BoxSizeId = CheckSqlList(BoxSizeId, false, "BoxSizeId");
+            ProductId = CheckSqlList(ProductId, false, "ProductId");
+            ProductTypeId = CheckSqlList(ProductTypeId, false, "ProductTypeId");
+            BlockCodeId = CheckSqlList(BlockCodeId, false, "BlockCodeId");
 
             SQLString = " SELECT Flower,BoxType, VarietyId, qryFlowersInventory.Name AS Variety, Color, ColorId, ";
             SQLString += " Sum(Stems) as TotalStems, Stems, COUNT(*) AS TotalBoxes, tblBoxSizes.BoxSizeCode, tblBoxSizes.Name AS BoxSizeName, Zone AS InventoryZone  ";
@@ -746,6 +751,11 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             string SQLString = "";
             bool addAnd = false;
+            BoxTypeId = CheckSqlList(BoxTypeId, false, "BoxTypeId");
+            BoxSizeId = CheckSqlList(BoxSizeId, false, "BoxSizeId");
+            ProductId = CheckSqlList(ProductId, false, "ProductId");
+            ProductTypeId = CheckSqlList(ProductTypeId, false, "ProductTypeId");
+            BlockCodeId = CheckSqlList(BlockCodeId, false, "BlockCodeId");
 
             SQLString = " SELECT  FlowerType as FLower, BoxType, VarietyId, qryFlowersDumped.[Name] as Variety, Color, ColorId, ";
             SQLString += " SUM(Stems) AS TotalStems, Stems, COUNT(*) AS TotalBoxes, tblBoxSizes.BoxSizeCode, tblBoxSizes.Name AS BoxSizeName , Zone as InventoryZone ";
