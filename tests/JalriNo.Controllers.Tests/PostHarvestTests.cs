@@ -29,5 +29,20 @@ namespace JalriNo.Controllers.Tests
             Assert.False(manager.hardgoodNonSleevesHaveEqualComposition("12", new[] { "", "" }));
             Assert.False(manager.hardgoodNonSleevesHaveEqualComposition("12,12", new[] { "12", "15" }));
         }
+
+        [Fact]
+        public void InventoryQueriesRejectBadSortColumnsAndListsBeforeConnecting()
+        {
+            var manager = new DBManagerPostHarvest("Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=True");
+
+            Assert.Throws<System.ArgumentException>(() => manager.GetFarmHarvestReceptionsDataTable("01/02/2020", "Name; x", "ASC"));
+            Assert.Throws<System.ArgumentException>(() => manager.GetFarmHarvestReceptionsDataTable("01/02/2020", "Variety", "DESC; x"));
+            Assert.Throws<System.ArgumentException>(() => manager.GetPostHarvestInventoryDataTable("-1", "", "", "-1", "1) OR (1=1", "-1", "-1", "-1",
+                "FlowerType", "FlowerType, COUNT(*) AS Boxes", "FlowerType", "ASC"));
+            Assert.Throws<System.ArgumentException>(() => manager.GetPostHarvestInventoryDataTable("-1", "", "", "-1", "-1", "-1", "-1", "-1",
+                "FlowerType", "FlowerType; x", "FlowerType", "ASC"));
+            Assert.Throws<System.ArgumentException>(() => manager.GetBoxInFlowersInventory("-1", "'QB'", "1) OR (1=1", "-1", "-1"));
+            Assert.Throws<System.ArgumentException>(() => manager.GetBoxOutFlowersInventory("2", "-1", "-1", "-1", "1) OR (1=1"));
+        }
     }
 }
