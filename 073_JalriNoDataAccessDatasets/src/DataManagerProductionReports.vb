@@ -33,8 +33,8 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " FROM qrySalesLines WHERE CompanyId = " & CompanyId.ToString
 
-        Query &= " AND DueDate >= '" & DueDateFrom & "'"
-        Query &= " AND DueDate <= '" & DueDateTo & "'"
+        Query &= " AND DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        Query &= " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
 
         Query &= " AND SaleTypeId = 0 "
 
@@ -63,8 +63,8 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " FROM qryProductionTableReportNewProductModel WHERE CompanyId = " & CompanyId.ToString
 
-        Query &= " AND DueDate >= '" & DueDateFrom & "'"
-        Query &= " AND DueDate <= '" & DueDateTo & "'"
+        Query &= " AND DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        Query &= " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
 
         Query &= " AND SaleTypeId = 0 "
 
@@ -93,8 +93,8 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " FROM qryProductionTableReport WHERE CompanyId = " & CompanyId.ToString
 
-        Query &= " AND DueDate >= '" & DueDateFrom & "'"
-        Query &= " AND DueDate <= '" & DueDateTo & "'"
+        Query &= " AND DueDate >= '" & Replace(DueDateFrom, "'", "''") & "'"
+        Query &= " AND DueDate <= '" & Replace(DueDateTo, "'", "''") & "'"
 
         Query &= " AND SaleTypeId = 0 "
 
@@ -146,7 +146,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
 
         Query &= " FROM tblWorkOrders INNER JOIN"
         Query &= " tblOrderLines ON tblWorkOrders.LineId = tblOrderLines.LineId"
-        Query &= " WHERE tblWorkOrders.DateAssigned BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+        Query &= " WHERE tblWorkOrders.DateAssigned BETWEEN '" & Replace(DateFrom, "'", "''") & "' AND '" & Replace(DateTo, "'", "''") & "'"
 
         Return GetDataTable(Query, 15 * 60)
     End Function
@@ -168,7 +168,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " ISNULL(SUM(qryProductionWorkOrderLines.Stems * qryProductionWorkOrderLines.Bunches * qryProductionWorkOrderLines.BoxesToProduce), 0) AS Stems, "
         Query &= " ISNULL(SUM(qryProductionWorkOrderLines.Pack * qryProductionWorkOrderLines.Price * qryProductionWorkOrderLines.BoxesToProduce), 0) AS Amount "
         Query &= " FROM qryProductionWorkOrderLines "
-        Query &= " WHERE qryProductionWorkOrderLines.DateAssigned BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+        Query &= " WHERE qryProductionWorkOrderLines.DateAssigned BETWEEN '" & Replace(DateFrom, "'", "''") & "' AND '" & Replace(DateTo, "'", "''") & "'"
 
         Return GetDataTable(Query, 15 * 60)
     End Function
@@ -195,7 +195,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
     End Function
 
     Public Function GetFinalProductInventoryBoxesPacked(ByRef BoxesPacked As Integer, ByRef UnitsPacked As Integer, ByRef StemsPacked As Integer, ByRef AmountPacked As Single, ByRef FullBoxesToProducePacked As Decimal, ByVal DateFrom As String, ByVal DateTo As String) As DataTable
-        Dim query As String = " SELECT LineId, COUNT(*) AS Boxes, [dbo].[GetFullEquivalentBoxes](COUNT(*), BoxCode) AS FullBoxes,  BoxCode, (Bunches * COUNT(*)) AS Units, Stems, (Pack * Price * COUNT(*)) AS Amount  FROM qryFinalProductInventoryBoxes  WHERE qryFinalProductInventoryBoxes.DateStored BETWEEN '" & DateFrom.ToString().Trim() & "' AND '" & DateTo.ToString().Trim() & "' GROUP BY LineId,BoxCode ,BoxId,Bunches,Stems,Pack,Price,Boxes"
+        Dim query As String = " SELECT LineId, COUNT(*) AS Boxes, [dbo].[GetFullEquivalentBoxes](COUNT(*), BoxCode) AS FullBoxes,  BoxCode, (Bunches * COUNT(*)) AS Units, Stems, (Pack * Price * COUNT(*)) AS Amount  FROM qryFinalProductInventoryBoxes  WHERE qryFinalProductInventoryBoxes.DateStored BETWEEN '" & Replace(DateFrom.ToString().Trim(), "'", "''") & "' AND '" & Replace(DateTo.ToString().Trim(), "'", "''") & "' GROUP BY LineId,BoxCode ,BoxId,Bunches,Stems,Pack,Price,Boxes"
 
         Dim DT As DataTable = GetDataTable(query)
 
@@ -217,7 +217,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " SELECT IsNull(SUM(Pack * Stems), 0) AS Stems, IsNull(SUM(Pack * Cost), 0) AS Cost, IsNull(COUNT(*),0) AS Boxes "
         Query &= " FROM qryFlowersDumped"
         Query &= " WHERE CompanyId = " & CompanyId.ToString
-        Query &= " AND DateOut BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+        Query &= " AND DateOut BETWEEN '" & Replace(DateFrom, "'", "''") & "' AND '" & Replace(DateTo, "'", "''") & "'"
         If OutReasons <> "-1" Then Query &= " AND DumpingReasonId IN (" & CheckedList(OutReasons, "-?\d+") & ")"
 
         Query &= " UNION ALL "
@@ -225,7 +225,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " SELECT IsNull(SUM(Pack * StemsPerBunch), 0) AS Stems, IsNull(SUM(Pack * Cost), 0) AS Cost, IsNull(COUNT(*),0) AS Boxes "
         Query &= " FROM qryProductsDumped"
         Query &= " WHERE CompanyId = " & CompanyId.ToString
-        Query &= " AND DateOut BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+        Query &= " AND DateOut BETWEEN '" & Replace(DateFrom, "'", "''") & "' AND '" & Replace(DateTo, "'", "''") & "'"
         If OutReasons <> "-1" Then Query &= " AND DumpingReasonId IN (" & OutReasons & ")"
 
 
@@ -246,7 +246,7 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM tblFlowersInventoryLeftOver "
 
         Query &= " WHERE CompanyId = " & CompanyId.ToString & " AND DumpingReasonId IS NULL"
-        Query &= " AND DateLabelsPrinted BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+        Query &= " AND DateLabelsPrinted BETWEEN '" & Replace(DateFrom, "'", "''") & "' AND '" & Replace(DateTo, "'", "''") & "'"
 
         Dt = GetDataTable(Query, 15 * 60)
 
@@ -432,9 +432,9 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= " FROM qryWorkOrdersReport "
 
         If DateId = 0 Then
-            Query &= " WHERE (DateAssigned >= '" & DateFrom & " 00:00') AND (DateAssigned <= '" & DateTo & " 23:59') "
+            Query &= " WHERE (DateAssigned >= '" & Replace(DateFrom, "'", "''") & " 00:00') AND (DateAssigned <= '" & Replace(DateTo, "'", "''") & " 23:59') "
         Else
-            Query &= " WHERE (DueDate >= '" & DateFrom & " 00:00') AND (DueDate <= '" & DateTo & " 23:59') "
+            Query &= " WHERE (DueDate >= '" & Replace(DateFrom, "'", "''") & " 00:00') AND (DueDate <= '" & Replace(DateTo, "'", "''") & " 23:59') "
         End If
 
         If TaskIds <> "-1" Then Query &= " AND TaskId IN (" & CheckedList(TaskIds, "-?\d+") & ") "
@@ -568,8 +568,8 @@ Public Class DataManagerProductionReports : Inherits DataManagerCommon
         Query &= "tblproductionworkorderemployees.DateAssigned,tblproductionworkorderemployees.DateFinished,tblproductionworkorderemployees.BaseHourlyRate,tblproductionworkorderemployees.PaymentAmount, "
         Query &= "tblproductionworkorderemployees.HourlyRate,tblproductionworkorderemployees.BreakMinutes,tblproductionworkorderemployees.BreakHours,tblproductionworkorderemployees.MinutesWorked, "
         Query &= "tblproductionworkorderemployees.HoursWorked,tblproductionworkorders.ProductionGroup FROM tblproductionworkorderemployees INNER JOIN tblproductionworkorders "
-        Query &= "ON tblproductionworkorderemployees.ProductionWorkOrderId = tblproductionworkorders.ProductionWorkOrderId and tblproductionworkorderemployees.dateassigned >= '" & DateFrom & " 00:00:00' "
-        Query &= "AND tblproductionworkorderemployees.dateassigned <= '" & DateTo & " 23:59:59'"
+        Query &= "ON tblproductionworkorderemployees.ProductionWorkOrderId = tblproductionworkorders.ProductionWorkOrderId and tblproductionworkorderemployees.dateassigned >= '" & Replace(DateFrom, "'", "''") & " 00:00:00' "
+        Query &= "AND tblproductionworkorderemployees.dateassigned <= '" & Replace(DateTo, "'", "''") & " 23:59:59'"
         Return GetDataTable(Query, 60 * 60)
     End Function
 
