@@ -7,6 +7,9 @@ namespace GalviNor.Core.Runtime
     {
         public static ObjectType Create<ObjectType>(string typeName)
         {
+            if (!typeof(ObjectType).IsAssignableFrom(System.Type.GetType(typeName, true)))
+                throw new System.InvalidCastException("Type '" + typeName + "' is not a " + typeof(ObjectType).FullName + ".");
+
             return (ObjectType)new RuntimeObject(typeName).Object;
         }
     }
