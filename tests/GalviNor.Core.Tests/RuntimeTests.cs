@@ -126,6 +126,20 @@ namespace GalviNor.Core.Tests
             Assert.Equal(new List<int> { 2, 3 }, new RuntimeObject(new List<int> { 1, 2, 3 }).InvokeMethod("GetRange", new object[] { 1, 2 }));
         }
 
+        class NotASerializer
+        {
+            public static int Created;
+            public NotASerializer() { Created++; }
+        }
+
+        [Fact]
+        public void TypeFactory_RefusesATypeOfAnotherKindBeforeCreatingIt()
+        {
+            Assert.IsType<JsonSerializer>(TypeFactory.Create<ISerializer>(Default.JsonSerializer));
+            Assert.Throws<InvalidCastException>(() => TypeFactory.Create<ISerializer>(typeof(NotASerializer).AssemblyQualifiedName));
+            Assert.Equal(0, NotASerializer.Created);
+        }
+
         [Fact]
         public void BaseException_CopiesTheInnerChain()
         {
