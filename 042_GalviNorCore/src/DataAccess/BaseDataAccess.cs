@@ -1128,9 +1128,9 @@ namespace GalviNor.Core.DataAccess
             string[] splits = viewName.Split(new char[] { '.' });
 
             if (splits.Length == 1)
-                name = BuildDatabaseEntityFullName(splits[0]);
+                name = BuildDatabaseEntityFullName(splits[0].Replace("]", "]]"));
             else
-                name = viewName;
+                name = SqlIdentifier(viewName);
 
             return name;
         }
@@ -1261,9 +1261,9 @@ namespace GalviNor.Core.DataAccess
 			foreach(DataTableUpdateColumn column in args.Columns)
 			{
 				if(column != args.Columns[args.Columns.Count - 1])
-					sqlCommandText = sqlCommandText + column.Name + " = " + ValueToSqlCommandText(column.Value) + ", ";
+					sqlCommandText = sqlCommandText + SqlIdentifier(column.Name) + " = " + ValueToSqlCommandText(column.Value) + ", ";
 				else
-					sqlCommandText = sqlCommandText + column.Name + " = " + ValueToSqlCommandText(column.Value) + " ";
+					sqlCommandText = sqlCommandText + SqlIdentifier(column.Name) + " = " + ValueToSqlCommandText(column.Value) + " ";
 			}
 
 			sqlCommandText = sqlCommandText + BuildSqlWhereClause(args.FilterGroups) + ";";
@@ -1373,6 +1373,8 @@ namespace GalviNor.Core.DataAccess
         {
             string sqlSelectColumnClause = "";
 			
+			SqlIdentifier(column.Name);
+
 			switch(column.GroupingMode)
 			{
 				case ViewColumnGroupingMode.None:
@@ -1440,7 +1442,7 @@ namespace GalviNor.Core.DataAccess
 						sqlSelectClause = sqlSelectClause + BuildSqlSelectColumnClause(column);
 						
 						if(!string.IsNullOrEmpty(column.Alias))
-							sqlSelectClause = sqlSelectClause  + " AS " + column.Alias;
+							sqlSelectClause = sqlSelectClause  + " AS " + SqlIdentifier(column.Alias);
 						
 						sqlSelectClause = sqlSelectClause + ",";
 					}
@@ -1674,7 +1676,7 @@ namespace GalviNor.Core.DataAccess
 						if(sqlSortsclauses == "")
 							sqlSortsclauses = sqlSortsclauses + " ORDER BY ";
 						
-						sqlSortsclauses = sqlSortsclauses + sort.Name;
+						sqlSortsclauses = sqlSortsclauses + SqlIdentifier(sort.Name);
 						
 						switch(sort.SortDirection)
 						{
@@ -2557,6 +2559,14 @@ namespace GalviNor.Core.DataAccess
                 return text;
 
             return "'" + EscapeSqlText(value) + "'";
+        }
+
+        private string SqlIdentifier(string name)
+        {
+            if (name == null || !System.Text.RegularExpressions.Regex.IsMatch(name.Trim(), @"^(\w[\w@#$]*|\[[^\]]+\])(\.(\w[\w@#$]*|\[[^\]]+\]))*\z"))
+                throw new ArgumentException("GalviNor.Core.DataAccess.BaseDataAccess Exception. '" + name + "' is not a column, view or table name.");
+
+            return name;
         }
         #endregion
 
