@@ -131,6 +131,14 @@ namespace GalviNor.Core.Data.Scripting
             return "'" + escapeLiteral(value) + "'";
         }
 
+        private string sqlIdentifier(string name)
+        {
+            if (name == null || !System.Text.RegularExpressions.Regex.IsMatch(name.Trim(), @"^(\w[\w@#$]*|\[[^\]]+\])(\.(\w[\w@#$]*|\[[^\]]+\]))*\z"))
+                throw new ArgumentException("'" + name + "' is not a column, view or table name.");
+
+            return name;
+        }
+
         public string[] SplitObjectParts(string objectFullName)
         {
             string[] result = null;
@@ -272,6 +280,9 @@ namespace GalviNor.Core.Data.Scripting
         {
             string result = "";
 
+            if (!NormalizedColumn)
+                sqlIdentifier(column.Name);
+
             switch (column.GroupingMode)
             {
                 case ViewColumnGroupingMode.GroupBy:
@@ -382,7 +393,7 @@ namespace GalviNor.Core.Data.Scripting
                         selectScript = selectScript + ColumnScript(column);
 
                         if (!string.IsNullOrWhiteSpace(column.Alias))
-                            selectScript = selectScript + " AS " + column.Alias;
+                            selectScript = selectScript + " AS " + sqlIdentifier(column.Alias);
 
                         selectScript = selectScript + ",";
                     }
@@ -588,7 +599,7 @@ namespace GalviNor.Core.Data.Scripting
                         if (NormalizedColumn)
                             result += NormalizeObject(columnSort.Name);
                         else
-                            result += columnSort.Name;
+                            result += sqlIdentifier(columnSort.Name);
 
                         switch (columnSort.SortDirection)
                         {
