@@ -91,6 +91,11 @@ namespace GalviNor.Core.Tests
             Assert.Throws<Exception>(() => dataAccess.BuildSqlCommandText(update));
             update.FilterGroups.Add(new DbColumnFilterGroup { Filters = { new DbColumnFilter("OrderId", LogicalOperators.And, BasicDataTypes.Number, ConditionTypes.EqualsTo) { ConditionValues = { 9 } } } });
             Assert.Equal("UPDATE [dbo].[tblOrders] SET [Status] = '2'  WHERE (OrderId = 9);", dataAccess.BuildSqlCommandText(update));
+
+            var badSort = new GetDataViewArgs { ViewName = "vwOrders", Columns = { new DbColumn { Name = "OrderId" } }, Sorts = { new DbColumnSort("OrderId; x", SortDirections.Ascending) } };
+            Assert.Throws<ArgumentException>(() => dataAccess.BuildSqlCommandText(badSort));
+            var badColumn = new GetDataViewArgs { ViewName = "vwOrders", Columns = { new DbColumn { Name = "OrderId) x" } }, Sorts = { new DbColumnSort("OrderId", SortDirections.Ascending) } };
+            Assert.Throws<ArgumentException>(() => dataAccess.BuildSqlCommandText(badColumn));
         }
 
         class ValueScript : BaseDataAccess
