@@ -997,7 +997,7 @@ namespace GalviNor.Core.DataAccess
             }
             else
             {
-                return viewName;
+                return this.dataScripting.NormalizeObject(viewName);
             }
         }
 
