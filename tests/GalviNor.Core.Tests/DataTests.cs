@@ -86,6 +86,8 @@ namespace GalviNor.Core.Tests
                 dataAccess.BuildSqlCommandText(args));
             Assert.StartsWith("SELECT COUNT(Boxes) \r\nFROM [dbo].[vwOrders]",
                 dataAccess.BuildSqlCommandText(new GetDataScalarArgs("vwOrders", new DbColumn { Name = "Boxes", GroupingMode = ViewColumnGroupingMode.Count })));
+            var dotted = new GetDataViewArgs { ViewName = "Sales.vwOrders", Columns = { new DbColumn { Name = "OrderId" } }, Sorts = { new DbColumnSort("OrderId", SortDirections.Ascending) } };
+            Assert.StartsWith("SELECT OrderId FROM [Sales].[vwOrders] ", dataAccess.BuildSqlCommandText(dotted));
 
             var update = new UpdateDataTableArgs { TableName = "tblOrders", Columns = { new DataTableUpdateColumn { Name = "Status", Value = "2" } } };
             Assert.Throws<Exception>(() => dataAccess.BuildSqlCommandText(update));
