@@ -98,6 +98,25 @@ Public Class DataManagerCommon
         Return SQLValue
     End Function
 
+    ' A column name, plain or bracketed, optionally dotted.
+    Protected Const SqlName As String = "(\[[^\]]+\]|\w+)(\.(\[[^\]]+\]|\w+))*"
+
+    ''' <summary>
+    ''' Gives Value back unchanged when each comma-separated part of it, trimmed, is empty or
+    ''' matches ItemPattern in full, case ignored (by default a column name with an optional ASC
+    ''' or DESC); anything else throws ArgumentException naming ParamName. So only ids, column
+    ''' names and sort terms reach the report SQL: CheckedList("3, 7", "-?\d+") gives "3, 7",
+    ''' and "1) OR (1=1" throws.
+    ''' </summary>
+    Protected Shared Function CheckedList(ByVal Value As String, Optional ByVal ItemPattern As String = SqlName & "(\s+(ASC|DESC))?", Optional ByVal ParamName As String = Nothing) As String
+        For Each Part As String In If(Value, "").Split(","c)
+            If Part.Trim() <> "" AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(Part.Trim(), "^(" & ItemPattern & ")\z", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                Throw New ArgumentException("Invalid list item: " & Part.Trim(), ParamName)
+            End If
+        Next
+        Return Value
+    End Function
+
     Public Shared Function Encrypt(ByVal Text As String, ByVal Seed As Integer) As String
         Dim Bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(Text)
         Dim Chars() As Char = System.Text.Encoding.ASCII.GetChars(Bytes)

@@ -7,19 +7,6 @@ Public Class DataManagerQualityReports
         MyBase.New(ConnectionString, "")
     End Sub
 
-    ' Returns Value unchanged once each of its comma-separated items is blank or, trimmed, matches
-    ' ItemPattern in full: by default a column name, plain or in brackets, with optional dotted
-    ' qualifiers and an optional ASC or DESC. Any other item throws ArgumentException, so it never
-    ' reaches the SQL text.
-    Private Shared Function CheckedList(ByVal Value As String, Optional ByVal ItemPattern As String = "(\[[^\]]+\]|\w+)(\.(\[[^\]]+\]|\w+))*(\s+(ASC|DESC))?") As String
-        For Each Item As String In If(Value, "").Split(","c)
-            If Not System.Text.RegularExpressions.Regex.IsMatch(Item, "^\s*(" & ItemPattern & ")?\s*\z", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-                Throw New ArgumentException("Invalid list item: " & Item.Trim)
-            End If
-        Next
-        Return Value
-    End Function
-
     Public Function GetFlowerQualityCredits(ByVal Columns As String, ByVal POType As POTypes, ByVal Vendors As String, ByVal CreditTypes As String, ByVal CreditStatuses As String, ByVal ControlNumber As Integer, ByVal CreditResponses As String, ByVal DateCreatedFrom As Date, ByVal DateCreatedTo As Date, ByVal SortBy As String, ByVal SortMode As String) As DataTable
         Dim query As New System.Text.StringBuilder
 

@@ -333,23 +333,5 @@ Public Class DataManagerShippingReports
 
     End Function
 
-    ' A column name, plain or bracketed, optionally dotted.
-    Private Const SqlName As String = "(\[[^\]]+\]|\w+)(\.(\[[^\]]+\]|\w+))*"
-
-    ''' <summary>
-    ''' Gives Value back unchanged when each comma-separated part of it, trimmed, is empty or
-    ''' matches ItemPattern in full, case ignored; anything else throws ArgumentException naming
-    ''' ParamName. So only ids, column names, ASC or DESC and, in a select list, a function of a
-    ''' column and an alias reach the report SQL: for example CheckedList("3, 7", "-?\d+",
-    ''' "CustomerIds") gives "3, 7", and "1) OR (1=1" throws.
-    ''' </summary>
-    Private Shared Function CheckedList(ByVal Value As String, ByVal ItemPattern As String, ByVal ParamName As String) As String
-        For Each Part As String In If(Value, "").Split(","c)
-            If Part.Trim() <> "" AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(Part.Trim(), "^(" & ItemPattern & ")$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-                Throw New ArgumentException("Invalid list.", ParamName)
-            End If
-        Next
-        Return Value
-    End Function
 
 End Class

@@ -156,7 +156,7 @@ Public Class ProductionShippingReportsTests
         Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, "Customer", "1) OR (1=1", "-1", "-1", "-1", "20240101", "20240131", False, "Customer", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, "Customer", "-1", "-1", "-1", "-1", "20240101", "20240131", False, "Customer; x", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() reports.GetProductionOrderLinesReport("-1", "-1", "DueDate; x", Date.Today, Date.Today))
-        Assert.Equal("tblOrders.DueDate, [Final Customer] DESC,", CallPrivate(Nothing, GetType(DataManagerProductionReports), "CheckedList", "tblOrders.DueDate, [Final Customer] DESC,", Type.Missing))
+        Assert.Equal("tblOrders.DueDate, [Final Customer] DESC,", CallPrivate(Nothing, GetType(DataManagerCommon), "CheckedList", "tblOrders.DueDate, [Final Customer] DESC,", Type.Missing, Type.Missing))
     End Sub
 
     ' The quality credit reports throw ArgumentException for a column or sort that is not a
