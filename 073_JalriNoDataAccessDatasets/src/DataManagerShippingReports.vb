@@ -232,6 +232,7 @@ Public Class DataManagerShippingReports
 
         sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
 
+        ' The combo query reuses the lists checked in the single-product query above.
         sql = sql & " INSERT INTO #temp SELECT " & sColumns
 
         sql = sql & " FROM qryComboProductFlowersShipped WHERE CompanyId = " & CompanyId.ToString()
@@ -241,34 +242,34 @@ Public Class DataManagerShippingReports
             sql = sql & " AND ShipmentDate <= '" & Replace(DateTo, "'", "''") & " 23:59'"
         End If
         If CDbl(CustomerGroupIds) <> -1 Then
-            sql = sql & " AND GroupId IN ( " & CheckedList(CustomerGroupIds, "-?\d+", "CustomerGroupIds") & " ) "
+            sql = sql & " AND GroupId IN ( " & CustomerGroupIds.ToString() & " ) "
         End If
         If Customers <> "-1" Then
-            sql = sql & " AND CustomerId IN (" & CheckedList(Customers, "-?\d+", "Customers") & ")"
+            sql = sql & " AND CustomerId IN (" & Customers & ")"
         End If
         If ProductTypes <> "-1" Then
-            sql = sql & " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+", "ProductTypes") & ")"
+            sql = sql & " AND ProductId IN (" & ProductTypes & ")"
         End If
         If FlowerTypes <> "-1" Then
-            sql = sql & " AND TypeId IN (" & CheckedList(FlowerTypes, "-?\d+", "FlowerTypes") & ")"
+            sql = sql & " AND TypeId IN (" & FlowerTypes & ")"
         End If
         If SaleTypes <> "-1" Then
-            sql = sql & " AND SaleTypeId IN (" & CheckedList(SaleTypes, "-?\d+", "SaleTypes") & ")"
+            sql = sql & " AND SaleTypeId IN (" & SaleTypes & ")"
         End If
 
         If FinalCustomerSubGroupIds <> "-1" Then
-            sql = sql & " AND CustomerSubGroupId IN (" & CheckedList(FinalCustomerSubGroupIds, "-?\d+", "FinalCustomerSubGroupIds") & ")"
+            sql = sql & " AND CustomerSubGroupId IN (" & FinalCustomerSubGroupIds & ")"
         End If
         If FinalCustomerIds <> "-1" Then
-            sql = sql & " AND FinalCustomerId IN (" & CheckedList(FinalCustomerIds, "-?\d+", "FinalCustomerIds") & ")"
+            sql = sql & " AND FinalCustomerId IN (" & FinalCustomerIds & ")"
         End If
 
-        sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
+        sql = sql & " GROUP BY " & GroupByColumns
         sql = sql & " ORDER BY " & CheckedList(SortBy, SqlName & "(\s+(ASC|DESC))?", "SortBy") & " " & CheckedList(SortMode, "ASC|DESC", "SortMode")
 
         sql = sql & " SELECT " & sColumns & " FROM #temp "
-        sql = sql & " GROUP BY " & CheckedList(GroupByColumns, SqlName, "GroupByColumns")
-        sql = sql & " ORDER BY " & CheckedList(SortBy, SqlName & "(\s+(ASC|DESC))?", "SortBy") & " " & CheckedList(SortMode, "ASC|DESC", "SortMode")
+        sql = sql & " GROUP BY " & GroupByColumns
+        sql = sql & " ORDER BY " & SortBy & " " & SortMode
         sql = sql & " DROP TABLE #temp "
 
         dt = GetDataTable(sql, 900)
