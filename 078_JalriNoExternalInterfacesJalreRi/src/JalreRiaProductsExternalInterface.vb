@@ -967,7 +967,7 @@ Public Class JalreRiaProductsExternalInterface
             StrSQLCommand = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                             " (codigo + variedad) AS FlowerCode " + _
                             " FROM Bridezo " & _
-                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') "
+                            " WHERE (florvaried = " + Tools.Data.FoxproTools.FormatToFoxpro(ProductRow("FlowerCode").ToString().Trim(), TypeCode.String) + ") AND (ccod = " + Tools.Data.FoxproTools.FormatToFoxpro(ProductRow("rccod").ToString().Trim(), TypeCode.String) + ") "
 
             dtProductComponents2 = FoxproTools.GetFoxproDBFreeTable(StrSQLCommand, Me._BouquelliFilePath, "Bridezo.dbf")
 
@@ -990,7 +990,7 @@ Public Class JalreRiaProductsExternalInterface
             StrSQLCommand = " SELECT variedad, florvaried, ccod, codigo, cantidad, rccod, gramos, tallos, bunches, porcentaje, " + _
                             " (codigo + variedad) AS FlowerCode " + _
                             " FROM Bridezo " & _
-                            " WHERE (florvaried = '" + ProductRow("FlowerCode").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') AND (ccod = '" + ProductRow("rccod").ToString().Trim().Replace("'", "' + CHR(39) + '") + "') "
+                            " WHERE (florvaried = " + Tools.Data.FoxproTools.FormatToFoxpro(ProductRow("FlowerCode").ToString().Trim(), TypeCode.String) + ") AND (ccod = " + Tools.Data.FoxproTools.FormatToFoxpro(ProductRow("rccod").ToString().Trim(), TypeCode.String) + ") "
 
             dtProductComponents2 = FoxproTools.GetFoxproDBFreeTable(StrSQLCommand, Me._BouquelliFilePath, "Bridezo.dbf")
 
