@@ -30,12 +30,14 @@ Public Class ProcurementOrderSavingTests
         Assert.Contains("WHERE VendorId = 7 AND UserId IN", command.CommandText)
     End Sub
 
-    ' Flower order lookups refuse a sort mode other than ASC/DESC and a date column that is not one name, before any connection.
+    ' Flower order lookups refuse a sort mode other than ASC/DESC, a date column that is not one name and an id list that is not numbers, before any connection.
     <Fact>
     Public Sub FlowerOrderLookupsRejectABadSortModeOrDateColumn()
         Dim manager As New DataManagerProcurement(ConnectionString & ";Connect Timeout=1")
         Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerOrders(1, "POId", "DESC x"))
         Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerOrdersSpecifyingDateColumn(0, -1, -1, "[DueDate][x]", "01/01/2024", "", JalriNo.Enums.POTypes.Request, "-1", "POId", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerOrdersSpecifyingDateColumn(0, -1, -1, "DueDate", "01/01/2024", "", JalriNo.Enums.POTypes.Request, "1,a", "POId", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() manager.GetFlowerNeeds(0, "1,a", "01/01/2024", "01/31/2024", "Flower", "ASC"))
     End Sub
 
     ' GetNeeds checks its date column, id lists and sort before any connection.
