@@ -160,13 +160,15 @@ Public Class ProductionShippingReportsTests
     End Sub
 
     ' The quality credit reports throw ArgumentException for a column or sort that is not a
-    ' column name and for a vendor id that is not an integer, before the SQL goes to the server.
+    ' column name and for a vendor or flower id that is not an integer, before the SQL goes to the server.
     <Fact>
     Public Sub QualityReportsTakeOnlyColumnNamesAndIntegerIds()
         Dim reports As New DataManagerQualityReports(ConnectionString & ";Connect Timeout=1")
         Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCredits("Vendor; x", JalriNo.Enums.POTypes.All, "-1", "-1", "-1", -1, "-1", Date.Today, Date.Today, "Vendor", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCredits("Vendor", JalriNo.Enums.POTypes.All, "1) OR (1=1", "-1", "-1", -1, "-1", Date.Today, Date.Today, "Vendor", "ASC"))
         Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCreditIssues("-1", "-1", "DueDate", Date.Today, Date.Today, "Vendor; x", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCreditIssues("1,a", "-1", "DueDate", Date.Today, Date.Today, "Vendor", "ASC"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetFlowerQualityCreditIssues("-1", "1,a", "DueDate", Date.Today, Date.Today, "Vendor", "ASC"))
     End Sub
 
 End Class
