@@ -24,9 +24,9 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT DISTINCT tblOrders.CustomerId, qryCustomers.Name AS Customer"
            Sql &= " FROM tblOrders INNER JOIN qryCustomers ON tblOrders.CustomerId = qryCustomers.CustomerId"
-           Sql &= " WHERE tblOrders.DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
+           Sql &= " WHERE tblOrders.DueDate BETWEEN '" & EscapeSqlText(DueDateFrom) & "' AND '" & EscapeSqlText(DueDateTo) & "'"
            If CustomerIds <> "" Then
-               Sql &= " AND tblOrders.CustomerId IN (" & CustomerIds & ")"
+               Sql &= " AND tblOrders.CustomerId IN (" & CheckedList(CustomerIds, "-?\d+") & ")"
            End If
            Sql &= " ORDER BY Customer"
 
@@ -39,10 +39,10 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT DISTINCT tblOrders.FinalCustomerId, qryCustomers.Name AS Customer"
            Sql &= " FROM tblOrders INNER JOIN qryCustomers ON tblOrders.FinalCustomerId = qryCustomers.CustomerId"
-           Sql &= " WHERE tblOrders.DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
+           Sql &= " WHERE tblOrders.DueDate BETWEEN '" & EscapeSqlText(DueDateFrom) & "' AND '" & EscapeSqlText(DueDateTo) & "'"
            Sql &= " AND CustomerType = 1 " ' solo customers de venta
            If FinalCustomerId <> "" Then
-               Sql &= " AND tblOrders.FinalCustomerId IN(" & FinalCustomerId & ")"
+               Sql &= " AND tblOrders.FinalCustomerId IN(" & CheckedList(FinalCustomerId, "-?\d+") & ")"
            End If
            Sql &= " ORDER BY Customer"
            Return GetDataTable(Sql)
@@ -53,20 +53,20 @@ Partial Public Class DataManagerSalesReports
                ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal Columns As String) As DataTable
            Dim Sql As String
 
-           Sql = "SELECT IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
+           Sql = "SELECT IsCombo," & CheckedList(Columns, SqlName).Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
            Sql &= " FROM qryOrderLines WHERE"
            Sql &= " CompanyId = " & CompanyId.ToString
 
            Sql &= " AND Released = 1"
-           Sql &= " AND DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DueDateFrom) & "' AND '" & EscapeSqlText(DueDateTo) & "'"
            Sql &= " AND CustomerId = " & CustomerId.ToString
            Sql &= IIf(FinalCustomerId <> -1, " AND FinalCustomerId IN (" & FinalCustomerId.ToString & ")", "")
            If SalesPersonId <> -1 Then
                Sql &= " AND (SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " AND BoxCode IN (" & BoxCodes & ")"
-           Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           Sql &= " AND BoxCode IN (" & CheckedList(BoxCodes, "-?\d+|'([^']|'')*'") & ")"
+           Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " AND Boxes > 0 AND Released = 1"
            Sql &= " GROUP BY IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3)")
 
@@ -77,18 +77,18 @@ Partial Public Class DataManagerSalesReports
                ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal Columns As String) As DataTable
            Dim Sql As String
 
-           Sql = "SELECT IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
+           Sql = "SELECT IsCombo," & CheckedList(Columns, SqlName).Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
            Sql &= " FROM qryOrderLines WHERE"
            Sql &= " CompanyId = " & CompanyId.ToString
            Sql &= " AND Released = 1"
-           Sql &= " AND DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DueDateFrom) & "' AND '" & EscapeSqlText(DueDateTo) & "'"
            Sql &= IIf(CustomerId <> -1, " AND CustomerId IN (" & CustomerId.ToString & ")", "")
            If SalesPersonId <> -1 Then
                Sql &= " AND (SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " AND BoxCode IN (" & BoxCodes & ")"
-           Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           Sql &= " AND BoxCode IN (" & CheckedList(BoxCodes, "-?\d+|'([^']|'')*'") & ")"
+           Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " AND Boxes > 0 AND Released = 1"
            Sql &= " GROUP BY IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3)")
 
@@ -99,18 +99,18 @@ Partial Public Class DataManagerSalesReports
                ByVal DueDateFrom As String, ByVal DueDateTo As String, ByVal Columns As String) As DataTable
            Dim Sql As String
 
-           Sql = "SELECT IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
+           Sql = "SELECT IsCombo," & CheckedList(Columns, SqlName).Replace(",Price", ",ROUND(Price,3) AS Price") & ",SUM(Boxes) AS Boxes"
            Sql &= " FROM qryOrderLines WHERE"
            Sql &= " CompanyId = " & CompanyId.ToString
            Sql &= " AND Released = 1"
-           Sql &= " AND DueDate BETWEEN '" & DueDateFrom & "' AND '" & DueDateTo & "'"
-           Sql &= IIf(FinalCustomerId <> "", " AND FinalCustomerId IN (" & FinalCustomerId.ToString & ")", "")
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DueDateFrom) & "' AND '" & EscapeSqlText(DueDateTo) & "'"
+           Sql &= IIf(FinalCustomerId <> "", " AND FinalCustomerId IN (" & CheckedList(FinalCustomerId, "-?\d+") & ")", "")
            If SalesPersonId <> -1 Then
                Sql &= " AND (SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " AND BoxCode IN (" & BoxCodes & ")"
-           Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           Sql &= " AND BoxCode IN (" & CheckedList(BoxCodes, "-?\d+|'([^']|'')*'") & ")"
+           Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " AND Boxes > 0 AND Released = 1"
            Sql &= " GROUP BY IsCombo," & Columns.Replace(",Price", ",ROUND(Price,3)")
 
@@ -149,15 +149,15 @@ Partial Public Class DataManagerSalesReports
            Sql &= " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId INNER JOIN"
            Sql &= " tblCustomers as tblFinalCustomers ON tblOrders.FinalCustomerId = tblFinalCustomers.CustomerId INNER JOIN"
            Sql &= " tblCarriers ON tblOrders.CarrierId = tblCarriers.CarrierId"
-           Sql &= " WHERE DueDate >= '" & DueDateFrom & "'"
-           Sql &= " AND DueDate <= '" & DueDateTo & "'"
+           Sql &= " WHERE DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
            If CustomerId <> -1 Then Sql &= " AND tblOrders.CustomerId = " & CustomerId.ToString
-           If FinalCustomer <> "-1" Then Sql &= " AND tblOrders.FinalCustomerId IN( " & FinalCustomer.ToString & ")"
+           If FinalCustomer <> "-1" Then Sql &= " AND tblOrders.FinalCustomerId IN( " & CheckedList(FinalCustomer, "-?\d+") & ")"
            If SalesPersonId <> -1 Then
                Sql &= " AND (tblCustomers.SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR tblCustomers.CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -173,14 +173,14 @@ Partial Public Class DataManagerSalesReports
            Sql &= " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId INNER JOIN"
            Sql &= " tblCustomers as tblFinalCustomers ON tblOrders.FinalCustomerId = tblFinalCustomers.CustomerId INNER JOIN"
            Sql &= " tblCarriers ON tblOrders.CarrierId = tblCarriers.CarrierId"
-           Sql &= " WHERE DueDate >= '" & DueDateFrom & "'"
-           Sql &= " AND DueDate <= '" & DueDateTo & "'"
+           Sql &= " WHERE DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
            If CustomerId <> -1 Then Sql &= " AND tblOrders.CustomerId = " & CustomerId.ToString
            If SalesPersonId <> -1 Then
                Sql &= " AND (tblCustomers.SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR tblCustomers.CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -195,14 +195,14 @@ Partial Public Class DataManagerSalesReports
            Sql &= " tblCustomers ON tblOrders.CustomerId = tblCustomers.CustomerId INNER JOIN"
            Sql &= " tblCustomers as tblFinalCustomers ON tblOrders.FinalCustomerId = tblFinalCustomers.CustomerId INNER JOIN"
            Sql &= " tblCarriers ON tblOrders.CarrierId = tblCarriers.CarrierId"
-           Sql &= " WHERE DueDate >= '" & DueDateFrom & "'"
-           Sql &= " AND DueDate <= '" & DueDateTo & "'"
-           If FinalCustomer <> "" Then Sql &= " AND tblOrders.FinalCustomerId IN ( " & FinalCustomer.ToString & ")"
+           Sql &= " WHERE DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
+           If FinalCustomer <> "" Then Sql &= " AND tblOrders.FinalCustomerId IN ( " & CheckedList(FinalCustomer, "-?\d+") & ")"
            If SalesPersonId <> -1 Then
                Sql &= " AND (tblCustomers.SalesPersonId = " & SalesPersonId.ToString
                Sql &= " OR tblCustomers.CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -212,23 +212,23 @@ Partial Public Class DataManagerSalesReports
                ByVal SortMode As String) As DataTable
            Dim Sql As String
 
-           Sql = "SELECT " & Columns
+           Sql = "SELECT " & CheckedList(Columns, SqlName)
            Sql &= ", SUM(Boxes) AS Boxes, SUM(BoxesAssigned) AS BoxesAssigned "
            Sql &= ", SUM(FullBoxes) AS FullBoxes, SUM(FullBoxesAssigned) AS FullBoxesAssigned "
            Sql &= ", SUM(CAST(Boxes AS MONEY) * Freight) AS Freight, SUM(CAST(Boxes AS MONEY) * CAST(Pack AS MONEY) * Price) AS Amount "
            Sql &= " FROM qrySalesLines WHERE CompanyId = " & CompanyId.ToString
 
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
            If SalesPeople <> "-1" Then
-               Sql &= " AND (SalesPersonId IN (" & SalesPeople & ")"
+               Sql &= " AND (SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
                Sql &= " OR CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId IN (" & SalesPeople & ")))"
            End If
-           Sql &= " AND DueDate >= '" & DueDateFrom & "'"
-           Sql &= " AND DueDate <= '" & DueDateTo & "'"
+           Sql &= " AND DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
            If SaleTypeId >= 0 Then Sql &= " AND SaleTypeId = " & SaleTypeId.ToString
-           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " GROUP BY " & Columns
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            GetOrders = GetDataTable(Sql)
        End Function
@@ -238,12 +238,12 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT * FROM qryInvoices"
            Sql &= " WHERE Balance > 0 "
-           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
+           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
            If SortBy <> "" Then
-               Sql &= " ORDER BY Customer," & SortBy & " " & SortMode
+               Sql &= " ORDER BY Customer," & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            Else
-               Sql &= " ORDER BY Customer " & SortMode
+               Sql &= " ORDER BY Customer " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            GetOutstandingInvoices = GetDataTable(Sql)
@@ -300,13 +300,13 @@ Partial Public Class DataManagerSalesReports
            Sql &= " FROM qryInvoicesAndPayments"
            Sql &= " WHERE PaymentDate >= '" & CDate(PaymentDateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
            Sql &= " AND PaymentDate <= '" & CDate(PaymentDateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & ShipToIds & ")"
-           If AccountTypes <> "-1" Then Sql &= " AND AccountType IN (" & AccountTypes & ")"
-           If PaymentTypes <> "-1" Then Sql &= " AND PaymentType IN (" & PaymentTypes & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & CheckedList(ShipToIds, "-?\d+") & ")"
+           If AccountTypes <> "-1" Then Sql &= " AND AccountType IN (" & CheckedList(AccountTypes, "-?\d+") & ")"
+           If PaymentTypes <> "-1" Then Sql &= " AND PaymentType IN (" & CheckedList(PaymentTypes, "-?\d+") & ")"
            Columns = Columns.Replace("(SELECT Name FROM qryCustomers WHERE CustomerId=qryInvoicesAndPayments.BillToId)  AS BillName", "BillToId")
            Sql &= " GROUP BY  " & Columns.Replace("Balance", "TotalAmount - TotalPaid")
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -321,15 +321,15 @@ Partial Public Class DataManagerSalesReports
            Sql &= " FROM qryInvoiceLines"
            Sql &= " WHERE DueDate >= '" & CDate(DateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
            Sql &= " AND DueDate <= '" & CDate(DateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & ShipToIds & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If ShipToIds <> "-1" Then Sql &= " AND ShipToId IN (" & CheckedList(ShipToIds, "-?\d+") & ")"
            Columns = Columns.Replace("ISNULL ((SELECT name FROM qryCustomers WHERE CustomerId=qryInvoiceLines.BillToId),'-') AS BillName", "BillToId")
            SortBy = SortBy.Replace("BillToId", "BillName")
            Columns = Columns.Replace("AS TypeProduct", "")
            Columns = Columns.Replace("AS Orden", "")
            Columns = "ISNULL(StoreOrderId,orderId)," & Columns
            Sql &= " GROUP BY  " & Columns
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -343,12 +343,12 @@ Partial Public Class DataManagerSalesReports
            Sql += " WHERE 1=1 "
            Sql &= " AND ClaimDate >= '" & CDate(ClaimDateFrom).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00'"
            Sql &= " AND ClaimDate <= '" & CDate(ClaimDateTo).ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59'"
-           Sql &= IIf(CustomerGroup = "-1", "", " AND CustomerGroupId = " & CustomerGroup.ToString & "")
-           Sql &= IIf(Customers = "-1", "", " AND CustomerId IN (" & Customers.ToString & ")")
+           Sql &= IIf(CustomerGroup = "-1", "", " AND CustomerGroupId = " & CheckedList(CustomerGroup, "-?\d+") & "")
+           Sql &= IIf(Customers = "-1", "", " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")")
            If String.IsNullOrEmpty(Bill) Then
                Sql &= "AND BillToId IS NULL "
            Else
-               Sql &= IIf(Bill = "-1", "", " AND BillToId IN (" & Bill.ToString & ")")
+               Sql &= IIf(Bill = "-1", "", " AND BillToId IN (" & CheckedList(Bill, "-?\d+") & ")")
            End If
            If txtSearch.CompareTo("") Then
                Sql &= " AND "
@@ -359,7 +359,7 @@ Partial Public Class DataManagerSalesReports
                Sql &= " EDITranno LIKE '%" & EscapeSqlText(txtSearch) & "%' "
                Sql &= " ) "
            End If
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -374,9 +374,9 @@ Partial Public Class DataManagerSalesReports
            Sql = "SELECT SUM(tblInvoices.TotalAmount) AS Sales, SUM(qryOrders.Freight) AS Freight"
            Sql &= " FROM qryOrders INNER JOIN"
            Sql &= " tblInvoices ON qryOrders.Invoice = tblInvoices.Invoice"
-           Sql &= " WHERE (qryOrders.DueDate BETWEEN '" & CurDate & " 00:00' AND '" & CurDate & " 23:59') "
+           Sql &= " WHERE (qryOrders.DueDate BETWEEN '" & EscapeSqlText(CurDate) & " 00:00' AND '" & EscapeSqlText(CurDate) & " 23:59') "
            Sql &= " AND qryOrders.Released = 1 "
-           If Customers <> "-1" Then Sql &= " AND tblInvoices.CustomerId IN (" & Customers & ")"
+           If Customers <> "-1" Then Sql &= " AND tblInvoices.CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
            dtData = GetDataTable(Sql)
            Try
                If dtData.Rows(0)("Freight") Is DBNull.Value Then
@@ -391,9 +391,10 @@ Partial Public Class DataManagerSalesReports
            End Try
            Charges = 0
 
+           ' The queries below reuse the customer list checked in the first one.
            Sql = "SELECT SUM(TotalAmount) AS Amount FROM tblInvoices"
            Sql &= " WHERE InvoiceTypeId = 1"
-           Sql &= " AND DueDate BETWEEN '" & CurDate & " 00:00' AND '" & CurDate & " 23:59' "
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(CurDate) & " 00:00' AND '" & EscapeSqlText(CurDate) & " 23:59' "
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            dtData = GetDataTable(Sql)
            Try
@@ -403,7 +404,7 @@ Partial Public Class DataManagerSalesReports
            End Try
 
            Sql = "SELECT SUM(Amount) AS Amount FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & CurDate & " 00:00' AND '" & CurDate & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(CurDate) & " 00:00' AND '" & EscapeSqlText(CurDate) & " 23:59' "
            Sql &= " AND AccountType = 0"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            dtData = GetDataTable(Sql)
@@ -414,7 +415,7 @@ Partial Public Class DataManagerSalesReports
            End Try
 
            Sql = "SELECT SUM(Amount) AS Amount FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & CurDate & " 00:00' AND '" & CurDate & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(CurDate) & " 00:00' AND '" & EscapeSqlText(CurDate) & " 23:59' "
            Sql &= " AND (AccountType = 1 OR AccountType = 2)"
            Sql &= " AND PaymentType <> 1"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
@@ -426,7 +427,7 @@ Partial Public Class DataManagerSalesReports
            End Try
 
            Sql = "SELECT SUM(Amount) AS Amount FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & CurDate & " 00:00' AND '" & CurDate & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(CurDate) & " 00:00' AND '" & EscapeSqlText(CurDate) & " 23:59' "
            Sql &= " AND AccountType = 3"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            dtData = GetDataTable(Sql)
@@ -446,21 +447,21 @@ Partial Public Class DataManagerSalesReports
 
            Dim strDateType As String = If(
                Datetype Is Nothing, "LogDate",
-               Datetype)
-           Sql = "SELECT " & Columns & ", COUNT(*) AS Quantity "
+               CheckedList(Datetype, SqlName))
+           Sql = "SELECT " & CheckedList(Columns, SqlName) & ", COUNT(*) AS Quantity "
            Sql &= " FROM qryOrdersHistory"
            Sql &= " WHERE CompanyId=" + CompanyId.ToString
            Sql &= String.Format(" AND {0} >= '", strDateType) & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00'"
            Sql &= String.Format(" AND {0} <= '", strDateType) & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59'"
            If SaleTypeId >= 0 Then Sql &= " AND SaleTypeId = " & SaleTypeId.ToString
-           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople.Trim & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers.Trim & ")"
-           If FieldNames <> "-1" Then Sql &= " AND RTRIM(FieldName) IN (" & FieldNames.Trim & ")"
+           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPeople.Trim, "-?\d+") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers.Trim, "-?\d+") & ")"
+           If FieldNames <> "-1" Then Sql &= " AND RTRIM(FieldName) IN (" & CheckedList(FieldNames.Trim, "'([^']|'')*'") & ")"
            If Not OrderId Is Nothing AndAlso Not String.IsNullOrEmpty(OrderId) Then
-               Sql &= String.Format(" AND OrderId = {0}", OrderId)
+               Sql &= String.Format(" AND OrderId = {0}", CheckedList(OrderId, "-?\d+"))
            End If
            Sql &= " GROUP BY " & Columns
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql, 900)
        End Function
@@ -476,7 +477,7 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT ISNULL(SUM(Boxes),0) AS Boxes, ISNULL(SUM(Boxes*Pack*Price),0) AS Amount  FROM qrySalesLines"
            Sql &= " WHERE CompanyId = " & CompanyId.ToString
-           Sql &= " AND DueDate BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DateFrom) & "' AND '" & EscapeSqlText(DateTo) & "'"
            If SalesPersonId >= 0 Then Sql &= " AND SalesPersonId = " & SalesPersonId.ToString
 
            Try
@@ -565,7 +566,7 @@ Partial Public Class DataManagerSalesReports
                    Sql &= " HAVING SUM(Balance) - OpenCredit = 0"
            End Select
 
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            GetStatementsSummary = GetDataTable(Sql)
        End Function
@@ -592,9 +593,9 @@ Partial Public Class DataManagerSalesReports
            End Select
 
            If SortBy <> "" Then
-               Sql &= " ORDER BY " & SortBy & " " & SortMode
+               Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            Else
-               Sql &= " ORDER BY ISNULL(BillCustomer, Customer) " & SortMode
+               Sql &= " ORDER BY ISNULL(BillCustomer, Customer) " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            Return GetDataTable(Sql)
@@ -1366,16 +1367,16 @@ Partial Public Class DataManagerSalesReports
            Dim EnableDueDate As Boolean
            Dim flowersCost As Double
 
-           Sql = "SELECT " & Columns
+           Sql = "SELECT " & CheckedList(Columns, SqlName)
            Sql &= ", SUM(Boxes) AS Boxes, SUM(Boxes * Pack) AS Units, SUM(CAST(Boxes AS MONEY) * Freight) AS Freight, SUM(CAST(Boxes AS MONEY) * CAST(Pack AS MONEY) * Price) AS Amount"
            Sql &= " FROM qrySalesLines WHERE CompanyId = " & CompanyId.ToString
-           Sql &= " AND DueDate >= '" & DueDateFrom & "'"
-           Sql &= " AND DueDate <= '" & DueDateTo & "'"
-           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           Sql &= " AND DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
+           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " GROUP BY " & Columns
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            dtFill = GetDataTable(Sql)
            dtProfitAnalyzer = dtFill.Clone()
@@ -1414,6 +1415,7 @@ Partial Public Class DataManagerSalesReports
                Sql = "SELECT LineId, QuoteLineId, FlowersCost, Shrinkage, HardgoodsCost, PackingCost,"
                Sql &= " DirectLabor, DirectCost, GrossMargin, Overhead, NetMargin, FOBPrice, Freight, DeliveryPrice "
                Sql &= " FROM qryProfitQuoteValues WHERE CompanyId = " & CompanyId.ToString
+               ' The lists were checked in the first query above.
                If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople & ")"
                If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
                If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & ProductTypes & ")"
@@ -1446,8 +1448,8 @@ Partial Public Class DataManagerSalesReports
                    End If
                Next
                If Not EnableDueDate Then
-                   Sql &= " AND DueDate >= '" & DueDateFrom & "'"
-                   Sql &= " AND DueDate <= '" & DueDateTo & "'"
+                   Sql &= " AND DueDate >= '" & EscapeSqlText(DueDateFrom) & "'"
+                   Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & "'"
 
                End If
                drProfit = GetDataTable(Sql)
@@ -1607,12 +1609,12 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT ISNULL(SUM(Boxes),0) AS Boxes, ISNULL(SUM(Boxes*Pack*Price),0) AS Amount, ProductId  FROM qrySalesLines"
            Sql &= " WHERE CompanyId = " & CompanyId.ToString
-           Sql &= " AND DueDate BETWEEN '" & DateFrom & "' AND '" & DateTo & "'"
-           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CustomerGroups & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & SalesTypes & ")"
-           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & ProductTypes & ")"
-           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPersons & ")"
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DateFrom) & "' AND '" & EscapeSqlText(DateTo) & "'"
+           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CheckedList(CustomerGroups, "-?\d+|'([^']|'')*'") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & CheckedList(SalesTypes, "-?\d+") & ")"
+           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
+           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPersons, "-?\d+") & ")"
            Sql &= "Group by Productid Order by Productid "
            Return GetDataTable(Sql, 900)
        End Function
@@ -1628,11 +1630,11 @@ Partial Public Class DataManagerSalesReports
            Sql = "SELECT Invoice,TotalAmount, SUM(AmountPaid ) AS TotalPaid , "
            Sql &= " TotalAmount - SUM( AmountPaid ) AS Balance"
            Sql &= " FROM qryInvoicesAging "
-           Sql &= " WHERE PaymentDate <='" & DateTo & " 23:59'"
-           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CustomerGroups & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPersons & ")"
-           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & SalesTypes & ")"
+           Sql &= " WHERE PaymentDate <='" & EscapeSqlText(DateTo) & " 23:59'"
+           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CheckedList(CustomerGroups, "-?\d+|'([^']|'')*'") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPersons, "-?\d+") & ")"
+           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & CheckedList(SalesTypes, "-?\d+") & ")"
            Sql &= " GROUP BY Invoice,TotalAmount "
            Sql &= " HAVING TotalAmount > SUM(AmountPaid)"
 
@@ -1653,13 +1655,13 @@ Partial Public Class DataManagerSalesReports
            Dim cmd As SqlCommand
            Sql = "SELECT SUM(Amount) AS TotalAmount"
            Sql &= " FROM qryInvoicesAndPayments WHERE  "
-           Sql &= " PaymentDate >= '" & DateFrom & "'"
-           Sql &= " AND PaymentDate <= '" & DateTo & "'"
+           Sql &= " PaymentDate >= '" & EscapeSqlText(DateFrom) & "'"
+           Sql &= " AND PaymentDate <= '" & EscapeSqlText(DateTo) & "'"
            Sql &= " AND AccountType = 0"
-           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CustomerGroups & ")"
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
-           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPersons & ")"
-           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & SalesTypes & ")"
+           If CustomerGroups <> "-1" Then Sql &= " AND CustomerGroup IN (" & CheckedList(CustomerGroups, "-?\d+|'([^']|'')*'") & ")"
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If SalesPersons <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPersons, "-?\d+") & ")"
+           If SalesTypes <> "-1" Then Sql &= " AND SaleTypeId IN (" & CheckedList(SalesTypes, "-?\d+") & ")"
            Try
                cnx.Open()
                cmd = New SqlCommand(Sql, cnx)
@@ -1695,18 +1697,18 @@ Partial Public Class DataManagerSalesReports
                ByVal SortBy As String, ByVal SortMode As String) As DataTable
            Dim Sql As String
 
-           Sql = "SELECT " & Columns
+           Sql = "SELECT " & CheckedList(Columns, SqlName)
            Sql &= ",SUM(Pack * StoreBoxes) AS Bunches, SUM(StoreBoxes) AS StoreBoxes, SUM(CAST(StoreBoxes AS MONEY) * CAST(Pack AS MONEY) * Price) AS Amount "
            Sql &= " FROM qryMultiStoreSalesLines WHERE CompanyId = " & CompanyId.ToString
-           Sql &= " AND DueDate >= '" & DueDateFrom & " 00:00'"
-           Sql &= " AND DueDate <= '" & DueDateTo & " 23:59'"
+           Sql &= " AND DueDate >= '" & EscapeSqlText(DueDateFrom) & " 00:00'"
+           Sql &= " AND DueDate <= '" & EscapeSqlText(DueDateTo) & " 23:59'"
            If SaleTypeId >= 0 Then Sql &= " AND SaleTypeId = " & SaleTypeId.ToString
-           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & SalesPeople & ")"
-           If Stores <> "-1" Then Sql &= " AND CustomerId IN (" & Stores & ")"
-           If Customers <> "-1" Then Sql &= " AND OrderCustomerId IN (" & Customers & ")"
-           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & ProductTypes & ")"
+           If SalesPeople <> "-1" Then Sql &= " AND SalesPersonId IN (" & CheckedList(SalesPeople, "-?\d+") & ")"
+           If Stores <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Stores, "-?\d+") & ")"
+           If Customers <> "-1" Then Sql &= " AND OrderCustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
+           If ProductTypes <> "-1" Then Sql &= " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            Sql &= " GROUP BY " & Columns
-           Sql &= " ORDER BY " & SortBy & " " & SortMode
+           Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
 
@@ -1722,7 +1724,7 @@ Partial Public Class DataManagerSalesReports
            QueryColumns = QueryColumns.Replace("OrderPONumber AS OrderPONumber", "(CASE WHEN tblOrders.InvoicingMode = 0 THEN tblOrders.PONumber ELSE NULL END) AS OrderPONumber")
            QueryColumns = QueryColumns.Replace("StorePONum AS StorePONum", "(CASE WHEN tblOrders.InvoicingMode = 1 THEN qryStoreOrderReturns.PONumber ELSE NULL END) AS StorePONum")
 
-           GroupByColumns = GroupByColumns.Replace("OrderInvoice", "(CASE WHEN tblOrders.InvoicingMode = 0 THEN tblInvoices_1.Invoice ELSE NULL END)")
+           GroupByColumns = CheckedList(GroupByColumns, SqlName).Replace("OrderInvoice", "(CASE WHEN tblOrders.InvoicingMode = 0 THEN tblInvoices_1.Invoice ELSE NULL END)")
            GroupByColumns = GroupByColumns.Replace("StoreOrderInvo", "(CASE WHEN tblOrders.InvoicingMode = 1 THEN tblInvoices_2.Invoice ELSE NULL END)")
            GroupByColumns = GroupByColumns.Replace("OrderPONumber", "(CASE WHEN tblOrders.InvoicingMode = 0 THEN tblOrders.PONumber ELSE NULL END)")
            GroupByColumns = GroupByColumns.Replace("StorePONum", "(CASE WHEN tblOrders.InvoicingMode = 1 THEN qryStoreOrderReturns.PONumber ELSE NULL END)")
@@ -1756,18 +1758,18 @@ Partial Public Class DataManagerSalesReports
            Query &= " qryStoreOrderReturns.StoreId = tblDistrictsAndStores.CustomerId ON "
            Query &= " qryCustomersAndGroups.CustomerId = qryCustomers.CustomerId "
 
-           Query &= " WHERE tblOrders.DueDate >= '" & DateFrom.ToString & " 00:00' AND tblOrders.DueDate <= '" & DateTo.ToString & " 23:59' "
+           Query &= " WHERE tblOrders.DueDate >= '" & EscapeSqlText(DateFrom.ToString) & " 00:00' AND tblOrders.DueDate <= '" & EscapeSqlText(DateTo.ToString) & " 23:59' "
            If CustomerGroupId <> -1 Then
                Query &= " AND qryCustomersAndGroups.GroupId = " & CustomerGroupId.ToString
            End If
            If Not Customers = "-1" Then
-               Query &= " AND qryStoreOrderReturns.StoreId IN (" & Customers & ") "
+               Query &= " AND qryStoreOrderReturns.StoreId IN (" & CheckedList(Customers, "-?\d+") & ") "
            End If
            If Not Products = "-1" Then
-               Query &= " AND qryStoreOrderReturns.ProductId IN(" & Products & ")"
+               Query &= " AND qryStoreOrderReturns.ProductId IN(" & CheckedList(Products, "-?\d+") & ")"
            End If
            If Not Districts = "-1" Then
-               Query &= " AND tblDistricts.DistrictId IN(" & Districts & ")"
+               Query &= " AND tblDistricts.DistrictId IN(" & CheckedList(Districts, "-?\d+") & ")"
            End If
            If Not ReturnsStatus = -1 Then
                If ReturnsStatus = 0 Then
@@ -1781,13 +1783,13 @@ Partial Public Class DataManagerSalesReports
                Query &= " qryCustomers.CustomerId IN (SELECT CustomerId FROM tblCustomersAndUsers WHERE UserId = " & SalesPersonId.ToString & "))"
            End If
            If Not Merchandisers = "-1" Then
-               Query &= " AND tblMerchandisers.MerchandiserId IN(" & Merchandisers & ")"
+               Query &= " AND tblMerchandisers.MerchandiserId IN(" & CheckedList(Merchandisers, "-?\d+") & ")"
            End If
            If GroupByColumns <> "" Then
                Query &= " GROUP BY " & GroupByColumns
            End If
            If SortBy <> "" Then
-               Query &= " ORDER BY " & SortBy & " " & SortMode
+               Query &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            Return GetDataTable(Query)
@@ -1803,20 +1805,21 @@ Partial Public Class DataManagerSalesReports
 
            Sql = "SELECT CAST(CAST(MONTH(DueDate) AS varchar)+ '/' + CAST(DAY(DueDate) AS varchar) + '/' + CAST(YEAR(DueDate) AS varchar) AS smalldatetime) AS DueDate, SUM(TotalAmount) AS Debits FROM tblInvoices"
            Sql &= " WHERE InvoiceTypeId = 1"
-           Sql &= " AND DueDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
-           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
+           Sql &= " AND DueDate BETWEEN '" & EscapeSqlText(DateFrom) & " 00:00' AND '" & EscapeSqlText(DateTo) & " 23:59' "
+           If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
            Sql &= " GROUP BY CAST(CAST(MONTH(DueDate) AS varchar)+ '/' + CAST(DAY(DueDate) AS varchar) + '/' + CAST(YEAR(DueDate) AS varchar) AS smalldatetime)"
            dtDebits = GetDataTable(Sql)
 
+           ' The queries below reuse the customer list checked in the debits query.
            Sql = "SELECT CAST(CAST(MONTH(PaymentDate) AS varchar)+ '/' + CAST(DAY(PaymentDate) AS varchar) + '/' + CAST(YEAR(PaymentDate) AS varchar) AS smalldatetime) AS PaymentDate, SUM(Amount) AS Credits FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(DateFrom) & " 00:00' AND '" & EscapeSqlText(DateTo) & " 23:59' "
            Sql &= " AND AccountType = 0"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            Sql &= " GROUP BY CAST(CAST(MONTH(PaymentDate) AS varchar)+ '/' + CAST(DAY(PaymentDate) AS varchar) + '/' + CAST(YEAR(PaymentDate) AS varchar) AS smalldatetime)"
            dtCredits = GetDataTable(Sql)
 
            Sql = "SELECT CAST(CAST(MONTH(PaymentDate) AS varchar)+ '/' + CAST(DAY(PaymentDate) AS varchar) + '/' + CAST(YEAR(PaymentDate) AS varchar) AS smalldatetime) AS PaymentDate, SUM(Amount) AS Payments FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(DateFrom) & " 00:00' AND '" & EscapeSqlText(DateTo) & " 23:59' "
            Sql &= " AND (AccountType = 1 OR AccountType = 2)"
            Sql &= " AND PaymentType <> 1"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
@@ -1824,7 +1827,7 @@ Partial Public Class DataManagerSalesReports
            dtPayments = GetDataTable(Sql)
 
            Sql = "SELECT CAST(CAST(MONTH(PaymentDate) AS varchar)+ '/' + CAST(DAY(PaymentDate) AS varchar) + '/' + CAST(YEAR(PaymentDate) AS varchar) AS smalldatetime) AS PaymentDate, SUM(Amount) AS Discounts FROM qryInvoicesAndPayments"
-           Sql &= " WHERE PaymentDate BETWEEN '" & DateFrom & " 00:00' AND '" & DateTo & " 23:59' "
+           Sql &= " WHERE PaymentDate BETWEEN '" & EscapeSqlText(DateFrom) & " 00:00' AND '" & EscapeSqlText(DateTo) & " 23:59' "
            Sql &= " AND AccountType = 3"
            If Customers <> "-1" Then Sql &= " AND CustomerId IN (" & Customers & ")"
            Sql &= " GROUP BY CAST(CAST(MONTH(PaymentDate) AS varchar)+ '/' + CAST(DAY(PaymentDate) AS varchar) + '/' + CAST(YEAR(PaymentDate) AS varchar) AS smalldatetime)"
@@ -1839,24 +1842,24 @@ Partial Public Class DataManagerSalesReports
            Dim Sql As String = ""
            Sql += " SELECT " & Columns
            Sql += " FROM qryGuesstimateLinesAndOrderLines WHERE "
-           Sql += " DueDate >= '" & DateFrom & " 00:00'"
+           Sql += " DueDate >= '" & EscapeSqlText(DateFrom) & " 00:00'"
            If Not DateTo = "" Then
-               Sql += " AND DueDate <= '" & DateTo & " 23:59'"
+               Sql += " AND DueDate <= '" & EscapeSqlText(DateTo) & " 23:59'"
            End If
            If Not CustomerGroupId.ToString = "-1" Then
                Sql += " AND GroupId = " & CustomerGroupId.ToString
            End If
            If Not Customers = "-1" Then
-               Sql += " AND CustomerId IN (" & Customers & ")"
+               Sql += " AND CustomerId IN (" & CheckedList(Customers, "-?\d+") & ")"
            End If
            If Not FinalCustomers = "-1" Then
-               Sql += " AND FinalCustomerId IN (" & FinalCustomers & ")"
+               Sql += " AND FinalCustomerId IN (" & CheckedList(FinalCustomers, "-?\d+") & ")"
            End If
            If Not ProductTypes = "-1" Then
-               Sql += " AND ProductId IN (" & ProductTypes & ")"
+               Sql += " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ")"
            End If
-           Sql += " GROUP BY " & GroupByColumns
-           Sql += " ORDER BY " & SortBy & " " & SortMode
+           Sql += " GROUP BY " & CheckedList(GroupByColumns, SqlName)
+           Sql += " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql)
        End Function
@@ -1871,10 +1874,10 @@ Partial Public Class DataManagerSalesReports
            Sql += " WHERE StoreAccountNumber LIKE '%" & EscapeSqlText(StoreAccountNumber) & "%'"
 
            If GroupByColumns <> "" Then
-               Sql &= " GROUP BY " & GroupByColumns
+               Sql &= " GROUP BY " & CheckedList(GroupByColumns, SqlName)
            End If
            If SortBy <> "" Then
-               Sql &= " ORDER BY " & SortBy & " " & SortMode
+               Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            GetStoreOrdersReportAccountNumber = GetDataTable(Sql)
@@ -1890,10 +1893,10 @@ Partial Public Class DataManagerSalesReports
            Sql += " WHERE PONumber LIKE '%" & EscapeSqlText(PONumber) & "%'"
 
            If GroupByColumns <> "" Then
-               Sql &= " GROUP BY " & GroupByColumns
+               Sql &= " GROUP BY " & CheckedList(GroupByColumns, SqlName)
            End If
            If SortBy <> "" Then
-               Sql &= " ORDER BY " & SortBy & " " & SortMode
+               Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            GetStoreOrdersReportPONumber = GetDataTable(Sql)
@@ -1914,20 +1917,20 @@ Partial Public Class DataManagerSalesReports
                Sql += " AND SalesProgram = " & SalesProgram.ToString
            End If
            If CustomerIds <> "-1" Then
-               Sql += " AND CustomerId IN(" & CustomerIds & ")"
+               Sql += " AND CustomerId IN(" & CheckedList(CustomerIds, "-?\d+") & ")"
            End If
            If CarrierGroupIds <> "-1" Then
-               Sql += " AND CarrierGroupId IN(" & CarrierGroupIds & ")"
+               Sql += " AND CarrierGroupId IN(" & CheckedList(CarrierGroupIds, "-?\d+") & ")"
            End If
            If BoxCode <> "-1" Then
-               Sql += " AND BoxCode IN(" & BoxCode & ")"
+               Sql += " AND BoxCode IN(" & CheckedList(BoxCode, "-?\d+|'([^']|'')*'") & ")"
            End If
 
            If GroupByColumns <> "" Then
-               Sql &= " GROUP BY " & GroupByColumns
+               Sql &= " GROUP BY " & CheckedList(GroupByColumns, SqlName)
            End If
            If SortBy <> "" Then
-               Sql &= " ORDER BY " & SortBy & " " & SortMode
+               Sql &= " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            GetStoreOrdersReport = GetDataTable(Sql)
@@ -1939,14 +1942,14 @@ Partial Public Class DataManagerSalesReports
            Dim Sql As String
 
            Sql = "SELECT " & Columns & " FROM qrySingleAndMultiStoreSales " & _
-                 " WHERE DueDate >= '" & DueDateFrom & " 00:00' " & _
-                 IIf(DueDateTo <> "", " AND DueDate <='" & DueDateTo & " 23:59'", "") & _
-                 IIf(Customers <> "-1", " AND CustomerId IN(" & Customers & ")", "") & _
-                 IIf(Stores <> "-1", " AND StoreId IN(" & Stores & ")", "") & _
-                 IIf(Products <> "-1", " AND ProductId IN(" & Products & ")", "") & _
-                 IIf(SaleTypes <> "-1", " AND SaleTypeId IN(" & SaleTypes & ")", "") & _
-                 IIf(GroupByColumns <> "", " GROUP BY " & GroupByColumns, "") & _
-                 " ORDER BY " & SortBy & " " & SortMode
+                 " WHERE DueDate >= '" & EscapeSqlText(DueDateFrom) & " 00:00' " & _
+                 IIf(DueDateTo <> "", " AND DueDate <='" & EscapeSqlText(DueDateTo) & " 23:59'", "") & _
+                 IIf(Customers <> "-1", " AND CustomerId IN(" & CheckedList(Customers, "-?\d+") & ")", "") & _
+                 IIf(Stores <> "-1", " AND StoreId IN(" & CheckedList(Stores, "-?\d+") & ")", "") & _
+                 IIf(Products <> "-1", " AND ProductId IN(" & CheckedList(Products, "-?\d+") & ")", "") & _
+                 IIf(SaleTypes <> "-1", " AND SaleTypeId IN(" & CheckedList(SaleTypes, "-?\d+") & ")", "") & _
+                 IIf(GroupByColumns <> "", " GROUP BY " & CheckedList(GroupByColumns, SqlName), "") & _
+                 " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            Return GetDataTable(Sql, 900)
        End Function
@@ -1970,7 +1973,7 @@ Partial Public Class DataManagerSalesReports
                  " AND PeriodId = " & Year.ToString & Format(Period, "#00") & Format(PeriodWeek, "#00") & _
                  IIf(DistrictId <> -1, " AND DistrictId = " & DistrictId.ToString, "") & _
                  IIf(StoreId <> -1, " AND StoreId = " & StoreId.ToString, "") & _
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & ProductTypes & ")", "") & _
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") & _
                  IIf(Not strSlots = "-1", " AND BuyerItemCode IN(" & strSlots & ")", "")
 
            Return GetDataTable(Sql, 900)
@@ -1982,11 +1985,11 @@ Partial Public Class DataManagerSalesReports
 
            strSql = "SELECT *  FROM qryVendorManagementGroupStoreDailySales " &
                     " WHERE DateSold BETWEEN  cast('" & DateFrom.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 00:00' as DateTime) AND cast('" & DateTo.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & " 23:59' as DateTime) " &
-           IIf(ProductTypes <> "-1", " AND ProductId IN (" & ProductTypes & ") ", "") &
-           IIf(Slots <> "-1", " AND BuyerItemCode IN (" & Slots & ") ", "") &
+           IIf(ProductTypes <> "-1", " AND ProductId IN (" & CheckedList(ProductTypes, "-?\d+") & ") ", "") &
+           IIf(Slots <> "-1", " AND BuyerItemCode IN (" & CheckedList(Slots, "-?\d+|'([^']|'')*'") & ") ", "") &
            IIf(CustomerGroupId <> -1, " AND CustomerGroupId = " & CustomerGroupId.ToString & " ", "") &
-           IIf(DistrictIds <> "-1", " AND DistrictId IN (" & DistrictIds & ") ", "") &
-           IIf(StoreIds <> "-1", " AND StoreId IN (" & StoreIds & ")", "")
+           IIf(DistrictIds <> "-1", " AND DistrictId IN (" & CheckedList(DistrictIds, "-?\d+") & ") ", "") &
+           IIf(StoreIds <> "-1", " AND StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "")
 
            Return GetDataTable(strSql)
        End Function
@@ -2008,14 +2011,14 @@ Partial Public Class DataManagerSalesReports
            End If
            Sql = " SELECT *  FROM qryWeeklyTrackerReport  WHERE CustomerGroupId = " & CustomerGroupId.ToString &
                    " AND StoreStatusId = 1 " &
-                 " AND DistrictId IN (" & DistrictIds.ToString & ")" &
+                 " AND DistrictId IN (" & CheckedList(DistrictIds, "-?\d+") & ")" &
                  IIf(StoreId <> -1, " AND StoreId = " & StoreId.ToString, "")
            If Not PeriodIds.ToString = "" Then
-               Sql &= IIf(Not PeriodIds.ToString = "-1", " AND PeriodId IN(" & PeriodIds & ")", "")
+               Sql &= IIf(Not PeriodIds.ToString = "-1", " AND PeriodId IN(" & CheckedList(PeriodIds, "-?\d+") & ")", "")
            End If
 
            If Not ProductTypes.ToString = "" Then
-               Sql &= IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & ProductTypes & ")", "")
+               Sql &= IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "")
            End If
            If Not strSlots.ToString = "" Then
                Sql &= IIf(Not strSlots.ToString = "-1", " AND BuyerItemCode IN(" & strSlots & ")", "")
@@ -2041,8 +2044,8 @@ Partial Public Class DataManagerSalesReports
            Sql = " SELECT *  FROM qryStoreGoalsReport  WHERE StoreStatusId = 1 AND CustomerGroupId = " & CustomerGroupId.ToString &
                  " AND Year = " & Year.ToString & " AND Period = " & Period.ToString &
                  IIf(DistrictId <> -1, " AND DistrictId = " & DistrictId.ToString, "") &
-                 IIf(Not StoreIds = "-1", " AND StoreId IN (" & StoreIds & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & ProductTypes & ")", "") &
+                 IIf(Not StoreIds = "-1", " AND StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND BuyerItemCode IN(" & strSlots & ")", "")
            Return GetDataTable(Sql, 900)
        End Function
@@ -2066,8 +2069,8 @@ Partial Public Class DataManagerSalesReports
            " FROM qryVendorManagementGroupStoreDailySales " &
            " WHERE  CustomerGroupId = " & CustomerGroupId.ToString & " AND PeriodId = " & PeriodId.ToString &
                  IIf(DistrictCode <> "-1", " AND DistrictCode = " & DataManagerCommon.FormatSQLString(DistrictCode), "") &
-                 IIf(Not StoreIds = "-1", " AND StoreId IN (" & StoreIds & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductCategoryId IN(" & ProductTypes & ")", "") &
+                 IIf(Not StoreIds = "-1", " AND StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND ProductCategoryId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND CustomerGroupProductCategoryItemId IN(" & strSlots & ")", "") &
                  "Group BY DistrictCode,District,Store,StoreNumber,Store, DateSold " &
                  " Order by District, StoreNumber, DateSold"
@@ -2110,8 +2113,8 @@ Partial Public Class DataManagerSalesReports
    " WHERE tblCustomers.StatusId = 1 AND tblVendorManagementStoreWeeklySales.CustomerGroupId = " & CustomerGroupId.ToString & _
              " AND tblVendorManagementStoreWeeklySales.YearSold = " & Year.ToString & " AND tblVendorManagementStoreWeeklySales.Period = " & Period.ToString & _
              IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
-             IIf(Not StoreIds = "-1", " AND tblVendorManagementStoreWeeklySales.StoreId IN (" & StoreIds & ")", "") &
-             IIf(ProductTypes.IndexOf("-1") = -1, " AND tblVendorManagementStoreWeeklySales.ProductId IN(" & ProductTypes & ")", "") &
+             IIf(Not StoreIds = "-1", " AND tblVendorManagementStoreWeeklySales.StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+             IIf(ProductTypes.IndexOf("-1") = -1, " AND tblVendorManagementStoreWeeklySales.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
              IIf(Not strSlots = "-1", " AND tblVendorManagementStoreWeeklySales.BuyerItemCode IN(" & strSlots & ")", "") &
        " GROUP BY tblVendorManagementStoreWeeklySales.ProductId, tblVendorManagementStoreWeeklySales.BuyerItemCode, " &
        " tblVendorManagementStoreWeeklySales.PeriodId "
@@ -2140,10 +2143,10 @@ Partial Public Class DataManagerSalesReports
 " tblCustomers ON tblDistrictsAndStores.CustomerId = tblCustomers.CustomerId INNER JOIN " & _
 " tblVendorManagementStoreWeeklySales ON tblCustomers.CustomerId = tblVendorManagementStoreWeeklySales.StoreId " & _
    " WHERE tblCustomers.StatusId = 1 AND tblVendorManagementStoreWeeklySales.CustomerGroupId = " & CustomerGroupId.ToString & _
-             " AND tblVendorManagementStoreWeeklySales.PeriodId in( " & PeriodIds.ToString & ")" &
+             " AND tblVendorManagementStoreWeeklySales.PeriodId in( " & CheckedList(PeriodIds, "-?\d+") & ")" &
              IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
-             IIf(Not StoreIds = "-1", " AND tblVendorManagementStoreWeeklySales.StoreId IN (" & StoreIds & ")", "") &
-             IIf(ProductTypes.IndexOf("-1") = -1, " AND tblVendorManagementStoreWeeklySales.ProductId IN(" & ProductTypes & ")", "") &
+             IIf(Not StoreIds = "-1", " AND tblVendorManagementStoreWeeklySales.StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+             IIf(ProductTypes.IndexOf("-1") = -1, " AND tblVendorManagementStoreWeeklySales.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
              IIf(Not strSlots = "-1", " AND tblVendorManagementStoreWeeklySales.BuyerItemCode IN(" & strSlots & ")", "") &
        " GROUP BY tblVendorManagementStoreWeeklySales.ProductId, tblVendorManagementStoreWeeklySales.BuyerItemCode, " &
        " tblVendorManagementStoreWeeklySales.PeriodId "
@@ -2183,8 +2186,8 @@ Partial Public Class DataManagerSalesReports
              " WHERE tblCustomers.StatusId = 1 AND tblCustomerGroupStoreWeeklySalesConsensus.CustomerGroupId = " & CustomerGroupId.ToString &
              " AND tblCustomerGroupStoreWeeklySalesConsensus.Year = " & Year.ToString & " AND tblCustomerGroupStoreWeeklySalesConsensus.Period = " & Period.ToString &
                  IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
-                 IIf(Not StoreIds = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & StoreIds & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
+                 IIf(Not StoreIds = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
            Return GetDataTable(Sql, 900)
        End Function
@@ -2219,10 +2222,10 @@ Partial Public Class DataManagerSalesReports
                    "tblCustomerGroupProductCategoryItems ON  " & _
                    "tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode = tblCustomerGroupProductCategoryItems.BuyerItemCode " &
              " WHERE tblCustomers.StatusId = 1 AND tblCustomerGroupStoreWeeklySalesConsensus.CustomerGroupId = " & CustomerGroupId.ToString &
-             " AND tblCustomerGroupStoreWeeklySalesConsensus.PeriodId in (" & PeriodIds.ToString & ")" &
+             " AND tblCustomerGroupStoreWeeklySalesConsensus.PeriodId in (" & CheckedList(PeriodIds, "-?\d+") & ")" &
                  IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
-                 IIf(Not StoreIds = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & StoreIds & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
+                 IIf(Not StoreIds = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & CheckedList(StoreIds, "-?\d+") & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
            Return GetDataTable(Sql, 900)
        End Function
@@ -2262,7 +2265,7 @@ Partial Public Class DataManagerSalesReports
              " AND tblCustomerGroupStoreWeeklySalesConsensus.PeriodWeek = " & PeriodWeek.ToString & _
                  IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
                  IIf(StoreId <> -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & StoreId.ToString & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
            Return GetDataTable(Sql, 900)
        End Function
@@ -2296,10 +2299,10 @@ Partial Public Class DataManagerSalesReports
                    "tblCustomerGroupProductCategoryItems ON  " & _
                    "tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode = tblCustomerGroupProductCategoryItems.BuyerItemCode " &
            " WHERE tblCustomers.StatusId = 1 AND tblCustomerGroupStoreWeeklySalesConsensus.CustomerGroupId = " & CustomerGroupId.ToString &
-            " AND tblCustomerGroupStoreWeeklySalesConsensus.PeriodId IN(" & PeriodIds & ") " &
+            " AND tblCustomerGroupStoreWeeklySalesConsensus.PeriodId IN(" & CheckedList(PeriodIds, "-?\d+") & ") " &
                  IIf(DistrictId <> -1, " AND tblDistrictsAndStores.DistrictId = " & DistrictId.ToString, "") &
                  IIf(StoreId <> -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.StoreId IN (" & StoreId.ToString & ")", "") &
-                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & ProductTypes & ")", "") &
+                 IIf(ProductTypes.IndexOf("-1") = -1, " AND tblCustomerGroupStoreWeeklySalesConsensus.ProductId IN(" & CheckedList(ProductTypes, "-?\d+") & ")", "") &
                  IIf(Not strSlots = "-1", " AND tblCustomerGroupStoreWeeklySalesConsensus.BuyerItemCode IN(" & strSlots & ")", "")
 
            Return GetDataTable(Sql, 3600)
@@ -2312,12 +2315,12 @@ Partial Public Class DataManagerSalesReports
            Dim Sql As String
 
            Sql = "SELECT " & ColumnsSelected & " FROM qryOrderSubLines " & _
-                 " WHERE DueDate >= '" & DateFrom & " 00:00' " & _
-                 IIf(DateTo <> "", " AND DueDate <='" & DateTo & " 23:59'", "") & _
-                 IIf(CustomerIds <> "-1", " AND CustomerId IN(" & CustomerIds & ")", "") & _
-                 IIf(ProductIds <> "-1", " AND ProductId IN(" & ProductIds & ")", "") & _
-                 IIf(GroupByColumns <> "", " GROUP BY " & GroupByColumns, "") & _
-                 " ORDER BY " & SortBy & " " & SortMode
+                 " WHERE DueDate >= '" & EscapeSqlText(DateFrom) & " 00:00' " & _
+                 IIf(DateTo <> "", " AND DueDate <='" & EscapeSqlText(DateTo) & " 23:59'", "") & _
+                 IIf(CustomerIds <> "-1", " AND CustomerId IN(" & CheckedList(CustomerIds, "-?\d+") & ")", "") & _
+                 IIf(ProductIds <> "-1", " AND ProductId IN(" & CheckedList(ProductIds, "-?\d+") & ")", "") & _
+                 IIf(GroupByColumns <> "", " GROUP BY " & CheckedList(GroupByColumns, SqlName), "") & _
+                 " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            GetOrderSubLinesReport = GetDataTable(Sql)
 
@@ -2330,10 +2333,10 @@ Partial Public Class DataManagerSalesReports
            Dim Sql As String
 
            Sql = "SELECT " & ColumnsSelected & " FROM qryOrderSubLines " & _
-                 " WHERE PONumber = '" & EscapeSqlText(PONumber) & "' AND DueDate >= '" & DateFrom & " 00:00' " & _
-                 IIf(DateTo <> "", " AND DueDate <='" & DateTo & " 23:59'", "") & _
-                 IIf(GroupByColumns <> "", " GROUP BY " & GroupByColumns, "") & _
-                 " ORDER BY " & SortBy & " " & SortMode
+                 " WHERE PONumber = '" & EscapeSqlText(PONumber) & "' AND DueDate >= '" & EscapeSqlText(DateFrom) & " 00:00' " & _
+                 IIf(DateTo <> "", " AND DueDate <='" & EscapeSqlText(DateTo) & " 23:59'", "") & _
+                 IIf(GroupByColumns <> "", " GROUP BY " & CheckedList(GroupByColumns, SqlName), "") & _
+                 " ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
 
            GetOrderSubLinesReportByPONumber = GetDataTable(Sql)
 
@@ -2360,13 +2363,13 @@ Partial Public Class DataManagerSalesReports
                If CustomerType.Trim() <> "" Then
                    strSql &= " AND " & CustomerType.Trim()
                End If
-               strSql &= " AND FechaHora BETWEEN  '" & DateFrom.ToString().Trim() & "' AND '" & DateTo.ToString().Trim() & "'"
+               strSql &= " AND FechaHora BETWEEN  '" & EscapeSqlText(DateFrom.ToString().Trim()) & "' AND '" & EscapeSqlText(DateTo.ToString().Trim()) & "'"
 
 
            End If
 
            If SortBy <> "" Then
-               strSql &= "ORDER BY " & SortBy & " " & SortMode
+               strSql &= "ORDER BY " & CheckedList(SortBy) & " " & CheckedList(SortMode, "ASC|DESC")
            End If
 
            Return GetDataTable(strSql)
