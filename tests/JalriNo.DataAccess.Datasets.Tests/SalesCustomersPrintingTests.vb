@@ -127,6 +127,18 @@ Public Class SalesCustomersPrintingTests
         Assert.Throws(Of SqlClient.SqlException)(Sub() Call New DataManagerSalesReports(unreachable).GetInvoiceCredits(1, "-1", "-1", "-1", "-1", "20240101", "20240131", 0))
     End Sub
 
+    ' The sales reports throw ArgumentException for an id that is not an integer and a sort mode
+    ' that is not ASC or DESC before any connection is opened; ordinary report input, quoted box
+    ' codes included, passes the check and only fails on the unreachable server.
+    <Fact>
+    Public Sub SalesReportsRejectABadIdListOrSortModeBeforeConnecting()
+        Dim reports As New DataManagerSalesReports(ConnectionString & ";Connect Timeout=1")
+        Assert.Throws(Of ArgumentException)(Sub() reports.GetInvoiceCredits(1, "-1", "1,a", "-1", "-1", "20240101", "20240131", 0))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetCustomers("3,x", "20240101", "20240131"))
+        Assert.Throws(Of ArgumentException)(Function() reports.GetOrders(1, -1, "-1", -1, "20240101", "20240131", "DueDate", "DESC x"))
+        Assert.IsNotType(Of ArgumentException)(Record.Exception(Function() reports.GetProductsSold(1, 7, -1, -1, "'QB', 'HB'", "3, 7", "20240101", "20240131", "Customer,Price")))
+    End Sub
+
     <Fact>
     Public Sub UpdateWeeklySaleOrdersWithNoPeriodsUpdatesNothing()
         Call New DataManagerSales(ConnectionString).UpdateWeeklySaleOrders(1, New List(Of Integer), 0, New SqlClient.SqlCommand())
