@@ -1436,7 +1436,7 @@ Partial Public Class DataManagerSalesReports
 
 
                                    If column.DataType.ToString = "System.String" Then
-                                       Sql &= " AND " & column.ColumnName & " = '" & CStr(dr(column.ColumnName)).Trim & "'"
+                                       Sql &= " AND " & column.ColumnName & " = '" & EscapeSqlText(CStr(dr(column.ColumnName)).Trim) & "'"
                                    ElseIf column.DataType.ToString = "System.DateTime" Then
                                        Sql &= " AND " & column.ColumnName & " = '" & CDate(dr(column.ColumnName)).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
                                    Else
