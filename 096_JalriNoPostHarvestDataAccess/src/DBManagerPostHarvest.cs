@@ -706,7 +706,7 @@ namespace JalriNo.PostHarvest.DataAccess
         {
             string SQLString = " SELECT Code ";
             SQLString += "FROM tblEmployeesRoles ";
-            SQLString += "WHERE EmployeeRoleTypeId = " + EmployeeRoleTypeId.ToString() + " AND IsActive = 1";
+            SQLString += "WHERE EmployeeRoleTypeId = " + CheckSqlList(EmployeeRoleTypeId, false, "EmployeeRoleTypeId") + " AND IsActive = 1";
             SQLString += "GROUP BY Code ";
             SQLString += "HAVING COUNT(EmployeeId) > 0";
 
