@@ -44,5 +44,13 @@ namespace JalriNo.Controllers.Tests
             Assert.Throws<System.ArgumentException>(() => manager.GetBoxInFlowersInventory("-1", "'QB'", "1) OR (1=1", "-1", "-1"));
             Assert.Throws<System.ArgumentException>(() => manager.GetBoxOutFlowersInventory("2", "-1", "-1", "-1", "1) OR (1=1"));
         }
+
+        [Fact]
+        public void EmployeeRolesCodeRejectsABadRoleTypeBeforeConnecting()
+        {
+            var manager = new DBManagerPostHarvest("Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=True");
+
+            Assert.Throws<System.ArgumentException>(() => manager.GetEmployeeRolesCode("3a"));
+        }
     }
 }
