@@ -572,8 +572,8 @@ namespace JalriNo.PostHarvest.SLDataAccess
 
                 // Save the ProducrionUnitsTracking Element:
                 productionUnitTrackingIdHandWork = SaveProductionUnitTrackingHandwork(command, (productionUnitTrackingIdHandWork), orderLineId, recipeId, orderLineProductId, totalBunches, useReasonId, SerialNumber,
-                    Composition, hardgoods, ProductionPlanningOrderLineId, flowerTypeId, primaryColorId, PrimaryStemsPerBuch, flowerGradeId,
-                    ClassificationPrimaryFlowerId, MadeByEmployee, MadeByEmployeeRoleCode, DateProduction);
+                    Composition, hardgoods, ProductionPlanningOrderLineId, flowerTypeId, primaryColorId, PrimaryStemsPerBuch, ClassificationPrimaryFlowerId,
+                    flowerGradeId, MadeByEmployee, MadeByEmployeeRoleCode, DateProduction);
 
 
 
