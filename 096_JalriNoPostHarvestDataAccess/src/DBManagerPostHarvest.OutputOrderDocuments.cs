@@ -876,17 +876,15 @@ WHERE Convert(int,IntegrationCode) =  " + zoneId;
                 }
 
                 #region New
-                // The second save passes the id just created. In this call flowerGradeId and
-                // ClassificationPrimaryFlowerId are given in the reverse order from the first
-                // call.
+                // The second save passes the id just created, with the same grades as the first.
                 productionUnitTrackingId = tracking.SaveProductionUnitTrackingHandwork(command, productionUnitTrackingId,
                                                                               orderLineId,
                                                                               recipeId, orderLineProductId, totalBunches,
                                                                               useReasonId, SerialNumber, Composition,
                                                                               hardgoods, ProductionPlanningOrderLineId,
                                                                               flowerTypeId, flowerColorId,
-                                                                              PrimaryStemsPerBuch, flowerGradeId,
-                                                                              ClassificationPrimaryFlowerId,
+                                                                              PrimaryStemsPerBuch, ClassificationPrimaryFlowerId,
+                                                                              flowerGradeId,
                                                                               MadeByEmployee,
                                                                               MadeByEmployeeRoleCode,
                                                                               DateProduction);
