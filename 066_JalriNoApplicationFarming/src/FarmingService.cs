@@ -610,7 +610,9 @@ namespace JalriNo.Application.Farming
             }
             else
             {
-                MipelandAreasAllByLand = landAreasRepository.Get(landAreaId, null).Select(l => new MipeLandArea
+                landAreasAllByLand = landAreasRepository.Get(landAreaId, null);
+            }
+            MipelandAreasAllByLand = landAreasAllByLand.Select(l => new MipeLandArea
                 {
                     Id = l.Id,
                     LandId = l.LandId,
@@ -634,8 +636,6 @@ namespace JalriNo.Application.Farming
                     GlobalModificationUtcDate = l.GlobalModificationUtcDate,
                     Plate = l.Plate
                 }).ToList();
-
-            }
 
 
             if (MipelandAreasAllByLand.Count > 0)
