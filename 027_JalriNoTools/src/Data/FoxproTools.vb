@@ -10,7 +10,7 @@ Public Class FoxproTools
                 Return "C(1)"
             Case TypeCode.String
                 Return "C(" & IIf(MaxLength > 0, MaxLength, 250).ToString & ")"
-            Case TypeCode.Decimal
+            Case TypeCode.Decimal, TypeCode.Double, TypeCode.Single
                 Return "N(20,8)"
             Case TypeCode.DateTime
                 Return "T"
