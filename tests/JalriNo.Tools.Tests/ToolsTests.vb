@@ -60,6 +60,8 @@ Public Class FoxproToolsTests
         Assert.Equal("C(250)", FoxproTools.GetFoxproDataType(TypeCode.String))
         Assert.Equal("C(20)", FoxproTools.GetFoxproDataType(TypeCode.String, 20))
         Assert.Equal("N(20,8)", FoxproTools.GetFoxproDataType(TypeCode.Decimal))
+        Assert.Equal("N(20,8)", FoxproTools.GetFoxproDataType(TypeCode.Double))
+        Assert.Equal("N(20,8)", FoxproTools.GetFoxproDataType(TypeCode.Single))
         Assert.Equal("T", FoxproTools.GetFoxproDataType(TypeCode.DateTime))
         Assert.Equal("L", FoxproTools.GetFoxproDataType(TypeCode.Boolean))
         Assert.Equal("I", FoxproTools.GetFoxproDataType(TypeCode.Int32))
