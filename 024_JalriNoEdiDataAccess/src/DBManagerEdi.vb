@@ -75,7 +75,7 @@ Public Class DBManagerEdi
         ediInternalVendorAccount.AccountNumber = Cast(DataReader.Item("AccountNumber"), TypeCode.String)
         ediInternalVendorAccount.Name = Cast(DataReader.Item("Name"), TypeCode.String)
         ediInternalVendorAccount.CreationDate = Cast(DataReader.Item("DateCreated"), TypeCode.DateTime)
-        ediInternalVendorAccount.DateModified = Cast(DataReader.Item("DateCreated"), TypeCode.DateTime)
+        ediInternalVendorAccount.DateModified = Cast(DataReader.Item("DateModified"), TypeCode.DateTime)
         Return ediInternalVendorAccount
     End Function
 #End Region
