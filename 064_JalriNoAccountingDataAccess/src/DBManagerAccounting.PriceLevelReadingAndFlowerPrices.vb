@@ -373,13 +373,14 @@ Partial Public Class DBManagerAccounting
         FlowerVarid = Nothing
 
         ' The rows come from tblFlowersPriceLevels. A NULL variety leaves FlowerVarid Nothing,
-        ' which GetPriceLevelsCost reads as no variety, and the row's own matrix is read too.
+        ' which GetPriceLevelsCost reads as no variety, and the row's own matrix is read too. A
+        ' NULL matrix is cast to -1, which reads the costs stored with no matrix.
         If DataReader.Item("FlowerVarietyId") Is DBNull.Value = False Then
             FlowerVarid = DataReader.Item("FlowerVarietyId")
             FlowerPriceLevelsCost.FlowerVariety = DBManagerFlowers.GetFlowerVariety(DataReader.Item("FlowerVarietyId"))
         End If
 
-        FlowerPriceLevelsCost.PriceLevelCost = GetPriceLevelsCost(DataReader.Item("PriceLevelMatrixId"), DataReader.Item("FlowerTypeId"), DataReader.Item("FlowerGradeId"), DataReader.Item("FlowerColorId"), FlowerVarid)
+        FlowerPriceLevelsCost.PriceLevelCost = GetPriceLevelsCost(Cast(DataReader.Item("PriceLevelMatrixId"), TypeCode.Int32, False), DataReader.Item("FlowerTypeId"), DataReader.Item("FlowerGradeId"), DataReader.Item("FlowerColorId"), FlowerVarid)
 
         Return FlowerPriceLevelsCost
 
