@@ -59,11 +59,6 @@ Partial Public Class DBManagerAccounting
         ' This is a 24-hour timestamp that is also stored as LogDate text in the change log.
         printedDate = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
-        ' The next number is read once, before the transaction opens. Each order updated below
-        ' takes the current value, and the value then goes up by one, so a batch gets consecutive
-        ' numbers in the order of the rows in dt.
-        invoiceNumber = CInt(GetNextID("tblInvoices", "Invoice", "InvoiceTypeId", "0"))
-
         Dim connection As New SqlConnection(ConnString)
         Dim command As New SqlCommand
 
@@ -99,10 +94,14 @@ Partial Public Class DBManagerAccounting
 
             For Each dr In dt.Rows
                 ' The transaction opens with the first row only. If every order is already
-                ' invoiced, nothing is begun and nothing is committed.
-                If invoicedCount = 0 Then
+                ' invoiced, nothing is begun and nothing is committed. The next number is read
+                ' once, inside it, and its lock makes a second batch wait here until this one
+                ' commits. Each order updated below takes the current value, and the value then
+                ' goes up by one, so a batch gets consecutive numbers in the order of the rows in dt.
+                If transaction Is Nothing Then
                     transaction = connection.BeginTransaction()
                     command.Transaction = transaction
+                    invoiceNumber = CInt(GetNextID("tblInvoices WITH (UPDLOCK, HOLDLOCK)", "Invoice", "InvoiceTypeId", "0", command))
                 End If
 
                 orderId = CInt(dr("OrderId"))
@@ -111,9 +110,10 @@ Partial Public Class DBManagerAccounting
                 ' saved.
                 sql = "UPDATE tblOrders SET Invoice = " & invoiceNumber.ToString()
                 sql = sql & ", NumberOfInvoices= 1"
-                sql = sql & " WHERE OrderId = " & orderId.ToString()
+                sql = sql & " WHERE OrderId = " & orderId.ToString() & " AND Invoice IS NULL"
                 command.CommandText = sql
-                command.ExecuteNonQuery()
+                ' An order that another batch numbered after dt was read is left as it is.
+                If command.ExecuteNonQuery() = 0 Then Continue For
 
                 sql = "INSERT INTO tblOrdersAndChanges (OrderId, ChangedBy, "
                 sql = sql & "FieldName, OldValue, NewValue, Product, LogDate) VALUES ("
