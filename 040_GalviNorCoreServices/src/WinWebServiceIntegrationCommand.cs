@@ -49,6 +49,8 @@ namespace GalviNor.Core.Services
         {
             try
             {
+                if (!ConfigurationManager.ConnectionStrings.Cast<ConnectionStringSettings>().Any(setting => setting.ConnectionString == connectionString))
+                    throw new ArgumentException("The connection string is not one of this host's connection strings.", "connectionString");
                 IntegratorDataAccess integratorDataAccess = new IntegratorDataAccess(connectionString);
                IntegratorConnection integratorConnection = integratorDataAccess.GetEntityByID<IntegratorConnection>(int.Parse(ISalesIntegratorConnectionId));
 
