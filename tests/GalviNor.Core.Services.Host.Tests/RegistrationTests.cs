@@ -159,5 +159,22 @@ namespace GalviNor.Core.Services.Host.Tests
         {
             Assert.Equal("", Integration().GetInvoiceIntegrationNumber("not a number", "C", "P", 0, ""));
         }
+
+        [Fact]
+        public void GetInvoiceIntegrationNumberOpensNoDatabaseOutsideTheHostsConnectionStrings()
+        {
+            var server = new TcpListener(IPAddress.Loopback, 0);
+            server.Start();
+            try
+            {
+                string connectionString = "Data Source=127.0.0.1," + ((IPEndPoint)server.LocalEndpoint).Port + ";Initial Catalog=JalriNo;User ID=sa;Password=x;Connect Timeout=2";
+                Assert.Equal("", Integration().GetInvoiceIntegrationNumber("1", "C", "P", 0, connectionString));
+                Assert.False(server.Pending());
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
     }
 }
