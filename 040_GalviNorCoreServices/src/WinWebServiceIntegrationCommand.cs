@@ -288,7 +288,7 @@ namespace GalviNor.Core.Services
                             throw new Exception("Connection string has not be defined!");
                         string[] dataSourceConstructorParameterValues = new string[] { dataSourceConnectionString };
 
-                        string[] dataSourceparameters = null;
+                        string[] dataSourceparameters = new string[4];
                         int parameterIndex = 0;
 
                         if (dataSourcePropertie.DataSyncParameters.Count > 0)
