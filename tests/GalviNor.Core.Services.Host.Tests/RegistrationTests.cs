@@ -10,8 +10,10 @@ using System.ServiceModel;
 using System.ServiceModel.Channels;
 using System.Text.RegularExpressions;
 using System.Threading;
+using System.Xml;
 using GalviNor.Core.Runtime;
 using GalviNor.Core.Services.Configuration;
+using JalriNo.DataSync.Configuration;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -152,6 +154,26 @@ namespace GalviNor.Core.Services.Host.Tests
                 Console.SetOut(console);
             }
             Assert.Single(Regex.Matches(output.ToString(), "Process: EstimatesTransferGR Started"));
+        }
+
+        [Fact]
+        public void DoTransferHandsASourceWithoutParametersTheUnitsWeekAndStage()
+        {
+            var process = new DataSyncProcess();
+            using (XmlReader reader = XmlReader.Create(new StringReader("<dataSyncProcess name='EstimatesTransferGR'>" +
+                "<dataSource name='jalrino' type='JalriNo.Integration.JalriNoProductionIntegrator, JalriNo.Integration' connectionString='Data Source=127.0.0.1;Initial Catalog=JalriNo;Integrated Security=True' />" +
+                "<dataDestination name='cylafen' type='JalriNo.Integration.CylaFen.DataAccess.ProductionDataAccess, JalriNo.Integration.CylaFen.DataAccess' connectionString='Data Source=127.0.0.1;Initial Catalog=CylaFen;Integrated Security=True' />" +
+                "<eventProvider name='log' type='JalriNo.Integration.CylaFen.DataAccess.CommonDataAccess, JalriNo.Integration.CylaFen.DataAccess' connectionString='Data Source=127.0.0.1;Initial Catalog=CylaFen;Integrated Security=True' /></dataSyncProcess>")))
+            {
+                reader.Read();
+                typeof(ConfigurationElement).GetMethod("DeserializeElement", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(process, new object[] { reader, false });
+            }
+
+            var processes = (Dictionary<Dictionary<IDataSource, IDataDestination>, Dictionary<string[], string[]>>)typeof(WinWebServiceIntegrationCommand)
+                .GetMethod("GetDataSourcesAndDataDestinationsWithParameters", BindingFlags.NonPublic | BindingFlags.Static)
+                .Invoke(null, new object[] { new Dictionary<DataSyncProcess, List<string>> { { process, new List<string> { "01", "07" } } }, "202450" });
+
+            Assert.Equal(new[] { null, "01,07", "202450", "GR" }, processes.Single().Value.Single().Key);
         }
 
         [Fact]
