@@ -24,7 +24,7 @@ namespace GalviNor.Core.Services
 
             Dictionary<string, string> request = messageText.ToDictionary('&', '=');
             string method = request["WebMethod"];
-            string serviceRequest = request["ServiceRequest"].Replace('\'', '"');
+            string serviceRequest = request["ServiceRequest"];
 
             Encoding encoding = Encoding.UTF8;
 
