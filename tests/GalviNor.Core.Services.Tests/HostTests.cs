@@ -118,6 +118,9 @@ namespace GalviNor.Core.Services.Tests
             string response = host.Post("HttpServiceCommandHandler.ashx", "application/x-www-form-urlencoded", "WebMethod=ExecuteCommandText&ServiceRequest=" + ScriptRequest);
 
             Assert.StartsWith("SELECT OrderId FROM", (string)JObject.Parse(response)["Value"]);
+
+            response = host.Post("HttpServiceCommandHandler.ashx", "application/x-www-form-urlencoded", "WebMethod=ExecuteCommandText&ServiceRequest={\"ServiceName\":\"SqlDataScriptingService\",\"MethodName\":\"NormalizeObject\",\"Args\":[\"dbo.O'Brien\"]}");
+            Assert.Equal("[dbo].[O'Brien]", (string)JObject.Parse(response)["Value"]);
         }
 
         [Theory]
