@@ -821,7 +821,7 @@ namespace GalviNor.Core.Text
 
                     var strdtTotal = string.Empty;
                     var dtTotal = new DataTable("dtTotal");
-                    var Total = Source[2].AsEnumerable().Where(rowst => rowst.Field<int>(rowKey) == rowKeyValue);
+                    var Total = Source.Count > 2 ? Source[2].AsEnumerable().Where(rowst => rowst.Field<int>(rowKey) == rowKeyValue) : Enumerable.Empty<DataRow>();
                     if (Total.Count() > 0)
                     {
                         dtTotal = Total.CopyToDataTable(); 
