@@ -102,6 +102,10 @@ namespace GalviNor.Core.Tests
             file.Sections.Add(new TextFileSection { Columns = { new TextFileColumn { Value = "T" }, Bound("Sum", "Sum") } });
 
             Assert.Equal("H|F-1\r\nD|tulips\r\nD|lilies\r\nT|30\r\nH|F-2\r\nD|roses\r\nT|12\r\n\r\n", file.BuildTextFile());
+
+            // Header and detail tables alone: no totals.
+            data.Tables.Remove(total);
+            Assert.Equal("H|F-1\r\nD|tulips\r\nD|lilies\r\nH|F-2\r\nD|roses\r\n\r\n", file.BuildTextFile());
         }
 
         [Fact]
