@@ -252,12 +252,13 @@ namespace GalviNor.Core.Runtime
             if (serializer == null)
                 throw new Exception("GalviNor.Core.Runtime.Parameter.SerializeValue Exception. Serializer argument could not be null value." + "\n" + parameter.ToString());
 
-            // Serialization comes first, so an empty Type is filled from the serialized value and
-            // names the serialized form's type rather than the original value's.
+            // An empty Type is filled from the original value's type (from the serialized form's
+            // only when the value is null).
+            string valueType = RuntimeObject.GetTypeFullName(parameter.Value);
             parameter.Value = serializer.Serialize(parameter.Value);
             parameter.SerializedValue = true;
             if (String.IsNullOrWhiteSpace(parameter.Type))
-                parameter.Type = RuntimeObject.GetTypeFullName(parameter.Value);
+                parameter.Type = valueType ?? RuntimeObject.GetTypeFullName(parameter.Value);
 
             return parameter;
 
