@@ -58,6 +58,10 @@ namespace GalviNor.Core.Tests
             Assert.False(parameter.SerializedValue);
             Assert.Equal(2, ((DbPaging)parameter.Value).CurrentPage);
 
+            // An empty Type is filled from the value's own type.
+            var untyped = Parameter.SerializeValue(new Parameter { Name = "paging", Value = new DbPaging(10, 3) }, serializer);
+            Assert.Equal(3, ((DbPaging)Parameter.DeserializeValue(untyped, serializer).Value).CurrentPage);
+
             var bad = new Parameter { Name = "x", Type = "No.Such.Type, Nowhere", Value = "1" };
             var ex = Assert.Throws<Exception>(() => Parameter.DeserializeValue(bad, serializer));
             Assert.Contains("not a valid type", ex.Message);
