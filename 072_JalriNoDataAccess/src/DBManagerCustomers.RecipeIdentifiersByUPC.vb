@@ -205,12 +205,12 @@ Partial Public Class DBManagerCustomers
 
             Cmd.CommandText = SQL
             Reader = Cmd.ExecuteReader
-            If Reader.RecordsAffected > 1 Then
-                Throw New Exception("There are more than one recipe identifier. [GetMainCustomerRecipeIdentifierByVendroAccountAndUPC(" & UPC.Trim & ")]")
-            End If
-            ' Returns Nothing when no row matches; otherwise only the first row is loaded.
+            ' Returns Nothing when no row matches; otherwise the first row is loaded, and a second matching row throws.
             If Reader.Read Then
                 returnValue = LoadCustomerRecipeIdentifier(Reader)
+            End If
+            If Reader.Read Then
+                Throw New Exception("There are more than one recipe identifier. [GetMainCustomerRecipeIdentifierByVendroAccountAndUPC(" & UPC.Trim & ")]")
             End If
 
         Catch ex As Exception
