@@ -153,11 +153,13 @@ Partial Public Class DBManagerSales
 		Command.Connection = Connection
 
 		Try
-			' Matches on the first 12 characters of UPC only, and TOP 1 with ORDER BY LineId DESC
-			' picks the row with the highest LineId.
+			' Matches the customer's lines on the first 12 characters of UPC only, and TOP 1 with
+			' ORDER BY LineId DESC picks the row with the highest LineId.
 			Command.CommandText = " SELECT TOP 1 * FROM [dbo].[tblOrderLines]  WHERE " +
-								 "Substring(UPC,1,12) = @UpcNumber "
+								 "Substring(UPC,1,12) = @UpcNumber " +
+								 "AND OrderId IN(SELECT OrderId FROM tblOrders WHERE CustomerId = @CustomerId) "
 			Command.Parameters.AddWithValue("@UpcNumber", UpcNumber.Trim())
+			Command.Parameters.AddWithValue("@CustomerId", CustomerId)
 
 			Command.CommandText += " ORDER BY LineId DESC "
 
